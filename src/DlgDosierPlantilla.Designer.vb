@@ -1,0 +1,6 @@
+Partial Class DlgDosierPlantilla
+
+    Private _dgv As DataGridView
+    Private _lbl As Label
+
+End Class

@@ -1,0 +1,495 @@
+Imports System.Data.SqlClient
+Imports MySqlConnector
+Imports System.Runtime.InteropServices
+Imports DocumentFormat.OpenXml.ExtendedProperties
+Imports Renci.SshNet
+Imports Renci.SshNet.Sftp
+
+Partial Public Class Ensayos
+    Inherits Form
+
+    Partial Friend NotInheritable Class ady
+
+        ''' <summary>
+        ''' Builds one summary row per required test of the current asunto and exports it to a dated
+        ''' workbook; the outcome is shown in a message box, not returned.
+        ''' </summary>
+        Friend Async Function jbk() As Task
+            ' The batch first sets @id_asunto, which several subqueries reuse. The outer WHERE on
+            ' i.id_asunto drops joints whose drawing is not in this asunto, and cod_end IS NOT
+            ' NULL keeps only rows that name a test type. Characteristic rows for each remesa are
+            ' pivoted into one column per characteristic id, and GROUP_CONCAT collapses them to
+            ' one row per remesa.
+            jbh = Await jbi.Consulta_datatableAsync("SET @id_asunto=" & jbj.asunto_ & ";
+SELECT 
+-- r.id_union, d.id_isometrico, r.id_end_requerido, r.id_end_requerido_r_i, 
+i.asunto, i.cod_unidad, i.cod_isometrico, r.cod_union, d.diametro_pulgadas, d.tipo_union, d.cod_ubicacion, p.weld1 as Soldador, 
+d.`schedule`, d.material, m.cod_end_remesa, m.fecha_end, r.cod_end, r.cod_end_informe, r.item FROM
+(SELECT 
+r.id_union
+, u.cod_union
+, r.id_end_requerido
+, ri.id_end_requerido_r_i
+, e.cod_end
+, IF(r.liberado=1, 'liberado', IF(ISNULL(ri.id_end_remesa), 'marcado', IF(ISNULL(ri.id_end_informe), 'remesa', 'rechazado'))) as estado
+, ri.id_end_remesa
+, i.cod_end_informe
+, " & End_Remesa.SqlExprItemRequerido("r") & " as item
+FROM gstpr_wm_uniones as u 
+LEFT JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union AND r.f_eliminar IS NULL   
+LEFT JOIN gstpr_wm_end as e on e.id_end=r.id_end
+LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido AND ri.f_eliminar IS NULL -- AND ri.f_crear IN (SELECT MAX(z.f_crear) FROM gstpr_wm_end_requeridos_r_i as z WHERE z.id_end_requerido=r.id_end_requerido ) 
+LEFT JOIN gstpr_wm_end_informes as i on i.id_end_informe=ri.id_end_informe and i.f_eliminar IS NULL
+WHERE  u.f_eliminar IS NULL AND r.id_end=e.id_end) as r 
+LEFT JOIN 
+(SELECT r.id_end_remesa
+, r.cod_end_remesa
+, GROUP_CONCAT(IF(id_caracteristica=86, id_valor, NULL)) as id_laboratorio
+, GROUP_CONCAT(if(id_caracteristica=87, valor, NULL)) as fecha_end
+, GROUP_CONCAT(if(id_caracteristica=88, id_valor, NULL)) as id_ventana_end 
+FROM gstpr_wm_end_remesas as r  
+LEFT JOIN gstpr_wm_datos_caracteristicas_end_remesa as c on c.id_end_remesa=r.id_end_remesa AND c.f_eliminar IS NULL WHERE r.f_eliminar IS NULL AND r.id_asunto=@id_asunto GROUP BY id_end_remesa) as m ON m.id_end_remesa=r.id_end_remesa
+LEFT JOIN 
+(SELECT 
+u.id_union
+, u.id_isometrico
+, d.diametro_pulgadas
+, b.cod_ubicacion
+, t.tipo_union
+, s.`schedule`
+, m.material
+, ee.cod_estado_fabricacion
+FROM gstpr_wm_uniones as u
+INNER JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union and r.f_eliminar IS NULL
+LEFT JOIN gstpr_wm_datos_estados_union as st on st.id_union=u.id_union 
+LEFT JOIN gstpr_wm_estados_fabricacion as ee on ee.id_estado_fabricacion=st.id_estado_fabricacion
+LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales as g on g.id_union=u.id_union and g.f_eliminar IS NULL
+LEFT JOIN gstpr_iso_diametros as d on d.id_diametro=g.diametro
+LEFT JOIN gstpr_wm_ubicacion as b on b.id_ubicacion =g.zona_trabajo
+LEFT JOIN gstpr_iso_tipo_union as t on t.id_tipo_union=g.tipo_union
+LEFT JOIN gstpr_iso_schedule as s on s.id_schedule=g.schedule
+LEFT JOIN gstpr_iso_material as m on m.id_material=g.material
+WHERE u.f_eliminar IS NULL AND st.f_eliminar IS NULL GROUP BY u.id_union) as d on d.id_union=r.id_union
+LEFT JOIN 
+(SELECT 
+a.id_asunto
+, i.id_isometrico
+, a.asunto
+, i.cod_isometrico
+, r.revision
+, c.id_contrato_unidad
+, u.cod_unidad 
+FROM gstpr_wm_isometricos as i 
+LEFT JOIN gstpr_wm_revision_isometrico as r on r.id_isometrico=i.id_isometrico AND r.f_eliminar IS NULL 
+LEFT JOIN asuntos as a on a.id_asunto=i.id_asunto 
+LEFT JOIN DodoM_norravex_contrato_unidad as c on c.id_contrato_unidad=i.id_contrato_unidad AND c.f_eliminar IS NULL
+LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad AND u.f_eliminar IS NULL
+WHERE i.f_eliminar IS NULL AND i.id_asunto=@id_asunto) as i on i.id_isometrico=d.id_isometrico
+
+LEFT JOIN 
+(SELECT 
+u.id_union
+, p.wps
+, IFNULL(p.fecha_soldado, p.fecha_embridado) as `date`
+, e.cod_soldador as weld1
+FROM gstpr_wm_uniones as u
+INNER JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union and r.f_eliminar IS NULL
+LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND p.f_eliminar IS NULL 
+LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
+WHERE u.f_eliminar IS NULL GROUP BY id_union) as p on p.id_union=r.id_union
+WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
+            ' The name carries only the date, so every run on the same day targets the same path.
+            Dim tableName As String = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+            Dim Formatos_Excel_class1 As New Formatos_Excel(jbj.asunto_, jbj._auth_id, jbj.id_cliente_)
+
+            If Formatos_Excel_class1.ExportarDataTableAExcel(jbh, tableName, "Resumen_END", "End_completo") = True Then
+                MsgBox("Proceso terminado")
+            Else
+                MsgBox("Se ha producido un error.proceso cancelado")
+            End If
+        End Function
+    End Class
+
+    Friend NotInheritable Class adz
+
+        Public jbl As TableLayoutPanel
+        Public jbm As ProgressBar
+        Public jbn As Funciones
+        Public jbo As Integer
+        Public jbp As Integer
+        Public jbq As Integer
+        Public jbr As Integer
+        Public jbs As Boolean
+        Public jbt As ContenedorDeListas
+        Public jbu As Boolean
+        Public jbv As String
+        Public jbw As Boolean
+
+
+        Public jbx As Ensayos
+
+        ''' <summary>
+        ''' Copies every field except jbx, which the caller must set afterwards or jbz fails on its
+        ''' first use of it.
+        ''' </summary>
+        Public Sub New(other As adz)
+
+            If other IsNot Nothing Then
+
+                jbl = other.jbl
+                jbm = other.jbm
+                jbn = other.jbn
+                jbo = other.jbo
+                jbp = other.jbp
+                jbq = other.jbq
+                jbr = other.jbr
+                jbs = other.jbs
+                jbt = other.jbt
+                jbu = other.jbu
+                jbv = other.jbv
+                jbw = other.jbw
+
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Adds the marquee bar at column 3, row 0 of jbl; jca hides and removes it again.
+        ''' </summary>
+        Friend Sub jby()
+            Me.jbl.Controls.Add(Me.jbm, 3, 0)
+            Me.jbm.Style = ProgressBarStyle.Marquee
+            Me.jbm.MarqueeAnimationSpeed = 30
+            Me.jbm.Visible = True
+        End Sub
+
+#Region "Funciones asincronas"
+
+        ''' <summary>
+        ''' Always returns True; a failure surfaces as an exception instead. Task.WaitAll blocks the
+        ''' calling thread until all four queries finish and rethrows any query failure wrapped in
+        ''' an AggregateException.
+        ''' </summary>
+        Friend Function jbz() As Boolean
+
+
+            Dim stopwatch As New Stopwatch()
+            stopwatch.Start()
+            ' jbo selects the export mode handled below: 0 whole project, 1 per contract unit jbp,
+            ' 2 drawing jbq, 3 circuit jbr.
+            Dim taskDataTable As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_estructura_mediciones_proyecto(jbx.asunto_, 1, 1, 0, 0, 1, jbo, jbp, jbq, jbr))
+            Dim taskDatosUniones As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_datos_union_welding_book(jbx.asunto_))
+            Dim taskWeldingBook As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_weldingbook(jbx.asunto_, jbs))
+            Dim taskEnds As Task(Of DataTable) = jbn.Consulta_datatableAsync("SELECT id_end FROM gstpr_wm_end ORDER BY orden_wm")
+
+            Task.WaitAll(taskDataTable, taskDatosUniones, taskWeldingBook, taskEnds)
+
+            Dim datatable As DataTable = taskDataTable.Result
+            Dim datatable_union As DataTable = taskDatosUniones.Result
+            Dim datatable_welding_book As DataTable = taskWeldingBook.Result
+            Dim datatable_ends As DataTable = taskEnds.Result
+            ' id_union must survive this filter, because every later merge keys rows on it.
+            Dim columnas_needed As New List(Of String) From {"id_union", "UNIDAD", "ISOMETRICO", "cod_union", "revision"}
+            Dim datatable_filtrado As DataTable = jbn.FiltrarColumnasDataTable(datatable, columnas_needed)
+            Dim listas_columnas_end As New Dictionary(Of Integer, List(Of Hashtable))() 'reside los hashtables por end para completar las columnasEND del datatabe principal
+
+            For Each dr As DataRow In datatable_ends.Rows
+                Dim id_end As Integer = CInt(dr("id_end"))
+                Dim rows_end As DataRow() = datatable_welding_book.Select("id_end = " & CStr(id_end))
+                Dim lista_hashtables As New List(Of Hashtable)()
+
+
+                For Each row_end As DataRow In rows_end
+                    lista_hashtables.Add(jbx.crear_hashtable_desde_row(row_end))
+
+                Next
+
+
+                ' Keyed by id_end as text; AgregarLista replaces any list already stored under
+                ' that key.
+                jbt.AgregarLista(CStr(id_end), lista_hashtables)
+
+
+                listas_columnas_end(id_end) = lista_hashtables
+
+
+            Next
+
+            ' Columns must exist before the merges below, since those write only into columns the
+            ' table already has.
+            datatable_filtrado = jbx.PrepararColumnasWeldingBook(datatable_filtrado, datatable_ends, datatable_union, datatable_welding_book)
+
+            Dim dic_elements_union = New Dictionary(Of Long, Hashtable)
+
+            ' An empty or missing result leaves an empty dictionary, so no joint data is merged.
+            If datatable_union IsNot Nothing AndAlso datatable_union.Rows.Count > 0 Then
+                ' ToDictionary throws on a repeated id_union, so this query must return at most
+                ' one row per joint; a null id_union makes CLng throw.
+                dic_elements_union = datatable_union.AsEnumerable().
+    ToDictionary(Function(r) CLng(r("id_union")),
+                 Function(r) jbx.crear_hashtable_desde_row(r))
+            End If
+            Dim dic_elements_weldingbook = New Dictionary(Of Long, List(Of Hashtable))
+
+            If datatable_welding_book IsNot Nothing AndAlso datatable_welding_book.Rows.Count > 0 Then
+                ' One joint can have several welding-book rows; only the first one's WPS is copied
+                ' below.
+                dic_elements_weldingbook = datatable_welding_book.AsEnumerable().
+    GroupBy(Function(r) CLng(r("id_union"))).
+    ToDictionary(Function(g) g.Key,
+                 Function(g) g.Select(Function(rr) jbx.crear_hashtable_desde_row(rr)).ToList())
+            End If
+
+            ' Every row needs a non-null id_union, or CLng throws.
+            For Each dr As DataRow In datatable_filtrado.Rows
+
+                Dim id_un As Long = CLng(dr("id_union"))
+
+                Dim hashTable_union As Hashtable = Nothing
+
+                If dic_elements_union.TryGetValue(id_un, hashTable_union) Then
+
+                    For Each key As Object In hashTable_union.Keys
+
+                        Dim columnaDestino As String = key.ToString()
+
+                        ' Keys with no matching column are skipped without error.
+                        If datatable_filtrado.Columns.Contains(columnaDestino) Then
+
+                            dr(columnaDestino) = hashTable_union(key)
+                        End If
+                    Next
+                End If
+                Dim hashTableListWeldingBook As List(Of Hashtable) = Nothing
+                If dic_elements_weldingbook.TryGetValue(id_un, hashTableListWeldingBook) AndAlso hashTableListWeldingBook.Count > 0 Then
+                    Dim hashtableWeldingBook As Hashtable = hashTableListWeldingBook(0)
+                    If datatable_filtrado.Columns.Contains("WPS") AndAlso hashtableWeldingBook.ContainsKey("WPS") Then
+                        dr("WPS") = hashtableWeldingBook("WPS")
+                    End If
+
+                End If
+
+            Next
+
+
+            For Each kvp As KeyValuePair(Of Integer, List(Of Hashtable)) In listas_columnas_end
+                Dim id_end As Integer = kvp.Key
+                Dim listaHashtables As List(Of Hashtable) = kvp.Value
+                ' For each test type, writes its rows into the table by matching id_union.
+                datatable_filtrado = jbn.ActualizarDataTableDesdeLista(datatable_filtrado, listaHashtables, "id_union", id_end)
+            Next
+
+            Dim dataset As New DataSet
+
+            ' With jbu set, only rows whose trimmed Ubicacion is blank, "FW" or "GW" are kept. If
+            ' the table has no Ubicacion column, nothing is filtered.
+            If jbu = True Then
+
+                If datatable_filtrado.Columns.Contains("Ubicacion") Then
+                    ' Clone copies the schema only; ImportRow then copies the kept rows with their
+                    ' values.
+                    Dim datatable_plateado As DataTable = datatable_filtrado.Clone()
+
+                    For Each f As DataRow In datatable_filtrado.Rows
+
+                        Dim col_ubi As String = ""
+
+                        If IsDBNull(f("Ubicacion")) = False AndAlso f("Ubicacion") IsNot Nothing Then
+
+                            col_ubi = f("Ubicacion").ToString().Trim()
+                        End If
+
+                        If col_ubi = "" OrElse col_ubi = "FW" OrElse col_ubi = "GW" Then
+
+                            datatable_plateado.ImportRow(f)
+                        End If
+                    Next
+                    dataset.Tables.Add(datatable_plateado)
+
+                Else
+                    dataset.Tables.Add(datatable_filtrado.Copy())
+                End If
+
+            Else
+                dataset.Tables.Add(datatable_filtrado.Copy())
+
+            End If
+            jbx.texto_asunto = jbn.Consulta_string("SELECT asunto FROM asuntos WHERE id_asunto = " & jbx.asunto_, "asunto")
+            ' "/" and ":" are replaced because Windows does not allow them in file names.
+            Dim name_document As String = jbx.texto_asunto.Replace("/", "-") & jbv.Replace(":", "_") & "_Welding_Book_General_Obra_" & Now.ToString("dd-MM-yyyy")
+            Dim Formatos_Excel As New Formatos_Excel(jbx.asunto_, jbx._auth_id, jbx.id_cliente_)
+            Select Case jbo
+                Case 0
+                    Formatos_Excel.excel_welding_book_completo(name_document, dataset)
+                Case 1 ' SI lo genera por cada isometrico, debe buscar si es plateado o mecanizado
+                    If jbw = False Then
+                        Formatos_Excel.excel_welding_book_completo(name_document, dataset)
+                    Else
+                        Dim datatable_filtrado_contrato_unidad As DataTable
+                        datatable_filtrado_contrato_unidad = jbn.Consulta_datatable("SELECT id_isometrico FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_contrato_unidad = " & jbp & ";")
+
+                        ' Runs one extra query per drawing of contract unit jbp; a drawing with no
+                        ' rows in the dataset gets no workbook.
+                        For Each fila_isom As DataRow In datatable_filtrado_contrato_unidad.Rows
+                            Dim cod_isometrico_ = jbn.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & fila_isom("id_isometrico"), "cod_isometrico")
+                            Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_isometrico_ & "_" & Now.ToString("dd-MM-yyyy")
+                            Dim copy_dataSet = jbn.FiltrarDataSetPorCampo(dataset, "ISOMETRICO", cod_isometrico_)
+                            ' The dataset built above always holds exactly one table, so Tables(0)
+                            ' is that table.
+                            If copy_dataSet.Tables(0).Rows.Count > 0 Then
+                                Formatos_Excel.excel_welding_book_reducido(name_document_, copy_dataSet, 0)
+                            End If
+
+
+                        Next
+
+                    End If
+
+                Case 2
+                    Dim cod_isometrico = jbn.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & jbq, "cod_isometrico")
+                    Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_isometrico & "_" & Now.ToString("dd-MM-yyyy")
+                    ' The dataset is exported without a further filter; any limit to drawing jbq
+                    ' comes from the structure query it was passed to.
+                    Formatos_Excel.excel_welding_book_reducido(name_document_, dataset, 1)
+
+                Case 3
+                    If jbw = False Then
+                        Formatos_Excel.excel_welding_book_completo(name_document, dataset)
+                    Else
+                        Dim cod_circuito = jbn.Consulta_string("SELECT cod_circuito FROM gstpr_wm_circuitos WHERE id_circuito = " & jbr, "cod_circuito")
+                        Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_circuito & "_" & Now.ToString("dd-MM-yyyy")
+                        ' Keeps only rows whose CIRCUITO equals the circuit's code; if none match,
+                        ' no workbook is written.
+                        Dim copy_dataSet = jbn.FiltrarDataSetPorCampo(dataset, "CIRCUITO", cod_circuito)
+                        If copy_dataSet.Tables(0).Rows.Count > 0 Then
+
+                            Formatos_Excel.excel_welding_book_reducido(name_document_, copy_dataSet, 1)
+                        End If
+
+                    End If
+            End Select
+            stopwatch.Stop()
+
+            Return True
+        End Function
+
+#End Region
+
+
+        ''' <summary>
+        ''' Reverses jby.
+        ''' </summary>
+        Friend Sub jca()
+            Me.jbm.Visible = False
+            Me.jbl.Controls.Remove(Me.jbm)
+        End Sub
+    End Class
+
+    Friend NotInheritable Class aea
+
+        Public jcb As Funciones
+
+        Public Sub New(other As aea)
+            If other IsNot Nothing Then
+                jcb = other.jcb
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' DirectCast throws InvalidCastException unless the event passes MouseEventArgs, so this
+        ''' handler may only be attached to events that supply them.
+        ''' </summary>
+        Friend Sub jcc(sender As Object, e As EventArgs)
+            jcb.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        End Sub
+    End Class
+
+    Friend NotInheritable Class aeb
+
+        Public jcd As Funciones
+
+        Public Sub New(other As aeb)
+            If other IsNot Nothing Then
+                jcd = other.jcd
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Same MouseEventArgs requirement as the handler above.
+        ''' </summary>
+        Friend Sub jce(sender As Object, e As EventArgs)
+            jcd.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        End Sub
+    End Class
+
+    Friend NotInheritable Class aec
+
+        Public jcf As Funciones
+
+        Public Sub New(other As aec)
+            If other IsNot Nothing Then
+                jcf = other.jcf
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Same MouseEventArgs requirement as the handler above.
+        ''' </summary>
+        Friend Sub jcg(sender As Object, e As EventArgs)
+            jcf.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        End Sub
+    End Class
+End Class
+
+''' <summary>
+''' Holds one list of row hashtables per name; jbz fills it with one entry per test type.
+''' </summary>
+Public Class ContenedorDeListas
+    ' Diccionario que mapea nombres (strings) con listas de Hashtable
+    Private listas As Dictionary(Of String, List(Of Hashtable))
+
+    ' Constructor para inicializar el diccionario
+    Public Sub New()
+        listas = New Dictionary(Of String, List(Of Hashtable))()
+    End Sub
+
+    ' Método para agregar o actualizar una lista con un nombre (key de string)
+    Public Sub AgregarLista(nombre As String, lista As List(Of Hashtable))
+        ' Nothing, empty and whitespace-only names are all rejected; a list of Nothing is stored
+        ' as given.
+        If String.IsNullOrWhiteSpace(nombre) Then
+            Throw New ArgumentException("El nombre no puede estar vacío.")
+        End If
+
+        listas(nombre) = lista ' Si ya existe, se sobrescribe la lista asociada al nombre
+    End Sub
+
+    ' Método para recuperar la lista de Hashtable asociada a un nombre
+    Public Function ObtenerLista(nombre As String) As List(Of Hashtable)
+        ' Lookups use the default comparer, so names are case-sensitive; an unknown name returns
+        ' Nothing rather than throwing.
+        If listas.ContainsKey(nombre) Then
+            Return listas(nombre) ' Devuelve la lista si está mapeada con el nombre
+        Else
+            Return Nothing
+        End If
+    End Function
+
+    ' Método para verificar si un nombre está registrado
+    Public Function ExisteLista(nombre As String) As Boolean
+        Return listas.ContainsKey(nombre)
+    End Function
+
+    ' Método opcional para eliminar un nombre y su lista asociada
+    Public Sub EliminarLista(nombre As String)
+        ' Removing a name that is not registered does nothing.
+        If listas.ContainsKey(nombre) Then
+            listas.Remove(nombre) ' Elimina la entrada del diccionario
+        End If
+    End Sub
+
+    ' Método opcional para listar todos los nombres mapeados
+    Public Function ListarNombres() As List(Of String)
+        ' The result is a new list, so changing it does not alter the container.
+        Return listas.Keys.ToList() ' Devuelve una lista de los nombres como strings
+    End Function
+End Class

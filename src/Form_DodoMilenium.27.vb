@@ -1,0 +1,83 @@
+Option Strict On
+Imports MySqlConnector
+Imports System.Windows.Forms.DataVisualization.Charting
+Imports System.Drawing.Drawing2D
+Imports System.Drawing.Printing
+Imports iTextSharp.text
+Imports iTextSharp.text.pdf
+Imports iTextSharp.text.html
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Wordprocessing
+Imports DataGridViewAutoFilter
+
+
+
+Imports Renci.SshNet
+Imports OpenPop.Mime.Header
+
+Imports System.Net.Mail
+Imports OpenPop.Pop3
+Imports System.Deployment.Application
+Imports System.Deployment
+Imports ICSharpCode.SharpZipLib.Zip
+Imports System.Security.AccessControl
+
+
+Imports System.Security.Cryptography
+Imports System.Diagnostics.Eventing.Reader
+
+Imports JalnoVio.ParteProduccionDiaria_Consultas
+
+Partial Public Class Form_DodoMilenium
+    Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' Being a Structure, copies are made on assignment. FilasSoldadoCompletado starts as Nothing
+    ''' and must be created before rows are added.
+    ''' </summary>
+    Private Structure ResultadoVolcadoConsulta4
+        Public Inserts As Integer
+        Public Updates As Integer
+        Public Omitidas As Integer
+        Public Errores As Integer
+        Public FilasSoldadoCompletado As List(Of Integer)
+    End Structure
+
+    ''' <summary>
+    ''' Same counters as Consulta4 but without the row list, so a default instance is usable as is.
+    ''' </summary>
+    Private Structure ResultadoVolcadoConsulta7
+        Public Inserts As Integer
+        Public Updates As Integer
+        Public Omitidas As Integer
+        Public Errores As Integer
+    End Structure
+
+    ''' <summary>
+    ''' Explicit values keep the numbering fixed if members are reordered.
+    ''' </summary>
+    Private Enum Consulta7Modo
+        Faltantes = 0
+        Distintos = 1
+    End Enum
+
+    Private Structure ResumenVolcadoConsulta4
+        Public TotalFilas As Integer
+        Public Volcables As Integer
+        Public Inserts As Integer
+        Public Updates As Integer
+    End Structure
+
+    ''' <summary>
+    ''' Extends the Consulta4 summary with SinResolverCatalogo and SinCasar. All fields start at
+    ''' zero.
+    ''' </summary>
+    Private Structure ResumenVolcadoConsulta7
+        Public TotalFilas As Integer
+        Public Volcables As Integer
+        Public Inserts As Integer
+        Public Updates As Integer
+        Public SinResolverCatalogo As Integer
+        Public SinCasar As Integer
+    End Structure
+End Class

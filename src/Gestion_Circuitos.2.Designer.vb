@@ -1,0 +1,4 @@
+Partial Class Gestion_Circuitos
+    Inherits System.Windows.Forms.Form
+
+End Class
