@@ -7,7 +7,6 @@ Partial Public Class Certificacion_origen_2
 
     Public WithEvents bt_eventos As Button
 
-    Dim ids = New Hashtable
     Dim IDs_contrato As String
     Dim _ruta As String = ""
     Dim activar_guardar As Boolean = False

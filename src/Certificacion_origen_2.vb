@@ -62,7 +62,7 @@ Partial Public Class Certificacion_origen_2
     Public _auth_id As String
 
     Public id_cliente_ As Integer
-    Public ids As Hashtable
+    Public ids As New Hashtable
     Public id_asunto_ As Integer
     Public id_isometrico As Integer
     Public _permisos As ArrayList

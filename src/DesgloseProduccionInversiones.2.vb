@@ -4,8 +4,6 @@ Imports MySqlConnector
 Partial Public Class DesgloseProduccionInversiones
     Inherits Form
 
-    Public _asunto As Integer
-    Public _auth_id As String
 
     Private Function ConsultarValidacionWpsUnion(idUnion As Integer, codSoldador As Integer, fechaSoldado As String, proceso As String) As DataTable
         Dim MyFunciones As New Funciones(_asunto, _auth_id, _id_cliente)

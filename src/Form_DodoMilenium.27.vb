@@ -61,23 +61,4 @@ Partial Public Class Form_DodoMilenium
         Distintos = 1
     End Enum
 
-    Private Structure ResumenVolcadoConsulta4
-        Public TotalFilas As Integer
-        Public Volcables As Integer
-        Public Inserts As Integer
-        Public Updates As Integer
-    End Structure
-
-    ''' <summary>
-    ''' Extends the Consulta4 summary with SinResolverCatalogo and SinCasar. All fields start at
-    ''' zero.
-    ''' </summary>
-    Private Structure ResumenVolcadoConsulta7
-        Public TotalFilas As Integer
-        Public Volcables As Integer
-        Public Inserts As Integer
-        Public Updates As Integer
-        Public SinResolverCatalogo As Integer
-        Public SinCasar As Integer
-    End Structure
 End Class

@@ -139,8 +139,6 @@ Partial Public Class Gestion_Circuitos
     Private Const UmbralAvanceSoldadura As Double = 0.8
     Private _barraAvanceGlobal As Panel
     Private _barraAvanceCircuito As Panel
-    Private Const AltoFilaMetrica As Single = 20.0F
-    Private Const AltoFilaAvance As Single = 54.0F
 
     Public _id_cliente As String
     Public _asunto As Integer

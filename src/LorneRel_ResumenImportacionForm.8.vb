@@ -5,12 +5,6 @@ Imports System.Text
 Partial Public Class LorneRel_ResumenImportacionForm
     Inherits Form
 
-    Private Property btnAuditoriaBdVsFichero As Button
-    Private Property btnResolverConflictosTemporales As Button
-    Private Property btnCompaneroConflictos As Button
-    Private Property btnReejecutarInsertMaestros As Button
-    Private Property cboFicheroImportacionSesion As ComboBox
-    Private Property btnSeleccionarFicheroImportacion As Button
 
     Private Function MostrarDialogoConflictosTemporales(dtConflictos As DataTable, idFichero As Long) As Boolean
         ' Works on a copy so that Cerrar leaves the caller's table untouched. Only a successful

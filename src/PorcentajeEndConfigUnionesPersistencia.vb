@@ -2,7 +2,7 @@
 ''' Lógica de datos de la configuración de uniones: carga y guardado de cada
 ''' bloque (Generales, Elementos, Localización, cadena) y sus catálogos.
 ''' </summary>
-Module PorcentajeEndConfigUnionesPersistencia
+Public Module PorcentajeEndConfigUnionesPersistencia
 
     Public Class ItemCat
         Public Property Id As Integer

@@ -232,8 +232,6 @@ Partial Public Class PorcentajeEnd_Marcaje
     Private chkNotaFechaLimite As CheckBox
     Private dtpNotaFechaLimite As DateTimePicker
     Private txtNotaTexto As TextBox
-    Private Const AltNotasToolbar As Single = 32
-    Private Const AltNotasCaptura As Single = 76
     ''' <summary>
     ''' The list starts empty rather than Nothing.
     ''' </summary>

@@ -5,7 +5,6 @@ Partial Public Class Produccion_equipos
     ''' The same height drives both the row styles and the panel height calculation, so both stay in
     ''' step.
     ''' </summary>
-    Private Const AltoFilaTlpEquipos As Single = 30.0F
 
     Private Shared Function EquipoCoincideFiltro(etiqueta As String, filtro As String) As Boolean
 

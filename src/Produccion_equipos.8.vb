@@ -3,7 +3,6 @@ Partial Public Class Produccion_equipos
 
 #Region "OT-LINEA GASTO"
 
-    Private Const AltoFilaTlpEquipos As Single = 30.0F
 
     Private Sub boton_vincular_ot_linea_preciario(sender As Object, e As EventArgs)
         Dim cl_funciones As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)

@@ -6,7 +6,6 @@ Imports JalnoVio.LorneRelConversionValores
 
 Partial Public Class importacion_datos_cliente
 
-    Public Property UltimoError As String
     Public Function CargarContextoMapeo(
             Optional soloConTablaOrigen As Boolean = True,
             Optional soloImportables As Boolean = True,

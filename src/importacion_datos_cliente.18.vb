@@ -3,12 +3,6 @@ Imports System.Text
 Imports MySqlConnector
 Partial Public Class importacion_datos_cliente
 
-    Public Property UltimoError As String
-    Public Property UltimoSqlControlIdsGenerado As String
-    Public Property InsertMaestrosControlIdsPendiente As Boolean
-    Public Property UltimoInsertMaestrosControlIdsOk As Boolean
-    Public Property PosponerInsertMaestrosControlIdsHastaConflictos As Boolean
-    Public Property TimeoutSegundosControlIds As Integer
 
     ''' <summary>
     ''' Writes the WDUMP exclusion rows for one file and returns how many were inserted. Returns 0

@@ -6,7 +6,6 @@ Imports MySqlConnector
 
 Partial Public Class importacion_datos_cliente
 
-    Public Property UltimoError As String
 
     Private Sub ResolverUnaOperacionDml(op As LorneRelOperacionDmlPropuesta,
                                           Optional cacheFilasDestino As Dictionary(Of String, CacheFilaDestinoDml) = Nothing,

@@ -3,13 +3,10 @@ Imports MySqlConnector
 Partial Public Class importacion_datos_cliente
 
     ' Último error producido en la importación
-    Public Property UltimoError As String
 
     ' Id del último fichero de importación procesado
-    Public Property UltimoIdFichero As Long
 
     ' Tipo de fichero de la última importación (WDUMP, etc.)
-    Public Property CodTipoFicheroImportacion As String
 
     ''' <summary>
     ''' Always returns True. Errors in the four main statements propagate to the caller, while the
