@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports JalnoVio.PorcentajeEndMarcajeUndo
 
 Partial Public Module PorcentajeEndMarcajeAcciones
 
