@@ -200,7 +200,7 @@ Public Class GestorDocumental
             client.ChangeDirectory(ruta_destino)
             Using fs As New FileStream(archivo, FileMode.Open)
                 client.BufferSize = 4 * 1024 ' bypass Payload error large files
-                client.UploadFile(fs, id_upload.ToString & "." & extension, Nothing)
+                client.UploadFile(fs, id_upload.ToString & "." & extension, CType(Nothing, Action(Of ULong)))
             End Using
         End Using
 

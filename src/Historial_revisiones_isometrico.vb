@@ -178,7 +178,7 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
             Dim directorioDescarga As String = "C:\Gestor_Documental\Descargas\"
             Dim Fichero_solo As String = ""
             Dim extension As String = ""
-            Dim sftp = New SftpClient("203.0.113.10", 222, "usuario_sftp", "SFTP_PASSWORD")
+            Dim sftp = New SftpClient(System.Configuration.ConfigurationManager.AppSettings("SFTP_HOST"), CInt(System.Configuration.ConfigurationManager.AppSettings("SFTP_PORT")), System.Configuration.ConfigurationManager.AppSettings("SFTP_USER"), System.Configuration.ConfigurationManager.AppSettings("SFTP_PASS"))
             sftp.Connect()
             Dim files = sftp.ListDirectory(ruta)
 

@@ -644,7 +644,7 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
         tlp_filtro_tnp = fx.crear_tlp(1, 2, "Tlp_filtro_tnp", 1)
         'creo los cuadros textbox y las label
         Dim asunto_ As New TextBox 'el primer control
-        asunto_ = fx.crear_cuadro_herramienta(2, "asunto", , 1, 1)
+        asunto_ = fx.crear_cuadro_herramienta(2, "asunto", "", 1, 1)
         'boton de filtro 
         Dim bt_filtrar_tnp As New Button
         bt_filtrar_tnp = fx.crear_cuadro_herramienta(5, "bt_filtro_tnp", "Filtrar", "System.String", 1)
@@ -665,7 +665,7 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
         tlp_filtro_tnp_ot = fx.crear_tlp(1, 2, "Tlp_filtro_tnp_ot", 1)
         'creo los cuadros textbox y las label
         Dim cod_ot_ As New TextBox 'el primer control
-        cod_ot_ = fx.crear_cuadro_herramienta(2, "cod_ot", , 1, 1)
+        cod_ot_ = fx.crear_cuadro_herramienta(2, "cod_ot", "", 1, 1)
         'boton de filtro 
         Dim filtrar_tnp_ot As New Button
         filtrar_tnp_ot = fx.crear_cuadro_herramienta(5, "bt_filtro_tnp_ot", "Filtrar", "System.String", 1)
@@ -686,7 +686,7 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
         tlp_filtro_tnp_ot = fx.crear_tlp(1, 2, "Tlp_filtro_tnp_ot", 1)
         'creo los cuadros textbox y las label
         Dim cod_ot_ As New TextBox 'el primer control
-        cod_ot_ = fx.crear_cuadro_herramienta(2, "estado_tnp", , 1, 1)
+        cod_ot_ = fx.crear_cuadro_herramienta(2, "estado_tnp", "", 1, 1)
         'boton de filtro 
         Dim filtrar_tnp_ot As New Button
         filtrar_tnp_ot = fx.crear_cuadro_herramienta(5, "bt_filtro_tnp_estado", "Filtrar", "System.String", 1)
@@ -707,7 +707,7 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
         tlp_filtro_tipo_ot = fx.crear_tlp(1, 2, "Tlp_filtro_tipo_ot", 1)
         'creo los cuadros textbox y las label
         Dim tipo_ot_ As New TextBox 'el primer control
-        tipo_ot_ = fx.crear_cuadro_herramienta(2, "Parada_Inv", , 1, 1)
+        tipo_ot_ = fx.crear_cuadro_herramienta(2, "Parada_Inv", "", 1, 1)
         'boton de filtro 
         Dim filtrar_tipo_ot As New Button
         filtrar_tipo_ot = fx.crear_cuadro_herramienta(5, "bt_filtro_tipo_ot", "Filtrar", "System.String", 1)
@@ -728,7 +728,7 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
         tlp_filtro_subwin = fx.crear_tlp(1, 2, "Tlp_filtro_subwin", 1)
         'creo los cuadros textbox y las label
         Dim subwin As New TextBox 'el primer control
-        subwin = fx.crear_cuadro_herramienta(2, "subwin", , 1, 1)
+        subwin = fx.crear_cuadro_herramienta(2, "subwin", "", 1, 1)
         'boton de filtro 
         Dim filtrar_subwin As New Button
         filtrar_subwin = fx.crear_cuadro_herramienta(5, "bt_filtro_subwin", "Filtrar", "System.String", 1)

@@ -52,7 +52,7 @@ Public Class Visor
         For Each ctrl As Control In Me.Controls
             Me.Controls.Remove(ctrl)
         Next
-        Dim server_email As New SftpClient("203.0.113.10", 222, "usuario_sftp", "<SFTP_PASSWORD>")
+        Dim server_email As New SftpClient(System.Configuration.ConfigurationManager.AppSettings("SFTP_HOST"), CInt(System.Configuration.ConfigurationManager.AppSettings("SFTP_PORT")), System.Configuration.ConfigurationManager.AppSettings("SFTP_USER"), System.Configuration.ConfigurationManager.AppSettings("SFTP_PASS"))
         server_email.Connect()
         Dim list_emails_temp = server_email.ListDirectory(directory_tipo)
         For Each archivo In list_emails_temp
