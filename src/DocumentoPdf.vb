@@ -13,7 +13,7 @@ Public NotInheritable Class DocumentoPdf
 
     ''' <summary>
     '''     Exporta el libro de trabajo a PDF completo (todas sus hojas).
-    '''     Crea la instancia de Excel a partir de su CLSID.
+    '''     Crea la instancia de Excel.
     ''' </summary>
     Public Shared Function Exportar(rutaXlsx As String, rutaPdf As String) As Boolean
         Return ExportarInterno(rutaXlsx, rutaPdf, Nothing)
@@ -36,7 +36,7 @@ Public NotInheritable Class DocumentoPdf
         Dim aplicacion As Excel.Application = Nothing
         Dim libro As Excel.Workbook = Nothing
         Try
-            aplicacion = DirectCast(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("00024500-0000-0000-C000-000000000046"))), Excel.Application)
+            aplicacion = New Excel.Application()
             ' Without alerts, Close(False) and Quit never wait on a dialog nobody can see.
             aplicacion.DisplayAlerts = False
             aplicacion.Visible = False
@@ -77,9 +77,9 @@ Public NotInheritable Class DocumentoPdf
             If aplicacion IsNot Nothing Then
                 Try
                     aplicacion.Quit()
+                    Marshal.ReleaseComObject(aplicacion)
                 Catch
                 End Try
-                Marshal.ReleaseComObject(aplicacion)
             End If
         End Try
     End Function
