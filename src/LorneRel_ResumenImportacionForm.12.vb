@@ -167,8 +167,8 @@ Partial Public Class LorneRel_ResumenImportacionForm
         Me.UseWaitCursor = True
         Try
             ' The inserts run on a pool thread so the form stays responsive. Nothing inside
-            ' EjecutarInsertMaestros27 may touch controls.
-            Dim ok As Boolean = Await Task.Run(Function() _imp.EjecutarInsertMaestros27(IdFicheroActual))
+            ' EjecutarControlIdsInsertMaestrosPorAsunto may touch controls.
+            Dim ok As Boolean = Await Task.Run(Function() _imp.EjecutarControlIdsInsertMaestrosPorAsunto(IdFicheroActual, False, Nothing, Nothing))
             If ok Then
                 AgregarLogFase2("Control IDs: INSERT maestros (2/7-7/7) re-ejecutado correctamente.")
                 MostrarMensajePrimerPlano("INSERT maestros (2/7-7/7) completado.", "LorneRel",

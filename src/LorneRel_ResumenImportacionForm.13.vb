@@ -59,13 +59,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' The script runs off the UI thread. The Await resumes on the form's synchronization
             ' context, so the UI calls after it are made on the UI thread.
-            Dim resultadosSql = Await Task.Run(Function() EjecutarScriptControlCliente(
-                "compara_datosenviar_cliente.sql",
-                "Control cliente · Comparación datos a enviar",
-                "Resultset 1",
-                Nothing,
-                idFichero,
-                False))
+            Dim resultadosSql = Await Task.Run(Function() EjecutarComparacionEnvioCliente(idFichero))
 
             AgregarLogFase2("Control cliente: comparación de envío completada. Resultsets: " & resultadosSql.Count.ToString(Globalization.CultureInfo.InvariantCulture))
             MostrarDialogoResultadosSql("Control cliente · Comparación datos a enviar", resultadosSql)
@@ -136,7 +130,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             End If
 
             ' The preview uses only this first result; nothing from it is exported.
-            Dim resultado = Await Task.Run(Function() GenerarDatasetProduccionClientePorFecha(fechaProduccion, esAtrasada, fechaCaptura))
+            Dim resultado = Await Task.Run(Function() EjecutarDatasetProduccionClientePorFecha(fechaProduccion, False, True, esAtrasada, fechaCaptura))
 
             ' A Nothing here is turned into an exception so the shared Catch reports it.
             Dim datasetOriginal = ObtenerTablaDatasetEnvioCliente(resultado.Tablas)
@@ -213,7 +207,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             ' The dataset is generated a second time, and only this result is exported. The Excel
             ' file, the DWIR shown and the batch id all come from this run, so its counts can
             ' differ from the preview the user just accepted.
-            Dim resultadoFinal = Await Task.Run(Function() GenerarDatasetProduccionClientePorFecha(fechaProduccion, esAtrasada, fechaCaptura))
+            Dim resultadoFinal = Await Task.Run(Function() EjecutarDatasetProduccionClientePorFecha(fechaProduccion, True, True, esAtrasada, fechaCaptura))
 
             Dim datasetOriginalFinal = ObtenerTablaDatasetEnvioCliente(resultadoFinal.Tablas)
             If datasetOriginalFinal Is Nothing Then

@@ -30,7 +30,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
         Try
             ' The pending count runs off the UI thread. If it fails, the handler stops before any
             ' confirmation or export.
-            pendientes = Await Task.Run(Function() ConsultarPendientesReenvioHomologadas(_imp._asunto))
+            pendientes = Await Task.Run(Function() ContarPendientesReenvioHomologadasCliente())
         Catch ex As Exception
             MostrarMensajePrimerPlano(
                 "No se pudo consultar las uniones pendientes de reenvío: " & ex.Message,
@@ -63,7 +63,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' This first run only feeds the preview. The export below calls the procedure again,
             ' so the exported rows come from a second result, not the table previewed here.
-            Dim pv = Await Task.Run(Function() EjecutarProduccionClientePorFecha(DateTime.Today))
+            Dim pv = Await Task.Run(Function() EjecutarDatasetReenvioHomologadasCliente(False, True))
             Dim tablaDataset = ObtenerTablaDatasetEnvioCliente(pv.Tablas)
 
             If tablaDataset Is Nothing Then
@@ -132,7 +132,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' The counts shown in the preview may differ from what is exported, because this
             ' second run is what gets written and what supplies the lot id.
-            Dim produccion = Await Task.Run(Function() EjecutarProduccionClientePorFecha(DateTime.Today))
+            Dim produccion = Await Task.Run(Function() EjecutarDatasetReenvioHomologadasCliente(True, True))
             Dim tablaFinal = ObtenerTablaDatasetEnvioCliente(produccion.Tablas)
 
             If tablaFinal Is Nothing Then
@@ -242,7 +242,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             Dim sql = AplicarVariablesSetSql(sqlRaw, variables)
             ' Only the SQL execution leaves the UI thread. The file read and the variable
             ' substitution run on the UI thread.
-            Dim tablas = Await Task.Run(Function() EjecutarScriptSqlPre(sql))
+            Dim tablas = Await Task.Run(Function() EjecutarSqlMultiplesResultados(sql))
             AgregarLogFase2("Control cliente: " & nombreScript & " ejecutado. Resultsets devueltos: " & tablas.Count.ToString(CultureInfo.InvariantCulture))
             MostrarDialogoResultadosSql(titulo, tablas)
             ActualizarResumenCliente(nombreScript & " OK")

@@ -53,7 +53,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         ' This is also reached after a caught exception, so the dialog can receive Nothing for
         ' either result.
-        MostrarDialogoConciliacionControlIds(conciliacion, infoConflictos, idFicheroObjetivo)
+        MostrarDialogoConciliacionControlIds(conciliacion, infoConflictos?.Detalle, idFicheroObjetivo)
     End Sub
 
     Private Async Sub btnFase1Cargar_Click(sender As Object, e As EventArgs) Handles btnFase1Cargar.Click
@@ -103,7 +103,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
                 Dim res1 = Await System.Threading.Tasks.Task.Run(Function() As ResultadoFase1SegundoPlano
                                                                      ' --- Fase 1: staging: solo TXT/CSV -> staging (limpieza, inserción, control IDs, conciliación). ---
-                                                                     Return EjecutarFase1SegundoPlano(rutaFichero, progreso)
+                                                                     Return EjecutarFase1EnSegundoPlano(rutaFichero, False, progreso)
                                                                  End Function)
 
                 ' --- Seguridad tras await: abortar si la UI de importación ya no está activa. ---
@@ -172,7 +172,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
                     ' --- Segunda fase (análisis) en segundo plano. ---
                     Dim analisisFase2 = Await System.Threading.Tasks.Task.Run(Function() As ResultadoFase2SegundoPlano
-                                                                                   Return EjecutarFase2AnalisisSegundoPlano()
+                                                                                   Return EjecutarAnalisisFase2EnSegundoPlano(progreso)
                                                                                End Function)
                     ' The form may have closed during the second await, so it is checked again.
                     If Not UiImportacionActiva() Then Exit Sub

@@ -58,17 +58,14 @@ Partial Public Class LorneRel_ResumenImportacionForm
                                            "Importando Excel en segundo plano...")
 
                 Dim resFase1 As ResultadoFase1SegundoPlano
-                ' Text/CSV and Excel go through different fase 1 entry points. Only the text path
-                ' receives an ImportacionEstudioResumen.
+                ' Text/CSV and Excel go through different fase 1 entry points.
                 If esTxt Then
                     resFase1 = Await Task.Run(Function()
-                                                  Return _imp.EjecutarFase1Excel(rutaElegida, prog,
-                                                                                 New ImportacionEstudioResumen(soloControlIds))
+                                                  Return EjecutarFase1EnSegundoPlano(rutaElegida, False, prog)
                                               End Function)
                 Else
                     resFase1 = Await Task.Run(Function()
-                                                  Return _imp.EjecutarFase1ExcelSolo(rutaElegida, prog,
-                                                                                     soloControlIds)
+                                                  Return EjecutarFase1ExcelEnSegundoPlano(rutaElegida, False, prog)
                                               End Function)
                 End If
 
@@ -112,7 +109,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 End If
 
                 Dim resFase2 As ResultadoFase2SegundoPlano = Await Task.Run(Function()
-                                              Return _imp.EjecutarFase2GenerarSql(prog)
+                                              Return EjecutarAnalisisFase2EnSegundoPlano(prog)
                                           End Function)
 
                 If Not UiImportacionActiva() Then Return
@@ -160,8 +157,8 @@ Partial Public Class LorneRel_ResumenImportacionForm
         AgregarLogFase2("Revisión pre-SQL: detectando diferencias fichero vs BD (campos importables)...")
         Dim nDiferencias As Integer = 0
         Dim nConcurrencia As Integer = 0
-        Dim diferenciasBd As List(Of ImportacionCheckNormativa.DiferenciaImportacionCampo) = Nothing
-        Dim resumenBloqueoFase1 As ImportacionResumen = Nothing
+        Dim diferenciasBd As DataTable = Nothing
+        Dim resumenBloqueoFase1 As DataTable = Nothing
         Dim resumenActualizadoRev As String = ""
         ' The ByRef results are written into captured locals inside the lambda. They are read only
         ' after the Await completes.
@@ -169,7 +166,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                            nDiferencias = _imp.DetectarActualizarDiferenciasPreInsert(idFicheroRev, nConcurrencia,
                                                                                      diferenciasBd,
                                                                                      resumenBloqueoFase1,
-                                                                                     resumenActualizadoRev)
+                                                                                     resumenActualizadoRev, _planes)
                        End Sub)
         If Not String.IsNullOrWhiteSpace(resumenActualizadoRev) Then
             AgregarLogFase2("AVISO detección diferencias: " & resumenActualizadoRev)

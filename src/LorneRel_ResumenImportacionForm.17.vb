@@ -61,7 +61,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 Dim progressUi As New Progress(Of LorneRelProgresoFilas)(AddressOf AplicarProgresoFase1Directo)
                 Dim resultadoReanudacion As ResultadoFase2SegundoPlano = Await Task.Run(
                     Function()
-                        Return AnalizarFicheroFase2EnSegundoPlano(idFichero, progressUi)
+                        Return EjecutarAnalisisFase2EnSegundoPlano(progressUi)
                     End Function)
                 ' The resumed analysis counts as failed unless it also filled _planes; Ok alone is
                 ' not enough.
@@ -161,7 +161,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             If idFicheroDml <= 0 AndAlso _res IsNot Nothing Then idFicheroDml = _res.IdFicheroGenerado
             Dim okDml As Boolean = Await Task.Run(
                 Function()
-                    Return _imp.EjecutarEscrituraDmlFase2(idFicheroDml, progressDmlUi)
+                    Return _imp.EjecutarPlanesImportacionDml(_planes, Nothing, progressDmlUi, AddressOf AgregarLogFase2, idFicheroDml)
                 End Function)
             _res.FaseEscrituraDmlEjecutada = True
             _res.FaseEscrituraDmlOk = okDml
@@ -260,7 +260,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
         Try
             Dim dtConflictos As DataTable = Await Task.Run(
                 Function()
-                    Return _imp.ObtenerConflictosTemporales(idFichero)
+                    Return _imp.DetectarConflictosTemporalesPorCampo(idFichero, _planes)
                 End Function)
 
             ' Failures come back through UltimoError rather than as exceptions. On failure the
@@ -295,7 +295,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' Resolutions change the plans, so the summary and the counters are reloaded
             ' afterwards.
-            Await Task.Run(Sub() _imp.AplicarResolucionesConflictosTemporalesPlanes(_planes))
+            Await Task.Run(Sub() _imp.AplicarDecisionesConflictosTemporalesAPlanes(idFichero, _planes))
             _res = _imp.UltimoResumen
             ActualizarContadoresDmlResumenDesdePlanes(Nothing, Nothing, Nothing)
             ActualizarVista()

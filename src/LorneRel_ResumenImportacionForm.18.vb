@@ -46,7 +46,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' The first run only feeds the preview. The batch is registered by the second run
             ' after the user confirms, so cancelling at the preview leaves nothing recorded.
-            Dim analisis = Await Task.Run(Function() EjecutarSolicitudSpoolsEP(True, 0))
+            Dim analisis = Await Task.Run(Function() EjecutarSolicitudSpoolsCliente(fechaSolicitud, False))
 
             Dim dtSolicitud = ObtenerTablaSolicitudSpools(analisis.Tablas)
             If dtSolicitud Is Nothing Then
@@ -72,7 +72,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' This runs again rather than reusing the preview table, so the Excel holds whatever
             ' the confirmed run returns, which may differ from what was previewed.
-            Dim analisisConfirmado = Await Task.Run(Function() EjecutarSolicitudSpoolsEP(False, 0))
+            Dim analisisConfirmado = Await Task.Run(Function() EjecutarSolicitudSpoolsCliente(fechaSolicitud, True))
 
             Dim dtConfirmado = ObtenerTablaSolicitudSpools(analisisConfirmado.Tablas)
             ' If the confirming run returns nothing, no file is written.
@@ -124,7 +124,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         ' This runs before any button is disabled or the wait cursor is shown. A result of zero or
         ' less means no batch is in the SOLICITUD_GENERADA state.
-        Dim idEnvioLoteSpool = Await Task.Run(AddressOf ObtenerIdEnvioLoteSpoolAbierto)
+        Dim idEnvioLoteSpool = Await Task.Run(AddressOf ResolverIdEnvioLoteSpoolsActivo)
 
         If idEnvioLoteSpool <= 0 Then
             MostrarMensajePrimerPlano(
@@ -155,7 +155,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
                 ' A ZIP input is resolved to its Excel template. An Excel input comes back as the
                 ' same path.
-                Dim rutaPlantillaExcel As String = Await Task.Run(Function() ObtenerRutaPlantillaErectionExcel(rutaEntrada))
+                Dim rutaPlantillaExcel As String = Await Task.Run(Function() ResolverRutaPlantillaErectionProgress(rutaEntrada))
 
                 ' The "→" suffix is added only when the resolved path differs from the chosen
                 ' file, compared without regard to case.
@@ -167,9 +167,9 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
                 ' The export dates and the requested spools are loaded before the analysis. The
                 ' analysis needs the spools, and the fill needs the dates.
-                Dim cacheFechasExport = Await Task.Run(AddressOf ObtenerCacheFechasExportPorSpool)
-                Dim dtSpoolsSolicitados = Await Task.Run(Function() ObtenerDataTableSpoolsSolicitadosPorLote(idEnvioLoteSpool))
-                Dim analisis = Await Task.Run(Function() AnalizarPlantillaErection(rutaPlantillaExcel, dtSpoolsSolicitados, idEnvioLoteSpool))
+                Dim cacheFechasExport = Await Task.Run(AddressOf CargarFechasSpoolsExportBd)
+                Dim dtSpoolsSolicitados = Await Task.Run(Function() CargarDetalleLoteSpools(idEnvioLoteSpool))
+                Dim analisis = Await Task.Run(Function() AnalizarPlantillaErectionProgress(rutaPlantillaExcel, cacheFechasExport, dtSpoolsSolicitados, idEnvioLoteSpool))
 
                 If analisis.NoDevueltos IsNot Nothing AndAlso analisis.NoDevueltos.Rows.Count > 0 Then
                     ' Declining here stops before anything is written. Finally still restores the

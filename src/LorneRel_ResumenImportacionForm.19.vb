@@ -30,7 +30,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             AgregarLogFase2("Flange Joint: generando preview solicitud bridadas (aprietes vs último FJDUMP)...")
             ' The database work runs off the UI thread. After the Await, execution resumes on the
             ' form's thread, so the log, message and summary calls that follow can touch controls.
-            Dim resultado = Await Task.Run(AddressOf ConstruirDatasetSolicitudBridadas)
+            Dim resultado = Await Task.Run(AddressOf CargarDatasetSolicitudBridadas)
             ' A missing dataset is raised as an exception so it goes through the same Catch path:
             ' log, error message and ERROR summary.
             If resultado.Dataset Is Nothing Then
@@ -56,7 +56,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 Return
             End If
 
-            Dim rutaFichero = Await Task.Run(AddressOf GenerarFicheroSolicitudBridadas)
+            Dim rutaFichero = Await Task.Run(Function() GuardarSolicitudBridadasEnExcel(resultado.Dataset))
             AgregarLogFase2("Flange Joint: fichero 1 generado -> " & rutaFichero)
             MostrarMensajePrimerPlano("Fichero 1 generado:" & vbCrLf & rutaFichero &
                                       vbCrLf & vbCrLf & "Uniones solicitadas: " &
@@ -95,18 +95,18 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 DeshabilitarBotonesControlCliente(False)
                 Me.UseWaitCursor = True
                 ' Si el fichero descargado es un .zip se trabaja con el libro Excel interior.
-                Dim rutaFichero = Await Task.Run(Function() ResolverFicheroFlangeJointExcelLibre(rutaOriginal))
+                Dim rutaFichero = Await Task.Run(Function() ResolverRutaPlantillaErectionProgress(rutaOriginal))
                 ' The arrow to the inner file name is logged only when the resolved path differs
                 ' from the chosen one, compared case-insensitively as Windows paths are.
                 AgregarLogFase2("Flange Joint: procesando fichero " & Path.GetFileName(rutaOriginal) &
                                 If(String.Equals(rutaFichero, rutaOriginal, StringComparison.OrdinalIgnoreCase), "",
                                    " -> " & Path.GetFileName(rutaFichero)) & "...")
-                Dim plantilla = Await Task.Run(Function() FlangeJointXlsxReader.Leer(rutaFichero))
+                Dim plantilla = Await Task.Run(Function() FlangeJointXlsxReader.LeerPlantilla(rutaFichero))
                 ' This runs on the UI thread before the database query. If columns are missing,
                 ' the exception skips the query and goes to the Catch.
                 ValidarColumnasRellenoFlangeJoint(plantilla)
 
-                Dim datosBD = Await Task.Run(AddressOf ConstruirDatasetRellenoFlangeJoint)
+                Dim datosBD = Await Task.Run(AddressOf CargarDatasetRellenoBridadas)
                 AgregarLogFase2("Flange Joint: filas en fichero=" & plantilla.Filas.Count.ToString(CultureInfo.InvariantCulture) &
                                 " | uniones BD con apriete=" & datosBD.Count.ToString(CultureInfo.InvariantCulture))
 
@@ -137,7 +137,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 ' This counts database joints whose Id appears on no MATCH row. For example, with
                 ' 10 joints in the database and 7 distinct ids matched, it gives 3. The HashSet
                 ' counts an id once even if two file rows matched it.
-                Dim ubdSinFilaEnFichero = datosBD.Where(Function(d) Not idsEmparejados.Contains(d.Id)).Count()
+                Dim ubdSinFilaEnFichero = datosBD.Where(Function(d) Not idsEmparejados.Contains(d.IdUnion)).Count()
 
                 If Not MostrarPreviewRellenoFlangeJoint(dtPreview, plantilla.Filas.Count,
                                                         filasMatch, filasSinMatch, filasAmbiguas, ubdSinFilaEnFichero) Then
@@ -160,7 +160,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 ' The same diccionario used to build the preview is passed to the writer, so the
                 ' rows written come from the same Iso Number + BT No. matching the user just
                 ' approved.
-                Dim resultadoRelleno = Await Task.Run(Function() RellenarFicheroFlangeJointClosedXml(plantilla, diccionario))
+                Dim resultadoRelleno = Await Task.Run(Function() EscribirRellenoFlangeJoint(rutaFichero, plantilla, diccionario))
                 AgregarLogFase2("Flange Joint: fichero relleno -> " & resultadoRelleno.RutaSalida &
                                 " | filas escritas=" & resultadoRelleno.FilasEscritas.ToString(CultureInfo.InvariantCulture))
 

@@ -218,7 +218,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
         If cabecera Is Nothing OrElse cabecera.Length = 0 Then Return True
 
         Dim tipoDetectado = importacion_datos_cliente.InferirTipoFicheroDesdeCabecera(cabecera)
-        If tipoDetectado = importacion_datos_cliente.TipoFicheroImportacion.Desconocido Then Return True
+        If tipoDetectado = importacion_datos_cliente.ResultadoInferenciaTipoFicheroImportacion.Ambiguo Then Return True
 
         Dim codDetectado = importacion_datos_cliente.InferirCodTipoFicheroDesdeCabecera(cabecera)
         Dim codActual = _imp.CodTipoFicheroImportacion

@@ -429,7 +429,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
     Private Function EjecutarFase1ExcelEnSegundoPlano(rutaXlsx As String, limpiarDesglose As Boolean, reporter As IProgress(Of LorneRelProgresoFilas)) As ResultadoFase1SegundoPlano
         Dim out As New ResultadoFase1SegundoPlano()
         Dim logFase2 As New Progress(Of String)(Sub(msg) AgregarLogFase2(msg))
-        Dim carga As LorneRelCompaneroCargaResultado = LorneRel_CompaneroConflictosForm.EjecutarImportacionExcelSta(Of LorneRelCompaneroCargaResultado)(Function() _imp.ProcesarFicheroExcelLorneRelInternoCasado(rutaXlsx, limpiarDesglose, logFase2, reporter, False))
+        Dim carga As LorneRelCompaneroCargaResultado = LorneRel_CompaneroConflictosForm.EjecutarImportacionExcelSta(Of LorneRelCompaneroCargaResultado)(Function() _imp.ProcesarExcelComoFicheroImportacion(rutaXlsx, Nothing, limpiarDesglose, logFase2, reporter))
         If carga Is Nothing OrElse Not carga.Ok Then
             out.Ok = False
             ' _imp.UltimoError takes precedence over the load result's message whenever it is not

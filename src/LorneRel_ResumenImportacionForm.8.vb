@@ -90,7 +90,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                     ' Commits the checkbox cell still being edited. Without it, the last click may
                     ' never reach dt, and the save would miss that decision.
                     dgvConf.EndEdit()
-                    Dim guardado = _imp.GuardarDecisionesConflictosTemporalesCliente(idFichero, dt)
+                    Dim guardado = _imp.GuardarDecisionesConflictosTemporales(idFichero, dt, _imp._auth_id) > 0 OrElse String.IsNullOrEmpty(_imp.UltimoError)
                     ' On failure the dialog stays open, so the user's choices are kept for another
                     ' try.
                     If guardado Then

@@ -434,7 +434,7 @@ LanzarProceso:
         For Each fic In Directory.GetFiles(origen)
             File.Copy(fic, Path.Combine(destino, Path.GetFileName(fic)), True)
         Next
-        For Each dir In Directory.GetDirectories(origen)
+        For Each dir As String In Directory.GetDirectories(origen)
             CopiarDirectorio(dir, Path.Combine(destino, Path.GetFileName(dir)))
         Next
     End Sub

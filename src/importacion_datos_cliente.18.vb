@@ -196,11 +196,11 @@ Partial Public Class importacion_datos_cliente
             ' The synchronisations are skipped for SoloCasamiento. Joint production is synced only
             ' for non-SDUMP files.
             If segmento <> ControlIdsSegmentoEjecucion.SoloCasamiento Then
-                EjecutarAccionControlIdsConReintento(Sub() SincronizarEstadosInicialesImportacion(idFichero, trans), "sincronizar estados iniciales", trans, log)
-                EjecutarAccionControlIdsConReintento(Sub() SincronizarCaracteristicasGeneralesImportacion(idFichero, tablaCsv, tablaIds, trans), "sincronizar características generales", trans, log)
-                EjecutarAccionControlIdsConReintento(Sub() SincronizarEstadosCaracteristicasIsometricoTramoFichero(idFichero, tablaCsv, tablaIds, trans), "sincronizar estados/características isométrico-tramo del fichero", trans, log)
+                EjecutarAccionControlIdsConReintento(Sub() AsegurarEstadosInicialesImportadorPorAsunto(trans, log), "sincronizar estados iniciales", trans, log)
+                EjecutarAccionControlIdsConReintento(Sub() AsegurarCaracteristicasGeneralesImportadorPorAsunto(trans, log), "sincronizar características generales", trans, log)
+                EjecutarAccionControlIdsConReintento(Sub() AsegurarEstadosYCaracteristicasIsometricoTramoPorFichero(idFichero, tablaCsv, tablaIds, trans, log), "sincronizar estados/características isométrico-tramo del fichero", trans, log)
                 If Not EsTipoFicheroSdumpImportacion() Then
-                    EjecutarAccionControlIdsConReintento(Sub() SincronizarProduccionUnionesImportacion(idFichero, trans), "sincronizar producción de uniones", trans, log)
+                    EjecutarAccionControlIdsConReintento(Sub() AsegurarProduccionUnionImportadorPorAsunto(trans, log), "sincronizar producción de uniones", trans, log)
                 End If
             End If
             If log IsNot Nothing Then log("Control IDs: SQL de casamiento ejecutado.")
@@ -213,7 +213,7 @@ Partial Public Class importacion_datos_cliente
                 End If
             End If
             If Not EsTipoFicheroSdumpImportacion() Then
-                EjecutarAccionControlIdsConReintento(Sub() CasarSpoolWmDesdeWdumpAsunto(idFichero), "casar spool WM desde WDUMP (solo huecos)", trans, log)
+                EjecutarAccionControlIdsConReintento(Sub() CasarSpoolUnionesHuecasDesdeWdump(idFichero, tablaCsv, tablaIds, trans, log), "casar spool WM desde WDUMP (solo huecos)", trans, log)
             End If
             ' SoloCasamiento without postponement leaves both flags unchanged. Nothing here ever
             ' sets UltimoInsertMaestrosControlIdsOk to False.

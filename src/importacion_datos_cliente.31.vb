@@ -387,7 +387,7 @@ Partial Public Class importacion_datos_cliente
     ''' consolidadas por clave final de ejecución.
     ''' </summary>
     Public Function ObtenerConteosOperacionesPreview(planes As List(Of LorneRelPlanFilaImportacion)) As Tuple(Of Integer, Integer)
-        If planes Is Nothing Then Return Tuple.Create(0, 0)
+        If planes Is Nothing Then Return System.Tuple.Create(0, 0)
 
         Dim totalEjecutable As Integer = 0
         Dim totalConsolidado As Integer = 0
@@ -416,7 +416,7 @@ Partial Public Class importacion_datos_cliente
             Next
         Next
 
-        Return Tuple.Create(totalEjecutable, totalConsolidado)
+        Return System.Tuple.Create(totalEjecutable, totalConsolidado)
     End Function
     ''' <summary>
     ''' Devuelve el resumen de modificaciones previstas tras consolidar el preview
@@ -424,7 +424,7 @@ Partial Public Class importacion_datos_cliente
     ''' Item1 = total consolidado, Item2 = inserciones, Item3 = modificaciones.
     ''' </summary>
     Public Function ObtenerResumenModificacionesPreview(planes As List(Of LorneRelPlanFilaImportacion)) As Tuple(Of Integer, Integer, Integer)
-        If planes Is Nothing Then Return Tuple.Create(0, 0, 0)
+        If planes Is Nothing Then Return System.Tuple.Create(0, 0, 0)
 
         Dim totalCrudo As Integer = 0
         Dim operacionesConsolidadas As List(Of LorneRelOperacionDmlPropuesta) =
@@ -443,7 +443,7 @@ Partial Public Class importacion_datos_cliente
 
         ' Item1 equals Item2 plus Item3, because consolidation only passes INSERT and UPDATE
         ' operations.
-        Return Tuple.Create(operacionesConsolidadas.Count, totalInsert, totalUpdate)
+        Return System.Tuple.Create(operacionesConsolidadas.Count, totalInsert, totalUpdate)
     End Function
 
 

@@ -10,7 +10,6 @@ Imports JalnoVio.modulo_rastreo_ot_utility
 Imports JalnoVio.modulo_rastreo_ot_utility.DocumentoOT
 Imports JalnoVio.revision
 Partial Public Class importacion_datos_cliente
-    Inherits Form
     Private Structure ConfigResolucionFkValores
         Public CampoCatalogo As String
         Public ColMysql As String

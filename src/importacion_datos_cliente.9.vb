@@ -43,7 +43,7 @@ Partial Public Class importacion_datos_cliente
             ' The values go out in batches of at most ParametrosInCacheFkPorConsulta. For example,
             ' 650 values give offsets 0, 300 and 600, with batches of 300, 300 and 50.
             For offset As Integer = 0 To vals.Count - 1 Step ParametrosInCacheFkPorConsulta
-                Dim lote As Integer = Math.Min(ParametrosInCacheFkPorConsulta, vals.Count - offset)
+                Dim lote As Integer = System.Math.Min(ParametrosInCacheFkPorConsulta, vals.Count - offset)
                 Dim sql As New StringBuilder()
                 ' Table and column names are joined into the SQL text inside backticks. Only the
                 ' lookup values travel as parameters.
@@ -98,7 +98,7 @@ Partial Public Class importacion_datos_cliente
             Next
             If pares.Count = 0 Then Continue For
             For offset As Integer = 0 To pares.Count - 1 Step ParametrosInCacheFkPorConsulta
-                Dim lote As Integer = Math.Min(ParametrosInCacheFkPorConsulta, pares.Count - offset)
+                Dim lote As Integer = System.Math.Min(ParametrosInCacheFkPorConsulta, pares.Count - offset)
                 Dim sql As New StringBuilder()
                 ' This uses a row-constructor IN list. Each pair binds two parameters, so a full
                 ' batch of 300 pairs sends 600 parameters.
@@ -276,7 +276,7 @@ Partial Public Class importacion_datos_cliente
         Dim totalFilas As Integer = mapaFilas.Count
         Dim contadorGrupos As Integer = 0
         ' At least 1, so the progress division never divides by zero.
-        Dim totalGrupos As Integer = Math.Max(1, planPorOrden.Count)
+        Dim totalGrupos As Integer = System.Math.Max(1, planPorOrden.Count)
 
         For Each grupoOrden As KeyValuePair(Of Integer, List(Of Integer)) In planPorOrden
             contadorGrupos += 1
@@ -345,7 +345,7 @@ Partial Public Class importacion_datos_cliente
 
             If progresoFilas IsNot Nothing AndAlso totalFilas > 0 Then
                 progresoFilas.Report(New LorneRelProgresoFilas() With {
-                    .Actual = Math.Min(totalFilas, (contadorGrupos * totalFilas) \ totalGrupos),
+                    .Actual = System.Math.Min(totalFilas, (contadorGrupos * totalFilas) \ totalGrupos),
                     .Total = totalFilas,
                     .Etapa = $"Subfase valores: resolviendo FK ({contadorGrupos.ToString(CultureInfo.InvariantCulture)}/{totalGrupos.ToString(CultureInfo.InvariantCulture)})"
                 })
