@@ -56,6 +56,11 @@ Public Class CircuitoPunchListDoc
         Return GenerarInterno(0, exportarPdf, RutaListas, soloCliente)
     End Function
 
+    ''' <summary>Punch list del asunto con su PDF (botón Imprimir de la pestaña de faltas).</summary>
+    Public Function GenerarPunchList(soloCliente As Boolean) As Resultado
+        Return GenerarAsunto(True, soloCliente)
+    End Function
+
     Private Function GenerarInterno(idCircuito As Integer, exportarPdf As Boolean, carpeta As String, soloCliente As Boolean) As Resultado
         Dim fn As New Funciones(_asunto, _authId, _idCliente)
 

@@ -99,5 +99,6 @@ Partial Public Class Gestion_Circuitos
         Spools
         Uniones
         Materiales
+        Sin_seleccion = Circuitos
     End Enum
 End Class

@@ -128,7 +128,7 @@ Partial Public Class Gestion_Circuitos
         ' The initial index is set before the handler is attached, so building the block does not
         ' trigger a log reload.
         _cbAmbitoNotas.SelectedIndex = 0
-        AddHandler _cbAmbitoNotas.SelectedIndexChanged, AddressOf recargar_log_circuito
+        AddHandler _cbAmbitoNotas.SelectedIndexChanged, AddressOf CargarLogCircuito
 
         Dim btnConcluir = Boton("Concluir", 55, "Marca como concluida la nota seleccionada")
         AddHandler btnConcluir.Click, AddressOf ConcluirNotaSeleccionada

@@ -349,7 +349,7 @@ Partial Public Class Gestion_Circuitos
     'pestaña "Isométricos" se cargan las uniones sin circuito si aún no lo están.
     Private Sub AlCambiarPestanaCircuito(sender As Object, e As EventArgs)
         Dim idSeleccionado As Integer = CircuitoActivoId()
-        If idSeleccionado > 0 Then CargarPestanaSiPendiente(tab_circuito.SelectedTab, idSeleccionado, _cargaCircuitoGen, "tab")
+        If idSeleccionado > 0 Then CargarPestanaSiPendienteAsync(tab_circuito.SelectedTab, idSeleccionado, _cargaCircuitoGen, "tab")
         ' Passing False loads the list only the first time; later visits keep it as it is.
         If tab_circuito.SelectedTab Is tp_isometricos Then CargarHuerfanas(False)
     End Sub

@@ -205,8 +205,8 @@ Partial Public Class Gestion_Circuitos
         _avanceFamilia.Clear()
         For Each familia In CircuitoFechasCatalogo.Familias
             Dim delFamilia As List(Of CircuitoFechasCatalogo.Etapa) =
-                _etapas.Where(Function(x) x.Fam = familia).ToList
-            Dim puestas As Integer = delFamilia.Count(Function(x) fechadas.Contains(x.Id))
+                _etapas.Where(Function(x) x.Familia = familia).ToList
+            Dim puestas As Integer = delFamilia.Where(Function(x) fechadas.Contains(x.Id)).Count()
             _avanceFamilia(familia) = {puestas, delFamilia.Count}
 
             Dim marco As GroupBox = Nothing
