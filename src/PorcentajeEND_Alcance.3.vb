@@ -209,6 +209,13 @@ Partial Public Class PorcentajeEnd_Alcance
         Return c
     End Function
 
+    ' Cuenta de una opcion por codigo (faceta de notas, por letra).
+    Private Shared Function CuentaFaceta(cuentas As Dictionary(Of String, Integer), cod As String) As Integer
+        Dim c As Integer = 0
+        If cuentas IsNot Nothing AndAlso cod IsNot Nothing Then cuentas.TryGetValue(cod, c)
+        Return c
+    End Function
+
     ' Ids (mayores que cero) de las opciones marcadas en un
     ' CheckedListBox de catalogo.
     Private Shared Function IdsMarcadosSet(clb As CheckedListBox) As HashSet(Of Integer)

@@ -1606,12 +1606,12 @@ Public Module PorcentajeEndAsuntoConsultas
         Dim cf = Function(col As String) As String
                      Return importacion_datos_cliente.SqlExprTextoLatin1(ae & "." & col)
                  End Function
-        Return importacion_datos_cliente.SqlExprConcatLatin1Partes(
+        Return importacion_datos_cliente.SqlExprConcatLatin1Partes({
             importacion_datos_cliente.SqlLiteralLatin1("("), ae & ".cod_empleado",
             importacion_datos_cliente.SqlLiteralLatin1(") "),
             "UPPER(" & importacion_datos_cliente.SqlExprConcatLatin1(
                 cf("apellidos"), importacion_datos_cliente.SqlLiteralLatin1(", "),
-                cf("nombre")) & ")")
+                cf("nombre")) & ")"})
     End Function
 
     ''' <summary>Expresión para técnico en zona: nombre del empleado si existe; si no, nombre manual guardado.</summary>

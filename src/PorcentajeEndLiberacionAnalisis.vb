@@ -9,6 +9,9 @@ Public Module PorcentajeEndLiberacionAnalisis
     Public Enum ModoAnalisisEnd
         Ejecucion = 0
         PrevisionObra = 1
+        ''' <summary>Nombres de la UI del informe de áreas (realizaciones / previsión).</summary>
+        Realizaciones = Ejecucion
+        Prevision = PrevisionObra
     End Enum
 
     Public Enum EstrategiaAnalisisEnd

@@ -37,7 +37,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         Dim mapEnsayoUtRx = ConstruirMapaEnsayoUtRxPorUnion(dt)
         Dim mapConsolidacionBatchRx = ConstruirMapaConsolidacionBatchRx(dt)
         Dim mapBatchEnsayado = ConstruirMapaBatchConjuntoEnsayado(dt, idAsunto)
-        Dim mapPortadorGrupo As Dictionary(Of String, String) = Nothing
+        Dim mapPortadorGrupo As Dictionary(Of String, PortadorGrupoMuestreoInfo) = Nothing
         Dim ctx As New ContextoMuestreoMarcaje With {
             .IdAsunto = idAsunto,
             .PctRxPorUnion = mapPct,

@@ -47,17 +47,16 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         For Each kv In gruposBatch
             Dim grupoOrdenado = OrdenarListaBatchPorPosicion(kv.Value)
             ' A batch that has already been tested gets no new suggestion.
-            If Not BatchListaYaEnsayado(grupoOrdenado, ctxBatch) Then
+            If Not GrupoBatchConjuntoYaEnsayado(grupoOrdenado, ctxBatch) Then
                 ' The chain runs in order and stops early. The UT pass runs only if the
                 ' required+production pass returned False, and the TT or simple passes run only if
                 ' both returned False.
                 If Not MarcarPrimeraSugeridaBatch(grupoOrdenado, Function(r) EsReqBaseDetalleMarcaje(r) AndAlso ProduccionCoincideBatch(r) AndAlso TieneSoldadoValido(r), "Sug: requerida+prod") AndAlso
                    Not MarcarPrimeraSugeridaBatch(grupoOrdenado,
-                                                  Function(r) EsUnionWeldMarcadaUnionDesdeBd(
+                                                  Function(r) EsReqAccesorioUtRxMarcaje(
                                                       idAsunto,
-                                                      Convert.ToInt32(r("id_union"), Globalization.CultureInfo.InvariantCulture),
-                                                      Convert.ToString(r("cod_end"), Globalization.CultureInfo.InvariantCulture),
-                                                      r),
+                                                      r,
+                                                      Convert.ToString(r("cod_end"), Globalization.CultureInfo.InvariantCulture)),
                                                   "Sug: UT automático") Then
                     ' Heat treatment is judged from the first row by position only, not from every
                     ' row in the group.

@@ -39,7 +39,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         End If
         If Not String.IsNullOrWhiteSpace(f.CodLinea) Then
             filtros.Add(" AND EXISTS (SELECT 1 FROM gstpr_wm_datos_caracteristicas_isometrico_generales gi_f INNER JOIN gstpr_iso_linea l_f ON l_f.id_linea = gi_f.linea AND l_f.f_eliminar IS NULL WHERE gi_f.id_isometrico = i.id_isometrico AND gi_f.f_eliminar IS NULL AND l_f.linea = " &
-                SqlLiteralLatin1(f.CodLinea.Trim()) & ")")
+                importacion_datos_cliente.SqlLiteralLatin1(f.CodLinea.Trim()) & ")")
         End If
         ' Requires both the flag and a date above MinValue; only the calendar day is compared, the
         ' time part is dropped on both sides.
@@ -220,12 +220,12 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     ''' <summary>Cod. área latin1 (ru.cod_unidad, fallback id_contrato_unidad).</summary>
     Private Function SqlExprCodAreaLatin1() As String
         ' When the unit join finds nothing, the area shows the contract unit id as text.
-        Return "COALESCE(" & SqlExprTextoLatin1("ru.cod_unidad") &
+        Return "COALESCE(" & importacion_datos_cliente.SqlExprTextoLatin1("ru.cod_unidad") &
                ", CONVERT(CAST(i.id_contrato_unidad AS CHAR) USING latin1))"
     End Function
 
     Private Function SqlIfNullLatin1(exprSql As String, Optional literal As String = "-") As String
-        Return "IFNULL(" & SqlExprTextoLatin1(exprSql) & ", " & SqlLiteralLatin1(literal) & ")"
+        Return "IFNULL(" & importacion_datos_cliente.SqlExprTextoLatin1(exprSql) & ", " & importacion_datos_cliente.SqlLiteralLatin1(literal) & ")"
     End Function
 
     Private Function SqlExprEnsayoOkDetalle() As String
@@ -293,9 +293,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' Comparison is trimmed and case-insensitive.
         Dim zona2 As String = SqlLit((If(zonas.CodZona1, "F")).Trim())
         Dim zona3 As String = SqlLit((If(zonas.CodZona2, "S")).Trim())
-        Dim lblCampoLit As String = SqlLiteralLatin1("Campo")
-        Dim lblTallerLit As String = SqlLiteralLatin1("Taller")
-        Dim lblOtroLit As String = SqlLiteralLatin1("-")
+        Dim lblCampoLit As String = importacion_datos_cliente.SqlLiteralLatin1("Campo")
+        Dim lblTallerLit As String = importacion_datos_cliente.SqlLiteralLatin1("Taller")
+        Dim lblOtroLit As String = importacion_datos_cliente.SqlLiteralLatin1("-")
         Dim cod As String = aliasUb & ".cod_ubicacion"
         Return "CASE WHEN UPPER(TRIM(IFNULL(" & cod & ", ''))) = UPPER(" & zona2 & ") THEN " & lblCampoLit &
                " WHEN UPPER(TRIM(IFNULL(" & cod & ", ''))) = UPPER(" & zona3 & ") THEN " & lblTallerLit &
@@ -359,7 +359,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             filtros.Add(" AND u.id_circuito = " & f.IdCircuito.ToString(CultureInfo.InvariantCulture))
         End If
         If Not String.IsNullOrWhiteSpace(f.CodCircuito) Then
-            filtros.Add(" AND ct.cod_circuito = " & SqlLiteralLatin1(f.CodCircuito.Trim()))
+            filtros.Add(" AND ct.cod_circuito = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodCircuito.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(f.NombreTecnico) Then
             filtros.Add(" AND " & SqlExistsTecnicoCalidad(f.IdAsunto, f.NombreTecnico))
@@ -368,19 +368,19 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             .IdAsunto = f.IdAsunto, .CampoTaller = f.CampoTaller})
         If Not String.IsNullOrEmpty(frCampoTaller) Then filtros.Add(frCampoTaller)
         If Not String.IsNullOrWhiteSpace(f.CodEspecificacion) Then
-            filtros.Add(" AND esp.cod_especificacion = " & SqlLiteralLatin1(f.CodEspecificacion.Trim()))
+            filtros.Add(" AND esp.cod_especificacion = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodEspecificacion.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(f.CodTipoUnion) Then
-            filtros.Add(" AND tu.tipo_union = " & SqlLiteralLatin1(f.CodTipoUnion.Trim()))
+            filtros.Add(" AND tu.tipo_union = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodTipoUnion.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(f.CodLinea) Then
-            filtros.Add(" AND l.linea = " & SqlLiteralLatin1(f.CodLinea.Trim()))
+            filtros.Add(" AND l.linea = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodLinea.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(f.CodZona) Then
-            filtros.Add(" AND ub.cod_ubicacion = " & SqlLiteralLatin1(f.CodZona.Trim()))
+            filtros.Add(" AND ub.cod_ubicacion = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodZona.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(f.CodDiametro) Then
-            filtros.Add(" AND dia.diametro_pulgadas = " & SqlLiteralLatin1(f.CodDiametro.Trim()))
+            filtros.Add(" AND dia.diametro_pulgadas = " & importacion_datos_cliente.SqlLiteralLatin1(f.CodDiametro.Trim()))
         End If
         Return String.Concat(filtros)
     End Function
@@ -394,7 +394,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                " INNER JOIN gstpr_wm_end en_ce ON en_ce.id_end = rq_ce.id_end" & _
                " WHERE rq_ce.id_union = u.id_union" & _
                " AND rq_ce.f_eliminar IS NULL" & _
-               " AND en_ce.cod_end = " & SqlLiteralLatin1(codEnd.Trim()) & ")"
+               " AND en_ce.cod_end = " & importacion_datos_cliente.SqlLiteralLatin1(codEnd.Trim()) & ")"
     End Function
 
     ''' <summary>Niveles de drill del Informe END: 1 solo agrupación, 2 +circuito, 3 +isométrico + detalle.</summary>
@@ -462,14 +462,14 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     End Function
 
     Private Function SqlLiteralGuionLatin1() As String
-        Return SqlLiteralLatin1("-")
+        Return importacion_datos_cliente.SqlLiteralLatin1("-")
     End Function
 
     Private Function SqlInformeEndDrilldown(f As FiltroInformeEndAreas) As String
         Dim filtros As String = SqlFiltroInformeEnd(f)
         Dim campoTallerExpr As String = SqlExprCampoTaller(f.IdAsunto, "ub")
         Dim esGlobalCampoTaller As Boolean = String.Equals(f.AmbitoCampoTaller, "UNIFICADO", StringComparison.OrdinalIgnoreCase)
-        Dim campoTallerSelect As String = If(esGlobalCampoTaller, SqlLiteralLatin1("Total"), campoTallerExpr)
+        Dim campoTallerSelect As String = If(esGlobalCampoTaller, importacion_datos_cliente.SqlLiteralLatin1("Total"), campoTallerExpr)
         Dim campoTallerGuion As String = SqlLiteralGuionLatin1()
         Dim countUniones As String = SqlCountUnionesEndOkBasico()
 

@@ -153,7 +153,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' database.
         If f Is Nothing OrElse f.IdAsunto <= 0 Then Return New DataTable()
         Dim dt = EjecutarConsulta(SqlUnionesSinReglaAgrupado(f, catalogoObra),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         PorcentajeEndSinReglaDiagnostico.EnriquecerPistaSinRegla(dt, f.IdAsunto)
         Return dt
     End Function
@@ -162,7 +162,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                                                  catalogoObra As Boolean) As DataTable
         If f Is Nothing OrElse f.IdAsunto <= 0 Then Return New DataTable()
         Dim dt = EjecutarConsulta(SqlUnionesSinReglaDetalle(f, catalogoObra),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         PorcentajeEndSinReglaDiagnostico.EnriquecerPistaSinRegla(dt, f.IdAsunto)
         Return dt
     End Function
@@ -244,7 +244,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' Returns 0 for a missing filter or a non-positive asunto, with no query.
         If f Is Nothing OrElse f.IdAsunto <= 0 Then Return 0
         Dim dt = EjecutarConsulta(SqlCountUnionesSinReglaCatalogo(f),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         ' No row or a NULL count is reported as 0.
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse dt.Rows(0).IsNull("n") Then Return 0
         ' COUNT returns a 64-bit value, and Convert.ToInt32 throws OverflowException above
@@ -350,7 +350,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' f must be non-null with a positive IdAsunto, because this method checks neither before
         ' building the SQL.
         Dim dt = EjecutarConsulta(SqlCountUnionesConReglaEnd(f),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse dt.Rows(0).IsNull("n") Then Return 0
         Return Convert.ToInt32(dt.Rows(0)("n"), Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -360,7 +360,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' f must be non-null with a positive IdAsunto, because this method checks neither before
         ' building the SQL.
         Dim dt = EjecutarConsulta(SqlCountUnionesSinReglaEnd(f),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse dt.Rows(0).IsNull("n") Then Return 0
         Return Convert.ToInt32(dt.Rows(0)("n"), Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -394,7 +394,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     Public Function ContarUnionesSoldadasAlcance(f As FiltroInformeEndAreas) As Integer
         If f Is Nothing OrElse f.IdAsunto <= 0 Then Return 0
         Dim dt = EjecutarConsulta(SqlCountUnionesSoldadas(f, soloProyecto:=False),
-                                  Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                  Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse dt.Rows(0).IsNull("n") Then Return 0
         Return Convert.ToInt32(dt.Rows(0)("n"), Globalization.CultureInfo.InvariantCulture)
     End Function
@@ -504,7 +504,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                 System.Threading.Tasks.Parallel.Invoke(
                     Sub()
                         Dim csUni = SqlUnionesSinReglaAgrupado(f, catalogoObra:=False)
-                        tSinRegla = EjecutarConsulta(csUni, Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                        tSinRegla = EjecutarConsulta(csUni, Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         PorcentajeEndSinReglaDiagnostico.EnriquecerPistaSinRegla(tSinRegla, f.IdAsunto)
                     End Sub,
                     Sub() unionesSinRegla = ContarUnionesSinReglaEnd(f),
@@ -515,20 +515,20 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                     Sub()
                         If cargarDetalle Then
                             tDet = EjecutarConsulta(
-                                SqlDetalleCuadroLiberacionEnd(f), Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                SqlDetalleCuadroLiberacionEnd(f), Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         End If
                     End Sub,
-                    Sub() tAmbito = CargarInformePivot(f),
+                    Sub() tAmbito = CargarInformeEndPorAreas(f),
                     Sub() unionesSoldadas = ContarUnionesSoldadasAlcance(f),
                     Sub()
                         If cargarCombinaciones Then
                             tCombinaciones = EjecutarConsulta(
-                                SqlCuadroCombinacionesConDetalle(f), Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                SqlInformeEndPorCombinacion(f), Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         End If
                     End Sub,
                     Sub()
                         Dim csUni = SqlUnionesSinReglaAgrupado(f, catalogoObra:=False)
-                        tSinRegla = EjecutarConsulta(csUni, Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                        tSinRegla = EjecutarConsulta(csUni, Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         PorcentajeEndSinReglaDiagnostico.EnriquecerPistaSinRegla(tSinRegla, f.IdAsunto)
                     End Sub,
                     Sub() unionesSinRegla = ContarUnionesSinReglaEnd(f),
@@ -543,15 +543,15 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                     Sub()
                         If cargarDetalle Then
                             tDet = EjecutarConsulta(
-                                SqlDetalleCuadroLiberacionEnd(f), Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                SqlDetalleCuadroLiberacionEnd(f), Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         End If
                     End Sub,
-                    Sub() tAmbito = CargarInformePivot(f),
+                    Sub() tAmbito = CargarInformeEndPorAreas(f),
                     Sub() unionesSoldadas = ContarUnionesSoldadasAlcance(f),
                     Sub()
                         If cargarCombinaciones Then
                             tCombinaciones = EjecutarConsulta(
-                                SqlCuadroCombinacionesConDetalle(f), Sub(cmd) AplicarParametrosSqlInformeEnd(cmd, f), 0)
+                                SqlInformeEndPorCombinacion(f), Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
                         End If
                     End Sub,
                     Sub() unionesSinRegla = ContarUnionesSinReglaEnd(f),

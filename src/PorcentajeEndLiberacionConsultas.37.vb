@@ -78,13 +78,13 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         If idCircuito > 0 Then
             parts.Add(" AND u.id_circuito = " & idCircuito.ToString(Globalization.CultureInfo.InvariantCulture))
         ElseIf Not String.IsNullOrWhiteSpace(codCircuito) Then
-            parts.Add(" AND ct.cod_circuito = " & SqlLiteralLatin1(codCircuito.Trim()))
+            parts.Add(" AND ct.cod_circuito = " & importacion_datos_cliente.SqlLiteralLatin1(codCircuito.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(codLinea) Then
-            parts.Add(" AND l.linea = " & SqlLiteralLatin1(codLinea.Trim()))
+            parts.Add(" AND l.linea = " & importacion_datos_cliente.SqlLiteralLatin1(codLinea.Trim()))
         End If
         If Not String.IsNullOrWhiteSpace(codIsometrico) Then
-            parts.Add(" AND i.cod_isometrico = " & SqlLiteralLatin1(codIsometrico.Trim()))
+            parts.Add(" AND i.cod_isometrico = " & importacion_datos_cliente.SqlLiteralLatin1(codIsometrico.Trim()))
         End If
         Return String.Concat(parts)
     End Function
@@ -117,7 +117,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             "AND zt.activo = 1 " &
             "AND (zt.f_fin IS NULL OR zt.f_fin >= CURDATE()) " &
             "AND (zt.f_inicio IS NULL OR zt.f_inicio <= CURDATE()) " &
-            "AND (zt.cod_empleado IS NOT NULL OR TRIM(IFNULL(" & SqlExprTextoLatin1("zt.nombre_tecnico") & ", " & SqlLiteralLatin1("") & ")) <> " & SqlLiteralLatin1("") & ")" & wExtra &
+            "AND (zt.cod_empleado IS NOT NULL OR TRIM(IFNULL(" & importacion_datos_cliente.SqlExprTextoLatin1("zt.nombre_tecnico") & ", " & importacion_datos_cliente.SqlLiteralLatin1("") & ")) <> " & importacion_datos_cliente.SqlLiteralLatin1("") & ")" & wExtra &
             " ORDER BY nombre_tecnico",
             Sub(cmd)
                 cmd.Parameters.AddWithValue("@a", idAsunto)

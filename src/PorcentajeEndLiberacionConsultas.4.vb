@@ -100,15 +100,15 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
         ' Deduplication runs first so that every later phase reads the long without duplicate
         ' rows.
-        MedirFase("dedup", Sub() DeduplicarDetalleLongMarcaje(dtLong))
+        MedirFase("dedup", Sub() DedupDetalleMarcajeLongBatch(dtLong))
 
         ' Completar uniones REQ del asunto (no en informes filtrados por remesa).
         If modo = ModoEnriquecimientoDetalleLong.MarcajeVista AndAlso Not DetalleMarcajeFiltradoPorRemesaInforme(f) Then
-            MedirFase("completar_req", Sub() CompletarReqDetalleMarcaje(idAsunto, dtLong, Not deferirRolesMuestreo))
+            MedirFase("completar_req", Sub() CompletarFilasRequeridoSinReglaMarcaje(idAsunto, dtLong))
         End If
 
         If NecesitaGruposWdumpDetalleMarcaje(dtLong) OrElse NecesitaGruposUtRxDetalleMarcaje(dtLong) Then
-            MedirFase("grupos_wdump", Sub() PrepararGruposUtRxEntreWdumpAsunto(idAsunto, dtLong))
+            MedirFase("grupos_wdump", Sub() EnriquecerGruposWdumpDetalleMarcaje(idAsunto, dtLong))
         End If
 
         ' In previsión mode no REQ or suggestion applies, so both columns are set to 0 on every
@@ -135,22 +135,22 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
         ' Perfil breve de los bloques de RN por soldador / muestreo.
         Dim swRn As Stopwatch = Stopwatch.StartNew()
-        MedirFase("rn_soldador", Sub() AgregarRadiografiaPorSoldadorLongDetalleMarcaje(idAsunto, dtLong, idsRn))
+        MedirFase("rn_soldador", Sub() EnriquecerRnSoldadorDetalleMarcaje(idAsunto, dtLong, f, idsRn))
         If Not informePorRemesa AndAlso Not modoLigeroPostAccion Then
-            MedirFase("rn_muestreo", Sub() AgregarRadiografiaMuestreoLongDetalleMarcaje(idAsunto, dtLong, idsRn))
+            MedirFase("rn_muestreo", Sub() EnriquecerRnMuestreoUnidadDetalleMarcaje(idAsunto, dtLong))
         End If
         swRn.Stop()
         UltimoPerfDetalleMarcajeRnMs = swRn.ElapsedMilliseconds
-        MedirFase("aviso_prod", Sub() AgregarProcedeAvisoProductivoLongDetalleMarcaje(dtLong))
-        MedirFase("qa_interno", Sub() AplicarEtiquetaQaInternoLongDetalleMarcaje(dtLong, idAsunto))
+        MedirFase("aviso_prod", Sub() EnriquecerAvisoProduccionDetalleMarcaje(dtLong))
+        MedirFase("qa_interno", Sub() EnriquecerQaInternoDetalleMarcaje(idAsunto, dtLong))
         ' Remesa reports annex the remesa's REQ unions. All other views annex the forecast
         ' suggestions instead.
         If informePorRemesa Then
-            MedirFase("req_remesa", Sub() AnexarReqRemesaDetalleMarcaje(idAsunto, dtLong, f, Not deferirRolesMuestreo))
+            MedirFase("req_remesa", Sub() CalcularReqRemesaInformeDetalleMarcaje(dtLong))
         Else
-            MedirFase("req_sugerencias", Sub() AnexarReqPrevisionDetalleMarcaje(idAsunto, dtLong, f, Not deferirRolesMuestreo))
+            MedirFase("req_sugerencias", Sub() CalcularReqYSugerenciasDetalleMarcaje(dtLong, idAsunto))
         End If
-        MedirFase("utrx_compl", Sub() AgregarUtRxComplementarioDetalleLongMarcaje(idAsunto, dtLong))
+        MedirFase("utrx_compl", Sub() EnriquecerUnionEndUtRx(idAsunto, dtLong, UnionEndUtRxContexto.DetalleMarcaje, Nothing, True))
         ' Mapa info Ut Rx por unión, si AgregarUtRxComplementarioDetalleLongMarcaje lo dejó poblado
         ' (la adenda). Si no, se construye aquí desde el long: lo necesita la síntesis de TTs.
         Dim infoUtRxPorUnion As Dictionary(Of Integer, InfoUtRxUnion) = _ultimoInfoUtRxPorUnionMarcaje
@@ -164,21 +164,21 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         End If
         ' In the fallback path this map is built a second time from the same long.
         Dim repPorUnion As Dictionary(Of Integer, DataRow) = ConstruirRepPorUnionDetalleMarcaje(dtLong)
-        Dim pctRadPorUnion As Dictionary(Of Integer, String) = ConstruirMapaPctRadiografiaPorUnion(dtLong)
-        Dim endTtPorUnion As Dictionary(Of Integer, PorcentajeEndEndTtReglas.FlagsEndTt) = ConstruirMapaFlagsEndTtPorUnion(dtLong)
+        Dim pctRadPorUnion As Dictionary(Of Integer, Decimal) = ConstruirMapaPctRadiografiaPorUnion(dtLong)
+        Dim endTtPorUnion As Dictionary(Of Integer, FlagsEndTtUnion) = ConstruirMapaFlagsEndTtPorUnion(dtLong)
 
         ' Señal virtual TT (declarada o complementaria) que se añade a la info de la unión.
-        MedirFase("sintetizar_tt", Sub() SintetizarTtDetalleLongMarcaje(dtLong, idAsunto, infoUtRxPorUnion, repPorUnion, pctRadPorUnion, endTtPorUnion))
-        MedirFase("es_req_tt", Sub() AplicarReqTtDetalleLongMarcaje(dtLong, idAsunto))
+        MedirFase("sintetizar_tt", Sub() SintetizarFilasTtEspecificacionAnalisis(idAsunto, dtLong, repPorUnion, infoUtRxPorUnion, pctRadPorUnion, endTtPorUnion))
+        MedirFase("es_req_tt", Sub() ActualizarEsReqFilasTtSintetizadasMarcaje(dtLong))
 
         ' Portadores TT del batch.
         If Not modoLigeroPostAccion Then
             ' The portadores phase sets this flag through the closure, which is why it is read
             ' only after that phase returns.
             Dim incluidoTtExtra As Boolean = False
-            MedirFase("portadores_batch", Sub() EnriquecerPortadoresTtDetalleLongMarcaje(idAsunto, dtLong, incluidoTtExtra))
+            MedirFase("portadores_batch", Sub() incluidoTtExtra = ExpandirDetalleLongConPortadoresBatchExternos(idAsunto, dtLong, f))
             ' Si se suman uniones portadoras nuevas, la adenda Ut Rx se recalcula.
-            If incluidoTtExtra Then MedirFase("utrx_compl", Sub() AgregarUtRxComplementarioDetalleLongMarcaje(idAsunto, dtLong))
+            If incluidoTtExtra Then MedirFase("utrx_compl", Sub() EnriquecerUnionEndUtRx(idAsunto, dtLong, UnionEndUtRxContexto.DetalleMarcaje, Nothing, True))
         End If
 
         If Not deferirRolesMuestreo Then

@@ -9,7 +9,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
     authId As String,
     filas As IEnumerable(Of (id_union As Integer, cod_empleado As Integer, tk_estado As String)),
     idRemesa As Integer,
-    Optional idInspector As Integer = 0) As Task(Of (idRemesaResultante As Integer, noRequeridas As Integer, primerError As String))
+    Optional idInspector As Integer = 0) As Task(Of (procesadas As Integer, omitidas As Integer, ultimoError As String))
 
         ' The first item of the result is the number of requirements added to the batch, not a
         ' batch id; a missing batch stops here before anything is loaded.

@@ -32,13 +32,13 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             ' Unions of type SW are taken out first and Taller unions from what remains. They are
             ' dropped from the batch without an error, and a message is returned only if no union
             ' is left.
-            Dim idsSw As List(Of Integer) = PorcentajeEndLiberacionConsultas.FiltrarIdsUnionTipoSw(funciones, uniones)
+            Dim idsSw As HashSet(Of Integer) = PorcentajeEndLiberacionConsultas.FiltrarIdsUnionTipoSw(funciones, uniones)
             If idsSw.Count > 0 Then
                 uniones = uniones.Where(Function(x) Not idsSw.Contains(x)).ToList()
                 If uniones.Count = 0 Then Return "Las uniones de tipo SW siempre son Rx; no se puede forzar PAUT."
             End If
 
-            Dim idsTaller As List(Of Integer) = PorcentajeEndLiberacionConsultas.FiltrarIdsUnionTaller(funciones, uniones)
+            Dim idsTaller As HashSet(Of Integer) = PorcentajeEndLiberacionConsultas.FiltrarIdsUnionTaller(funciones, uniones)
             If idsTaller.Count > 0 Then
                 uniones = uniones.Where(Function(x) Not idsTaller.Contains(x)).ToList()
                 If uniones.Count = 0 Then Return "En taller la técnica radiografía es siempre Rx; no se puede forzar PAUT."

@@ -32,10 +32,10 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                 Dim resG = AsegurarRemesaGenericaAsunto(funciones, idAsunto, codEnd)
                 ' This returns before any insert, because inserts only happen after every batch
                 ' has been resolved.
-                If resG.CodRemesa <= 0 Then
-                    Return If(resG.Message, "No se pudo crear la remesa genérica.")
+                If resG.ok <= 0 Then
+                    Return If(resG.msg, "No se pudo crear la remesa genérica.")
                 End If
-                idRemesa = resG.CodRemesa
+                idRemesa = resG.ok
                 cacheGenericaPorEnd(it.IdEnd) = idRemesa
             End If
             If Not grupos.ContainsKey(idRemesa) Then grupos(idRemesa) = New List(Of Integer)()

@@ -138,7 +138,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
 
             ' Counted before filtering, so the warning reports exactly the items dropped on the
             ' next line.
-            Dim sinVinculo = lista.Count(Function(x) x.IdEndRequeridoRi <= 0)
+            Dim sinVinculo = lista.Where(Function(x) x.IdEndRequeridoRi <= 0).Count()
             lista = lista.Where(Function(x) x.IdEndRequeridoRi > 0).ToList()
             If lista.Count = 0 Then Return (0, 0, "No se pudo localizar el vínculo del informe en los ensayos.")
 

@@ -721,4 +721,20 @@ Public Module PorcentajeEndMarcajeResumen
         Public Etiqueta As String
     End Structure
 
+    ''' <summary>Ámbito cruzado del marcaje (pivot por END del ámbito filtrado): por batch cuando hay
+    ''' batch; si no, por área/isométrico/END del detalle y el filtro de cabecera.</summary>
+    Public Function ObtenerAmbitoCruzadoMarcaje(batch As String, idAsunto As Integer, idArea As Integer,
+                                                isoFiltro As String, codEndDet As String, codIsoDet As String,
+                                                soloSugeridas As Boolean, soloBatchPend As Boolean,
+                                                limiteFilas As Integer?,
+                                                filtro As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd) As DataTable
+        If idAsunto <= 0 Then Return New DataTable()
+        Dim iso As String = If(String.IsNullOrWhiteSpace(codIsoDet), If(isoFiltro, ""), codIsoDet).Trim()
+        Dim limite As Integer = If(limiteFilas, 0)
+        If Not String.IsNullOrWhiteSpace(batch) Then
+            Return PorcentajeEndLiberacionConsultas.CargarResumenAmbitoPorBatch(idAsunto, batch.Trim(), idArea, iso, If(codEndDet, ""), limite, filtro)
+        End If
+        Return PorcentajeEndLiberacionConsultas.CargarResumenAmbito(idAsunto, idArea, iso, If(codEndDet, ""), limite, filtro)
+    End Function
+
 End Module

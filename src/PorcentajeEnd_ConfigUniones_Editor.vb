@@ -383,10 +383,10 @@ Partial Public Class PorcentajeEnd_ConfigUniones
     ''' multi-line tip up for 12 seconds.
     ''' </summary>
     Private Function TipEpCabecera() As ToolTip
-        If _tipEpCabecera Is Nothing Then
-            _tipEpCabecera = New ToolTip() With {.AutoPopDelay = 12000, .InitialDelay = 400, .ReshowDelay = 200}
+        If tipEpCabecera Is Nothing Then
+            tipEpCabecera = New ToolTip() With {.AutoPopDelay = 12000, .InitialDelay = 400, .ReshowDelay = 200}
         End If
-        Return _tipEpCabecera
+        Return tipEpCabecera
     End Function
 
     Private Function EpVal(col As String) As String

@@ -23,7 +23,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
             ' force at the click, even if the field is replaced meanwhile.
             Dim filtro = _filtroActual
             Dim dt As DataTable = Await Task.Run(
-                Function() PorcentajeEndLiberacionConsultas.ConsultarUnionesPorIdEspecificacion(filtro, idEsp))
+                Function() PorcentajeEndLiberacionConsultas.CargarUnionesReglaInformeEnd(filtro, idEsp))
             dgvUnionesRegla.DataSource = dt
             PorcentajeEndGridEstilo.ConfigurarGridInformeAreas(dgvUnionesRegla)
             Dim n = If(dt Is Nothing, 0, dt.Rows.Count)
@@ -57,7 +57,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
         Cursor = Cursors.WaitCursor
         lblEstado.Text = "Cargando detalle union x END..."
         Try
-            Dim filtro As PorcentajeEndLiberacionModels.FiltroLiberacion = _filtroActual
+            Dim filtro As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas = _filtroActual
             Dim dt As DataTable = Await Task.Run(
                 Function() PorcentajeEndLiberacionConsultas.ConsultarDetalleUnionXEnd(filtro))
             bsDetalle.DataSource = dt

@@ -383,7 +383,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' END never overwrites the counts of the current one.
         Dim myGen As Integer = System.Threading.Interlocked.Increment(_contadoresFiltrosRapidosGen)
         Dim asuntoLocal As Integer = _asunto
-        Dim funcionesLocal As ClaseBD = _funciones
+        Dim funcionesLocal As Funciones = _funciones
         ' The filter, asunto and connection are captured on the UI thread before Task.Run, so the
         ' worker never reads form fields or controls. The estado argument is empty for the same
         ' reason as in ActualizarContadoresFiltrosRapidos.

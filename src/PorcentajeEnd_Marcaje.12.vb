@@ -130,7 +130,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         Task.Run(Sub()
                      Dim dtScoped As DataTable = Nothing
                      Try
-                         dtScoped = PorcentajeEndLiberacionConsultas.CargarNotasEndsPorUnionesScoped(asunto, uniones)
+                         dtScoped = PorcentajeEndLiberacionConsultas.CargarDetalleMarcajeEndPorUniones(asunto, uniones, "", "", "", 0, False, False, Nothing, True)
                      Catch
                          dtScoped = Nothing
                      End Try

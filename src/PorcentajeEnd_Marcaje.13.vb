@@ -32,7 +32,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             PorcentajeEndLiberacionConsultas.ActualizarCacheCodEndsPct100(_asunto, codEndsPct100)
             EjecutarEnUi(Sub()
                              PoblarCombosEnd(source)
-                             PoblarCboEndPct100(dtEndsPct100)
+                             PoblarComboEndPct100(dtEndsPct100)
                              PoblarCombosRemesaNota(dtRemesasCerradas, dtEtRx, dtEtTope, dtMarcaTr)
                          End Sub)
             Dim asuntoRxOverride As Integer = Await Task.Run(Function() ObtenerAsuntoRxOverride())
@@ -90,20 +90,20 @@ Partial Public Class PorcentajeEnd_Marcaje
         End If
 
         Dim resultado = Await PorcentajeEndMarcajeAcciones.MarcarUnionesPct100AmbitoAsync(_funciones, _auth_id, dtSinMarca)
-        Dim mensaje = resultado.NuevasMarcas.ToString(CultureInfo.InvariantCulture) & " marcada(s)"
-        If resultado.YaMarcadas > 0 Then
-            mensaje &= ", " & resultado.YaMarcadas.ToString(CultureInfo.InvariantCulture) & " ya marcada(s)"
+        Dim mensaje = resultado.insertados.ToString(CultureInfo.InvariantCulture) & " marcada(s)"
+        If resultado.yaExistian > 0 Then
+            mensaje &= ", " & resultado.yaExistian.ToString(CultureInfo.InvariantCulture) & " ya marcada(s)"
         End If
-        If Not String.IsNullOrWhiteSpace(resultado.UltimoError) Then
-            mensaje &= vbCrLf & "Último error: " & resultado.UltimoError
+        If Not String.IsNullOrWhiteSpace(resultado.mensaje) Then
+            mensaje &= vbCrLf & "Último error: " & resultado.mensaje
         End If
-        MessageBox.Show(mensaje, Text, MessageBoxButtons.OK, If(String.IsNullOrWhiteSpace(resultado.UltimoError), MessageBoxIcon.Information, MessageBoxIcon.Warning))
+        MessageBox.Show(mensaje, Text, MessageBoxButtons.OK, If(String.IsNullOrWhiteSpace(resultado.mensaje), MessageBoxIcon.Information, MessageBoxIcon.Warning))
 
         Dim idsMarcados As List(Of Integer) = Nothing
         ' idsMarcados stays Nothing unless the table has id_union and the new-mark count is
         ' between 1 and MaxUnionesRefreshParcialDetalle, so larger batches reload without an id
         ' list.
-        If dtSinMarca.Columns.Contains("id_union") AndAlso resultado.NuevasMarcas > 0 AndAlso resultado.NuevasMarcas <= MaxUnionesRefreshParcialDetalle Then
+        If dtSinMarca.Columns.Contains("id_union") AndAlso resultado.insertados > 0 AndAlso resultado.insertados <= MaxUnionesRefreshParcialDetalle Then
             ' The ids come from every candidate row, so unions reported as already marked are
             ' refreshed too; zero ids and repeats are dropped.
             idsMarcados = dtSinMarca.AsEnumerable().Select(Function(dr) Convert.ToInt32(dr("id_union"), CultureInfo.InvariantCulture)).Where(Function(x) x > 0).Distinct().ToList()

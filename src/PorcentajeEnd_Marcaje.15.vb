@@ -108,8 +108,8 @@ Partial Public Class PorcentajeEnd_Marcaje
                     ' un marcado adicional sin desmarcarla. Si ya está en remesa/liberado
                     ' se pide confirmación explícita y nota operativa.
                     Dim stPort = PorcentajeEndMarcajeAcciones.ResolverEstadoPortadorMuestreo(_funciones, portHead, idEndUnion, codEnd)
-                    Dim adiConf = ConfirmarEnsayoAdicionalGrupo(codIso, codUnDet, codEnd, portCod, stPort.estado, stPort.notaPol)
-                    If adiConf.confirmado Then
+                    Dim adiConf = ConfirmarEnsayoAdicionalGrupo(codIso, codUnDet, codEnd, portCod, stPort.estadoCod, stPort.estadoTexto)
+                    If adiConf.Ok Then
                         cubiertosEnsayoAdicional.Add((idUnion, idEndUnion, codIso, codEnd, portCod, adiConf.nota))
                     Else
                         ' Cancelling one additional test only skips that row.
@@ -234,8 +234,8 @@ Partial Public Class PorcentajeEnd_Marcaje
                         _funciones, _auth_id, _asunto, c.idUnion, c.idEnd, c.portadoraCod, 0)
                     If Not cambio.ok Then
                         omitidas += 1
-                        If Not String.IsNullOrWhiteSpace(cambio.mensaje) Then
-                            MessageBox.Show(cambio.mensaje, "Cambiar portadora del grupo", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                        If Not String.IsNullOrWhiteSpace(cambio.mens) Then
+                            MessageBox.Show(cambio.mens, "Cambiar portadora del grupo", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         End If
                         Continue For
                     End If
@@ -243,7 +243,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                     idUnionesInsertadas.Add(c.idUnion)
                     ' The old carrier is also refreshed, because its marking changes when the
                     ' carrier moves.
-                    If cambio.portadoraAntiguaId > 0 Then idUnionesInsertadas.Add(cambio.portadoraAntiguaId)
+                    If cambio.idUnionPortadorDestino > 0 Then idUnionesInsertadas.Add(cambio.idUnionPortadorDestino)
                 Next
             End If
 

@@ -109,15 +109,15 @@ Partial Public Class PorcentajeEnd_Marcaje
 
         Dim inspRem = PorcentajeEndRemesaInspectores.ResolverInspectorParaAsignacion(Me, idRemesaDestino, "Inspector al cambiar remesa")
         If inspRem.Cancelado Then Return
-        If Not String.IsNullOrWhiteSpace(inspRem.Mensaje) Then
-            MessageBox.Show(inspRem.Mensaje, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        If Not String.IsNullOrWhiteSpace(inspRem.MensajeError) Then
+            MessageBox.Show(inspRem.MensajeError, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
 
         IniciarCargaAccionDetalleMarcaje()
         Try
             ' The service may skip further pairs; those come back in res.Omitidas.
-            Dim res = Await PorcentajeEndMarcajeAcciones.CambiarRemesaUnionesAsync(_funciones, _auth_id, cambiables, idRemesaDestino, ctx.IdEnd, ctx.UbicacionFs, inspRem.IdUsuarioAsignacion)
+            Dim res = Await PorcentajeEndMarcajeAcciones.CambiarRemesaUnionesAsync(_funciones, _auth_id, cambiables, idRemesaDestino, ctx.IdEnd, ctx.UbicacionFs, inspRem.IdInspector)
             If res.Cambiadas > 0 Then
                 Dim idsUnionCambiar = cambiables.Select(Function(p) p.IdUnion).Distinct().ToList()
                 _telAccionActual = "marcaje_end.remesa_cambiar"
@@ -129,10 +129,10 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' The total adds the service skips to the local ones. For example, 2 local plus 1 from
             ' the service shows "3 omitida(s)".
             If res.Omitidas > 0 OrElse omitidas > 0 Then txt &= ", " & (res.Omitidas + omitidas).ToString(CultureInfo.InvariantCulture) & " omitida(s)"
-            If Not String.IsNullOrWhiteSpace(res.Mensaje) Then txt &= vbCrLf & res.Mensaje
+            If Not String.IsNullOrWhiteSpace(res.mens) Then txt &= vbCrLf & res.mens
             ' The information icon is used only when something changed and no message came back;
             ' otherwise it is a warning.
-            MessageBox.Show(txt, Me.Text, MessageBoxButtons.OK, If(String.IsNullOrWhiteSpace(res.Mensaje) AndAlso res.Cambiadas > 0, MessageBoxIcon.Information, MessageBoxIcon.Warning))
+            MessageBox.Show(txt, Me.Text, MessageBoxButtons.OK, If(String.IsNullOrWhiteSpace(res.mens) AndAlso res.Cambiadas > 0, MessageBoxIcon.Information, MessageBoxIcon.Warning))
         Catch ex As Exception
             MessageBox.Show("Error al cambiar remesa: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally

@@ -124,7 +124,7 @@ Partial Public Class PorcentajeEnd_Marcaje
 
             ' Refresh only when something changed. Distinct means a union is refreshed once even
             ' if several rows point to it.
-            If resultado.Affected > 0 Then
+            If resultado.Actualizados > 0 Then
                 Dim idUnionesRefresco = filasVinculadas.Select(Function(p) p.idUnion).Distinct().ToList()
                 ' This is set before the refresh so the refresh runs under this action.
                 _telAccionActual = "marcaje_end.informe_cambiar"
@@ -132,19 +132,19 @@ Partial Public Class PorcentajeEnd_Marcaje
                 RefrescarComboInformeMarcaje(idInformeDestino)
             End If
 
-            Dim msg As String = resultado.Affected.ToString(CultureInfo.InvariantCulture) & " cambiada(s)"
+            Dim msg As String = resultado.Actualizados.ToString(CultureInfo.InvariantCulture) & " cambiada(s)"
             ' The omitted total adds rows skipped here before the call to rows the action itself
             ' reported as skipped.
-            If resultado.Skipped > 0 OrElse omitidas > 0 Then
-                msg &= ", " & (resultado.Skipped + omitidas).ToString(CultureInfo.InvariantCulture) & " omitida(s)"
+            If resultado.OmitidosDestino > 0 OrElse omitidas > 0 Then
+                msg &= ", " & (resultado.OmitidosDestino + omitidas).ToString(CultureInfo.InvariantCulture) & " omitida(s)"
             End If
-            If Not String.IsNullOrWhiteSpace(resultado.Mensaje) Then
-                msg &= vbCrLf & resultado.Mensaje
+            If Not String.IsNullOrWhiteSpace(resultado.ErrorMsg) Then
+                msg &= vbCrLf & resultado.ErrorMsg
             End If
             ' Show Information only when some rows changed and no message came back. Otherwise
             ' show Warning.
             MessageBox.Show(msg, Me.Text, MessageBoxButtons.OK,
-                            If(String.IsNullOrWhiteSpace(resultado.Mensaje) AndAlso resultado.Affected > 0,
+                            If(String.IsNullOrWhiteSpace(resultado.ErrorMsg) AndAlso resultado.Actualizados > 0,
                                MessageBoxIcon.Information, MessageBoxIcon.Warning))
         Catch ex As Exception
             MessageBox.Show("Error al cambiar informe: " & ex.Message, Me.Text,

@@ -74,8 +74,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         frmProgreso.Show(Me)
         Try
             Dim resultados = Await Task.Run(Function()
-                Return PorcentajeEndInformePdfMasivo.SubirCarpeta(_funciones, _auth_id, _asunto, carpeta,
-                    Sub(actual, t, nombre) frmProgreso.MostrarProgreso(actual, t, nombre))
+                Return PorcentajeEndInformePdfMasivo.SubirCarpeta(_asunto, _auth_id, _id_cliente, carpeta,
+                    Sub(actual, t, nombre) frmProgreso.BeginInvoke(Sub() PorcentajeEndInformePdfMasivo.ActualizarProgreso(frmProgreso, actual, t, nombre)))
             End Function)
             ' The progress dialog is closed on both success and error, and disposed in Finally.
             frmProgreso.Close()

@@ -48,7 +48,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' goes only to debug output.
             EjecutarEnUi(Sub()
                              dgvResumenBatch.AutoGenerateColumns = True
-                             dgvResumenBatch.DataSource = Nothing
+             
                              System.Diagnostics.Debug.WriteLine("CargarPanelResumenBatchAsync Error: " & ex.Message)
                          End Sub)
         End Try
@@ -69,7 +69,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                 dgvResumenBatchAmbito.AutoGenerateColumns = False
                 dgvResumenBatchAmbito.DataSource = dt
                 AplicarFormatoGridAmbitoConGrupoTotal(dgvResumenBatchAmbito)
-                dgvResumenBatch.DataSource = Nothing
+
             End Sub)
     End Function
 
@@ -184,7 +184,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                 Dim dtDet As DataTable = Await Task.Run(Function() CargarResumenBatchDetalleInterno(batchNo))
                 EjecutarEnUi(
                     Sub()
-                        dgvResumenBatch.DataSource = Nothing
+        
                         ' With AutoGenerateColumns off, only the columns that
                         ' AplicarColumnasExplode defines are shown once the table is bound.
                         dgvResumenBatchAmbito.AutoGenerateColumns = False

@@ -83,7 +83,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         If idsUniones.Count > MaxUnionesRefreshParcialDetalle Then
             Dim bloques As New List(Of List(Of Integer))
             For i = 0 To idsUniones.Count - 1 Step MaxUnionesRefreshParcialDetalle
-                Dim n = Math.Min(MaxUnionesRefreshParcialDetalle, idsUniones.Count - i)
+                Dim n = System.Math.Min(MaxUnionesRefreshParcialDetalle, idsUniones.Count - i)
                 bloques.Add(idsUniones.GetRange(i, n))
             Next
             For Each bloque In bloques
@@ -101,7 +101,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' batches.
             PorcentajeEndLiberacionConsultas.InvalidarCachePortadoresBatchesDeUniones(asunto, idsUniones)
             Dim dtParcial = Await Task.Run(Function()
-                                               Return PorcentajeEndLiberacionConsultas.CargarUnionesLiberacionIds(asunto, idsUniones)
+                                               Return PorcentajeEndLiberacionConsultas.CargarDetalleMarcajeEndPorUniones(asunto, idsUniones, "", "", "", 0, False, False, Nothing, True)
                                            End Function)
             ' No rows, no rows added, or any exception all fall back to a full reload, unless the
             ' caller turned that off.

@@ -53,8 +53,8 @@ Partial Public Class PorcentajeEnd_Marcaje
             Dim dtDetalleContadores As System.Data.DataTable = Nothing
             Dim idrAsunto As Integer = _asunto
             Dim limiteDetalleActivo As Integer = LimiteFilasActivo()
-            Dim filtroMarcaje As FiltroRapidoMarcajePorcentajeEnd = snapLocal.FiltroMarcaje
-            Dim progresoDetalle As PorcentajeEndDetalleCarga.ProgresoCargaDetalle = Nothing
+            Dim filtroMarcaje As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd = snapLocal.FiltroMarcaje
+            Dim progresoDetalle As Action(Of Integer, Integer) = Nothing
 
             ' A progress object is created only when the active row limit is zero or negative.
             If precargarDetalle AndAlso limiteDetalleActivo <= 0 Then
@@ -110,7 +110,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             End If
 
             ' These are captured for the UI closure.
-            Dim filtroAplicado As FiltroRapidoMarcajePorcentajeEnd = filtroMarcaje
+            Dim filtroAplicado As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd = filtroMarcaje
             Dim codEndsAplicados As List(Of String) = codEnds
 
             EjecutarEnUi(Sub()
@@ -145,7 +145,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                 Return
             End If
 
-            Dim filtroMarcajeUi As FiltroRapidoMarcajePorcentajeEnd = snapLocal.FiltroMarcaje
+            Dim filtroMarcajeUi As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd = snapLocal.FiltroMarcaje
             Dim ambitoUsado As System.Data.DataTable = ambito
 
             ' The scope is rebuilt from the detail pivot only when all of these hold: detail rows
@@ -177,10 +177,10 @@ Partial Public Class PorcentajeEnd_Marcaje
                                                                                           Try
                                                                                               ' Clearing errors are ignored so that the summary
                                                                                               ' refresh below still runs.
-                                                                                              DataGridView5.DataSource = Nothing
-                                                                                              DataGridView5.Rows.Clear()
-                                                                                              DataGridView5.Columns.Clear()
-                                                                                              DataGridView5.Refresh()
+                                                                                              dgvAmbito.DataSource = Nothing
+                                                                                              dgvAmbito.Rows.Clear()
+                                                                                              dgvAmbito.Columns.Clear()
+                                                                                              dgvAmbito.Refresh()
                                                                                           Catch
                                                                                           End Try
                                                                                           ActualizarResumenMarcaje()
@@ -213,7 +213,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                 EjecutarEnUi(Sub()
                                  ' These counts run only when the summary grid is bound to a
                                  ' DataTable.
-                                 If TypeOf DataGridView5.DataSource Is System.Data.DataTable Then
+                                 If TypeOf dgvAmbito.DataSource Is System.Data.DataTable Then
                                      CantidadCircuitosMarcados()
                                      PrecargarCantidadesTrabajadasEjecucionLocal()
                                  End If
@@ -274,7 +274,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                              ' The grid selection is captured and restored around the error popup.
                              CapturarSeleccionDetalleGrid()
                              Dim mensaje As String = If(String.IsNullOrWhiteSpace(ex.Message), "Error al actualizar el detalle.", "Error al actualizar el detalle: " & ex.Message)
-                             MarcajeEmergente.MostrarError(DataGridView1, mensaje)
+                             MarcajeEmergente.MostrarError(dgvDetalle, mensaje)
                              RestaurarSeleccionDetalleGrid()
                          End Sub)
         End Try
@@ -316,7 +316,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             EjecutarEnUi(Sub()
                              CapturarSeleccionDetalleGrid()
                              Dim mensaje As String = If(String.IsNullOrWhiteSpace(ex.Message), "Error al actualizar el detalle.", "Error al actualizar el detalle: " & ex.Message)
-                             MarcajeEmergente.MostrarError(DataGridView1, mensaje)
+                             MarcajeEmergente.MostrarError(dgvDetalle, mensaje)
                              RestaurarSeleccionDetalleGrid()
                          End Sub)
         Finally

@@ -75,12 +75,12 @@ Partial Public Class PorcentajeEnd_Marcaje
             MessageBox.Show("Seleccione un END en el combo.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Function
         End If
-        Dim filtro As String = ConstruirFiltroMarcajeDesdeUi(
+        Dim filtro As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd = ConstruirFiltroMarcajeDesdeUi(
         _filtroIsoDetalle,
         codEnd,
         "",
         _filtroCircuitoDetalle)
-        Dim prevCursor As Cursor = Me.Cursor
+        Dim prevCursor As System.Windows.Forms.Cursor = Me.Cursor
         Me.Cursor = Cursors.WaitCursor
         Dim dt As DataTable = Nothing
         Try

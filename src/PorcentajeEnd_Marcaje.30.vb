@@ -14,6 +14,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         Cancelar = 0
         MarcarSolo = 1
         MarcarYRemesa = 2
+        ''' <summary>Sin acción elegida: equivale a cancelar.</summary>
+        Ninguna = Cancelar
     End Enum
 
     ''' <summary>Contexto extraído de una celda del detalle END.</summary>

@@ -335,7 +335,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' May be called from a worker thread, so the label is only updated through EjecutarEnUi.
         Return Sub(lote, total)
                    EjecutarEnUi(Sub()
-                                    lblEst.Text = $"Cargando detalle sin limite... {total} filas (lote {lote})"
+                                    lblEstado.Text = $"Cargando detalle sin limite... {total} filas (lote {lote})"
                                 End Sub)
                End Sub
     End Function
