@@ -113,6 +113,13 @@ Public Class Conexion
                                                  allowUserVariables As Boolean,
                                                  allowPublicKeyRetrieval As Boolean,
                                                  sslMode As MySqlSslMode) As String
+        ' Ajustes de App.config (appSettings) DB_HOST, DB_PORT_PRE/DB_PORT_PRO, DB_USER y DB_PASS: si están, sustituyen al servidor fijo.
+        Dim ajustes = System.Configuration.ConfigurationManager.AppSettings
+        If Not String.IsNullOrWhiteSpace(ajustes("DB_HOST")) Then server = ajustes("DB_HOST").Trim()
+        Dim clavePuerto = If(port = 41306, "DB_PORT_PRE", "DB_PORT_PRO")
+        If Not String.IsNullOrWhiteSpace(ajustes(clavePuerto)) Then port = Integer.Parse(ajustes(clavePuerto).Trim(), CultureInfo.InvariantCulture)
+        If Not String.IsNullOrWhiteSpace(ajustes("DB_USER")) Then userId = ajustes("DB_USER").Trim()
+        If ajustes("DB_PASS") IsNot Nothing Then password = ajustes("DB_PASS")
         Dim csb As New MySqlConnectionStringBuilder() With {
             .Server = server,
             .Port = CUInt(port),

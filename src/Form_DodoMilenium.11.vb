@@ -124,12 +124,12 @@ Partial Public Class Form_DodoMilenium
 
                 ' This value is written to e_crear by the database statements. Without
                 ' FormLogin_Alterno it is the literal "Activo". If its label is empty,
-                ' Form_login's label is used instead.
+                ' the label of the login form (Panel_Inicio) is used instead.
                 If FormLogin_Alterno Is Nothing Then
                     idUsuarioEjecutor = "Activo"
                 Else
                     If FormLogin_Alterno.lbldodo.Text = "" Then
-                        idUsuarioEjecutor = Form_login.lbldodo.Text
+                        idUsuarioEjecutor = Panel_Inicio.lbldodo.Text
                     Else
                         idUsuarioEjecutor = FormLogin_Alterno.lbldodo.Text
                     End If

@@ -183,14 +183,14 @@ Partial Public Class Form_DodoMilenium
         If _authEsAdministrador Then
             Dim bSim As New Button() With {.Text = "Simular permisos", .Size = New Size(220, 64), .Margin = New Padding(8), .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = SolvirelUi.Rojo, .Font = SolvirelUi.FuenteUi(9.5F, True), .Cursor = Cursors.Hand}
             bSim.FlatAppearance.BorderColor = SolvirelUi.Rojo
-            AddHandler bSim.Click, Sub(a0, a1) AbrirSimulacionPermisos()
+            AddHandler bSim.Click, Sub(a0, a1) Ejecutar_mando_consulta_49(Nothing, Nothing)
             flp.Controls.Add(bSim)
         End If
         If EsUsuarioConsultaTelemetria() Then
             Dim bTel As New Button() With {.Text = "Telemetría UI", .Size = New Size(220, 64), .Margin = New Padding(8), .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = SolvirelUi.Azul, .Font = SolvirelUi.FuenteUi(9.5F, True), .Cursor = Cursors.Hand}
             bTel.FlatAppearance.BorderColor = SolvirelUi.Azul
             bTel.FlatAppearance.MouseOverBackColor = SolvirelUi.FondoHoverClaro
-            AddHandler bTel.Click, Sub(a0, a1) AbrirTelemetriaUi()
+            AddHandler bTel.Click, Sub(a0, a1) Ejecutar_mando_consulta_50(Nothing, Nothing)
             flp.Controls.Add(bTel)
         End If
         _hostSubmenu.Controls.Add(flp)
@@ -308,7 +308,7 @@ Partial Public Class Form_DodoMilenium
                                       ev.Graphics.DrawRectangle(p, 0, 0, pnlPaint.Width - 1, pnlPaint.Height - 1)
                                   End Using
                               End Sub
-        Dim handleDemorado = Sub() AbrirClaveRail(clave)
+        Dim handleDemorado = Sub() EjecutarAccionRail(clave)
         ' The labels cover most of the card, so the panel and both labels open the same key.
         AddHandler pnl.Click, Sub(s, ev) handleDemorado()
         AddHandler lblAcceso.Click, Sub(s, ev) handleDemorado()

@@ -18,7 +18,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
 
-            Dim dtBridadas As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 10 · Producción bridadas…", Function() ConsultaProduccionBridadas(), 2000)
+            Dim dtBridadas As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 10 · Producción bridadas…", Function() EjecutarConsulta_mando_datos_genericos_produccion_bridada(), 2000)
 
             ' Ocultar barra al terminar consulta (se muestra durante exportación)
             ProgressBar1.Visible = False
@@ -91,7 +91,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
 
-            Dim dtPendientes As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 3 · Pendientes de soldar…", Function() ConsultaDatosGenericosPendientesSoldar(), 2000)
+            Dim dtPendientes As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 3 · Pendientes de soldar…", Function() EjecutarConsulta_mando_datos_genericos_pendientes_soldar(), 2000)
 
             ' Ocultar barra al terminar consulta (se muestra durante exportación)
             ProgressBar1.Visible = False
@@ -138,7 +138,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
 
-            Dim datos As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 4 · WDUMP soldado sin BD…", Function() ConsultaSoldadoWdumpNoProduccion(), 2000)
+            Dim datos As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 4 · WDUMP soldado sin BD…", Function() EjecutarConsulta_mando_wdump_soldado_sin_bd(), 2000)
 
             ' Ocultar barra al terminar consulta (se muestra durante exportación)
             ProgressBar1.Visible = False
@@ -183,7 +183,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
 
-            Dim dtConsulta5 As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 5 · BD sin WDUMP…", Function() ConsultaEnBdSinWdump(), 2000)
+            Dim dtConsulta5 As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 5 · BD sin WDUMP…", Function() EjecutarConsulta_mando_bd_produccion_ausente_wdump(), 2000)
 
             ' Ocultar barra al terminar consulta (se muestra durante exportación)
             ProgressBar1.Visible = False
@@ -234,7 +234,7 @@ Partial Public Class Form_DodoMilenium
                     ' The two queries run one after the other, each off the UI thread. The second
                     ' starts only when the first has finished, and both variables are filled
                     ' before the overlay closes.
-                    datosBase = Await Task.Run(Function() ConsultaCaracteristicasUnionConsulta7())
+                    datosBase = Await Task.Run(Function() EjecutarConsulta_mando_wdump_caracteristicas_bd_completa())
                     dtDefinicionOriginalSoldadas = Await Task.Run(Function() ConsultaDefinicionOriginalSoldadasConsulta7())
                 End Function, 2000)
 

@@ -18,7 +18,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
             Dim dt As DataTable = Await DodoWaitOverlay.RunFuncAsync(Me, "Consulta 11 · END sin producción…",
-                Function() bcr(), 2000)
+                Function() EjecutarConsulta_mando_ensayos_sin_produccion(), 2000)
 
             Dim datos As DataTable = dt
             ProgressBar1.Visible = False

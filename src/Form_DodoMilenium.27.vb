@@ -59,6 +59,7 @@ Partial Public Class Form_DodoMilenium
     Private Enum Consulta7Modo
         Faltantes = 0
         Distintos = 1
+        FaltantesOrigen = 2
     End Enum
 
 End Class

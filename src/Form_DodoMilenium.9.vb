@@ -2,6 +2,7 @@ Imports MySqlConnector
 Imports System.Net.NetworkCredential
 Imports System.Collections.Generic
 Imports DocumentFormat.OpenXml.Office2010.Excel
+Imports Color = System.Drawing.Color
 Imports System.Security.Cryptography
 Imports System.Drawing.Printing
 Imports System.Drawing.Drawing2D

@@ -350,6 +350,8 @@ Partial Public Class Panel_Inicio
     Public permisos As New ArrayList
     Public permisos_cptcn As New ArrayList
     Dim auth = New autenticarLDAP
+    ''' <summary>Id del empleado autenticado; el mando lo usa como usuario ejecutor (e_crear).</summary>
+    Friend lbldodo As New Label() With {.Visible = False}
     Dim authService As New AuthService()
 
     Dim cnx As New Conexion(Nothing)
@@ -777,6 +779,7 @@ WHERE p.f_eliminar IS NULL AND p.acceso = '1' AND p.cod_empleado = " & cod_emple
             ' from it.
             auth.id_empleado_auth = loginResult.CodEmpleado
             auth.UltimoBindLdapNoSeguro = loginResult.UsedInsecureLdapBind
+            lbldodo.Text = CStr(auth.id_empleado_auth)
             recuperar_permisos()
 
             ' The function clears and refills this same field and returns it. The main form
@@ -813,6 +816,7 @@ WHERE p.f_eliminar IS NULL AND p.acceso = '1' AND p.cod_empleado = " & cod_emple
             frm._permisos = permisos
             frm._permisos_cptcn = permisos_cptcn
             frm._es_usuario_externo = loginResult.IsExternal
+            frm.FormLogin_Alterno = Me
             My.Settings.ChkUser = True
             My.Settings.StrUser = email.Text
             My.Settings.Save()

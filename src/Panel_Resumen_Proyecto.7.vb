@@ -19,6 +19,7 @@ Partial Public Class Panel_Resumen_Proyecto
         Wdump
         Spools
         Soportes
+        [Global]
     End Enum
 
     Private Sub Panel_Resumen_Proyecto_Load(sender As Object, e As EventArgs) Handles MyBase.Load
