@@ -1,3 +1,4 @@
+Imports cuadros = JalnoVio.Controles
 Public Class Configurar_ot
     Public _id_cliente As String
     Public _asunto As Integer

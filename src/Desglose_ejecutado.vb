@@ -124,7 +124,7 @@ Public Class Desglose_ejecutado
         ' shares one column.
         table = f.Consulta_datatable("SET @sql =NULL;
 SET @id_ot =" & Val(id_ot) & ";
-SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.fecha = """, a.fecha, """ THEN b.cantidad ELSE NULL END) AS """, a.fecha, """' )) INTO @sql 
+SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.fecha = ""', a.fecha, '"" THEN b.cantidad ELSE NULL END) AS ""', a.fecha, '""' )) INTO @sql 
 FROM (SELECT DISTINCT CONCAT(LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0), '-', LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0)) AS fecha
 FROM DodoM_norravex_ce_ejecutado as j WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot ORDER BY LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0) ASC, LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0) ASC) as a;
 	SET @sql = CONCAT( 'SELECT b.id_norravex_ce_ejecutado, b.id_preciario, b.f_ejecutar, b.linea, b.descripcion, b.precio_unitario, b.comentario, ', IF(ISNULL(@sql), '', ',' & @sql), ' FROM 
@@ -147,7 +147,7 @@ DEALLOCATE PREPARE stmt;")
         Dim table As New DataTable
         table = f.Consulta_datatable("SET @sql =NULL;
 SET @id_ot =" & Val(id_ot) & ";
-SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.linea = """, a.linea, """ THEN b.cantidad ELSE NULL END) AS """, a.linea, """' )) INTO @sql 
+SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.linea = ""', a.linea, '"" THEN b.cantidad ELSE NULL END) AS ""', a.linea, '""' )) INTO @sql 
 FROM (SELECT DISTINCT LPAD(p.linea, 3, 0) as linea
 FROM gstpr_prod_preciario as p WHERE p.id_preciario IN (SELECT id_preciario FROM DodoM_norravex_ce_comprometido WHERE id_ot = @id_ot AND f_eliminar IS NULL) OR p.id_preciario IN (SELECT id_preciario FROM DodoM_norravex_ce_ejecutado WHERE id_ot = @id_ot AND f_eliminar IS NULL) ORDER BY LPAD(p.linea, 3, 0) ASC) as a;
 	SET @sql = CONCAT( 'SELECT b.Control_Economico, ',@sql, ' FROM (SELECT LPAD(p.linea, 3, 0) as linea,

@@ -253,16 +253,16 @@ Public NotInheritable Class DocumentoTabular
         ' padding, the minimum is 8 and the maximum is 40. For example, "Importe" + LF +
         ' "neto" gives 9.
         For Each parte As String In col.RotuloCompleto.Split(Chr(10))
-            chars = Math.Max(chars, parte.Trim().Length + 2)
+            chars = System.Math.Max(chars, parte.Trim().Length + 2)
         Next
         ' Every data row is scanned, so the cost grows with the row count. This runs only for
         ' columns whose Ancho is 0 or less.
         If datos IsNot Nothing AndAlso datos.Columns.Contains(col.Campo) Then
             For Each fi As DataRow In datos.Rows
-                If Not IsDBNull(fi(col.Campo)) Then chars = Math.Max(chars, Convert.ToString(fi(col.Campo)).Length + 2)
+                If Not IsDBNull(fi(col.Campo)) Then chars = System.Math.Max(chars, Convert.ToString(fi(col.Campo)).Length + 2)
             Next
         End If
-        Return Math.Min(40.0R, chars)
+        Return System.Math.Min(40.0R, chars)
     End Function
 
     Private Shared Function CeldaDato(dr As DataRow, col As DocumentoFormato.Columna, referencia As String) As Cell
@@ -308,7 +308,7 @@ Public NotInheritable Class DocumentoTabular
         ' Decimals are clamped to 0..4 and shifted by one, so 0 can mean "no number format".
         ' For example, alignment "D" with 2 decimals gives 5 + (2*6 + 3) = style 20. A missing
         ' alignment, or any letter other than C or D, gives left.
-        Dim decimales As Integer = If(col.Decimales.HasValue, Math.Max(0, Math.Min(4, col.Decimales.Value)) + 1, 0)
+        Dim decimales As Integer = If(col.Decimales.HasValue, System.Math.Max(0, System.Math.Min(4, col.Decimales.Value)) + 1, 0)
         Return 5UI + CUInt(horizontal * 6 + decimales)
     End Function
 

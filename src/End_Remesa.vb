@@ -2034,7 +2034,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
             bt_end = bt
             ' Each test button's activar_boton click handler is replaced with
             ' seleccionar_boton_unico_tlp.
-            funcion.EliminarEvento(bt_end, AddressOf funcion.activar_boton)
+            funcion.EliminarEvento(bt_end, New EventHandler(AddressOf funcion.activar_boton))
             AddHandler bt_end.Click, AddressOf funcion.seleccionar_boton_unico_tlp
 
         Next

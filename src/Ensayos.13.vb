@@ -3,6 +3,20 @@ Partial Public Class Ensayos
 
     Partial Friend NotInheritable Class adx
 
+        Public jat As DataTable
+        Public jau As Funciones
+        Public jav As Integer
+        Public jaw As Integer
+        Public jax As Integer
+        Public jay As Integer
+        Public jaz As DataTable
+        Public jba As Boolean
+        Public jbb As ContenedorDeListas
+        Public jbc As Boolean
+        Public jbd As String
+        Public jbe As Boolean
+        Public jbf As Ensayos
+
         ''' <summary>
         ''' Builds one table of joints with welding and inspection data, then writes a full workbook
         ''' or reduced ones depending on jav, jbc and jbe. jav is also passed into the query below,
@@ -315,6 +329,8 @@ Partial Public Class Ensayos
     End Class
     Partial Friend NotInheritable Class ady
         Public dt_generar_welding_book_enhilo As DataTable
+
+        Public jbh As DataTable
 
         Public jbi As Funciones
 

@@ -447,6 +447,32 @@ Public Class ContenedorDeListas
     ' Diccionario que mapea nombres (strings) con listas de Hashtable
     Private listas As Dictionary(Of String, List(Of Hashtable))
 
+    ' Datos del welding book que se pide (Ensayos.generar_weldingbook / generar_weldingbook_anterior).
+    Public f_u As Funciones
+    Public id_cdu As Integer
+    Public id_unidad As Integer = -1
+    Public id_isometrico As Integer = -1
+    Public id_circuitos As Integer = -1
+    Public nombre_unidad As String = ""
+    Public imprimir_todos As Boolean
+    Public check_isBBBP As Boolean = True
+    Public isSOLVIREL As Boolean
+    Public dt_data_wb As DataTable
+    Public dt_data_peticiones_wb As DataTable
+    Public Sufijo_Union As String = ""
+    Public id_ISO As Integer = -1
+    Public es_Unidades As Boolean
+    Public es_Circuitos As Boolean
+
+    ''' <summary>
+    ''' Genera el welding book con los datos de este contenedor: id_cdu es el ámbito (0 proyecto,
+    ''' 1 unidad, 2 isométrico, 3 circuito), imprimir_todos saca uno por isométrico y check_isBBBP
+    ''' deja solo las uniones de campo. Las listas por END quedan en este contenedor.
+    ''' </summary>
+    Public Sub rellenar_excel_preliminar()
+        f_u.GenerarWeldingBook(id_cdu, id_unidad, id_isometrico, id_circuitos, check_isBBBP, isSOLVIREL, Me, nombre_unidad, imprimir_todos)
+    End Sub
+
     ' Constructor para inicializar el diccionario
     Public Sub New()
         listas = New Dictionary(Of String, List(Of Hashtable))()

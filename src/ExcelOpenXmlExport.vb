@@ -603,7 +603,7 @@ Public NotInheritable Class ExcelOpenXmlExport
             grupos(k).ExcelColInicio = datoGroupExcel
             datoGroupExcel += 5
         Next
-        Dim numColsMax As Integer = Math.Max(datoInicioFijo, datoGroupExcel - 1)
+        Dim numColsMax As Integer = System.Math.Max(datoInicioFijo, datoGroupExcel - 1)
 
         Dim filaConcepto As New Row() With {.RowIndex = 1UI}
         Dim filaMetricas As New Row() With {.RowIndex = 2UI}
@@ -854,7 +854,7 @@ Public NotInheritable Class ExcelOpenXmlExport
             For c As Integer = 0 To numCols - 1
                 ' Width is the header length plus 3, clamped between 10 and 36. "Fecha soldadura"
                 ' (15 characters) gives 18, and a 40-character name gives 36.
-                Dim w As Double = Math.Min(36.0, Math.Max(10.0, dt.Columns(c).ColumnName.Length + 3.0))
+                Dim w As Double = System.Math.Min(36.0, System.Math.Max(10.0, dt.Columns(c).ColumnName.Length + 3.0))
                 cols.Append(New Column() With {.Min = CType(c + 1, UInteger), .Max = CType(c + 1, UInteger),
                                                .Width = w, .CustomWidth = True})
             Next

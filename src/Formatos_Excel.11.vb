@@ -384,7 +384,7 @@ Partial Public Class Formatos_Excel
                 xlApp.DisplayAlerts = True
                 xlApp.Quit()
                 ' The application reference is released so the Excel process can end after Quit.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(xlApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
                 xlApp = Nothing
             End If
         End Try

@@ -129,7 +129,7 @@ Partial Public Class Formatos_Excel
                 ' was.
                 app.DisplayAlerts = True
                 app.Quit()
-                Runtime.InteropServices.Marshal.ReleaseComObject(app)
+                If Runtime.InteropServices.Marshal.IsComObject(app) Then Runtime.InteropServices.Marshal.ReleaseComObject(app)
                 app = Nothing
             End If
         End Try
@@ -278,7 +278,7 @@ Partial Public Class Formatos_Excel
             If Not app Is Nothing Then
                 app.DisplayAlerts = True
                 app.Quit()
-                Runtime.InteropServices.Marshal.ReleaseComObject(app)
+                If Runtime.InteropServices.Marshal.IsComObject(app) Then Runtime.InteropServices.Marshal.ReleaseComObject(app)
                 app = Nothing
             End If
         End Try

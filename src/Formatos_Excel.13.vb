@@ -163,7 +163,7 @@ LEFT JOIN DodoM_contrato_cliente as d on d.id_cliente=c.id_cliente and f_elimina
             If app_excel IsNot Nothing Then
                 app_excel.DisplayAlerts = True
                 app_excel.Quit()
-                Marshal.ReleaseComObject(app_excel)
+                If Marshal.IsComObject(app_excel) Then Marshal.ReleaseComObject(app_excel)
                 app_excel = Nothing
             End If
         End Try

@@ -501,7 +501,7 @@ Partial Public Class Formatos_Excel
                 oExcel_Spool_book.DisplayAlerts = True
                 oExcel_Spool_book.Quit()
                 ' Releases the COM reference so the Excel process can end.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcel_Spool_book)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oExcel_Spool_book) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcel_Spool_book)
                 oExcel_Spool_book = Nothing
             End If
 

@@ -92,14 +92,14 @@ Partial Public Class Formatos_Excel
         End If
 
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(worksheet1)
+        If System.Runtime.InteropServices.Marshal.IsComObject(worksheet1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(worksheet1)
         If workbookl IsNot Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(workbookl)
+            If System.Runtime.InteropServices.Marshal.IsComObject(workbookl) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbookl)
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(hojaCalculos)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(librosTrabajo)
+        If System.Runtime.InteropServices.Marshal.IsComObject(hojaCalculos) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(hojaCalculos)
+        If System.Runtime.InteropServices.Marshal.IsComObject(librosTrabajo) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(librosTrabajo)
         objetoExcel.Quit()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
+        If System.Runtime.InteropServices.Marshal.IsComObject(objetoExcel) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
 
 
         Return nombre_documento
@@ -158,17 +158,17 @@ Partial Public Class Formatos_Excel
             If libroTrabajo IsNot Nothing Then
                 ' Closes without saving, so the filtered state never reaches the template on disk.
                 libroTrabajo.Close(False)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(libroTrabajo)
+                If System.Runtime.InteropServices.Marshal.IsComObject(libroTrabajo) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(libroTrabajo)
             End If
             If hojaCalculos IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(hojaCalculos)
+                If System.Runtime.InteropServices.Marshal.IsComObject(hojaCalculos) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(hojaCalculos)
             End If
             If rangoFiltro IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rangoFiltro)
+                If System.Runtime.InteropServices.Marshal.IsComObject(rangoFiltro) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rangoFiltro)
             End If
             If objetoExcel IsNot Nothing Then
                 objetoExcel.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
+                If System.Runtime.InteropServices.Marshal.IsComObject(objetoExcel) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
             End If
 
             libroTrabajo = Nothing

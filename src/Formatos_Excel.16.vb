@@ -44,8 +44,8 @@ Partial Public Class Formatos_Excel
             Dim x_rango As String = String.Format("{0}:{1}", x_fila, consulta.Rows.Count + x_fila)
 
             hoja_resumen.Rows(x_rango).Insert(XlInsertShiftDirection.xlShiftDown)
-            hoja_resumen("4:4").Copy()
-            hoja_resumen(x_rango).PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
+            hoja_resumen.Range("4:4").Copy()
+            hoja_resumen.Range(x_rango).PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
 
             'voy a integrar el listar 
             Dim LRow As Integer
@@ -109,8 +109,8 @@ Partial Public Class Formatos_Excel
             ' With 5 activity rows this gives "4:6", formatted like row 3.
             x_rango = String.Format("{0}:{1}", x_fila, resumen.Rows.Count + x_fila - 3)
             hoja_pdf.Rows(x_rango).Insert(XlInsertShiftDirection.xlShiftDown)
-            hoja_pdf("3:3").Copy()
-            hoja_pdf(x_rango).PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
+            hoja_pdf.Range("3:3").Copy()
+            hoja_pdf.Range(x_rango).PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
 
             ' Datos A'
 
@@ -183,7 +183,7 @@ Partial Public Class Formatos_Excel
                 app.DisplayAlerts = True
                 app.Quit()
                 ' Releasing the COM reference lets the Excel process end after Quit.
-                Marshal.ReleaseComObject(app)
+                If Marshal.IsComObject(app) Then Marshal.ReleaseComObject(app)
                 app = Nothing
             End If
         End Try

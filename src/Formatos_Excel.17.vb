@@ -209,16 +209,16 @@ Partial Public Class Formatos_Excel
                 ' Close without saving, so the protocol data never goes back into the template
                 ' file.
                 xlLibro.Close(False)
-                Marshal.ReleaseComObject(xlLibro)
+                If Marshal.IsComObject(xlLibro) Then Marshal.ReleaseComObject(xlLibro)
             End If
 
             If xlHoja IsNot Nothing Then
-                Marshal.ReleaseComObject(xlHoja)
+                If Marshal.IsComObject(xlHoja) Then Marshal.ReleaseComObject(xlHoja)
             End If
 
             If xlAplicacion IsNot Nothing Then
                 xlAplicacion.Quit()
-                Marshal.ReleaseComObject(xlAplicacion)
+                If Marshal.IsComObject(xlAplicacion) Then Marshal.ReleaseComObject(xlAplicacion)
             End If
 
             xlLibro = Nothing
@@ -240,7 +240,9 @@ Partial Public Class Formatos_Excel
 #Region "Excel DocumentFormat.OpenXml"
 
     Public Function ExportarDataTableAExcel(ByVal dt As Data.DataTable, ByVal rutaSalida As String, ByVal nombreHoja As String, ByVal nombreTabla As String) As Boolean
-        Return ExcelOpenXmlExport.ExportarDataTable(dt, rutaSalida, nombreHoja)
+        Dim ok As Boolean = ExcelOpenXmlExport.ExportarDataTable(dt, rutaSalida, nombreHoja)
+        If ok Then _ultimoIdentificador = rutaSalida
+        Return ok
     End Function
 
     Public Function ExportarDataSetAExcel(ByVal ds As Data.DataSet, ByVal rutaSalida As String) As Boolean
@@ -324,13 +326,13 @@ Partial Public Class Formatos_Excel
             ' Release order is sheets, then workbook, then application, so no object outlives its
             ' parent.
             If xlLibro IsNot Nothing Then xlLibro.Close(True)
-            If xlHojaFiltros IsNot Nothing Then Marshal.ReleaseComObject(xlHojaFiltros)
-            If xlHojaDetalle IsNot Nothing Then Marshal.ReleaseComObject(xlHojaDetalle)
-            If xlHojaResumen IsNot Nothing Then Marshal.ReleaseComObject(xlHojaResumen)
-            If xlLibro IsNot Nothing Then Marshal.ReleaseComObject(xlLibro)
+            If xlHojaFiltros IsNot Nothing Then If Marshal.IsComObject(xlHojaFiltros) Then Marshal.ReleaseComObject(xlHojaFiltros)
+            If xlHojaDetalle IsNot Nothing Then If Marshal.IsComObject(xlHojaDetalle) Then Marshal.ReleaseComObject(xlHojaDetalle)
+            If xlHojaResumen IsNot Nothing Then If Marshal.IsComObject(xlHojaResumen) Then Marshal.ReleaseComObject(xlHojaResumen)
+            If xlLibro IsNot Nothing Then If Marshal.IsComObject(xlLibro) Then Marshal.ReleaseComObject(xlLibro)
             If xlAplicacion IsNot Nothing Then
                 xlAplicacion.Quit()
-                Marshal.ReleaseComObject(xlAplicacion)
+                If Marshal.IsComObject(xlAplicacion) Then Marshal.ReleaseComObject(xlAplicacion)
             End If
             xlHojaFiltros = Nothing
             xlHojaDetalle = Nothing

@@ -249,7 +249,7 @@ LEFT JOIN DodoM_contrato_cliente as d on d.id_cliente=c.id_cliente and f_elimina
                 oExcel.Quit()
                 ' Only the Application object is released. The sheet and workbook references are
                 ' just cleared.
-                Marshal.ReleaseComObject(oExcel)
+                If Marshal.IsComObject(oExcel) Then Marshal.ReleaseComObject(oExcel)
                 oExcel = Nothing
             End If
         End Try

@@ -327,7 +327,7 @@ Partial Public Class Formatos_Excel
             If Not ObjApp Is Nothing Then
                 ObjApp.DisplayAlerts = True
                 ObjApp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ObjApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ObjApp)
                 ObjApp = Nothing
             End If
         End Try

@@ -118,10 +118,10 @@ Partial Public Class Formatos_Excel
         End If
 
         ' Releasing every COM reference after Quit lets the Excel process exit.
-        Runtime.InteropServices.Marshal.ReleaseComObject(objetoHojaTrabajo)
-        Runtime.InteropServices.Marshal.ReleaseComObject(objetoLibroTrabajo)
+        If Runtime.InteropServices.Marshal.IsComObject(objetoHojaTrabajo) Then Runtime.InteropServices.Marshal.ReleaseComObject(objetoHojaTrabajo)
+        If Runtime.InteropServices.Marshal.IsComObject(objetoLibroTrabajo) Then Runtime.InteropServices.Marshal.ReleaseComObject(objetoLibroTrabajo)
         objetoExcel.Quit()
-        Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
+        If Runtime.InteropServices.Marshal.IsComObject(objetoExcel) Then Runtime.InteropServices.Marshal.ReleaseComObject(objetoExcel)
 
         objetoLibroTrabajo = Nothing
         objetoHojaTrabajo = Nothing

@@ -181,7 +181,7 @@ Partial Public Class Formatos_Excel
                 End Try
 
                 xApp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(xApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(xApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(xApp)
                 xApp = Nothing
             End If
         End Try

@@ -201,7 +201,7 @@ Partial Public Class Formatos_Excel
                 xlApp.DisplayAlerts = True
                 xlApp.Quit()
                 ' Releasing the COM object lets the Excel process end after Quit.
-                Marshal.ReleaseComObject(xlApp)
+                If Marshal.IsComObject(xlApp) Then Marshal.ReleaseComObject(xlApp)
                 xlApp = Nothing
             End If
         End Try

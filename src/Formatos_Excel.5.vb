@@ -96,7 +96,7 @@ Partial Public Class Formatos_Excel
             If excelApp IsNot Nothing Then
                 excelApp.DisplayAlerts = True
                 excelApp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(excelApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
                 excelApp = Nothing
             End If
         End Try
@@ -217,7 +217,7 @@ Partial Public Class Formatos_Excel
             If excelApp IsNot Nothing Then
                 excelApp.DisplayAlerts = True
                 excelApp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(excelApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(excelApp)
                 excelApp = Nothing
             End If
         End Try

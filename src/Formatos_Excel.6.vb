@@ -88,7 +88,7 @@ Partial Public Class Formatos_Excel
                 xlApp.DisplayAlerts = True
                 xlApp.Quit()
                 ' Releasing the COM object lets the Excel process exit after Quit.
-                ReleaseComObject(xlApp)
+                If IsComObject(xlApp) Then ReleaseComObject(xlApp)
                 xlApp = Nothing
 
             End If

@@ -346,7 +346,7 @@ Partial Public Class Formatos_Excel
                 ' Quitting and releasing the application keeps a hidden Excel process from staying
                 ' alive after each run.
                 excel_application.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(excel_application)
+                If System.Runtime.InteropServices.Marshal.IsComObject(excel_application) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(excel_application)
                 excel_application = Nothing
             End If
 

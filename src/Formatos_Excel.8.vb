@@ -238,7 +238,7 @@ Partial Public Class Formatos_Excel
             If miapp Is Nothing = False Then
                 miapp.DisplayAlerts = True
                 miapp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(miapp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(miapp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(miapp)
                 miapp = Nothing
             End If
         End Try
@@ -338,7 +338,7 @@ Partial Public Class Formatos_Excel
             If miapp Is Nothing = False Then
                 miapp.DisplayAlerts = True
                 miapp.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(miapp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(miapp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(miapp)
                 miapp = Nothing
             End If
         End Try

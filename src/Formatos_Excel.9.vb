@@ -85,7 +85,7 @@ Partial Public Class Formatos_Excel
             If appExcel1 IsNot Nothing Then
                 appExcel1.DisplayAlerts = True
                 appExcel1.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(appExcel1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
                 appExcel1 = Nothing
             End If
         End Try
@@ -174,17 +174,17 @@ Partial Public Class Formatos_Excel
         Finally
             ' Liberación de recursos
             If Hoja1 IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Hoja1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Hoja1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Hoja1)
             End If
 
             If Libro1 IsNot Nothing Then
                 Libro1.Close(False)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Libro1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Libro1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Libro1)
             End If
 
             If appExcel1 IsNot Nothing Then
                 appExcel1.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(appExcel1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
             End If
 
             ' Llama al recolector de basura para liberar recursos
@@ -259,7 +259,7 @@ Partial Public Class Formatos_Excel
             If appExcel1 IsNot Nothing Then
                 appExcel1.DisplayAlerts = True
                 appExcel1.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
+                If System.Runtime.InteropServices.Marshal.IsComObject(appExcel1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(appExcel1)
                 appExcel1 = Nothing
             End If
         End Try

@@ -187,7 +187,7 @@ Public Class Formatos_Word
                 Try
                     ' Deletion waits until the template is closed, because Word keeps its data
                     ' source open. A failed delete is ignored.
-                    If IO.File.Exists(csvPath) Then
+                    If System.IO.File.Exists(csvPath) Then
                         System.IO.File.Delete(csvPath)
                     End If
                 Catch

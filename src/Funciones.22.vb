@@ -45,7 +45,7 @@ Partial Public Class Funciones
         Dim sql_duplicado As String
         Try
             l_campos = string_campos_schema(tabla, campo_id)
-            Dim fecha As String = "'" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
+            Dim fecha As String = "'" & Strings.Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
             sql_duplicado = "INSERT INTO " & tabla & " (" & l_campos & ") SELECT " & l_campos.Replace("`e_eliminar`", _auth_id).Replace("`f_eliminar`", fecha) & " FROM " & tabla & " WHERE " & campo_id & " IN (" & epicId & ");"
             ejecutar_insert_para_multiples(sql_duplicado)
             Dim dt_hijas_duplicadas_id_old As New DataTable

@@ -423,7 +423,7 @@ WHERE i.f_eliminar IS NULL AND id_isometrico = " & isometrico & ";", "area")
         Dim cr As Integer = 0
         Dim cc As Integer = 1
 
-        For Each val In tabla.Rows
+        For Each val As Object In tabla.Rows
 
             Dim gb As New GroupBox
             gb = fx.crear_groupbox_generico("gb_" & val("cod"), val("cod"), val("id"))

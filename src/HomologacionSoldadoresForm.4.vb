@@ -91,6 +91,17 @@ Partial Public Class HomologacionSoldadoresForm
         End If
     End Sub
 
+    ' Al cambiar de pestaña se refresca lo que muestra la nueva: el pie guía de "Homologar soldador",
+    ' el WPS del catálogo en "Preparar WPS" y los paneles del tipo de consulta en "Consultar / probar".
+    Private Sub AlTambiarPestaña()
+        If tabMain Is Nothing Then Return
+        Select Case tabMain.SelectedIndex
+            Case 0 : ActualizarPieGuia()
+            Case 1 : RefrescarCatalogoWps()
+            Case 2 : ConsultaTipoChanged(cboConsultaTipo, EventArgs.Empty)
+        End Select
+    End Sub
+
     Private Sub ActualizarPieGuia()
         ' The footer belongs to the first tab; it is left untouched while another tab is shown.
         ' With no tab control it is always updated.

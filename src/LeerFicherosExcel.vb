@@ -18,6 +18,12 @@ Public Class LeerFicherosExcel
     Public _id_cliente As String
     Public _asunto As Integer
     Public id_empresa As String = ""
+    ' Base de datos de la conexión (TABLE_SCHEMA de las consultas a information_schema).
+    Private ReadOnly Property StrDB As String
+        Get
+            Return New Conexion().conexion.Database
+        End Get
+    End Property
 
     Public Sub New(_auth_id As String, id_cliente As String, asunto As Integer)
         Me._auth_id = _auth_id
@@ -341,7 +347,7 @@ salida:
                     If ExcelApp IsNot Nothing Then
                         ExcelApp.DisplayAlerts = True
                         ExcelApp.Quit()
-                        Marshal.ReleaseComObject(ExcelApp)
+                        If Marshal.IsComObject(ExcelApp) Then Marshal.ReleaseComObject(ExcelApp)
                         ExcelApp = Nothing
                     End If
                 End Try

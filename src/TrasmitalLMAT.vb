@@ -536,7 +536,7 @@ Public Class TrasmitalLMAT
         ' Columns come from the keys of the first row, so every row must carry the same keys. The
         ' Hashtable key order is not defined, so the column order of the grid is not fixed.
         Dim item = lista_tabla_lmat_PARCIAL_gestion.Item(0)
-        For Each val In item.Keys
+        For Each val As Object In item.Keys
             dt_tabla_final_lmat_gestion.Columns.Add(val)
         Next
 
@@ -1198,7 +1198,7 @@ Public Class TrasmitalLMAT
         Dim dt_tabla_final_lmat_gestion As New DataTable
         ' The list cannot be empty here, because a selected row was required above.
         Dim item = lista_tabla_lmat_PARCIAL_gestion.Item(0)
-        For Each val In item.Keys
+        For Each val As Object In item.Keys
             dt_tabla_final_lmat_gestion.Columns.Add(val)
         Next
         For Each fila_hash In lista_tabla_lmat_PARCIAL_gestion
@@ -1348,7 +1348,7 @@ Public Class TrasmitalLMAT
 
         Dim dt_tabla_final_lmat_gestion As New DataTable
         Dim item = lista_tabla_lmat_PARCIAL_gestion.Item(0)
-        For Each val In item.Keys
+        For Each val As Object In item.Keys
             dt_tabla_final_lmat_gestion.Columns.Add(val)
         Next
         For Each fila_hash In lista_tabla_lmat_PARCIAL_gestion

@@ -268,19 +268,22 @@ CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_evo_dia` (
   `n_ensayadas` INT NULL,
   `id_asunto` INT NULL,
   `campo_taller` VARCHAR(255) NULL,
-  `fecha` DATETIME NULL,
+  `fecha` DATE NULL,
   `n_producidas` INT NULL,
   `n_remesa_sin` INT NULL,
-  `p_producidas` VARCHAR(255) NULL,
-  `p_marcadas` VARCHAR(255) NULL,
-  `p_ensayadas` VARCHAR(255) NULL,
-  `p_remesa_sin` VARCHAR(255) NULL
+  `p_producidas` DECIMAL(18,4) NULL,
+  `p_marcadas` DECIMAL(18,4) NULL,
+  `p_ensayadas` DECIMAL(18,4) NULL,
+  `p_remesa_sin` DECIMAL(18,4) NULL,
+  `id_end` INT NULL,
+  `cod_end` VARCHAR(50) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_evo_dia_meta` (
   `n_filas` INT NULL,
   `id_asunto` INT NULL,
-  `campo_taller` VARCHAR(255) NULL
+  `campo_taller` VARCHAR(255) NULL,
+  `f_refresco` DATETIME NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_regla_sin_rq` (
@@ -340,6 +343,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_union` (
   `batch_ensayo_realizado` VARCHAR(255) NULL,
   `id_grupo` INT NULL,
   `flg_cupo_req` VARCHAR(255) NULL,
+  `v_b_ok` TINYINT NULL,
+  `n_a` TINYINT NULL,
   PRIMARY KEY (`id_union_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -687,22 +692,66 @@ CREATE TABLE IF NOT EXISTS `DodoM_cliente_spools_envio_det` (
   `id_envio_det_spool` INT NOT NULL AUTO_INCREMENT,
   `motivo_no_devuelto` VARCHAR(255) NULL,
   `e_mod` VARCHAR(64) NULL,
+  `id_envio_lote_spool` BIGINT NULL,
+  `id_tramo` INT NULL,
+  `iso_number` VARCHAR(255) NULL,
+  `spool_no` VARCHAR(255) NULL,
+  `motivo_inclusion` VARCHAR(100) NULL,
+  `en_plantilla` TINYINT NULL,
+  `estado_reconciliacion` VARCHAR(50) NULL,
+  `motivo_sistema` VARCHAR(500) NULL,
+  `fecha_erected` DATE NULL,
+  `fecha_welded_bolt` DATE NULL,
+  `fecha_supported` DATE NULL,
+  `fecha_to_site` DATE NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `f_mod` DATETIME NULL,
   PRIMARY KEY (`id_envio_det_spool`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `DodoM_cliente_spools_envio_lote` (
+  `id_envio_lote_spool` BIGINT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NULL,
+  `fecha_referencia` DATE NULL,
+  `nombre_fichero` VARCHAR(255) NULL,
+  `ruta_fichero` VARCHAR(500) NULL,
+  `estado_lote` VARCHAR(20) NULL,
+  `total_spools` INT NULL,
+  `nombre_plantilla` VARCHAR(255) NULL,
+  `ruta_plantilla` VARCHAR(500) NULL,
+  `nombre_relleno` VARCHAR(255) NULL,
+  `ruta_relleno` VARCHAR(500) NULL,
+  `total_plantilla` INT NULL,
+  `total_no_devueltos` INT NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `f_mod` DATETIME NULL,
+  `e_mod` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_envio_lote_spool`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `DodoM_cliente_uniones_control` (
-  `estado_control` TINYINT(1) NULL,
+  `estado_control` VARCHAR(50) NULL,
   `motivo_pendiente` VARCHAR(255) NULL,
   `id_union` INT NULL,
   `id_asunto` INT NULL,
   `observacion_pendiente` VARCHAR(255) NULL,
-  `cliente_motivo_rechazo` VARCHAR(255) NULL
+  `cliente_motivo_rechazo` VARCHAR(255) NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `f_mod` DATETIME NULL,
+  `e_mod` VARCHAR(50) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cliente_uniones_envio_det` (
+  `id_envio_det` BIGINT NOT NULL AUTO_INCREMENT,
   `accion_envio` VARCHAR(255) NULL,
   `id_union` INT NULL,
-  `id_envio_lote` INT NULL
+  `id_envio_lote` INT NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_envio_det`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cliente_uniones_envio_lote` (
@@ -710,11 +759,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_cliente_uniones_envio_lote` (
   `id_asunto` INT NULL,
   `e_crear` VARCHAR(64) NULL,
   `nombre_fichero` VARCHAR(255) NULL,
-  `estado_lote` TINYINT(1) NULL,
+  `estado_lote` VARCHAR(30) NULL,
   `total_uniones_fichero` INT NULL,
   `dwir_no` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
   `hora` VARCHAR(255) NULL,
+  `tipo_envio` VARCHAR(30) NULL,
+  `fecha_produccion` DATE NULL,
+  `ruta_fichero` VARCHAR(500) NULL,
   PRIMARY KEY (`id_envio_lote`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -770,26 +822,43 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import_linea` (
   `id_import` INT NULL,
   `resolucion` VARCHAR(255) NULL,
-  `tag` VARCHAR(191) NULL
+  `tag` VARCHAR(191) NULL,
+  `cod_isometrico` VARCHAR(255) NULL,
+  `cod_spool` VARCHAR(255) NULL,
+  `id_material` INT NULL,
+  `clase` VARCHAR(50) NULL,
+  `unidad` VARCHAR(20) NULL,
+  `cant_necesaria` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_necesidad` (
+  `id_necesidad` INT NOT NULL AUTO_INCREMENT,
   `id_spool` INT NULL,
   `id_asunto` INT NULL,
   `id_isometrico` INT NULL,
   `f_eliminar` DATETIME NULL,
   `id_material` INT NULL,
-  `clase` VARCHAR(255) NULL
+  `clase` VARCHAR(255) NULL,
+  `unidad` VARCHAR(20) NULL,
+  `cantidad` DECIMAL(18,4) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_necesidad`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_combinaciones_wps_hash` (
+  `id_combinacion_wps_hash` INT NOT NULL AUTO_INCREMENT,
   `id_especificacion` INT NULL,
   `id_tipo_union` INT NULL,
   `id_wps` INT NULL,
   `f_eliminar` DATETIME NULL,
   `id_tipo_conexion_union` INT NULL,
   `id_materiales` INT NULL,
-  `proceso_soldadura` VARCHAR(255) NULL
+  `proceso_soldadura` VARCHAR(255) NULL,
+  `comentario` VARCHAR(500) NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `e_eliminar` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_combinacion_wps_hash`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
@@ -1125,13 +1194,40 @@ CREATE TABLE IF NOT EXISTS `DodoM_HomologacionSoldadores` (
   PRIMARY KEY (`id_homologacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `DodoM_HomologacionSoldadores_capacidad` (
+  `id_capacidad` BIGINT NOT NULL AUTO_INCREMENT,
+  `id_homologacion` INT NOT NULL,
+  `proceso` VARCHAR(50) NULL,
+  `tipo_aporte` VARCHAR(50) NULL,
+  `origen` VARCHAR(20) NULL,
+  `tipo_limite_espesor` VARCHAR(20) NULL,
+  `p_number` VARCHAR(50) NULL,
+  `f_number` VARCHAR(50) NULL,
+  `espesor_mm_min` DECIMAL(10,3) NULL,
+  `espesor_mm_max` DECIMAL(10,3) NULL,
+  `espesor_mm_exacto` DECIMAL(10,3) NULL,
+  `is_activa` TINYINT NOT NULL DEFAULT 1,
+  `comentario` VARCHAR(500) NULL,
+  `id_wps_origen` INT NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `f_mod` DATETIME NULL,
+  `e_mod` VARCHAR(50) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_capacidad`),
+  KEY (`id_homologacion`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `dodoM_import_diccionario` (
   `campo` VARCHAR(255) NULL,
   `id_asunto` INT NULL,
   `is_importable` TINYINT(1) NULL,
   `tipo_dato` VARCHAR(255) NULL,
   `formato` VARCHAR(255) NULL,
-  `is_id` TINYINT(1) NULL
+  `is_id` TINYINT(1) NULL,
+  `tabla_destino` VARCHAR(128) NULL,
+  `columna_destino` VARCHAR(128) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
@@ -1453,12 +1549,16 @@ CREATE TABLE IF NOT EXISTS `DodoM_marcado_union_en_campo` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_material_aporte_colada_vigencia` (
+  `id_colada_vigencia` INT NOT NULL AUTO_INCREMENT,
   `colada` VARCHAR(255) NULL,
   `id_asunto` INT NULL,
   `id_material_base` INT NULL,
   `f_eliminar` DATETIME NULL,
   `f_inicio` DATETIME NULL,
-  `f_fin` DATETIME NULL
+  `f_fin` DATETIME NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_colada_vigencia`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mediciones_combinaciones` (
@@ -2122,8 +2222,15 @@ CREATE TABLE IF NOT EXISTS `DodoM_pe_informe_pdf_patron` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_pe_recalc_cola` (
+  `id_recalc_cola` BIGINT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,
-  `procesado` VARCHAR(255) NULL
+  `procesado` TINYINT NOT NULL DEFAULT 0,
+  `id_union` INT NULL,
+  `origen` VARCHAR(50) NULL,
+  `detalle` VARCHAR(500) NULL,
+  `f_crear` DATETIME NULL,
+  `f_procesado` DATETIME NULL,
+  PRIMARY KEY (`id_recalc_cola`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_porcentaje_end_alcance` (
@@ -2186,6 +2293,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_porcentaje_end_batch` (
   `id_union_ensayo` INT NULL,
   `e_modif` VARCHAR(64) NULL,
   `f_modif` DATETIME NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_batch`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2254,6 +2362,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_soportes` (
   `e_crear` VARCHAR(64) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `peso` DECIMAL(12,3) NULL,
   PRIMARY KEY (`id_soporte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2486,7 +2595,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_wm_union_tecnica_rx` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_wps_no_homologado_log` (
-  `id_wps_requerido` INT NOT NULL AUTO_INCREMENT,
+  `id_no_homologado_log` BIGINT NOT NULL AUTO_INCREMENT,
+  `id_wps_requerido` INT NULL,
   `id_union` INT NULL,
   `f_crear` DATETIME NULL,
   `cod_empleado` VARCHAR(64) NULL,
@@ -2495,7 +2605,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_wps_no_homologado_log` (
   `f_soldado` DATETIME NULL,
   `mensaje_validacion` TEXT NULL,
   `proceso_soldadura` VARCHAR(255) NULL,
-  PRIMARY KEY (`id_wps_requerido`)
+  PRIMARY KEY (`id_no_homologado_log`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `emails_zimbra` (
@@ -2604,6 +2714,8 @@ CREATE TABLE IF NOT EXISTS `gstpr_calidad_material_base` (
   `material_base` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `materialbase_aporte` VARCHAR(255) NULL,
+  `f_number` VARCHAR(50) NULL,
+  `p_number` VARCHAR(50) NULL,
   PRIMARY KEY (`id_material_base`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2620,7 +2732,31 @@ CREATE TABLE IF NOT EXISTS `gstpr_calidad_wps` (
   `metal_aportacion_electrodo` VARCHAR(255) NULL,
   `metal_aportacion_varilla` VARCHAR(255) NULL,
   `wps_portugal` VARCHAR(255) NULL,
+  `espesor1` DECIMAL(10,3) NULL,
+  `espesor2` DECIMAL(10,3) NULL,
+  `e_todos` TINYINT NOT NULL DEFAULT 0,
+  `f_mod` DATETIME NULL,
+  `e_mod` VARCHAR(50) NULL,
   PRIMARY KEY (`id_wps`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `gstpr_calidad_wps_capacidad_plantilla` (
+  `id_plantilla` INT NOT NULL AUTO_INCREMENT,
+  `id_wps` INT NOT NULL,
+  `proceso` VARCHAR(50) NULL,
+  `tipo_aporte` VARCHAR(50) NULL,
+  `tipo_limite_espesor` VARCHAR(20) NULL,
+  `p_number` VARCHAR(50) NULL,
+  `f_number` VARCHAR(50) NULL,
+  `espesor_mm_min` DECIMAL(10,3) NULL,
+  `espesor_mm_max` DECIMAL(10,3) NULL,
+  `espesor_mm_exacto` DECIMAL(10,3) NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(50) NULL,
+  PRIMARY KEY (`id_plantilla`),
+  KEY (`id_wps`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_iso_codigo_repeticion` (
@@ -2916,6 +3052,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_circuitos` (
   `alias` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `id_circ_estado` INT NULL,
+  `e_crear` VARCHAR(50) NULL,
   PRIMARY KEY (`id_circuito`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3117,6 +3254,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_union_generales` (
   `ult_f_trabajo` VARCHAR(255) NULL,
   `fabricada` VARCHAR(255) NULL,
   `cod_union` VARCHAR(255) NULL,
+  `batch_no_ep` VARCHAR(100) NULL,
   PRIMARY KEY (`id_datos_caracteristicas_union`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3499,6 +3637,8 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_tramos` (
   `id_circuito` INT NULL,
   `id_isometrico` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
   PRIMARY KEY (`id_tramo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

@@ -141,3 +141,21 @@ INSERT INTO gstpr_wm_caracteristicas (id_caracteristica, cod_caracteristica, ord
   (92, 'Técnico remesa', 92),
   (93, 'END remesa', 93),
   (94, 'Ubicación FS remesa', 94);
+
+-- Tablas del dataset del cronograma (Cronograma.vb): indice = posición del result set que devuelve
+-- cf_cronograma_isometricos_continuidad[_punto_fijo]; cod_tabla da nombre a la tabla y al botón.
+INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
+  (0, 'dt_parametros', 'cronograma'),
+  (1, 'dt_isometricos', 'cronograma'),
+  (2, 'dt_tramos', 'cronograma'),
+  (3, 'dt_soportes', 'cronograma'),
+  (4, 'dt_liberacion_isometricos', 'cronograma'),
+  (5, 'dt_periodos', 'cronograma'),
+  (6, 'dt_ejecucion_spools', 'cronograma'),
+  (7, 'dt_ejecucion_soportes', 'cronograma'),
+  (8, 'dt_ejecucion_isometricos', 'cronograma'),
+  (9, 'dt_resumen_periodo', 'cronograma'),
+  (10, 'dt_resumen_isometrico', 'cronograma'),
+  (11, 'dt_pendientes_spools', 'cronograma'),
+  (12, 'dt_pendientes_soportes', 'cronograma'),
+  (13, 'dt_cronograma_horizontal', 'cronograma');

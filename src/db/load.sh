@@ -16,7 +16,7 @@ $MYSQL -e "DROP DATABASE IF EXISTS intranet;
   SET GLOBAL log_bin_trust_function_creators = 1;"
 for f in "$DIR"/[0-9][0-9]_*.sql; do
     echo "load.sh: $(basename "$f")"
-    $MYSQL --default-character-set=utf8mb4 intranet < "$f"
+    $MYSQL --default-character-set=utf8mb4 --init-command="SET collation_connection=utf8mb4_unicode_ci" intranet < "$f"
 done
 
 $MYSQL <<SQL
