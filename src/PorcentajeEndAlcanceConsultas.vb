@@ -1878,4 +1878,66 @@ Public Module PorcentajeEndAlcanceConsultas
         Return dt
     End Function
 
+    ''' <summary>Catálogos y datos iniciales del formulario de alcance, cargados de una vez.</summary>
+    Public Class CatalogosAlcance
+        Public Property Tecnicos As List(Of ItemTecnico)
+        Public Property Area As List(Of ItemCatalogo)
+        Public Property Circuitos As List(Of ItemCatalogo)
+        Public Property Isometricos As List(Of ItemCatalogo)
+        Public Property Material As List(Of ItemCatalogo)
+        Public Property Diametro As List(Of ItemCatalogo)
+        Public Property Schedule As List(Of ItemCatalogo)
+        Public Property Especificacion As List(Of ItemCatalogo)
+        Public Property TipoUnion As List(Of ItemCatalogo)
+        Public Property FacetasNotas As Dictionary(Of Integer, String())
+        Public Property FacetasBase As DataTable
+        Public Property FacetasEnds As DataTable
+        Public Property Ends As List(Of ItemCatalogo)
+        Public Property Guardados As List(Of PorcentajeEndAlcancePersistencia.ItemAlcanceGuardado)
+    End Class
+
+    ''' <summary>Resultado de una consulta de alcance y el origen que la sirvió.</summary>
+    Public Class ResultadoConsultaAlcance
+        Public Property Dt As DataTable
+        Public Property Origen As String
+    End Class
+
+    ''' <summary>
+    ''' Carga en un solo paso (pensado para Task.Run) los técnicos, los catálogos de filtros,
+    ''' las facetas y los alcances guardados del asunto.
+    ''' </summary>
+    Public Function CargarCatalogosEIniciales(idAsunto As Integer) As CatalogosAlcance
+        Return New CatalogosAlcance With {
+            .Tecnicos = CargarTecnicosZonaYRemesa(idAsunto),
+            .Area = CargarCatalogoArea(idAsunto),
+            .Circuitos = CargarCatalogoCircuitos(idAsunto),
+            .Isometricos = CargarCatalogoIsometricos(idAsunto),
+            .Material = CargarCatalogoMaterial(idAsunto),
+            .Diametro = CargarCatalogoDiametro(idAsunto),
+            .Schedule = CargarCatalogoSchedule(idAsunto),
+            .Especificacion = CargarCatalogoEspecificacion(idAsunto),
+            .TipoUnion = CargarCatalogoTipoUnion(idAsunto),
+            .FacetasNotas = CargarNotasPorUnion(idAsunto),
+            .FacetasBase = CargarBaseFacetasFiltros(idAsunto),
+            .FacetasEnds = CargarEndsPorUnionFacetas(idAsunto),
+            .Ends = CargarCatalogoEnds(idAsunto),
+            .Guardados = PorcentajeEndAlcancePersistencia.ListarAlcances(idAsunto)}
+    End Function
+
+    ''' <summary>
+    ''' ConsultarAlcance con respaldo: si la consulta sobre la caché falla, repite en SQL
+    ''' vivo. Devuelve la tabla y el origen que la dio.
+    ''' </summary>
+    Public Function EjecutarConsultaConFallback(f As FiltroAlcance) As ResultadoConsultaAlcance
+        Try
+            Dim dt = ConsultarAlcance(f)
+            Return New ResultadoConsultaAlcance With {.Dt = dt, .Origen = UltimoOrigenConsulta}
+        Catch ex As Exception When UltimoOrigenConsulta = "cache_backlog_union"
+            UltimoOrigenConsulta = "sql_vivo"
+            Dim dt = ConsultarAlcanceSqlVivo(f)
+            ConvertirMarcasCubiertasVisual(dt, f)
+            Return New ResultadoConsultaAlcance With {.Dt = dt, .Origen = "sql_vivo (respaldo)"}
+        End Try
+    End Function
+
 End Module

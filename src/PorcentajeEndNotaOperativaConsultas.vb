@@ -589,4 +589,9 @@ Public Module PorcentajeEndNotaOperativaConsultas
         End Try
     End Function
 
+    ''' <summary>Notas vigentes (abiertas) del asunto, las que el marcaje muestra.</summary>
+    Public Function CargarActuales(funciones As Funciones, idAsunto As Integer) As List(Of NotaOperativaItem)
+        Return CargarNotasAsunto(funciones, idAsunto, True)
+    End Function
+
 End Module

@@ -55,9 +55,8 @@ Partial Public Class PorcentajeEnd_Alcance
                     MsgBox("«Generar Seleccionado» está activo: seleccione antes en el grid las uniones/END a incluir.", vbExclamation)
                     Return
                 End If
-                ' Keys are built as "UnionId|EndId". This format must match the keys produced by
-                ' ClavesCeldasSeleccionadasAlcance, or no pair survives the filter.
-                pares = pares.Where(Function(p) claves(p.UnionId & "|" & p.EndId)).ToList()
+                ' Keys are built as "UnionId|columna END", the format of ClavesCeldasSeleccionadasAlcance.
+                pares = pares.Where(Function(p) claves.Contains(ClaveCeldaAlcance(p.UnionId, p.Columna))).ToList()
                 If pares.Count = 0 Then
                     MsgBox("Lo seleccionado no incluye ninguna combinación unión/END marcada (✓).", vbExclamation)
                     Return

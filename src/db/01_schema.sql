@@ -11,7 +11,7 @@ CREATE TABLE IF NOT EXISTS `asuntos` (
   `asunto` VARCHAR(255) NULL,
   `id_ot` INT NULL,
   `cod_oferta` VARCHAR(255) NULL,
-  `estado_asunto_libro` TINYINT(1) NULL,
+  `estado_asunto_libro` VARCHAR(255) NULL,
   `cod` VARCHAR(255) NULL,
   `id_delegacion_libro_asuntos` INT NULL,
   PRIMARY KEY (`id_asunto`)
@@ -482,8 +482,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_ciegas` (
   `plano_linea` VARCHAR(255) NULL,
   `medida` VARCHAR(255) NULL,
   `rating` VARCHAR(255) NULL,
-  `espesor_requerido` TINYINT(1) NULL,
-  `espesor_real` TINYINT(1) NULL,
+  `espesor_requerido` VARCHAR(50) NULL,
+  `espesor_real` VARCHAR(50) NULL,
   `junta` VARCHAR(255) NULL,
   `f_insertada` DATETIME NULL,
   `f_retirada` DATETIME NULL,
@@ -881,7 +881,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
 
 CREATE TABLE IF NOT EXISTS `DodoM_control_materiales_campos_tabla` (
   `campo` VARCHAR(255) NULL,
-  `is_unico` TINYINT(1) NULL,
+  `is_unico` INT NULL,
   `tabla` VARCHAR(255) NULL,
   `id_asunto` INT NULL,
   `orden` INT NULL,
@@ -1236,7 +1236,7 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
   `id_asunto` INT NULL,
   `cod_fichero_csv` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
-  `estado_fase1_staging` TINYINT(1) NULL,
+  `estado_fase1_staging` VARCHAR(50) NULL,
   `hash_fichero` VARCHAR(255) NULL,
   `tamano` INT NULL,
   PRIMARY KEY (`id_fichero_csv`)
@@ -1388,8 +1388,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_log` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_subida` (
-  `id_cola` INT NULL,
-  `estado` TINYINT(1) NULL,
+  `id_cola` INT NOT NULL AUTO_INCREMENT,
+  `estado` VARCHAR(32) NULL,
   `cod_isometrico` VARCHAR(255) NULL,
   `cod_tramo` VARCHAR(255) NULL,
   `cod_union` VARCHAR(255) NULL,
@@ -1406,7 +1406,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_subida` (
   `f_subida` DATETIME NULL,
   `id_union` INT NULL,
   `rep_lornerel` VARCHAR(255) NULL,
-  `fecha_lornerel` DATETIME NULL,
+  `fecha_lornerel` VARCHAR(40) NULL,
   `id_asunto` INT NULL,
   `f_eliminar` DATETIME NULL,
   `f_crear` DATETIME NULL,
@@ -1415,7 +1415,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_subida` (
   `union_cod` VARCHAR(255) NULL,
   `vivo` VARCHAR(255) NULL,
   `id_end` INT NULL,
-  `e_eliminar` VARCHAR(64) NULL
+  `e_eliminar` VARCHAR(64) NULL,
+  PRIMARY KEY (`id_cola`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_union` (
@@ -1429,29 +1430,41 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_union` (
   `cod_tramo` VARCHAR(255) NULL,
   `cod_union` VARCHAR(255) NULL,
   `weld_size` VARCHAR(255) NULL,
-  `espesor` TINYINT(1) NULL,
+  `espesor` VARCHAR(50) NULL,
   `weld_cat` VARCHAR(255) NULL,
   `weld_type` VARCHAR(255) NULL,
   `rework_code` VARCHAR(255) NULL,
   `id_union_original` INT NULL,
   `id_fichero_verificado` INT NULL,
   `f_verificacion` DATETIME NULL,
-  `estado` TINYINT(1) NULL,
+  `estado` VARCHAR(32) NULL,
   `resultado` TEXT NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `intentos` INT NULL,
+  `f_creacion` DATETIME NULL,
+  `e_autorizar` INT NULL,
   PRIMARY KEY (`id_cola`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_weld` (
   `id_cola_weld` INT NOT NULL AUTO_INCREMENT,
-  `estado` TINYINT(1) NULL,
+  `estado` VARCHAR(32) NULL,
   `f_eliminar` DATETIME NULL,
   `id_asunto` INT NULL,
   `id_union` INT NULL,
   `id_informe` INT NULL,
   `id_end` INT NULL,
   `e_autorizar` VARCHAR(255) NULL,
+  `id_end_remesa` INT NULL,
+  `cod_union` VARCHAR(255) NULL,
+  `cod_isometrico` VARCHAR(255) NULL,
+  `cod_end` VARCHAR(255) NULL,
+  `cod_informe` VARCHAR(255) NULL,
+  `fecha_informe` DATETIME NULL,
+  `resultado` TEXT NULL,
+  `e_crear` INT NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_cola_weld`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1483,13 +1496,13 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_sobrescritura` (
   `cod_union` VARCHAR(255) NULL,
   `cod_end` VARCHAR(255) NULL,
   `rep_esperado` VARCHAR(255) NULL,
-  `fecha_esperada` DATETIME NULL,
+  `fecha_esperada` VARCHAR(40) NULL,
   `origen_valor` VARCHAR(255) NULL,
   `f_valor` DATETIME NULL,
   `rep_nuevo` VARCHAR(255) NULL,
   `fecha_nueva` DATETIME NULL,
   `motivo` VARCHAR(255) NULL,
-  `estado` TINYINT(1) NULL,
+  `estado` VARCHAR(32) NULL,
   `e_autorizar` VARCHAR(255) NULL,
   `f_autorizar` DATETIME NULL,
   `f_caducidad` DATETIME NULL,
@@ -1527,7 +1540,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_mail_uids_email_hash_files` (
   `nombre_file` VARCHAR(255) NULL,
   `id_list_uid` INT NULL,
   `id_tipo_fichero` INT NULL,
-  `is_gestionado` TINYINT(1) NULL,
+  `is_gestionado` INT NULL,
   `hash_file` VARCHAR(255) NULL,
   `id_upload` INT NULL,
   PRIMARY KEY (`id_hash_file`)
@@ -1755,7 +1768,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_nde_field_dia_detalle` (
   `fecha_remesa` DATETIME NULL,
   `cod_informe` VARCHAR(255) NULL,
   `fecha_informe` DATETIME NULL,
-  `estado_cola` TINYINT(1) NULL
+  `estado_cola` VARCHAR(32) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_nde_field_ep_dia` (
@@ -1872,7 +1885,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_contrato_unidad` (
 
 CREATE TABLE IF NOT EXISTS `DodoM_norravex_descarga_certificaciones` (
   `id_fichero_certificaciones` INT NOT NULL AUTO_INCREMENT,
-  `estado` TINYINT(1) NULL,
+  `estado` VARCHAR(255) NULL,
   `id_ot` INT NULL,
   `Certificación` VARCHAR(255) NULL,
   `Descrip` VARCHAR(255) NULL,
@@ -2034,7 +2047,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
   `imputacion` VARCHAR(255) NULL,
   `autorizacion` VARCHAR(255) NULL,
   `certificacion` VARCHAR(255) NULL,
-  `estado_certificacion` TINYINT(1) NULL,
+  `estado_certificacion` VARCHAR(255) NULL,
   `acta` VARCHAR(255) NULL,
   `Certificación` VARCHAR(255) NULL,
   PRIMARY KEY (`id_ot_datos_cliente`)
@@ -2248,6 +2261,10 @@ CREATE TABLE IF NOT EXISTS `DodoM_porcentaje_end_alcance` (
   `f_modif` DATETIME NULL,
   `hora` VARCHAR(255) NULL,
   `cod_empleado` VARCHAR(64) NULL,
+  `campo_taller` VARCHAR(16) NULL,
+  `fecha_soldado` DATETIME NULL,
+  `min_coincidencias` INT NULL,
+  `ends_ids` VARCHAR(1000) NULL,
   PRIMARY KEY (`id_alcance`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2624,7 +2641,7 @@ CREATE TABLE IF NOT EXISTS `empleados` (
   `dni_sf` VARCHAR(255) NULL,
   `dni_letra` VARCHAR(255) NULL,
   `dni_x` VARCHAR(255) NULL,
-  `is_origen` TINYINT(1) NULL,
+  `is_origen` VARCHAR(50) NULL,
   `is_activo_doraemom` TINYINT(1) NULL,
   `cod_RRHH` VARCHAR(255) NULL,
   `id_email` INT NULL,
@@ -2777,13 +2794,13 @@ CREATE TABLE IF NOT EXISTS `gstpr_iso_diametros` (
 
 CREATE TABLE IF NOT EXISTS `gstpr_iso_especificacion` (
   `id_especificacion` INT NOT NULL AUTO_INCREMENT,
-  `especificacion` TINYINT(1) NULL,
+  `especificacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_especificacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_iso_espesor_aislamiento` (
   `id_espesor_aislamiento` INT NOT NULL AUTO_INCREMENT,
-  `espesor_aislamiento` TINYINT(1) NULL,
+  `espesor_aislamiento` VARCHAR(255) NULL,
   PRIMARY KEY (`id_espesor_aislamiento`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3144,7 +3161,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_isometrico_generales`
   `f_eliminar` DATETIME NULL,
   `diametro` VARCHAR(255) NULL,
   `categoria` VARCHAR(255) NULL,
-  `especificacion` TINYINT(1) NULL,
+  `especificacion` INT NULL,
   `hoja` VARCHAR(255) NULL,
   `modulo` VARCHAR(255) NULL,
   `servicio` VARCHAR(255) NULL,
@@ -3152,7 +3169,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_isometrico_generales`
   `unidad` VARCHAR(255) NULL,
   `material_isometrico` VARCHAR(255) NULL,
   `tipo_aislamiento` VARCHAR(255) NULL,
-  `espesor_aislamiento` TINYINT(1) NULL,
+  `espesor_aislamiento` INT NULL,
   `ubicacion` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -3927,4 +3944,39 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_upload_isometrico`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+-- Comunicaciones internas de «Mi actividad» (MiActividadChatConsultas)
+CREATE TABLE IF NOT EXISTS `DodoM_chat_conversacion` (
+  `id_conversacion` INT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NOT NULL,
+  `titulo` VARCHAR(120) NULL,
+  `es_grupo` TINYINT(1) NOT NULL DEFAULT 0,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_conversacion`),
+  KEY `ix_chat_conversacion_asunto` (`id_asunto`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_chat_participante` (
+  `id_participante` INT NOT NULL AUTO_INCREMENT,
+  `id_conversacion` INT NOT NULL,
+  `cod_empleado` VARCHAR(64) NOT NULL,
+  `f_crear` DATETIME NULL,
+  `f_abandonar` DATETIME NULL,
+  `id_ultimo_leido` INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (`id_participante`),
+  UNIQUE KEY `ux_chat_participante` (`id_conversacion`, `cod_empleado`),
+  KEY `ix_chat_participante_empleado` (`cod_empleado`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_chat_mensaje` (
+  `id_mensaje` INT NOT NULL AUTO_INCREMENT,
+  `id_conversacion` INT NOT NULL,
+  `e_crear` VARCHAR(64) NOT NULL,
+  `f_crear` DATETIME NULL,
+  `texto` TEXT NULL,
+  `referencia` VARCHAR(200) NULL,
+  PRIMARY KEY (`id_mensaje`),
+  KEY `ix_chat_mensaje_conversacion` (`id_conversacion`, `id_mensaje`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
