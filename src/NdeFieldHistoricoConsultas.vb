@@ -8,9 +8,9 @@ Public Module NdeFieldHistoricoConsultas
     Private Const TimeoutSeg As Integer = 600
 
     '-- Características de la remesa/informe NDE usadas como fecha y laboratorio --
-    Private Const CarLaboratorio As Integer = 86
-    Private Const CarFechaRemesa As Integer = 87
-    Private Const CarFechaInforme As Integer = 91
+    Friend Const CarLaboratorio As Integer = 86
+    Friend Const CarFechaRemesa As Integer = 87
+    Friend Const CarFechaInforme As Integer = 91
 
     ''' <summary>
     ''' Label shared by all rows whose lab is null or blank.
@@ -253,7 +253,7 @@ Public Module NdeFieldHistoricoConsultas
     ' Subconsultas compartidas: laboratorio y fecha de la remesa/informe, y filas
     ' por día de remesas e informes restringidas al ámbito.
     '=============================================================================
-    Private Function SqlLabDeRemesa(ByVal campoRemesa As String) As String
+    Friend Function SqlLabDeRemesa(ByVal campoRemesa As String) As String
         ' This picks the newest non-deleted laboratory characteristic of the batch by row id. Its
         ' value is compared with id_laboratorio, and when there is none the LEFT JOIN leaves the
         ' lab empty.
@@ -262,7 +262,7 @@ Public Module NdeFieldHistoricoConsultas
             " AND dc.f_eliminar IS NULL ORDER BY dc.id_datos_caracteristicas_end_remesa DESC LIMIT 1"
     End Function
 
-    Private Function SqlFechaCaracteristica(ByVal tabla As String, ByVal campoClave As String, ByVal campoId As String,
+    Friend Function SqlFechaCaracteristica(ByVal tabla As String, ByVal campoClave As String, ByVal campoId As String,
             ByVal campoOrden As String, ByVal caracteristica As Integer) As String
         ' The date characteristic is stored as text and only the newest non-deleted row is read.
         ' If that text does not parse as %Y-%m-%d, STR_TO_DATE yields NULL and the caller's
