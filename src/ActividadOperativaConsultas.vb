@@ -122,6 +122,16 @@ Public Module ActividadOperativaConsultas
         End Function
     End Class
 
+    ''' <summary>
+    ''' CargarActividad para quien no tiene su propia instancia de Funciones: la crea para el asunto
+    ''' del filtro y el usuario de la sesión.
+    ''' </summary>
+    Public Function ObtenerResumen(filtro As FiltroActividad) As ResumenActividad
+        If filtro Is Nothing Then Return New ResumenActividad()
+        Dim funciones As New Funciones(filtro.IdAsunto.ToString(Globalization.CultureInfo.InvariantCulture), TelemetriaUi.Usuario, "")
+        Return CargarActividad(funciones, filtro)
+    End Function
+
     Public Function CargarActividad(
             funciones As Funciones,
             filtro As FiltroActividad

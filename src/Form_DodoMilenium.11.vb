@@ -135,7 +135,7 @@ Partial Public Class Form_DodoMilenium
                     End If
                 End If
 
-                Dim rtaVolcado As ResultadoVolcadoConsulta7 = AplicarVolcadoConsulta7CaracteristicasBd(datosActuales, idUsuarioEjecutor, modo, filasSelec)
+                Dim rtaVolcado As ResultadoVolcadoConsulta7 = If(filasSelec IsNot Nothing, AplicarVolcadoConsulta7CaracteristicasBd(filasSelec, idUsuarioEjecutor, modo), AplicarVolcadoConsulta7CaracteristicasBd(datosActuales, idUsuarioEjecutor, modo))
 
                 Dim msgCambios As String
                 If rtaVolcado.TotalCambios > 0 Then

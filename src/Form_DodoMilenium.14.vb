@@ -442,20 +442,21 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
                     Dim idxMat As Integer = If(cmbMaterial.SelectedIndex <= 0, 0, cmbMaterial.SelectedIndex)
                     Dim idxTip As Integer = If(cmbTipoUnion.SelectedIndex <= 0, 0, cmbTipoUnion.SelectedIndex)
 
+                    Dim periodoUniones = ConstruirRangoPeriodoPreview(cmbPeriodoTipo.SelectedItem?.ToString(), dtpPeriodoDia.Value, CInt(cmbPeriodoSemana.SelectedItem), CInt(cmbPeriodoAnio.SelectedItem), CInt(cmbPeriodoMes.SelectedItem.Id))
                     Return New ResumenProyectoConsultas.FiltrosMandoConsulta8() With {
-                        .PeriodoUniones = ConstruirRangoPeriodoPreview(cmbPeriodoTipo.SelectedItem?.ToString(), dtpPeriodoDia.Value, CInt(cmbPeriodoSemana.SelectedItem), CInt(cmbPeriodoAnio.SelectedItem), CInt(cmbPeriodoMes.SelectedItem.Id)),
-                        .MetricaUnion = cmbMetrica.SelectedItem?.ToString(),
-                        .Area = If(idxArea = 0, Nothing, cmbArea.SelectedItem?.ToString()),
+                        .FechaDesde = periodoUniones.Item1, .FechaHastaExclusiva = periodoUniones.Item2,
+                        .Metrica = If(cmbMetrica.SelectedIndex = 1, ResumenProyectoConsultas.MetricaProduccion.Punteadas, If(cmbMetrica.SelectedIndex = 2, ResumenProyectoConsultas.MetricaProduccion.Soldadas, ResumenProyectoConsultas.MetricaProduccion.Totales)),
+                        .CodArea = If(idxArea = 0, Nothing, cmbArea.SelectedItem?.ToString()),
                         .IdTipoUnion = If(idxTip = 0, Nothing, cmbTipoUnion.SelectedItem.Id),
                         .IdMaterial = If(idxMat = 0, Nothing, cmbMaterial.SelectedItem.Id),
                         .SoloZona = If(cmbSoloZona.SelectedIndex <= 0, Nothing, cmbSoloZona.SelectedItem?.ToString()),
-                        .SinZona1 = chkSinZona1.Checked,
-                        .SinZona2 = chkSinZona2.Checked,
-                        .SinSoldadoEnLote = chkSinSold.Checked,
-                        .SinPunteadoEnLote = chkSinPunt.Checked,
-                        .UnicamenteSinSoldar = chkSoloPend.Checked,
-                        .NoSoporte = chkSinSoporte.Checked,
-                        .SoloSoporte = chkSoloSoporte.Checked
+                        .ExcluirCampo = chkSinZona1.Checked,
+                        .ExcluirTaller = chkSinZona2.Checked,
+                        .ExcluirSoldadas = chkSinSold.Checked,
+                        .ExcluirPunteadas = chkSinPunt.Checked,
+                        .SoloPendientesSoldar = chkSoloPend.Checked,
+                        .ExcluirUnionesSoporte = chkSinSoporte.Checked,
+                        .SoloUnionesSoporte = chkSoloSoporte.Checked
                     }
                 End Function
 

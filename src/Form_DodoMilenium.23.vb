@@ -235,7 +235,7 @@ Partial Public Class Form_DodoMilenium
                     ' starts only when the first has finished, and both variables are filled
                     ' before the overlay closes.
                     datosBase = Await Task.Run(Function() EjecutarConsulta_mando_wdump_caracteristicas_bd_completa())
-                    dtDefinicionOriginalSoldadas = Await Task.Run(Function() ConsultaDefinicionOriginalSoldadasConsulta7())
+                    dtDefinicionOriginalSoldadas = Await Task.Run(Function() EjecutarConsulta_mando_uniones_datos_incompletos())
                 End Function, 2000)
 
             ' Ocultar barra al terminar consultas (se muestra durante exportación)

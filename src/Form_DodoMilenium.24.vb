@@ -29,8 +29,8 @@ Partial Public Class Form_DodoMilenium
                 Async Function()
                     ' Both queries run in parallel on the thread pool. Their .Result is read after
                     ' the overlay finishes, and by then WhenAll has completed both tasks.
-                    vistaPreviaTask = Task.Run(Function() ResumenProyectoConsultas.Resumen_areas_union_soportes_tarea_BD(_asunto))
-                    exportacionTask = Task.Run(Function() ResumenProyectoConsultas.Resumen_areas_union_soportes_tarea_export(_asunto))
+                    vistaPreviaTask = Task.Run(Function() ResumenProyectoConsultas.CargarDetalleProduccionUniones(_asunto, Nothing, Nothing))
+                    exportacionTask = Task.Run(Function() ResumenProyectoConsultas.CargarResumenSoportesKg(_asunto))
                     Await Task.WhenAll(vistaPreviaTask, exportacionTask)
                 End Function, 2000)
             ' The progress bar is hidden and pending UI messages are flushed before the modal
@@ -71,26 +71,10 @@ Partial Public Class Form_DodoMilenium
             Dim zonasPulgadas8 = zonasPulgadas
             EjecutarExportacionExcelMando(
                 Function()
-                    Dim okExport = formatos8.ExportarDataTableAExcel(
-                        dtExp8,
-                        archivoSalida8,
-                        "Consulta_8",
-                        "Resumen_areas_union_soportes")
-                    ' With zone and inch data, cost formatting is applied from the previewed table
-                    ' dt8. Without it, the file goes through the generic post-processing and
-                    ' formatos8 is closed.
-                    If okExport AndAlso zonasPulgadas8 IsNot Nothing Then
-                        AplicarFormatoCostesUAConsulta8(archivoSalida8, dt8, zonasPulgadas8)
-                    ElseIf okExport Then
-                        PdfMultiplesConclusionesAEXCELModificado(archivoSalida8)
-                        formatos8.Cerrar()
-                    End If
-                    Return okExport
+                    ' Hojas Resumen (dtExp8), Detalle uniones (dt8) y Filtros (label8).
+                    Return formatos8.ExportarConsultaMandoResumenAreas(dtExp8, dt8, label8, archivoSalida8, zonasPulgadas8)
                 End Function,
-                Function()
-                    If formatos8 Is Nothing Then Return Nothing
-                    Return formatos8.ObtenerUltimoIdentificador()
-                End Function)
+                Function() "Excel generado correctamente:" & vbCrLf & archivoSalida8)
         Catch ex As Exception
             ' The progress bar is hidden before the message box so the error dialog is not shown
             ' over a running marquee. Finally hides it again on every path, including the early
@@ -103,8 +87,7 @@ Partial Public Class Form_DodoMilenium
         End Try
     End Sub
     ''' <summary>
-    ''' Handler for query 9. The query receives ProgressBar1 directly so it can report its own
-    ''' progress.
+    ''' Handler for query 9. The query runs behind the wait overlay, like the other mandos.
     ''' </summary>
     Private Async Sub Ejecutar_mando_consulta_9(sender As Object, e As MouseEventArgs)
         If Not ValidarPermisoMandosConsulta(9) Then Return
@@ -113,7 +96,7 @@ Partial Public Class Form_DodoMilenium
             ProgressBar1.Style = ProgressBarStyle.Marquee
             ProgressBar1.MarqueeAnimationSpeed = 30
             ProgressBar1.Visible = True
-            Dim dt9 As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 9 · BD sin Weld Date EP…", Function() ResumenProyectoConsultas.BD_produccion_man_soldada_ep_sin_weld_date(_asunto, _auth_id, _id_cliente, ProgressBar1), 2000)
+            Dim dt9 As DataTable = Await DodoWaitOverlay.RunFuncAsync(Of DataTable)(Me, "Consulta 9 · BD sin Weld Date EP…", Function() EjecutarConsulta_mando_bd_soldado_sin_weld_date_ep(), 2000)
             ProgressBar1.Visible = False
             Application.DoEvents()
             UiWait.PrepareForDialog()
@@ -149,10 +132,7 @@ Partial Public Class Form_DodoMilenium
                         "Consulta_9",
                         "BD_soldado_EP_sin_Weld_Date")
                 End Function,
-                Function()
-                    If formatos9 Is Nothing Then Return Nothing
-                    Return formatos9.ObtenerUltimoIdentificador()
-                End Function)
+                Function() "Excel generado correctamente:" & vbCrLf & archivoSalida9)
         Catch ex As Exception
             ProgressBar1.Visible = False
             UiWait.PrepareForDialog()

@@ -51,6 +51,24 @@ Partial Public Class Form_DodoMilenium
         Public Updates As Integer
         Public Omitidas As Integer
         Public Errores As Integer
+
+        Public ReadOnly Property RegistrosInsertados As Integer
+            Get
+                Return Inserts
+            End Get
+        End Property
+
+        Public ReadOnly Property RegistrosActualizados As Integer
+            Get
+                Return Updates
+            End Get
+        End Property
+
+        Public ReadOnly Property TotalCambios As Integer
+            Get
+                Return Inserts + Updates
+            End Get
+        End Property
     End Structure
 
     ''' <summary>

@@ -131,6 +131,78 @@ Partial Public Module InformesPorDiaConsultas
         Public Property FlujosEvolucionWdumpDiaLazy As Dictionary(Of String, DataTable)
         Public Property SeedEvolucionWdumpDiaLazy As Dictionary(Of String, Integer())
         Public Property SeriesEvolucionWdumpLazy As Dictionary(Of String, DataTable)
+
+        ''' <summary>
+        ''' Totales de la cascada antes de proyectar filtros: una fila por etapa (requeridas,
+        ''' ensayadas, remesa sin ensayo, pendientes, liberadas, END de más) con uniones y pulgadas,
+        ''' sumando todas las filas de ResumenPorEndAll.
+        ''' </summary>
+        Public ReadOnly Property ResumenDesglosePreproceso As DataTable
+            Get
+                Dim dt As New DataTable()
+                dt.Columns.Add("etapa", GetType(String))
+                dt.Columns.Add("uniones", GetType(Integer))
+                dt.Columns.Add("pulgadas", GetType(Decimal))
+                For Each etapa In New String() {"requeridas", "ensayadas", "remesa_sin_ensayo", "pendientes", "liberadas", "end_de_mas"}
+                    dt.Rows.Add(etapa, CInt(SumarColumna(etapa)), SumarColumna(etapa & "_pulg"))
+                Next
+                Return dt
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Reparto del backlog pendiente por tipo de END: uniones y pulgadas pendientes de cada
+        ''' cod_end y su porcentaje sobre el total pendiente.
+        ''' </summary>
+        Public ReadOnly Property ResumenDistribucionBuckets As DataTable
+            Get
+                Dim dt As New DataTable()
+                dt.Columns.Add("cod_end", GetType(String))
+                dt.Columns.Add("pendientes", GetType(Integer))
+                dt.Columns.Add("pendientes_pulg", GetType(Decimal))
+                dt.Columns.Add("porcentaje", GetType(Decimal))
+                Dim totalPendientes As Decimal = SumarColumna("pendientes")
+                For Each grupo In FilasResumen().GroupBy(Function(r) Convert.ToString(r("cod_end"), Globalization.CultureInfo.InvariantCulture), StringComparer.OrdinalIgnoreCase)
+                    Dim pendientes As Decimal = grupo.Sum(Function(r) ValorDecimal(r, "pendientes"))
+                    dt.Rows.Add(grupo.Key, CInt(pendientes), grupo.Sum(Function(r) ValorDecimal(r, "pendientes_pulg")),
+                                If(totalPendientes > 0D, Math.Round(pendientes * 100D / totalPendientes, 2), 0D))
+                Next
+                Return dt
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Por tipo de END, uniones requeridas ya cubiertas (ensayadas o liberadas) frente a las que
+        ''' siguen fuera (pendientes o en remesa sin ensayo).
+        ''' </summary>
+        Public ReadOnly Property ResumenDentroFueraSla As DataTable
+            Get
+                Dim dt As New DataTable()
+                dt.Columns.Add("cod_end", GetType(String))
+                dt.Columns.Add("dentro", GetType(Integer))
+                dt.Columns.Add("fuera", GetType(Integer))
+                For Each grupo In FilasResumen().GroupBy(Function(r) Convert.ToString(r("cod_end"), Globalization.CultureInfo.InvariantCulture), StringComparer.OrdinalIgnoreCase)
+                    dt.Rows.Add(grupo.Key,
+                                CInt(grupo.Sum(Function(r) ValorDecimal(r, "ensayadas") + ValorDecimal(r, "liberadas"))),
+                                CInt(grupo.Sum(Function(r) ValorDecimal(r, "pendientes") + ValorDecimal(r, "remesa_sin_ensayo"))))
+                Next
+                Return dt
+            End Get
+        End Property
+
+        Private Function FilasResumen() As IEnumerable(Of DataRow)
+            If ResumenPorEndAll Is Nothing OrElse Not ResumenPorEndAll.Columns.Contains("cod_end") Then Return Enumerable.Empty(Of DataRow)()
+            Return ResumenPorEndAll.AsEnumerable()
+        End Function
+
+        Private Function SumarColumna(columna As String) As Decimal
+            Return FilasResumen().Sum(Function(r) ValorDecimal(r, columna))
+        End Function
+
+        Private Shared Function ValorDecimal(r As DataRow, columna As String) As Decimal
+            If Not r.Table.Columns.Contains(columna) OrElse r.IsNull(columna) Then Return 0D
+            Return Convert.ToDecimal(r(columna), Globalization.CultureInfo.InvariantCulture)
+        End Function
     End Class
 
     ''' <summary>

@@ -156,7 +156,7 @@ Partial Public Class Panel_Informes_Consulta
             ' lock. Parallel.ForEach blocks until all finish, and if any capture throws, the
             ' AggregateException propagates and nothing is merged.
             Parallel.ForEach(faltantes, Sub(c)
-                                            Dim s = InformesPorDiaConsultas.CapturarServidor(idAsunto, c, ta)
+                                            Dim s = InformesPorDiaConsultas.CargarResumenPorEndAlcance(idAsunto, c, ta)
                                             SyncLock caches
                                                 caches(ClaveCacheCampo(c, ta)) = s
                                             End SyncLock

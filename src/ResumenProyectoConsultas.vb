@@ -861,6 +861,22 @@ Public Module ResumenProyectoConsultas
         Return dt.Clone()
     End Function
 
+    ''' <summary>
+    ''' Vista previa del mando consulta 8: Item1 es el detalle de uniones filtrado y limitado a las que
+    ''' tienen actividad en el periodo, Item2 el resumen por área (pulgadas del periodo y kg de
+    ''' soportes del área elegida) e Item3 la descripción de los filtros.
+    ''' </summary>
+    Public Function ConstruirVistaPreviaDuroTramoDesdeDetalle(detalle As DataTable, soportesKg As DataTable,
+                                                              filtros As FiltrosMandoConsulta8,
+                                                              zonas As ZonasPulgadasAsunto) As Tuple(Of DataTable, DataTable, String)
+        If filtros Is Nothing Then filtros = New FiltrosMandoConsulta8()
+        Dim detalleFiltrado = FiltrarDetallePorActividadEnRango(FiltrarDetalleMandoConsulta8(detalle, filtros, zonas),
+                                                               filtros.FechaDesde, filtros.FechaHastaExclusiva)
+        Dim soportesArea = FiltrarTablaResumenPorArea(soportesKg, filtros.CodArea)
+        Dim resumen = ConstruirResumenMandoConsulta8(detalleFiltrado, soportesArea, filtros.FechaDesde, filtros.FechaHastaExclusiva, zonas)
+        Return Tuple.Create(detalleFiltrado, resumen, DescripcionFiltrosMandoConsulta8(filtros, zonas))
+    End Function
+
     Public Function DescripcionFiltrosMandoConsulta8(filtros As FiltrosMandoConsulta8, zonas As ZonasPulgadasAsunto) As String
         If filtros Is Nothing Then filtros = New FiltrosMandoConsulta8()
         If zonas Is Nothing Then zonas = New ZonasPulgadasAsunto()

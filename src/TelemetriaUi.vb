@@ -99,6 +99,14 @@ Public Module TelemetriaUi
     End Sub
 
     ''' <summary>
+    ''' Mide una sección de pantalla (repintado, recarga de un grid…) igual que MedirAccion, con el
+    ''' número de filas que muestra.
+    ''' </summary>
+    Public Sub MedirSeccion(nombre As String, accion As System.Action, Optional filas As Integer = 0)
+        MedirAccion(nombre, accion, Nothing, filas)
+    End Sub
+
+    ''' <summary>
     ''' Envuelve una accion asincrona y la registra en telemetria.
     ''' </summary>
     ''' <param name="nombre">Nombre de la accion a registrar.</param>

@@ -285,13 +285,13 @@ Partial Public Class Form_DodoMilenium
         End Function
 
         ''' <summary>
-        ''' bcm and bcn run at the same time on thread-pool threads. Results are read only after
+        ''' Both queries run at the same time on thread-pool threads. Results are read only after
         ''' WhenAll, so .Result does not block. If either task faults, Await rethrows and neither
         ''' ctc nor ctd is assigned.
         ''' </summary>
         Friend Async Function ctn() As Task
-            Dim presupuestadasTask As Task(Of DataTable) = Task.Run(AddressOf ctm.bcm)
-            Dim incompletasTask As Task(Of DataTable) = Task.Run(AddressOf ctm.bcn)
+            Dim presupuestadasTask As Task(Of DataTable) = Task.Run(Function() ctm.EjecutarConsulta_mando_wdump_caracteristicas_bd_completa())
+            Dim incompletasTask As Task(Of DataTable) = Task.Run(Function() ctm.EjecutarConsulta_mando_uniones_datos_incompletos())
             Await Task.WhenAll(presupuestadasTask, incompletasTask)
             ctc = presupuestadasTask.Result
             ctd = incompletasTask.Result
@@ -323,8 +323,8 @@ Partial Public Class Form_DodoMilenium
         ''' either one is rethrown here.
         ''' </summary>
         Friend Async Function cua() As Task
-            ctq = Task.Run(AddressOf ctz.bco)
-            ctr = Task.Run(AddressOf ctz.bcp)
+            ctq = Task.Run(Function() ResumenProyectoConsultas.CargarDetalleProduccionUniones(ctz._asunto, Nothing, Nothing))
+            ctr = Task.Run(Function() ResumenProyectoConsultas.CargarResumenSoportesKg(ctz._asunto))
             Await Task.WhenAll(ctq, ctr)
         End Function
 
