@@ -556,4 +556,33 @@ Partial Public Class Form_DodoMilenium
         Next
         Return gb_Winformes
     End Function
+
+    Sub Abrir_form_importar_cliente_certif()
+        If ValidarPermisoFormulario("acceso_form_importar_cliente_certif") Then
+            Dim metodos_generales As New Funciones(CStr(Me._asunto), Me._auth_id, Me._id_cliente)
+            Dim f_ic As New Importar_Cliente_Certif
+
+            Dim nombre_form As String = "Importar_Cliente_Certif"
+            If metodos_generales.existe_formulario_abierto(nombre_form) = False Then
+
+                f_ic._asunto = CInt(Me._asunto)
+                f_ic.texto_asunto = Me.tb_asunto.Text
+
+                f_ic._auth_id = Me._auth_id
+                f_ic._id_cliente = Me._id_cliente
+                f_ic._permisos = Me._permisos
+                f_ic._permisos_cptcn = Me._permisos_cptcn
+
+                f_ic.formllamador = Me
+                f_ic.Show()
+            Else
+                For Each frm As System.Windows.Forms.Form In Application.OpenForms
+                    If frm.Name = nombre_form Then
+                        frm.Activate()
+                        Exit For
+                    End If
+                Next
+            End If
+        End If
+    End Sub
 End Class
