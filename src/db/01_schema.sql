@@ -368,6 +368,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_categoria_cliente_asunto` (
   `cod_empleado` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `id_categoria_cliente` INT NULL,
+  `id_cliente` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_categoria_cliente_asunto`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -453,6 +456,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_chkl_check_list_bridas` (
   `cod_check_list_bridas` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `f_chkl` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_check_list_bridas`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -646,6 +651,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_fechas_datos` (
   `f_crear` DATETIME NULL,
   `id_circ_fechas` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_circ_fechas_datos`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -661,10 +667,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_manometros` (
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_revisiones` (
   `f_crear` DATETIME NULL,
   `id_circuito` INT NULL,
-  `ordinal` VARCHAR(255) NULL,
+  `ordinal` INT NULL,
   `f_eliminar` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
-  `motivo` VARCHAR(255) NULL
+  `motivo` VARCHAR(255) NULL,
+  `id_circ_revision` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_circ_revision`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_sistemas` (
@@ -876,6 +884,11 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `f_inicio_plus` DATETIME NULL,
   `f_fin_plus` DATETIME NULL,
   `nombre_abreviado` VARCHAR(255) NULL,
+  `dwir_prefijo` VARCHAR(255) NULL,
+  `tipo_vista_produccion` INT NULL,
+  `tipo_vista_ot` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_contrato_cliente`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -909,6 +922,19 @@ CREATE TABLE IF NOT EXISTS `DodoM_control_materiales_L_MAT_gestion` (
   `is_original` TINYINT(1) NULL,
   `unidad` VARCHAR(255) NULL,
   PRIMARY KEY (`id_lmat_gestion`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_control_materiales_L_MAT_gestion_movimientos` (
+  `id_lmat_gestion` INT NULL,
+  `id_mto_gestion` INT NULL,
+  `id_referencia` INT NULL,
+  `hash_iso_material` VARCHAR(255) NULL,
+  `id_revision` INT NULL,
+  `cantidad` DECIMAL(18,4) NULL,
+  `is_original` TINYINT(1) NULL,
+  `is_nueva_incorporacion` TINYINT(1) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_control_materiales_L_MAT_original_cliente` (
@@ -1262,6 +1288,11 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros` (
   `f_creacion_fichero` DATETIME NULL,
   `id_asunto` INT NULL,
   `nombre_fichero` VARCHAR(255) NULL,
+  `id_tipo_fichero_subir` INT NULL,
+  `is_importado` TINYINT(1) NULL,
+  `f_importacion` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_fichero`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1276,7 +1307,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_campos` (
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_desglose` (
   `cod_campo_excel` VARCHAR(255) NULL,
   `id_campo_excel` INT NULL,
-  `type` VARCHAR(255) NULL
+  `type` VARCHAR(255) NULL,
+  `id_fichero` INT NULL,
+  `id_tipo_fichero_pestana` INT NULL,
+  `linea_excel` VARCHAR(255) NULL,
+  `valor` TEXT NULL,
+  `is_gestionado` TINYINT(1) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_pestanas` (
@@ -1532,6 +1570,11 @@ CREATE TABLE IF NOT EXISTS `DodoM_mail_uids_email_descargados` (
   `cod_list_uid` VARCHAR(255) NULL,
   `is_completo` TINYINT(1) NULL,
   `f_mail` DATETIME NULL,
+  `from_` VARCHAR(255) NULL,
+  `from_limpio` VARCHAR(255) NULL,
+  `subject` TEXT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_list_uid`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1543,11 +1586,23 @@ CREATE TABLE IF NOT EXISTS `DodoM_mail_uids_email_hash_files` (
   `is_gestionado` INT NULL,
   `hash_file` VARCHAR(255) NULL,
   `id_upload` INT NULL,
+  `extension` VARCHAR(50) NULL,
+  `is_descargado` TINYINT(1) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_hash_file`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_uids_email_no_descargados` (
-  `cod_list_uid` VARCHAR(255) NULL
+  `cod_list_uid` VARCHAR(255) NULL,
+  `from_` VARCHAR(255) NULL,
+  `from_limpio` VARCHAR(255) NULL,
+  `f_mail` DATETIME NULL,
+  `subject` TEXT NULL,
+  `is_completo` TINYINT(1) NULL,
+  `id_cuenta_mail_solvirel` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_marcado_union_en_campo` (
@@ -1675,7 +1730,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_mediciones_grupo_tipo_equipo` (
   `f_crear` DATETIME NULL,
   `fin` VARCHAR(255) NULL,
   `id_asunto` INT NULL,
-  `inicio` VARCHAR(255) NULL
+  `inicio` VARCHAR(255) NULL,
+  `id_grupo_tipo_equipo` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_grupo_tipo_equipo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mediciones_grupo_tipo_equipo_datos` (
@@ -1880,6 +1937,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_contrato_unidad` (
   `id_unidad` INT NULL,
   `f_eliminar` DATETIME NULL,
   `id_contrato_cliente` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_contrato_unidad`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1924,6 +1983,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_equipos` (
   `id_cliente` INT NULL,
   `id_tipo_equipo` INT NULL,
   `cod_equipo` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_equipo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1934,6 +1995,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_equipos_ots_produccion` (
   `id_unidad_equipo` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `id_equipo` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_equipo_ot`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1950,6 +2013,10 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_fases` (
   `cod_fase` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `is_soldada` TINYINT(1) NULL,
+  `is_ensayos` TINYINT(1) NULL,
+  `is_prefabricacion` TINYINT(1) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_fase`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1974,6 +2041,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_fases_tipo_equipo` (
   `orden` INT NULL,
   `peso` DECIMAL(18,4) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_fase_tipo_equipo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1990,6 +2059,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_unidad` (
   `f_eliminar` DATETIME NULL,
   `cod_unidad` VARCHAR(255) NULL,
   `abreviatura` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_unidad`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1999,6 +2070,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_unidad_equipo` (
   `id_contrato_unidad` INT NULL,
   `id_equipo` INT NULL,
   `f_anular` DATETIME NULL,
+  `id_zona_solvirel` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_unidad_equipo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2021,6 +2095,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots` (
   `id_ot_t_estado` INT NULL,
   `f_anular` DATETIME NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_ot`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2050,6 +2126,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
   `estado_certificacion` VARCHAR(255) NULL,
   `acta` VARCHAR(255) NULL,
   `Certificación` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_ot_datos_cliente`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2057,6 +2135,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_estados` (
   `id_ot_estado` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
   `id_ot` INT NULL,
+  `id_ot_t_estado` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_ot_estado`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2096,6 +2177,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_lineas_preciario` (
   `id_preciario` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `cantidad` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_ot_lineas_preciario`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2112,6 +2195,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_tnps` (
   `id_ot_tnp_t_estado` INT NULL,
   `f_eliminar` DATETIME NULL,
   `numero_tnp` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_tnp`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2164,6 +2249,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_parte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2218,6 +2304,26 @@ CREATE TABLE IF NOT EXISTS `DodoM_pe_accion_marcaje` (
   PRIMARY KEY (`id_pe_accion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `DodoM_pe_informe_pdf_evento` (
+  `id_evento` INT NOT NULL AUTO_INCREMENT,
+  `id_upload_informe` INT NULL,
+  `id_end_informe` INT NULL,
+  `id_asunto` INT NULL,
+  `id_end` INT NULL,
+  `hash_md5` VARCHAR(64) NULL,
+  `cod_sugerido` VARCHAR(255) NULL,
+  `cod_confirmado` VARCHAR(255) NULL,
+  `id_lab_sugerido` INT NULL,
+  `id_lab_confirmado` INT NULL,
+  `f_sugerida` DATE NULL,
+  `f_confirmada` DATE NULL,
+  `texto_muestra` TEXT NULL,
+  `confianza` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_evento`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `DodoM_pe_informe_pdf_patron` (
   `id_patron` INT NOT NULL AUTO_INCREMENT,
   `tipo_patron` VARCHAR(255) NULL,
@@ -2229,8 +2335,10 @@ CREATE TABLE IF NOT EXISTS `DodoM_pe_informe_pdf_patron` (
   `peso` DECIMAL(18,4) NULL,
   `id_asunto` INT NULL,
   `activo` TINYINT(1) NULL,
-  `aciertos` VARCHAR(255) NULL,
+  `aciertos` INT NULL,
   `f_ultimo_acierto` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_patron`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2505,6 +2613,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_tipificado_tareas` (
   `id_unidad_equipo` INT NULL,
   `f_eliminar` DATETIME NULL,
   `descripcion` TEXT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_tipificado_tarea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2515,7 +2625,10 @@ CREATE TABLE IF NOT EXISTS `DodoM_tipificado_tareas_iso` (
   `e_eliminar` VARCHAR(64) NULL,
   `avance_tarea` DECIMAL(18,4) NULL,
   `fecha` DATETIME NULL,
-  `pulgadas_tarea` DECIMAL(18,4) NULL
+  `pulgadas_tarea` DECIMAL(18,4) NULL,
+  `porc_avance` DECIMAL(18,4) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_tipificado_tareas_tipo` (
@@ -2785,9 +2898,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_iso_codigo_repeticion` (
 
 CREATE TABLE IF NOT EXISTS `gstpr_iso_diametros` (
   `id_diametro` INT NOT NULL AUTO_INCREMENT,
-  `diametro_pulgadas` DECIMAL(18,4) NULL,
+  `diametro_pulgadas` VARCHAR(50) NULL,
   `cod` VARCHAR(255) NULL,
-  `diametro_centesimal` VARCHAR(255) NULL,
+  `diametro_centesimal` DOUBLE NULL,
   `placas` VARCHAR(255) NULL,
   PRIMARY KEY (`id_diametro`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
@@ -3139,6 +3252,8 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_end_remesa` (
   `valor` VARCHAR(255) NULL,
   `id_caracteristica` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_caracteristicas_end_remesa`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3337,6 +3452,8 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_prefabricacion_union` (
   `montador2` VARCHAR(255) NULL,
   `id_orden_fabricacion` INT NULL,
   `hash` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_prefabricacion_union`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3371,6 +3488,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union` (
   `f_corte` DATETIME NULL,
   `is_cortada` TINYINT(1) NULL,
   `motivo` VARCHAR(255) NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   PRIMARY KEY (`id_datos_produccion_union`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3381,6 +3499,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union_1soldadores` (
   `fecha_soldado` DATETIME NULL,
   `soldador1` VARCHAR(255) NULL,
   `rechazo` VARCHAR(255) NULL,
+  `soldador2` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_produccion_union_soldador`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3390,6 +3511,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union_2montadores` (
   `f_eliminar` DATETIME NULL,
   `fecha_armado` DATETIME NULL,
   `rechazo` VARCHAR(255) NULL,
+  `tubero1` INT NULL,
+  `tubero2` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_produccion_union_montador`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3397,6 +3522,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union_3m_aporte` (
   `id_datos_produccion_union_m_aporte` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
   `id_union` INT NULL,
+  `material_aporte` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_produccion_union_m_aporte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3404,6 +3532,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union_4wps` (
   `id_datos_produccion_union_wps` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
   `id_union` INT NULL,
+  `wps` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_produccion_union_wps`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3411,6 +3542,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_produccion_union_6coladas` (
   `id_datos_produccion_union_coladas` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
   `id_union` INT NULL,
+  `wps` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_datos_produccion_union_coladas`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3530,6 +3664,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos_r_i` (
   `id_end_sector` INT NULL,
   `id_estado_activo` INT NULL,
   `resultado` TEXT NULL,
+  `id_datos_produccion_union` INT NULL,
   PRIMARY KEY (`id_end_requerido_r_i`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3923,6 +4058,8 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_informes_laboratorio` (
   `id_end_informe` INT NULL,
   `f_eliminar` DATETIME NULL,
   `id_upload` INT NULL,
+  `id_empleado_creacion` VARCHAR(64) NULL,
+  `fh_creacion` DATETIME NULL,
   PRIMARY KEY (`id_upload_informe`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
