@@ -119,7 +119,7 @@ Public Class CircuitoRearmeForm
     End Sub
 
     Private Sub Cargar()
-        Dim funciones As New Funciones(CStr(_asunto), _authId, "")
+        Dim funciones As New Funciones(CStr(_asunto), _authId, "0")
         ' Strips the TB prefix and sorts numerically, so TB2 comes before TB10. id_circ_ciega
         ' breaks ties. A NULL titularidad is read as PROPIO, the same rule PropiosSinRearmar uses.
         Dim sql As String = "SELECT id_circ_ciega, num_ciega, IFNULL(plano_linea,'') AS plano_linea,
@@ -255,7 +255,7 @@ Public Class CircuitoRearmeForm
                                              ByVal idCircuito As Integer) As Integer
         ' A non-positive circuit id returns 0 without querying.
         If idCircuito <= 0 Then Return 0
-        Dim funciones As New Funciones(CStr(asunto), authId, "")
+        Dim funciones As New Funciones(CStr(asunto), authId, "0")
         Dim s As String = funciones.Consulta_string(
             "SELECT COUNT(*) AS n FROM DodoM_circuitos_ciegas
               WHERE f_eliminar IS NULL AND id_circuito = " & idCircuito.ToString(CultureInfo.InvariantCulture) & "

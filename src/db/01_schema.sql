@@ -483,7 +483,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_categoria` (
 
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_ciegas` (
   `id_circ_ciega` INT NOT NULL AUTO_INCREMENT,
-  `num_ciega` INT NULL,
+  `num_ciega` VARCHAR(50) NULL,
   `plano_linea` VARCHAR(255) NULL,
   `medida` VARCHAR(255) NULL,
   `rating` VARCHAR(255) NULL,

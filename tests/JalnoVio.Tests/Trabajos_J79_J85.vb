@@ -1,0 +1,200 @@
+Imports System.Globalization
+Imports System.Reflection
+
+''' <summary>
+''' Trabajos J79–J85: circuitos de prueba (Test Pack) en Gestion_Circuitos, abierto como lo abre
+''' el rail (Funciones.abrir_gestion_circuitos), con filas propias en asuntos 924xxx.
+''' </summary>
+Public Class Trabajos_J79_J85
+    Implements IDisposable
+
+    Private ReadOnly _culturaPrevia As CultureInfo = CultureInfo.DefaultThreadCurrentCulture
+
+    ' El programa se usa en español (coma decimal, fechas dd/MM/yyyy).
+    Public Sub New()
+        CultureInfo.DefaultThreadCurrentCulture = CultureInfo.GetCultureInfo("es-ES")
+        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("es-ES")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CultureInfo.DefaultThreadCurrentCulture = _culturaPrevia
+        Threading.Thread.CurrentThread.CurrentCulture = If(_culturaPrevia, CultureInfo.InvariantCulture)
+    End Sub
+
+    <Fact>
+    Public Sub J79_Ficha_y_etapas_del_circuito()
+        Dim asunto As Integer = 924079
+        Dim c1 = Circ.NuevoCircuito(asunto, "J79-A")
+        Dim c2 = Circ.NuevoCircuito(asunto, "J79-B")
+        Dim idPrueba = Circ.Entero("INSERT INTO gstpr_wm_circuitos_tipo_pruebas (nombre_prueba, abreviatura) VALUES ('Hidráulica J79','H') RETURNING id_prueba")
+        Dim etPrueba = Circ.Etapa(asunto, "PRUEBA_HIDRAULICA", "PRODUCCION", "Prueba")
+        Dim etRearme = Circ.Etapa(asunto, "REARMADO", "ENTREGA", "Rearmado")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, f_insertada) VALUES ('TB1', @p0, 'PROPIO', NOW()), ('TB2', @p0, 'COMPARTIDO', NOW())", c1)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Dim sel = Circ.Campo(Of SelectorLista)(frm, "_selCircuitos")
+            sel.Marcar(c1) : sel.Marcar(c2)
+            ' Ficha: tipo de prueba y presión para los dos circuitos marcados.
+            Dim selPrueba = Circ.Campo(Of SelectorLista)(frm, "_selPrueba")
+            selPrueba.Cargar(New List(Of SelectorLista.Item) From {New SelectorLista.Item(idPrueba, "Hidráulica J79")})
+            selPrueba.SeleccionarPorId(idPrueba)
+            Circ.Campo(Of TextBox)(frm, "_tbPresionPrueba").Text = "15,5"
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "GuardarFichaCircuito", Nothing, EventArgs.Empty))
+            Assert.Contains("Proceso concluido correctamente", String.Join("|", avisos))
+            ' Etapa: el botón guarda la fecha de la barra en los marcados.
+            Circ.Campo(Of DateTimePicker)(frm, "dtp_fecha_circuitos").Value = New Date(2026, 3, 2)
+            Dim btPrueba = Circ.Boton(frm, "bt_etapa_" & etPrueba)
+            Circ.Llamar(frm, "guardar_fechas", btPrueba, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            ' Rearmado: guarda la fecha y abre el rearme de los discos ciegos (se marcan los propios).
+            Dim btRearme = Circ.Boton(frm, "bt_etapa_" & etRearme)
+            Circ.Llamar(frm, "guardar_fechas", btRearme, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AbrirRearmeTrasFecha", btRearme, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)),
+                             Sub(f As Form)
+                                 Circ.Llamar(f, "OnMarcarPropios", Nothing, EventArgs.Empty)
+                                 Circ.Llamar(f, "OnGuardar", Nothing, EventArgs.Empty)
+                             End Sub)
+            Assert.Equal("02-03-2026", Circ.Campo(Of Dictionary(Of Integer, Label))(frm, "_fechaEtapa")(etPrueba).Text)
+        End Using
+        Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_datos_pruebas WHERE f_eliminar IS NULL AND id_prueba = @p0 AND presion_prueba = '15,5' AND id_circuito IN (@p1,@p2)", idPrueba, c1, c2)))
+        Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_fechas_datos WHERE f_eliminar IS NULL AND id_circ_fechas = @p0 AND f_etapa = '2026-03-02'", etPrueba)))
+        Assert.Equal("2026-03-02", Convert.ToDateTime(Bd.Escalar("SELECT f_rearmado FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB1'", c1)).ToString("yyyy-MM-dd"))
+        Assert.IsType(Of DBNull)(Bd.Escalar("SELECT f_rearmado FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB2'", c1))
+    End Sub
+
+End Class
+
+''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
+Friend Module Circ
+    Friend Const Auth As String = "92401"
+
+    Friend Function Entero(sql As String, ParamArray p() As Object) As Integer
+        Return Convert.ToInt32(Bd.Escalar(sql, p), CultureInfo.InvariantCulture)
+    End Function
+
+    Friend Sub Asunto(id As Integer)
+        Bd.Ejecutar("INSERT IGNORE INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", id, "PRUEBA " & id.ToString(CultureInfo.InvariantCulture))
+    End Sub
+
+    ''' <summary>Etapa del catálogo de fechas propia del asunto.</summary>
+    Friend Function Etapa(idAsunto As Integer, cod As String, familia As String, etiqueta As String) As Integer
+        Return Entero("INSERT INTO DodoM_circuitos_fechas (id_asunto, cod_circ_fechas, familia, orden_familia, etiqueta, orden_tabla) VALUES (@p0, @p1, @p2, 1, @p3, 1) RETURNING id_circ_fechas", idAsunto, cod, familia, etiqueta)
+    End Function
+
+    Friend Function Boton(raiz As Control, nombre As String) As Button
+        Return CType(raiz.Controls.Find(nombre, True).Single(), Button)
+    End Function
+
+    Friend Function NuevoCircuito(idAsunto As Integer, cod As String) As Integer
+        Asunto(idAsunto)
+        Return Entero("INSERT INTO gstpr_wm_circuitos (cod_circuito, nomenclatura, id_asunto, f_crear) VALUES (@p0, @p0, @p1, NOW()) RETURNING id_circuito", cod & "-" & Guid.NewGuid().ToString("N").Substring(0, 6), idAsunto)
+    End Function
+
+    ''' <summary>Abre Gestion_Circuitos como el rail: Funciones.abrir_gestion_circuitos con el permiso del formulario.</summary>
+    Friend Function Abrir(idAsunto As Integer) As Gestion_Circuitos
+        For Each f In Application.OpenForms.OfType(Of Gestion_Circuitos)().ToList()
+            f.Dispose()
+        Next
+        Dim fn As New Funciones(idAsunto.ToString(CultureInfo.InvariantCulture), Auth, "0")
+        fn._permisos = New ArrayList From {"acceso_form_gestion_circuitos"}
+        fn._permisos_cptcn = New ArrayList
+        fn.abrir_gestion_circuitos(Nothing, EventArgs.Empty)
+        Dim frm = Application.OpenForms.OfType(Of Gestion_Circuitos)().Single()
+        Bombear(1500)
+        Return frm
+    End Function
+
+    ''' <summary>Elige el circuito en el selector (como un clic) y espera a que se cargue.</summary>
+    Friend Sub Elegir(frm As Gestion_Circuitos, idCircuito As Integer)
+        Campo(Of SelectorLista)(frm, "_selCircuitos").SeleccionarPorId(idCircuito)
+        Bombear(2500)
+    End Sub
+
+    Friend Sub Bombear(ms As Integer)
+        Dim sw = Stopwatch.StartNew()
+        While sw.ElapsedMilliseconds < ms
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
+    Friend Function Campo(Of T)(obj As Object, nombre As String) As T
+        Dim tipo = obj.GetType()
+        While tipo IsNot Nothing
+            Dim fi = tipo.GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+            If fi IsNot Nothing Then Return CType(fi.GetValue(obj), T)
+            Dim pi = tipo.GetProperty(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+            If pi IsNot Nothing Then Return CType(pi.GetValue(obj), T)
+            tipo = tipo.BaseType
+        End While
+        Throw New MissingFieldException(obj.GetType().Name, nombre)
+    End Function
+
+    Friend Function Llamar(obj As Object, metodo As String, ParamArray args() As Object) As Object
+        Dim mi = obj.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).
+            First(Function(m) m.Name = metodo AndAlso m.GetParameters().Length = args.Length)
+        Try
+            Return mi.Invoke(obj, args)
+        Catch ex As TargetInvocationException
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Ejecuta la acción cerrando cada MessageBox/InputBox que abra (un temporizador del bucle de
+    ''' mensajes); responde a las entradas de texto con las respuestas dadas, en orden. Devuelve
+    ''' los textos de los avisos.
+    ''' </summary>
+    Friend Function ConDialogos(accion As Action, ParamArray respuestas() As String) As List(Of String)
+        Return ConDialogos(accion, Nothing, respuestas)
+    End Function
+
+    ''' <summary>Como ConDialogos; alAbrir actúa sobre cada diálogo propio del programa antes de cerrarlo.</summary>
+    Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), ParamArray respuestas() As String) As List(Of String)
+        Dim textos As New List(Of String)
+        Dim pendientes As New Queue(Of String)(respuestas)
+        Dim t As New Timer With {.Interval = 150}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If Not f.Modal Then Continue For
+                                   textos.Add(String.Join(" ", TodosLosTextos(f)))
+                                   If alAbrir IsNot Nothing AndAlso f.GetType().Assembly Is GetType(Funciones).Assembly Then
+                                       Dim a = alAbrir : alAbrir = Nothing
+                                       a(f)
+                                       If f.IsDisposed OrElse Not f.Visible Then Continue For
+                                   End If
+                                   Dim tb = TodosLosControles(f).OfType(Of TextBox)().FirstOrDefault()
+                                   If tb IsNot Nothing AndAlso pendientes.Count > 0 Then tb.Text = pendientes.Dequeue()
+                                   f.DialogResult = DialogResult.OK
+                                   f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            accion()
+            Bombear(300)
+        Finally
+            t.Stop()
+            t.Dispose()
+        End Try
+        Return textos
+    End Function
+
+    Private Function TodosLosControles(c As Control) As IEnumerable(Of Control)
+        Dim lista As New List(Of Control)
+        For Each h As Control In c.Controls
+            lista.Add(h)
+            lista.AddRange(TodosLosControles(h))
+        Next
+        Return lista
+    End Function
+
+    Private Function TodosLosTextos(f As Form) As IEnumerable(Of String)
+        Dim l As New List(Of String) From {f.Text}
+        For Each fi In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+            If fi.FieldType Is GetType(String) Then l.Add(Convert.ToString(fi.GetValue(f)))
+        Next
+        l.AddRange(TodosLosControles(f).Select(Function(c) c.Text))
+        Return l.Where(Function(s) Not String.IsNullOrEmpty(s))
+    End Function
+End Module
