@@ -589,7 +589,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_faltas` (
   `f_falta` DATETIME NULL,
   `f_prevista` DATETIME NULL,
   `f_cierre` DATETIME NULL,
-  `ok_calidad` VARCHAR(255) NULL,
+  `ok_calidad` DATETIME NULL,
   `id_circuito` INT NULL,
   `id_isometrico` INT NULL,
   `id_unidad` INT NULL,

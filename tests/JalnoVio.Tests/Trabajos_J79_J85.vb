@@ -61,6 +61,64 @@ Public Class Trabajos_J79_J85
         Assert.IsType(Of DBNull)(Bd.Escalar("SELECT f_rearmado FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB2'", c1))
     End Sub
 
+    <Fact>
+    Public Sub J80_Isometricos_y_spools_del_circuito()
+        Dim asunto As Integer = 924080
+        Dim c1 = Circ.NuevoCircuito(asunto, "J80")
+        Dim iso = Circ.NuevoIsometrico(asunto, "J80-ISO-1")
+        Dim sp1 = Circ.NuevoSpool(iso, "SP-1"), sp2 = Circ.NuevoSpool(iso, "SP-2")
+        Dim u1 = Circ.NuevaUnion(iso, sp1, "W1"), u2 = Circ.NuevaUnion(iso, sp1, "W2"), u3 = Circ.NuevaUnion(iso, sp2, "W3")
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            ' Cascada: un isométrico marcado carga sus spools; un spool marcado, sus uniones.
+            Circ.Campo(Of SelectorLista)(frm, "_selIsoAlcance").Marcar(iso)
+            Dim selSpool = Circ.Campo(Of SelectorLista)(frm, "_selSpoolAlcance")
+            Assert.Equal(2, selSpool.Total)
+            selSpool.Marcar(sp1)
+            Assert.Equal(2, Circ.Campo(Of SelectorLista)(frm, "_selUnionAlcance").Total)
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlAnadirAlcance", Nothing, EventArgs.Empty))
+            ' El isométrico pasa a la lista de isométricos del circuito.
+            Assert.Equal(1, Circ.Campo(Of SelectorLista)(frm, "_selIsoCircuito").Total)
+        End Using
+        Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0 AND id_union IN (@p1,@p2)", c1, u1, u2)))
+        Assert.IsType(Of DBNull)(Bd.Escalar("SELECT id_circuito FROM gstpr_wm_uniones WHERE id_union = @p0", u3))
+    End Sub
+
+    <Fact>
+    Public Sub J81_Faltas_y_punch_list()
+        Dim asunto As Integer = 924081
+        Dim c1 = Circ.NuevoCircuito(asunto, "J81")
+        Dim idFormato = Circ.Entero("INSERT INTO DodoM_doc_formato (cod_formato, nombre, titulo, hoja, orientacion, papel, ajustar_ancho, id_asunto) VALUES ('PUNCHLIST','Punch list','PUNCH LIST','Punch','L','A4','1',@p0) RETURNING id_doc_formato", asunto)
+        Bd.Ejecutar("INSERT INTO DodoM_doc_formato_columna (id_doc_formato, orden, campo, rotulo, ancho, alineacion) VALUES (@p0,1,'circuito','TP','14','L'),(@p0,2,'tipo','Cat.','6','C'),(@p0,3,'descripcion','Descripción','50','L'),(@p0,4,'estado','Estado','10','C')", idFormato)
+        Dim ruta = IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Listas_Faltas\", "PunchList_ASUNTO_TODAS_" & Date.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
+        For Each ext In {".xlsx", ".pdf"}
+            IO.File.Delete(ruta & ext)
+        Next
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            ' Alta de dos faltas (CLIENTE y SOLVIREL) con la fecha de la barra.
+            Circ.Campo(Of DateTimePicker)(frm, "dtp_fecha_circuitos").Value = New Date(2026, 4, 6)
+            For Each origen In {"bt_cliente", "bt_solvirel"}
+                Circ.Campo(Of TextBox)(frm, "_tbDescripcionFalta").Text = "Falta J81 " & origen
+                Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_faltas", Circ.Boton(frm, origen), EventArgs.Empty))
+            Next
+            ' La falta del cliente, seleccionada en el resumen, queda corregida.
+            Dim dgv = Circ.Campo(Of DataGridView)(frm, "_dgvFaltas")
+            Assert.Equal(2, dgv.Rows.Count)
+            dgv.ClearSelection()
+            dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("origen").Value) = "CLIENTE").Selected = True
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_fechas_corregido_okcalidad", Circ.Boton(frm, "bt_corregida"), EventArgs.Empty))
+            ' Imprimir todas: punch list del asunto en Excel y PDF.
+            Circ.Campo(Of RadioButton)(frm, "_rbImpFaltasTodas").Checked = True
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "imprimir_excel_lista_faltas", Circ.Boton(frm, "bt_imprimir"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), Nothing, 1)
+            Assert.Contains("Punch list generado", String.Join("|", avisos))
+        End Using
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_faltas WHERE id_circuito = @p0 AND origen = 'CLIENTE' AND f_falta = '2026-04-06' AND f_cierre IS NOT NULL", c1)))
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_faltas WHERE id_circuito = @p0 AND origen = 'SOLVIREL' AND f_cierre IS NULL", c1)))
+        Assert.Contains("Falta J81 bt_solvirel", Circ.TextoXlsx(ruta & ".xlsx"))
+        Assert.True(New IO.FileInfo(ruta & ".pdf").Length > 0)
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -78,6 +136,30 @@ Friend Module Circ
     ''' <summary>Etapa del catálogo de fechas propia del asunto.</summary>
     Friend Function Etapa(idAsunto As Integer, cod As String, familia As String, etiqueta As String) As Integer
         Return Entero("INSERT INTO DodoM_circuitos_fechas (id_asunto, cod_circ_fechas, familia, orden_familia, etiqueta, orden_tabla) VALUES (@p0, @p1, @p2, 1, @p3, 1) RETURNING id_circ_fechas", idAsunto, cod, familia, etiqueta)
+    End Function
+
+    Friend Function NuevoIsometrico(idAsunto As Integer, cod As String) As Integer
+        Asunto(idAsunto)
+        Return Entero("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_isometrico", idAsunto, cod)
+    End Function
+
+    Friend Function NuevoSpool(idIso As Integer, cod As String) As Integer
+        Return Entero("INSERT INTO gstpr_wm_tramos (id_isometrico, cod_tramo, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_tramo", idIso, cod)
+    End Function
+
+    Friend Function NuevaUnion(idIso As Integer, idSpool As Integer, cod As String) As Integer
+        Return Entero("INSERT INTO gstpr_wm_uniones (id_isometrico, id_tramo, cod_union, f_crear) VALUES (@p0, @p1, @p2, NOW()) RETURNING id_union", idIso, idSpool, cod)
+    End Function
+
+    ''' <summary>Texto de las celdas de un .xlsx (cadenas compartidas y en línea).</summary>
+    Friend Function TextoXlsx(ruta As String) As String
+        Using doc = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(ruta, False)
+            Dim wb = doc.WorkbookPart
+            Dim partes As New List(Of String)
+            If wb.SharedStringTablePart IsNot Nothing Then partes.Add(wb.SharedStringTablePart.SharedStringTable.InnerText)
+            partes.AddRange(wb.WorksheetParts.Select(Function(w) w.Worksheet.InnerText))
+            Return String.Join(" ", partes)
+        End Using
     End Function
 
     Friend Function Boton(raiz As Control, nombre As String) As Button
@@ -146,13 +228,13 @@ Friend Module Circ
     ''' los textos de los avisos.
     ''' </summary>
     Friend Function ConDialogos(accion As Action, ParamArray respuestas() As String) As List(Of String)
-        Return ConDialogos(accion, Nothing, respuestas)
+        Return ConDialogos(accion, Nothing, 0, respuestas)
     End Function
 
     ''' <summary>Como ConDialogos; alAbrir actúa sobre cada diálogo propio del programa antes de cerrarlo.</summary>
-    Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), ParamArray respuestas() As String) As List(Of String)
+    Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), Optional minAvisos As Integer = 0, Optional respuestas() As String = Nothing) As List(Of String)
         Dim textos As New List(Of String)
-        Dim pendientes As New Queue(Of String)(respuestas)
+        Dim pendientes As New Queue(Of String)(If(respuestas, {}))
         Dim t As New Timer With {.Interval = 150}
         AddHandler t.Tick, Sub()
                                For Each f In Application.OpenForms.Cast(Of Form)().ToList()
@@ -173,6 +255,10 @@ Friend Module Circ
         Try
             accion()
             Bombear(300)
+            Dim sw = Stopwatch.StartNew()
+            While textos.Count < minAvisos AndAlso sw.ElapsedMilliseconds < 60000
+                Bombear(100)
+            End While
         Finally
             t.Stop()
             t.Dispose()
