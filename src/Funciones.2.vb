@@ -77,7 +77,7 @@ Partial Public Class Funciones
                 Dim vs As DictionaryEntry = s
                 If vs.Key = dtcampo_objeto Then
                     tpdato_campo = vs.Value
-                    first_convert = convertir_dato(n.Value, tpdato_campo)
+                    first_convert = convertir_dato(If(IsDBNull(n.Value), Nothing, n.Value), tpdato_campo)
                     ht.Add("campo", vs.Key)
                     ht.Add("type", tpdato_campo)
                     ht.Add("new", first_convert)

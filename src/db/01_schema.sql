@@ -531,6 +531,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_ddcc` (
   `f_eliminar` DATETIME NULL,
   `f_crear` DATETIME NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_circ_ddcc`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -539,6 +540,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_ddcc_datos` (
   `id_union` INT NULL,
   `id_circ_ddcc` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_ddcc_datos`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

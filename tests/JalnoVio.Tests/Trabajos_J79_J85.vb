@@ -119,6 +119,44 @@ Public Class Trabajos_J79_J85
         Assert.True(New IO.FileInfo(ruta & ".pdf").Length > 0)
     End Sub
 
+    <Fact>
+    Public Sub J82_Discos_ciegos_y_DDCC()
+        Dim asunto As Integer = 924082
+        Dim c1 = Circ.NuevoCircuito(asunto, "J82")
+        Dim iso = Circ.NuevoIsometrico(asunto, "J82-ISO-" & c1.ToString(CultureInfo.InvariantCulture))
+        Dim u1 = Circ.NuevaUnion(iso, 0, "B1")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0 WHERE id_union = @p1", c1, u1)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, id_isometrico) VALUES (@p0, '10', @p1)", u1, iso)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            ' DDCC: elegir la unión (bridada, tipo 10) propone TB1; Añadir crea el disco y lo vincula.
+            Circ.Pestana(frm, "tp_ddcc")
+            Circ.Campo(Of SelectorLista)(frm, "_selUnionesDdcc").SeleccionarPorId(u1)
+            Assert.Equal("TB1", Circ.Campo(Of TextBox)(frm, "_tbCodDdcc").Text)
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlAnadirDdcc", Nothing, EventArgs.Empty))
+            Assert.Equal(1, Circ.Campo(Of SelectorLista)(frm, "_selDdccCircuito").Total)
+            ' Blind list: "Capturar" de la pestaña del dosier abre la lista de ciegas del circuito.
+            Circ.Pestana(frm, "tp_dosier_config")
+            Circ.Llamar(frm, "OnDosierCapturarBlind", Nothing, EventArgs.Empty)
+            Dim ciegas = Application.OpenForms.OfType(Of CircuitoCiegasForm)().Single()
+            Try
+                Circ.Llamar(ciegas, "OnAnadir", Nothing, EventArgs.Empty)
+                Dim grid = Circ.Campo(Of DataGridView)(ciegas, "grid")
+                grid.EndEdit()
+                Dim fila = grid.Rows(grid.Rows.Count - 1)
+                fila.Cells("colPlano").Value = "J82-ISO-" & c1.ToString(CultureInfo.InvariantCulture)
+                fila.Cells("colMedida").Value = "4"""
+                fila.Cells("colInsertada").Value = "07/05/2026"
+                Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(ciegas, "OnGuardar", Nothing, EventArgs.Empty))
+                Assert.Contains("Blind list guardada", String.Join("|", avisos))
+            Finally
+                ciegas.Dispose()
+            End Try
+        End Using
+        Assert.Equal(u1, Circ.Entero("SELECT dd.id_union FROM DodoM_circuitos_ddcc d JOIN DodoM_circuitos_ddcc_datos dd ON dd.id_circ_ddcc = d.id_circ_ddcc WHERE d.id_circuito = @p0 AND d.cod_circ_ddcc = 'TB1'", c1))
+        Assert.Equal(iso, Circ.Entero("SELECT id_isometrico FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB1' AND f_insertada = '2026-05-07'", c1))
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -161,6 +199,12 @@ Friend Module Circ
             Return String.Join(" ", partes)
         End Using
     End Function
+
+    ''' <summary>Pasa a la pestaña del circuito (como un clic) y espera su carga.</summary>
+    Friend Sub Pestana(frm As Gestion_Circuitos, nombre As String)
+        Campo(Of TabControl)(frm, "tab_circuito").SelectedTab = Campo(Of TabPage)(frm, nombre)
+        Bombear(1000)
+    End Sub
 
     Friend Function Boton(raiz As Control, nombre As String) As Button
         Return CType(raiz.Controls.Find(nombre, True).Single(), Button)
