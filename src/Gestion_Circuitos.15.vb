@@ -137,7 +137,10 @@ Partial Public Class Gestion_Circuitos
         If e.Button = MouseButtons.Left Then
             Try
                 Await Task.Run(Sub()
+                                   Dim subida As New SubidaDocumentoCircuito With {.func = fn, .id_tipo_fichero = id, .circ_sel = sel_ensayo, .var = visibilidades, .formulario = Me}
+                                   subida.SubirDocumento()
                                End Sub)
+                datos_circuitos_individuales_documentos(sel_ensayo)
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try

@@ -564,12 +564,21 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_dossier_generado` (
   `f_crear` DATETIME NULL,
   `id_circuito` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `cod_circ_dosier` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_circ_dosier`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_entrega_cliente` (
   `f_crear` DATETIME NULL,
-  `id_circuito` INT NULL
+  `id_circuito` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_eliminar` DATETIME NULL,
+  `notas` TEXT NULL,
+  `avance_pintura` DECIMAL(10,2) NULL,
+  `avance_traceado` DECIMAL(10,2) NULL,
+  `avance_aislamiento` DECIMAL(10,2) NULL,
+  `aislamiento` VARCHAR(10) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_estado` (

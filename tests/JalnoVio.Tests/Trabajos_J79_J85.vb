@@ -157,6 +157,42 @@ Public Class Trabajos_J79_J85
         Assert.Equal(iso, Circ.Entero("SELECT id_isometrico FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB1' AND f_insertada = '2026-05-07'", c1))
     End Sub
 
+    <Fact>
+    Public Sub J83_Documentos_notas_log_y_protocolo()
+        Dim asunto As Integer = 924083
+        Dim c1 = Circ.NuevoCircuito(asunto, "J83")
+        Dim idTipo = Circ.TipoFicheroCircuito()
+        Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), "j83_" & c1.ToString(CultureInfo.InvariantCulture) & ".pdf")
+        IO.File.WriteAllText(pdf, "%PDF-1.4 J83")
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Campo(Of SelectorLista)(frm, "_selCircuitos").Marcar(c1)
+            ' Nota del circuito, que aparece en la rejilla y se concluye.
+            Circ.Campo(Of TextBox)(frm, "_tbNotaNueva").Text = "Nota J83"
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AnadirNotaCircuito", Nothing, EventArgs.Empty))
+            Dim dgvNotas = Circ.Campo(Of DataGridView)(frm, "_dgvNotas")
+            Assert.Equal(1, dgvNotas.Rows.Count)
+            dgvNotas.CurrentCell = dgvNotas.Rows(0).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "ConcluirNotaSeleccionada", Nothing, EventArgs.Empty))
+            ' Documento: el botón del tipo de fichero sube el PDF elegido al gestor (SFTP).
+            Dim bt As New Button With {.Tag = idTipo}
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "subir_documento_circuito", bt, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)),
+                                          Sub(f As Form) Circ.ElegirFichero(f, pdf), 2)
+            Assert.Contains("Documento subido", String.Join("|", avisos))
+            ' Protocolo de prueba ("Generar Documento" del botón del protocolo).
+            avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "opciones_documentos_protocolo", Nothing, EventArgs.Empty))
+            Assert.Contains("Protocolo generado", String.Join("|", avisos))
+            ' Log del circuito: recoge la nota y el protocolo.
+            Circ.Llamar(frm, "CargarLogCircuito")
+            Dim log = Circ.Campo(Of RichTextBox)(frm, "_txtLog").Text
+            Assert.Contains("Nota J83", log)
+            Assert.Contains("Protocolo de prueba", log)
+        End Using
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_end_nota_operativa WHERE id_circuito = @p0 AND texto = 'Nota J83' AND f_concluir IS NOT NULL", c1)))
+        Dim idUpload = Circ.Entero("SELECT id_upload FROM wm_uploads_circuitos_protocolo_pruebas WHERE f_eliminar IS NULL AND id_circuito = @p0", c1)
+        Assert.Equal(New IO.FileInfo(pdf).Length.ToString(CultureInfo.InvariantCulture), CStr(Bd.Escalar("SELECT tam_bytes FROM uploads WHERE id_upload = @p0", idUpload)))
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -204,6 +240,25 @@ Friend Module Circ
     Friend Sub Pestana(frm As Gestion_Circuitos, nombre As String)
         Campo(Of TabControl)(frm, "tab_circuito").SelectedTab = Campo(Of TabPage)(frm, nombre)
         Bombear(1000)
+    End Sub
+
+    ''' <summary>Tipo de fichero de documentos de circuito (protocolo de pruebas) con su carpeta SFTP.</summary>
+    Friend Function TipoFicheroCircuito() As Integer
+        Const idTipo As Integer = 924083
+        If CLng(Bd.Escalar("SELECT COUNT(*) FROM gestorDocumental_gestion_upload WHERE id_tipo_fichero = @p0", idTipo)) = 0 Then
+            Dim idRuta = Entero("INSERT INTO rutas (ruta) VALUES ('circuitos_j24') RETURNING id_ruta")
+            Bd.Ejecutar("INSERT INTO gestorDocumental_gestion_upload (id_tipo_fichero, tabla_upload, id_ruta) VALUES (@p0, 'wm_uploads_circuitos_protocolo_pruebas', @p1)", idTipo, idRuta)
+        End If
+        Return idTipo
+    End Function
+
+    ''' <summary>Escribe la ruta en el diálogo de abrir fichero y lo acepta.</summary>
+    Friend Sub ElegirFichero(f As Form, ruta As String)
+        f.Invoke(New MethodInvoker(Sub()
+                                       Dim ctrls = TodosLosControles(f)
+                                       ctrls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.Contains("*")).Text = ruta
+                                       ctrls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                   End Sub))
     End Sub
 
     Friend Function Boton(raiz As Control, nombre As String) As Button
@@ -284,15 +339,18 @@ Friend Module Circ
                                For Each f In Application.OpenForms.Cast(Of Form)().ToList()
                                    If Not f.Modal Then Continue For
                                    textos.Add(String.Join(" ", TodosLosTextos(f)))
-                                   If alAbrir IsNot Nothing AndAlso f.GetType().Assembly Is GetType(Funciones).Assembly Then
+                                   If alAbrir IsNot Nothing Then
                                        Dim a = alAbrir : alAbrir = Nothing
                                        a(f)
                                        If f.IsDisposed OrElse Not f.Visible Then Continue For
                                    End If
                                    Dim tb = TodosLosControles(f).OfType(Of TextBox)().FirstOrDefault()
                                    If tb IsNot Nothing AndAlso pendientes.Count > 0 Then tb.Text = pendientes.Dequeue()
-                                   f.DialogResult = DialogResult.OK
-                                   f.Close()
+                                   Dim cerrar As MethodInvoker = Sub()
+                                                                     f.DialogResult = DialogResult.OK
+                                                                     f.Close()
+                                                                 End Sub
+                                   If f.InvokeRequired Then f.Invoke(cerrar) Else cerrar()
                                Next
                            End Sub
         t.Start()
