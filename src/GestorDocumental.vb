@@ -627,7 +627,7 @@ Public Class GestorDocumental
         Next
 
         client.Disconnect()
-        Return local_download_base_folder & id_upl & "." & extension
+        Return Path.Combine(local_download_base_folder, id_upl & "." & extension)
     End Function
 
     Public Function unir_ficheros_pdf_en_servidor(rutas As List(Of String), nombre_fichero As String) As String

@@ -88,8 +88,7 @@ Public Class Trabajos_J79_J85
     Public Sub J81_Faltas_y_punch_list()
         Dim asunto As Integer = 924081
         Dim c1 = Circ.NuevoCircuito(asunto, "J81")
-        Dim idFormato = Circ.Entero("INSERT INTO DodoM_doc_formato (cod_formato, nombre, titulo, hoja, orientacion, papel, ajustar_ancho, id_asunto) VALUES ('PUNCHLIST','Punch list','PUNCH LIST','Punch','L','A4','1',@p0) RETURNING id_doc_formato", asunto)
-        Bd.Ejecutar("INSERT INTO DodoM_doc_formato_columna (id_doc_formato, orden, campo, rotulo, ancho, alineacion) VALUES (@p0,1,'circuito','TP','14','L'),(@p0,2,'tipo','Cat.','6','C'),(@p0,3,'descripcion','Descripción','50','L'),(@p0,4,'estado','Estado','10','C')", idFormato)
+        Circ.Formato(asunto, "PUNCHLIST", "circuito", "tipo", "descripcion", "estado")
         Dim ruta = IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Listas_Faltas\", "PunchList_ASUNTO_TODAS_" & Date.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
         For Each ext In {".xlsx", ".pdf"}
             IO.File.Delete(ruta & ext)
@@ -193,6 +192,45 @@ Public Class Trabajos_J79_J85
         Assert.Equal(New IO.FileInfo(pdf).Length.ToString(CultureInfo.InvariantCulture), CStr(Bd.Escalar("SELECT tam_bytes FROM uploads WHERE id_upload = @p0", idUpload)))
     End Sub
 
+    <Fact>
+    Public Sub J84_Dosier_del_test_pack()
+        Dim asunto As Integer = 924084
+        Dim c1 = Circ.NuevoCircuito(asunto, "J84")
+        Dim idTipo = Circ.TipoFicheroCircuito()
+        ' Índice del dosier de la obra: blind list y punch list generadas, y un documento subido.
+        Dim fn As New Funciones(asunto.ToString(CultureInfo.InvariantCulture), Auth, "0")
+        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Dim idIndice = Circ.Entero("INSERT INTO DodoM_doc_dosier_indice (cod_dosier, nombre, id_asunto, f_crear) VALUES ('DOSSIER_CALIDAD','Dosier J84',@p0,NOW()) RETURNING id_dosier_indice", asunto)
+        DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 1, .Cod = "BLINDLIST", .Titulo = "Blind list", .Origen = "GENERAR", .CodFormato = "BLINDLIST", .Obligatorio = True}, 92401)
+        DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 2, .Cod = "PUNCHLIST", .Titulo = "Punch list", .Origen = "GENERAR", .CodFormato = "PUNCHLIST"}, 92401)
+        DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 3, .Cod = "PROTOCOLO", .Titulo = "Protocolo firmado", .Origen = "UPLOAD", .IdTipoFichero = idTipo}, 92401)
+        Circ.Formato(asunto, "BLINDLIST", "num_ciega", "plano_linea")
+        Circ.Formato(asunto, "PUNCHLIST", "tipo", "descripcion")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, plano_linea) VALUES ('TB1', @p0, 'PROPIO', 'L-J84')", c1)
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_faltas (id_circuito, tipo_falta, origen, descripcion, f_falta) VALUES (@p0, 'A', 'CLIENTE', 'Falta J84', NOW())", c1)
+        Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), "j84.pdf")
+        Using doc As New PdfSharp.Pdf.PdfDocument()
+            doc.AddPage()
+            doc.Save(pdf)
+        End Using
+        Dim gestor As New GestorDocumental(asunto.ToString(CultureInfo.InvariantCulture), Auth, "0", idTipo.ToString(CultureInfo.InvariantCulture))
+        gestor.subir_documento_archivo(pdf, New Hashtable From {{"id_circuito", c1}}, 1)
+        Dim avisos As List(Of String)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Pestana(frm, "tp_dosier_config")
+            ' El índice muestra las tres secciones y su estado.
+            Dim secciones = Circ.Campo(Of DataTable)(frm, "_dtDosierSecciones")
+            Assert.Equal({"generable", "generable", "upload listo"}, secciones.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("estado"))).ToArray())
+            avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierGenerarCompleto", Nothing, EventArgs.Empty), Nothing, 2)
+        End Using
+        Assert.Contains("COMPLETO generado", String.Join("|", avisos))
+        Dim ruta = CStr(Bd.Escalar("SELECT ruta_pdf FROM DodoM_circuitos_dossier_emision WHERE id_circuito = @p0 AND tipo = 'COMPLETO' AND n_secciones = 3", c1))
+        Using unido = PdfSharp.Pdf.IO.PdfReader.Open(ruta, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+            Assert.True(unido.PageCount >= 3)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -259,6 +297,15 @@ Friend Module Circ
                                        ctrls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.Contains("*")).Text = ruta
                                        ctrls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
                                    End Sub))
+    End Sub
+
+    ''' <summary>Formato de entrega (DodoM_doc_formato) propio del asunto, con sus columnas.</summary>
+    Friend Sub Formato(idAsunto As Integer, cod As String, ParamArray campos() As String)
+        Bd.Ejecutar("UPDATE DodoM_doc_formato SET f_eliminar = NOW() WHERE id_asunto = @p0 AND cod_formato = @p1", idAsunto, cod)
+        Dim id = Entero("INSERT INTO DodoM_doc_formato (cod_formato, nombre, titulo, hoja, orientacion, papel, ajustar_ancho, id_asunto) VALUES (@p0,@p0,@p0,'Hoja1','L','A4','1',@p1) RETURNING id_doc_formato", cod, idAsunto)
+        For i = 0 To campos.Length - 1
+            Bd.Ejecutar("INSERT INTO DodoM_doc_formato_columna (id_doc_formato, orden, campo, rotulo, ancho, alineacion) VALUES (@p0, @p1, @p2, @p2, '20', 'L')", id, i + 1, campos(i))
+        Next
     End Sub
 
     Friend Function Boton(raiz As Control, nombre As String) As Button
@@ -346,9 +393,15 @@ Friend Module Circ
                                    End If
                                    Dim tb = TodosLosControles(f).OfType(Of TextBox)().FirstOrDefault()
                                    If tb IsNot Nothing AndAlso pendientes.Count > 0 Then tb.Text = pendientes.Dequeue()
+                                   ' Acepta como el usuario: el botón Aceptar/OK/Sí si lo hay; si no, cierra con OK.
                                    Dim cerrar As MethodInvoker = Sub()
-                                                                     f.DialogResult = DialogResult.OK
-                                                                     f.Close()
+                                                                     Dim acepta = TodosLosControles(f).OfType(Of Button)().FirstOrDefault(Function(b) {"Aceptar", "OK", "Yes", "Sí"}.Contains(b.Text.Replace("&", "")))
+                                                                     If acepta IsNot Nothing Then
+                                                                         acepta.PerformClick()
+                                                                     Else
+                                                                         f.DialogResult = DialogResult.OK
+                                                                     End If
+                                                                     If Not f.IsDisposed AndAlso f.Visible Then f.Close()
                                                                  End Sub
                                    If f.InvokeRequired Then f.Invoke(cerrar) Else cerrar()
                                Next
