@@ -231,6 +231,38 @@ Public Class Trabajos_J79_J85
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J85_Resumen_global_de_test_packs()
+        Dim asunto As Integer = 924085
+        For Each t In {"gstpr_wm_circuitos", "gstpr_wm_isometricos", "DodoM_circuitos_fechas"}
+            Bd.Ejecutar("UPDATE " & t & " SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Next
+        Dim c1 = Circ.NuevoCircuito(asunto, "J85-A"), c2 = Circ.NuevoCircuito(asunto, "J85-B")
+        ' c1: dos uniones soldables de producción (2" soldada, 4" sin soldar) y la etapa final con fecha.
+        Dim tu = Circ.Entero("INSERT INTO gstpr_iso_tipo_union (tipo_union, cuenta_soldadas, cuenta_soportes) VALUES ('BW J85','1','0') RETURNING id_tipo_union")
+        Dim iso = Circ.NuevoIsometrico(asunto, "J85-ISO")
+        For Each par In {({2.0, 1.0}), ({4.0, 0.0})}
+            Dim u = Circ.NuevaUnion(iso, 0, "W" & par(0).ToString(CultureInfo.InvariantCulture))
+            Dim d = Circ.Entero("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES (@p0, @p0) RETURNING id_diametro", par(0))
+            Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0, is_produccion = 1 WHERE id_union = @p1", c1, u)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, diametro) VALUES (@p0, @p1, @p2)", u, tu, d)
+            If par(1) > 0 Then Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado) VALUES (@p0, NOW())", u)
+        Next
+        Dim etFinal = Circ.Etapa(asunto, "ACEPTACION_CLIENTE", "CLIENTE", "Aceptación")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_fechas_datos (id_circuito, id_circ_fechas, f_etapa, f_crear) VALUES (@p0, @p1, NOW(), NOW())", c1, etFinal)
+        ' c2: una falta abierta.
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_faltas (id_circuito, tipo_falta, origen, descripcion, f_falta) VALUES (@p0, 'B', 'SOLVIREL', 'Falta J85', NOW())", c2)
+        Using frm = Circ.Abrir(asunto)
+            Dim kpis = Circ.Campo(Of Dictionary(Of String, Label))(frm, "_kpis")
+            Assert.Equal({"2", "1", "1", "6", "2", "4"}, {"g_total", "g_faltas", "g_aceptados", "g_pulg_total", "g_pulg_sold", "g_pulg_pdte"}.Select(Function(k) kpis(k).Text).ToArray())
+            ' Tarjetas de circuitos ("Filtrar" sin prueba: todos): avance de soldadura por circuito.
+            Circ.Llamar(frm, "aplicar_filtro_datos_circuito", Nothing, EventArgs.Empty)
+            Dim dgv = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
+            Dim filaC1 = dgv.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id_circuito").Value) = c1)
+            Assert.Equal("33,3 %", CStr(filaC1.Cells("avance").Value))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
