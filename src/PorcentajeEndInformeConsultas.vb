@@ -40,7 +40,7 @@ Public Module PorcentajeEndInformeConsultas
         Return PorcentajeEndLiberacionConsultas.CargarCatalogoReglasInformeEnd(f)
     End Function
 
-    Public Sub CompletarMetricasReglas(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
+    Public Sub EnriquecerFilasReglaConMetricas(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
                                        dt As DataTable,
                                        Optional reportar As Action(Of Integer, Integer) = Nothing,
                                        Optional cancelar As CancellationToken = Nothing)

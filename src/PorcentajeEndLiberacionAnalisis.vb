@@ -300,6 +300,15 @@ Public Module PorcentajeEndLiberacionAnalisis
         Return PorcentajeEndAnalisisAgregado.CargarCuadroAnalisisAgregado(f, modo, Nothing, False)
     End Function
 
+    ''' <summary>
+    ''' Cuadro de análisis del informe de áreas: la estrategia resuelta (rollup, agregado SQL o
+    ''' snapshot unión×END de la sesión activa del proyecto) decide de dónde sale.
+    ''' </summary>
+    Public Function ConstruirCuadro(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
+                                    modo As ModoAnalisisEnd) As CuadroAnalisisEnd
+        Return PorcentajeEndAnalisisAgregado.CargarCuadroAnalisisAgregado(f, modo, PorcentajeEndLiberacionSesion.Instancia(), False)
+    End Function
+
     ''' <summary>Compatibilidad: cuadro analisis desde pivot.</summary>
     Public Function CargarCuadroAnalisisEndPivot(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
                                                  Optional modo As ModoAnalisisEnd = ModoAnalisisEnd.Ejecucion) As CuadroAnalisisEnd

@@ -344,6 +344,13 @@ Public NotInheritable Class PorcentajeEndLiberacionSesion
         Return salida
     End Function
 
+    ''' <summary>Cuadro de liberación desde el snapshot en memoria (el detalle se carga bajo demanda).</summary>
+    Public Function ConstruirDatosCuadro(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
+                                         cargarGridSinRegla As Boolean,
+                                         cfg As PorcentajeEndAsuntoConsultas.ConfigLiberacionEnd) As PorcentajeEndLiberacionConsultas.CuadroLiberacionEndDatos
+        Return ConstruirCuadro(f, cfg, cargarGridSinRegla, False)
+    End Function
+
     Public Function FiltrarDetalle(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas) As DataTable
         ' A session that is not ready gives a table with no columns, not the snapshot schema.
         If Not EstaListo OrElse f Is Nothing Then Return New DataTable()

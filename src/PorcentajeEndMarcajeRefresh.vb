@@ -27,6 +27,8 @@ Public NotInheritable Class PorcentajeEndMarcajeRefresh
         Public FiltroMarcaje As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd
         Public SoloSugeridas As Boolean
         Public SoloBatchPend As Boolean
+        ''' <summary>Filtros de texto del grid de detalle (columna → texto) vigentes al capturar.</summary>
+        Public FiltroExtrasDetalle As Dictionary(Of String, String)
     End Structure
 
     Public Structure ScopeDetalleContext
@@ -87,6 +89,38 @@ Public NotInheritable Class PorcentajeEndMarcajeRefresh
             If snap.FiltroMarcaje.FiltrarFechaProduccion Then Return True
         End If
         Return False
+    End Function
+
+    ''' <summary>
+    ''' Funde en la tabla enlazada al grid las filas recargadas de unas uniones (actualiza las que
+    ''' están, quita las que ya no vienen y añade las nuevas). Devuelve cuántas uniones se fundieron;
+    ''' 0 si no hay tabla enlazada o la forma de las tablas no coincide (el llamador recarga entero).
+    ''' Con expandirBloqueMuestreo quedan seleccionadas también todas las filas recargadas.
+    ''' </summary>
+    Public Shared Function AgregarFilasDetalleEnGrid(dgv As DataGridView, dtParcial As DataTable,
+                                                     idsSeleccion As IList(Of Integer),
+                                                     expandirBloqueMuestreo As Boolean) As Integer
+        If dgv Is Nothing OrElse dgv.IsDisposed OrElse dtParcial Is Nothing OrElse dtParcial.Rows.Count = 0 Then Return 0
+        Dim dtGrid As DataTable = PorcentajeEndGridEstilo.ObtenerDataTableEnlazado(dgv)
+        If dtGrid Is Nothing OrElse Not dtGrid.Columns.Contains("id_union") OrElse Not dtParcial.Columns.Contains("id_union") Then Return 0
+        If PorcentajeEndGridEstilo.EsTablaDetallePivot(dtGrid) <> PorcentajeEndGridEstilo.EsTablaDetallePivot(dtParcial) Then Return 0
+        Dim ids As New HashSet(Of Integer)
+        For Each r As DataRow In dtParcial.Rows
+            If Not r.IsNull("id_union") Then ids.Add(Convert.ToInt32(r("id_union"), Globalization.CultureInfo.InvariantCulture))
+        Next
+        If ids.Count = 0 Then Return 0
+        PorcentajeEndGridEstilo.EjecutarSinFormatoDetalleBindingComplete(
+            Sub() PorcentajeEndGridEstilo.AplicarRefreshParcial(dgv, dtGrid, dtParcial, ids))
+        Dim seleccion As New HashSet(Of Integer)(If(idsSeleccion, New List(Of Integer)()))
+        If expandirBloqueMuestreo Then seleccion.UnionWith(ids)
+        If seleccion.Count > 0 AndAlso dgv.Columns.Contains("id_union") Then
+            dgv.ClearSelection()
+            For Each fila As DataGridViewRow In dgv.Rows
+                If fila.IsNewRow OrElse fila.Cells("id_union").Value Is Nothing OrElse IsDBNull(fila.Cells("id_union").Value) Then Continue For
+                If seleccion.Contains(Convert.ToInt32(fila.Cells("id_union").Value, Globalization.CultureInfo.InvariantCulture)) Then fila.Selected = True
+            Next
+        End If
+        Return ids.Count
     End Function
 
     Public Shared Function DebeCargarDetalle(snap As EstadoRecargaSnap, ctx As ScopeDetalleContext) As Boolean

@@ -26,7 +26,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
             Dim filtro = ConstruirFiltroRemesas()
             ' The query runs on a pool thread. The Await resumes on the UI thread, so the grid and
             ' labels below are updated from that thread.
-            Dim resumen As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarRemesasResumen(filtro))
+            Dim resumen As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarResumenRemesas(filtro))
 
             dgvRemesasResumen.DataSource = resumen
             ConfigurarColumnasRemesasResumen()
@@ -116,7 +116,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
             Dim filtro = ConstruirFiltroRemesas()
             ' The title below treats an id of 0 or less as all remittances in the range.
             filtro.IdEndRemesa = idRemesa
-            Dim detalle As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarRemesasDetalle(filtro))
+            Dim detalle As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarDetalleRemesasPorEnd(filtro))
 
             ' Detail and totals share one grid. The mode records which column layout it currently
             ' holds.
@@ -158,7 +158,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
 
         Try
             Dim filtro = ConstruirFiltroRemesas()
-            Dim totales As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarRemesasTotales(filtro))
+            Dim totales As DataTable = Await Task.Run(Function() PorcentajeEndRemesasDashboardConsultas.CargarTotalesPorEnd(filtro))
 
             _remesasDetalleModo = "totales"
             dgvRemesasDetalle.DataSource = totales

@@ -209,7 +209,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
                CInt(modo).ToString(CultureInfo.InvariantCulture) & "|spool_sinprod"
     End Function
 
-    Private Function ResolverPivotSpoolParaGrid(filtro As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
+    Private Function ObtenerDatosPivotSpool(filtro As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
                                                 modo As PorcentajeEndLiberacionAnalisis.ModoAnalisisEnd,
                                                 forzarRecarga As Boolean) _
         As PorcentajeEndLiberacionAnalisis.DatosPivotAnalisisEnd
@@ -270,7 +270,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
         Return vacio
     End Function
 
-    Private Sub AplicarDatosSpoolEnUi(dtGrid As DataTable, codEnds As IList(Of String), mensajeVacio As String,
+    Private Sub PintarSpoolAnalisis(dtGrid As DataTable, codEnds As IList(Of String), mensajeVacio As String,
                                       filas As Integer, msCarga As Long,
                                       Optional actualizarEstadoBarra As Boolean = True)
         ' The method does nothing if the spool grid has not been created.

@@ -46,7 +46,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
         CargarActividadAsync()
     End Sub
 
-    Private Sub SeleccionarGrupoActividad(grupo As String)
+    Private Sub CambiarGrupoActividad(grupo As String)
         ' Nothing is treated as "", meaning all groups.
         _actGrupo = If(grupo, "")
         VolverResumenActividad()

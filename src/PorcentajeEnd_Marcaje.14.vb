@@ -48,11 +48,11 @@ Partial Class PorcentajeEnd_Marcaje
         End If
         ' Lookups are reloaded on the UI thread before the background resolution uses the draft
         ' codes.
-        CargarLookups(_asunto)
+        Dim lk = CargarLookups(_asunto)
 
-        ' Runs off the UI thread. A Nothing result means no welder/WPS pair was resolved, and the
-        ' method ends without a message.
-        Dim draftSoldadorWps = Await Task.Run(Of (Integer, Integer)?)(Function() ObtenerSoldadorWpsBatchAsuntoExcel(idUnion, codSoldadorDraft, codWpsDraft, batchNoEpDraft, codEndDraft))
+        ' Runs off the UI thread; the correction dialog itself is shown on the UI thread. A Nothing
+        ' result means no welder/WPS pair was chosen, and the method ends without a message.
+        Dim draftSoldadorWps = Await Task.Run(Of (Integer, Integer)?)(Function() MostrarDialogoCorregirProduccion(codIso, codUnion, codSoldadorDraft, codWpsDraft, idSoldador, idWps, nSoldadorProd, idWpsProd, batchNoEpDraft, codEndDraft, lk))
         If Not draftSoldadorWps.HasValue Then Return
 
         Dim msgProduccion As String = Await ActualizarProduccionSoldadorWpsAsync(_funciones, _auth_id, idUnion, draftSoldadorWps.Value.Item1, draftSoldadorWps.Value.Item2)

@@ -579,6 +579,7 @@ Partial Class PorcentajeEnd_Marcaje
         }
         pnlMarcajeZone.Controls.Add(btMarcarTodasPct100)
         pnlMarcajeZone.Controls.Add(btUnionMarcada)
+        pnlMarcajeZone.Controls.Add(CrearComboUtRxOverride())
         pnlMarcajeZone.Controls.Add(btCargarDetalle)
 
 

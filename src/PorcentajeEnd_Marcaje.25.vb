@@ -217,6 +217,12 @@ Partial Public Class PorcentajeEnd_Marcaje
                                      CantidadCircuitosMarcados()
                                      PrecargarCantidadesTrabajadasEjecucionLocal()
                                  End If
+                                 ' A reload asked for while this one ran is started now.
+                                 If recargarTodo Then
+                                     RecargarTodoAsync()
+                                 ElseIf recargarDetalle Then
+                                     RecargarDetalleAsync()
+                                 End If
                              End Sub)
             End If
         End Try

@@ -126,22 +126,16 @@ Partial Public Class PorcentajeEnd_Marcaje
     ''' <summary>Enlaza el pivot de ámbito: por END, o por circuito/isométrico con su lista de END.</summary>
     Private Sub AplicarPivotAmbito(dtPivot As DataTable, codEnds As List(Of String))
         If dgvAmbito Is Nothing OrElse dgvAmbito.IsDisposed Then Return
-        Dim fm = CapturarEstadoRecarga().FiltroMarcaje
-        If codEnds IsNot Nothing AndAlso fm IsNot Nothing AndAlso fm.VerCircuitos Then
-            dgvAmbito.Tag = New Object() {PorcentajeEndGridEstilo.ModoAmbitoCircuito, codEnds}
-        ElseIf codEnds IsNot Nothing AndAlso fm IsNot Nothing AndAlso fm.VerIsometricos Then
-            dgvAmbito.Tag = New Object() {PorcentajeEndGridEstilo.ModoAmbitoIsometrico, codEnds}
-        Else
-            dgvAmbito.Tag = PorcentajeEndGridEstilo.ModoAmbitoPorEnd
-        End If
-        dgvAmbito.DataSource = dtPivot
+        EnlazarGridAmbito(CapturarEstadoRecarga().FiltroMarcaje, dtPivot, codEnds)
         ActualizarEstado()
     End Sub
 
-    ''' <summary>Detalle del snapshot de filtros (pivot por unión); tras una acción solo se acota
-    ''' por asunto para que vuelvan todas las uniones afectadas.</summary>
+    ''' <summary>Detalle del snapshot de filtros (pivot por unión). Tras una acción de marcaje se
+    ''' descartan antes las cachés de numeración, batches ensayados y portadores del asunto, que la
+    ''' acción ha dejado desfasadas.</summary>
     Private Function CargarDetallePivotAmbitoConSnapshot(snap As PorcentajeEndMarcajeRefresh.EstadoRecargaSnap,
                                                          limiteFilas As Integer, trasAccionMarcaje As Boolean) As DataTable
+        If trasAccionMarcaje Then PorcentajeEndLiberacionConsultas.InvalidarCacheEnriquecimientoMarcajeAsunto(_asunto)
         Return PorcentajeEndLiberacionConsultas.CargarDetalleMarcajeEnd(_asunto, If(snap.CodEndDet, ""), If(snap.CodIsoDet, ""),
                                                                         If(snap.Batch, ""), snap.IdArea, snap.SoloSugeridas,
                                                                         snap.SoloBatchPend, 0, limiteFilas, snap.FiltroMarcaje)

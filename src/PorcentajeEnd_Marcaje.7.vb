@@ -391,7 +391,8 @@ Partial Public Class PorcentajeEnd_Marcaje
             .IdArea = idArea,
             .FiltroMarcaje = filtro,
             .SoloSugeridas = chkSoloSugeridas.Checked,
-            .SoloBatchPend = chkSoloBatchPend.Checked
+            .SoloBatchPend = chkSoloBatchPend.Checked,
+            .FiltroExtrasDetalle = CapturarFiltrosExtrasDetalle()
         }
     End Function
 

@@ -451,7 +451,13 @@ Partial Public Class PorcentajeEnd_Marcaje
     Private Sub MostrarCargaPanel(panel As String, visible As Boolean)
         EjecutarEnUi(Sub()
                          Select Case panel
+                             Case "ambito"
+                                 If lblCargaAmbito IsNot Nothing Then lblCargaAmbito.Visible = visible
+                                 If visible Then _cargaAmbitoMostradaDesde = DateTime.UtcNow
+                             Case "detalle"
+                                 If lblCargaDetalle IsNot Nothing Then lblCargaDetalle.Visible = visible
                          End Select
+                         ActualizarBotonDetener()
                      End Sub)
     End Sub
 
