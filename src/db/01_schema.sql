@@ -1150,6 +1150,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_end_nota_operativa` (
   `id_circuito` INT NULL,
   `cod_circuito` VARCHAR(255) NULL,
   `e_concluir` VARCHAR(255) NULL,
+  `fecha_limite` DATE NULL,
   PRIMARY KEY (`id_end_nota_operativa`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
