@@ -1253,7 +1253,28 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_diccionario` (
   `formato` VARCHAR(255) NULL,
   `is_id` TINYINT(1) NULL,
   `tabla_destino` VARCHAR(128) NULL,
-  `columna_destino` VARCHAR(128) NULL
+  `columna_destino` VARCHAR(128) NULL,
+  `id_tipo_fichero` INT NULL,
+  `is_principal` TINYINT(1) NULL,
+  `is_fecha` TINYINT(1) NULL,
+  `is_eliminar` TINYINT(1) NULL,
+  `orden_resolucion` INT NULL,
+  `tabla_origen` VARCHAR(128) NULL,
+  `col_or_id` VARCHAR(128) NULL,
+  `col_or_lectura` VARCHAR(128) NULL,
+  `campo_tabla_ids` VARCHAR(128) NULL,
+  `col_or_id_aux1` VARCHAR(128) NULL,
+  `col_or_id_aux2` VARCHAR(128) NULL,
+  `col_or_id_aux3` VARCHAR(128) NULL,
+  `col_or_id_aux4` VARCHAR(128) NULL,
+  `col_dt_lectura` VARCHAR(128) NULL,
+  `col_dt_id_aux1` VARCHAR(128) NULL,
+  `col_dt_id_aux2` VARCHAR(128) NULL,
+  `col_dt_id_aux3` VARCHAR(128) NULL,
+  `col_dt_id_aux4` VARCHAR(128) NULL,
+  `modo_dml` VARCHAR(30) NULL,
+  `id_etapa_destino` INT NULL,
+  KEY (`id_asunto`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
@@ -1262,6 +1283,7 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
   `id_asunto` INT NULL,
   `cod_fichero_csv` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
   `estado_fase1_staging` VARCHAR(50) NULL,
   `hash_fichero` VARCHAR(255) NULL,
   `tamano` INT NULL,

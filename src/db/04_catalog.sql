@@ -159,3 +159,10 @@ INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
   (11, 'dt_pendientes_spools', 'cronograma'),
   (12, 'dt_pendientes_soportes', 'cronograma'),
   (13, 'dt_cronograma_horizontal', 'cronograma');
+
+-- Tipos de fichero del importador de cliente LorneRel (importacion_datos_cliente: CodTipoFicheroWdump/Sdump/Fjdump);
+-- el código resuelve id_tipo_fichero por cod_tipo_fichero.
+INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUES
+  (1, 'WDUMP'),
+  (2, 'SDUMP'),
+  (3, 'FJDUMP');
