@@ -28,6 +28,21 @@ Public Class Trabajos_J60_J66
         Return obj.GetType().GetField(nombre, F).GetValue(obj)
     End Function
 
+    ''' <summary>Libro .xlsx pequeño como los que devuelve el portal del cliente (cabecera en la fila 1).</summary>
+    Private Shared Sub EscribirXlsx(ruta As String, ParamArray filas()() As String)
+        Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook()
+        Dim hoja = wb.CreateSheet("Sheet1")
+        For i = 0 To filas.Length - 1
+            Dim fila = hoja.CreateRow(i)
+            For j = 0 To filas(i).Length - 1
+                If filas(i)(j).Length > 0 Then fila.CreateCell(j).SetCellValue(filas(i)(j))
+            Next
+        Next
+        Using fs = File.Create(ruta)
+            wb.Write(fs)
+        End Using
+    End Sub
+
     Private Shared Sub PrepararAsunto(idAsunto As Integer, codigo As String)
         Bd.Ejecutar("DELETE FROM asuntos WHERE id_asunto = @p0", idAsunto)
         Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", idAsunto, codigo)
@@ -62,6 +77,110 @@ Public Class Trabajos_J60_J66
     Private Shared Function NuevoImportador(idAsunto As Integer) As importacion_datos_cliente
         Return New importacion_datos_cliente(New Conexion(Nothing), idAsunto.ToString(), "j22test", "1")
     End Function
+
+    ''' <summary>Isométrica, spool y unión del asunto con su fila de producción; devuelve id_union.</summary>
+    Private Shared Function CrearUnionSoldada(idAsunto As Integer, iso As String, spool As String, union As String, fechaSoldado As Object) As Integer
+        Dim idIso = CInt(Bd.Escalar("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_isometrico", idAsunto, iso))
+        Dim idTramo = CInt(Bd.Escalar("INSERT INTO gstpr_wm_tramos (id_isometrico, cod_tramo, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_tramo", idIso, spool))
+        Dim idUnion = CInt(Bd.Escalar("INSERT INTO gstpr_wm_uniones (id_isometrico, id_tramo, cod_union, f_crear) VALUES (@p0, @p1, @p2, NOW()) RETURNING id_union", idIso, idTramo, union))
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado, f_crear) VALUES (@p0, @p1, NOW())", idUnion, fechaSoldado)
+        Return idUnion
+    End Function
+
+    <Fact>
+    Public Sub J62_Generar_fichero_produccion_por_fecha()
+        Const idAsunto = 922062
+        PrepararAsunto(idAsunto, "J62TEST")
+        Bd.Ejecutar("DELETE l, d FROM DodoM_cliente_uniones_envio_lote l LEFT JOIN DodoM_cliente_uniones_envio_det d ON d.id_envio_lote = l.id_envio_lote WHERE l.id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim fecha As New Date(2025, 4, 7)
+        Dim idSoldada = CrearUnionSoldada(idAsunto, "J62-ISO-1", "SP01", "W1", fecha.AddHours(10))
+        CrearUnionSoldada(idAsunto, "J62-ISO-2", "SP01", "W9", fecha.AddDays(-1))
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            ' Lo que hace btnClienteGenerarProduccionFecha tras la vista previa y el «Sí».
+            Dim res = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, False, CType(fecha, Date?))
+            Dim dataset = CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(res, "Tablas")), DataTable)
+            Assert.Equal(1, dataset.Rows.Count)
+            Assert.Equal("W1", CStr(dataset.Rows(0)("Weld No.")))
+            Assert.Equal("07-Apr-2025", CStr(dataset.Rows(0)("Weld Date")))
+            Dim exportable = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", dataset, True, True), DataTable)
+            Dim ruta = CStr(Llamar(frm, "GuardarDatasetProduccionClienteEnExcel", exportable, fecha, False, CType(fecha, Date?)))
+            Assert.EndsWith("07042025-Import_Weld Progress.xls", ruta)
+            Assert.True(File.Exists(ruta), ruta)
+            Dim idLote = CLng(Valor(res, "IdEnvioLote"))
+            Assert.True(idLote > 0)
+            Assert.Equal(CLng(idSoldada), CLng(Bd.Escalar("SELECT id_union FROM DodoM_cliente_uniones_envio_det WHERE id_envio_lote = @p0", idLote)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J63_Solicitud_spools_y_relleno_Erection_Progress()
+        Const idAsunto = 922063
+        PrepararAsunto(idAsunto, "J63TEST")
+        Bd.Ejecutar("DELETE FROM DodoM_cliente_spools_envio_lote WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idUnion = CrearUnionSoldada(idAsunto, "J63-ISO-1", "SP01", "W1", DBNull.Value)
+        Dim idTramo = CInt(Bd.Escalar("SELECT id_tramo FROM gstpr_wm_uniones WHERE id_union = @p0", idUnion))
+        ' Hito ERECTED (etapa 15) del spool, aún no solicitado a LorneRel.
+        Bd.Ejecutar("INSERT INTO DodoM_tramos_fechas_datos (id_tramo, id_etapa_produccion, f_etapa, f_crear) VALUES (@p0, 15, '2025-05-02', NOW())", idTramo)
+        Dim hoy = Date.Today
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            ' Botón 1: solicitud confirmada (segunda llamada del handler) y fichero 1.
+            Dim sol = Llamar(frm, "EjecutarSolicitudSpoolsCliente", hoy, True)
+            Dim dt = CType(Llamar(frm, "ObtenerTablaSolicitudSpools", Valor(sol, "Tablas")), DataTable)
+            Assert.Equal(1, dt.Rows.Count)
+            Dim fichero1 = CStr(Llamar(frm, "GuardarSolicitudSpoolsEnExcel", dt, hoy))
+            Assert.True(File.Exists(fichero1), fichero1)
+            Dim idLote = CLng(Valor(sol, "IdEnvioLoteSpool"))
+            Assert.True(idLote > 0)
+            ' Botón 2: LorneRel devuelve la plantilla con el spool y la columna ERECTED vacía.
+            Assert.Equal(idLote, CLng(Llamar(frm, "ResolverIdEnvioLoteSpoolsActivo")))
+            Dim rutaPlantilla = Path.Combine(Path.GetTempPath(), "j63_ep_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            EscribirXlsx(rutaPlantilla, {"ISO Number", "Spool No.", "FABRICATED", "ERECTED"}, {"J63-ISO-1", "SP01", "", ""})
+            Dim fechas = Llamar(frm, "CargarFechasSpoolsExportBd")
+            Dim det = Llamar(frm, "CargarDetalleLoteSpools", idLote)
+            Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", rutaPlantilla, fechas, det, idLote)
+            Assert.Equal(0, CInt(Valor(analisis, "TotalNoDevueltos")))
+            Dim res = Llamar(frm, "RellenarPlantillaErection", rutaPlantilla, idLote, analisis, fechas)
+            Assert.Equal(1, CInt(Valor(res, "FilasRellenadas")))
+            Dim leida = ErectionProgressXlsxReader.LeerPlantilla(CStr(Valor(res, "RutaSalida")))
+            Assert.Equal("J63-ISO-1", leida.Filas(0).IsoNumber)
+            Assert.Equal("CERRADO", CStr(Bd.Escalar("SELECT estado_lote FROM DodoM_cliente_spools_envio_lote WHERE id_envio_lote_spool = @p0", idLote)))
+            Assert.Equal("EN_PLANTILLA", CStr(Bd.Escalar("SELECT estado_reconciliacion FROM DodoM_cliente_spools_envio_det WHERE id_envio_lote_spool = @p0", idLote)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J64_Solicitud_bridadas_y_relleno_Flange_Joint()
+        Const idAsunto = 922064
+        PrepararAsunto(idAsunto, "J64TEST")
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idUnion = CrearUnionSoldada(idAsunto, "J64-ISO-1", "SP01", "BT7", DBNull.Value)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union = @p0", idUnion)
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            ' Botón 1: aprietes pendientes y fichero 1 sobre la plantilla Flange_Solicitud_LorneRel.
+            Dim sol = Llamar(frm, "CargarDatasetSolicitudBridadas")
+            Dim dt = CType(Valor(sol, "Dataset"), DataTable)
+            Assert.Equal(1, dt.Rows.Count)
+            Assert.Equal("BT7", CStr(dt.Rows(0)("FLANGE NO")))
+            Dim fichero1 = CStr(Llamar(frm, "GuardarSolicitudBridadasEnExcel", dt))
+            Assert.True(File.Exists(fichero1), fichero1)
+            ' Botón 2: FlangeJointProgress devuelto por LorneRel.
+            Dim ruta = Path.Combine(Path.GetTempPath(), "j64_fj_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            EscribirXlsx(ruta, {"Iso Number", "BT No.", "JOINT DATE", "REPORT NBR", "JOINTER", "TAG NBR", "TIGHTENING TOOL ID"},
+                         {"J64-ISO-1", "BT7", "", "", "", "", ""})
+            Dim plantilla = FlangeJointXlsxReader.LeerPlantilla(ruta)
+            Llamar(frm, "ValidarColumnasRellenoFlangeJoint", plantilla)
+            Dim datos = Llamar(frm, "CargarDatasetRellenoBridadas")
+            Dim claves = Llamar(frm, "ConstruirDiccionarioRellenoBridadas", datos)
+            Dim res = Llamar(frm, "EscribirRellenoFlangeJoint", ruta, plantilla, claves)
+            Assert.Equal(1, CInt(Valor(res, "FilasEscritas")))
+            Using fs = File.OpenRead(CStr(Valor(res, "RutaSalida")))
+                Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetAt(0)
+                Assert.Equal("03-Jun-2025", hoja.GetRow(1).GetCell(2).StringCellValue)
+            End Using
+        End Using
+    End Sub
 
     <Fact>
     Public Sub J60_Importar_WDUMP_staging_y_DML()
