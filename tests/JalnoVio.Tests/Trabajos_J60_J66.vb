@@ -183,6 +183,91 @@ Public Class Trabajos_J60_J66
     End Sub
 
     <Fact>
+    Public Sub J65_Scripts_control_cliente_rechazadas_y_comparar_envio()
+        Const idAsunto = 922065
+        PrepararAsunto(idAsunto, "J65TEST")
+        Bd.Ejecutar("DELETE FROM DodoM_cliente_uniones_control WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idEnFichero = CrearUnionSoldada(idAsunto, "J65-ISO-1", "SP01", "W1", New Date(2025, 7, 1))
+        Dim idNueva = CrearUnionSoldada(idAsunto, "J65-ISO-2", "SP01", "W2", New Date(2025, 7, 2))
+        Bd.Ejecutar("INSERT INTO DodoM_cliente_uniones_control (id_asunto, id_union, estado_control, cliente_motivo_rechazo) VALUES (@p0, @p1, 'ENVIADA', 'Falta WPS')", idAsunto, idEnFichero)
+        ' Fichero de referencia (último WDUMP descargado) con la unión W1 casada en sus tablas de control.
+        Bd.Ejecutar("DROP TABLE IF EXISTS DodoM_import_j65test_wdump_ids")
+        Bd.Ejecutar("DROP TABLE IF EXISTS DodoM_import_j65test_wdump_csv")
+        Bd.Ejecutar("CREATE TABLE DodoM_import_j65test_wdump_csv (id_desglose_csv BIGINT PRIMARY KEY, id_fichero BIGINT)")
+        Bd.Ejecutar("CREATE TABLE DodoM_import_j65test_wdump_ids (id_desglose_csv BIGINT PRIMARY KEY, id_union INT)")
+        Bd.Ejecutar("INSERT INTO DodoM_import_j65test_wdump_csv VALUES (1, 9650)")
+        Bd.Ejecutar("INSERT INTO DodoM_import_j65test_wdump_ids VALUES (1, @p0)", idEnFichero)
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            ' «Aplicar rechazadas»: el script de db/ con SET @id_asunto sustituido, como EjecutarScriptControlClienteAsync.
+            Dim script = File.ReadAllText(Path.Combine(RaizRepositorio(), "src", "db", "aplicar_rechazadas_por_fichero_pre.sql"))
+            Dim sql = CStr(Llamar(frm, "AplicarVariablesSetSql", script, New Dictionary(Of String, String) From {{"id_asunto", idAsunto.ToString()}}))
+            Dim tablas = CType(Llamar(frm, "EjecutarSqlMultiplesResultados", sql), List(Of DataTable))
+            Assert.Equal(2, tablas.Count)
+            Assert.Equal("RECHAZADA_CLIENTE", CStr(Bd.Escalar("SELECT motivo_pendiente FROM DodoM_cliente_uniones_control WHERE id_union = @p0", idEnFichero)))
+            ' «Comparar datos a enviar» contra id_fichero_ref: solo sale la unión soldada que no está en el fichero.
+            Dim res = CType(Llamar(frm, "EjecutarComparacionEnvioCliente", 9650L), List(Of DataTable))
+            Dim dataset = res.First(Function(t) t.Columns.Contains("Weld No."))
+            Assert.Equal({"W2"}, dataset.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Weld No."))).ToArray())
+            Assert.Equal(CLng(idNueva), CLng(Bd.Escalar("SELECT d.id_union FROM DodoM_cliente_uniones_envio_det d JOIN DodoM_cliente_uniones_envio_lote l " &
+                                                        "ON l.id_envio_lote = d.id_envio_lote WHERE l.id_asunto = @p0 ORDER BY d.id_envio_lote DESC LIMIT 1", idAsunto)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J66_No_homologadas_y_vigencia_coladas()
+        Const idAsunto = 922066
+        PrepararAsunto(idAsunto, "J66TEST")
+        Bd.Ejecutar("DELETE FROM DodoM_cliente_uniones_control WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM DodoM_material_aporte_colada_vigencia WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE h FROM DodoM_combinaciones_wps_hash h JOIN gstpr_calidad_wps w ON w.id_wps = h.id_wps WHERE w.procedimiento = 'WPS-J66-GTAW'")
+        Bd.Ejecutar("DELETE FROM DodoM_HomologacionSoldadores WHERE cod_empleado = '922066'")
+        Bd.Ejecutar("DELETE FROM gstpr_calidad_wps WHERE procedimiento = 'WPS-J66-GTAW'")
+        Bd.Ejecutar("DELETE FROM gstpr_calidad_material_base WHERE material_base = 'ER70S-J66'")
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idUnion = CrearUnionSoldada(idAsunto, "J66-ISO-1", "SP01", "W1", New Date(2025, 8, 1))
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET soldador1 = 922066, proceso_soldadura = 'GTAW', wps = NULL WHERE id_union = @p0", idUnion)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, f_crear) VALUES (@p0, 'BW', NOW())", idUnion)
+        Dim idWps = CInt(Bd.Escalar("INSERT INTO gstpr_calidad_wps (procedimiento, e_todos) VALUES ('WPS-J66-GTAW', 0) RETURNING id_wps"))
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_wps, proceso_soldadura, f_crear) VALUES (@p0, 'GTAW', NOW())", idWps)
+        Bd.Ejecutar("INSERT INTO DodoM_HomologacionSoldadores (cod_empleado, id_wps, f_homologacion, f_crear) VALUES ('922066', @p0, '2024-01-01', NOW())", idWps)
+        Bd.Ejecutar("INSERT INTO DodoM_wps_no_homologado_log (id_union, cod_empleado, f_soldado, proceso_soldadura, f_crear) VALUES (@p0, '922066', '2025-08-01', 'GTAW', NOW())", idUnion)
+        ' No homologadas: vista «Solo casables» y marcado en lote (lo que ejecuta MarcarCasablesLote tras el «Sí»).
+        Using frm As New LorneRel_NoHomologadasForm(idAsunto, "j22test")
+            Llamar(frm, "CargarRevalidacion", "CASABLE")
+            Dim dt = CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable)
+            Assert.Equal(1, dt.Rows.Count)
+            Assert.Equal("CASADA_SIN_WPS", CStr(dt.Rows(0)("estado")))
+            Bd.Escalar("CALL sp_no_homologadas_marcar_resueltas_para_reenvio(@p0, 0, 'j22test', 1, @p1)", idAsunto, CStr(Llamar(frm, "ObtenerMotivoResolucion")))
+            Assert.Equal(CLng(idWps), CLng(Bd.Escalar("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE id_union = @p0", idUnion)))
+            Assert.Equal("PENDIENTE_REENVIO", CStr(Bd.Escalar("SELECT estado_control FROM DodoM_cliente_uniones_control WHERE id_union = @p0", idUnion)))
+        End Using
+        ' Coladas: buscar el material de aporte, guardar dos vigencias (la segunda cierra la primera) y listar.
+        Dim idMat = CInt(Bd.Escalar("INSERT INTO gstpr_calidad_material_base (material_base, f_number) VALUES ('ER70S-J66', '6') RETURNING id_material_base"))
+        Using frm As New MaterialAporteColadaVigenciaForm(idAsunto, "j22test")
+            CType(Valor(frm, "txtBuscarMaterial"), TextBox).Text = "ER70S-J66"
+            Llamar(frm, "BuscarMaterial", Nothing, EventArgs.Empty)
+            Assert.Equal(idMat.ToString(), CType(Valor(frm, "txtIdMaterial"), TextBox).Text)
+            For Each v In {("C-100", New Date(2025, 1, 1)), ("C-200", New Date(2025, 6, 1))}
+                Bd.Escalar("CALL sp_colada_vigencia_guardar(@p0, @p1, @p2, @p3, 'j22test')", idAsunto, idMat, v.Item1, v.Item2)
+            Next
+            Llamar(frm, "RefrescarLista", Nothing, EventArgs.Empty)
+            Dim dt = CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable)
+            Assert.Equal(2, dt.Rows.Count)
+            Assert.Equal("2025-05-31", CDate(dt.Select("colada = 'C-100'")(0)("f_fin")).ToString("yyyy-MM-dd"))
+        End Using
+    End Sub
+
+    ''' <summary>Carpeta raíz del repositorio (la que contiene src/JalnoVio.vbproj), subiendo desde las pruebas.</summary>
+    Private Shared Function RaizRepositorio() As String
+        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "src", "JalnoVio.vbproj"))
+            dir = dir.Parent
+        End While
+        Return dir.FullName
+    End Function
+
+    <Fact>
     Public Sub J60_Importar_WDUMP_staging_y_DML()
         PrepararImportacionWdump(AsuntoPrueba, "J60TEST")
         Dim ruta = Path.Combine(Path.GetTempPath(), "j60_wdump_" & Guid.NewGuid().ToString("N") & ".csv")
