@@ -267,33 +267,85 @@ Public Class Trabajos_J60_J66
         Return dir.FullName
     End Function
 
+    ''' <summary>
+    ''' Fase 1 de un WDUMP (TXT/CSV) como btnFase1Cargar: staging + control IDs; devuelve el id_fichero.
+    ''' </summary>
+    Private Shared Function CargarFase1Wdump(frm As LorneRel_ResumenImportacionForm, imp As importacion_datos_cliente, ParamArray lineas() As String) As Long
+        Dim ruta = Path.Combine(Path.GetTempPath(), "wdump_" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllLines(ruta, lineas)
+        Dim r1 = Llamar(frm, "EjecutarFase1EnSegundoPlano", ruta, False, Nothing)
+        Assert.True(CBool(Valor(r1, "Ok")), "fase 1: " & CStr(Valor(r1, "MensajeError")) & " / " & imp.UltimoError)
+        Return imp.UltimoIdFichero
+    End Function
+
+    ''' <summary>
+    ''' Tras la fase 1: confirmar la revisión (LorneRel_CompaneroConflictosForm.btnConfirmar antes de control IDs),
+    ''' INSERT maestros, análisis de fase 2 y «2. Aplicar INSERT/UPDATE» (btnFase2AplicarDml).
+    ''' </summary>
+    Private Shared Sub AplicarFase2(frm As LorneRel_ResumenImportacionForm, imp As importacion_datos_cliente, idFichero As Long)
+        imp.ConfirmarDecisionesConflictosImportacion(idFichero, Nothing, True)
+        Assert.Equal(0, imp.ContarConflictosBloqueantesImportacion(idFichero))
+        Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(idFichero, False, Nothing, Nothing), "INSERT maestros: " & imp.UltimoError)
+        Dim r2 = Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing))
+        Assert.True(CBool(Valor(r2, "Ok")), "fase 2: " & CStr(Valor(r2, "MensajeError")))
+        Dim planes = CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion))
+        Assert.True(imp.EjecutarPlanesImportacionDml(planes, Nothing, Nothing, Nothing, idFichero), "DML: " & imp.UltimoError)
+    End Sub
+
+    Private Const CabeceraWdump = "ISO Number;Spool No.;Weld No.;Weld Type;Dia inch;Weld Date"
+
+    Private Shared Function FechaSoldado(idAsunto As Integer, union As String) As String
+        Return CStr(Bd.Escalar("SELECT DATE_FORMAT(p.fecha_soldado, '%Y-%m-%d') FROM gstpr_wm_datos_produccion_union p " &
+            "JOIN gstpr_wm_uniones u ON u.id_union = p.id_union JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico " &
+            "WHERE i.id_asunto = @p0 AND u.cod_union = @p1 AND p.f_eliminar IS NULL", idAsunto, union))
+    End Function
+
     <Fact>
     Public Sub J60_Importar_WDUMP_staging_y_DML()
         PrepararImportacionWdump(AsuntoPrueba, "J60TEST")
-        Dim ruta = Path.Combine(Path.GetTempPath(), "j60_wdump_" & Guid.NewGuid().ToString("N") & ".csv")
-        File.WriteAllLines(ruta, {
-            "ISO Number;Spool No.;Weld No.;Weld Type;Dia inch;Weld Date",
-            "J60-ISO-1;SP01;W1;BW;2;01-Mar-2025",
-            "J60-ISO-1;SP01;W2;SW;1;"})
         Dim imp = NuevoImportador(AsuntoPrueba)
         Using frm As New LorneRel_ResumenImportacionForm(imp)
-            Dim r1 = Llamar(frm, "EjecutarFase1EnSegundoPlano", ruta, False, Nothing)
-            Assert.True(CBool(Valor(r1, "Ok")), "fase 1: " & CStr(Valor(r1, "MensajeError")) & " / " & imp.UltimoError)
-            Dim idFichero = imp.UltimoIdFichero
+            Dim idFichero = CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-1;SP01;W1;BW;2;01-Mar-2025", "J60-ISO-1;SP01;W2;SW;1;")
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
-            ' Confirmar en la revisión de diferencias (LorneRel_CompaneroConflictosForm.btnConfirmar, modo antes de control IDs).
-            imp.ConfirmarDecisionesConflictosImportacion(idFichero, Nothing, True)
-            Assert.Equal(0, imp.ContarConflictosBloqueantesImportacion(idFichero))
-            Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(idFichero, False, Nothing, Nothing), "INSERT maestros: " & imp.UltimoError)
-            Dim r2 = Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing))
-            Assert.True(CBool(Valor(r2, "Ok")), "fase 2: " & CStr(Valor(r2, "MensajeError")))
-            ' «2. Aplicar INSERT/UPDATE» (btnFase2AplicarDml) con los planes del análisis.
-            Dim planes = CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion))
-            Assert.True(imp.EjecutarPlanesImportacionDml(planes, Nothing, Nothing, Nothing, idFichero), "DML: " & imp.UltimoError)
-            Assert.Equal("2025-03-01", CStr(Bd.Escalar("SELECT DATE_FORMAT(p.fecha_soldado, '%Y-%m-%d') FROM gstpr_wm_datos_produccion_union p " &
-                "JOIN gstpr_wm_uniones u ON u.id_union = p.id_union JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico " &
-                "WHERE i.id_asunto = @p0 AND u.cod_union = 'W1' AND p.f_eliminar IS NULL", AsuntoPrueba)))
+            AplicarFase2(frm, imp, idFichero)
+        End Using
+        ' Isométrica, spool y uniones creados desde el fichero, y la fecha de soldadura escrita por el DML.
+        Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_tramos t ON t.id_tramo = u.id_tramo " &
+                                         "JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico WHERE i.id_asunto = @p0 AND i.cod_isometrico = 'J60-ISO-1' AND t.cod_tramo = 'SP01'", AsuntoPrueba)))
+        Assert.Equal("2025-03-01", FechaSoldado(AsuntoPrueba, "W1"))
+    End Sub
+
+    <Fact>
+    Public Sub J61_Conflictos_importacion_y_revision()
+        Const idAsunto = 922061
+        PrepararImportacionWdump(idAsunto, "J61TEST")
+        Dim imp = NuevoImportador(idAsunto)
+        Using frm As New LorneRel_ResumenImportacionForm(imp)
+            AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;01-Mar-2025"))
+            ' El cliente devuelve otra fecha de soldadura para W1 en el WDUMP siguiente.
+            Dim id2 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;05-Mar-2025")
+            ' LorneRel_CompaneroConflictosForm: «Detectar», revisar la fila y elegir «gana fichero», exportar el script.
+            Assert.Equal(1, imp.DetectarConflictosImportacion(id2, Nothing))
+            Dim conf = imp.ListarConflictosImportacion(id2, True).Rows(0)
+            Assert.Equal("VALORES_DISTINTOS", CStr(conf("tipo_conflicto")))
+            Assert.Equal("fecha_soldado", CStr(conf("columna_destino")))
+            Assert.Equal("GANA_BD", CStr(conf("sugerencia")))
+            Assert.True(imp.GuardarDecisionConflictoImportacion(CLng(conf("id_conflicto")), "FICHERO"))
+            Dim script = Path.Combine(Path.GetTempPath(), "j61_conflictos_" & Guid.NewGuid().ToString("N") & ".sql")
+            Assert.Equal(1, imp.ExportarScriptConflictosCompanero(id2, script))
+            Assert.Contains("SET `fecha_soldado`='2025-03-05'", File.ReadAllText(script))
+            ' Confirmar y aplicar: la decisión del operador deja pasar el valor del fichero.
+            AplicarFase2(frm, imp, id2)
+            Assert.Equal("2025-03-05", FechaSoldado(idAsunto, "W1"))
+            ' «Ver conciliación control IDs» y «Auditoría BD vs fichero» sobre el fichero aplicado.
+            Dim conciliacion = imp.ObtenerConciliacionControlIds(id2)
+            Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
+            Assert.Equal("J61-ISO-1", CStr(conciliacion.Rows(0)("num_iso_codigo")))
+            Assert.Equal(0, CInt(conciliacion.Rows(0)("rev_sin_casar")))
+            Dim auditoria = imp.AuditarClavesBdVsFichero(id2, Nothing, True, True, 5000)
+            Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
+            Assert.NotNull(auditoria)
         End Using
     End Sub
 End Class
