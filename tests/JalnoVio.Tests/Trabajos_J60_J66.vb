@@ -348,4 +348,57 @@ Public Class Trabajos_J60_J66
             Assert.NotNull(auditoria)
         End Using
     End Sub
+
+    ' ------------------------------------------------------------------ reglas de la importación (J60/J61)
+
+    <Fact>
+    Public Sub Reglas_importacion_cabecera_y_tipo_de_fichero()
+        Assert.Equal("WDUMP", importacion_datos_cliente.InferirCodTipoFicheroDesdeCabecera({"ISO Number", "Spool No.", "Weld No."}))
+        Assert.Equal("SDUMP", importacion_datos_cliente.InferirCodTipoFicheroDesdeCabecera({"ISO Number", "Spool No.", "ERECTED"}))
+        Assert.Equal("FJDUMP", importacion_datos_cliente.InferirCodTipoFicheroDesdeCabecera({"Commissioning Package", "BT No.", "Joint Date"}))
+        Assert.Equal("", importacion_datos_cliente.InferirCodTipoFicheroDesdeCabecera({"ISO Number"}))
+        PrepararAsunto(922067, "J67REGLAS")
+        Dim imp = NuevoImportador(922067)
+        Dim ruta = Path.Combine(Path.GetTempPath(), "reglas_" & Guid.NewGuid().ToString("N") & ".csv")
+        ' La cabecera debe casar con el tipo activo del combo; un fichero sin filas tampoco pasa.
+        For Each caso In {("WDUMP", {"ISO Number;Spool No.;ERECTED", "I1;S1;01-Jan-2025"}, "faltan columnas obligatorias en cabecera: Weld No."),
+                          ("SDUMP", {"ISO Number;Spool No.;Weld No.", "I1;S1;W1"}, "Probable fichero WDUMP"),
+                          ("FJDUMP", {"Commissioning Package;BT No.;Weld No.", "C1;B1;W1"}, "Cambie el combo a WDUMP"),
+                          ("WDUMP", {"ISO Number;Spool No.;Weld No."}, "al menos cabecera y una fila")}
+            imp.CodTipoFicheroImportacion = caso.Item1
+            File.WriteAllLines(ruta, caso.Item2)
+            Assert.False(imp.ProcesarFicheroCompleto(ruta))
+            Assert.Contains(caso.Item3, imp.UltimoError)
+        Next
+        Assert.False(imp.ProcesarFicheroCompleto(ruta & ".no"))
+        Assert.StartsWith("No existe el fichero", imp.UltimoError)
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM dodoM_import_ficheros WHERE id_asunto = 922067")))
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_importacion_mismo_fichero_y_solo_generar_sql()
+        Const idAsunto = 922068
+        PrepararImportacionWdump(idAsunto, "J68REGLAS")
+        Dim lineas = {CabeceraWdump, "J68-ISO-1;SP01;W1;BW;2;01-Mar-2025"}
+        Dim imp = NuevoImportador(idAsunto)
+        ' «Solo generar SQL»: la fase 1 deja el staging y el SQL de control IDs, sin análisis ni maestros.
+        imp.SoloGenerarSqlControlIdsTrasFase1 = True
+        Using frm As New LorneRel_ResumenImportacionForm(imp)
+            Dim ruta = Path.Combine(Path.GetTempPath(), "j68_" & Guid.NewGuid().ToString("N") & ".csv")
+            File.WriteAllLines(ruta, lineas)
+            Dim r1 = Llamar(frm, "EjecutarFase1EnSegundoPlano", ruta, False, Nothing)
+            Assert.True(CBool(Valor(r1, "Ok")), CStr(Valor(r1, "MensajeError")))
+            Assert.True(CBool(Valor(r1, "OmitirFase2")))
+            Assert.Contains("INSERT IGNORE INTO `DodoM_import_j68reglas_wdump_ids`", imp.UltimoSqlControlIdsGenerado)
+            Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)))
+            Dim idFichero = imp.UltimoIdFichero
+            ' El mismo contenido con otro nombre se reconoce por hash y reutiliza el id_fichero.
+            Dim copia = Path.Combine(Path.GetTempPath(), "j68_copia_" & Guid.NewGuid().ToString("N") & ".csv")
+            File.WriteAllLines(copia, lineas)
+            imp.SoloGenerarSqlControlIdsTrasFase1 = False
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarFase1EnSegundoPlano", copia, False, Nothing), "Ok")), imp.UltimoError)
+            Assert.Equal(idFichero, imp.UltimoIdFichero)
+            Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM dodoM_import_ficheros WHERE id_asunto = @p0", idAsunto)))
+        End Using
+    End Sub
 End Class
