@@ -401,4 +401,104 @@ Public Class Trabajos_J60_J66
             Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM dodoM_import_ficheros WHERE id_asunto = @p0", idAsunto)))
         End Using
     End Sub
+
+    ' ------------------------------------------------------------------ reglas de los ficheros de cliente (J62–J66)
+
+    <Fact>
+    Public Sub Reglas_produccion_cliente_filas_exportables_dwir_y_atrasada()
+        ' Las uniones sin WDUMP solo salen si se incluyen (y entonces sin el aviso); las fechas NA quedan vacías.
+        Dim ds As New DataTable()
+        For Each c In {"ISO Number", "Weld No.", "Weld Date", "Error"}
+            ds.Columns.Add(c)
+        Next
+        ds.Rows.Add("I1", "W1", "NA", "Sin WPS | no existe en LorneRel")
+        ds.Rows.Add("I1", "W2", "01-Apr-2025", DBNull.Value)
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(922062))
+            Dim sinIncluir = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, False), DataTable)
+            Assert.Equal({"W2"}, sinIncluir.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Weld No."))).ToArray())
+            Dim incluidas = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, True), DataTable)
+            Assert.Equal(2, incluidas.Rows.Count)
+            Assert.Equal("Sin WPS", CStr(incluidas.Rows(0)("Error")))
+            Assert.True(incluidas.Rows(0).IsNull("Weld Date"))
+        End Using
+        ' DWIR: el mismo día se reutiliza; la producción atrasada coge lo soldado antes, capturado ese día y nunca enviado.
+        Const idAsunto = 922069
+        PrepararAsunto(idAsunto, "J69REGLAS")
+        Bd.Ejecutar("DELETE l, d FROM DodoM_cliente_uniones_envio_lote l LEFT JOIN DodoM_cliente_uniones_envio_det d ON d.id_envio_lote = l.id_envio_lote WHERE l.id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim fecha As New Date(2025, 4, 8)
+        CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W1", fecha)
+        Dim idAtrasada = CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W2", fecha.AddDays(-3))
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET f_crear = @p1 WHERE id_union = @p0", idAtrasada, fecha)
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            Dim primero = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, False, CType(fecha, Date?))
+            Dim segundo = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, False, True, False, CType(fecha, Date?))
+            Assert.Equal("VT-SELRIRA-0001", CStr(Valor(primero, "DwirPropuesto")))
+            Assert.Equal(CStr(Valor(primero, "DwirPropuesto")), CStr(Valor(segundo, "DwirPropuesto")))
+            For i = 1 To 2
+                Dim atrasada = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, True, CType(fecha, Date?))
+                Dim filas = CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(atrasada, "Tablas")), DataTable).Rows
+                Assert.Equal(If(i = 1, 1, 0), filas.Count)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_spools_y_bridadas_ya_solicitados_no_devueltos_y_ambiguos()
+        Const idAsunto = 922070
+        PrepararAsunto(idAsunto, "J70REGLAS")
+        Bd.Ejecutar("DELETE FROM DodoM_cliente_spools_envio_lote WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idUnion = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP01", "BT1", DBNull.Value)
+        Bd.Ejecutar("INSERT INTO DodoM_tramos_fechas_datos (id_tramo, id_etapa_produccion, f_etapa, f_crear) " &
+                    "SELECT id_tramo, 19, '2025-05-02', NOW() FROM gstpr_wm_uniones WHERE id_union = @p0", idUnion)
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            Dim idLote = CLng(Valor(Llamar(frm, "EjecutarSolicitudSpoolsCliente", Date.Today, True), "IdEnvioLoteSpool"))
+            ' Un spool ya solicitado en un lote no se vuelve a pedir.
+            Dim otra = Llamar(frm, "EjecutarSolicitudSpoolsCliente", Date.Today, False)
+            Assert.Equal(0, CType(Llamar(frm, "ObtenerTablaSolicitudSpools", Valor(otra, "Tablas")), DataTable).Rows.Count)
+            ' LorneRel devuelve una plantilla sin ese spool: queda NO_DEVUELTO.
+            Dim ruta = Path.Combine(Path.GetTempPath(), "j70_ep_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            EscribirXlsx(ruta, {"ISO Number", "Spool No.", "WELDED BOLT"}, {"J70-ISO-9", "SP09", ""})
+            Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", ruta, Llamar(frm, "CargarFechasSpoolsExportBd"), Llamar(frm, "CargarDetalleLoteSpools", idLote), idLote)
+            Assert.Equal(1, CInt(Valor(analisis, "TotalNoDevueltos")))
+            Assert.Equal("NO_DEVUELTO", CStr(Bd.Escalar("SELECT estado_reconciliacion FROM DodoM_cliente_spools_envio_det WHERE id_envio_lote_spool = @p0", idLote)))
+            ' Flange Joint: sin las columnas de relleno se rechaza; una clave ISO+BT repetida en BD no se rellena.
+            EscribirXlsx(ruta, {"Iso Number", "BT No.", "JOINT DATE"}, {"J70-ISO-1", "BT1", ""})
+            Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Llamar(frm, "ValidarColumnasRellenoFlangeJoint", FlangeJointXlsxReader.LeerPlantilla(ruta)))
+            Assert.Contains("JOINTER", ex.Message)
+            Dim otra2 = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP02", "BT1", DBNull.Value)
+            Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union IN (@p0, @p1)", idUnion, otra2)
+            EscribirXlsx(ruta, {"Iso Number", "BT No.", "JOINT DATE", "REPORT NBR", "JOINTER", "TAG NBR", "TIGHTENING TOOL ID"}, {"J70-ISO-1", "BT1", "", "", "", "", ""})
+            Dim claves = Llamar(frm, "ConstruirDiccionarioRellenoBridadas", Llamar(frm, "CargarDatasetRellenoBridadas"))
+            Assert.Equal(0, CInt(Valor(Llamar(frm, "EscribirRellenoFlangeJoint", ruta, FlangeJointXlsxReader.LeerPlantilla(ruta), claves), "FilasEscritas")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_no_homologadas_pendiente_y_resuelta_y_coladas_obligatorias()
+        Const idAsunto = 922071
+        PrepararAsunto(idAsunto, "J71REGLAS")
+        Bd.Ejecutar("DELETE FROM DodoM_cliente_uniones_control WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM DodoM_material_aporte_colada_vigencia WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Dim idUnion = CrearUnionSoldada(idAsunto, "J71-ISO-1", "SP01", "W1", New Date(2025, 8, 1))
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET soldador1 = 922071, proceso_soldadura = 'SMAW' WHERE id_union = @p0", idUnion)
+        Bd.Ejecutar("INSERT INTO DodoM_wps_no_homologado_log (id_union, cod_empleado, proceso_soldadura, f_crear) VALUES (@p0, '922071', 'SMAW', NOW())", idUnion)
+        Using frm As New LorneRel_NoHomologadasForm(idAsunto, "j22test")
+            ' Sin WPS homologado para el soldador: pendiente; «Marcar resuelta» la deja resuelta para reenvío.
+            Llamar(frm, "CargarRevalidacion", CObj(Nothing))
+            Dim dgv = CType(Valor(frm, "dgv"), DataGridView)
+            Assert.Equal("PENDIENTE", CStr(CType(dgv.DataSource, DataTable).Rows(0)("estado")))
+            Bd.Escalar("CALL sp_cliente_uniones_marcar_resuelta_para_reenvio(@p0, @p1, 'j22test')", idUnion, CStr(Llamar(frm, "ObtenerMotivoResolucion")))
+            Llamar(frm, "CargarRevalidacion", CObj(Nothing))
+            Assert.Equal("RESUELTA", CStr(CType(dgv.DataSource, DataTable).Rows(0)("estado")))
+        End Using
+        ' Coladas: colada vacía rechazada; la misma fecha de inicio corrige la colada en vez de abrir otra vigencia.
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Bd.Escalar("CALL sp_colada_vigencia_guardar(@p0, 1, '  ', '2025-01-01', 'j22test')", idAsunto))
+        Assert.Contains("obligatorios", ex.Message)
+        Bd.Escalar("CALL sp_colada_vigencia_guardar(@p0, 1, 'C-1', '2025-01-01', 'j22test')", idAsunto)
+        Bd.Escalar("CALL sp_colada_vigencia_guardar(@p0, 1, 'C-2', '2025-01-01', 'j22test')", idAsunto)
+        Assert.Equal("C-2", CStr(Bd.Escalar("SELECT GROUP_CONCAT(colada) FROM DodoM_material_aporte_colada_vigencia WHERE id_asunto = @p0", idAsunto)))
+    End Sub
 End Class
