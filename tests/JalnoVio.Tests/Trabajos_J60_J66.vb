@@ -30,8 +30,12 @@ Public Class Trabajos_J60_J66
 
     ''' <summary>Libro .xlsx pequeño como los que devuelve el portal del cliente (cabecera en la fila 1).</summary>
     Private Shared Sub EscribirXlsx(ruta As String, ParamArray filas()() As String)
+        EscribirXlsxHoja(ruta, "Sheet1", filas)
+    End Sub
+
+    Private Shared Sub EscribirXlsxHoja(ruta As String, nombreHoja As String, filas()() As String)
         Dim wb As New NPOI.XSSF.UserModel.XSSFWorkbook()
-        Dim hoja = wb.CreateSheet("Sheet1")
+        Dim hoja = wb.CreateSheet(nombreHoja)
         For i = 0 To filas.Length - 1
             Dim fila = hoja.CreateRow(i)
             For j = 0 To filas(i).Length - 1
@@ -309,6 +313,12 @@ Public Class Trabajos_J60_J66
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
             AplicarFase2(frm, imp, idFichero)
+            ' «1b. (Opcional) Excel WDUMP»: la hoja WDUMP del libro pasa por la misma fase 1.
+            Dim xlsx = Path.Combine(Path.GetTempPath(), "j60_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W3", "BW", "2", "02-Mar-2025"}})
+            Dim rx = Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing)
+            Assert.True(CBool(Valor(rx, "Ok")), "Excel: " & CStr(Valor(rx, "MensajeError")))
+            Assert.Equal("W3", CStr(Bd.Escalar("SELECT Weld_No FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
         End Using
         ' Isométrica, spool y uniones creados desde el fichero, y la fecha de soldadura escrita por el DML.
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_tramos t ON t.id_tramo = u.id_tramo " &
