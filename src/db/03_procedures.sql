@@ -1679,13 +1679,58 @@ BEGIN
      ORDER BY d.iso_number, d.spool_no;
 END $$
 
--- Solicitud de spools: los que tienen hito (erected/welded/supported) hasta la fecha de
--- referencia y no están en un lote anterior. Con p_confirmar = 1 queda el lote ABIERTO.
+-- Tabla de control del importador para el asunto y el tipo de fichero, como
+-- importacion_datos_cliente.ObtenerNombresTablasControlImportacion:
+-- DodoM_import_<asunto saneado>_<tipo>_<sufijo> (csv / ids).
+DROP FUNCTION IF EXISTS fn_import_tabla_control $$
+CREATE FUNCTION fn_import_tabla_control(p_id_asunto INT, p_cod_tipo VARCHAR(20), p_sufijo VARCHAR(10)) RETURNS VARCHAR(128)
+READS SQL DATA
+BEGIN
+    DECLARE v_base VARCHAR(255);
+    SELECT LOWER(TRIM(a.asunto)) INTO v_base FROM asuntos a WHERE a.id_asunto = p_id_asunto LIMIT 1;
+    SET v_base = TRIM(BOTH '_' FROM REGEXP_REPLACE(REGEXP_REPLACE(IFNULL(v_base, ''), '[^a-z0-9_]', '_'), '_+', '_'));
+    IF v_base = '' THEN SET v_base = CAST(p_id_asunto AS CHAR); END IF;
+    IF v_base REGEXP '^[0-9]' THEN SET v_base = CONCAT('v_', v_base); END IF;
+    RETURN CONCAT('DodoM_import_', LEFT(v_base, 32), '_', LOWER(p_cod_tipo), '_', p_sufijo);
+END $$
+
+-- Último fichero importado del asunto de un tipo (WDUMP / SDUMP / FJDUMP); NULL si no hay.
+DROP FUNCTION IF EXISTS fn_import_ultimo_fichero $$
+CREATE FUNCTION fn_import_ultimo_fichero(p_id_asunto INT, p_cod_tipo VARCHAR(20)) RETURNS BIGINT
+READS SQL DATA
+BEGIN
+    RETURN (SELECT MAX(f.id_fichero_csv) FROM dodoM_import_ficheros f
+              JOIN DodoM_import_tipos_fichero tf ON tf.id_tipo_fichero = f.id_tipo_fichero AND UPPER(TRIM(tf.cod_tipo_fichero)) = UPPER(p_cod_tipo)
+             WHERE f.id_asunto = p_id_asunto);
+END $$
+
+-- Solicitud de spools (fichero 1, GenerateTemplateThroughExcel): spools con hito en BD
+-- (erected / welded bolt / supported / to site) que aún no figuran así en el último SDUMP
+-- descargado del asunto: el spool no viene en él, o viene sin la fecha de alguno de sus hitos.
+-- Con p_confirmar = 1 queda el lote ABIERTO con su detalle.
 DROP PROCEDURE IF EXISTS sp_cliente_spools_generar_dataset_solicitud $$
 CREATE PROCEDURE sp_cliente_spools_generar_dataset_solicitud(IN p_id_asunto INT, IN p_fecha_referencia DATE, IN p_nombre_fichero VARCHAR(255),
                                                              IN p_ruta_fichero VARCHAR(500), IN p_e_crear VARCHAR(50), IN p_confirmar TINYINT)
 BEGIN
     DECLARE v_lote BIGINT DEFAULT NULL;
+    DECLARE v_idf BIGINT DEFAULT fn_import_ultimo_fichero(p_id_asunto, 'SDUMP');
+    DECLARE v_csv VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'SDUMP', 'csv');
+    DECLARE v_ids VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'SDUMP', 'ids');
+    DROP TEMPORARY TABLE IF EXISTS tmp_sp_sdump;
+    CREATE TEMPORARY TABLE tmp_sp_sdump (id_tramo INT PRIMARY KEY, erected TINYINT, welded_bolt TINYINT, supported TINYINT, to_site TINYINT);
+    IF v_idf IS NOT NULL AND (SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()
+                               AND TABLE_NAME = v_ids AND COLUMN_NAME = 'id_tramo') = 1 THEN
+        SELECT CONCAT('INSERT IGNORE INTO tmp_sp_sdump SELECT d.id_tramo',
+                      GROUP_CONCAT(IF(c.COLUMN_NAME IS NULL, ', 0', CONCAT(', MAX(NULLIF(TRIM(c.`', c.COLUMN_NAME, '`), '''') IS NOT NULL)')) ORDER BY h.n SEPARATOR ''),
+                      ' FROM `', v_csv, '` c JOIN `', v_ids, '` d ON d.id_desglose_csv = c.id_desglose_csv',
+                      ' WHERE c.id_fichero = ', v_idf, ' AND d.id_tramo IS NOT NULL GROUP BY d.id_tramo')
+          INTO @sd_sql
+          FROM (SELECT 1 AS n, 'ERECTED' AS col UNION ALL SELECT 2, 'WELDED_BOLT' UNION ALL SELECT 3, 'SUPPORTED' UNION ALL SELECT 4, 'TO_SITE') h
+          LEFT JOIN information_schema.COLUMNS c ON c.TABLE_SCHEMA = DATABASE() AND c.TABLE_NAME = v_csv AND c.COLUMN_NAME = h.col;
+        PREPARE st_sd FROM @sd_sql;
+        EXECUTE st_sd;
+        DEALLOCATE PREPARE st_sd;
+    END IF;
     DROP TEMPORARY TABLE IF EXISTS tmp_sp_sol;
     CREATE TEMPORARY TABLE tmp_sp_sol AS
     SELECT t.id_tramo, i.cod_isometrico AS iso_number, t.cod_tramo AS spool_no,
@@ -1693,15 +1738,17 @@ BEGIN
            MAX(IF(f.id_etapa_produccion = 19, DATE(f.f_etapa), NULL)) AS fecha_welded_bolt,
            MAX(IF(f.id_etapa_produccion = 20, DATE(f.f_etapa), NULL)) AS fecha_supported,
            MAX(IF(f.id_etapa_produccion IN (24, 25), DATE(f.f_etapa), NULL)) AS fecha_to_site,
-           'HITO_SIN_SOLICITAR' AS motivo_inclusion
+           IF(MAX(sd.id_tramo) IS NULL, 'NO_EN_ULTIMO_SDUMP', 'HITO_PENDIENTE_EN_SDUMP') AS motivo_inclusion
       FROM gstpr_wm_tramos t
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       JOIN DodoM_tramos_fechas_datos f ON f.id_tramo = t.id_tramo AND f.f_eliminar IS NULL AND f.id_etapa_produccion IN (15, 19, 20, 24, 25)
            AND DATE(f.f_etapa) <= IFNULL(p_fecha_referencia, CURDATE())
+      LEFT JOIN tmp_sp_sdump sd ON sd.id_tramo = t.id_tramo
      WHERE t.f_eliminar IS NULL AND UPPER(TRIM(t.cod_tramo)) <> 'SP00'
-       AND NOT EXISTS (SELECT 1 FROM DodoM_cliente_spools_envio_det d JOIN DodoM_cliente_spools_envio_lote l ON l.id_envio_lote_spool = d.id_envio_lote_spool
-                        WHERE d.id_tramo = t.id_tramo AND l.id_asunto = p_id_asunto)
      GROUP BY t.id_tramo, i.cod_isometrico, t.cod_tramo;
+    DELETE s FROM tmp_sp_sol s JOIN tmp_sp_sdump sd ON sd.id_tramo = s.id_tramo
+     WHERE (s.fecha_erected IS NULL OR sd.erected = 1) AND (s.fecha_welded_bolt IS NULL OR sd.welded_bolt = 1)
+       AND (s.fecha_supported IS NULL OR sd.supported = 1) AND (s.fecha_to_site IS NULL OR sd.to_site = 1);
     IF IFNULL(p_confirmar, 0) = 1 AND (SELECT COUNT(*) FROM tmp_sp_sol) > 0 THEN
         INSERT INTO DodoM_cliente_spools_envio_lote (id_asunto, fecha_referencia, nombre_fichero, ruta_fichero, estado_lote, total_spools, f_crear, e_crear)
         VALUES (p_id_asunto, p_fecha_referencia, p_nombre_fichero, p_ruta_fichero, 'ABIERTO', (SELECT COUNT(*) FROM tmp_sp_sol), NOW(), p_e_crear);
@@ -1712,10 +1759,11 @@ BEGIN
                fecha_to_site, NOW(), p_e_crear FROM tmp_sp_sol;
     END IF;
     SELECT p_fecha_referencia AS fecha_referencia, (SELECT COUNT(*) FROM tmp_sp_sol) AS total_spools, v_lote AS id_envio_lote_spool,
-           p_nombre_fichero AS nombre_fichero, p_ruta_fichero AS ruta_fichero;
+           p_nombre_fichero AS nombre_fichero, p_ruta_fichero AS ruta_fichero, v_idf AS id_fichero_sdump_ultimo;
     SELECT iso_number AS `ISO NUMBER`, spool_no AS `SPOOL NO`, id_tramo, motivo_inclusion, fecha_erected, fecha_welded_bolt, fecha_supported, fecha_to_site
       FROM tmp_sp_sol ORDER BY iso_number, spool_no;
     DROP TEMPORARY TABLE IF EXISTS tmp_sp_sol;
+    DROP TEMPORARY TABLE IF EXISTS tmp_sp_sdump;
 END $$
 
 DROP PROCEDURE IF EXISTS sp_cliente_spools_actualizar_det_reconciliacion $$
@@ -1744,10 +1792,27 @@ BEGIN
     SELECT ROW_COUNT() AS filas;
 END $$
 
--- Solicitud de uniones bridadas: apretadas (fecha_apriete) que no han salido en un lote.
+-- Solicitud de uniones bridadas (fichero 1): uniones con fecha de apriete en BD cuyo Joint Date
+-- aún no figura en el último FJDUMP descargado del asunto (la unión no viene en él o viene sin
+-- Joint Date). Devuelve también el id de ese FJDUMP.
 DROP PROCEDURE IF EXISTS sp_cliente_bridadas_generar_dataset_solicitud $$
 CREATE PROCEDURE sp_cliente_bridadas_generar_dataset_solicitud(IN p_id_asunto INT)
 BEGIN
+    DECLARE v_idf BIGINT DEFAULT fn_import_ultimo_fichero(p_id_asunto, 'FJDUMP');
+    DECLARE v_csv VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'FJDUMP', 'csv');
+    DECLARE v_ids VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'FJDUMP', 'ids');
+    DROP TEMPORARY TABLE IF EXISTS tmp_fj_dump;
+    CREATE TEMPORARY TABLE tmp_fj_dump (id_union INT PRIMARY KEY);
+    IF v_idf IS NOT NULL
+       AND (SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = v_ids AND COLUMN_NAME = 'id_union') = 1
+       AND (SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = v_csv AND COLUMN_NAME = 'Joint_Date') = 1 THEN
+        SET @fj_sql = CONCAT('INSERT IGNORE INTO tmp_fj_dump SELECT DISTINCT d.id_union FROM `', v_csv, '` c JOIN `', v_ids,
+                             '` d ON d.id_desglose_csv = c.id_desglose_csv WHERE c.id_fichero = ', v_idf,
+                             ' AND d.id_union IS NOT NULL AND NULLIF(TRIM(c.Joint_Date), '''') IS NOT NULL');
+        PREPARE st_fj FROM @fj_sql;
+        EXECUTE st_fj;
+        DEALLOCATE PREPARE st_fj;
+    END IF;
     DROP TEMPORARY TABLE IF EXISTS tmp_fj;
     CREATE TEMPORARY TABLE tmp_fj AS
     SELECT u.id_union, i.cod_isometrico, u.cod_union, MAX(p.fecha_apriete) AS fecha_apriete
@@ -1755,14 +1820,13 @@ BEGIN
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL AND p.fecha_apriete IS NOT NULL AND YEAR(p.fecha_apriete) > 1
      WHERE u.f_eliminar IS NULL
-       AND NOT EXISTS (SELECT 1 FROM DodoM_cliente_uniones_envio_det d JOIN DodoM_cliente_uniones_envio_lote l ON l.id_envio_lote = d.id_envio_lote
-                        WHERE d.id_union = u.id_union AND l.id_asunto = p_id_asunto AND l.tipo_envio = 'BRIDADAS')
+       AND NOT EXISTS (SELECT 1 FROM tmp_fj_dump fd WHERE fd.id_union = u.id_union)
      GROUP BY u.id_union, i.cod_isometrico, u.cod_union;
-    SELECT (SELECT COUNT(*) FROM tmp_fj) AS total_solicitud,
-           (SELECT MAX(l.id_envio_lote) FROM DodoM_cliente_uniones_envio_lote l WHERE l.id_asunto = p_id_asunto AND l.tipo_envio = 'FJDUMP') AS id_fichero_fjdump_ultimo;
+    SELECT (SELECT COUNT(*) FROM tmp_fj) AS total_solicitud, v_idf AS id_fichero_fjdump_ultimo;
     SELECT cod_isometrico AS `ISO NUMBER`, cod_union AS `FLANGE NO`, DATE_FORMAT(fecha_apriete, '%d-%b-%Y') AS `JOINT DATE`, id_union
       FROM tmp_fj ORDER BY cod_isometrico, cod_union;
     DROP TEMPORARY TABLE IF EXISTS tmp_fj;
+    DROP TEMPORARY TABLE IF EXISTS tmp_fj_dump;
 END $$
 
 -- Datos de apriete para rellenar el Flange Joint Progress del cliente.

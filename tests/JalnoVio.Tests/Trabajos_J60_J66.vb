@@ -53,13 +53,16 @@ Public Class Trabajos_J60_J66
     End Sub
 
     ''' <summary>
-    ''' Deja el asunto de prueba sin importaciones previas y con el diccionario WDUMP que casa
-    ''' ISO Number / Spool No. / Weld No. con isométricos, tramos y uniones (filtrando por la isométrica).
+    ''' Deja el asunto de prueba sin importaciones previas y con el diccionario que casa ISO Number /
+    ''' Spool No. / Weld No. (WDUMP), ISO Number / Spool No. (SDUMP) e ISO Number / BT No. (FJDUMP) con
+    ''' isométricos, tramos y uniones, filtrando por la isométrica.
     ''' </summary>
-    Private Shared Sub PrepararImportacionWdump(idAsunto As Integer, codigo As String)
+    Private Shared Sub PrepararImportacion(idAsunto As Integer, codigo As String)
         PrepararAsunto(idAsunto, codigo)
-        For Each sufijo In {"ids", "conflictos", "csv"}
-            Bd.Ejecutar("DROP TABLE IF EXISTS `DodoM_import_" & codigo.ToLowerInvariant() & "_wdump_" & sufijo & "`")
+        For Each tipo In {"wdump", "sdump", "fjdump"}
+            For Each sufijo In {"ids", "conflictos", "csv"}
+                Bd.Ejecutar("DROP TABLE IF EXISTS `DodoM_import_" & codigo.ToLowerInvariant() & "_" & tipo & "_" & sufijo & "`")
+            Next
         Next
         Bd.Ejecutar("DELETE FROM dodoM_import_ficheros WHERE id_asunto = @p0", idAsunto)
         Bd.Ejecutar("DELETE u FROM gstpr_wm_uniones u JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico WHERE i.id_asunto = @p0", idAsunto)
@@ -67,10 +70,12 @@ Public Class Trabajos_J60_J66
         Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
         Bd.Ejecutar("DELETE FROM dodoM_import_diccionario WHERE id_asunto = @p0", idAsunto)
         Const Ins = "INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_principal, orden_resolucion, " &
-                    "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, col_or_id_aux1, col_dt_id_aux1) VALUES (@p0, @p1, 1, 1, @p2, @p3, @p4, @p5, @p6, @p6, @p7, @p8)"
-        Bd.Ejecutar(Ins, "ISO Number", idAsunto, 1, 1, "gstpr_wm_isometricos", "cod_isometrico", "id_isometrico", "id_asunto", DBNull.Value)
-        Bd.Ejecutar(Ins, "Spool No.", idAsunto, 0, 2, "gstpr_wm_tramos", "cod_tramo", "id_tramo", "id_isometrico", "ISO Number")
-        Bd.Ejecutar(Ins, "Weld No.", idAsunto, 0, 3, "gstpr_wm_uniones", "cod_union", "id_union", "id_isometrico", "ISO Number")
+                    "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, col_or_id_aux1, col_dt_id_aux1) VALUES (@p0, @p1, @p9, 1, @p2, @p3, @p4, @p5, @p6, @p6, @p7, @p8)"
+        For Each t In {(1, "Spool No.", "Weld No."), (2, "Spool No.", Nothing), (3, Nothing, "BT No.")}
+            Bd.Ejecutar(Ins, "ISO Number", idAsunto, 1, 1, "gstpr_wm_isometricos", "cod_isometrico", "id_isometrico", "id_asunto", DBNull.Value, t.Item1)
+            If t.Item2 IsNot Nothing Then Bd.Ejecutar(Ins, t.Item2, idAsunto, 0, 2, "gstpr_wm_tramos", "cod_tramo", "id_tramo", "id_isometrico", "ISO Number", t.Item1)
+            If t.Item3 IsNot Nothing Then Bd.Ejecutar(Ins, t.Item3, idAsunto, 0, 3, "gstpr_wm_uniones", "cod_union", "id_union", "id_isometrico", "ISO Number", t.Item1)
+        Next
         ' Fecha (is_fecha): Weld Date pasa a DATE en la tabla de ids y la fase 2 la escribe en la producción de la unión.
         Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_fecha, tipo_dato, formato, " &
                     "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, tabla_destino, col_dt_lectura, col_dt_id_aux1, col_or_id_aux1) " &
@@ -306,7 +311,7 @@ Public Class Trabajos_J60_J66
 
     <Fact>
     Public Sub J60_Importar_WDUMP_staging_y_DML()
-        PrepararImportacionWdump(AsuntoPrueba, "J60TEST")
+        PrepararImportacion(AsuntoPrueba, "J60TEST")
         Dim imp = NuevoImportador(AsuntoPrueba)
         Using frm As New LorneRel_ResumenImportacionForm(imp)
             Dim idFichero = CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-1;SP01;W1;BW;2;01-Mar-2025", "J60-ISO-1;SP01;W2;SW;1;")
@@ -329,7 +334,7 @@ Public Class Trabajos_J60_J66
     <Fact>
     Public Sub J61_Conflictos_importacion_y_revision()
         Const idAsunto = 922061
-        PrepararImportacionWdump(idAsunto, "J61TEST")
+        PrepararImportacion(idAsunto, "J61TEST")
         Dim imp = NuevoImportador(idAsunto)
         Using frm As New LorneRel_ResumenImportacionForm(imp)
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;01-Mar-2025"))
@@ -388,7 +393,7 @@ Public Class Trabajos_J60_J66
     <Fact>
     Public Sub Reglas_importacion_mismo_fichero_y_solo_generar_sql()
         Const idAsunto = 922068
-        PrepararImportacionWdump(idAsunto, "J68REGLAS")
+        PrepararImportacion(idAsunto, "J68REGLAS")
         Dim lineas = {CabeceraWdump, "J68-ISO-1;SP01;W1;BW;2;01-Mar-2025"}
         Dim imp = NuevoImportador(idAsunto)
         ' «Solo generar SQL»: la fase 1 deja el staging y el SQL de control IDs, sin análisis ni maestros.
@@ -454,34 +459,48 @@ Public Class Trabajos_J60_J66
     End Sub
 
     <Fact>
-    Public Sub Reglas_spools_y_bridadas_ya_solicitados_no_devueltos_y_ambiguos()
+    Public Sub Reglas_spools_y_bridadas_frente_al_ultimo_dump_no_devueltos_y_ambiguos()
         Const idAsunto = 922070
-        PrepararAsunto(idAsunto, "J70REGLAS")
+        PrepararImportacion(idAsunto, "J70REGLAS")
         Bd.Ejecutar("DELETE FROM DodoM_cliente_spools_envio_lote WHERE id_asunto = @p0", idAsunto)
-        Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
-        Dim idUnion = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP01", "BT1", DBNull.Value)
+        Dim idBt1 = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP01", "BT1", DBNull.Value)
+        Dim idBt2 = CrearUnionSoldada(idAsunto, "J70-ISO-2", "SP01", "BT2", DBNull.Value)
+        ' Ambos spools con WELDED BOLT (etapa 19) y ambas bridas apretadas en BD.
         Bd.Ejecutar("INSERT INTO DodoM_tramos_fechas_datos (id_tramo, id_etapa_produccion, f_etapa, f_crear) " &
-                    "SELECT id_tramo, 19, '2025-05-02', NOW() FROM gstpr_wm_uniones WHERE id_union = @p0", idUnion)
-        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
-            Dim idLote = CLng(Valor(Llamar(frm, "EjecutarSolicitudSpoolsCliente", Date.Today, True), "IdEnvioLoteSpool"))
-            ' Un spool ya solicitado en un lote no se vuelve a pedir.
-            Dim otra = Llamar(frm, "EjecutarSolicitudSpoolsCliente", Date.Today, False)
-            Assert.Equal(0, CType(Llamar(frm, "ObtenerTablaSolicitudSpools", Valor(otra, "Tablas")), DataTable).Rows.Count)
-            ' LorneRel devuelve una plantilla sin ese spool: queda NO_DEVUELTO.
-            Dim ruta = Path.Combine(Path.GetTempPath(), "j70_ep_" & Guid.NewGuid().ToString("N") & ".xlsx")
-            EscribirXlsx(ruta, {"ISO Number", "Spool No.", "WELDED BOLT"}, {"J70-ISO-9", "SP09", ""})
-            Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", ruta, Llamar(frm, "CargarFechasSpoolsExportBd"), Llamar(frm, "CargarDetalleLoteSpools", idLote), idLote)
+                    "SELECT id_tramo, 19, '2025-05-02', NOW() FROM gstpr_wm_uniones WHERE id_union IN (@p0, @p1)", idBt1, idBt2)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union IN (@p0, @p1)", idBt1, idBt2)
+        Dim imp = NuevoImportador(idAsunto)
+        Using frm As New LorneRel_ResumenImportacionForm(imp)
+            ' Último SDUMP: ya trae el WELDED BOLT de J70-ISO-1/SP01; último FJDUMP: ya trae el Joint Date de BT1.
+            Dim ruta = Path.Combine(Path.GetTempPath(), "j70_" & Guid.NewGuid().ToString("N") & ".csv")
+            For Each d In {("SDUMP", {"ISO Number;Spool No.;WELDED BOLT", "J70-ISO-1;SP01;02-May-2025"}),
+                           ("FJDUMP", {"Commissioning Package;ISO Number;BT No.;Joint Date", "CP1;J70-ISO-1;BT1;03-Jun-2025"})}
+                imp.CodTipoFicheroImportacion = d.Item1
+                File.WriteAllLines(ruta, d.Item2)
+                Assert.True(imp.ProcesarFicheroCompleto(ruta), d.Item1 & ": " & imp.UltimoError)
+            Next
+            Dim sol = Llamar(frm, "EjecutarSolicitudSpoolsCliente", Date.Today, True)
+            Dim dt = CType(Llamar(frm, "ObtenerTablaSolicitudSpools", Valor(sol, "Tablas")), DataTable)
+            Assert.Equal({"J70-ISO-2|NO_EN_ULTIMO_SDUMP"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("ISO NUMBER")) & "|" & CStr(r("motivo_inclusion"))).ToArray())
+            Dim bridadas = Llamar(frm, "CargarDatasetSolicitudBridadas")
+            Assert.Equal({"BT2"}, CType(Valor(bridadas, "Dataset"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("FLANGE NO"))).ToArray())
+            Assert.Equal(imp.UltimoIdFichero, CLng(Valor(bridadas, "IdFicheroFjdump")))
+            ' LorneRel devuelve una plantilla Erection Progress sin el spool pedido: queda NO_DEVUELTO.
+            Dim idLote = CLng(Valor(sol, "IdEnvioLoteSpool"))
+            Dim xlsx = Path.ChangeExtension(ruta, ".xlsx")
+            EscribirXlsx(xlsx, {"ISO Number", "Spool No.", "WELDED BOLT"}, {"J70-ISO-9", "SP09", ""})
+            Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", xlsx, Llamar(frm, "CargarFechasSpoolsExportBd"), Llamar(frm, "CargarDetalleLoteSpools", idLote), idLote)
             Assert.Equal(1, CInt(Valor(analisis, "TotalNoDevueltos")))
             Assert.Equal("NO_DEVUELTO", CStr(Bd.Escalar("SELECT estado_reconciliacion FROM DodoM_cliente_spools_envio_det WHERE id_envio_lote_spool = @p0", idLote)))
             ' Flange Joint: sin las columnas de relleno se rechaza; una clave ISO+BT repetida en BD no se rellena.
-            EscribirXlsx(ruta, {"Iso Number", "BT No.", "JOINT DATE"}, {"J70-ISO-1", "BT1", ""})
-            Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Llamar(frm, "ValidarColumnasRellenoFlangeJoint", FlangeJointXlsxReader.LeerPlantilla(ruta)))
+            EscribirXlsx(xlsx, {"Iso Number", "BT No.", "JOINT DATE"}, {"J70-ISO-1", "BT1", ""})
+            Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Llamar(frm, "ValidarColumnasRellenoFlangeJoint", FlangeJointXlsxReader.LeerPlantilla(xlsx)))
             Assert.Contains("JOINTER", ex.Message)
-            Dim otra2 = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP02", "BT1", DBNull.Value)
-            Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union IN (@p0, @p1)", idUnion, otra2)
-            EscribirXlsx(ruta, {"Iso Number", "BT No.", "JOINT DATE", "REPORT NBR", "JOINTER", "TAG NBR", "TIGHTENING TOOL ID"}, {"J70-ISO-1", "BT1", "", "", "", "", ""})
+            Dim repetida = CrearUnionSoldada(idAsunto, "J70-ISO-1", "SP02", "BT1", DBNull.Value)
+            Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union = @p0", repetida)
+            EscribirXlsx(xlsx, {"Iso Number", "BT No.", "JOINT DATE", "REPORT NBR", "JOINTER", "TAG NBR", "TIGHTENING TOOL ID"}, {"J70-ISO-1", "BT1", "", "", "", "", ""})
             Dim claves = Llamar(frm, "ConstruirDiccionarioRellenoBridadas", Llamar(frm, "CargarDatasetRellenoBridadas"))
-            Assert.Equal(0, CInt(Valor(Llamar(frm, "EscribirRellenoFlangeJoint", ruta, FlangeJointXlsxReader.LeerPlantilla(ruta), claves), "FilasEscritas")))
+            Assert.Equal(0, CInt(Valor(Llamar(frm, "EscribirRellenoFlangeJoint", xlsx, FlangeJointXlsxReader.LeerPlantilla(xlsx), claves), "FilasEscritas")))
         End Using
     End Sub
 
