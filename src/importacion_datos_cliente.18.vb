@@ -101,8 +101,10 @@ Partial Public Class importacion_datos_cliente
             ' Exclusions are written before the matching SQL is generated, and this also happens
             ' in generate-only mode. Any failure here ends the run with False and puts script
             ' hints in UltimoError.
+            ' The conflicts table is needed for every file type: the generated SQL filters on it
+            ' (ConstruirFiltroSqlControlIdsRespetandoConflictos) and the review lists from it.
+            EnsureTablaConflictosImportacion(ObtenerNombreTablaConflictosImportacion(trans), trans)
             If Not EsTipoFicheroSdumpImportacion() Then
-                EnsureTablaConflictosImportacion(ObtenerNombreTablaConflictosImportacion(trans), trans)
                 ' SoloCasamiento defers the deleted-joint exclusions. Cancelled revisions are
                 ' always processed.
                 Dim incluirUnionEliminadaBd As Boolean = Not (segmento = ControlIdsSegmentoEjecucion.SoloCasamiento)

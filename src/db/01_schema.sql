@@ -1268,6 +1268,7 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_diccionario` (
   `col_or_id_aux3` VARCHAR(128) NULL,
   `col_or_id_aux4` VARCHAR(128) NULL,
   `col_dt_lectura` VARCHAR(128) NULL,
+  `col_dt_id` VARCHAR(128) NULL,
   `col_dt_id_aux1` VARCHAR(128) NULL,
   `col_dt_id_aux2` VARCHAR(128) NULL,
   `col_dt_id_aux3` VARCHAR(128) NULL,

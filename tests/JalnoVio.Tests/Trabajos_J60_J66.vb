@@ -81,6 +81,10 @@ Public Class Trabajos_J60_J66
                     "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, tabla_destino, col_dt_lectura, col_dt_id_aux1, col_or_id_aux1) " &
                     "VALUES ('Weld Date', @p0, 1, 1, 1, 'FECHA', 'dd-MMM-yyyy', 'gstpr_wm_datos_produccion_union', 'fecha_soldado', 'fecha_soldado', " &
                     "'fecha_soldado', 'gstpr_wm_datos_produccion_union', 'fecha_soldado', 'id_union', 'id_union')", idAsunto)
+        ' SDUMP, modo FECHA_ETAPA: ERECTED pasa a la fecha de la etapa 15 del spool.
+        Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, modo_dml, tabla_destino, col_dt_id, " &
+                    "col_dt_id_aux1, col_dt_id_aux2, id_etapa_destino) VALUES ('ERECTED', @p0, 2, 1, 'FECHA_ETAPA', 'DodoM_tramos_fechas_datos', " &
+                    "'f_etapa', 'id_tramo', 'id_etapa_produccion', 15)", idAsunto)
     End Sub
 
     Private Shared Function NuevoImportador(idAsunto As Integer) As importacion_datos_cliente
@@ -293,6 +297,7 @@ Public Class Trabajos_J60_J66
     ''' </summary>
     Private Shared Sub AplicarFase2(frm As LorneRel_ResumenImportacionForm, imp As importacion_datos_cliente, idFichero As Long)
         imp.ConfirmarDecisionesConflictosImportacion(idFichero, Nothing, True)
+        Assert.True(String.IsNullOrEmpty(imp.UltimoError), "confirmar: " & imp.UltimoError)
         Assert.Equal(0, imp.ContarConflictosBloqueantesImportacion(idFichero))
         Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(idFichero, False, Nothing, Nothing), "INSERT maestros: " & imp.UltimoError)
         Dim r2 = Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing))
@@ -324,11 +329,16 @@ Public Class Trabajos_J60_J66
             Dim rx = Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing)
             Assert.True(CBool(Valor(rx, "Ok")), "Excel: " & CStr(Valor(rx, "MensajeError")))
             Assert.Equal("W3", CStr(Bd.Escalar("SELECT Weld_No FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
+            ' SDUMP (combo en SDUMP): la fecha ERECTED del spool llega a sus fechas de etapa.
+            imp.CodTipoFicheroImportacion = "SDUMP"
+            AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, "ISO Number;Spool No.;ERECTED", "J60-ISO-1;SP01;10-Mar-2025"))
         End Using
         ' Isométrica, spool y uniones creados desde el fichero, y la fecha de soldadura escrita por el DML.
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_tramos t ON t.id_tramo = u.id_tramo " &
                                          "JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico WHERE i.id_asunto = @p0 AND i.cod_isometrico = 'J60-ISO-1' AND t.cod_tramo = 'SP01'", AsuntoPrueba)))
         Assert.Equal("2025-03-01", FechaSoldado(AsuntoPrueba, "W1"))
+        Assert.Equal("2025-03-10", CStr(Bd.Escalar("SELECT DATE_FORMAT(f.f_etapa, '%Y-%m-%d') FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
+            "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 15 AND f.f_eliminar IS NULL", AsuntoPrueba)))
     End Sub
 
     <Fact>
