@@ -255,6 +255,13 @@ Public Class Trabajos_J60_J66
             Assert.Equal(CLng(idWps), CLng(Bd.Escalar("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE id_union = @p0", idUnion)))
             Assert.Equal("PENDIENTE_REENVIO", CStr(Bd.Escalar("SELECT estado_control FROM DodoM_cliente_uniones_control WHERE id_union = @p0", idUnion)))
         End Using
+        ' «Generar reenvío homologadas» recoge la unión resuelta y la deja reenviada.
+        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
+            Dim res = Llamar(frm, "EjecutarDatasetReenvioHomologadasCliente", True, True)
+            Dim dataset = CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(res, "Tablas")), DataTable)
+            Assert.Equal("WPS-J66-GTAW", CStr(dataset.Rows(0)("WPS No.")))
+            Assert.Equal("REENVIADA", CStr(Bd.Escalar("SELECT estado_control FROM DodoM_cliente_uniones_control WHERE id_union = @p0", idUnion)))
+        End Using
         ' Coladas: buscar el material de aporte, guardar dos vigencias (la segunda cierra la primera) y listar.
         Dim idMat = CInt(Bd.Escalar("INSERT INTO gstpr_calidad_material_base (material_base, f_number) VALUES ('ER70S-J66', '6') RETURNING id_material_base"))
         Using frm As New MaterialAporteColadaVigenciaForm(idAsunto, "j22test")
@@ -319,6 +326,10 @@ Public Class Trabajos_J60_J66
         PrepararImportacion(AsuntoPrueba, "J60TEST")
         Dim imp = NuevoImportador(AsuntoPrueba)
         Using frm As New LorneRel_ResumenImportacionForm(imp)
+            ' Abrir la ventana (Load) como desde el raíl: el botón de la fase 1 queda activo.
+            frm.Show()
+            Application.DoEvents()
+            Assert.True(CType(Valor(frm, "btnFase1Cargar"), Button).Enabled)
             Dim idFichero = CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-1;SP01;W1;BW;2;01-Mar-2025", "J60-ISO-1;SP01;W2;SW;1;")
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
