@@ -379,6 +379,10 @@ Public Class Trabajos_J60_J66
             Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
             Assert.Equal("J61-ISO-1", CStr(conciliacion.Rows(0)("num_iso_codigo")))
             Assert.Equal(0, CInt(conciliacion.Rows(0)("rev_sin_casar")))
+            ' «Resolver conflictos temporales»: con BD sin cambios posteriores al fichero no queda ninguno.
+            Dim temporales = imp.DetectarConflictosTemporalesPorCampo(id2, CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)))
+            Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
+            Assert.Equal(0, If(temporales Is Nothing, 0, temporales.Rows.Count))
             Dim auditoria = imp.AuditarClavesBdVsFichero(id2, Nothing, True, True, 5000)
             Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
             Assert.NotNull(auditoria)
