@@ -275,6 +275,12 @@ Public Class Trabajos_J60_J66
             Dim dt = CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable)
             Assert.Equal(2, dt.Rows.Count)
             Assert.Equal("2025-05-31", CDate(dt.Select("colada = 'C-100'")(0)("f_fin")).ToString("yyyy-MM-dd"))
+            ' «Migrar legacy» (tras el «Sí»): la colada histórica de otro material sin vigencia entra desde 2020-01-01.
+            Bd.Ejecutar("DELETE FROM gstpr_calidad_material_base_coladas_tipo_asunto WHERE id_asunto = @p0", idAsunto)
+            Bd.Ejecutar("INSERT INTO gstpr_calidad_material_base_coladas_tipo_asunto (colada, id_material_base, id_asunto) VALUES ('L-1', @p1, @p0), ('L-2', @p2, @p0)", idAsunto, idMat, idMat + 100000)
+            Assert.Equal(1, CInt(Bd.Escalar("CALL sp_colada_vigencia_migrar_legacy(@p0, '2020-01-01', 'j22test')", idAsunto)))
+            Llamar(frm, "RefrescarLista", Nothing, EventArgs.Empty)
+            Assert.Equal("L-2", CStr(CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable).Select("f_inicio = #2020-01-01#")(0)("colada")))
         End Using
     End Sub
 
