@@ -523,6 +523,10 @@ Public Class Trabajos_J60_J66
             Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", xlsx, Llamar(frm, "CargarFechasSpoolsExportBd"), Llamar(frm, "CargarDetalleLoteSpools", idLote), idLote)
             Assert.Equal(1, CInt(Valor(analisis, "TotalNoDevueltos")))
             Assert.Equal("NO_DEVUELTO", CStr(Bd.Escalar("SELECT estado_reconciliacion FROM DodoM_cliente_spools_envio_det WHERE id_envio_lote_spool = @p0", idLote)))
+            ' Una plantilla sin columnas ERECTED / WELDED BOLT se rechaza antes de tocar el lote.
+            EscribirXlsx(xlsx, {"ISO Number", "Spool No.", "PAINTED"}, {"J70-ISO-2", "SP01", ""})
+            Dim exEp = Assert.ThrowsAny(Of Exception)(Sub() Llamar(frm, "AnalizarPlantillaErectionProgress", xlsx, Nothing, Nothing, idLote))
+            Assert.Contains("ERECTED / WELDED BOLT", exEp.Message)
             ' Flange Joint: sin las columnas de relleno se rechaza; una clave ISO+BT repetida en BD no se rellena.
             EscribirXlsx(xlsx, {"Iso Number", "BT No.", "JOINT DATE"}, {"J70-ISO-1", "BT1", ""})
             Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Llamar(frm, "ValidarColumnasRellenoFlangeJoint", FlangeJointXlsxReader.LeerPlantilla(xlsx)))
