@@ -1428,9 +1428,26 @@ END $$
 -- =============================================================================
 
 -- Deja en tmp_wp_sel (id_union) → tmp_wp (filas de la plantilla) las uniones elegidas.
+-- Si el asunto tiene WDUMP descargado, la unión que no viene en el último lleva en Error el aviso
+-- «no existe en LorneRel» (el formulario la excluye salvo «Incluir uniones que no están en el WDUMP»).
 DROP PROCEDURE IF EXISTS sp_cliente_uniones_construir_weld_progress $$
 CREATE PROCEDURE sp_cliente_uniones_construir_weld_progress(IN p_id_asunto INT, IN p_dwir VARCHAR(50))
 BEGIN
+    DECLARE v_idf BIGINT DEFAULT fn_import_ultimo_fichero(p_id_asunto, 'WDUMP');
+    DECLARE v_csv VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'WDUMP', 'csv');
+    DECLARE v_ids VARCHAR(128) DEFAULT fn_import_tabla_control(p_id_asunto, 'WDUMP', 'ids');
+    DECLARE v_hay_wdump TINYINT DEFAULT 0;
+    DROP TEMPORARY TABLE IF EXISTS tmp_wp_wdump;
+    CREATE TEMPORARY TABLE tmp_wp_wdump (id_union INT PRIMARY KEY);
+    IF v_idf IS NOT NULL AND (SELECT COUNT(*) FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE()
+                               AND TABLE_NAME = v_ids AND COLUMN_NAME = 'id_union') = 1 THEN
+        SET v_hay_wdump = 1;
+        SET @wp_sql = CONCAT('INSERT IGNORE INTO tmp_wp_wdump SELECT DISTINCT d.id_union FROM `', v_csv, '` c JOIN `', v_ids,
+                             '` d ON d.id_desglose_csv = c.id_desglose_csv WHERE c.id_fichero = ', v_idf, ' AND d.id_union IS NOT NULL');
+        PREPARE st_wp FROM @wp_sql;
+        EXECUTE st_wp;
+        DEALLOCATE PREPARE st_wp;
+    END IF;
     DROP TEMPORARY TABLE IF EXISTS tmp_wp;
     CREATE TEMPORARY TABLE tmp_wp AS
     SELECT u.id_union,
@@ -1455,7 +1472,8 @@ BEGIN
                 WHEN UPPER(IFNULL(w.procedimiento, '')) LIKE '%GTAW%' THEN 'GTAW'
                 WHEN UPPER(IFNULL(w.procedimiento, '')) LIKE '%SMAW%' THEN 'SMAW' ELSE '' END AS `WELDING PROCESS`,
            '' AS `FILLER MTL TRACE3`,
-           CONCAT_WS('; ', IF(p.soldador1 IS NULL, 'Sin soldador', NULL), IF(w.id_wps IS NULL, 'Sin WPS', NULL)) AS `Error`,
+           CONCAT_WS(' | ', IF(p.soldador1 IS NULL, 'Sin soldador', NULL), IF(w.id_wps IS NULL, 'Sin WPS', NULL),
+                     IF(v_hay_wdump = 1 AND NOT EXISTS (SELECT 1 FROM tmp_wp_wdump x WHERE x.id_union = u.id_union), 'no existe en LorneRel', NULL)) AS `Error`,
            IFNULL(w.metal_aportacion_varilla, 0) AS aporte_varilla, IFNULL(w.metal_aportacion_electrodo, 0) AS aporte_electrodo,
            p.fecha_soldado
       FROM tmp_wp_sel sel
@@ -1473,6 +1491,7 @@ BEGIN
                    FROM gstpr_wm_datos_produccion_union px WHERE px.f_eliminar IS NULL GROUP BY px.id_union) p ON p.id_union = u.id_union
       LEFT JOIN gstpr_calidad_wps w ON w.id_wps = p.wps AND w.f_eliminar IS NULL
       LEFT JOIN empleados emp ON emp.cod_empleado = p.soldador1;
+    DROP TEMPORARY TABLE IF EXISTS tmp_wp_wdump;
 END $$
 
 -- Devuelve el DWIR a usar: el del lote del mismo día (si se reutiliza) o el siguiente.

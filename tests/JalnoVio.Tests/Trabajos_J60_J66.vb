@@ -451,36 +451,39 @@ Public Class Trabajos_J60_J66
     ' ------------------------------------------------------------------ reglas de los ficheros de cliente (J62–J66)
 
     <Fact>
-    Public Sub Reglas_produccion_cliente_filas_exportables_dwir_y_atrasada()
-        ' Las uniones sin WDUMP solo salen si se incluyen (y entonces sin el aviso); las fechas NA quedan vacías.
-        Dim ds As New DataTable()
-        For Each c In {"ISO Number", "Weld No.", "Weld Date", "Error"}
-            ds.Columns.Add(c)
-        Next
-        ds.Rows.Add("I1", "W1", "NA", "Sin WPS | no existe en LorneRel")
-        ds.Rows.Add("I1", "W2", "01-Apr-2025", DBNull.Value)
-        Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(922062))
-            Dim sinIncluir = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, False), DataTable)
-            Assert.Equal({"W2"}, sinIncluir.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Weld No."))).ToArray())
-            Dim incluidas = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, True), DataTable)
-            Assert.Equal(2, incluidas.Rows.Count)
-            Assert.Equal("Sin WPS", CStr(incluidas.Rows(0)("Error")))
-            Assert.True(incluidas.Rows(0).IsNull("Weld Date"))
-        End Using
-        ' DWIR: el mismo día se reutiliza; la producción atrasada coge lo soldado antes, capturado ese día y nunca enviado.
+    Public Sub Reglas_produccion_cliente_sin_wdump_dwir_y_atrasada()
         Const idAsunto = 922069
         PrepararAsunto(idAsunto, "J69REGLAS")
         Bd.Ejecutar("DELETE l, d FROM DodoM_cliente_uniones_envio_lote l LEFT JOIN DodoM_cliente_uniones_envio_det d ON d.id_envio_lote = l.id_envio_lote WHERE l.id_asunto = @p0", idAsunto)
         Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
+        Bd.Ejecutar("DELETE FROM dodoM_import_ficheros WHERE id_asunto = @p0", idAsunto)
         Dim fecha As New Date(2025, 4, 8)
-        CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W1", fecha)
+        Dim idW1 = CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W1", fecha)
         Dim idAtrasada = CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W2", fecha.AddDays(-3))
+        CrearUnionSoldada(idAsunto, "J69-ISO-1", "SP01", "W3", fecha)
         Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET f_crear = @p1 WHERE id_union = @p0", idAtrasada, fecha)
+        ' Último WDUMP descargado: trae W1 y W2, no W3 (creada después en LorneRel).
+        Dim idWdump = CLng(Bd.Escalar("INSERT INTO dodoM_import_ficheros (id_tipo_fichero, id_asunto, f_crear) VALUES (1, @p0, NOW()) RETURNING id_fichero_csv", idAsunto))
+        Bd.Ejecutar("DROP TABLE IF EXISTS DodoM_import_j69reglas_wdump_ids")
+        Bd.Ejecutar("DROP TABLE IF EXISTS DodoM_import_j69reglas_wdump_csv")
+        Bd.Ejecutar("CREATE TABLE DodoM_import_j69reglas_wdump_csv (id_desglose_csv BIGINT PRIMARY KEY, id_fichero BIGINT)")
+        Bd.Ejecutar("CREATE TABLE DodoM_import_j69reglas_wdump_ids (id_desglose_csv BIGINT PRIMARY KEY, id_union INT)")
+        Bd.Ejecutar("INSERT INTO DodoM_import_j69reglas_wdump_csv VALUES (1, @p0), (2, @p0)", idWdump)
+        Bd.Ejecutar("INSERT INTO DodoM_import_j69reglas_wdump_ids VALUES (1, @p0), (2, @p1)", idW1, idAtrasada)
         Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
             Dim primero = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, False, CType(fecha, Date?))
+            Dim ds = CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(primero, "Tablas")), DataTable)
+            ' La unión que no está en el WDUMP solo sale si se incluye, y entonces sin el aviso; las fechas NA quedan vacías.
+            Dim sinIncluir = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, False), DataTable)
+            Assert.Equal({"W1"}, sinIncluir.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Weld No."))).ToArray())
+            Dim incluidas = CType(Llamar(frm, "ConstruirDatasetExportableProduccion", ds, True, True), DataTable)
+            Assert.Equal("Sin soldador | Sin WPS", CStr(incluidas.Select("[Weld No.] = 'W3'")(0)("Error")))
+            Assert.True(incluidas.Rows(0).IsNull("Cutting Date"))
+            ' DWIR: el mismo día se reutiliza.
             Dim segundo = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, False, True, False, CType(fecha, Date?))
             Assert.Equal("VT-SELRIRA-0001", CStr(Valor(primero, "DwirPropuesto")))
             Assert.Equal(CStr(Valor(primero, "DwirPropuesto")), CStr(Valor(segundo, "DwirPropuesto")))
+            ' Atrasada: lo soldado antes, capturado ese día y nunca enviado; una vez enviado ya no sale.
             For i = 1 To 2
                 Dim atrasada = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, True, CType(fecha, Date?))
                 Dim filas = CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(atrasada, "Tablas")), DataTable).Rows
