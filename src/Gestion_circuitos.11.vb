@@ -102,6 +102,7 @@ Partial Public Class Gestion_Circuitos
         Dim fp As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.LeftToRight, .WrapContents = False, .Padding = New Padding(0, 2, 0, 4), .BackColor = DosierColorFondo}
         fp.Controls.Add(BotonPrimario("bt_dosier_completo", "Generar dosier", AddressOf OnDosierGenerarCompleto, True, 0))
         fp.Controls.Add(BotonPrimario("bt_dosier_parcial", "Generar seleccion", AddressOf OnDosierGenerarParcial, False, 0))
+        fp.Controls.Add(BotonPrimario("bt_dosier_marcados", "Dosier de marcados", AddressOf generar_dosier_calidad, False, 0))
         fp.Controls.Add(SeparadorBarra())
         fp.Controls.Add(BotonMenuPlantilla())
         fp.Controls.Add(BotonPrimario("bt_dosier_mapeo_cover", "Mapeo", AddressOf OnDosierMapeoCover, False, 0))

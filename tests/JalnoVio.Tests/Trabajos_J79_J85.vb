@@ -263,6 +263,167 @@ Public Class Trabajos_J79_J85
         End Using
     End Sub
 
+    ' ── Reglas y caminos de error en los que se apoyan los trabajos ──
+
+    <Fact>
+    Public Sub Ficha_rechazos_nombre_revision_y_borrado_de_etapa()
+        Dim asunto As Integer = 924179
+        Dim c1 = Circ.NuevoCircuito(asunto, "R79-A"), c2 = Circ.NuevoCircuito(asunto, "R79-B")
+        Bd.Ejecutar("UPDATE gstpr_wm_circuitos SET alias = @p0 WHERE id_circuito = @p1", "ALIAS-" & c2.ToString(CultureInfo.InvariantCulture), c2)
+        Dim etapa = Circ.Etapa(asunto, "LIMPIEZA", "CALIDAD", "Limpieza")
+        Using frm = Circ.Abrir(asunto)
+            Dim guardar As Action = Sub() Circ.Llamar(frm, "GuardarFichaCircuito", Nothing, EventArgs.Empty)
+            Assert.Contains("No hay circuitos seleccionados", String.Join("|", Circ.ConDialogos(guardar)))
+            Circ.Elegir(frm, c1)
+            Assert.Contains("No hay nada que guardar", String.Join("|", Circ.ConDialogos(guardar)))
+            Circ.Campo(Of TextBox)(frm, "_tbPresionPrueba").Text = "diez"
+            Assert.Contains("no es un numero valido", String.Join("|", Circ.ConDialogos(guardar)))
+            ' El nombre Solvirel no puede repetir el de otro circuito del asunto.
+            Dim tbAlias = Circ.Campo(Of TextBox)(frm, "_tbAlias")
+            tbAlias.Text = "ALIAS-" & c2.ToString(CultureInfo.InvariantCulture)
+            Assert.Contains("ya lo lleva el circuito", String.Join("|", Circ.ConDialogos(Sub() Circ.Llamar(frm, "GuardarAliasCircuito", Nothing, EventArgs.Empty))))
+            tbAlias.Text = "NUEVO-" & c1.ToString(CultureInfo.InvariantCulture)
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "GuardarAliasCircuito", Nothing, EventArgs.Empty))
+            ' Revisiones: el motivo se pide con InputBox y el ordinal sigue al último.
+            For Each motivo In {"Cambio de P&ID", "Nueva línea"}
+                Circ.ConDialogos(Sub() Circ.Llamar(frm, "NuevaRevisionCircuito", Nothing, EventArgs.Empty), Nothing, 0, {motivo})
+            Next
+            ' Etapa: clic guarda la fecha, clic derecho la borra.
+            Dim bt = Circ.Boton(frm, "bt_etapa_" & etapa)
+            Circ.Llamar(frm, "guardar_fechas", bt, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            Circ.Llamar(frm, "guardar_fechas", bt, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
+            Assert.Equal("", Circ.Campo(Of Dictionary(Of Integer, Label))(frm, "_fechaEtapa")(etapa).Text)
+        End Using
+        Assert.Equal("NUEVO-" & c1.ToString(CultureInfo.InvariantCulture), CStr(Bd.Escalar("SELECT alias FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1)))
+        Assert.Equal("1:Cambio de P&ID|2:Nueva línea", CStr(Bd.Escalar("SELECT GROUP_CONCAT(ordinal, ':', motivo ORDER BY ordinal SEPARATOR '|') FROM DodoM_circuitos_revisiones WHERE id_circuito = @p0", c1)))
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_fechas_datos WHERE f_eliminar IS NULL AND id_circuito = @p0", c1)))
+    End Sub
+
+    <Fact>
+    Public Sub Alcance_rechazos_y_asignacion_por_spool()
+        Dim asunto As Integer = 924180
+        Dim c1 = Circ.NuevoCircuito(asunto, "R80-A"), c2 = Circ.NuevoCircuito(asunto, "R80-B")
+        Dim iso = Circ.NuevoIsometrico(asunto, "R80-ISO")
+        Dim sp1 = Circ.NuevoSpool(iso, "SP-1"), sp2 = Circ.NuevoSpool(iso, "SP-2")
+        Dim u1 = Circ.NuevaUnion(iso, sp1, "W1"), u2 = Circ.NuevaUnion(iso, sp2, "W2")
+        ' Un spool del asunto ya en un circuito pone el asunto en modo SPOOL.
+        Bd.Ejecutar("UPDATE gstpr_wm_tramos SET id_circuito = @p0 WHERE id_tramo = @p1", c2, sp2)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Dim anadir As Action = Sub() Circ.Llamar(frm, "AlAnadirAlcance", Nothing, EventArgs.Empty)
+            Assert.Contains("Marque isométricos, spools o uniones", String.Join("|", Circ.ConDialogos(anadir)))
+            Circ.Campo(Of SelectorLista)(frm, "_selIsoAlcance").Marcar(iso)
+            Circ.Campo(Of SelectorLista)(frm, "_selSpoolAlcance").Marcar(sp1)
+            Dim sel = Circ.Campo(Of SelectorLista)(frm, "_selCircuitos")
+            sel.Marcar(c1) : sel.Marcar(c2)
+            Assert.Contains("Hay varios circuitos marcados", String.Join("|", Circ.ConDialogos(anadir)))
+            sel.LimpiarMarcas()
+            Circ.ConDialogos(anadir)
+        End Using
+        Assert.Equal(c1, Circ.Entero("SELECT id_circuito FROM gstpr_wm_tramos WHERE id_tramo = @p0", sp1))
+        Assert.Equal(c2, Circ.Entero("SELECT id_circuito FROM gstpr_wm_tramos WHERE id_tramo = @p0", sp2))
+    End Sub
+
+    <Fact>
+    Public Sub Faltas_rechazos_ok_calidad_baja_y_punch_list_sin_formato()
+        Dim asunto As Integer = 924181
+        Bd.Ejecutar("UPDATE DodoM_doc_formato SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Dim c1 = Circ.NuevoCircuito(asunto, "R81")
+        Using frm = Circ.Abrir(asunto)
+            Dim alta As Action = Sub() Circ.Llamar(frm, "guardar_faltas", Circ.Boton(frm, "bt_solvirel"), EventArgs.Empty)
+            Assert.Contains("Seleccione un circuito", String.Join("|", Circ.ConDialogos(alta)))
+            Circ.Elegir(frm, c1)
+            Assert.Contains("Escriba la descripción", String.Join("|", Circ.ConDialogos(alta)))
+            For Each texto In {"Falta R81 uno", "Falta R81 dos"}
+                Circ.Campo(Of TextBox)(frm, "_tbDescripcionFalta").Text = texto
+                Circ.ConDialogos(alta)
+            Next
+            Dim dgv = Circ.Campo(Of DataGridView)(frm, "_dgvFaltas")
+            Dim elegir As Action(Of String) = Sub(texto)
+                                                  dgv.ClearSelection()
+                                                  dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("descripcion").Value) = texto).Selected = True
+                                              End Sub
+            elegir("Falta R81 uno")
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_fechas_corregido_okcalidad", Circ.Boton(frm, "bt_ok_calidad"), EventArgs.Empty))
+            elegir("Falta R81 dos")
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_faltas", Circ.Boton(frm, "bt_menos"), EventArgs.Empty))
+            Assert.Equal(1, dgv.Rows.Count)
+            ' Sin formato PUNCHLIST del cliente no hay punch list; el aviso dice dónde darlo de alta.
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "imprimir_excel_lista_faltas", Circ.Boton(frm, "bt_imprimir"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), Nothing, 1)
+            Assert.Contains("no tiene definido el formato de punch list", String.Join("|", avisos))
+        End Using
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_faltas WHERE id_circuito = @p0 AND descripcion = 'Falta R81 uno' AND ok_calidad IS NOT NULL AND f_eliminar IS NULL", c1)))
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_circuitos_faltas WHERE id_circuito = @p0 AND descripcion = 'Falta R81 dos' AND f_eliminar IS NOT NULL", c1)))
+    End Sub
+
+    <Fact>
+    Public Sub Ddcc_ordinal_baja_y_rearme_parcial()
+        Dim asunto As Integer = 924182
+        Dim c1 = Circ.NuevoCircuito(asunto, "R82")
+        Dim iso = Circ.NuevoIsometrico(asunto, "R82-ISO")
+        Dim u1 = Circ.NuevaUnion(iso, 0, "B1")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0 WHERE id_union = @p1", c1, u1)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union) VALUES (@p0, '13')", u1)
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, f_insertada) VALUES ('TB9', @p0, 'PROPIO', NOW())", c1)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Pestana(frm, "tp_ddcc")
+            Dim selUniones = Circ.Campo(Of SelectorLista)(frm, "_selUnionesDdcc")
+            Dim anadir As Action = Sub() Circ.Llamar(frm, "AlAnadirDdcc", Nothing, EventArgs.Empty)
+            Assert.Contains("Seleccione la union", String.Join("|", Circ.ConDialogos(anadir)))
+            ' Cada disco nuevo de la misma unión toma el siguiente ordinal libre del prefijo.
+            For i = 1 To 2
+                selUniones.SeleccionarPorId(u1)
+                Circ.ConDialogos(anadir)
+            Next
+            Dim selDdcc = Circ.Campo(Of SelectorLista)(frm, "_selDdccCircuito")
+            Assert.Equal(2, selDdcc.Total)
+            selDdcc.SeleccionarPorId(Circ.Entero("SELECT id_circ_ddcc FROM DodoM_circuitos_ddcc WHERE id_circuito = @p0 AND cod_circ_ddcc = 'TB1'", c1))
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlQuitarDdcc", Nothing, EventArgs.Empty))
+            Assert.Equal(1, selDdcc.Total)
+            ' Un disco propio insertado y sin rearmar impide imprimir (rearmado parcial).
+            Dim args As Object() = {c1, ""}
+            Assert.False(CBool(Circ.Llamar(frm, "PuedeImprimirCircuito", args)))
+        End Using
+        Assert.Equal("TB2", CStr(Bd.Escalar("SELECT GROUP_CONCAT(cod_circ_ddcc) FROM DodoM_circuitos_ddcc WHERE f_eliminar IS NULL AND id_circuito = @p0", c1)))
+    End Sub
+
+    <Fact>
+    Public Sub Dosier_pagina_de_seccion_emision_parcial_y_compuesto_de_marcados()
+        Dim asunto As Integer = 924184
+        Dim c1 = Circ.NuevoCircuito(asunto, "R84-A"), c2 = Circ.NuevoCircuito(asunto, "R84-B")
+        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Dim fn As New Funciones(asunto.ToString(CultureInfo.InvariantCulture), Auth, "0")
+        Dim idIndice = Circ.Entero("INSERT INTO DodoM_doc_dosier_indice (cod_dosier, nombre, id_asunto, f_crear) VALUES ('DOSSIER_CALIDAD','Dosier R84',@p0,NOW()) RETURNING id_dosier_indice", asunto)
+        Dim idSeccion = DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 1, .Cod = "BLINDLIST", .Titulo = "Blind list", .Origen = "GENERAR", .CodFormato = "BLINDLIST"}, 92401)
+        Circ.Formato(asunto, "BLINDLIST", "num_ciega", "plano_linea")
+        For Each c In {c1, c2}
+            Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, plano_linea) VALUES ('TB1', @p0, 'PROPIO', 'L-R84')", c)
+        Next
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Pestana(frm, "tp_dosier_config")
+            ' Página de la sección: apaisada, guardada en la plantilla.
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierPaginaSeccion", Nothing, EventArgs.Empty),
+                             Sub(f As Form)
+                                 Circ.Campo(Of ComboBox)(f, "_cbOri").SelectedItem = "LANDSCAPE"
+                                 f.BeginInvoke(New MethodInvoker(Sub() Circ.Llamar(f, "AlGuardar", Nothing, EventArgs.Empty)))
+                             End Sub)
+            ' Emisión parcial sin documentos marcados: se rechaza.
+            For Each r As DataRow In Circ.Campo(Of DataTable)(frm, "_dtDosierSecciones").Rows
+                r("sel") = False
+            Next
+            Assert.Contains("Marque al menos un documento", String.Join("|", Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierGenerarParcial", Nothing, EventArgs.Empty))))
+            ' Dosier de los circuitos marcados: uno por circuito.
+            Dim sel = Circ.Campo(Of SelectorLista)(frm, "_selCircuitos")
+            sel.Marcar(c1) : sel.Marcar(c2)
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Boton(frm, "bt_dosier_marcados").PerformClick(), Nothing, 2)
+            Assert.Contains("Dosier compuesto generado (2)", String.Join("|", avisos))
+        End Using
+        Assert.Equal("LANDSCAPE", CStr(Bd.Escalar("SELECT orientacion FROM DodoM_doc_seccion_pagina WHERE f_eliminar IS NULL AND id_dosier_seccion = @p0", idSeccion)))
+        Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(DISTINCT id_circuito) FROM DodoM_circuitos_dossier_emision WHERE id_circuito IN (@p0, @p1)", c1, c2)))
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -409,7 +570,7 @@ Friend Module Circ
         Return ConDialogos(accion, Nothing, 0, respuestas)
     End Function
 
-    ''' <summary>Como ConDialogos; alAbrir actúa sobre cada diálogo propio del programa antes de cerrarlo.</summary>
+    ''' <summary>Como ConDialogos; alAbrir se encarga del primer diálogo (lo rellena y lo cierra él); los demás se aceptan.</summary>
     Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), Optional minAvisos As Integer = 0, Optional respuestas() As String = Nothing) As List(Of String)
         Dim textos As New List(Of String)
         Dim pendientes As New Queue(Of String)(If(respuestas, {}))
@@ -421,7 +582,7 @@ Friend Module Circ
                                    If alAbrir IsNot Nothing Then
                                        Dim a = alAbrir : alAbrir = Nothing
                                        a(f)
-                                       If f.IsDisposed OrElse Not f.Visible Then Continue For
+                                       Continue For
                                    End If
                                    Dim tb = TodosLosControles(f).OfType(Of TextBox)().FirstOrDefault()
                                    If tb IsNot Nothing AndAlso pendientes.Count > 0 Then tb.Text = pendientes.Dequeue()
