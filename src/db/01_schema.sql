@@ -584,6 +584,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_circuitos_entrega_cliente` (
 CREATE TABLE IF NOT EXISTS `DodoM_circuitos_estado` (
   `id_circ_estado` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `cod_circ_estado` VARCHAR(255) NULL,
   PRIMARY KEY (`id_circ_estado`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

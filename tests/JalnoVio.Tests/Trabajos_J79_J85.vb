@@ -424,6 +424,65 @@ Public Class Trabajos_J79_J85
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(DISTINCT id_circuito) FROM DodoM_circuitos_dossier_emision WHERE id_circuito IN (@p0, @p1)", c1, c2)))
     End Sub
 
+    <Fact>
+    Public Sub Dosier_portada_con_mapeo_de_celdas()
+        Dim asunto As Integer = 924284
+        Dim c1 = Circ.NuevoCircuito(asunto, "R84C")
+        Dim tp = CStr(Bd.Escalar("SELECT nomenclatura FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1))
+        For Each t In {"DodoM_doc_dosier_indice", "DodoM_doc_plantilla_xlsx"}
+            Bd.Ejecutar("UPDATE " & t & " SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Next
+        Dim fn As New Funciones(asunto.ToString(CultureInfo.InvariantCulture), Auth, "0")
+        Dim idIndice = Circ.Entero("INSERT INTO DodoM_doc_dosier_indice (cod_dosier, nombre, id_asunto, f_crear) VALUES ('DOSSIER_CALIDAD','Dosier portada',@p0,NOW()) RETURNING id_dosier_indice", asunto)
+        DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 1, .Cod = "COVER", .Titulo = "Portada", .Origen = "GENERAR", .CodGenerador = "COVER", .CodPlantilla = "COVER_J84"}, 92401)
+        Dim idPlantilla = Circ.Entero("INSERT INTO DodoM_doc_plantilla_xlsx (cod_plantilla, nombre, ruta_relativa, hoja_pdf, id_asunto, f_crear) VALUES ('COVER_J84','Portada','tp_melmebex_tp0001.xlsx','Cover',@p0,NOW()) RETURNING id_doc_plantilla", asunto)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Pestana(frm, "tp_dosier_config")
+            ' Mapeo de la portada: la celda G17 recibe el TP (override de obra: "Sí").
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierMapeoCover", Nothing, EventArgs.Empty),
+                             Sub(f As Form)
+                                 Circ.Llamar(f, "OnAnadir", Nothing, EventArgs.Empty)
+                                 Dim dgv = Circ.Campo(Of DataGridView)(f, "_dgv")
+                                 dgv.Rows(dgv.Rows.Count - 1).Cells("celda").Value = "G17"
+                                 f.BeginInvoke(New MethodInvoker(Sub()
+                                                                     Circ.Llamar(f, "OnGuardar", Nothing, EventArgs.Empty)
+                                                                     f.Close()
+                                                                 End Sub))
+                             End Sub)
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierGenerarCompleto", Nothing, EventArgs.Empty), Nothing, 2)
+            Assert.Contains("COMPLETO generado", String.Join("|", avisos))
+        End Using
+        Assert.Equal("G17:TP", CStr(Bd.Escalar("SELECT GROUP_CONCAT(celda, ':', cod_dato) FROM DodoM_doc_plantilla_celda WHERE f_eliminar IS NULL AND id_doc_plantilla = @p0", idPlantilla)))
+        Assert.Contains(tp, Circ.TextoXlsx(IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Circuitos\Dosieres\", "Cover_" & tp & ".xlsx")))
+    End Sub
+
+    <Fact>
+    Public Sub Semaforo_de_emision_y_su_exportacion()
+        Dim asunto As Integer = 924285
+        Dim c1 = Circ.NuevoCircuito(asunto, "R85-A"), c2 = Circ.NuevoCircuito(asunto, "R85-B")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_faltas (id_circuito, tipo_falta, origen, descripcion, f_falta) VALUES (@p0, 'A', 'CLIENTE', 'Falta A R85', NOW())", c1)
+        Dim csv = IO.Path.Combine(IO.Path.GetTempPath(), "semaforo_" & c1.ToString(CultureInfo.InvariantCulture) & ".csv")
+        Using frm = Circ.Abrir(asunto)
+            Dim errores = Circ.ConDialogos(Sub()
+                                               Circ.Campo(Of Button)(frm, "_btSemaforo").PerformClick()
+                                               Circ.Bombear(1500)
+                                           End Sub)
+            Dim sem = Application.OpenForms.OfType(Of CircuitoSemaforoForm)().Single()
+            Try
+                Assert.Empty(errores)
+                Dim dt = Circ.Campo(Of DataTable)(sem, "_dt")
+                Dim veredicto = Function(id As Integer) CStr(dt.Rows.Cast(Of DataRow)().Single(Function(r) CInt(r("id_circuito")) = id)("Veredicto"))
+                Assert.Equal("BLOQUEADO", veredicto(c1))
+                Assert.NotEqual("BLOQUEADO", veredicto(c2))
+                Circ.ConDialogos(Sub() Circ.Llamar(sem, "OnExportar", Nothing, EventArgs.Empty), Sub(f As Form) Circ.ElegirFichero(f, csv), 2)
+            Finally
+                sem.Dispose()
+            End Try
+        End Using
+        Assert.Contains("1 faltas A", IO.File.ReadAllText(csv))
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -488,7 +547,7 @@ Friend Module Circ
         f.Invoke(New MethodInvoker(Sub()
                                        Dim ctrls = TodosLosControles(f)
                                        ctrls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.Contains("*")).Text = ruta
-                                       ctrls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                       ctrls.OfType(Of Button)().First(Function(b) {"Open", "Save"}.Contains(b.Text.Replace("&", ""))).PerformClick()
                                    End Sub))
     End Sub
 
@@ -570,7 +629,7 @@ Friend Module Circ
         Return ConDialogos(accion, Nothing, 0, respuestas)
     End Function
 
-    ''' <summary>Como ConDialogos; alAbrir se encarga del primer diálogo (lo rellena y lo cierra él); los demás se aceptan.</summary>
+    ''' <summary>Como ConDialogos; alAbrir se encarga del primer diálogo que no es un aviso (lo rellena y lo cierra él); los demás se aceptan.</summary>
     Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), Optional minAvisos As Integer = 0, Optional respuestas() As String = Nothing) As List(Of String)
         Dim textos As New List(Of String)
         Dim pendientes As New Queue(Of String)(If(respuestas, {}))
@@ -579,7 +638,7 @@ Friend Module Circ
                                For Each f In Application.OpenForms.Cast(Of Form)().ToList()
                                    If Not f.Modal Then Continue For
                                    textos.Add(String.Join(" ", TodosLosTextos(f)))
-                                   If alAbrir IsNot Nothing Then
+                                   If alAbrir IsNot Nothing AndAlso Not f.GetType().FullName.Contains("MessageBox") Then
                                        Dim a = alAbrir : alAbrir = Nothing
                                        a(f)
                                        Continue For
