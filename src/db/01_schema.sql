@@ -1447,7 +1447,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_linelist_proceso` (
   `diam_inch` VARCHAR(255) NULL,
   `unidad` VARCHAR(255) NULL,
   `cod_fluido` VARCHAR(255) NULL,
-  `num_linea` INT NULL
+  `num_linea` INT NULL,
+  `linea_norm` VARCHAR(255) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_log` (

@@ -204,6 +204,15 @@ Public Class Trabajos_J79_J85
         DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 1, .Cod = "BLINDLIST", .Titulo = "Blind list", .Origen = "GENERAR", .CodFormato = "BLINDLIST", .Obligatorio = True}, 92401)
         DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 2, .Cod = "PUNCHLIST", .Titulo = "Punch list", .Origen = "GENERAR", .CodFormato = "PUNCHLIST"}, 92401)
         DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 3, .Cod = "PROTOCOLO", .Titulo = "Protocolo firmado", .Origen = "UPLOAD", .IdTipoFichero = idTipo}, 92401)
+        DocumentoDosierIndice.GuardarSeccion(fn, idIndice, New DocumentoDosierIndice.Seccion With {.Orden = 4, .Cod = "LINELIST", .Titulo = "Line list", .Origen = "GENERAR", .CodFormato = "LINELIST"}, 92401)
+        Circ.Formato(asunto, "LINELIST", "linea_norm", "cod_fluido")
+        ' Línea del circuito: isométrico con su línea y el line list de proceso importado.
+        Dim iso = Circ.NuevoIsometrico(asunto, "J84-ISO-" & c1.ToString(CultureInfo.InvariantCulture))
+        Dim u1 = Circ.NuevaUnion(iso, 0, "W1")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0 WHERE id_union = @p1", c1, u1)
+        Dim idLinea = Circ.Entero("INSERT INTO gstpr_iso_linea (linea, id_asunto) VALUES ('L-J84-001', @p0) RETURNING id_linea", asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_isometrico_generales (id_isometrico, linea) VALUES (@p0, @p1)", iso, idLinea)
+        Bd.Ejecutar("INSERT INTO DodoM_linelist_proceso (id_linea, id_asunto, linea_norm, cod_fluido, unidad, num_linea) VALUES (@p0, @p1, 'P-J84-001', 'P', 'U1', 1)", idLinea, asunto)
         Circ.Formato(asunto, "BLINDLIST", "num_ciega", "plano_linea")
         Circ.Formato(asunto, "PUNCHLIST", "tipo", "descripcion")
         Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, plano_linea) VALUES ('TB1', @p0, 'PROPIO', 'L-J84')", c1)
@@ -221,13 +230,13 @@ Public Class Trabajos_J79_J85
             Circ.Pestana(frm, "tp_dosier_config")
             ' El índice muestra las tres secciones y su estado.
             Dim secciones = Circ.Campo(Of DataTable)(frm, "_dtDosierSecciones")
-            Assert.Equal({"generable", "generable", "upload listo"}, secciones.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("estado"))).ToArray())
+            Assert.Equal({"generable", "generable", "upload listo", "generable"}, secciones.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("estado"))).ToArray())
             avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierGenerarCompleto", Nothing, EventArgs.Empty), Nothing, 2)
         End Using
         Assert.Contains("COMPLETO generado", String.Join("|", avisos))
-        Dim ruta = CStr(Bd.Escalar("SELECT ruta_pdf FROM DodoM_circuitos_dossier_emision WHERE id_circuito = @p0 AND tipo = 'COMPLETO' AND n_secciones = 3", c1))
+        Dim ruta = CStr(Bd.Escalar("SELECT ruta_pdf FROM DodoM_circuitos_dossier_emision WHERE id_circuito = @p0 AND tipo = 'COMPLETO' AND n_secciones = 4", c1))
         Using unido = PdfSharp.Pdf.IO.PdfReader.Open(ruta, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
-            Assert.True(unido.PageCount >= 3)
+            Assert.True(unido.PageCount >= 4)
         End Using
     End Sub
 
