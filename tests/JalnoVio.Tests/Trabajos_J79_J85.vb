@@ -492,6 +492,36 @@ Public Class Trabajos_J79_J85
         Assert.Contains("1 faltas A", IO.File.ReadAllText(csv))
     End Sub
 
+    <Fact>
+    Public Sub Dosier_indice_de_obra_sobre_el_del_cliente()
+        Const cliente As Integer = 924
+        Dim asunto As Integer = 924384
+        Dim c1 = Circ.NuevoCircuito(asunto, "R84P")
+        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0 OR (id_asunto IS NULL AND id_cliente = @p1)", asunto, cliente)
+        Dim fn As New Funciones(asunto.ToString(CultureInfo.InvariantCulture), Auth, cliente.ToString(CultureInfo.InvariantCulture))
+        Dim idCli = Circ.Entero("INSERT INTO DodoM_doc_dosier_indice (cod_dosier, nombre, id_cliente, f_crear) VALUES ('DOSSIER_CALIDAD','Dosier cliente 924',@p0,NOW()) RETURNING id_dosier_indice", cliente)
+        DocumentoDosierIndice.GuardarSeccion(fn, idCli, New DocumentoDosierIndice.Seccion With {.Orden = 1, .Cod = "BLINDLIST", .Titulo = "Blind list", .Origen = "GENERAR", .CodFormato = "BLINDLIST"}, 92401)
+        Using frm = Circ.Abrir(asunto, cliente.ToString(CultureInfo.InvariantCulture))
+            Circ.Elegir(frm, c1)
+            Circ.Pestana(frm, "tp_dosier_config")
+            ' "Editar índice de obra": copia el del cliente y en ella se añade un apartado.
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierPlantillaObra", Nothing, EventArgs.Empty),
+                             Sub(f As Form)
+                                 Circ.Llamar(f, "OnAnadir", Nothing, EventArgs.Empty)
+                                 f.BeginInvoke(New MethodInvoker(Sub()
+                                                                     Circ.Llamar(f, "OnGuardar", Nothing, EventArgs.Empty)
+                                                                     f.Close()
+                                                                 End Sub))
+                             End Sub)
+            Assert.StartsWith("Plantilla Obra", Circ.Campo(Of Label)(frm, "_lblDosierMeta").Text, StringComparison.OrdinalIgnoreCase)
+            Assert.Equal("BLINDLIST,NUEVO", CStr(Bd.Escalar("SELECT GROUP_CONCAT(s.cod_seccion ORDER BY s.orden) FROM DodoM_doc_dosier_indice i JOIN DodoM_doc_dosier_seccion s ON s.id_dosier_indice = i.id_dosier_indice AND s.f_eliminar IS NULL WHERE i.f_eliminar IS NULL AND i.id_asunto = @p0", asunto)))
+            ' Quitar el override vuelve al índice del cliente, que no ha cambiado.
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "OnDosierQuitarOverride", Nothing, EventArgs.Empty))
+        End Using
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_doc_dosier_indice WHERE f_eliminar IS NULL AND id_asunto = @p0", asunto)))
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_doc_dosier_seccion WHERE f_eliminar IS NULL AND id_dosier_indice = @p0", idCli)))
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -579,11 +609,11 @@ Friend Module Circ
     End Function
 
     ''' <summary>Abre Gestion_Circuitos como el rail: Funciones.abrir_gestion_circuitos con el permiso del formulario.</summary>
-    Friend Function Abrir(idAsunto As Integer) As Gestion_Circuitos
+    Friend Function Abrir(idAsunto As Integer, Optional idCliente As String = "0") As Gestion_Circuitos
         For Each f In Application.OpenForms.OfType(Of Gestion_Circuitos)().ToList()
             f.Dispose()
         Next
-        Dim fn As New Funciones(idAsunto.ToString(CultureInfo.InvariantCulture), Auth, "0")
+        Dim fn As New Funciones(idAsunto.ToString(CultureInfo.InvariantCulture), Auth, idCliente)
         fn._permisos = New ArrayList From {"acceso_form_gestion_circuitos"}
         fn._permisos_cptcn = New ArrayList
         fn.abrir_gestion_circuitos(Nothing, EventArgs.Empty)
