@@ -117,6 +117,7 @@ Partial Public Class Gestion_Circuitos
             Dim doc As String = ""
             Try
                 Await Task.Run(Async Function()
+                                   Await New GeneracionDosier With {.formulario = Me, .func = fn, .InnerJoinUnionesSpool = inner}.ObtenerDatosCircuitos()
                                End Function)
             Catch ex As Exception
                 MessageBox.Show(doc & ": " & ex.Message)

@@ -522,6 +522,24 @@ Public Class Trabajos_J79_J85
         Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_doc_dosier_seccion WHERE f_eliminar IS NULL AND id_dosier_indice = @p0", idCli)))
     End Sub
 
+    <Fact>
+    Public Sub Dosier_clasico_sin_plantilla()
+        Dim asunto As Integer = 924484
+        Dim c1 = Circ.NuevoCircuito(asunto, "R84N")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_revisiones (id_circuito, ordinal, motivo, f_crear) VALUES (@p0, 1, 'Emisión', NOW())", c1)
+        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Campo(Of SelectorLista)(frm, "_selCircuitos").Marcar(c1)
+            Circ.Pestana(frm, "tp_dosier_config")
+            ' Sin índice compuesto, "Dosier de marcados" sigue el camino clásico (Word combinado, PDF base).
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Boton(frm, "bt_dosier_marcados").PerformClick(), Nothing, hasta:="guardado circuito")
+            Dim nombre = CStr(Bd.Escalar("SELECT CONCAT('PM24_044-', nomenclatura, '_rev1') FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1))
+            Assert.Contains("guardado circuito " & nombre, String.Join("|", avisos))
+            Assert.True(IO.File.Exists(IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Circuitos\Dosieres\", nombre & ".pdf")))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Ayudas de las pruebas de circuitos: filas propias, el formulario abierto desde el rail y sus diálogos.</summary>
@@ -669,7 +687,7 @@ Friend Module Circ
     End Function
 
     ''' <summary>Como ConDialogos; alAbrir se encarga del primer diálogo que no es un aviso (lo rellena y lo cierra él); los demás se aceptan.</summary>
-    Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), Optional minAvisos As Integer = 0, Optional respuestas() As String = Nothing) As List(Of String)
+    Friend Function ConDialogos(accion As Action, alAbrir As Action(Of Form), Optional minAvisos As Integer = 0, Optional respuestas() As String = Nothing, Optional hasta As String = Nothing) As List(Of String)
         Dim textos As New List(Of String)
         Dim pendientes As New Queue(Of String)(If(respuestas, {}))
         Dim t As New Timer With {.Interval = 150}
@@ -702,7 +720,7 @@ Friend Module Circ
             accion()
             Bombear(300)
             Dim sw = Stopwatch.StartNew()
-            While textos.Count < minAvisos AndAlso sw.ElapsedMilliseconds < 60000
+            While (textos.Count < minAvisos OrElse (hasta IsNot Nothing AndAlso Not textos.Any(Function(x) x.Contains(hasta)))) AndAlso sw.ElapsedMilliseconds < 120000
                 Bombear(100)
             End While
         Finally
