@@ -252,7 +252,7 @@ Public Class Trabajos_J79_J85
         Dim iso = Circ.NuevoIsometrico(asunto, "J85-ISO")
         For Each par In {({2.0, 1.0}), ({4.0, 0.0})}
             Dim u = Circ.NuevaUnion(iso, 0, "W" & par(0).ToString(CultureInfo.InvariantCulture))
-            Dim d = Circ.Entero("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES (@p0, @p0) RETURNING id_diametro", par(0))
+            Dim d = Circ.Entero("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES (CONCAT('J85-', @p0), @p0) RETURNING id_diametro", par(0))
             Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0, is_produccion = 1 WHERE id_union = @p1", c1, u)
             Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, diametro) VALUES (@p0, @p1, @p2)", u, tu, d)
             If par(1) > 0 Then Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado) VALUES (@p0, NOW())", u)
