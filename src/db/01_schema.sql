@@ -787,10 +787,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_asignacion` (
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   `f_modificar` DATETIME NULL,
+  `e_modificar` VARCHAR(64) NULL,
   UNIQUE KEY `uk_id_asunto_tag` (`id_asunto`, `tag`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_cierre` (
+  `id_cierre` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_asunto` INT NULL,
   `id_isometrico` INT NULL,
   `id_spool` INT NULL,
@@ -807,7 +809,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_disponibilidad` (
   `id_spool` INT NULL,
   `id_material` INT NULL,
   `f_eliminar` DATETIME NULL,
-  `clase` VARCHAR(255) NULL
+  `clase` VARCHAR(255) NULL,
+  `unidad` VARCHAR(20) NULL,
+  `cantidad` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
@@ -828,7 +832,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import_linea` (
+  `id_import_linea` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_import` INT NULL,
+  `documento` VARCHAR(255) NULL,
+  `short_desc` VARCHAR(255) NULL,
+  `cod_material` VARCHAR(255) NULL,
+  `cant_servida` DECIMAL(18,4) NULL,
   `resolucion` VARCHAR(255) NULL,
   `tag` VARCHAR(191) NULL,
   `cod_isometrico` VARCHAR(255) NULL,
@@ -3091,7 +3100,14 @@ CREATE TABLE IF NOT EXISTS `gstpr_prod_list_material_cliente` (
   `id_diametro` INT NULL,
   `cod_material_cliente` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
-  `id_schedule` INT NULL
+  `id_schedule` INT NULL,
+  `id_diametro_menor` INT NULL,
+  `id_rating` INT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_cm_material_atributos` (
+  `id_material` INT NOT NULL PRIMARY KEY,
+  `familia` VARCHAR(255) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_prod_list_tipos_piezas` (

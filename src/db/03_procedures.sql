@@ -2172,8 +2172,8 @@ BEGIN
 END $$
 
 -- =============================================================================
--- CONTROL DE MATERIALES: reconsolida la necesidad del asunto desde su última
--- importación (DodoM_cm_import / _linea) en DodoM_cm_necesidad.
+-- CONTROL DE MATERIALES: reconsolida la necesidad y lo servido del asunto desde su
+-- última importación (DodoM_cm_import / _linea) en DodoM_cm_necesidad / _disponibilidad.
 -- =============================================================================
 DROP PROCEDURE IF EXISTS sp_cm_reconsolidar $$
 CREATE PROCEDURE sp_cm_reconsolidar(IN p_id_asunto INT)
@@ -2182,16 +2182,32 @@ BEGIN
     SELECT id_import INTO v_import FROM DodoM_cm_import
      WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL ORDER BY IFNULL(f_generacion, f_crear) DESC, id_import DESC LIMIT 1;
     UPDATE DodoM_cm_necesidad SET f_eliminar = NOW() WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL;
+    UPDATE DodoM_cm_disponibilidad SET f_eliminar = NOW() WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL;
+    -- Las entregas identificadas solo por tag toman el destino asignado (DodoM_cm_asignacion)
+    -- y salen de las excepciones; si se quita la asignación vuelven a ellas.
+    UPDATE DodoM_cm_import_linea l JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.id_asunto = p_id_asunto
+      LEFT JOIN DodoM_cm_asignacion a ON a.id_asunto = p_id_asunto AND a.tag = l.tag
+       SET l.resolucion = IF(a.id_isometrico IS NULL, 'sin_isometrico', 'asignado')
+     WHERE l.resolucion IN ('sin_isometrico', 'asignado');
     IF v_import IS NOT NULL THEN
-        INSERT INTO DodoM_cm_necesidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad, f_crear)
-        SELECT p_id_asunto, i.id_isometrico, IFNULL(t.id_tramo, 0), l.id_material, MAX(l.clase), MAX(l.unidad), SUM(IFNULL(l.cant_necesaria, 0)), NOW()
+        DROP TEMPORARY TABLE IF EXISTS tmp_cm_lineas;
+        CREATE TEMPORARY TABLE tmp_cm_lineas AS
+        SELECT IFNULL(a.id_isometrico, i.id_isometrico) AS id_isometrico, IFNULL(a.id_spool, IFNULL(t.id_tramo, 0)) AS id_spool,
+               l.id_material, MAX(l.clase) AS clase, MAX(l.unidad) AS unidad,
+               SUM(IFNULL(l.cant_necesaria, 0)) AS necesaria, SUM(IFNULL(l.cant_servida, 0)) AS servida
           FROM DodoM_cm_import_linea l
-          JOIN gstpr_wm_isometricos i ON i.id_asunto = p_id_asunto AND i.f_eliminar IS NULL AND TRIM(i.cod_isometrico) = TRIM(l.cod_isometrico)
+          LEFT JOIN DodoM_cm_asignacion a ON a.id_asunto = p_id_asunto AND a.tag = l.tag AND l.resolucion = 'asignado'
+          LEFT JOIN gstpr_wm_isometricos i ON a.id_isometrico IS NULL AND i.id_asunto = p_id_asunto AND i.f_eliminar IS NULL AND TRIM(i.cod_isometrico) = TRIM(l.cod_isometrico)
           LEFT JOIN gstpr_wm_tramos t ON t.id_isometrico = i.id_isometrico AND t.f_eliminar IS NULL AND TRIM(t.cod_tramo) = TRIM(l.cod_spool)
-         WHERE l.id_import = v_import AND l.id_material IS NOT NULL
-         GROUP BY i.id_isometrico, IFNULL(t.id_tramo, 0), l.id_material;
+         WHERE l.id_import = v_import AND l.id_material IS NOT NULL AND IFNULL(a.id_isometrico, i.id_isometrico) IS NOT NULL
+         GROUP BY 1, 2, l.id_material;
+        INSERT INTO DodoM_cm_necesidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad, f_crear)
+        SELECT p_id_asunto, id_isometrico, id_spool, id_material, clase, unidad, necesaria, NOW() FROM tmp_cm_lineas WHERE necesaria > 0;
+        INSERT INTO DodoM_cm_disponibilidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad)
+        SELECT p_id_asunto, id_isometrico, id_spool, id_material, clase, unidad, servida FROM tmp_cm_lineas WHERE servida > 0;
+        DROP TEMPORARY TABLE tmp_cm_lineas;
     END IF;
-    SELECT v_import AS id_import, ROW_COUNT() AS filas_necesidad;
+    SELECT v_import AS id_import, (SELECT COUNT(*) FROM DodoM_cm_necesidad WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL) AS filas_necesidad;
 END $$
 
 DELIMITER ;

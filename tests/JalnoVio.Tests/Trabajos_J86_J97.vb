@@ -1,0 +1,259 @@
+Imports System.IO
+Imports System.Reflection
+
+''' <summary>
+''' Trabajos J86–J97 (issue 25): control de materiales, checklist de bridas, soportes, liberación de
+''' spools y los de proyecto (asunto, OT, partes de horas, aprobación, presencia y cronograma). Cada
+''' prueba crea su asunto (925xxx) y sus filas, abre el formulario como lo abre el programa y pulsa
+''' sus botones; los avisos modales se contestan y se registran con <see cref="Dialogos"/>.
+''' </summary>
+Public Class Trabajos_J86_J97
+
+#Region "Ayudas"
+    Private Shared ReadOnly Azar As New Random()
+    Private Const Usuario As String = "9250001"
+
+    ''' <summary>Contesta los MessageBox/InputBox modales que abre el código y guarda su texto.</summary>
+    Private NotInheritable Class Dialogos
+        Implements IDisposable
+        Public ReadOnly Textos As New List(Of String)
+        Private ReadOnly _respuestas As New Queue(Of DialogResult)
+        Private ReadOnly _t As New Timer With {.Interval = 40}
+        ''' <summary>Para diálogos propios (no MessageBox): recibe el formulario modal.</summary>
+        Public Manejador As Action(Of Form)
+        ''' <summary>Texto que se escribe en la caja de un InputBox antes de aceptarlo.</summary>
+        Public TextoEntrada As String = ""
+        Sub New(ParamArray respuestas() As DialogResult)
+            For Each r In respuestas
+                _respuestas.Enqueue(r)
+            Next
+            AddHandler _t.Tick, AddressOf Revisar
+            _t.Start()
+        End Sub
+        Private Sub Revisar(sender As Object, e As EventArgs)
+            For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                If Not f.Modal OrElse Not f.Visible Then Continue For
+                If f.GetType().Name = "MessageBoxForm" Then
+                    Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    Textos.Add(Convert.ToString(campo?.GetValue(f)))
+                    If Environment.GetEnvironmentVariable("J25DEBUG") = "1" Then Console.WriteLine("DIALOGO: " & Textos.Last())
+                    f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), DialogResult.Yes)
+                ElseIf Manejador IsNot Nothing Then
+                    Manejador(f)
+                Else
+                    Textos.Add(f.Text)
+                    If Environment.GetEnvironmentVariable("J25DEBUG") = "1" Then Console.WriteLine("FORM: " & f.GetType().Name & " " & f.Text)
+                    Dim tb = Todos(Of TextBox)(f).FirstOrDefault()
+                    If tb IsNot Nothing Then tb.Text = TextoEntrada
+                    f.DialogResult = DialogResult.OK
+                End If
+            Next
+        End Sub
+        Public Function Contiene(texto As String) As Boolean
+            Return Textos.Any(Function(t) t IsNot Nothing AndAlso t.IndexOf(texto, StringComparison.OrdinalIgnoreCase) >= 0)
+        End Function
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _t.Stop()
+            _t.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Function Id(sql As String, ParamArray p() As Object) As Integer
+        Return Convert.ToInt32(Bd.Escalar(sql, p))
+    End Function
+
+    Private Shared Function Txt(sql As String, ParamArray p() As Object) As String
+        Return Convert.ToString(Bd.Escalar(sql, p))
+    End Function
+
+    ''' <summary>INSERT … RETURNING de la clave autoincremental de la tabla.</summary>
+    Private Shared Function Nuevo(tabla As String, campos As String, ParamArray valores() As Object) As Integer
+        Dim marcas = String.Join(",", Enumerable.Range(0, valores.Length).Select(Function(i) "@p" & i))
+        Dim clave = Bd.Escalar("SELECT column_name FROM information_schema.columns WHERE table_schema='intranet' AND table_name=@p0 AND extra LIKE '%auto_increment%'", tabla)
+        Return Id("INSERT INTO " & tabla & " (" & campos & ") VALUES (" & marcas & ") RETURNING " & Convert.ToString(clave), valores)
+    End Function
+
+    Private Shared Function NuevoAsunto() As Integer
+        Dim a = 925000 + Azar.Next(0, 999)
+        Bd.Ejecutar("DELETE FROM asuntos WHERE id_asunto=@p0", a)
+        Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", a, "ASUNTO J25 " & a)
+        Return a
+    End Function
+
+    Private Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T AndAlso c.Name = nombre Then Return DirectCast(c, T)
+            Dim h = Buscar(Of T)(c, nombre)
+            If h IsNot Nothing Then Return h
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
+        Dim l As New List(Of T)
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T Then l.Add(DirectCast(c, T))
+            l.AddRange(Todos(Of T)(c))
+        Next
+        Return l
+    End Function
+
+    Private Shared Sub Esperar(Optional condicion As Func(Of Boolean) = Nothing, Optional ms As Integer = 20000)
+        Dim fin = Date.Now.AddMilliseconds(If(condicion Is Nothing, 300, ms))
+        Do
+            Application.DoEvents()
+            If condicion IsNot Nothing AndAlso condicion() Then Return
+            Threading.Thread.Sleep(20)
+        Loop While Date.Now < fin
+        If condicion IsNot Nothing Then Assert.True(condicion(), "tiempo de espera agotado")
+    End Sub
+
+    Private Shared Function Invocar(obj As Object, metodo As String, ParamArray args() As Object) As Object
+        Dim t = If(TypeOf obj Is Type, DirectCast(obj, Type), obj.GetType())
+        Dim mi = t.GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).
+            First(Function(m) m.Name = metodo AndAlso m.GetParameters().Length = args.Length)
+        Try
+            Return mi.Invoke(If(TypeOf obj Is Type, Nothing, obj), args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    Private Shared Function Miembro(obj As Object, nombre As String) As Object
+        Dim bf = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+        Dim p = obj.GetType().GetProperty(nombre, bf)
+        Return If(p IsNot Nothing, p.GetValue(obj), obj.GetType().GetField(nombre, bf).GetValue(obj))
+    End Function
+
+    ''' <summary>Clic izquierdo sobre el control, como el del ratón (OnClick con MouseEventArgs).</summary>
+    Private Shared Sub Pulsar(c As Control)
+        Assert.NotNull(c)
+        c.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function Filas(dgv As DataGridView) As List(Of DataGridViewRow)
+        Return dgv.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
+    End Function
+
+    Private Shared Sub Seleccionar(dgv As DataGridView, pred As Func(Of DataGridViewRow, Boolean))
+        dgv.ClearSelection()
+        For Each r In Filas(dgv).Where(pred)
+            r.Selected = True
+        Next
+    End Sub
+#End Region
+
+#Region "J86 Control de materiales"
+    Private Class Materiales
+        Public Asunto, Iso, Spool, Material, Import As Integer
+        Public CodIso As String
+    End Class
+
+    ''' <summary>
+    ''' Asunto con un isométrico y su spool, un material del catálogo del cliente y una importación con
+    ''' una línea resuelta (10 necesarios, 4 servidos) y una entrega identificada solo por tag (3 servidos).
+    ''' </summary>
+    Private Shared Function NuevosMateriales() As Materiales
+        Dim m As New Materiales With {.Asunto = NuevoAsunto()}
+        m.CodIso = "ISO-CM-" & m.Asunto
+        m.Iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", m.Asunto, m.CodIso)
+        m.Spool = Nuevo("gstpr_wm_tramos", "id_isometrico, cod_tramo", m.Iso, "SP1")
+        m.Material = 92500000 + Azar.Next(0, 99999)
+        Bd.Ejecutar("INSERT INTO gstpr_prod_list_material_cliente (id_material, cod_material_cliente, descripcion, tipo_pieza) VALUES (@p0, @p1, 'CODO 90 2""', 'CODO')", m.Material, "MAT-" & m.Material)
+        m.Import = Nuevo("DodoM_cm_import", "id_asunto, fichero, tipo_documento, f_generacion, f_crear", m.Asunto, "reparto.xlsx", "REPARTO", Date.Now, Date.Now)
+        Bd.Ejecutar("INSERT INTO DodoM_cm_import_linea (id_import, resolucion, cod_isometrico, cod_spool, id_material, cod_material, clase, unidad, cant_necesaria, cant_servida) VALUES (@p0, 'ok', @p1, 'SP1', @p2, @p3, 'A1', 'UD', 10, 4)", m.Import, m.CodIso, m.Material, "MAT-" & m.Material)
+        Bd.Ejecutar("INSERT INTO DodoM_cm_import_linea (id_import, resolucion, tag, id_material, cod_material, clase, unidad, cant_servida) VALUES (@p0, 'sin_isometrico', @p1, @p2, @p3, 'A1', 'UD', 3)", m.Import, "TAG-" & m.Asunto, m.Material, "MAT-" & m.Material)
+        ControlMaterialesConsultas.Reconsolidar(m.Asunto)
+        Return m
+    End Function
+
+    Private Shared Function AbrirControlMateriales(m As Materiales) As Control_Materiales_Panel
+        Dim frm As New Control_Materiales_Panel With {._asunto = m.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+        frm.Show()
+        EsperarMateriales(frm)
+        Return frm
+    End Function
+
+    Private Shared Sub EsperarMateriales(frm As Control_Materiales_Panel)
+        Esperar(Function() Not CBool(Miembro(frm, "_cargando")) AndAlso DirectCast(Miembro(frm, "dgvLineas"), DataGridView).DataSource IsNot Nothing)
+        Esperar()
+    End Sub
+
+    <Fact>
+    Public Sub J86_Control_de_materiales_cerrar_reabrir_asignar_y_excel()
+        Dim m = NuevosMateriales()
+        Using dlg As New Dialogos() With {.TextoEntrada = "Recibido en obra"}
+            Dim frm = AbrirControlMateriales(m)
+            Try
+                Dim lineas = DirectCast(Miembro(frm, "dgvLineas"), DataGridView)
+                Dim fila = Filas(lineas).Single()
+                Assert.Equal(m.CodIso, fila.Cells("isometrico").Value)
+                Assert.Equal("SP1", fila.Cells("spool").Value)
+                Assert.Equal(10D, Convert.ToDecimal(fila.Cells("necesario").Value))
+                Assert.Equal(4D, Convert.ToDecimal(fila.Cells("servido").Value))
+                Assert.Equal("parcial", fila.Cells("estado").Value)
+                Dim excepciones = DirectCast(Miembro(frm, "dgvExcepciones"), DataGridView)
+                Assert.Equal("TAG-" & m.Asunto, Filas(excepciones).Single().Cells("tag").Value)
+
+                ' Cerrar a mano con motivo: la línea pasa a completa.
+                Seleccionar(lineas, Function(r) True)
+                Pulsar(DirectCast(Miembro(frm, "btCerrar"), Button))
+                EsperarMateriales(frm)
+                Assert.Equal("Recibido en obra", Txt("SELECT motivo FROM DodoM_cm_cierre WHERE id_asunto=@p0 AND id_isometrico=@p1 AND id_spool=@p2 AND id_material=@p3", m.Asunto, m.Iso, m.Spool, m.Material))
+                Assert.Equal("completo", Filas(lineas).Single().Cells("estado").Value)
+                Assert.Equal("Sí", Filas(lineas).Single().Cells("cerrada").Value)
+
+                ' Reabrir: sin cierre vuelve a parcial.
+                Seleccionar(lineas, Function(r) True)
+                Pulsar(DirectCast(Miembro(frm, "btReabrir"), Button))
+                EsperarMateriales(frm)
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
+                Assert.Equal("parcial", Filas(lineas).Single().Cells("estado").Value)
+
+                ' Asignar destino a la entrega por tag (isométrico y spool): se reconsolida y sirve la línea.
+                DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 4
+                Seleccionar(excepciones, Function(r) True)
+                dlg.Manejador = Sub(f)
+                                    If TypeOf f Is ControlMaterialesAsignarDestino Then
+                                        Dim combos = Todos(Of ComboBox)(f)
+                                        combos(0).SelectedIndex = 0
+                                        combos(1).SelectedIndex = 1
+                                        Pulsar(Todos(Of Button)(f).First(Function(b) b.Text = "Asignar"))
+                                    Else
+                                        f.DialogResult = DialogResult.OK
+                                    End If
+                                End Sub
+                Pulsar(DirectCast(Miembro(frm, "btAsignar"), Button))
+                EsperarMateriales(frm)
+                dlg.Manejador = Nothing
+                Assert.Equal(m.Spool, Id("SELECT id_spool FROM DodoM_cm_asignacion WHERE id_asunto=@p0 AND tag=@p1 AND id_isometrico=@p2", m.Asunto, "TAG-" & m.Asunto, m.Iso))
+                Assert.Empty(Filas(excepciones))
+                Assert.Equal(7D, Convert.ToDecimal(Filas(lineas).Single().Cells("servido").Value))
+
+                ' Excel de la pestaña activa (lo que hace OnExportarExcel tras elegir el fichero).
+                DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 0
+                Dim ruta = Path.Combine(Path.GetTempPath(), "j86_" & m.Asunto & ".xlsx")
+                Dim tabla = DirectCast(Invocar(GetType(Control_Materiales_Panel), "TablaVisible", lineas, DirectCast(lineas.DataSource, DataTable)), DataTable)
+                Assert.True(ExcelOpenXmlExport.ExportarDataTable(tabla, ruta, "Materiales"))
+                Using wb As New NPOI.XSSF.UserModel.XSSFWorkbook(ruta)
+                    Dim hoja = wb.GetSheet("Materiales")
+                    Assert.Equal("Isométrico", hoja.GetRow(0).Cells.Select(Function(c) c.ToString()).First(Function(c) c = "Isométrico"))
+                    Assert.Contains(m.CodIso, hoja.GetRow(1).Cells.Select(Function(c) c.ToString()))
+                End Using
+
+                ' Pantalla anterior: abre Control_Materiales con las asignaciones del asunto.
+                Pulsar(DirectCast(Miembro(frm, "btPantallaAnterior"), Button))
+                Dim ant = Application.OpenForms.OfType(Of Control_Materiales)().Single()
+                Esperar()
+                Dim grids = Todos(Of DataGridView)(ant)
+                Assert.Equal("TAG-" & m.Asunto, Filas(grids(2)).Single().Cells("tag").Value)
+                ant.Close()
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
+End Class
