@@ -3369,6 +3369,11 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_union_bridada_general
   `verif_campo` VARCHAR(255) NULL,
   `grado_perno` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `alineacion` TINYINT NULL,
+  `paralelismo` TINYINT NULL,
+  `est_asiento_junta` TINYINT NULL,
+  `limp_lubr` TINYINT NULL,
+  `superf_contacto_tuerca` TINYINT NULL,
   PRIMARY KEY (`id_datos_caracteristicas_union_bridada`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -4036,6 +4041,16 @@ CREATE TABLE IF NOT EXISTS `uploads` (
   `id_estado` INT NULL,
   `id_tipo_fichero` INT NULL,
   PRIMARY KEY (`id_upload`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `wm_uploads_check_list_bridas` (
+  `id_upload_check_list` INT NOT NULL AUTO_INCREMENT,
+  `id_check_list_bridas` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_check_list`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `wm_uploads_circuitos_check_list_ddcc` (

@@ -166,3 +166,11 @@ INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUE
   (1, 'WDUMP'),
   (2, 'SDUMP'),
   (3, 'FJDUMP');
+
+-- Gestor documental del checklist de uniones bridadas (Check_list_bridas: tipo de fichero 66,
+-- subir el documento firmado y verlo): tabla de vínculo, carpeta SFTP y campo principal.
+INSERT INTO rutas (id_ruta, ruta) VALUES (66, 'check_list_bridas');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (66, 66, 'Check list uniones bridadas', 'wm_uploads_check_list_bridas', 66);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_check_list_bridas', 1, 66, 1);

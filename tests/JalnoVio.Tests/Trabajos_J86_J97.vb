@@ -256,4 +256,102 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "J87 Checklist de uniones bridadas"
+    ''' <summary>Contesta el diálogo de fichero de Mono escribiendo la ruta y pulsando Abrir/Guardar.</summary>
+    Private Shared Sub ElegirFichero(f As Form, ruta As String)
+        Dim combo = Todos(Of ComboBox)(f).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+        If combo Is Nothing Then f.DialogResult = DialogResult.Cancel : Return
+        combo.Text = ruta
+        Todos(Of Button)(f).First(Function(b) b.Text.Replace("&", "") = "Open" OrElse b.Text.Replace("&", "") = "Save").PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub J87_Checklist_bridas_uniones_datos_excel_y_documento()
+        Dim asunto = NuevoAsunto()
+        Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", asunto, "ISO-BR-" & asunto)
+        Dim uniones As New List(Of Integer)
+        For i = 1 To 2
+            Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", iso, "B" & i)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union) VALUES (@p0, @p1, 10)", u, iso)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_bridada_generales (id_union, id_serie) VALUES (@p0, 1)", u)
+            uniones.Add(u)
+        Next
+        Dim junta = Nuevo("gstpr_wm_bridas_tipos_juntas", "nombre_corto, tipo_junta", "ESP", "Espirometálica J25")
+        Dim llave = Nuevo("gstpr_wm_bridas_dinamometricas", "cod_dinamometrica, rango_min, rango_max, f_calibracion, f_renovacion", "DIN-" & asunto, "50", "300", Date.Today.AddDays(-30), Date.Today.AddDays(300))
+        Using dlg As New Dialogos() With {.TextoEntrada = "CHK J87 " & asunto}
+            Dim frm As New Check_list_bridas With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            frm.Show()
+            Esperar()
+            Try
+                ' Isométrico confirmado en su buscador: aparecen sus uniones bridadas.
+                Buscar(Of TextBox)(frm, "tb_iso").Text = "(" & iso & ") ISO-BR-" & asunto
+                Invocar(frm, "On_isometrico_confirmado", Nothing, EventArgs.Empty)
+                Dim tlpUniones = Buscar(Of TableLayoutPanel)(frm, "tlp_uniones")
+                Dim botones = Todos(Of Button)(tlpUniones).Where(Function(b) b.Text.StartsWith("(")).ToList()
+                Assert.Equal(2, botones.Count)
+
+                ' Nuevo checklist con el nombre que se pide.
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list"))
+                Assert.True(dlg.Contiene("Proceso realizado"))
+                Dim idCl = Id("SELECT id_check_list_bridas FROM DodoM_chkl_check_list_bridas WHERE id_asunto=@p0 AND f_eliminar IS NULL", asunto)
+                Buscar(Of TextBox)(frm, "id_check_list_bridas").Text = "(" & idCl & ") CHK J87 " & asunto
+
+                ' Añadir las uniones seleccionadas.
+                For Each b In botones
+                    b.AccessibleDescription = "1"
+                Next
+                Pulsar(Buscar(Of Button)(frm, "bt_anadir_union"))
+                Assert.True(dlg.Contiene("Se han insertado las uniones seleccionadas"))
+                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_datos_caracteristicas_union_bridada_generales WHERE id_check_list_bridas=@p0", idCl))
+
+                ' Datos de apriete: sin tipo de junta se rechaza; con junta, par manual y llave elegida se guardan.
+                Buscar(Of TextBox)(frm, "tb_par_de_apriete").Text = "120"
+                Buscar(Of CheckBox)(frm, "chk_auto_dinamometrica").Checked = False
+                Buscar(Of TextBox)(frm, "tb_dinamometrica").Text = "(" & llave & ") DIN-" & asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar"))
+                Assert.True(dlg.Contiene("Faltan datos obligatorios para guardar: tipo de junta"))
+                Buscar(Of TextBox)(frm, "id_tipo_junta").Text = "(" & junta & ") Espirometálica J25"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar"))
+                Assert.True(dlg.Contiene("Datos guardados en 2 unión(es)"), String.Join(" | ", dlg.Textos))
+                For Each u In uniones
+                    Assert.Equal("120", Txt("SELECT CAST(par_apriete AS DECIMAL(10,0)) FROM gstpr_wm_datos_caracteristicas_union_bridada_generales WHERE id_union=@p0", u))
+                    Assert.Equal("DIN-" & asunto, Txt("SELECT dinamometrica FROM gstpr_wm_datos_caracteristicas_union_bridada_generales WHERE id_union=@p0", u))
+                Next
+                Dim grid = Buscar(Of DataGridView)(frm, "dtg_check_list_bridas")
+                Assert.Equal(2, Filas(grid).Count)
+
+                ' Excel desde su plantilla.
+                Dim nombre = "(" & idCl & ") CHK J87 " & asunto
+                Dim xlsx = "C:\Solvirel_dodom\Control_Calidad\Uniones_Bridadas\" & nombre & ".xlsx"
+                If File.Exists(xlsx) Then File.Delete(xlsx)
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list_excel"))
+                Assert.True(dlg.Contiene("Excel generado correctamente"), String.Join(" | ", dlg.Textos))
+                Using wb As New NPOI.XSSF.UserModel.XSSFWorkbook(xlsx)
+                    Dim hoja = wb.GetSheet("Hoja1")
+                    Assert.Equal("B1", hoja.GetRow(7).GetCell(0).ToString())
+                    Assert.Equal("B2", hoja.GetRow(8).GetCell(0).ToString())
+                End Using
+
+                ' Documento firmado: se elige el PDF y se sube al SFTP, vinculado al checklist.
+                Dim pdf = Path.Combine(Path.GetTempPath(), "j87_" & asunto & ".pdf")
+                File.WriteAllText(pdf, "%PDF-1.4 firmado " & asunto)
+                dlg.Manejador = Sub(f)
+                                    If f.GetType().Name = "MessageBoxForm" Then Return
+                                    ElegirFichero(f, pdf)
+                                End Sub
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list_pdf"))
+                Esperar(Function() Id("SELECT COUNT(*) FROM wm_uploads_check_list_bridas WHERE id_check_list_bridas=@p0", idCl) > 0)
+                dlg.Manejador = Nothing
+                Esperar(Function() dlg.Contiene("Documento subido"))
+
+                ' Eliminar el checklist.
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list_eliminar"))
+                Assert.NotEqual("", Txt("SELECT f_eliminar FROM DodoM_chkl_check_list_bridas WHERE id_check_list_bridas=@p0", idCl))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
