@@ -174,3 +174,8 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
   (66, 66, 'Check list uniones bridadas', 'wm_uploads_check_list_bridas', 66);
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_check_list_bridas', 1, 66, 1);
+
+-- Hitos de producción de soportes (SoporteProduccion.IdFecha*: 1 necesidad … 5 soldado); sus
+-- columnas en Gestion_Soportes siguen orden_tabla.
+INSERT INTO DodoM_soportes_fechas (id_soporte_fechas, cod_soporte_fechas, orden_tabla) VALUES
+  (1, 'Necesidad', 1), (2, 'Recibido', 2), (3, 'Enviado', 3), (4, 'Punteado', 4), (5, 'Soldado', 5);

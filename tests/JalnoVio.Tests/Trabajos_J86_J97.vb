@@ -354,4 +354,85 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "J88 Soportes"
+    <Fact>
+    Public Sub J88_Soportes_alta_despiece_vinculos_y_fechas()
+        Dim asunto = NuevoAsunto()
+        Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", asunto, "ISO-SOP-" & asunto)
+        Dim tramo = Nuevo("gstpr_wm_tramos", "id_isometrico, cod_tramo", iso, "T1")
+        Dim u1 = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union", iso, tramo, "U1-SP7")
+        Dim u2 = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union", iso, tramo, "U2")
+        For Each u In {u1, u2}
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_estados_union (id_union, id_estado_activo, id_estado_ensayo, id_estado_fabricacion) VALUES (@p0, 1, 1, 1)", u)
+        Next
+        Using dlg As New Dialogos()
+            Dim frm As New Gestion_Soportes With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            frm.Show()
+            Esperar()
+            Try
+                Buscar(Of TextBox)(frm, "tb_iso").Text = "(" & iso & ") ISO-SOP-" & asunto
+                Invocar(frm, "On_isometrico_cambiado", Nothing, EventArgs.Empty)
+                Dim gbSoportes = DirectCast(Miembro(frm, "gb_soportes"), GroupBox)
+                Dim panel = Function(gb As Control, tag As String) Todos(Of TableLayoutPanel)(gb).First(Function(t) Convert.ToString(t.Tag) = tag)
+
+                ' Alta: sin nombre se rechaza; con el nombre escrito en el buscador se crea.
+                Pulsar(Todos(Of Button)(panel(gbSoportes, "MAS")).First())
+                Assert.True(dlg.Contiene("Introduzca el código del soporte"))
+                Buscar(Of TextBox)(panel(gbSoportes, "LUPA"), "tb_buscar").Text = "SP7"
+                Pulsar(Todos(Of Button)(panel(gbSoportes, "MAS")).First())
+                Assert.True(dlg.Contiene("Soporte creado."))
+                Dim sop = Id("SELECT id_soporte FROM DodoM_soportes WHERE id_isometrico=@p0 AND nombre='SP7' AND f_eliminar IS NULL", iso)
+                Dim btSop = Todos(Of Button)(panel(gbSoportes, "BTT")).First(Function(b) b.AccessibleName = sop.ToString())
+                Pulsar(btSop)
+
+                ' Despiece: una pieza nueva guardada con su peso.
+                Pulsar(DirectCast(Miembro(frm, "bt_añadir_pieza"), Button))
+                Dim dgv = DirectCast(Miembro(frm, "dgv_despiece"), DataGridView)
+                Dim dt = DirectCast(dgv.DataSource, DataTable)
+                dt.Rows(0)("pieza") = "PERFIL HEB"
+                dt.Rows(0)("peso") = 12.5D
+                Pulsar(DirectCast(Miembro(frm, "bt_guardar_despiece"), Button))
+                Assert.True(dlg.Contiene("Despiece guardado."))
+                Assert.Equal(12.5D, Convert.ToDecimal(Bd.Escalar("SELECT peso FROM DodoM_soportes_despiece WHERE id_soporte=@p0 AND pieza='PERFIL HEB' AND f_eliminar IS NULL", sop)))
+
+                ' Sugerir y Auto 1:1: dos uniones libres, se elige la de código parecido al soporte.
+                Pulsar(DirectCast(Miembro(frm, "bt_sugerencias"), Button))
+                Assert.Equal(2, DirectCast(Miembro(frm, "lbx_sugerencias"), ListBox).Items.Count)
+                Pulsar(DirectCast(Miembro(frm, "bt_auto_casar"), Button))
+                Assert.True(dlg.Contiene("Vinculado por similitud de código a U1-SP7"))
+                Assert.Equal(u1, Id("SELECT IFNULL(MAX(id_union),-1) FROM DodoM_soportes_union WHERE id_soporte=@p0 AND f_eliminar IS NULL", sop))
+
+                ' Quitar y vincular a mano la unión marcada.
+                Pulsar(DirectCast(Miembro(frm, "bt_quitar_union"), Button))
+                Assert.Equal(-1, Id("SELECT IFNULL(MAX(id_union),-1) FROM DodoM_soportes_union WHERE id_soporte=@p0 AND f_eliminar IS NULL", sop))
+                Dim gbUniones = DirectCast(Miembro(frm, "gb_uniones"), GroupBox)
+                Todos(Of Button)(panel(gbUniones, "BTT")).First(Function(b) b.AccessibleName = u2.ToString()).AccessibleDescription = "1"
+                Pulsar(DirectCast(Miembro(frm, "bt_asignar_union"), Button))
+                Assert.True(dlg.Contiene("Unión vinculada."))
+                Assert.Equal(u2, Id("SELECT IFNULL(MAX(id_union),-1) FROM DodoM_soportes_union WHERE id_soporte=@p0 AND f_eliminar IS NULL", sop))
+
+                ' Hito Soldado de la pieza: consolida en el soporte y pasa a la producción de la unión vinculada.
+                Dim dtp = Buscar(Of DateTimePicker)(frm, "dtp_produccion")
+                dtp.Value = New Date(2025, 5, 14)
+                dgv.ClearSelection()
+                Filas(dgv)(0).Selected = True
+                Dim btHito = Buscar(Of Button)(frm, "bt_hito_5")
+                btHito.GetType().GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(btHito, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+                Assert.True(dlg.Contiene("Producción registrada correctamente."), String.Join(" | ", dlg.Textos))
+                Assert.Equal("2025-05-14", Txt("SELECT DATE_FORMAT(f_etapa,'%Y-%m-%d') FROM DodoM_soportes_fechas_datos WHERE id_soporte=@p0 AND id_soporte_fechas=5 AND f_eliminar IS NULL", sop))
+                Assert.Equal("2025-05-14", Txt("SELECT DATE_FORMAT(fecha_soldado,'%Y-%m-%d') FROM gstpr_wm_datos_produccion_union WHERE id_union=@p0 AND f_eliminar IS NULL", u2))
+                Assert.Equal("14-05-2025", btHito.Text)
+
+                ' Baja del soporte marcado.
+                btSop = Todos(Of Button)(panel(gbSoportes, "BTT")).First(Function(b) b.AccessibleName = sop.ToString())
+                btSop.AccessibleDescription = "1"
+                Pulsar(Todos(Of Button)(panel(gbSoportes, "MNS")).First(Function(b) b.Name = "bt_menos"))
+                Assert.NotEqual("", Txt("SELECT f_eliminar FROM DodoM_soportes WHERE id_soporte=@p0", sop))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
