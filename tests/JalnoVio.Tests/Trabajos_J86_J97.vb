@@ -435,4 +435,43 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "J89 Liberación de spools"
+    <Fact>
+    Public Sub J89_Liberacion_de_spools_recalculada_desde_marcaje()
+        Dim asunto = NuevoAsunto()
+        Bd.Ejecutar("INSERT INTO dodom_especificacion_porcentaje_end (id_end, id_asunto, porcentaje, f_crear) VALUES (1, @p0, 100, NOW())", asunto)
+        Dim tipo = Nuevo("gstpr_iso_tipo_union", "tipo_union, cuenta_soldadas", "BW J89", "1")
+        Dim zona = Nuevo("gstpr_wm_ubicacion", "cod_ubicacion, tipo_ubicacion", "S", "Taller")
+        Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, f_crear", asunto, "ISO-J89-" & asunto, Date.Now)
+        Dim tramos As New List(Of Integer), uniones As New List(Of Integer)
+        Dim ri = 0
+        For Each sp In {"SP01", "SP02"}
+            Dim tr = Nuevo("gstpr_wm_tramos", "id_isometrico, cod_tramo, f_crear", iso, sp, Date.Now)
+            Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union, f_crear", iso, tr, "U" & sp, Date.Now)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, zona_trabajo, f_crear) VALUES (@p0, @p1, @p2, @p3, NOW())", u, iso, tipo, zona)
+            If sp = "SP01" Then
+                ' Soldada, con su Visual (100 %) en remesa e informe.
+                Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado, f_crear) VALUES (@p0, NOW() - INTERVAL 2 DAY, NOW())", u)
+                Dim req = Nuevo("gstpr_wm_end_requeridos", "id_union, id_end, f_crear", u, 1, Date.Now)
+                Dim remesa = Nuevo("gstpr_wm_end_remesas", "cod_end_remesa, id_asunto, f_crear", "REM-J89", asunto, Date.Now)
+                Dim inf = Nuevo("gstpr_wm_end_informes", "cod_end_informe, id_asunto, f_crear", "VT-J89", asunto, Date.Now)
+                ri = Nuevo("gstpr_wm_end_requeridos_r_i", "id_end_requerido, id_end_remesa, id_end_informe, f_crear", req, remesa, inf, Date.Now)
+            End If
+            tramos.Add(tr) : uniones.Add(u)
+        Next
+        Dim etapas = Function(tramo As Integer) Txt("SELECT IFNULL(GROUP_CONCAT(id_etapa_produccion ORDER BY id_etapa_produccion), '') FROM DodoM_tramos_fechas_datos WHERE id_tramo = @p0 AND f_eliminar IS NULL AND e_crear = '1000'", tramo)
+
+        ' Tras una acción de marcaje sobre sus uniones: el spool soldado con su END en remesa e
+        ' informe queda liberado (pintura 24 y END 25); el otro no.
+        SpoolLiberacionRecalc.RecalcularTramosDesdeUniones(asunto, {uniones(0), uniones(1)}, Usuario)
+        Assert.Equal("24,25", etapas(tramos(0)))
+        Assert.Equal("", etapas(tramos(1)))
+
+        ' Si el ensayo pierde su informe, la siguiente recalculación retira la etapa END y deja la de pintura.
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_informe = NULL WHERE id_end_requerido_r_i = @p0", ri)
+        SpoolLiberacionRecalc.RecalcularTramosDesdeUniones(asunto, {uniones(0)}, Usuario)
+        Assert.Equal("24", etapas(tramos(0)))
+    End Sub
+#End Region
+
 End Class
