@@ -2106,7 +2106,7 @@ FROM DodoM_norravex_fases_tipo_equipo WHERE f_eliminar IS NULL AND id_tipo_equip
 
         Dim tlp_desglose_fases_asunto As New TableLayoutPanel
         For Each control As TableLayoutPanel In funciones.ObtenerControles(Of TableLayoutPanel)(gb_fases)
-            If control.Name = "tlp_fases" Then
+            If control.Name = "tlp_fases_asunto_desglosado" Then
                 tlp_desglose_fases_asunto = control
                 Exit For
             End If

@@ -209,6 +209,8 @@ Public Module PorcentajeEndUtRxReglas
 
 #Region "Carga y validacion asunto"
 
+    <ThreadStatic> Private _sembrando As Boolean
+
     Public Function CargarReglasUtRxAsunto(idAsunto As Integer, Optional soloActivas As Boolean = False) As List(Of ReglaUtRxAsunto)
         Dim resultado As New List(Of ReglaUtRxAsunto)
         If idAsunto <= 0 Then Return resultado
@@ -250,9 +252,15 @@ Public Module PorcentajeEndUtRxReglas
 
         ' Only the full load seeds defaults. Active-only loads return empty, so session caching
         ' never writes to the database.
-        If resultado.Count = 0 AndAlso Not soloActivas Then
-            AsegurarReglasPredeterminadas(idAsunto, "seed-auto")
-            Return CargarReglasUtRxAsunto(idAsunto, soloActivas)
+        If resultado.Count = 0 AndAlso Not soloActivas AndAlso Not _sembrando Then
+            ' La siembra vuelve a cargar las reglas: mientras dura, la carga no siembra otra vez.
+            _sembrando = True
+            Try
+                AsegurarReglasPredeterminadas(idAsunto, "seed-auto")
+                Return CargarReglasUtRxAsunto(idAsunto, soloActivas)
+            Finally
+                _sembrando = False
+            End Try
         End If
         If resultado.Count = 0 AndAlso soloActivas Then
             Return New List(Of ReglaUtRxAsunto)

@@ -365,6 +365,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_campos` (
 CREATE TABLE IF NOT EXISTS `DodoM_categoria_cliente_asunto` (
   `id_categoria_cliente_asunto` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `cod_empleado` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `id_categoria_cliente` INT NULL,
@@ -882,6 +883,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `id_contrato_cliente` INT NOT NULL AUTO_INCREMENT,
   `id_cliente` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `cod_contrato` VARCHAR(255) NULL,
   `responsable_faltas_cliente` VARCHAR(255) NULL,
@@ -1203,6 +1205,7 @@ CREATE TABLE IF NOT EXISTS `dodom_especificacion_porcentaje_end` (
 CREATE TABLE IF NOT EXISTS `DodoM_estados_parte` (
   `id_estado_parte` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_tipo_estado` INT NULL,
   `id_parte` INT NULL,
   PRIMARY KEY (`id_estado_parte`)

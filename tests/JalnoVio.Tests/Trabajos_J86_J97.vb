@@ -474,4 +474,92 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "J90 Configurar asunto"
+    ''' <summary>Ejecuta la acción con la cultura de los usuarios (es-ES: coma decimal), como en sus equipos.</summary>
+    Private Shared Sub EnEspanol(accion As Action)
+        Dim antes = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            accion()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = antes
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub J90_Configurar_asunto_contrato_unidades_fases_pluses()
+        Dim asunto = NuevoAsunto()
+        Dim cliente = Nuevo("clientes", "cliente", "CLIENTE J90 " & asunto)
+        Dim unidad = Nuevo("DodoM_norravex_unidad", "cod_unidad, n_unidad", "UJ90" & asunto, 1)
+        Dim tipo = Nuevo("DodoM_norravex_tipo_equipo", "cod_tipo_equipo", "TEJ90" & asunto)
+        Dim fase = Nuevo("DodoM_norravex_fases", "cod_fase", "FJ90" & asunto)
+        EnEspanol(
+            Sub()
+                Using dlg As New Dialogos(DialogResult.Yes)
+                    Dim frm As New Configurar_Asunto With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1", .texto_asunto = "ASUNTO J25 " & asunto,
+                                                           ._permisos = New ArrayList From {"acceso_form_configurar_porcentaje_end"}}
+                    frm.Show()
+                    Esperar()
+                    Try
+                        ' Asunto elegido en su buscador (al perder el foco).
+                        Dim tbAsunto = Buscar(Of TextBox)(frm, "tb_asuntos")
+                        tbAsunto.Text = "(" & asunto & ") ASUNTO J25 " & asunto
+                        Invocar(frm, "seleccionar_asunto", tbAsunto, EventArgs.Empty)
+                        Invocar(frm, "actualizar_unidad_contrato_asunto", tbAsunto, EventArgs.Empty)
+                        Assert.Equal("Configurar Asunto ASUNTO J25 " & asunto, frm.Text)
+
+                        ' Cliente y contrato: se crea y, a la segunda, se modifica tras confirmar.
+                        Buscar(Of TextBox)(frm, "tb_clientes").Text = "(" & cliente & ") CLIENTE J90"
+                        Buscar(Of TextBox)(frm, "tb_contratos").Text = "CTR-" & asunto
+                        Buscar(Of TextBox)(frm, "tb_descripcion").Text = "Parada J90"
+                        Pulsar(DirectCast(Miembro(frm, "bt_guardar"), Button))
+                        Assert.True(dlg.Contiene("Contrato de cliente guardado"))
+                        Buscar(Of TextBox)(frm, "tb_descripcion").Text = "Parada J90 rev.1"
+                        Pulsar(DirectCast(Miembro(frm, "bt_guardar"), Button))
+                        Assert.True(dlg.Contiene("Contrato de cliente actualizado"))
+                        Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_contrato_cliente WHERE id_asunto=@p0 AND f_eliminar IS NULL AND id_cliente=@p1 AND cod_contrato=@p2 AND descripcion='Parada J90 rev.1'", asunto, cliente, "CTR-" & asunto))
+
+                        ' Pluses: fecha de inicio.
+                        Buscar(Of CheckBox)(frm, "ck_inicio").Checked = True
+                        Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 3, 1)
+                        ' El guardado solo ve cambios si f_crear cambia (el valor NULL anterior no cuenta): como un
+                        ' usuario, no en el mismo segundo en que se guardó el contrato.
+                        Threading.Thread.Sleep(1100)
+                        Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
+                        Assert.Equal("2025-03-01", Txt("SELECT DATE_FORMAT(f_inicio_plus,'%Y-%m-%d') FROM DodoM_contrato_cliente WHERE id_asunto=@p0 AND f_eliminar IS NULL", asunto))
+
+                        ' Unidad de contrato: la general elegida pasa al contrato del asunto.
+                        Dim gbGen = DirectCast(Miembro(frm, "gb_unidad_contrato_generales"), GroupBox)
+                        Pulsar(Todos(Of Button)(gbGen).First(Function(b) b.Text = "(" & unidad & ") UJ90" & asunto))
+                        Dim gbUa = DirectCast(Miembro(frm, "gb_unidad_contrato_asunto"), GroupBox)
+                        Pulsar(Buscar(Of Button)(gbUa, "bt_guardar_unidad_contrato"))
+                        Dim cu = Id("SELECT cu.id_contrato_unidad FROM DodoM_norravex_contrato_unidad cu JOIN DodoM_contrato_cliente c ON c.id_contrato_cliente = cu.id_contrato_cliente WHERE c.id_asunto=@p0 AND cu.id_unidad=@p1 AND cu.f_eliminar IS NULL", asunto, unidad)
+                        Assert.Contains(Todos(Of Button)(gbUa), Function(b) b.Text = "(" & cu & ") UJ90" & asunto)
+
+                        ' Fases del tipo de equipo con su peso; el total se recalcula; se elimina.
+                        Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_tipos_equipos"), GroupBox)).First(Function(b) b.Text = "(" & tipo & ") TEJ90" & asunto))
+                        Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_fases_generales"), GroupBox)).First(Function(b) b.Text = "(" & fase & ") FJ90" & asunto))
+                        Dim gbFases = DirectCast(Miembro(frm, "gb_fases"), GroupBox)
+                        Buscar(Of TextBox)(gbFases, "tb_peso_fase_nueva").Text = "25"
+                        Pulsar(Buscar(Of Button)(gbFases, "bt_guardar_fases"))
+                        Dim fte = Id("SELECT id_fase_tipo_equipo FROM DodoM_norravex_fases_tipo_equipo WHERE id_asunto=@p0 AND id_tipo_equipo=@p1 AND id_fase=@p2 AND f_eliminar IS NULL AND peso=0.25 AND orden=1", asunto, tipo, fase)
+                        Assert.Equal("25", Decimal.Parse(Buscar(Of TextBox)(gbFases, "tb_porcentaje_total").Text).ToString("0"))
+                        Pulsar(Todos(Of Button)(gbFases).First(Function(b) b.Text = "(" & fte & ") FJ90" & asunto))
+                        Pulsar(Buscar(Of Button)(gbFases, "bt_eliminar_fases"))
+                        Assert.True(dlg.Contiene("Se ha eliminado la fase indicada"), String.Join(" | ", dlg.Textos))
+                        Assert.NotEqual("", Txt("SELECT f_eliminar FROM DodoM_norravex_fases_tipo_equipo WHERE id_fase_tipo_equipo=@p0", fte))
+
+                        ' % END: abre la configuración de porcentajes del asunto (J41).
+                        Pulsar(Buscar(Of Button)(frm, "bt_porcentaje_end_asunto"))
+                        Dim pe = Application.OpenForms.OfType(Of Configurar_Porcentaje_End)().Single()
+                        Assert.Equal(asunto, pe._asunto)
+                        pe.Close()
+                    Finally
+                        frm.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+#End Region
+
 End Class
