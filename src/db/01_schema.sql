@@ -2150,6 +2150,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
   `id_ot_datos_cliente` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `contrato_certificacion` VARCHAR(255) NULL,
   `id_tipo_not` INT NULL,
@@ -2170,6 +2171,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_estados` (
   `id_ot_estado` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `id_ot_t_estado` INT NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2181,6 +2183,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_fechas` (
   `id_ot_fecha` INT NOT NULL AUTO_INCREMENT,
   `f_fin` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `f_inicio` DATETIME NULL,
   `f_certificacion` DATETIME NULL,

@@ -17,15 +17,15 @@ Public Class Trabajos_J86_J97
     Private NotInheritable Class Dialogos
         Implements IDisposable
         Public ReadOnly Textos As New List(Of String)
-        Private ReadOnly _respuestas As New Queue(Of DialogResult)
+        Public ReadOnly Respuestas As New Queue(Of DialogResult)
         Private ReadOnly _t As New Timer With {.Interval = 40}
         ''' <summary>Para diálogos propios (no MessageBox): recibe el formulario modal.</summary>
         Public Manejador As Action(Of Form)
         ''' <summary>Texto que se escribe en la caja de un InputBox antes de aceptarlo.</summary>
         Public TextoEntrada As String = ""
-        Sub New(ParamArray respuestas() As DialogResult)
-            For Each r In respuestas
-                _respuestas.Enqueue(r)
+        Sub New(ParamArray iniciales() As DialogResult)
+            For Each r In iniciales
+                Respuestas.Enqueue(r)
             Next
             AddHandler _t.Tick, AddressOf Revisar
             _t.Start()
@@ -37,7 +37,7 @@ Public Class Trabajos_J86_J97
                     Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                     Textos.Add(Convert.ToString(campo?.GetValue(f)))
                     If Environment.GetEnvironmentVariable("J25DEBUG") = "1" Then Console.WriteLine("DIALOGO: " & Textos.Last())
-                    f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), DialogResult.Yes)
+                    f.DialogResult = If(Respuestas.Count > 0, Respuestas.Dequeue(), DialogResult.Yes)
                 ElseIf Manejador IsNot Nothing Then
                     Manejador(f)
                 Else
@@ -559,6 +559,117 @@ Public Class Trabajos_J86_J97
                     End Try
                 End Using
             End Sub)
+    End Sub
+#End Region
+
+#Region "J91–J92 Órdenes de trabajo"
+    Private Shared Function AbrirOt(asunto As Integer) As Configurar_ot
+        Dim frm As New Configurar_ot With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1",
+                                           ._permisos = New ArrayList From {"acceso_form_resultado_ot_por_contrato"}}
+        frm.Show()
+        Esperar()
+        Return frm
+    End Function
+
+    ''' <summary>Crea la OT como el usuario: «New», el número y guardar (confirmando con Aceptar).</summary>
+    Private Shared Function CrearOt(frm As Configurar_ot, cod As String, dlg As Dialogos) As Integer
+        Buscar(Of CheckBox)(frm, "ck_new").Checked = True
+        Buscar(Of TextBox)(frm, "tb_ot").Text = cod
+        dlg.Respuestas.Enqueue(DialogResult.OK)
+        Pulsar(Buscar(Of Button)(frm, "bt_guardar"))
+        Return Id("SELECT id_ot FROM DodoM_ots WHERE cod_ot=@p0 AND f_eliminar IS NULL", cod)
+    End Function
+
+    <Fact>
+    Public Sub J91_Ordenes_de_trabajo_crear_fechas_datos_cliente_y_eliminar()
+        Dim asunto = NuevoAsunto()
+        Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato", asunto, 1, "CTR-" & asunto)
+        Dim sup = Nuevo("gstpr_prod_supervisores", "cod_supervisor, supervisor", "S" & asunto, "SUPERVISOR J91")
+        Using dlg As New Dialogos()
+            Dim frm = AbrirOt(asunto)
+            Try
+                ' Sin número se rechaza.
+                Buscar(Of CheckBox)(frm, "ck_new").Checked = True
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar"))
+                Assert.True(dlg.Contiene("Introduzca un número de ot"))
+                Dim ot = CrearOt(frm, "OT-" & asunto, dlg)
+                Assert.True(dlg.Contiene("Se ha creado la/el Ot indicada/o"))
+                Assert.Equal("1|Ot|1", Txt("SELECT CONCAT(indice,'|',ot_tnp,'|',id_ot_t_estado) FROM DodoM_ots WHERE id_ot=@p0", ot))
+                ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
+                Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
+                Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                Pulsar(btOrden)
+
+                ' Fechas: inicio (en curso), fin (terminada) y «continua» quita el fin.
+                Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 4, 7)
+                Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
+                Assert.Equal("2025-04-07|2", Txt("SELECT CONCAT(DATE_FORMAT(f.f_inicio,'%Y-%m-%d'),'|',o.id_ot_t_estado) FROM DodoM_ots_fechas f JOIN DodoM_ots o ON o.id_ot=f.id_ot WHERE f.id_ot=@p0 AND f.f_eliminar IS NULL", ot))
+                Threading.Thread.Sleep(1100)
+                Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 4, 30)
+                Pulsar(Buscar(Of Button)(frm, "bt_fin"))
+                Assert.Equal("2025-04-30|3", Txt("SELECT CONCAT(DATE_FORMAT(f.f_fin,'%Y-%m-%d'),'|',o.id_ot_t_estado) FROM DodoM_ots_fechas f JOIN DodoM_ots o ON o.id_ot=f.id_ot WHERE f.id_ot=@p0 AND f.f_eliminar IS NULL", ot))
+                Assert.Equal(New Date(2025, 4, 30), Date.Parse(Buscar(Of TextBox)(frm, "tb_fin").Text, Globalization.CultureInfo.CurrentCulture))
+                Threading.Thread.Sleep(1100)
+                Pulsar(Buscar(Of Button)(frm, "bt_continua"))
+                Assert.Equal("", Txt("SELECT IFNULL(f_fin,'') FROM DodoM_ots_fechas WHERE id_ot=@p0 AND f_eliminar IS NULL", ot))
+
+                ' Datos que pide el cliente: tag, supervisor, descripción, contrato de certificación.
+                Buscar(Of TextBox)(frm, "tb_tag").Text = "TAG-91"
+                Buscar(Of TextBox)(frm, "tb_descripcion").Text = "Cambio de válvula"
+                Buscar(Of TextBox)(frm, "tb_supervisor").Text = "(" & sup & ") S" & asunto & ", SUPERVISOR J91"
+                Buscar(Of TextBox)(frm, "tb_contrato_certificacion").Text = "(" & asunto & ") CTR-" & asunto
+                Threading.Thread.Sleep(1100)
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_datos_requeridos"))
+                Assert.Equal("TAG-91|" & sup & "|Cambio de válvula|" & asunto, Txt("SELECT CONCAT(tag,'|',id_supervisor,'|',descripcion,'|',contrato_certificacion) FROM DodoM_ots_datos_cliente WHERE id_ot=@p0 AND f_eliminar IS NULL", ot))
+
+                ' Eliminar la OT abierta.
+                Pulsar(Buscar(Of Button)(frm, "bt_eliminar"))
+                Assert.True(dlg.Contiene("La ot seleccionada se ha eliminado"))
+                Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_ots WHERE id_ot=@p0", ot))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J92_Documento_de_ot_en_la_carpeta_del_contrato_y_ots_por_contrato()
+        Dim asunto = NuevoAsunto()
+        Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato", asunto, 1, "CTR/" & asunto)
+        Using dlg As New Dialogos()
+            Dim frm = AbrirOt(asunto)
+            Try
+                Dim ot = CrearOt(frm, "OT92-" & asunto, dlg)
+                Pulsar(Buscar(Of Button)(frm, "bt_orden"))
+                ' Documento: se elige el fichero y se copia a la carpeta del contrato y la OT en la unidad compartida.
+                Dim origen = Path.Combine(Path.GetTempPath(), "oferta_" & asunto & ".pdf")
+                File.WriteAllText(origen, "oferta " & asunto)
+                Buscar(Of TextBox)(frm, "tb_observaciones").Text = "Oferta firmada"
+                dlg.Manejador = Sub(f)
+                                    If f.GetType().Name <> "MessageBoxForm" Then ElegirFichero(f, origen)
+                                End Sub
+                Pulsar(Buscar(Of Button)(frm, "bt_añadir_documento"))
+                Esperar(Function() dlg.Contiene("Documento guardado"))
+                dlg.Manejador = Nothing
+                Dim destino = "\\nas.example\Parada\3.- Produccion\3_1 Control de Costes\Certificaciones\CTR_" & asunto & "\OT92-" & asunto & "_1\\" & "oferta_" & asunto & ".pdf"
+                Assert.Equal("oferta " & asunto, File.ReadAllText(destino))
+                Assert.Equal("Oferta firmada", Txt("SELECT observaciones FROM DodoM_norravex_documentacion WHERE id_ot=@p0 AND cod_documento=@p1", ot, "oferta_" & asunto & ".pdf"))
+                File.Delete(destino)
+
+                ' Buscar OTs por contrato: el código escrito se busca en todas las OTs.
+                Buscar(Of CheckBox)(frm, "ck_new").Checked = True
+                Buscar(Of TextBox)(frm, "tb_ot").Text = "OT92-" & asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_buscar"))
+                Dim res = Application.OpenForms.OfType(Of Resultado_ot_por_contrato)().Single()
+                Esperar()
+                Dim fila = Filas(Buscar(Of DataGridView)(res, "dtg_ot_contrato")).Single()
+                Assert.Equal(ot, Convert.ToInt32(fila.Cells("id_ot").Value))
+                Assert.Equal("ASUNTO J25 " & asunto, fila.Cells("asunto").Value)
+                res.Close()
+            Finally
+                frm.Close()
+            End Try
+        End Using
     End Sub
 #End Region
 
