@@ -62,6 +62,9 @@ Partial Public Class HorasEmpleados
 
         ' Set at the end of Load, so it overrides the designer value. The distance is 50 pixels.
         spc_multiempleados.SplitterDistance = 50
+        ' El resumen no admite filas nuevas (los datos_*_dgv lo fijan tras enlazar); sin la fila nueva
+        ' vacía desde el principio, Mono puede autoajustar las columnas al enlazar.
+        dgv_resumen.AllowUserToAddRows = False
 
     End Sub
 

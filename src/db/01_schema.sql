@@ -1208,6 +1208,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_estados_parte` (
   `e_eliminar` VARCHAR(64) NULL,
   `id_tipo_estado` INT NULL,
   `id_parte` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_estado_parte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2285,6 +2287,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `fecha` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
   `responsable` VARCHAR(255) NULL,
+  `observaciones` TEXT NULL,
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2305,7 +2308,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas_datos` (
   `cod_empleado` VARCHAR(64) NULL,
   `id_tipo_hora_cliente` INT NULL,
   `id_tipo_hora` INT NULL,
-  `Nocturna` VARCHAR(255) NULL,
+  `nocturna` VARCHAR(255) NULL,
+  `festiva` VARCHAR(255) NULL,
   `id_cod_improductivo` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `hr` VARCHAR(255) NULL,

@@ -179,3 +179,11 @@ INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_
 -- columnas en Gestion_Soportes siguen orden_tabla.
 INSERT INTO DodoM_soportes_fechas (id_soporte_fechas, cod_soporte_fechas, orden_tabla) VALUES
   (1, 'Necesidad', 1), (2, 'Recibido', 2), (3, 'Enviado', 3), (4, 'Punteado', 4), (5, 'Soldado', 5);
+
+-- Campos que HorasEmpleados sella al guardar (Funciones.recuperar_campos_de_tabla/casar_tabla_hashtable):
+-- elemento 2 = horas del parte (DodoM_partes_horas_datos), 3 = parte (DodoM_partes_horas),
+-- 4 = estado del parte (DodoM_estados_parte).
+INSERT INTO DodoM_campos (cod_campo, is_campo, is_casar_tabla_hashtable, id_element) VALUES
+  ('e_crear', 1, 1, 2), ('f_crear', 1, 1, 2),
+  ('e_crear', 1, 1, 3), ('f_crear', 1, 1, 3),
+  ('e_crear', 1, 1, 4), ('f_crear', 1, 1, 4);

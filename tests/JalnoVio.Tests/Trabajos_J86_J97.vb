@@ -119,6 +119,10 @@ Public Class Trabajos_J86_J97
         End Try
     End Function
 
+    Private Shared Function Ctl(Of T As Control)(obj As Object, nombre As String) As T
+        Return DirectCast(Miembro(obj, nombre), T)
+    End Function
+
     Private Shared Function Miembro(obj As Object, nombre As String) As Object
         Dim bf = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
         Dim p = obj.GetType().GetProperty(nombre, bf)
@@ -670,6 +674,103 @@ Public Class Trabajos_J86_J97
                 frm.Close()
             End Try
         End Using
+    End Sub
+#End Region
+
+#Region "J93–J96 Partes de horas"
+    Private Class Partes
+        Public Asunto, Jefe, Operario, Ot, Subasunto As Integer
+    End Class
+
+    ''' <summary>Asunto con subasunto y OT, y dos empleados de alta (jefe de equipo y operario).</summary>
+    Private Shared Function NuevosPartes() As Partes
+        Dim p As New Partes With {.Asunto = NuevoAsunto()}
+        p.Subasunto = Nuevo("subasuntos", "id_asunto, subasunto, nombre_subasunto", p.Asunto, "SA1", "Montaje J93")
+        p.Ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp, id_ot_t_estado", "OT93-" & p.Asunto, 1, p.Asunto, "Ot", 1)
+        p.Jefe = Nuevo("empleados", "nombre, apellidos, nombre_completo", "ANA", "JEFA J93", "JEFA J93, ANA")
+        p.Operario = Nuevo("empleados", "nombre, apellidos, nombre_completo", "LUIS", "OPERARIO J93", "OPERARIO J93, LUIS")
+        ' Empleados de alta en un centro de cotización de la empresa 1 (los que lista el buscador de empleados).
+        Bd.Ejecutar("INSERT IGNORE INTO empresas (id_empresa, empresa, cod_empresa) VALUES (1, 'EMPRESA 1', 'E1')")
+        Dim centro = Nuevo("centros_cotizacion", "centro_cotizacion, cod_empresa", "CC J93", Txt("SELECT cod_empresa FROM empresas WHERE id_empresa = 1"))
+        Dim ct = Nuevo("centros_trabajo", "centro_trabajo, cod_empresa", "CT J93", Txt("SELECT cod_empresa FROM empresas WHERE id_empresa = 1"))
+        Bd.Ejecutar("INSERT INTO horas_convenio (hora_max, id_centro_trabajo, id_tipo_dia, tipo_agrupacion, f_ini, f_fin) VALUES ('8', @p0, 1, 'Convencionales', '2020-01-01', '2030-12-31')", ct)
+        For Each e In {p.Jefe, p.Operario}
+            Dim hc = Nuevo("historico_contratos", "cod_empleado, d_i, f_alta, id_centro_cotizacion", e, "D", New Date(2020, 1, 1), centro)
+            Bd.Ejecutar("INSERT INTO contratos_centros_trabajo (id_historico_contrato, f_inicio, id_centro_trabajo) VALUES (@p0, '2020-01-01', @p1)", hc, ct)
+        Next
+        Return p
+    End Function
+
+    Private Shared Function AbrirHoras(p As Partes) As HorasEmpleados
+        Dim frm As New HorasEmpleados With {._asunto = p.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .orden_trabajo = "#",
+                                            ._permisos = New ArrayList From {"acceso_form_datosempleados", "acceso_form_aprobarpartes"}}
+        frm.Show()
+        Dim worker = DirectCast(Miembro(frm, "Cargar_empleados_worker"), ComponentModel.BackgroundWorker)
+        Esperar(Function() Not worker.IsBusy)
+        Esperar()
+        Return frm
+    End Function
+
+    ''' <summary>Parte del día con el jefe de equipo y el operario, 8 h normales en la OT y el subasunto.</summary>
+    Private Shared Function GuardarParte(frm As HorasEmpleados, p As Partes, dia As Date) As Integer
+        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = dia
+        Ctl(Of TextBox)(frm, "tb_empleado").Text = "(" & p.Jefe & ") JEFA J93, ANA"
+        Ctl(Of Button)(frm, "bt_sel_jefe_equipo").PerformClick()
+        Ctl(Of TextBox)(frm, "tb_empleado").Text = "(" & p.Operario & ") OPERARIO J93, LUIS"
+        Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
+        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 8
+        Buscar(Of TextBox)(frm, "tb_orden_trabajo").Text = "(" & p.Ot & ") OT93-" & p.Asunto & "-1"
+        Ctl(Of Button)(frm, "bt_guardar").PerformClick()
+        Return Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL", p.Jefe)
+    End Function
+
+    <Fact>
+    Public Sub J93_Parte_diario_de_horas_guardar_modificar_duplicar_y_eliminar()
+        EnEspanol(
+            Sub()
+                Dim p = NuevosPartes()
+                Using dlg As New Dialogos()
+                    Dim frm = AbrirHoras(p)
+                    Try
+                        Dim parte = GuardarParte(frm, p, New Date(2025, 6, 10))
+                        Assert.True(dlg.Contiene("Se han insertado 1 registros"), String.Join(" | ", dlg.Textos))
+                        Assert.Equal("2025-06-10|1", Txt("SELECT CONCAT(DATE_FORMAT(p.fecha,'%Y-%m-%d'),'|',e.id_tipo_estado) FROM DodoM_partes_horas p JOIN DodoM_estados_parte e ON e.id_parte=p.id_parte AND e.f_eliminar IS NULL WHERE p.id_parte=@p0", parte))
+                        Assert.Equal(p.Ot & "|" & p.Subasunto & "|1|8", Txt("SELECT CONCAT(id_ot,'|',id_subasunto,'|',id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0))) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", parte, p.Operario))
+                        Dim resumen = Ctl(Of DataGridView)(frm, "dgv_resumen")
+                        Assert.Equal(1, Filas(resumen).Count)
+
+                        ' Modificar las horas de la línea elegida en el resumen.
+                        resumen.ClearSelection()
+                        Filas(resumen)(0).Selected = True
+                        Threading.Thread.Sleep(1100)
+                        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 6
+                        Ctl(Of Button)(frm, "bt_modificar_horas").PerformClick()
+                        Assert.True(dlg.Contiene("Se ha modificado la horas"))
+                        Assert.Equal("6", Txt("SELECT CAST(hr AS DECIMAL(10,0)) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", parte, p.Operario))
+
+                        ' Desglose de la OT del día: las horas por empleado.
+                        Ctl(Of Button)(frm, "bt_desglose_ot").PerformClick()
+                        Assert.Equal(p.Operario, Convert.ToInt32(Filas(resumen).Single().Cells("cod_empleado").Value))
+
+                        ' Duplicar el parte elegido en la lista a otro día.
+                        Dim tbParte = Buscar(Of TextBox)(frm, "tb_parte_trabajo")
+                        tbParte.Text = "(" & parte & ") Parte dia 2025-06-10 00:00:00"
+                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 11)
+                        Ctl(Of Button)(frm, "bt_duplicar_parte").PerformClick()
+                        Assert.True(dlg.Contiene("Parte Duplicado"))
+                        Dim copia = Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-11'", p.Jefe)
+                        Assert.Equal("6", Txt("SELECT CAST(hr AS DECIMAL(10,0)) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", copia, p.Operario))
+
+                        ' Eliminar el parte duplicado (con confirmación).
+                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & copia & ") Parte dia 2025-06-11 00:00:00"
+                        Ctl(Of Button)(frm, "bt_eliminar_parte").PerformClick()
+                        Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", copia))
+                        Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_partes_horas WHERE id_parte=@p0", copia))
+                    Finally
+                        frm.Close()
+                    End Try
+                End Using
+            End Sub)
     End Sub
 #End Region
 
