@@ -89,6 +89,16 @@ CREATE TABLE IF NOT EXISTS `contratos_centros_trabajo` (
   `id_centro_trabajo` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `cptcn_listados` (
+  `id_listado` INT NOT NULL AUTO_INCREMENT,
+  `id_proceso_seleccion` INT NULL,
+  `cod_empleado` INT NULL,
+  `inicio` DATETIME NULL,
+  `fin` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_listado`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `cptcn_categorias_jr` (
   `cod_empleado` VARCHAR(64) NULL,
   `f_eliminar` DATETIME NULL,
@@ -891,6 +901,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `descripcion` TEXT NULL,
   `imprimir` VARCHAR(255) NULL,
   `id_proceso_seleccion` INT NULL,
+  `grupo_control_presencia` INT NULL,
   `id_grupo_tu` INT NULL,
   `f_inicio_plus` DATETIME NULL,
   `f_fin_plus` DATETIME NULL,
@@ -2286,7 +2297,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `id_parte` INT NOT NULL AUTO_INCREMENT,
   `fecha` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
-  `responsable` VARCHAR(255) NULL,
+  `responsable` VARCHAR(255) CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci NULL,
   `observaciones` TEXT NULL,
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,

@@ -680,6 +680,8 @@ Public Class Trabajos_J86_J97
 #Region "J93–J96 Partes de horas"
     Private Class Partes
         Public Asunto, Jefe, Operario, Ot, Subasunto As Integer
+        ''' <summary>«(código) APELLIDOS, NOMBRE», como los listan los buscadores de empleados.</summary>
+        Public TextoJefe, TextoOperario As String
     End Class
 
     ''' <summary>Asunto con subasunto y OT, y dos empleados de alta (jefe de equipo y operario).</summary>
@@ -687,8 +689,10 @@ Public Class Trabajos_J86_J97
         Dim p As New Partes With {.Asunto = NuevoAsunto()}
         p.Subasunto = Nuevo("subasuntos", "id_asunto, subasunto, nombre_subasunto", p.Asunto, "SA1", "Montaje J93")
         p.Ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp, id_ot_t_estado", "OT93-" & p.Asunto, 1, p.Asunto, "Ot", 1)
-        p.Jefe = Nuevo("empleados", "nombre, apellidos, nombre_completo", "ANA", "JEFA J93", "JEFA J93, ANA")
-        p.Operario = Nuevo("empleados", "nombre, apellidos, nombre_completo", "LUIS", "OPERARIO J93", "OPERARIO J93, LUIS")
+        p.Jefe = Nuevo("empleados", "nombre, apellidos, nombre_completo", "ANA", "JEFA " & p.Asunto, "JEFA " & p.Asunto & ", ANA")
+        p.Operario = Nuevo("empleados", "nombre, apellidos, nombre_completo", "LUIS", "OPERARIO " & p.Asunto, "OPERARIO " & p.Asunto & ", LUIS")
+        p.TextoJefe = "(" & p.Jefe & ") JEFA " & p.Asunto & ", ANA"
+        p.TextoOperario = "(" & p.Operario & ") OPERARIO " & p.Asunto & ", LUIS"
         ' Empleados de alta en un centro de cotización de la empresa 1 (los que lista el buscador de empleados).
         Bd.Ejecutar("INSERT IGNORE INTO empresas (id_empresa, empresa, cod_empresa) VALUES (1, 'EMPRESA 1', 'E1')")
         Dim centro = Nuevo("centros_cotizacion", "centro_cotizacion, cod_empresa", "CC J93", Txt("SELECT cod_empresa FROM empresas WHERE id_empresa = 1"))
@@ -714,9 +718,9 @@ Public Class Trabajos_J86_J97
     ''' <summary>Parte del día con el jefe de equipo y el operario, 8 h normales en la OT y el subasunto.</summary>
     Private Shared Function GuardarParte(frm As HorasEmpleados, p As Partes, dia As Date) As Integer
         Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = dia
-        Ctl(Of TextBox)(frm, "tb_empleado").Text = "(" & p.Jefe & ") JEFA J93, ANA"
+        Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoJefe
         Ctl(Of Button)(frm, "bt_sel_jefe_equipo").PerformClick()
-        Ctl(Of TextBox)(frm, "tb_empleado").Text = "(" & p.Operario & ") OPERARIO J93, LUIS"
+        Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoOperario
         Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
         Ctl(Of NumericUpDown)(frm, "nud_n").Value = 8
         Buscar(Of TextBox)(frm, "tb_orden_trabajo").Text = "(" & p.Ot & ") OT93-" & p.Asunto & "-1"
@@ -768,6 +772,125 @@ Public Class Trabajos_J86_J97
                         Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_partes_horas WHERE id_parte=@p0", copia))
                     Finally
                         frm.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+#End Region
+
+#Region "J94–J96 Categoría, aprobación y presencia"
+    Private Shared Sub ClicRaton(c As Control)
+        c.GetType().GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub J94_Categoria_de_cliente_del_empleado()
+        EnEspanol(
+            Sub()
+                Dim p = NuevosPartes()
+                Dim cat = Nuevo("gstpr_prod_categorias_clientes", "categoria_cliente, tipo_m_obra, id_cliente", "OFICIAL J94", "Directo", 1)
+                Using dlg As New Dialogos()
+                    Dim frm = AbrirHoras(p)
+                    Try
+                        Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoOperario
+                        Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
+                        ' Sin categoría en el asunto, el botón de datos del empleado sale en rojo.
+                        Dim gb = Buscar(Of GroupBox)(frm, p.Operario.ToString())
+                        Dim btDatos = Buscar(Of Button)(gb, "bt_datos_empleado")
+                        Assert.Equal(Color.Red, btDatos.BackColor)
+                        btDatos.PerformClick()
+                        Dim de = Application.OpenForms.OfType(Of DatosEmpleados)().Single()
+                        Esperar()
+                        ClicRaton(Todos(Of Button)(de).Single(Function(b) b.Name = cat.ToString()))
+                        Assert.Equal(cat, Id("SELECT id_categoria_cliente FROM DodoM_categoria_cliente_asunto WHERE cod_empleado=@p0 AND id_asunto=@p1 AND f_eliminar IS NULL", p.Operario, p.Asunto))
+                        Assert.Equal(SystemColors.Control, btDatos.BackColor)
+                        Assert.True(de.IsDisposed)
+                    Finally
+                        frm.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J95_Aprobar_y_cerrar_parte_y_pasarlo_a_Nobita()
+        EnEspanol(
+            Sub()
+                Dim p = NuevosPartes()
+                Using dlg As New Dialogos()
+                    Dim horas = AbrirHoras(p)
+                    Dim parte As Integer
+                    Try
+                        parte = GuardarParte(horas, p, New Date(2025, 6, 12))
+                        ' «Aprobar / Cerrar» abre la aprobación de partes.
+                        Ctl(Of Button)(horas, "bt_aprobar_cerrar").PerformClick()
+                        Dim ap = Application.OpenForms.OfType(Of AprobarPartes)().Single()
+                        Esperar()
+                        Dim pendientes = Ctl(Of GroupBox)(ap, "gb_partes_ptes")
+                        ' Cerrar sin aprobar se rechaza.
+                        ClicRaton(Todos(Of Button)(pendientes).Single(Function(b) b.Name = parte.ToString()))
+                        Ctl(Of Button)(ap, "bt_cerrar").PerformClick()
+                        Assert.True(dlg.Contiene("El parte tiene que ser aprobado antes de cerrarlo."))
+                        Ctl(Of Button)(ap, "bt_aprobar").PerformClick()
+                        Assert.True(dlg.Contiene("El parte está aprobado."))
+                        Assert.Equal(2, Id("SELECT id_tipo_estado FROM DodoM_estados_parte WHERE id_parte=@p0 AND f_eliminar IS NULL", parte))
+                        ' Filtro «Pte. Cerrar» y cierre: las horas pasan al histórico de picajes de Nobita.
+                        Buscar(Of TextBox)(ap, "tb_responsable").Text = p.TextoJefe
+                        ClicRaton(Buscar(Of Button)(ap, "bt_pendiente_cerrar"))
+                        ClicRaton(Todos(Of Button)(pendientes).Single(Function(b) b.Name = parte.ToString()))
+                        Ctl(Of Button)(ap, "bt_cerrar").PerformClick()
+                        Assert.True(dlg.Contiene("Se ha completado la subida del parte " & parte & " con 1 empleados."), String.Join(" | ", dlg.Textos))
+                        Assert.Equal(3, Id("SELECT id_tipo_estado FROM DodoM_estados_parte WHERE id_parte=@p0 AND f_eliminar IS NULL", parte))
+                        Dim nobita = Id("SELECT id_parte_nobita FROM DodoM_partes_horas WHERE id_parte=@p0", parte)
+                        Assert.Equal("8|1", Txt("SELECT CONCAT(CAST(d.horas AS DECIMAL(10,0)),'|',d.id_tipo_hora) FROM historico_picajes h JOIN desglose_picaje d ON d.id_historico_picaje=h.id_hist_picaje WHERE h.id_parte_hora=@p0 AND DATE(h.f_picaje)='2025-06-12'", nobita))
+                        ' Cerrado: ya no se puede eliminar desde los partes.
+                        ap.Close()
+                        Buscar(Of TextBox)(horas, "tb_parte_trabajo").Text = "(" & parte & ") Parte dia 2025-06-12 00:00:00"
+                        Ctl(Of Button)(horas, "bt_eliminar_parte").PerformClick()
+                        Assert.True(dlg.Contiene("no puede eliminarlo"))
+                    Finally
+                        horas.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub J96_Excel_de_control_de_presencia()
+        EnEspanol(
+            Sub()
+                Dim p = NuevosPartes()
+                ' El asunto con su contrato (proceso de selección) y el operario en el listado de ese proceso.
+                Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato, id_proceso_seleccion", p.Asunto, 1, "CTR-" & p.Asunto, p.Asunto)
+                Nuevo("cptcn_listados", "id_proceso_seleccion, cod_empleado, inicio", p.Asunto, p.Operario, New Date(2025, 6, 1))
+                Using dlg As New Dialogos()
+                    Dim horas = AbrirHoras(p)
+                    Try
+                        GuardarParte(horas, p, New Date(2025, 6, 13))
+                    Finally
+                        horas.Close()
+                    End Try
+                    Dim ap As New AprobarPartes With {._asunto = p.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+                    ap.Show()
+                    Try
+                        Esperar()
+                        Ctl(Of DateTimePicker)(ap, "dtp_inicio").Value = New Date(2025, 6, 1)
+                        Ctl(Of DateTimePicker)(ap, "dtp_fin").Value = New Date(2025, 6, 30)
+                        Dim ruta = "C:\Solvirel_dodom\Partes_trabajo\control_presencia\control_presencia_DodoM_hr_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+                        If File.Exists(ruta) Then File.Delete(ruta)
+                        ClicRaton(Ctl(Of Button)(ap, "bt_presencia"))
+                        Esperar(Function() dlg.Contiene("Proceso terminado") OrElse dlg.Contiene("error"))
+                        Assert.True(dlg.Contiene("Proceso terminado"), String.Join(" | ", dlg.Textos))
+                        Using wb As New NPOI.XSSF.UserModel.XSSFWorkbook(ruta)
+                            Dim hoja = wb.GetSheet("Hoja1")
+                            Dim cab = hoja.GetRow(0).Cells.Select(Function(c) c.ToString()).ToList()
+                            Dim fila = Enumerable.Range(1, hoja.LastRowNum).Select(Function(i) hoja.GetRow(i)).Single(Function(r) r.GetCell(0).ToString() = p.Operario.ToString())
+                            Assert.Contains("OPERARIO " & p.Asunto, fila.GetCell(cab.IndexOf("nombre")).ToString())
+                            Assert.Equal(8.0, Double.Parse(fila.GetCell(cab.IndexOf("2025-06-13")).ToString(), Globalization.CultureInfo.InvariantCulture))
+                        End Using
+                    Finally
+                        ap.Close()
                     End Try
                 End Using
             End Sub)
