@@ -897,4 +897,75 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "J97 Cronograma"
+    <Fact>
+    Public Sub J97_Cronograma_calcular_excel_comparar_y_eliminar()
+        Dim asunto = NuevoAsunto()
+        Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", asunto, "ISO-CR-" & asunto)
+        Dim dia = Nuevo("gstpr_iso_diametros", "diametro_pulgadas", "4")
+        ' Dos spools con una unión de 4" sin soldar cada uno: 8" pendientes.
+        For Each sp In {"SP01", "SP02"}
+            Dim t = Nuevo("gstpr_wm_tramos", "id_isometrico, cod_tramo", iso, sp)
+            Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union", iso, t, "U" & sp)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, diametro) VALUES (@p0, @p1, @p2)", u, iso, dia)
+        Next
+        Using dlg As New Dialogos()
+            Dim frm As New Cronograma With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            frm.Show()
+            Esperar()
+            Try
+                Ctl(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 9, 1)
+                Ctl(Of DateTimePicker)(frm, "dtp_fin").Value = New Date(2025, 9, 28)
+                Ctl(Of CheckBox)(frm, "ck_restricciones").Checked = False
+                ' Dos opciones: 100 % y 50 % de los spools por periodo (semanas).
+                For Each pct In {100, 50}
+                    Ctl(Of NumericUpDown)(frm, "nud_spools").Value = pct
+                    Ctl(Of Button)(frm, "bt_calcular").PerformClick()
+                Next
+                Assert.Equal(2, dlg.Textos.LongCount(Function(t) t = "Proceso Concluido"))
+                ' Repetir la misma opción se rechaza.
+                Ctl(Of Button)(frm, "bt_calcular").PerformClick()
+                Assert.True(dlg.Contiene("Esta opcion ya está creada"))
+                Dim ejecuciones = DirectCast(Miembro(frm, "ejecuciones"), Dictionary(Of String, DataSet))
+                Assert.Equal(2, ejecuciones.Count)
+                Dim total = ejecuciones.Values.First().Tables("dt_ejecucion_spools").AsEnumerable().Sum(Function(r) r.Field(Of Decimal)("total_pulg"))
+                Assert.Equal(8D, total)
+
+                ' Se eligen las dos opciones (fila 0) y la tabla de ejecución de spools.
+                Dim opciones = Buscar(Of TableLayoutPanel)(frm, "tlp_datos_opciones")
+                Dim botonesOpcion = Todos(Of Button)(opciones).Where(Function(b) opciones.GetPositionFromControl(b).Row = 0).ToList()
+                botonesOpcion.ForEach(Sub(b) b.Tag = 1)
+                Todos(Of Button)(Ctl(Of GroupBox)(frm, "gb_tablas_dataset")).First(Function(b) b.Text.Contains("dt_ejecucion_spools")).Tag = 1
+                Ctl(Of Button)(frm, "bt_excel").PerformClick()
+                For Each etiqueta In ejecuciones.Keys
+                    Dim fichero = Directory.GetFiles(Environment.CurrentDirectory).Where(Function(f) Path.GetFileName(f).StartsWith("C:\Solvirel_dodom\Cronograma\") AndAlso f.EndsWith("_" & etiqueta & ".xlsx")).OrderBy(Function(f) f).Last()
+                    Using wb As New NPOI.XSSF.UserModel.XSSFWorkbook(fichero)
+                        Assert.Equal(1, wb.NumberOfSheets)
+                        Assert.Equal("dt_ejecucion_spools", wb.GetSheetAt(0).SheetName)
+                        Assert.Equal(ejecuciones(etiqueta).Tables("dt_ejecucion_spools").Rows.Count, wb.GetSheetAt(0).LastRowNum)
+                    End Using
+                    File.Delete(fichero)
+                Next
+
+                ' Comparar totales de las dos ejecuciones.
+                Ctl(Of Button)(frm, "bt_comparar").PerformClick()
+                Dim comp = Application.OpenForms.OfType(Of FormComparadorCronograma)().Single()
+                Esperar()
+                Ctl(Of Button)(comp, "bt_comparar_totales").PerformClick()
+                Dim filasComp = Filas(Ctl(Of DataGridView)(comp, "dtg_comparador"))
+                Assert.Equal(2, filasComp.Count)
+                Assert.All(filasComp, Sub(r) Assert.Equal(ejecuciones(CStr(r.Cells("Ejecución").Value)).Tables("dt_ejecucion_spools").AsEnumerable().Sum(Function(x) x.Field(Of Decimal)("total_pulg")),
+                                                          Convert.ToDecimal(r.Cells("Total Pulgadas").Value)))
+                comp.Close()
+
+                ' Eliminar las opciones elegidas.
+                Ctl(Of Button)(frm, "bt_eliminar").PerformClick()
+                Assert.Empty(ejecuciones)
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
