@@ -164,6 +164,11 @@ Public Class Conexion
         End If
         Try
             conexion.Open()
+            ' MySqlConnector abre (y reinicia del pool) con utf8mb4_general_ci; las tablas son utf8mb4_unicode_ci
+            ' y CAST(… AS CHAR) = columna daría "Illegal mix of collations".
+            Using cmdColacion As New MySqlCommand("SET collation_connection = utf8mb4_unicode_ci", conexion)
+                cmdColacion.ExecuteNonQuery()
+            End Using
         Catch myEx As MySqlException
             ' Appends the MySQL error code and, when present, the SQLState, e.g. "... [MySQL
             ' código N, SQLState S]".

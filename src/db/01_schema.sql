@@ -3132,6 +3132,26 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_dinamometricas` (
   PRIMARY KEY (`id_dinamometrica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=latin1 COLLATE=latin1_spanish_ci;
 
+-- Catálogo del par de apriete por diámetro, rating y serie, con clave material o especificación
+-- (BridasParAprieteConsultas.SqlJoinParAprieteUnion, alias pa).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_datos_par_apriete` (
+  `id_par_apriete` INT NOT NULL AUTO_INCREMENT,
+  `id_diametro` INT NULL,
+  `id_rating` INT NULL,
+  `id_serie` INT NULL,
+  `id_material` INT NULL,
+  `id_especificacion` INT NULL,
+  `id_diametro_perno` INT NULL,
+  `n_pernos` INT NULL,
+  `largo_perno` VARCHAR(50) NULL,
+  `par_30` VARCHAR(50) NULL,
+  `par_70` VARCHAR(50) NULL,
+  `par_100` VARCHAR(50) NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_par_apriete`),
+  KEY `ix_par_apriete_clave` (`id_diametro`, `id_rating`, `id_serie`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_series` (
   `id_serie` INT NOT NULL AUTO_INCREMENT,
   PRIMARY KEY (`id_serie`)
