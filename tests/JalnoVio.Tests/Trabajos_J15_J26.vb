@@ -1,0 +1,282 @@
+Imports System.Reflection
+Imports System.Threading
+Imports DocumentFormat.OpenXml.Packaging
+Imports Hc = DocumentFormat.OpenXml.Spreadsheet
+
+''' <summary>
+''' Trabajos J15–J26 (issue 18): las consultas de mandos del panel Consultas de Form_DodoMilenium.
+''' Cada prueba crea su asunto (nombre "J18 PRUEBA": tablas WDUMP DodoM_import_j18_prueba_wdump_*,
+''' filas separadas por el último fichero WDUMP del asunto), pulsa el botón del panel como el usuario
+''' (DispararMandoConsulta), contesta la vista previa y los MessageBox, y comprueba lo que queda en el
+''' .xlsx de C:\Solvirel_dodom\consultas_mandos (bajo Mono, un nombre con barras en el directorio de
+''' trabajo) y en la base.
+''' </summary>
+Public Class Trabajos_J15_J26
+
+    ' =============================================================================================
+    ' J15 · Consulta 1 "Pendiente LorneRel": uniones de BD ausentes en el último WDUMP
+    ' =============================================================================================
+    <Fact>
+    Public Sub J15_Consulta1_pendiente_LorneRel()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-1")
+        Dim w1 = o.Union(iso, "W1"), w2 = o.Union(iso, "W2"), w3 = o.Union(iso, "W3")
+        Dim viejo = o.Wdump()                        ' un fichero anterior no cuenta
+        o.FilaWdump(viejo, w3, "J18-ISO-1", "W3")
+        Dim fic = o.Wdump()
+        o.FilaWdump(fic, w1, "J18-ISO-1", "W1")      ' casada por id
+        o.FilaWdump(fic, Nothing, "J18-ISO-1", "W2") ' casada por clave ISO + soldadura
+        Using ui As New Ui(o)
+            ui.Pulsar("Exportar Excel")
+            Dim celdas = Xlsx.Celdas(ui.Consulta(1, "datos_genericos_no_importables_"))("Hoja1")
+            Assert.Contains("W3", celdas)
+            Assert.DoesNotContain("W1", celdas)
+            Assert.DoesNotContain("W2", celdas)
+            Assert.Contains("En BD, ausente en último WDUMP importado", celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
+    ' J16 · Consulta 2 "Producción total": mes en curso, Excel con detalle, resumen, desglose y no importables
+    ' =============================================================================================
+    <Fact>
+    Public Sub J16_Consulta2_produccion_total()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-2")
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "3""", "diametro_centesimal", 3.0)
+        Dim zona = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "J18-CAMPO")
+        Dim delMes = o.Union(iso, "W1"), delMesAnterior = o.Union(iso, "W2"), sinSoldar = o.Union(iso, "W3")
+        For Each u In {delMes, delMesAnterior, sinSoldar}
+            o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", zona)
+        Next
+        o.Produccion(delMes, "fecha_soldado", Date.Today)
+        o.Produccion(delMesAnterior, "fecha_soldado", New Date(Date.Today.Year, Date.Today.Month, 1).AddDays(-3))
+        o.Wdump()
+        Using ui As New Ui(o)
+            ui.Pulsar("Exportar Excel")
+            Dim hojas = Xlsx.Celdas(ui.Consulta(2, "datos_genericos_produccion_total_"))
+            Assert.Equal({"Detalle", "Resumen", "Desglose", "No importables"}, hojas.Keys.ToArray())
+            Assert.Contains("W1", hojas("Detalle"))
+            Assert.DoesNotContain("W2", hojas("Detalle"))
+            Assert.DoesNotContain("W3", hojas("Detalle"))
+            Assert.Contains("J18-CAMPO", hojas("Resumen"))
+            Assert.Contains("3", hojas("Resumen"))               ' 3 pulgadas sin soporte de la zona
+            Assert.Contains("W3", hojas("No importables"))       ' ninguna unión está en el WDUMP
+        End Using
+    End Sub
+
+    ' =============================================================================================
+    ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
+    ' =============================================================================================
+
+    ''' <summary>Un asunto de prueba con sus isométricos, uniones y ficheros WDUMP.</summary>
+    Friend NotInheritable Class Obra
+        Public ReadOnly Id As Integer
+        Public Const Tcsv As String = "DodoM_import_j18_prueba_wdump_csv"
+        Public Const Tids As String = "DodoM_import_j18_prueba_wdump_ids"
+
+        Public Sub New()
+            Id = CInt(Bd.Escalar("SELECT GREATEST(918000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos"))
+            Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, 'J18 PRUEBA')", Id)
+            ' Tablas de staging como las crea la importación LorneRel (importacion_datos_cliente.13).
+            Bd.Ejecutar("CREATE TABLE IF NOT EXISTS " & Tcsv & " (id_desglose_csv BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY, id_fichero BIGINT NOT NULL, num_linea_fichero INT, " &
+                        String.Join(", ", {"ISO_Number", "Spool_No", "Weld_No", "Weld_Type", "Weld_Cat", "Dia_inch", "Thickness", "Material_Type", "Service_class", "Beveling_Date", "Fitup_Date", "Weld_Date", "Welder", "WPS_No", "WELDING_PROCESS"}.Select(Function(c) c & " TEXT")) &
+                        ", KEY (id_fichero)) DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci")
+            Bd.Ejecutar("CREATE TABLE IF NOT EXISTS " & Tids & " (id_desglose_csv BIGINT NOT NULL PRIMARY KEY, id_isometrico INT, id_tramo INT, id_union INT, KEY (id_union))")
+        End Sub
+
+        ''' <summary>INSERT de pares columna/valor; devuelve el id autonumérico.</summary>
+        Public Shared Function Insertar(tabla As String, ParamArray pares() As Object) As Integer
+            Dim cols As New List(Of String), vals As New List(Of Object)
+            For i = 0 To pares.Length - 1 Step 2
+                cols.Add(CStr(pares(i))) : vals.Add(pares(i + 1))
+            Next
+            Dim sql = "INSERT INTO " & tabla & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", vals.Select(Function(v, k) "@p" & k)) & "); SELECT LAST_INSERT_ID();"
+            Return CInt(Bd.Escalar(sql, vals.ToArray()))
+        End Function
+
+        Public Function Iso(cod As String) As Integer
+            Return Insertar("gstpr_wm_isometricos", "id_asunto", Id, "cod_isometrico", cod)
+        End Function
+
+        Public Function Union(idIso As Integer, cod As String, Optional idTramo As Object = Nothing) As Integer
+            Return Insertar("gstpr_wm_uniones", "id_isometrico", idIso, "cod_union", cod, "id_tramo", If(idTramo, DBNull.Value), "is_produccion", 1)
+        End Function
+
+        Public Sub Generales(idUnion As Integer, ParamArray pares() As Object)
+            Insertar("gstpr_wm_datos_caracteristicas_union_generales", {"id_union", CObj(idUnion)}.Concat(pares).ToArray())
+        End Sub
+
+        Public Sub Produccion(idUnion As Integer, ParamArray pares() As Object)
+            Insertar("gstpr_wm_datos_produccion_union", {"id_union", CObj(idUnion), "f_crear", CObj(Now)}.Concat(pares).ToArray())
+        End Sub
+
+        ''' <summary>Nuevo fichero WDUMP del asunto (el de id mayor es el último).</summary>
+        Public Function Wdump() As Long
+            Return Insertar("dodoM_import_ficheros", "id_tipo_fichero", 1, "id_asunto", Id, "cod_fichero_csv", "wdump.csv", "f_crear", Now)
+        End Function
+
+        ''' <summary>Fila del WDUMP (campos extra en pares columna/valor) y, si se casa, su fila de ids.</summary>
+        Public Function FilaWdump(idFichero As Long, idUnion As Object, iso As String, weld As String, ParamArray campos() As Object) As Integer
+            Dim pares As New List(Of Object) From {"id_fichero", idFichero, "ISO_Number", iso, "Weld_No", weld}
+            pares.AddRange(campos)
+            Dim idCsv = Insertar(Tcsv, pares.ToArray())
+            If idUnion IsNot Nothing Then Insertar(Tids, "id_desglose_csv", idCsv, "id_union", idUnion)
+            Return idCsv
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Ventana principal sin mostrar, con el asunto y los permisos de mandos; los MessageBox se
+    ''' cierran solos (respuesta por texto) y las acciones pendientes pulsan botones de las ventanas
+    ''' que se abren (vista previa), en orden.
+    ''' </summary>
+    Friend NotInheritable Class Ui
+        Implements IDisposable
+
+        Public ReadOnly Mensajes As New List(Of String)
+        Public Respuesta As Func(Of String, DialogResult) = Function(t) DialogResult.Yes
+        Public ReadOnly Principal As New Form_DodoMilenium()
+        Private ReadOnly _acciones As New Queue(Of Func(Of Boolean))
+        Private ReadOnly _timer As New System.Windows.Forms.Timer() With {.Interval = 60}
+
+        Public Sub New(o As Obra, Optional permisos As String() = Nothing)
+            SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+            Principal._asunto = o.Id
+            Principal._auth_id = "918999"
+            Principal._id_cliente = "0"
+            Principal._permisos = New ArrayList(If(permisos, Enumerable.Range(1, 13).Select(Function(n) "acceso_form_mando_consulta_" & n).ToArray()))
+            Dim h = Principal.Handle
+            AddHandler _timer.Tick, AddressOf Atender
+            _timer.Start()
+        End Sub
+
+        ''' <summary>Encola un clic en el primer botón visible con ese texto en otra ventana.</summary>
+        Public Sub Pulsar(texto As String)
+            _acciones.Enqueue(Function()
+                                  For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                      If f Is Principal OrElse Not f.Visible Then Continue For
+                                      Dim b = Todos(f).OfType(Of Button)().FirstOrDefault(Function(x) x.Text = texto AndAlso x.Visible AndAlso x.Enabled)
+                                      If b IsNot Nothing Then b.PerformClick() : Return True
+                                  Next
+                                  Return False
+                              End Function)
+        End Sub
+
+        ''' <summary>Encola una acción libre sobre la ventana abierta cuyo título empieza por el texto dado.</summary>
+        Public Sub EnVentana(titulo As String, accion As Action(Of Form))
+            _acciones.Enqueue(Function()
+                                  Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x IsNot Principal AndAlso x.Visible AndAlso x.Text.StartsWith(titulo))
+                                  If f Is Nothing Then Return False
+                                  accion(f)
+                                  Return True
+                              End Function)
+        End Sub
+
+        Private _atendiendo As Boolean
+        Private Sub Atender(sender As Object, e As EventArgs)
+            If _atendiendo Then Return
+            _atendiendo = True
+            Try
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If f.GetType().Name.Contains("MessageBox") AndAlso f.Visible Then
+                        Dim texto = TextoMensaje(f)
+                        Mensajes.Add(texto)
+                        f.DialogResult = Respuesta(texto)
+                        Return
+                    End If
+                Next
+                If _acciones.Count > 0 AndAlso _acciones.Peek()() Then _acciones.Dequeue()
+            Finally
+                _atendiendo = False
+            End Try
+        End Sub
+
+        ''' <summary>Mono dibuja el texto del MessageBox sin Label: se lee de su campo privado.</summary>
+        Private Shared Function TextoMensaje(f As Form) As String
+            For Each c In {"msgbox_text", "message", "text"}
+                Dim fi = f.GetType().GetField(c, BindingFlags.NonPublic Or BindingFlags.Instance)
+                If fi IsNot Nothing Then Return Convert.ToString(fi.GetValue(f))
+            Next
+            Return f.Text
+        End Function
+
+        Public Shared Iterator Function Todos(c As Control) As IEnumerable(Of Control)
+            For Each h As Control In c.Controls
+                Yield h
+                For Each n In Todos(h)
+                    Yield n
+                Next
+            Next
+        End Function
+
+        Public Function Esperar(condicion As Func(Of Boolean), Optional ms As Integer = 60000) As Boolean
+            Dim fin = DateTime.UtcNow.AddMilliseconds(ms)
+            Do
+                Application.DoEvents()
+                If condicion() Then Return True
+                Thread.Sleep(10)
+            Loop While DateTime.UtcNow < fin
+            Return False
+        End Function
+
+        ''' <summary>Llama a un miembro privado de la ventana principal.</summary>
+        Public Function Llamar(nombre As String, ParamArray args() As Object) As Object
+            Dim mi = GetType(Form_DodoMilenium).GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).
+                First(Function(m) m.Name = nombre AndAlso m.GetParameters().Length = args.Length)
+            Try
+                Return mi.Invoke(If(mi.IsStatic, Nothing, Principal), args)
+            Catch ex As TargetInvocationException
+                Throw ex.InnerException
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Pulsa el botón de la consulta n del panel y espera al MessageBox final; devuelve el .xlsx
+        ''' nuevo cuyo nombre empieza por el prefijo dado (Nothing si no se escribe ninguno).
+        ''' </summary>
+        Public Function Consulta(n As Integer, prefijo As String, Optional mensajeFinal As String = "Excel generado") As String
+            Dim antes = Mensajes.Count
+            Llamar("DispararMandoConsulta", n)
+            Dim fin = Esperar(Function() Mensajes.Skip(antes).Any(Function(m) m.Contains(mensajeFinal) OrElse m.StartsWith("Error")))
+            Dim errorMsg = Mensajes.Skip(antes).FirstOrDefault(Function(m) m.StartsWith("Error"))
+            Assert.True(errorMsg Is Nothing, errorMsg)
+            Assert.True(fin, "La consulta " & n & " no terminó: " & String.Join(" | ", Mensajes))
+            Return Xlsx.Ultimo(prefijo & Principal._asunto & "_")
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _timer.Stop()
+            Principal.Dispose()
+        End Sub
+    End Class
+
+    Friend NotInheritable Class Xlsx
+        Public Const Carpeta As String = "C:\Solvirel_dodom\consultas_mandos\"
+
+        ''' <summary>El .xlsx más reciente de la carpeta de mandos que empieza por el prefijo.</summary>
+        Public Shared Function Ultimo(prefijo As String) As String
+            If Not IO.Directory.Exists(Carpeta) Then Return Nothing
+            Return IO.Directory.GetFiles(Carpeta, prefijo & "*.xlsx").OrderByDescending(Function(p) IO.File.GetLastWriteTimeUtc(p)).FirstOrDefault()
+        End Function
+
+        ''' <summary>Textos de las celdas de cada hoja.</summary>
+        Public Shared Function Celdas(ruta As String) As Dictionary(Of String, List(Of String))
+            Assert.True(ruta IsNot Nothing AndAlso IO.File.Exists(ruta), "No se escribió el .xlsx")
+            Dim r As New Dictionary(Of String, List(Of String))
+            Using doc = SpreadsheetDocument.Open(ruta, False)
+                Dim wb = doc.WorkbookPart
+                Dim compartidas = wb.SharedStringTablePart?.SharedStringTable.Elements(Of Hc.SharedStringItem)().Select(Function(s) s.InnerText).ToList()
+                For Each hoja In wb.Workbook.Sheets.Elements(Of Hc.Sheet)()
+                    Dim ws = CType(wb.GetPartById(hoja.Id), WorksheetPart)
+                    r(hoja.Name) = ws.Worksheet.Descendants(Of Hc.Cell)().Select(
+                        Function(c) If(c.DataType IsNot Nothing AndAlso c.DataType.Value = Hc.CellValues.SharedString AndAlso compartidas IsNot Nothing,
+                                       compartidas(Integer.Parse(c.InnerText)), c.InnerText)).ToList()
+                Next
+            End Using
+            Return r
+        End Function
+    End Class
+
+End Class
