@@ -67,6 +67,39 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J17 · Consulta 3 "Pendientes soldar": marcar, guardar en memoria, lote al desglose y Excel
+    ' =============================================================================================
+    <Fact>
+    Public Sub J17_Consulta3_pendientes_soldar_lote_y_excel()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-3")
+        Dim w1 = o.Union(iso, "W1"), w2 = o.Union(iso, "W2"), soldada = o.Union(iso, "W3")
+        o.Produccion(soldada, "fecha_soldado", Date.Today)
+        Dim lote As List(Of Integer) = Nothing
+        Using ui As New Ui(o, {"acceso_form_mando_consulta_3", "acceso_form_desgloseproduccioninversiones"})
+            ui.EnVentana("Mando consulta 3", Sub(f)
+                                                  Dim dgv = Ui.Todos(f).OfType(Of DataGridView)().First()
+                                                  Assert.Equal(2, dgv.Rows.Count)   ' la soldada no sale
+                                                  Dim fila = dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("cod_union").Value) = "W1")
+                                                  fila.Cells("seleccionar").Value = True
+                                              End Sub)
+            ui.Pulsar("Guardar en memoria")
+            ui.Pulsar("Abrir en desglose producción")
+            ui.EnVentana("", Sub(f)
+                                 Dim d = Application.OpenForms.OfType(Of DesgloseProduccionInversiones)().First()
+                                 Assert.True(d.ModoLoteConsulta3)
+                                 lote = New List(Of Integer)(d.LoteIdsUnion)
+                                 d.Close()
+                             End Sub, Function() Application.OpenForms.OfType(Of DesgloseProduccionInversiones)().Any())
+            ui.Pulsar("Exportar Excel")
+            Dim celdas = Xlsx.Celdas(ui.Consulta(3, "datos_genericos_pendientes_soldar_"))("Pendientes_soldar")
+            Assert.Equal({w1}, lote)
+            Assert.Contains("W1", celdas)
+            Assert.DoesNotContain("W2", celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
@@ -165,8 +198,9 @@ Public Class Trabajos_J15_J26
         End Sub
 
         ''' <summary>Encola una acción libre sobre la ventana abierta cuyo título empieza por el texto dado.</summary>
-        Public Sub EnVentana(titulo As String, accion As Action(Of Form))
+        Public Sub EnVentana(titulo As String, accion As Action(Of Form), Optional cuando As Func(Of Boolean) = Nothing)
             _acciones.Enqueue(Function()
+                                  If cuando IsNot Nothing AndAlso Not cuando() Then Return False
                                   Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x IsNot Principal AndAlso x.Visible AndAlso x.Text.StartsWith(titulo))
                                   If f Is Nothing Then Return False
                                   accion(f)
@@ -175,6 +209,7 @@ Public Class Trabajos_J15_J26
         End Sub
 
         Private _atendiendo As Boolean
+        Private _fallo As Exception
         Private Sub Atender(sender As Object, e As EventArgs)
             If _atendiendo Then Return
             _atendiendo = True
@@ -188,6 +223,12 @@ Public Class Trabajos_J15_J26
                     End If
                 Next
                 If _acciones.Count > 0 AndAlso _acciones.Peek()() Then _acciones.Dequeue()
+            Catch ex As Exception
+                _acciones.Clear()
+                If _fallo Is Nothing Then _fallo = ex
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot Principal).ToList()
+                    f.Close()   ' termina los bucles modales abiertos para que la prueba acabe
+                Next
             Finally
                 _atendiendo = False
             End Try
@@ -215,6 +256,7 @@ Public Class Trabajos_J15_J26
             Dim fin = DateTime.UtcNow.AddMilliseconds(ms)
             Do
                 Application.DoEvents()
+                If _fallo IsNot Nothing Then Throw New Exception("Fallo en la interfaz: " & _fallo.Message, _fallo)
                 If condicion() Then Return True
                 Thread.Sleep(10)
             Loop While DateTime.UtcNow < fin
