@@ -100,6 +100,44 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J18 · Consulta 4 "WDUMP soldado sin BD": Excel y volcado de fechas, soldador y WPS a producción
+    ' =============================================================================================
+    <Fact>
+    Public Sub J18_Consulta4_wdump_soldado_sin_bd_y_volcado()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-4")
+        Dim soldador = Obra.Insertar("empleados", "nombre_completo", "Soldador J18", "cod_soldador_Portugal", "J18S" & o.Id)
+        Dim wps = Obra.Insertar("gstpr_calidad_wps", "procedimiento", "GTAW", "wps_portugal", "J18-WPS-" & o.Id)
+        Dim sinFila = o.Union(iso, "W1"), sinFecha = o.Union(iso, "W2"), yaSoldada = o.Union(iso, "W3")
+        o.Produccion(sinFecha, "fecha_punteado", New Date(2025, 3, 1))
+        o.Produccion(yaSoldada, "fecha_soldado", New Date(2025, 3, 2))
+        Dim fic = o.Wdump()
+        o.FilaWdump(fic, sinFila, "J18-ISO-4", "W1", "Weld_Date", "05-Mar-2025", "Fitup_Date", "03/03/2025", "Welder", "J18S" & o.Id, "WPS_No", "J18-WPS-" & o.Id)
+        o.FilaWdump(fic, sinFecha, "J18-ISO-4", "W2", "Weld_Date", "2025-03-06", "Fitup_Date", "2025-03-04")
+        o.FilaWdump(fic, yaSoldada, "J18-ISO-4", "W3", "Weld_Date", "2025-03-07")
+        Using ui As New Ui(o)
+            ui.Pulsar("Exportar Excel")
+            Dim celdas = Xlsx.Celdas(ui.Consulta(4, "wdump_soldado_sin_bd_"))("wdump_soldado_sin_bd")
+            Assert.Contains("W1", celdas)
+            Assert.Contains("W2", celdas)
+            Assert.DoesNotContain("W3", celdas)
+
+            ui.Pulsar("Volcar producción WDUMP → BD")
+            ui.Pulsar("Cerrar sin exportar")
+            ui.Consulta(4, "wdump_soldado_sin_bd_", "Altas:")
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Altas: 1") AndAlso m.Contains("Actualizaciones: 1") AndAlso m.Contains("Errores: 0"))
+        End Using
+        Dim p1 = Obra.Fila("SELECT fecha_soldado, fecha_punteado, soldador1, wps FROM gstpr_wm_datos_produccion_union WHERE id_union = @p0 AND f_eliminar IS NULL", sinFila)
+        Assert.Equal(New Date(2025, 3, 5), CDate(p1(0)))
+        Assert.Equal(New Date(2025, 3, 3), CDate(p1(1)))
+        Assert.Equal(CStr(soldador), CStr(p1(2)))
+        Assert.Equal(CStr(wps), CStr(p1(3)))
+        Dim p2 = Obra.Fila("SELECT fecha_soldado, fecha_punteado FROM gstpr_wm_datos_produccion_union WHERE id_union = @p0 AND f_eliminar IS NULL", sinFecha)
+        Assert.Equal(New Date(2025, 3, 6), CDate(p2(0)))
+        Assert.Equal(New Date(2025, 3, 1), CDate(p2(1)))   ' solo rellena huecos
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
@@ -127,6 +165,24 @@ Public Class Trabajos_J15_J26
             Next
             Dim sql = "INSERT INTO " & tabla & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", vals.Select(Function(v, k) "@p" & k)) & "); SELECT LAST_INSERT_ID();"
             Return CInt(Bd.Escalar(sql, vals.ToArray()))
+        End Function
+
+        ''' <summary>Primera fila de una consulta (Nothing si no hay).</summary>
+        Public Shared Function Fila(sql As String, ParamArray parametros() As Object) As Object()
+            Using cn As New MySqlConnector.MySqlConnection(Bd.CadenaConexion)
+                cn.Open()
+                Using cmd As New MySqlConnector.MySqlCommand(sql, cn)
+                    For i = 0 To parametros.Length - 1
+                        cmd.Parameters.AddWithValue("@p" & i, parametros(i))
+                    Next
+                    Using rd = cmd.ExecuteReader()
+                        If Not rd.Read() Then Return Nothing
+                        Dim v(rd.FieldCount - 1) As Object
+                        rd.GetValues(v)
+                        Return v.Select(Function(x) If(TypeOf x Is MySqlConnector.MySqlDateTime, CObj(CType(x, MySqlConnector.MySqlDateTime).GetDateTime()), x)).ToArray()
+                    End Using
+                End Using
+            End Using
         End Function
 
         Public Function Iso(cod As String) As Integer
@@ -191,7 +247,7 @@ Public Class Trabajos_J15_J26
                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                       If f Is Principal OrElse Not f.Visible Then Continue For
                                       Dim b = Todos(f).OfType(Of Button)().FirstOrDefault(Function(x) x.Text = texto AndAlso x.Visible AndAlso x.Enabled)
-                                      If b IsNot Nothing Then b.PerformClick() : Return True
+                                      If b IsNot Nothing Then Diferir(f, AddressOf b.PerformClick) : Return True
                                   Next
                                   Return False
                               End Function)
@@ -203,17 +259,41 @@ Public Class Trabajos_J15_J26
                                   If cuando IsNot Nothing AndAlso Not cuando() Then Return False
                                   Dim f = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x IsNot Principal AndAlso x.Visible AndAlso x.Text.StartsWith(titulo))
                                   If f Is Nothing Then Return False
-                                  accion(f)
+                                  Diferir(f, Sub() accion(f))
                                   Return True
                               End Function)
         End Sub
 
+        ''' <summary>Ejecuta fuera del tick del temporizador: lo que abra un diálogo sigue siendo atendido.</summary>
+        Private Sub Diferir(f As Form, accion As Action)
+            f.BeginInvoke(New MethodInvoker(Sub()
+                                                Try
+                                                    accion()
+                                                Catch ex As Exception
+                                                    Fallar(ex)
+                                                End Try
+                                            End Sub))
+        End Sub
+
+        Private Sub Fallar(ex As Exception)
+            _acciones.Clear()
+            If _fallo Is Nothing Then _fallo = ex
+            For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot Principal).ToList()
+                f.Close()   ' termina los bucles modales abiertos para que la prueba acabe
+            Next
+        End Sub
+
         Private _atendiendo As Boolean
         Private _fallo As Exception
+        Private _limite As DateTime = DateTime.MaxValue
         Private Sub Atender(sender As Object, e As EventArgs)
             If _atendiendo Then Return
             _atendiendo = True
             Try
+                If DateTime.UtcNow > _limite Then
+                    Throw New TimeoutException("Ventanas abiertas: " & String.Join(" | ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & " '" & f.Text & "'")) &
+                                               " · Mensajes: " & String.Join(" | ", Mensajes))
+                End If
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.GetType().Name.Contains("MessageBox") AndAlso f.Visible Then
                         Dim texto = TextoMensaje(f)
@@ -224,11 +304,7 @@ Public Class Trabajos_J15_J26
                 Next
                 If _acciones.Count > 0 AndAlso _acciones.Peek()() Then _acciones.Dequeue()
             Catch ex As Exception
-                _acciones.Clear()
-                If _fallo Is Nothing Then _fallo = ex
-                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot Principal).ToList()
-                    f.Close()   ' termina los bucles modales abiertos para que la prueba acabe
-                Next
+                Fallar(ex)
             Finally
                 _atendiendo = False
             End Try
@@ -280,6 +356,7 @@ Public Class Trabajos_J15_J26
         ''' </summary>
         Public Function Consulta(n As Integer, prefijo As String, Optional mensajeFinal As String = "Excel generado") As String
             Dim antes = Mensajes.Count
+            _limite = DateTime.UtcNow.AddSeconds(90)
             Llamar("DispararMandoConsulta", n)
             Dim fin = Esperar(Function() Mensajes.Skip(antes).Any(Function(m) m.Contains(mensajeFinal) OrElse m.StartsWith("Error")))
             Dim errorMsg = Mensajes.Skip(antes).FirstOrDefault(Function(m) m.StartsWith("Error"))
