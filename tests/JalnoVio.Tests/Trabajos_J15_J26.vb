@@ -138,6 +138,40 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J19 · Consulta 5 "BD prod. sin WDUMP": producción de BD ausente del WDUMP, en formato LorneRel
+    ' =============================================================================================
+    <Fact>
+    Public Sub J19_Consulta5_bd_produccion_sin_wdump()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-5")
+        Dim wps = Obra.Insertar("gstpr_calidad_wps", "procedimiento", "GTAW 141", "wps_portugal", "J18-WPS5", "metal_aportacion_varilla", "91805")
+        Obra.Insertar("DodoM_material_aporte_colada_vigencia", "id_asunto", o.Id, "id_material_base", 91805, "colada", "COLADA-J18", "f_inicio", New Date(2025, 1, 1))
+        Dim soldada = o.Union(iso, "W1"), punteada = o.Union(iso, "W2"), enWdump = o.Union(iso, "W3"), sinProduccion = o.Union(iso, "W4")
+        o.Produccion(soldada, "fecha_soldado", New Date(2025, 3, 5), "wps", wps)
+        o.Produccion(punteada, "fecha_punteado", New Date(2025, 3, 4))
+        o.Produccion(enWdump, "fecha_soldado", New Date(2025, 3, 5))
+        o.FilaWdump(o.Wdump(), enWdump, "J18-ISO-5", "W3")
+        Using ui As New Ui(o)
+            ui.EnVentana("Mando consulta 5", Sub(f)
+                                                  Dim resumen = Ui.Todos(f).OfType(Of DataGridView)().First(Function(g) g.Name = "dgv_resumen_motivos_consulta_5")
+                                                  Dim motivos = resumen.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Motivo").Value)).ToList()
+                                                  Assert.Equal({"Ausente en último WDUMP importado", "Producción parcial sin fecha soldadura", "TOTAL"}, motivos)
+                                              End Sub)
+            ui.Pulsar("Exportar Excel")
+            Dim celdas = Xlsx.Celdas(ui.Consulta(5, "bd_produccion_ausente_wdump_"))("bd_produccion_ausente_wdump")
+            Assert.Contains("Weld No.", celdas)
+            Assert.DoesNotContain("motivo_resumen", celdas)
+            Assert.Contains("W1", celdas)
+            Assert.Contains("W2", celdas)
+            Assert.DoesNotContain("W3", celdas)
+            Assert.DoesNotContain("W4", celdas)
+            Assert.Contains("05-Mar-2025", celdas)
+            Assert.Contains("COLADA-J18", celdas)                ' FILLER MTL TRACE1 de la colada vigente
+            Assert.Contains("Producción en BD sin soldadura; no aparece en WDUMP cliente", celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
@@ -354,8 +388,10 @@ Public Class Trabajos_J15_J26
         ''' Pulsa el botón de la consulta n del panel y espera al MessageBox final; devuelve el .xlsx
         ''' nuevo cuyo nombre empieza por el prefijo dado (Nothing si no se escribe ninguno).
         ''' </summary>
-        Public Function Consulta(n As Integer, prefijo As String, Optional mensajeFinal As String = "Excel generado") As String
+        Public Function Consulta(n As Integer, prefijo As String, Optional mensajeFinal As String = Nothing) As String
             Dim antes = Mensajes.Count
+            ' El mensaje final de cada consulta nombra el fichero escrito.
+            If mensajeFinal Is Nothing Then mensajeFinal = prefijo & Principal._asunto & "_"
             _limite = DateTime.UtcNow.AddSeconds(90)
             Llamar("DispararMandoConsulta", n)
             Dim fin = Esperar(Function() Mensajes.Skip(antes).Any(Function(m) m.Contains(mensajeFinal) OrElse m.StartsWith("Error")))
