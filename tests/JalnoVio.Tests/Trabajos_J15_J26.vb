@@ -172,6 +172,39 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J20 · Consulta 6 "Panel resumen": pulgadas por área del proyecto (sin gráfico bajo Mono)
+    ' =============================================================================================
+    <Fact>
+    Public Sub J20_Consulta6_panel_resumen_pulgadas_por_area()
+        Dim o As New Obra()
+        Dim unidad = Obra.Insertar("DodoM_norravex_unidad", "cod_unidad", "J18-AREA", "n_unidad", 1)
+        Dim contrato = Obra.Insertar("DodoM_norravex_contrato_unidad", "id_unidad", unidad)
+        Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-6", "id_contrato_unidad", contrato)
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "4""", "diametro_centesimal", 4.0)
+        Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F", "tipo_ubicacion", "1")
+        For Each cod In {"W1", "W2"}
+            Dim u = o.Union(iso, cod)
+            o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
+            o.Produccion(u, "fecha_soldado", Date.Today)
+        Next
+        ' Panel_Resumen_Proyecto no llega a mostrarse bajo Mono: su Load crea los Chart de
+        ' System.Windows.Forms.DataVisualization, que en Mono no está implementado (ChartArea.AxisX es
+        ' Nothing). Se comprueba lo que el panel calcula al cargar (RefrescarTodoAsync →
+        ' RefrescarResumenesProduccion) para el total de proyecto y el día de referencia.
+        Dim detalle = ResumenProyectoConsultas.CargarDetalleProduccionUniones(o.Id, Nothing, Nothing, False)
+        Dim resumen = ResumenProyectoConsultas.FiltrarDetalleProduccion(detalle, New ResumenProyectoConsultas.FiltrosResumen(), False)
+        Dim zonas = ResumenProyectoConsultas.ObtenerZonasPulgadasAsunto(o.Id)
+        Assert.Equal("F", zonas.CodZona1)
+        For Each rango In {Tuple.Create(CType(Nothing, Date?), CType(Nothing, Date?)), Tuple.Create(CType(Date.Today, Date?), CType(Date.Today.AddDays(1), Date?))}
+            Dim t = ResumenProyectoConsultas.AgregarResumenProduccionPorArea(resumen, rango.Item1, rango.Item2, zonas)
+            Dim fila = t.AsEnumerable().First(Function(r) CStr(r("area")) = "J18-AREA")
+            Assert.Equal(2, CInt(fila("uniones")))
+            Assert.Equal(8D, CDec(fila("campo_soldado")))
+        Next
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
