@@ -72,12 +72,13 @@ Partial Public Class Form_DodoMilenium
     End Structure
 
     ''' <summary>
-    ''' Explicit values keep the numbering fixed if members are reordered.
+    ''' Explicit values keep the numbering fixed if members are reordered. FaltantesOrigen is the
+    ''' name the volcado (Form_DodoMilenium.12) uses for the phase-1 "Faltantes" rows.
     ''' </summary>
     Private Enum Consulta7Modo
         Faltantes = 0
         Distintos = 1
-        FaltantesOrigen = 2
+        FaltantesOrigen = Faltantes
     End Enum
 
 End Class

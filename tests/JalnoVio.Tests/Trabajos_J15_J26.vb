@@ -205,6 +205,57 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J21 · Consulta 7 "WDUMP caract. sin BD": Excel y volcado de faltantes y distintos con histórico
+    ' =============================================================================================
+    <Fact>
+    Public Sub J21_Consulta7_caracteristicas_wdump_y_volcado()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-7")
+        Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "6""", "diametro_centesimal", 6.0)
+        Dim matWdump = Obra.Insertar("gstpr_iso_material", "material", "J18-A106-" & o.Id)
+        Dim matViejo = Obra.Insertar("gstpr_iso_material", "material", "J18-A105-" & o.Id)
+        Dim incompleta = o.Union(iso, "W1"), distinta = o.Union(iso, "W2"), sinFila = o.Union(iso, "W3")
+        o.Generales(incompleta, "zona_trabajo", 0)
+        o.Generales(distinta, "diametro", dia, "material", matViejo)
+        Dim fic = o.Wdump()
+        For Each u In {Tuple.Create(incompleta, "W1"), Tuple.Create(distinta, "W2"), Tuple.Create(sinFila, "W3")}
+            o.FilaWdump(fic, u.Item1, "J18-ISO-7", u.Item2, "Dia_inch", "6", "Material_Type", "J18-A106-" & o.Id)
+        Next
+        Using ui As New Ui(o)
+            ui.Pulsar("Exportar Excel")
+            Dim hojas = Xlsx.Celdas(ui.Consulta(7, "datos_genericos_estado_unidades_faltantes_"))
+            Assert.Contains("W1", hojas("Resumen"))
+            Assert.Contains("W3", hojas("Resumen"))
+            Assert.Contains("CASADA_SIN_FILA_CARACT", hojas("Resumen"))
+            Assert.Contains("W2", hojas("consulta_7_maestro"))
+            Assert.Contains("material", hojas("consulta_7_maestro"))
+
+            ui.Pulsar("Volcar faltantes WDUMP → BD")
+            ui.EnVentana("Mando consulta 7", Sub(f)
+                                                  Dim tabs = Ui.Todos(f).OfType(Of TabControl)().First()
+                                                  tabs.SelectedIndex = 1
+                                                  Ui.Todos(tabs.TabPages(1)).OfType(Of DataGridView)().First().SelectAll()
+                                              End Sub)
+            ui.Pulsar("Corregir distintos (solo filas seleccionadas)")
+            ui.Pulsar("Cerrar sin exportar")
+            ui.Consulta(7, "datos_genericos_estado_unidades_faltantes_", "Proceso de volcado finalizado")
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("(INSERT): 1") AndAlso m.Contains("(UPDATE): 1"))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("(INSERT): 0") AndAlso m.Contains("(UPDATE): 1"))
+        End Using
+        ' El WDUMP "6" se resuelve al primer diámetro del catálogo con ese valor (puede ser de otra prueba);
+        ' la unión distinta conserva el suyo, que también es "6".
+        Dim diaResuelto = CInt(Bd.Escalar("SELECT MIN(id_diametro) FROM gstpr_iso_diametros WHERE diametro_centesimal = 6"))
+        For Each u In {Tuple.Create(incompleta, diaResuelto), Tuple.Create(distinta, dia), Tuple.Create(sinFila, diaResuelto)}
+            Dim g = Obra.Fila("SELECT diametro, material FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NULL", u.Item1)
+            Assert.Equal(CStr(u.Item2), CStr(g(0)))
+            Assert.Equal(CStr(matWdump), CStr(g(1)))
+        Next
+        ' Las filas cambiadas dejan su versión anterior como histórico (f_eliminar puesto).
+        Assert.Equal(CStr(matViejo), CStr(Obra.Fila("SELECT material FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NOT NULL", distinta)(0)))
+        Assert.NotNull(Obra.Fila("SELECT 1 FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NOT NULL", incompleta))
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
