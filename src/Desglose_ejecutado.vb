@@ -127,7 +127,7 @@ SET @id_ot =" & Val(id_ot) & ";
 SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.fecha = ""', a.fecha, '"" THEN b.cantidad ELSE NULL END) AS ""', a.fecha, '""' )) INTO @sql 
 FROM (SELECT DISTINCT CONCAT(LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0), '-', LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0)) AS fecha
 FROM DodoM_norravex_ce_ejecutado as j WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot ORDER BY LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0) ASC, LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0) ASC) as a;
-	SET @sql = CONCAT( 'SELECT b.id_norravex_ce_ejecutado, b.id_preciario, b.f_ejecutar, b.linea, b.descripcion, b.precio_unitario, b.comentario, ', IF(ISNULL(@sql), '', ',' & @sql), ' FROM 
+	SET @sql = CONCAT( 'SELECT b.id_norravex_ce_ejecutado, b.id_preciario, b.f_ejecutar, b.linea, b.descripcion, b.precio_unitario, b.comentario', IF(ISNULL(@sql), '', CONCAT(',', @sql)), ' FROM 
 (SELECT CONCAT(LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0), \'-\', LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0)) as fecha, j.f_ejecutar,  
 CAST(p.linea as INTEGER) as linea, p.precio_unitario, p.descripcion, j.comentario, SUM(j.c_ejecutado) as cantidad, j.id_norravex_ce_ejecutado, j.id_preciario FROM DodoM_norravex_ce_ejecutado as j 
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=j.id_preciario WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot GROUP BY j.id_preciario, j.f_ejecutar, j.comentario) as b 

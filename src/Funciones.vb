@@ -346,7 +346,7 @@ Partial Public Class Funciones
             objConexion.AbrirConexion(True)
         End If
 
-        sql = sql
+        sql = sql.TrimEnd().TrimEnd(";"c) & "; SELECT LAST_INSERT_ID()"
 
         Dim myData As New MySqlDataAdapter(sql, objConexion.conexion)
         data2 = objConexion.Consulta(sql)

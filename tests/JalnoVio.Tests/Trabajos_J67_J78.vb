@@ -1,0 +1,216 @@
+Imports System.Reflection
+Imports MySqlConnector
+
+''' <summary>
+''' Trabajos J67–J78 (issue 23): producción de equipos, desglose de producción por unión,
+''' ejecutado por línea de OT, resumen de producción, isométricos, spools y uniones. Cada prueba
+''' crea su asunto (9xxxxx) y sus filas, abre los formularios como los abre el programa y pulsa sus
+''' botones; los avisos (MsgBox) se contestan y se registran con <see cref="Dialogos"/>.
+''' </summary>
+Public Class Trabajos_J67_J78
+
+#Region "Ayudas"
+    Private Shared ReadOnly Azar As New Random()
+    Private Const Usuario As String = "9230001"
+
+    ''' <summary>Contesta los MessageBox/InputBox modales que abre el código y guarda su texto.</summary>
+    Private NotInheritable Class Dialogos
+        Implements IDisposable
+        Public ReadOnly Textos As New List(Of String)
+        Private ReadOnly _respuestas As New Queue(Of DialogResult)
+        Private ReadOnly _t As New Timer With {.Interval = 40}
+        ''' <summary>Para diálogos propios (no MessageBox): recibe el formulario modal.</summary>
+        Public Manejador As Action(Of Form)
+        Sub New(ParamArray respuestas() As DialogResult)
+            For Each r In respuestas
+                _respuestas.Enqueue(r)
+            Next
+            AddHandler _t.Tick, AddressOf Revisar
+            _t.Start()
+        End Sub
+        Private Sub Revisar(sender As Object, e As EventArgs)
+            For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                If Not f.Modal OrElse Not f.Visible Then Continue For
+                If f.GetType().Name = "MessageBoxForm" Then
+                    Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    Textos.Add(Convert.ToString(campo?.GetValue(f)))
+                    If Environment.GetEnvironmentVariable("J23DEBUG") = "1" Then Console.WriteLine("DIALOGO: " & Textos.Last())
+                    f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), DialogResult.Yes)
+                ElseIf Manejador IsNot Nothing Then
+                    Manejador(f)
+                Else
+                    Textos.Add(f.Text)
+                    f.DialogResult = DialogResult.OK
+                End If
+            Next
+        End Sub
+        Public Function Contiene(texto As String) As Boolean
+            Return Textos.Any(Function(t) t IsNot Nothing AndAlso t.IndexOf(texto, StringComparison.OrdinalIgnoreCase) >= 0)
+        End Function
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _t.Stop()
+            _t.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Function Id(sql As String, ParamArray p() As Object) As Integer
+        Return Convert.ToInt32(Bd.Escalar(sql, p))
+    End Function
+
+    Private Shared Function Txt(sql As String, ParamArray p() As Object) As String
+        Return Convert.ToString(Bd.Escalar(sql, p))
+    End Function
+
+    Private Shared Function Nuevo(tabla As String, campos As String, ParamArray valores() As Object) As Integer
+        Dim marcas = String.Join(",", Enumerable.Range(0, valores.Length).Select(Function(i) "@p" & i))
+        Dim clave = Bd.Escalar("SELECT column_name FROM information_schema.columns WHERE table_schema='intranet' AND table_name=@p0 AND extra LIKE '%auto_increment%'", tabla)
+        Return Id("INSERT INTO " & tabla & " (" & campos & ") VALUES (" & marcas & ") RETURNING " & Convert.ToString(clave), valores)
+    End Function
+
+    Private Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T AndAlso c.Name = nombre Then Return DirectCast(c, T)
+            Dim h = Buscar(Of T)(c, nombre)
+            If h IsNot Nothing Then Return h
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
+        Dim l As New List(Of T)
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T Then l.Add(DirectCast(c, T))
+            l.AddRange(Todos(Of T)(c))
+        Next
+        Return l
+    End Function
+
+    Private Shared Function BotonTexto(raiz As Control, texto As String) As Button
+        Return Todos(Of Button)(raiz).First(Function(b) b.Text = texto)
+    End Function
+
+    Private Shared Sub Esperar(Optional condicion As Func(Of Boolean) = Nothing, Optional ms As Integer = 15000)
+        Dim fin = Date.Now.AddMilliseconds(ms)
+        Do
+            Application.DoEvents()
+            If condicion IsNot Nothing AndAlso condicion() Then Return
+            Threading.Thread.Sleep(20)
+        Loop While Date.Now < fin
+        If condicion IsNot Nothing Then Assert.True(condicion(), "tiempo de espera agotado")
+    End Sub
+
+    Private Shared Function Invocar(obj As Object, metodo As String, ParamArray args() As Object) As Object
+        Return obj.GetType().GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(obj, args)
+    End Function
+
+    Private Shared Function Miembro(obj As Object, nombre As String) As Object
+        Dim bf = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+        Dim p = obj.GetType().GetProperty(nombre, bf)
+        Return If(p IsNot Nothing, p.GetValue(obj), obj.GetType().GetField(nombre, bf).GetValue(obj))
+    End Function
+
+    ''' <summary>Clic izquierdo sobre el control, como el del ratón (OnClick con MouseEventArgs).</summary>
+    Private Shared Sub Pulsar(c As Control)
+        Assert.NotNull(c)
+        c.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Marca un botón de selección como lo hace Funciones.activar_boton con el ratón.</summary>
+    Private Shared Sub Marcar(bt As Button)
+        bt.Tag = 1
+        bt.BackColor = Color.PaleGreen
+    End Sub
+
+    ''' <summary>
+    ''' Asunto con contrato, unidad, tipo de equipo, equipo en la unidad, tarea con un isométrico,
+    ''' dos uniones (estado, características) y un soldador homologado en el WPS de su combinación.
+    ''' </summary>
+    Private Class Obra
+        Public Asunto, Contrato, Unidad, ContratoUnidad, TipoEquipo, Equipo, UnidadEquipo, Tarea, Iso, Wps, Soldador As Integer
+        Public Uniones As New List(Of Integer)
+        Public CodIso, CodEquipo As String
+    End Class
+
+    Private Shared Function NuevaObra(Optional conUniones As Integer = 2) As Obra
+        Dim o As New Obra
+        o.Asunto = 900000 + Azar.Next(0, 99999)
+        Bd.Ejecutar("INSERT IGNORE INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", o.Asunto, "ASUNTO J23 " & o.Asunto)
+        o.Contrato = Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato", o.Asunto, 1, "C" & o.Asunto)
+        o.Unidad = Nuevo("DodoM_norravex_unidad", "cod_unidad, n_unidad", "U" & o.Asunto, 1)
+        o.ContratoUnidad = Nuevo("DodoM_norravex_contrato_unidad", "id_unidad, id_contrato_cliente", o.Unidad, o.Contrato)
+        o.TipoEquipo = Nuevo("DodoM_norravex_tipo_equipo", "cod_tipo_equipo", "TE" & o.Asunto)
+        o.CodEquipo = "EQ" & o.Asunto
+        o.Equipo = Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", o.CodEquipo, o.TipoEquipo, 1)
+        o.UnidadEquipo = Nuevo("DodoM_norravex_unidad_equipo", "id_contrato_unidad, id_equipo", o.ContratoUnidad, o.Equipo)
+        o.Tarea = Nuevo("DodoM_tipificado_tareas", "id_unidad_equipo, descripcion, id_tarea_tipo", o.UnidadEquipo, "Tarea J23", 1)
+        o.CodIso = "ISO-" & o.Asunto
+        o.Iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, o.CodIso, o.ContratoUnidad)
+        Bd.Ejecutar("INSERT INTO DodoM_tipificado_tareas_iso (id_tipificado_tarea, id_isometrico) VALUES (@p0, @p1)", o.Tarea, o.Iso)
+        o.Wps = Nuevo("gstpr_calidad_wps", "procedimiento", "WPS-" & o.Asunto)
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_especificacion, id_tipo_union, id_materiales, id_wps, proceso_soldadura) VALUES (@p0, @p1, @p2, @p3, 'GTAW')", o.Asunto, 1, o.Asunto, o.Wps)
+        For i = 1 To conUniones
+            Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", o.Iso, "U" & i)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_estados_union (id_union, id_estado_activo, id_estado_ensayo, id_estado_fabricacion) VALUES (@p0, 1, 1, 1)", u)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, cod_especificacion, material) VALUES (@p0, @p1, 1, @p2, @p2)", u, o.Iso, o.Asunto)
+            o.Uniones.Add(u)
+        Next
+        o.Soldador = 9000000 + Azar.Next(0, 999999)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, nombre, apellidos, cod_soldador) VALUES (@p0, 'JUAN', @p1, @p2)", o.Soldador, "J23SOLD" & o.Soldador, "S" & o.Soldador)
+        Bd.Ejecutar("INSERT INTO DodoM_HomologacionSoldadores (cod_empleado, id_wps, f_homologacion) VALUES (@p0, @p1, CURDATE() - INTERVAL 30 DAY)", o.Soldador, o.Wps)
+        Return o
+    End Function
+#End Region
+
+#Region "J69 Desglose de producción"
+    Private Shared Function AbrirDesglose(o As Obra) As DesgloseProduccionInversiones
+        Dim frm As New DesgloseProduccionInversiones With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .id_tipificado_tarea = o.Tarea,
+                                                          .id_contrato_unidad = o.ContratoUnidad, .id_tipo_equipo = o.TipoEquipo}
+        frm.Show()
+        Dim worker = DirectCast(Miembro(frm, "Cargar_empleados_worker"), ComponentModel.BackgroundWorker)
+        Esperar(Function() Not worker.IsBusy)
+        Return frm
+    End Function
+
+    Private Shared Sub ElegirEmpleado(frm As Form, cod As Integer, boton As String)
+        Buscar(Of TextBox)(frm, "tb_empleado").Text = "(" & cod & ")"
+        Pulsar(Buscar(Of Button)(frm, boton))
+    End Sub
+
+    <Fact>
+    Public Sub J69_Desglose_produccion_armado_y_soldado_con_wps()
+        Dim o = NuevaObra()
+        Using dlg As New Dialogos()
+            Dim frm = AbrirDesglose(o)
+            Try
+                Assert.Contains("ASUNTO J23 " & o.Asunto, frm.Text)
+                Pulsar(Buscar(Of Button)(frm, "bt_iso_" & o.Iso))
+                ElegirEmpleado(frm, o.Soldador, "bt_tub1")
+                Pulsar(Buscar(Of Button)(DirectCast(Miembro(frm, "gb_uniones"), Control), "bt_todos"))
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_1"))
+                Esperar()
+                For Each u In o.Uniones
+                    Assert.Equal(o.Soldador.ToString(), Txt("SELECT tubero1 FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                    Assert.Equal(2, Id("SELECT id_estado_fabricacion FROM gstpr_wm_datos_estados_union WHERE id_union=@p0", u))
+                Next
+                ' Soldado: el soldador 1 casa el WPS de la unión y se guarda con la producción.
+                ElegirEmpleado(frm, o.Soldador, "bt_sold1")
+                Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances_union")
+                Assert.Contains("[" & o.Wps & "]", Convert.ToString(dtg.Rows(0).Cells("wps").Value))
+                Pulsar(Buscar(Of Button)(DirectCast(Miembro(frm, "gb_uniones"), Control), "bt_todos"))
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
+                Esperar()
+                For Each u In o.Uniones
+                    Assert.Equal(o.Wps.ToString(), Txt("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                    Assert.Equal(o.Soldador.ToString(), Txt("SELECT soldador1 FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                    Assert.Equal(4, Id("SELECT id_estado_fabricacion FROM gstpr_wm_datos_estados_union WHERE id_union=@p0", u))
+                Next
+                Assert.Equal("100 %", Buscar(Of Button)(frm, "bt_avance_tarea").Text)
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
+End Class
