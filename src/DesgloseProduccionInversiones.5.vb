@@ -196,9 +196,14 @@ Partial Public Class DesgloseProduccionInversiones
     End Function
 
     Private Sub CrearPanelEmpleados(f As Funciones)
-        Dim tlp As TableLayoutPanel = f.crear_tlp(3, 6, "tlp_empleados", 0)
+        Dim tlp As TableLayoutPanel = f.crear_tlp(3, 6, "tlp_empleados", 1)
+        ' Filas de alto fijo: la lista de sugerencias del buscador (lbx) nunca queda sin alto.
+        tlp.RowStyles.Clear()
+        For i = 0 To 5
+            tlp.RowStyles.Add(New RowStyle(SizeType.Absolute, 28))
+        Next
         _tbEmpleado = f.crear_cuadro_herramienta(2, "tb_empleado", "", "0", 1)
-        _lbxEmpleado = New ListBox With {.Name = "lbx_empleado", .Dock = DockStyle.Fill}
+        _lbxEmpleado = New ListBox With {.Name = "lbx_empleado", .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right, .IntegralHeight = False}
         tlp.Controls.Add(_tbEmpleado, 0, 0)
         tlp.Controls.Add(_lbxEmpleado, 0, 1)
         tlp.SetRowSpan(_lbxEmpleado, 5)

@@ -226,6 +226,8 @@ Public Class Empleado
             ' A single match is picked and locked at once.
             If listatemporal.Count = 1 Then
                 lbx.Items.AddRange(listatemporal)
+                ' Alto antes de seleccionar: Mono no selecciona en una lista oculta sin sitio para la fila.
+                lbx.Height = lbx.ItemHeight * (lbx.Items.Count + 1)
                 lbx.SetSelected(0, True)
                 elegirEmpleado(lbx, tbx)
                 lbx.Hide()

@@ -90,7 +90,7 @@ Public Class Trabajos_J67_J78
     End Function
 
     Private Shared Sub Esperar(Optional condicion As Func(Of Boolean) = Nothing, Optional ms As Integer = 15000)
-        Dim fin = Date.Now.AddMilliseconds(ms)
+        Dim fin = Date.Now.AddMilliseconds(If(condicion Is Nothing, 300, ms))
         Do
             Application.DoEvents()
             If condicion IsNot Nothing AndAlso condicion() Then Return
