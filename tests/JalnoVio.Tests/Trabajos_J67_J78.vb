@@ -213,4 +213,43 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J70 Ejecutado por línea de OT"
+    <Fact>
+    Public Sub J70_Ejecutado_por_linea_de_ot_pivot_por_dia()
+        Dim asunto = 900000 + Azar.Next(0, 99999)
+        Bd.Ejecutar("INSERT IGNORE INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", asunto, "ASUNTO J23 " & asunto)
+        Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto", "OT" & asunto, 1, asunto)
+        Dim linea = Nuevo("gstpr_prod_preciario", "linea, descripcion, id_asunto, precio_unitario", "7", "Soldadura J23", asunto, 10)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_ce_comprometido (id_ot, id_preciario, c_comprometido) VALUES (@p0, @p1, '20')", ot, linea)
+        Using dlg As New Dialogos()
+            Dim f As New Funciones(asunto.ToString(), Usuario, "1") With {._permisos = New ArrayList From {"acceso_form_desglose_ejecutado"}}
+            f.Ver_desglose_ejecutado(Nothing, ot)
+            Dim frm = Application.OpenForms.OfType(Of Desglose_ejecutado)().Single()
+            Try
+                Assert.True(dlg.Contiene("No hay datos que mostrar"))
+                Dim tlp = Buscar(Of TableLayoutPanel)(frm, "tlp_funciones")
+                Buscar(Of TextBox)(tlp, "tb_linea").Text = "(" & linea & ")"
+                Buscar(Of TextBox)(tlp, "tb_cantidad").Text = "5"
+                Buscar(Of DateTimePicker)(tlp, "dtp_fecha").Value = New Date(2024, 3, 5)
+                Pulsar(Buscar(Of Button)(tlp, "bt_mas"))
+                Assert.True(dlg.Contiene("¿Desea añadir una nueva linea ejecutada?"))
+                Assert.Equal("5", Txt("SELECT c_ejecutado FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_preciario=@p1 AND DATE(f_ejecutar)='2024-03-05'", ot, linea))
+                ' La rejilla pivota por día: tras las siete columnas fijas, una columna "03-05" con la cantidad.
+                Dim dtg = Buscar(Of DataGridView)(frm, "dtg_desglose_ejecutado")
+                Assert.Equal("03-05", dtg.Columns(7).Name)
+                Assert.Equal(5D, Convert.ToDecimal(dtg.Rows(0).Cells("03-05").Value))
+                Dim comparar = Buscar(Of DataGridView)(frm, "dtg_comparar_comprometido_ejecutado")
+                Assert.Equal(2, comparar.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                ' Quitar: la fila seleccionada queda dada de baja.
+                dtg.ClearSelection()
+                dtg.Rows(0).Selected = True
+                Pulsar(Buscar(Of Button)(tlp, "bt_menos"))
+                Assert.Equal("", Txt("SELECT c_ejecutado FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0", ot))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
