@@ -282,10 +282,8 @@ Partial Public Class Produccion_equipos
 
         Dim ck_campo_taller As New CheckBox
         ck_campo_taller = CType(fun.crear_cuadro_herramienta(6, "ck_campo_taller", "C", "Indica si es soldado en campo o en taller", 1), CheckBox)
-        ' Starts checked with the text "C". Clicking it also raises guardar_avances_equipo, with
-        ' the CheckBox as sender.
+        ' Starts checked with the text "C". It only chooses campo or taller for the inches save.
         ck_campo_taller.Checked = True
-        AddHandler ck_campo_taller.Click, AddressOf guardar_avances_equipo
 
         ' Ten equal columns hold the checkbox, the inches button, the number box over two columns
         ' and the free-value save button, followed by the five fixed percentages.

@@ -3712,6 +3712,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_fabricacion` (
   `id_estado_fabricacion` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_fabricacion` VARCHAR(255) NULL,
   `orden` INT NULL,
+  `avance_produccion` DECIMAL(10,4) NULL,
   `bloqueo_estados_activos` VARCHAR(255) NULL,
   `bloqueo_estados_ensayos` VARCHAR(255) NULL,
   `bloqueo_estados_fabricacion` VARCHAR(255) NULL,

@@ -159,3 +159,10 @@ INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
   (11, 'dt_pendientes_spools', 'cronograma'),
   (12, 'dt_pendientes_soportes', 'cronograma'),
   (13, 'dt_cronograma_horizontal', 'cronograma');
+
+-- Estados de fabricación que escribe el desglose de producción (guardar_produccion: fase 1 sin
+-- producción, 2 armado, 3 punteado, 4 soldado, 5 corte, 10 embridado, 11 apriete) con su avance
+-- de producción (Produccion_equipos, resumen de avances por tareas): cuentan las terminadas.
+INSERT IGNORE INTO gstpr_wm_estados_fabricacion (id_estado_fabricacion, cod_estado_fabricacion, orden, avance_produccion) VALUES
+  (1, 'SIN PRODUCCION', 1, 0), (2, 'ARMADO', 2, 0), (3, 'PUNTEADO', 3, 0), (4, 'SOLDADO', 4, 1),
+  (5, 'CORTADO', 5, 0), (10, 'EMBRIDADO', 10, 1), (11, 'APRETADO', 11, 1);

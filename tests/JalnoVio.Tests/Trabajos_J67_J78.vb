@@ -252,4 +252,67 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J67 Producción de equipos"
+    Private Shared Function Grupo(frm As Form, nombre As String) As Control
+        Return DirectCast(Miembro(frm, nombre), Control)
+    End Function
+
+    Private Shared Function BotonId(raiz As Control, idDato As Integer) As Button
+        Return Todos(Of Button)(raiz).First(Function(b) b.Text.StartsWith("(" & idDato & ")") OrElse b.Name.StartsWith("(" & idDato & ")"))
+    End Function
+
+    Private Shared Function AbrirProduccionEquipos(o As Obra) As Produccion_equipos
+        Dim frm As New Produccion_equipos With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+        frm.Show()
+        Application.DoEvents()
+        Pulsar(BotonId(Grupo(frm, "gb_unidad_contrato"), o.ContratoUnidad))
+        Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
+        Return frm
+    End Function
+
+    <Fact>
+    Public Sub J67_Produccion_equipos_alta_fases_y_avance()
+        Dim o = NuevaObra(0)
+        Dim fase = Nuevo("DodoM_norravex_fases", "cod_fase, is_soldada", "SOLD" & o.Asunto, 1)
+        Dim faseTipo = Nuevo("DodoM_norravex_fases_tipo_equipo", "id_fase, id_asunto, id_tipo_equipo, orden, peso", fase, o.Asunto, o.TipoEquipo, 1, 0.5)
+        Using dlg As New Dialogos()
+            Dim frm = AbrirProduccionEquipos(o)
+            Try
+                ' Alta del equipo en la unidad y tipo elegidos.
+                Buscar(Of RadioButton)(frm, "rb_configurar").Checked = True
+                Buscar(Of TextBox)(frm, "tb_nuevo_equipo").Text = "EQN" & o.Asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_nuevo_equipo"))
+                Assert.True(dlg.Contiene("se ha creado correctamente"), String.Join(" | ", dlg.Textos))
+                Dim unidadEquipo = Id("SELECT ue.id_unidad_equipo FROM DodoM_norravex_unidad_equipo ue JOIN DodoM_norravex_equipos e ON e.id_equipo = ue.id_equipo " &
+                                      "WHERE e.cod_equipo = @p0 AND e.id_tipo_equipo = @p1 AND ue.id_contrato_unidad = @p2", "EQN" & o.Asunto, o.TipoEquipo, o.ContratoUnidad)
+                ' Fases: la fase del tipo queda aplicada al equipo con avance 0.
+                Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
+                Buscar(Of RadioButton)(frm, "rb_configurar").Checked = True
+                Pulsar(BotonId(Grupo(frm, "gb_equipos"), unidadEquipo))
+                Pulsar(BotonId(Grupo(frm, "gb_fases"), faseTipo))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_fases_equipo"))
+                Dim aplicada = Id("SELECT id_fase_aplicada FROM DodoM_norravex_fases_aplicadas WHERE f_eliminar IS NULL AND id_unidad_equipo=@p0 AND id_fase_tipo_equipo=@p1", unidadEquipo, faseTipo)
+                Assert.Equal(0D, Convert.ToDecimal(Bd.Escalar("SELECT avance FROM DodoM_norravex_avances_equipos WHERE f_eliminar IS NULL AND id_fase_aplicada=@p0", aplicada)))
+                ' Avance al 50 %.
+                Buscar(Of RadioButton)(frm, "rb_avances").Checked = True
+                Pulsar(BotonId(Grupo(frm, "gb_equipos"), unidadEquipo))
+                Pulsar(BotonId(Grupo(frm, "gb_fases"), faseTipo))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_avance_050"))
+                Assert.Equal(50D, Convert.ToDecimal(Bd.Escalar("SELECT avance FROM DodoM_norravex_avances_equipos WHERE f_eliminar IS NULL AND id_fase_aplicada=@p0", aplicada)))
+                ' La rejilla de estado pivota el avance por fase.
+                Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
+                Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances")
+                Dim fila = dtg.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("cod_equipo").Value) = "EQN" & o.Asunto)
+                Assert.Equal(50D, Convert.ToDecimal(fila.Cells(3).Value))
+                ' Resumen de avances por tareas.
+                Pulsar(Buscar(Of Button)(frm, "bt_resumen_avances"))
+                Assert.NotNull(Buscar(Of DataGridView)(frm, "dtg_avances_tareas"))
+                Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
