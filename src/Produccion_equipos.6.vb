@@ -348,7 +348,7 @@ DEALLOCATE PREPARE stmt;")
 
                      'Creamos el botón con el equipo que hemos seleccionado antes (ya angostado)
                      Dim bt_equipo_v As New Button
-                     bt_equipo_v = fu.crear_cuadro_herramienta(5, "bt_equipo_v", cod_vis_equipo, 0, 1)
+                     bt_equipo_v = fu.crear_cuadro_herramienta(5, "bt_equipo_v", "(" & id_unidad_equipo & ") " & cod_vis_equipo, 0, 1)
                      AddHandler bt_equipo_v.Click, AddressOf seleccionar_boton
                      AddHandler bt_equipo_v.Click, AddressOf boton_ver_ot_vincula_a_equipo
 

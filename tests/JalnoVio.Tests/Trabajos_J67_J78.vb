@@ -315,4 +315,48 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J68 Tareas del equipo y vínculos OT / preciario"
+    <Fact>
+    Public Sub J68_Tareas_de_equipo_y_vinculos_ot_preciario()
+        Dim o = NuevaObra(0)
+        Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto", "OT" & o.Asunto, 1, o.Asunto)
+        Dim linea = Nuevo("gstpr_prod_preciario", "linea, descripcion, id_asunto", "9", "Prefabricado J23", o.Asunto)
+        Dim tipoTarea = Nuevo("DodoM_tipificado_tareas_tipo", "descripcion", "Tipo J23 " & o.Asunto)
+        Using dlg As New Dialogos()
+            ' El diálogo de tipo de tarea: se marca el tipo de la prueba y se acepta.
+            dlg.Manejador = Sub(f)
+                                Dim rb = Todos(Of RadioButton)(f).FirstOrDefault(Function(r) r.Text = "Tipo J23 " & o.Asunto)
+                                If rb IsNot Nothing Then rb.Checked = True
+                                Pulsar(Buscar(Of Button)(f, "bt_aceptar"))
+                            End Sub
+            Dim frm = AbrirProduccionEquipos(o)
+            Try
+                Pulsar(BotonId(Grupo(frm, "gb_equipos"), o.UnidadEquipo))
+                ' Vincular la OT al equipo y la línea de preciario a la OT.
+                Pulsar(Buscar(Of Button)(frm, "bt_vincular_equipo"))
+                Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_filtro_ot"), "tb_ot").Text = "(" & ot & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_vincular_ot"))
+                Assert.True(dlg.Contiene("Se ha creado el vinculo ot-equipo"), String.Join(" | ", dlg.Textos))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_norravex_equipos_ots_produccion WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_unidad_equipo=@p1", ot, o.UnidadEquipo))
+                Pulsar(BotonId(Buscar(Of GroupBox)(frm, "gb_ot_v"), ot))
+                Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_filtro_preciario"), "tb_ot").Text = "(" & linea & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_vincular_preciario"))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_ots_lineas_preciario WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_preciario=@p1", ot, linea))
+                ' Nueva tarea del equipo, con su tipo, y vínculo con el isométrico.
+                Pulsar(Buscar(Of Button)(frm, "bt_tareas_equipo"))
+                Buscar(Of TextBox)(frm, "tb_tareas").Text = "Montaje J23"
+                Pulsar(Buscar(Of Button)(frm, "bt_anadir_tarea"))
+                Dim tarea = Id("SELECT MAX(id_tipificado_tarea) FROM DodoM_tipificado_tareas WHERE f_eliminar IS NULL AND id_unidad_equipo=@p0 AND descripcion='Montaje J23' AND id_tarea_tipo=@p1", o.UnidadEquipo, tipoTarea)
+                Pulsar(BotonId(Buscar(Of GroupBox)(frm, "gb_listado_tareas"), tarea))
+                Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_filtro_iso"), "tb_iso").Text = "(" & o.Iso & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_vincular_iso"))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_tipificado_tareas_iso WHERE f_eliminar IS NULL AND id_tipificado_tarea=@p0 AND id_isometrico=@p1", tarea, o.Iso))
+                Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
