@@ -166,3 +166,11 @@ INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
 INSERT IGNORE INTO gstpr_wm_estados_fabricacion (id_estado_fabricacion, cod_estado_fabricacion, orden, avance_produccion) VALUES
   (1, 'SIN PRODUCCION', 1, 0), (2, 'ARMADO', 2, 0), (3, 'PUNTEADO', 3, 0), (4, 'SOLDADO', 4, 1),
   (5, 'CORTADO', 5, 0), (10, 'EMBRIDADO', 10, 1), (11, 'APRETADO', 11, 1);
+
+-- Tipos de equipo con sitio fijo en la plantilla Resumen_parada (Formatos_Excel.7, primera_fila
+-- y fila_total; Resumen_Produccion junta 14 y 18).
+INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) VALUES
+  (1, 'COLAS'), (2, 'CUERPO BAJO'), (3, 'EXTRADOS'), (4, 'RASPADOR'), (5, 'QM'), (6, 'PED'),
+  (7, 'CALDERERIA'), (8, 'PESTANOS'), (9, 'MASILLADO'), (10, 'ENCOLADO'), (11, 'RESANADO'),
+  (12, 'LIJADO'), (13, 'APAREJADO'), (14, 'PREPARACION SUPERFICIE'), (15, 'PINTURA'),
+  (16, 'PULIDO INTERIOR CRISOL'), (17, 'VARIOS EXTRA LIMPIEZA'), (18, 'IMAGEN');

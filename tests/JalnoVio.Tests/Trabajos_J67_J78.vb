@@ -359,4 +359,42 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J71 Resumen de producción"
+    <Fact>
+    Public Sub J71_Resumen_produccion_excel()
+        Dim o = NuevaObra(0)
+        Bd.Ejecutar("UPDATE DodoM_contrato_cliente SET id_proceso_seleccion = @p0 WHERE id_contrato_cliente = @p1", o.Asunto, o.Contrato)
+        ' Tipo 1 (COLAS): su bloque de la plantilla empieza en la fila 4; la fase de orden 1 va a la columna E.
+        Bd.Ejecutar("INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) VALUES (1, 'COLAS')")
+        Dim equipo = Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "COLA" & o.Asunto, 1, 1)
+        Dim ue = Nuevo("DodoM_norravex_unidad_equipo", "id_contrato_unidad, id_equipo", o.ContratoUnidad, equipo)
+        Dim fase = Nuevo("DodoM_norravex_fases", "cod_fase", "MONTAJE" & o.Asunto)
+        Dim faseTipo = Nuevo("DodoM_norravex_fases_tipo_equipo", "id_fase, id_asunto, id_tipo_equipo, orden, peso", fase, o.Asunto, 1, 1, 1)
+        Dim aplicada = Nuevo("DodoM_norravex_fases_aplicadas", "id_unidad_equipo, id_fase_tipo_equipo", ue, faseTipo)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 100, NOW())", aplicada)
+        Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT" & o.Asunto, 1, o.Asunto, "Ot")
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", ot, ue)
+        Bd.Ejecutar("INSERT INTO DodoM_tmp_avances_planificados (avance, f_avance) VALUES (40, NOW() - INTERVAL 3 DAY)")
+        Dim salida = "C:\Solvirel_dodom\Resumen_produccion\AvanceParada_Zalreto 2024 " & Now.ToString("yyyyMMdd") & "Rev0.xlsx"
+        If IO.File.Exists(salida) Then IO.File.Delete(salida)
+        Using dlg As New Dialogos()
+            Dim frm As New Resumen_Produccion With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            frm.Show()
+            Try
+                Pulsar(Buscar(Of Button)(frm, "bt_imprimir_resumen"))
+                Assert.True(dlg.Contiene("Excel generado correctamente"), String.Join(" | ", dlg.Textos))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+        Dim xl As New Microsoft.Office.Interop.Excel.Application()
+        Dim libro = xl.Workbooks.Open(salida)
+        Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Worksheets("RESUMEN")
+        Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 5).Value))
+        Assert.Equal(Convert.ToDecimal(Bd.Escalar("SELECT SUM(avance) / 100 FROM DodoM_tmp_avances_planificados WHERE f_avance <= NOW() - INTERVAL 1 DAY")), Convert.ToDecimal(hoja.Cells(217, 15).Value))
+        libro.Close(False)
+        xl.Quit()
+    End Sub
+#End Region
+
 End Class
