@@ -1056,6 +1056,8 @@ WHERE i.f_eliminar IS NULL AND ci.f_eliminar IS NULL AND di.f_eliminar IS NULL A
         Dim fn As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim btn_sender = New Button
         btn_sender = CType(sender, Button)
+        ' La marca de selección (AccessibleDescription) pasa a Tag, que leen renombrar, sacar de welding, historial y documentos.
+        btn_sender.Tag = btn_sender.AccessibleDescription
         Dim id_isometrico As Integer = fn.id_dato(btn_sender.Text)
         Dim tlp_localizacion As New TableLayoutPanel
         For Each control As TableLayoutPanel In fn.ObtenerControles(Of TableLayoutPanel)(gb_localizacion)

@@ -3158,6 +3158,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_caracteristicas` (
   `id_elemento_general` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_cuadro_herramienta` INT NULL,
+  `tabla_caracteristica` VARCHAR(255) NULL,
+  `filtro_especifico` VARCHAR(500) NULL,
+  `order_by` VARCHAR(255) NULL,
+  `filtro_asunto` TINYINT NULL,
   PRIMARY KEY (`id_caracteristica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

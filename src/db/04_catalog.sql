@@ -174,3 +174,39 @@ INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) 
   (7, 'CALDERERIA'), (8, 'PESTANOS'), (9, 'MASILLADO'), (10, 'ENCOLADO'), (11, 'RESANADO'),
   (12, 'LIJADO'), (13, 'APAREJADO'), (14, 'PREPARACION SUPERFICIE'), (15, 'PINTURA'),
   (16, 'PULIDO INTERIOR CRISOL'), (17, 'VARIOS EXTRA LIMPIEZA'), (18, 'IMAGEN');
+
+-- Características configurables de isométrico (id_elemento_general 1, Gestion_Isometricos) y de
+-- unión (3, Gestion_Uniones): cod_caracteristica es la columna de
+-- gstpr_wm_datos_caracteristicas_isometrico/union_generales que se escribe; los valores se eligen de
+-- tabla_caracteristica (campoid, campo_nombre) o, con id_cuadro_herramienta 2, en un cuadro de
+-- texto. 18 es el tipo de unión (id que nombra el código); la 4, la hoja, se añade al código del
+-- isométrico en las listas por tarea.
+INSERT IGNORE INTO gstpr_wm_caracteristicas (id_caracteristica, id_tipo_caracteristica, orden, cod_caracteristica, cod, id_elemento_general, id_cuadro_herramienta, tabla_caracteristica, campoid, campo_nombre, filtro_especifico, order_by, filtro_asunto) VALUES
+  (1, 1, 1, 'linea', 'linea', 1, 5, 'gstpr_iso_linea', 'id_linea', 'linea', ' WHERE f_eliminar IS NULL', 'linea', 1),
+  (2, 1, 2, 'diametro', 'diametro', 1, 5, 'gstpr_iso_diametros', 'id_diametro', 'diametro_pulgadas', '', 'diametro_centesimal', 0),
+  (3, 1, 3, 'categoria', 'categoria', 1, 5, 'gstpr_prod_categorias_clientes', 'id_categoria_cliente', 'categoria_cliente', '', 'categoria_cliente', 0),
+  (4, 1, 4, 'hoja', 'hoja', 1, 5, 'gstpr_iso_hoja', 'id_hoja', 'hoja', '', 'hoja', 0),
+  (5, 1, 5, 'especificacion', 'especificacion', 1, 5, 'gstpr_iso_especificacion', 'id_especificacion', 'especificacion', '', 'especificacion', 0),
+  (6, 1, 6, 'modulo', 'modulo', 1, 5, 'gstpr_iso_modulo', 'id_modulo', 'modulo', '', 'modulo', 0),
+  (7, 1, 7, 'servicio', 'servicio', 1, 5, 'gstpr_iso_servicio', 'id_servicio', 'servicio', '', 'servicio', 0),
+  (8, 1, 8, 'System', 'System', 1, 5, 'gstpr_iso_system', 'id_system', 'system', '', 'system', 0),
+  (9, 1, 9, 'unidad', 'unidad', 1, 5, 'gstpr_iso_unidad', 'id_unidad', 'unidad', '', 'unidad', 0),
+  (10, 1, 10, 'material_isometrico', 'material_isometrico', 1, 5, 'gstpr_iso_material', 'id_material', 'material', '', 'material', 0),
+  (11, 1, 11, 'tipo_aislamiento', 'tipo_aislamiento', 1, 5, 'gstpr_iso_tipo_aislamiento', 'id_tipo_aislamiento_isometrico', 'tipo_aislamiento', '', 'tipo_aislamiento', 0),
+  (12, 1, 12, 'espesor_aislamiento', 'espesor_aislamiento', 1, 5, 'gstpr_iso_espesor_aislamiento', 'id_espesor_aislamiento', 'espesor_aislamiento', '', 'espesor_aislamiento', 0),
+  (13, 1, 13, 'ubicacion', 'ubicacion', 1, 5, 'gstpr_wm_ubicacion', 'id_ubicacion', 'cod_ubicacion', '', 'cod_ubicacion', 0),
+  (14, 1, 14, 'diametro', 'diametro_union', 3, 5, 'gstpr_iso_diametros', 'id_diametro', 'diametro_pulgadas', '', 'diametro_centesimal', 0),
+  (15, 1, 15, 'schedule', 'schedule', 3, 5, 'gstpr_iso_schedule', 'id_schedule', '`schedule`', ' WHERE f_eliminar IS NULL', 'grosor_mm', 0),
+  (16, 1, 16, 'material', 'material', 3, 5, 'gstpr_iso_material', 'id_material', 'material', '', 'material', 0),
+  (17, 1, 17, 'zona_trabajo', 'zona_trabajo', 3, 5, 'gstpr_wm_ubicacion', 'id_ubicacion', 'cod_ubicacion', '', 'cod_ubicacion', 0),
+  (18, 1, 18, 'tipo_union', 'tipo_union', 3, 5, 'gstpr_iso_tipo_union', 'id_tipo_union', 'tipo_union', '', 'tipo_union', 0),
+  (19, 1, 19, 'rating', 'rating', 3, 5, 'gstpr_iso_rating', 'id_rating', 'rating', '', 'rating', 0),
+  (20, 1, 20, 'union_critica', 'union_critica', 3, 5, 'gstpr_iso_union_critica', 'id_union_critica', 'union_critica', '', 'union_critica', 0),
+  (21, 1, 21, 'tipo_conexion', 'tipo_conexion', 3, 5, 'gstpr_iso_tipo_conexion_union', 'id_tipo_conexion_union', 'tipo_conexion_union', '', 'tipo_conexion_union', 0),
+  (22, 1, 22, 'num_pernos', 'num_pernos', 3, 5, 'gstpr_wm_numero_pernos', 'id_n_pernos', 'cod_n_pernos', '', 'cod_n_pernos', 0),
+  (23, 1, 23, 'unidad_medida', 'unidad_medida', 3, 5, 'gstpr_wm_unidades_medida', 'id_unidad_media', 'unidad_medida', '', 'unidad_medida', 0),
+  (24, 1, 24, 'cod_especificacion', 'cod_especificacion', 3, 5, 'gstpr_wm_uniones_especificacion', 'id_especificacion', 'cod_especificacion', '', 'cod_especificacion', 0),
+  (25, 1, 25, 'Preciario', 'Preciario', 3, 5, 'gstpr_prod_preciario', 'id_preciario', 'linea', '', 'linea', 1),
+  (26, 3, 26, 'tie_in', 'tie_in', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
+  (27, 3, 27, 'peso', 'peso', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
+  (28, 3, 28, 'autorizacion_cambio', 'autorizacion_cambio', 3, 2, NULL, NULL, NULL, NULL, NULL, 0);

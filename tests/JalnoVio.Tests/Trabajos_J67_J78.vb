@@ -21,6 +21,8 @@ Public Class Trabajos_J67_J78
         Private ReadOnly _t As New Timer With {.Interval = 40}
         ''' <summary>Para diálogos propios (no MessageBox): recibe el formulario modal.</summary>
         Public Manejador As Action(Of Form)
+        ''' <summary>Textos que se escriben, en orden, en los InputBox.</summary>
+        Public ReadOnly Entradas As New Queue(Of String)
         Sub New(ParamArray respuestas() As DialogResult)
             For Each r In respuestas
                 _respuestas.Enqueue(r)
@@ -40,6 +42,8 @@ Public Class Trabajos_J67_J78
                     Manejador(f)
                 Else
                     Textos.Add(f.Text)
+                    Dim tb = f.Controls.OfType(Of TextBox)().FirstOrDefault()
+                    If tb IsNot Nothing AndAlso Entradas.Count > 0 Then tb.Text = Entradas.Dequeue()
                     f.DialogResult = DialogResult.OK
                 End If
             Next
@@ -394,6 +398,51 @@ Public Class Trabajos_J67_J78
         Assert.Equal(Convert.ToDecimal(Bd.Escalar("SELECT SUM(avance) / 100 FROM DodoM_tmp_avances_planificados WHERE f_avance <= NOW() - INTERVAL 1 DAY")), Convert.ToDecimal(hoja.Cells(217, 15).Value))
         libro.Close(False)
         xl.Quit()
+    End Sub
+#End Region
+
+#Region "J72 Datos del isométrico"
+    Private Shared Function AbrirGestionIsometricos(o As Obra) As Gestion_Isometricos
+        Dim frm As New Gestion_Isometricos(o.Asunto.ToString(), Usuario, "1") With {.id_contrato_unidad = o.ContratoUnidad,
+            ._permisos = New ArrayList From {"acceso_form_clonar_isometrico", "acceso_form_historial_revisiones_isometrico", "acceso_form_trasmital_isometricos", "acceso_form_visor"}}
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    <Fact>
+    Public Sub J72_Datos_del_isometrico_ubicacion_caracteristica_nombre_y_welding()
+        Dim o = NuevaObra(0)
+        Dim u2 = Nuevo("DodoM_norravex_unidad", "cod_unidad, n_unidad", "V" & o.Asunto, 2)
+        Dim cu2 = Nuevo("DodoM_norravex_contrato_unidad", "id_unidad, id_contrato_cliente", u2, o.Contrato)
+        Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
+        Dim diametro = Id("SELECT MIN(id_diametro) FROM gstpr_iso_diametros")
+        Using dlg As New Dialogos()
+            Dim frm = AbrirGestionIsometricos(o)
+            Try
+                Dim gbIso = Grupo(frm, "gb_isometricos_iso")
+                Pulsar(BotonId(gbIso, o.Iso))
+                ' Ubicación: unidad del contrato.
+                Pulsar(Buscar(Of Button)(frm, "bt_unidad"))
+                Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), cu2))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                Assert.Equal(cu2, Id("SELECT id_contrato_unidad FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
+                ' Característica diámetro (catálogo id 2).
+                Pulsar(BotonId(Grupo(frm, "gb_configurar"), 2))
+                Pulsar(BotonId(Grupo(frm, "gb_valores"), diametro))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_valores"))
+                Assert.Equal(diametro.ToString(), Txt("SELECT diametro FROM gstpr_wm_datos_caracteristicas_isometrico_generales WHERE f_eliminar IS NULL AND id_isometrico=@p0", o.Iso))
+                ' Cambiar nombre y sacar de welding book.
+                dlg.Entradas.Enqueue("ISO-N-" & o.Asunto)
+                Pulsar(Buscar(Of Button)(frm, "bt_cambiar_nombre"))
+                Assert.Equal("ISO-N-" & o.Asunto, Txt("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
+                Pulsar(Buscar(Of Button)(frm, "bt_sacar_weldingbook"))
+                Assert.Equal(0, Id("SELECT is_welding_book FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
+                Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error") OrElse t.StartsWith("Excepcion"))
+            Finally
+                frm.Close()
+            End Try
+        End Using
     End Sub
 #End Region
 
