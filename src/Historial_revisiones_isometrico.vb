@@ -201,7 +201,12 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
             Next
             ' Only "pdf" or "PDF" is opened. Other extensions, or no match at all, end silently.
             If extension = "pdf" OrElse extension = "PDF" Then
-                Process.Start(directorioDescarga & Fichero_solo & "." & extension)
+                ' El fichero se abre donde se descargó (Path.Combine); sin visor asociado (Mono), se avisa.
+                Try
+                    Process.Start(Path.Combine(directorioDescarga, Fichero_solo & "." & extension))
+                Catch ex As Exception
+                    MsgBox("Documento descargado en " & Path.Combine(directorioDescarga, Fichero_solo & "." & extension) & ". No se pudo abrir: " & ex.Message)
+                End Try
             End If
 
         End If

@@ -4093,6 +4093,7 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_punto_llenado_venteo` (
 CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   `id_upload_isometrico` INT NOT NULL AUTO_INCREMENT,
   `id_revision` INT NULL,
+  `id_upload` INT NULL,
   `f_eliminar` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,

@@ -210,3 +210,11 @@ INSERT IGNORE INTO gstpr_wm_caracteristicas (id_caracteristica, id_tipo_caracter
   (26, 3, 26, 'tie_in', 'tie_in', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
   (27, 3, 27, 'peso', 'peso', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
   (28, 3, 28, 'autorizacion_cambio', 'autorizacion_cambio', 3, 2, NULL, NULL, NULL, NULL, NULL, 0);
+
+-- Gestor documental del plano de cada revisión de isométrico (tipo 49: Gestion_Isometricos,
+-- Historial_revisiones_isometrico, Trasmital_isometricos), guardado en la carpeta SFTP isometricos.
+INSERT INTO rutas (id_ruta, ruta) VALUES (49, 'isometricos');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (49, 49, 'Plano isométrico (revisión)', 'wm_uploads_revision_isometrico', 49);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_revision', 1, 49, 1);

@@ -446,4 +446,53 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J73 Planos del isométrico e historial de revisiones (SFTP)"
+    Private Shared Function PdfDePrueba(texto As String) As String
+        Dim ruta = IO.Path.Combine(IO.Path.GetTempPath(), "j23_" & Guid.NewGuid().ToString("N") & ".pdf")
+        IO.File.WriteAllText(ruta, "%PDF-1.4" & vbLf & "% " & texto & vbLf & "%%EOF" & vbLf)
+        Return ruta
+    End Function
+
+    Private Shared Function ExisteEnSftp(rutaRemota As String) As Boolean
+        Dim ajustes = Configuration.ConfigurationManager.AppSettings
+        Using sftp As New Renci.SshNet.SftpClient(ajustes("SFTP_HOST"), CInt(ajustes("SFTP_PORT")), ajustes("SFTP_USER"), ajustes("SFTP_PASS"))
+            sftp.Connect()
+            Return sftp.Exists(rutaRemota)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub J73_Plano_del_isometrico_subido_por_sftp_y_visto_desde_el_historial()
+        Dim o = NuevaObra(0)
+        Dim revision = Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", o.Iso, "0", o.Asunto)
+        Dim pdf = PdfDePrueba("plano " & o.CodIso)
+        ' Lo que hace subir_documento_isometrico tras elegir el fichero en el diálogo.
+        Dim gestor As New GestorDocumental(o.Asunto.ToString(), Usuario, "1", "49")
+        Dim idUpload = gestor.subir_documento_archivo(pdf, New Hashtable From {{"id_revision", revision.ToString()}}, 1)
+        Assert.True(idUpload > 0)
+        Assert.Equal(idUpload, Id("SELECT id_upload FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", revision))
+        Assert.True(ExisteEnSftp("isometricos/" & idUpload & ".pdf"))
+        Dim descargado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
+        If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
+        Using dlg As New Dialogos()
+            Dim frm = AbrirGestionIsometricos(o)
+            Try
+                Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), o.Iso))
+                Pulsar(Buscar(Of Button)(frm, "bt_revision"))
+                Pulsar(Buscar(Of Button)(frm, "bt_historico_revisiones"))
+                Dim hist = Application.OpenForms.OfType(Of Historial_revisiones_isometrico)().Single()
+                Dim dtg = Buscar(Of DataGridView)(hist, "dtg_revisiones_isometrico")
+                dtg.ClearSelection()
+                dtg.Rows(0).Selected = True
+                Pulsar(Buscar(Of Button)(hist, "bt_ver_documento"))
+                Assert.True(IO.File.Exists(descargado), String.Join(" | ", dlg.Textos))
+                Assert.Equal(IO.File.ReadAllText(pdf), IO.File.ReadAllText(descargado))
+                hist.Close()
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
