@@ -1164,6 +1164,7 @@ GROUP BY f.id_etapa_produccion")
 
         For Each seleccion As String In bt_selecciones
             Dim insert_dictionary As New Hashtable From {
+                    {"id_datos_caracteristicas_tramo", fx.Consulta_string("SELECT id_datos_caracteristicas_tramo FROM gstpr_wm_datos_caracteristicas_tramo_generales WHERE f_eliminar IS NULL AND id_tramo = " & id_tramo, "id_datos_caracteristicas_tramo")},
                     {"id_union_conexion", seleccion},
                     {"id_tramo", id_tramo},
                     {"e_crear", _auth_id},

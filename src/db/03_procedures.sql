@@ -30,7 +30,8 @@ BEGIN
     VALUES (v_id_tramo, 1, 1, 1, NOW(), NOW(), NOW(), NOW(), p_e_crear);
     INSERT INTO gstpr_wm_datos_caracteristicas_tramo_generales (id_tramo, posicion, f_crear, e_crear)
     VALUES (v_id_tramo, v_pos, NOW(), p_e_crear);
-    SELECT v_id_tramo AS id_tramo, v_pos AS posicion;
+    -- Gestion_Tramos lo llama con ejecutar_insert, que lee la columna LAST_INSERT_ID().
+    SELECT v_id_tramo AS `LAST_INSERT_ID()`;
 END $$
 
 -- Baja lógica de los tramos de la lista (ids separados por comas): tramo, estado y
@@ -68,7 +69,7 @@ BEGIN
                AND t.id_isometrico IN (SELECT DISTINCT id_isometrico FROM tmp_cf_tramos_baja)) x
         ON x.id_dct = tg.id_datos_caracteristicas_tramo
        SET tg.posicion = x.rn;
-    SELECT COUNT(*) AS tramos_eliminados FROM tmp_cf_tramos_baja;
+    SELECT COUNT(*) AS `LAST_INSERT_ID()` FROM tmp_cf_tramos_baja;
     DROP TEMPORARY TABLE IF EXISTS tmp_cf_tramos_baja;
 END $$
 
@@ -101,7 +102,7 @@ BEGIN
            SET posicion = v_dest
          WHERE id_tramo = p_id_tramo AND f_eliminar IS NULL;
     END IF;
-    SELECT p_id_tramo AS id_tramo, v_dest AS posicion;
+    SELECT p_id_tramo AS `LAST_INSERT_ID()`;
 END $$
 
 -- =============================================================================

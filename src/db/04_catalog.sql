@@ -218,3 +218,11 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
   (49, 49, 'Plano isométrico (revisión)', 'wm_uploads_revision_isometrico', 49);
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_revision', 1, 49, 1);
+
+-- Etapas de spool con id fijo: 15 inicio de prefabricación (primer punteado), 19 uniones de campo
+-- soldadas, 20 soldadas y con soportes (sp_tramo_recalc_etapas_zona_f, ResumenProyectoConsultas) y
+-- 22–25 liberado para pintura/ENDs en taller/campo (SpoolLiberacionRecalc). Gestion_Tramos
+-- muestra un botón de fecha por cada etapa is_spool.
+INSERT IGNORE INTO DodoM_norravex_etapas_produccion (id_etapa_produccion, etapa_produccion, is_spool) VALUES
+  (15, 'PREFABRICACION', 1), (19, 'SOLDADO', 1), (20, 'SOLDADO Y SOPORTES', 1),
+  (22, 'LIB PINTURA TALLER', 1), (23, 'LIB ENDS TALLER', 1), (24, 'LIB PINTURA CAMPO', 1), (25, 'LIB ENDS CAMPO', 1);

@@ -495,4 +495,48 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J74 Spools (tramos)"
+    <Fact>
+    Public Sub J74_Spools_alta_uniones_fecha_de_etapa_y_orden()
+        Dim o = NuevaObra(2)
+        Using dlg As New Dialogos()
+            Dim frm As New Gestion_Tramos(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico_ = o.Iso}
+            frm.Show()
+            Try
+                ' Lo que lanza Intro/salir en el cuadro del isométrico.
+                Invocar(frm, "crear_tlp_formulario", o.Iso)
+                Dim gbTramos = Grupo(frm, "gb_tramos")
+                Buscar(Of TextBox)(gbTramos, "tb_buscar").Text = "SP01"
+                Pulsar(Todos(Of Button)(Todos(Of TableLayoutPanel)(gbTramos).First(Function(t) Convert.ToString(t.Tag) = "MAS")).First())
+                Dim tramo = Id("SELECT id_tramo FROM gstpr_wm_tramos WHERE f_eliminar IS NULL AND id_isometrico=@p0 AND cod_tramo='SP01'", o.Iso)
+                ' Asignar las uniones al spool.
+                Pulsar(BotonId(Grupo(frm, "gb_tramos"), tramo))
+                For Each u In o.Uniones
+                    Pulsar(BotonId(Grupo(frm, "gb_uniones"), u))
+                Next
+                Pulsar(Buscar(Of Button)(frm, "bt_asignar"))
+                For Each u In o.Uniones
+                    Assert.Equal(tramo, Id("SELECT id_tramo FROM gstpr_wm_uniones WHERE id_union=@p0", u))
+                Next
+                ' Fecha de la etapa 15 (prefabricación) para el spool elegido.
+                Buscar(Of DateTimePicker)(Grupo(frm, "gb_estados"), "dtp_fecha").Value = New Date(2024, 5, 6)
+                Pulsar(Todos(Of Button)(Grupo(frm, "gb_estados")).First(Function(b) b.AccessibleName = "15"))
+                Assert.Equal("2024-05-06", Convert.ToDateTime(Bd.Escalar("SELECT f_etapa FROM DodoM_tramos_fechas_datos WHERE f_eliminar IS NULL AND id_tramo=@p0 AND id_etapa_produccion=15", tramo)).ToString("yyyy-MM-dd"))
+                ' Unión de conexión del spool (el esquema la dibuja) y orden del spool.
+                For Each u In o.Uniones.Skip(1)
+                    Pulsar(BotonId(Grupo(frm, "gb_uniones"), u))
+                Next
+                Pulsar(Buscar(Of Button)(frm, "Button1"))
+                Assert.Equal(o.Uniones(0), Id("SELECT id_union_conexion FROM gstpr_wm_datos_caracteristicas_tramo_generales WHERE f_eliminar IS NULL AND id_tramo=@p0", tramo))
+                Pulsar(Buscar(Of Button)(frm, "bt_cambiar_orden"))
+                Assert.NotNull(Buscar(Of Button)(Grupo(frm, "gb_esquema_tramo"), tramo.ToString()))
+                Assert.True(dlg.Textos.Where(Function(t) t = "El proceso ha concluido correctamente.").Count() >= 2, String.Join(" | ", dlg.Textos))
+                Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error") OrElse t.StartsWith("Excepcion"))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
