@@ -539,4 +539,52 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J75 Datos de la unión"
+    Private Shared Function AbrirGestionUniones(o As Obra) As Gestion_Uniones
+        Dim frm As New Gestion_Uniones(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico = o.Iso,
+            ._permisos = New ArrayList From {"acceso_form_configurador_uniones"}}
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    <Fact>
+    Public Sub J75_Datos_de_la_union_caracteristicas_copiar_pegar_nombre_y_produccion()
+        Dim o = NuevaObra(2)
+        Dim tipo = Id("SELECT MAX(id_tipo_union) FROM gstpr_iso_tipo_union")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET is_produccion = 1 WHERE id_union = @p0", o.Uniones(1))
+        Using dlg As New Dialogos()
+            Dim frm = AbrirGestionUniones(o)
+            Try
+                Dim gbU = Grupo(frm, "gb_uniones_uni")
+                ' Tipo de unión (característica 18) y peso (texto, 27) de la primera unión.
+                Pulsar(BotonId(gbU, o.Uniones(0)))
+                Pulsar(BotonId(Grupo(frm, "gb_configurar_uniones"), 18))
+                Pulsar(BotonId(Grupo(frm, "gb_valores"), tipo))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_valores"))
+                Assert.Equal(tipo, Id("SELECT tipo_union FROM gstpr_wm_datos_caracteristicas_union_generales WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
+                Pulsar(BotonId(Grupo(frm, "gb_configurar_uniones"), 27))
+                Buscar(Of TextBox)(Grupo(frm, "gb_valores"), "tb_valor").Text = "12"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_valores"))
+                Assert.Equal(12D, Convert.ToDecimal(Bd.Escalar("SELECT peso FROM gstpr_wm_datos_caracteristicas_union_generales WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0))))
+                ' Copiar la primera y pegar en la segunda.
+                Pulsar(Buscar(Of Button)(frm, "bt_copiar"))
+                Pulsar(BotonId(gbU, o.Uniones(0)))
+                Pulsar(BotonId(gbU, o.Uniones(1)))
+                Pulsar(Buscar(Of Button)(frm, "bt_pegar"))
+                Assert.Equal(tipo, Id("SELECT tipo_union FROM gstpr_wm_datos_caracteristicas_union_generales WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(1)))
+                ' Sacar de producción y cambiar nombre (una sola unión marcada).
+                Pulsar(Buscar(Of Button)(frm, "bt_sacar_produccion"))
+                Assert.Equal(0, Id("SELECT is_produccion FROM gstpr_wm_uniones WHERE id_union=@p0", o.Uniones(1)))
+                dlg.Entradas.Enqueue("U2-N")
+                Pulsar(Buscar(Of Button)(frm, "bt_cambiar_nombre"))
+                Assert.Equal("U2-N", Txt("SELECT cod_union FROM gstpr_wm_uniones WHERE id_union=@p0", o.Uniones(1)))
+                Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error") OrElse t.StartsWith("Excepcion") OrElse t.StartsWith("Se ha producido"))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
