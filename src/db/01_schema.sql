@@ -4090,6 +4090,17 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_punto_llenado_venteo` (
   PRIMARY KEY (`id_upload_circuito`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+-- Certificados de colada subidos al gestor documental (tipo 98, Configurador_uniones)
+CREATE TABLE IF NOT EXISTS `wm_uploads_certificados_coladas` (
+  `id_upload_certificado_colada` INT NOT NULL AUTO_INCREMENT,
+  `id_certificado_colada` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_certificado_colada`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   `id_upload_isometrico` INT NOT NULL AUTO_INCREMENT,
   `id_revision` INT NULL,

@@ -226,3 +226,11 @@ INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_
 INSERT IGNORE INTO DodoM_norravex_etapas_produccion (id_etapa_produccion, etapa_produccion, is_spool) VALUES
   (15, 'PREFABRICACION', 1), (19, 'SOLDADO', 1), (20, 'SOLDADO Y SOPORTES', 1),
   (22, 'LIB PINTURA TALLER', 1), (23, 'LIB ENDS TALLER', 1), (24, 'LIB PINTURA CAMPO', 1), (25, 'LIB ENDS CAMPO', 1);
+
+-- Gestor documental de los certificados de colada (tipo 98, Configurador_uniones), carpeta SFTP
+-- certificados_coladas.
+INSERT INTO rutas (id_ruta, ruta) VALUES (98, 'certificados_coladas');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (98, 98, 'Certificado de colada', 'wm_uploads_certificados_coladas', 98);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_certificado_colada', 1, 98, 1);

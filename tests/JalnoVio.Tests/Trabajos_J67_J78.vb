@@ -587,4 +587,40 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J76 Configurador de uniones, coladas y certificados"
+    <Fact>
+    Public Sub J76_Configuracion_de_la_union_y_certificado_de_colada()
+        Dim o = NuevaObra(1)
+        Dim pieza = Nuevo("gstpr_prod_list_tipos_piezas", "tipo_pieza", "CODO J23")
+        Dim diametro = Id("SELECT MIN(id_diametro) FROM gstpr_iso_diametros")
+        Dim certificado = Nuevo("gstpr_wm_certificados_coladas", "cod_certificado_colada, id_asunto", "CERT-" & o.Asunto, o.Asunto)
+        Using dlg As New Dialogos()
+            Dim frm As New Configurador_uniones(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico = o.Iso}
+            frm.Show()
+            Try
+                Pulsar(BotonId(Grupo(frm, "gb_uniones"), o.Uniones(0)))
+                ' Elemento 1 como lo dejan los botones de elemento y diámetro.
+                Dim elem1 = Buscar(Of TableLayoutPanel)(frm, "tlp_elemento1")
+                Buscar(Of TextBox)(elem1, "tb_elemento").Text = "(" & pieza & ") CODO J23"
+                Buscar(Of TextBox)(elem1, "tb_diametro").Text = "(" & diametro & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar"))
+                Esperar(Function() dlg.Contiene("Proceso realizado") OrElse dlg.Contiene("No se ha podido"))
+                Assert.Equal(pieza, Id("SELECT id_elemento1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
+                Assert.Equal(diametro, Id("SELECT id_diametro1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
+                ' Certificado de colada: lo que hace subir_documento_certificado_colada tras el diálogo, y verlo.
+                Dim idUpload = New GestorDocumental(o.Asunto.ToString(), Usuario, "1", "98").subir_documento_archivo(PdfDePrueba("certificado"), New Hashtable From {{"id_certificado_colada", certificado}}, 1)
+                Assert.Equal(idUpload, Id("SELECT id_upload FROM wm_uploads_certificados_coladas WHERE id_certificado_colada=@p0", certificado))
+                Assert.True(ExisteEnSftp("certificados_coladas/" & idUpload & ".pdf"))
+                Dim descargado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
+                If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
+                Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_buscar_certificados_filtro_certificados"), "tb_certificado").Text = "(" & certificado & ") CERT-" & o.Asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_ver_certificado"))
+                Assert.True(IO.File.Exists(descargado), String.Join(" | ", dlg.Textos))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
