@@ -623,4 +623,39 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J77 Clonar las uniones de un isométrico"
+    Private Shared Sub Intro(tb As TextBox)
+        tb.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(tb, {New KeyEventArgs(Keys.Enter)})
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub J77_Clonar_isometrico_copia_uniones_y_caracteristicas()
+        Dim o = NuevaObra(2)
+        Dim destino = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-D-" & o.Asunto, o.ContratoUnidad)
+        Using dlg As New Dialogos()
+            Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
+            frm.Show()
+            Try
+                Dim tbOrigen = Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_origen"), "tb_iso")
+                tbOrigen.Text = "(" & o.Iso & ")"
+                Intro(tbOrigen)
+                Assert.Equal(2, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_destino"), "tb_iso").Text = "(" & destino & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
+                Esperar(Function() dlg.Contiene("Proceso realizado"))
+                Assert.Equal("U1,U2", Txt("SELECT GROUP_CONCAT(cod_union ORDER BY cod_union) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union=u.id_union AND g.f_eliminar IS NULL " &
+                                  "JOIN gstpr_wm_datos_estados_union e ON e.id_union=u.id_union WHERE u.id_isometrico=@p0 AND g.tipo_union=1 AND g.cod_especificacion=@p1", destino, o.Asunto))
+                ' Un destino que ya tiene uniones se rechaza.
+                Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
+                Esperar(Function() dlg.Contiene("El isometrico de destino no puede tener uniones"))
+                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
