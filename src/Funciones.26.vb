@@ -122,11 +122,11 @@ WHERE u.f_eliminar IS NULL AND u.id_cuenta_mail_solvirel = " & id_cuenta_mail & 
             hsh.Remove("id_upload")
             hsh.Remove("id_hash_file")
 
-            ' Only the first entry the Hashtable yields is examined. A revision is built only when
-            ' that entry is cod_isometrico and its value matches a newly created isometric.
+            ' The cod_isometrico entry (wherever the Hashtable yields it) decides: a revision is built
+            ' only when its value matches a newly created isometric.
             For Each h As DictionaryEntry In hash
                 If Not h.Key = "cod_isometrico" Then
-                    Exit For
+                    Continue For
                 End If
 
                 For Each fila In dt_nuevos_isometricos.Rows
@@ -178,7 +178,7 @@ LEFT JOIN gstpr_wm_isometricos as i on i.id_isometrico=r.id_isometrico
 
             For Each h As DictionaryEntry In hashh
                 If Not h.Key = "cod_isometrico" Then
-                    Exit For
+                    Continue For
                 End If
 
                 For Each fila In dt_nuevos_revisiones.Rows

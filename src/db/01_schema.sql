@@ -3728,6 +3728,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_isometricos` (
   `f_eliminar` DATETIME NULL,
   `id_asunto` INT NULL,
   `cod_isometrico` VARCHAR(255) NULL,
+  `hash_cod_isometrico` VARCHAR(64) NULL,
   `id_contrato_unidad` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_subasunto` INT NULL,

@@ -658,4 +658,42 @@ Public Class Trabajos_J67_J78
     End Sub
 #End Region
 
+#Region "J78 Planos recibidos por correo (transmittal)"
+    <Fact>
+    Public Sub J78_Trasmital_registra_isometrico_nuevo_y_revision_nueva()
+        Dim o = NuevaObra(0)
+        Dim revision0 = Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", o.Iso, "0", o.Asunto)
+        ' Ficheros ya descargados del correo (Panel_descargas, POP3), con su upload.
+        Dim cuenta = Nuevo("DodoM_mail_configuracion_descarga", "id_asunto, cuenta_mail_solvirel, id_tipo_fichero", o.Asunto, "planos@jalnovio.local", 49)
+        Dim correo = Nuevo("DodoM_mail_uids_email_descargados", "id_cuenta_mail_solvirel, cod_list_uid", cuenta, "UID-" & o.Asunto)
+        Dim nuevoIso = "NEW" & o.Asunto
+        Dim upNuevo = Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", nuevoIso & "-R1.pdf", "pdf", 49)
+        Dim upRev = Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", o.CodIso & "-R2.pdf", "pdf", 49)
+        Dim hNuevo = Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", nuevoIso & "-R1.pdf", correo, 49, "0", upNuevo)
+        Dim hRev = Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", o.CodIso & "-R2.pdf", correo, 49, "0", upRev)
+        Using dlg As New Dialogos()
+            Dim gi = AbrirGestionIsometricos(o)
+            Try
+                Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
+                Dim frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
+                Dim dtg = Buscar(Of DataGridView)(frm, "dtg_ficheros")
+                Assert.Equal(2, dtg.Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
+                Assert.True(dlg.Contiene("Se han realizado 1 nuevos isometricos y se han actualizado 1 nuevas revisiones"), String.Join(" | ", dlg.Textos))
+                ' Isométrico nuevo con su revisión 1 ligada al fichero.
+                Dim iso = Id("SELECT id_isometrico FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_isometrico=@p1", o.Asunto, nuevoIso)
+                Dim rev = Id("SELECT id_revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0 AND revision='1'", iso)
+                Assert.Equal(upNuevo, Id("SELECT id_upload FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", rev))
+                ' Revisión 2 del isométrico existente, con su fichero.
+                Assert.Equal("2", Txt("SELECT revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0", o.Iso))
+                Assert.Equal(upRev, Id("SELECT MAX(id_upload) FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", revision0))
+                Assert.Equal("1,1", Txt("SELECT GROUP_CONCAT(is_gestionado ORDER BY id_hash_file) FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file IN (@p0, @p1)", hNuevo, hRev))
+                frm.Close()
+            Finally
+                gi.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
