@@ -675,11 +675,9 @@ WHERE t.id_isometrico = @id_isometrico AND t.f_eliminar IS NULL ORDER BY tg.posi
                 ' Crear botón para cada tramo
                 Dim id_tramo As Integer = fila("id_tramo")
                 Dim cod_tramo As String = fila("cod_tramo")
-                ' These are direct conversions. Each spool needs a general-data row with
-                ' id_union_conexion set and a state row for that union, or the DBNull value fails
-                ' to convert.
-                Dim id_union_conexion As Integer = fila("id_union_conexion")
-                Dim id_estado_fabricacion As Integer = fila("id_estado_fabricacion")
+                ' A spool without connection union (or its state row) yet shows 0 on its union button.
+                Dim id_union_conexion As Integer = If(IsDBNull(fila("id_union_conexion")), 0, fila("id_union_conexion"))
+                Dim id_estado_fabricacion As Integer = If(IsDBNull(fila("id_estado_fabricacion")), 0, fila("id_estado_fabricacion"))
 
                 b_tramos = fx.crear_cuadro_herramienta(5, id_tramo, cod_tramo, id_tramo, 1)
 

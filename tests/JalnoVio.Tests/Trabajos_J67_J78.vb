@@ -17,16 +17,14 @@ Public Class Trabajos_J67_J78
     Private NotInheritable Class Dialogos
         Implements IDisposable
         Public ReadOnly Textos As New List(Of String)
-        Private ReadOnly _respuestas As New Queue(Of DialogResult)
+        ''' <summary>Respuestas, en orden, a los siguientes MessageBox (sin respuesta: Sí).</summary>
+        Public ReadOnly Respuestas As New Queue(Of DialogResult)
         Private ReadOnly _t As New Timer With {.Interval = 40}
         ''' <summary>Para diálogos propios (no MessageBox): recibe el formulario modal.</summary>
         Public Manejador As Action(Of Form)
         ''' <summary>Textos que se escriben, en orden, en los InputBox.</summary>
         Public ReadOnly Entradas As New Queue(Of String)
-        Sub New(ParamArray respuestas() As DialogResult)
-            For Each r In respuestas
-                _respuestas.Enqueue(r)
-            Next
+        Sub New()
             AddHandler _t.Tick, AddressOf Revisar
             _t.Start()
         End Sub
@@ -37,7 +35,7 @@ Public Class Trabajos_J67_J78
                     Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                     Textos.Add(Convert.ToString(campo?.GetValue(f)))
                     If Environment.GetEnvironmentVariable("J23DEBUG") = "1" Then Console.WriteLine("DIALOGO: " & Textos.Last())
-                    f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), DialogResult.Yes)
+                    f.DialogResult = If(Respuestas.Count > 0, Respuestas.Dequeue(), DialogResult.Yes)
                 ElseIf Manejador IsNot Nothing Then
                     Manejador(f)
                 Else
@@ -691,6 +689,155 @@ Public Class Trabajos_J67_J78
                 frm.Close()
             Finally
                 gi.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
+#Region "Reglas del desglose de producción (J69)"
+    Private Shared Sub Celda(dtg As DataGridView, columna As String, fila As Integer)
+        dtg.GetType().GetMethod("OnCellClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dtg, {New DataGridViewCellEventArgs(dtg.Columns(columna).Index, fila)})
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub Desglose_rechaza_embridado_de_union_soldable_y_valida_wps_del_soldador()
+        Dim o = NuevaObra(1)
+        Dim u = o.Uniones(0)
+        ' Un segundo WPS compatible con la unión, también homologado: el soldador elige en la celda wps.
+        Dim wps2 = Nuevo("gstpr_calidad_wps", "procedimiento", "WPS2-" & o.Asunto)
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_especificacion, id_tipo_union, id_materiales, id_wps, proceso_soldadura) VALUES (@p0, 1, @p0, @p1, 'GTAW')", o.Asunto, wps2)
+        Bd.Ejecutar("INSERT INTO DodoM_HomologacionSoldadores (cod_empleado, id_wps, f_homologacion) VALUES (@p0, @p1, CURDATE() - INTERVAL 10 DAY)", o.Soldador, wps2)
+        Dim sinHomologar = 9000000 + Azar.Next(0, 999999)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, nombre, apellidos, cod_soldador) VALUES (@p0, 'ANA', @p1, @p2)", sinHomologar, "J23NOHOM" & sinHomologar, "N" & sinHomologar)
+        Using dlg As New Dialogos()
+            dlg.Manejador = Sub(f)
+                                Dim cmb = f.Controls.OfType(Of ComboBox)().Single()
+                                cmb.SelectedIndex = cmb.Items.Cast(Of Object)().ToList().FindIndex(Function(i) i.ToString().Contains("[" & wps2 & "]"))
+                                f.DialogResult = DialogResult.OK
+                            End Sub
+            Dim frm = AbrirDesglose(o)
+            Try
+                Dim gbU = DirectCast(Miembro(frm, "gb_uniones"), Control)
+                Pulsar(Buscar(Of Button)(frm, "bt_iso_" & o.Iso))
+                ' Embridar una unión que no es bridada ni roscada se rechaza.
+                ElegirEmpleado(frm, o.Soldador, "bt_mont1")
+                Pulsar(Buscar(Of Button)(gbU, "bt_todos"))
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_8"))
+                Assert.True(dlg.Contiene("Hay uniones que no son bridadas/roscadas en la seleccion. Proceso cancelado"))
+                Assert.Null(Bd.Escalar("SELECT fecha_embridado FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                ' Soldador sin homologación: se pregunta; con No no se guarda, con Sí se guarda y queda en el registro.
+                ElegirEmpleado(frm, sinHomologar, "bt_sold1")
+                dlg.Respuestas.Enqueue(DialogResult.No)
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
+                Assert.True(dlg.Contiene("¿Desea continuar guardando la producción igualmente?"))
+                Assert.Equal("", Txt("SELECT soldador1 FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
+                Assert.Equal(sinHomologar.ToString(), Txt("SELECT soldador1 FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_wps_no_homologado_log WHERE id_union=@p0 AND cod_empleado=@p1 AND decision_guardar=1", u, sinHomologar))
+                ' Soldador homologado en dos WPS compatibles: la celda wps abre el selector y se guarda el elegido.
+                Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET wps = NULL WHERE id_union=@p0", u)
+                Pulsar(Buscar(Of Button)(frm, "bt_sold1"))
+                ElegirEmpleado(frm, o.Soldador, "bt_sold1")
+                Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances_union")
+                Celda(dtg, "wps", 0)
+                Assert.Contains("[" & wps2 & "]", Convert.ToString(dtg.Rows(0).Cells("wps").Value))
+                Pulsar(Buscar(Of Button)(gbU, "bt_todos"))
+                Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
+                Assert.Equal(wps2.ToString(), Txt("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Desglose_modo_lote_consulta3_y_eleccion_de_tarea_desde_el_rail()
+        Dim o = NuevaObra(2)
+        Using dlg As New Dialogos()
+            ' Lote de consulta 3: solo la primera unión; al soldarla sale del lote y del panel.
+            Dim lote As New DesgloseProduccionInversiones With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1",
+                .ModoLoteConsulta3 = True, .LoteIdsUnion = New List(Of Integer) From {o.Uniones(0)}}
+            lote.Show()
+            Try
+                Pulsar(Buscar(Of Button)(lote, "bt_iso_" & o.Iso))
+                Dim gbU = DirectCast(Miembro(lote, "gb_uniones"), Control)
+                Assert.Equal({o.Uniones(0)}, Todos(Of Button)(gbU).Where(Function(b) b.Parent IsNot Nothing AndAlso Convert.ToString(b.Parent.Tag) = "BTT").Select(Function(b) CInt(New Funciones("0", "0", "0").id_dato(b.Text))).ToArray())
+                Esperar(Function() Not DirectCast(Miembro(lote, "Cargar_empleados_worker"), ComponentModel.BackgroundWorker).IsBusy)
+                ElegirEmpleado(lote, o.Soldador, "bt_sold1")
+                Pulsar(Buscar(Of Button)(gbU, "bt_todos"))
+                Pulsar(Buscar(Of Button)(lote, "bt_fase_3"))
+                Assert.Empty(lote.LoteIdsUnion)
+                Assert.Empty(Todos(Of Button)(gbU).Where(Function(b) b.Parent IsNot Nothing AndAlso Convert.ToString(b.Parent.Tag) = "BTT"))
+            Finally
+                lote.Close()
+            End Try
+            ' Desde el raíl no llega tarea: se elige en el combo y se cargan sus isométricos.
+            Dim rail As New DesgloseProduccionInversiones With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .ModoSeleccionTarea = True}
+            rail.Show()
+            Try
+                Dim cmb = Buscar(Of ComboBox)(rail, "cmb_tarea")
+                Assert.Null(Buscar(Of Button)(rail, "bt_iso_" & o.Iso))
+                cmb.SelectedValue = o.Tarea
+                cmb.GetType().GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cmb, {EventArgs.Empty})
+                Assert.NotNull(Buscar(Of Button)(rail, "bt_iso_" & o.Iso))
+                Assert.Equal(o.CodEquipo, Buscar(Of Label)(rail, "lb_cod_equipo").Text)
+            Finally
+                rail.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
+#Region "Rechazos de equipos, isométricos, spools y uniones"
+    <Fact>
+    Public Sub Rechazos_de_datos_incompletos_o_repetidos()
+        Dim o = NuevaObra(2)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_tramos (id_isometrico, cod_tramo) VALUES (@p0, 'SP01')", o.Iso)
+        Using dlg As New Dialogos()
+            ' J67: equipo sin nombre y avance sin equipo ni fase.
+            Dim pe = AbrirProduccionEquipos(o)
+            Try
+                Buscar(Of RadioButton)(pe, "rb_configurar").Checked = True
+                Pulsar(Buscar(Of Button)(pe, "bt_guardar_nuevo_equipo"))
+                Assert.True(dlg.Contiene("El nombre introducido no es correcto. Proceso Cancelado"))
+                Buscar(Of RadioButton)(pe, "rb_avances").Checked = True
+                Pulsar(Buscar(Of Button)(pe, "bt_guardar_avance_100"))
+                Assert.True(dlg.Contiene("Proceso cancelado"))
+            Finally
+                pe.Close()
+            End Try
+            ' J72: característica sin isométrico marcado.
+            Dim gi = AbrirGestionIsometricos(o)
+            Try
+                Pulsar(Buscar(Of Button)(gi, "bt_guardar_valores"))
+                Assert.True(dlg.Contiene("No ha seleccionado ningún Isometrico. Proceso cancelado"))
+            Finally
+                gi.Close()
+            End Try
+            ' J74: spool con un nombre que ya tiene el isométrico.
+            Dim gt As New Gestion_Tramos(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico_ = o.Iso}
+            gt.Show()
+            Try
+                Invocar(gt, "crear_tlp_formulario", o.Iso)
+                Dim gbTramos = Grupo(gt, "gb_tramos")
+                Buscar(Of TextBox)(gbTramos, "tb_buscar").Text = "SP01"
+                Pulsar(Todos(Of Button)(Todos(Of TableLayoutPanel)(gbTramos).First(Function(t) Convert.ToString(t.Tag) = "MAS")).First())
+                Assert.True(dlg.Contiene("Este isométrico ya contiene un tramo con el mismo nombre. Proceso Cancelado"))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM gstpr_wm_tramos WHERE f_eliminar IS NULL AND id_isometrico=@p0", o.Iso))
+            Finally
+                gt.Close()
+            End Try
+            ' J75: renombrar una unión con el nombre de otra.
+            Dim gu = AbrirGestionUniones(o)
+            Try
+                Pulsar(BotonId(Grupo(gu, "gb_uniones_uni"), o.Uniones(1)))
+                dlg.Entradas.Enqueue("U1")
+                Pulsar(Buscar(Of Button)(gu, "bt_cambiar_nombre"))
+                Assert.True(dlg.Contiene("Ya existe una unión con ese nombre en el isométrico. Proceso cancelado"))
+                Assert.Equal("U2", Txt("SELECT cod_union FROM gstpr_wm_uniones WHERE id_union=@p0", o.Uniones(1)))
+            Finally
+                gu.Close()
             End Try
         End Using
     End Sub
