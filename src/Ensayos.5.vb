@@ -36,9 +36,9 @@ Partial Public Class Ensayos
             End If
         Next
         For Each Control2 In obje.ObtenerControles(Of Button)(tlp_is)
-            ' Tag 1 marks the selected button in the panel. id_dato must return digits, or
+            ' AccessibleDescription 1 (activar_boton_gpt) marks the selected button. id_dato must return digits, or
             ' Integer.Parse throws.
-            If Control2.Tag = 1 Then
+            If Control2.AccessibleDescription = 1 Then
                 Dim btt_end As New Button
                 btt_end = Control2
                 id_isometrico_porcentaje_end = Integer.Parse(obje.id_dato(btt_end.Text))
@@ -56,7 +56,7 @@ Partial Public Class Ensayos
         Dim id_tipo_union As Integer = -1
         Dim btt_tipo_union As New Button
         For Each Control2 In obje.ObtenerControles(Of Button)(tlp_union)
-            If Control2.Tag = 1 Then
+            If Control2.AccessibleDescription = 1 Then
                 btt_tipo_union = Control2
                 id_tipo_union = Integer.Parse(obje.id_dato(btt_tipo_union.Text))
                 Exit For
@@ -75,7 +75,7 @@ Partial Public Class Ensayos
         Dim id_tipo_end As Integer = 3
         Dim btt_tipo_end As New Button
         For Each Control2 In obje.ObtenerControles(Of Button)(tlp_end)
-            If Control2.Tag = 1 Then
+            If Control2.AccessibleDescription = 1 Then
                 btt_tipo_end = Control2
                 id_tipo_end = Integer.Parse(obje.id_dato(btt_tipo_end.Text))
                 Exit For

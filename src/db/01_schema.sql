@@ -3749,6 +3749,17 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end` (
   `porcentaje` DECIMAL(18,4) NULL,
   PRIMARY KEY (`id_porcentaje_end`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+-- Porcentajes END genéricos del asunto (Ensayos.5: se leen cuando no hay porcentaje por tipo de unión y END).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end_generico_asunto` (
+  `id_porcentaje_end` INT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NULL,
+  `id_material_porcentaje_end` INT NULL,
+  `porcentaje` DECIMAL(18,4) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_porcentaje_end`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_wm_revision_isometrico` (
   `id_revision` INT NOT NULL AUTO_INCREMENT,

@@ -159,3 +159,10 @@ INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
   (11, 'dt_pendientes_spools', 'cronograma'),
   (12, 'dt_pendientes_soportes', 'cronograma'),
   (13, 'dt_cronograma_horizontal', 'cronograma');
+
+-- Materiales del porcentaje END (Ensayos.5/.6): las columnas del pivote se llaman 'A/C', 'INOX' y 'ALEADO'
+-- y guardar_porcentaje_de_end fija 1 = A/C, 2 = aleado, 3 = inox.
+INSERT INTO gstpr_iso_materiales_end (id_materiales_porcentaje_end, material) VALUES
+  (1, 'A/C'),
+  (2, 'ALEADO'),
+  (3, 'INOX');

@@ -1,0 +1,159 @@
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' Issue 20, trabajos J43–J50: ensayos (marcaje y resultados END), remesas, informes, Welding Book,
+''' homologaciones de soldadores, catálogo WPS y rechazos de soldadores. Cada prueba crea su obra.
+''' </summary>
+Public Class Trabajos_J43_J50
+
+    Private Const Auth As String = "9043"
+
+    <Fact>
+    Public Sub J43_Marcar_END_requeridos_y_porcentajes()
+        Dim o As New Obra("J43", 2)
+        Using d As New Dialogos()
+            Dim frm = AbrirEnsayos(o)
+            SeleccionarUnionesYEnd(frm, o, 3, 0)
+            Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
+            Esperar(Function() d.Textos.Count > 0)
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
+            ' % requerido por material: tipo de unión y END elegidos, el isométrico recalcula el cuadro.
+            Clic(Buscar(Of Button)(G(frm, "gb_tipos_union"), "(" & o.TipoUnion & ")"))
+            Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
+            Clic(Buscar(Of Button)(G(frm, "gb_isometricos"), "(" & o.Iso & ")"))
+            Dim cuadro = G(frm, "tlp_porcentaje_end")
+            Assert.Equal("2", Buscar(Of TextBox)(cuadro, "tb_total_ac").Text)
+            Assert.Equal("1", Buscar(Of TextBox)(cuadro, "tb_marcado_ac").Text)
+            Assert.Equal("50", Buscar(Of TextBox)(cuadro, "tb_p_marcado_ac").Text)
+            Buscar(Of TextBox)(cuadro, "tb_p_req_ac").Text = "10"
+            Buscar(Of TextBox)(cuadro, "tb_p_req_aleado").Text = "25"
+            Buscar(Of TextBox)(cuadro, "tb_p_req_inox").Text = "100"
+            Clic(Buscar(Of Button)(cuadro, "bt_ac"))
+            Assert.Contains(d.Textos, Function(t) t.Contains("Se han insertado los porcentajes"))
+            frm.Close()
+        End Using
+        Assert.Equal("1:10.0000,2:25.0000,3:100.0000", Bd.Escalar("SELECT GROUP_CONCAT(id_material_porcentaje_end, ':', porcentaje ORDER BY id_material_porcentaje_end) FROM gstpr_wm_porcentajes_end WHERE f_eliminar IS NULL AND id_asunto=@p0 AND id_tipo_union=@p1 AND id_tipoensayo=3", o.Asunto, o.TipoUnion))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_end=3 AND id_union=@p0", o.Uniones(0)))
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos WHERE id_union=@p0", o.Uniones(1)))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE r.id_union=@p0 AND s.id_sector_rx=@p1", o.Uniones(0), o.SectorRx))
+        Assert.Equal(2, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0))))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
+    ' Datos de obra y ayudas de interfaz
+    ' ---------------------------------------------------------------------------------------
+
+    ''' <summary>Asunto con contrato, unidad, un isométrico, un spool y N uniones de 6" en A/C, en estado de ensayo 1.</summary>
+    Private NotInheritable Class Obra
+        Public Asunto, Contrato, ContratoUnidad, Iso, Tramo, Diametro, SectorRx, TipoUnion, Zona, Material As Integer
+        Public ReadOnly Nombre As String
+        Public ReadOnly Uniones As New List(Of Integer)
+
+        Public Sub New(nombre As String, nUniones As Integer)
+            Asunto = CInt(Bd.Escalar("SELECT GREATEST(900000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos"))
+            Me.Nombre = nombre & "-" & Asunto
+            Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", Asunto, Me.Nombre)
+            Contrato = Nuevo("INSERT INTO DodoM_contrato_cliente (id_asunto, cod_contrato, id_grupo_tu) VALUES (@p0, @p1, 1)", Asunto, Me.Nombre)
+            Dim unidad = Nuevo("INSERT INTO DodoM_norravex_unidad (cod_unidad) VALUES (@p0)", "U" & Me.Nombre)
+            ContratoUnidad = Nuevo("INSERT INTO DodoM_norravex_contrato_unidad (id_unidad, id_contrato_cliente) VALUES (@p0, @p1)", unidad, Contrato)
+            Iso = Nuevo("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, id_contrato_unidad) VALUES (@p0, @p1, @p2)", Asunto, "ISO" & Me.Nombre, ContratoUnidad)
+            Tramo = Nuevo("INSERT INTO gstpr_wm_tramos (cod_tramo, id_isometrico) VALUES (@p0, @p1)", "SP" & Me.Nombre, Iso)
+            Diametro = Nuevo("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, cod, diametro_centesimal, placas) VALUES ('6', '6', 6, @p0)", "P" & Asunto)
+            SectorRx = Nuevo("INSERT INTO gstpr_wm_sectores_rx (cod_sector_rx, placas) VALUES (@p0, @p1)", "S" & Asunto, "P" & Asunto)
+            TipoUnion = Nuevo("INSERT INTO gstpr_iso_tipo_union (tipo_union) VALUES (@p0)", "BW" & Asunto)
+            Zona = Nuevo("INSERT INTO gstpr_wm_ubicacion (cod_ubicacion, tipo_ubicacion) VALUES (@p0, 1)", "F" & Asunto)
+            Material = Nuevo("INSERT INTO gstpr_iso_material (material, id_material_end) VALUES (@p0, 1)", "A106-" & Asunto)
+            For i = 1 To nUniones
+                Dim u = Nuevo("INSERT INTO gstpr_wm_uniones (id_isometrico, id_tramo, cod_union) VALUES (@p0, @p1, @p2)", Iso, Tramo, i.ToString())
+                Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, cod_union, tipo_union, diametro, material, zona_trabajo) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
+                            u, Iso, i.ToString(), TipoUnion, Diametro, Material, Zona)
+                Bd.Ejecutar("INSERT INTO gstpr_wm_datos_estados_union (id_union, id_estado_ensayo, id_estado_activo, id_estado_fabricacion) VALUES (@p0, 1, 1, 1)", u)
+                Uniones.Add(u)
+            Next
+        End Sub
+    End Class
+
+    Private Shared Function Nuevo(sql As String, ParamArray p() As Object) As Integer
+        Return CInt(Bd.Escalar(sql & "; SELECT LAST_INSERT_ID();", p))
+    End Function
+
+    ''' <summary>Abre Ensayos como lo abre el rail (asunto, auth, cliente) y lo muestra.</summary>
+    Private Shared Function AbrirEnsayos(o As Obra) As Ensayos
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Dim frm As New Ensayos(o.Asunto.ToString(), Auth, "0")
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    ''' <summary>Unidad → isométrico (construye spools y uniones) → marca las uniones pedidas y el END.</summary>
+    Private Shared Sub SeleccionarUnionesYEnd(frm As Ensayos, o As Obra, idEnd As Integer, ParamArray indicesUnion() As Integer)
+        Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
+        Clic(Buscar(Of Button)(G(frm, "gb_isometricos"), "(" & o.Iso & ")"))
+        For Each i In indicesUnion
+            Clic(Buscar(Of Button)(G(frm, "gb_uniones"), "(" & o.Uniones(i) & ")"))
+        Next
+        Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "(" & idEnd & ")"))
+    End Sub
+
+    ''' <summary>Control del formulario por nombre (los del diseñador son Friend).</summary>
+    Private Shared Function G(frm As Form, nombre As String) As Control
+        Return frm.Controls.Find(nombre, True).First()
+    End Function
+
+    ''' <summary>Un clic de ratón (los manejadores esperan MouseEventArgs).</summary>
+    Private Shared Sub Clic(c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).
+            Invoke(c, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Primer control del tipo cuyo Name o Text empieza por el texto dado.</summary>
+    Private Shared Function Buscar(Of T As Control)(raiz As Control, texto As String) As T
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T AndAlso (c.Name = texto OrElse c.Text.StartsWith(texto)) Then Return DirectCast(c, T)
+            Dim h = Buscar(Of T)(c, texto)
+            If h IsNot Nothing Then Return h
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Sub Esperar(condicion As Func(Of Boolean), Optional segundos As Integer = 30)
+        Dim fin = DateTime.Now.AddSeconds(segundos)
+        While Not condicion() AndAlso DateTime.Now < fin
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    ''' <summary>Responde los MsgBox que abre el código (Sí por defecto) y guarda su texto.</summary>
+    Private NotInheritable Class Dialogos
+        Implements IDisposable
+        Public ReadOnly Textos As New List(Of String)
+        Private ReadOnly _respuesta As Func(Of String, DialogResult)
+        Private ReadOnly _timer As New System.Windows.Forms.Timer With {.Interval = 40}
+
+        Public Sub New(Optional respuesta As Func(Of String, DialogResult) = Nothing)
+            _respuesta = If(respuesta, Function(t) DialogResult.Yes)
+            AddHandler _timer.Tick, AddressOf Revisar
+            _timer.Start()
+        End Sub
+
+        Private Sub Revisar(sender As Object, e As EventArgs)
+            For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible AndAlso f.DialogResult = DialogResult.None Then
+                    Dim texto = String.Join(" | ", f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic).
+                        Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(f))))
+                    Textos.Add(texto)
+                    f.DialogResult = _respuesta(texto)
+                End If
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _timer.Stop()
+            _timer.Dispose()
+        End Sub
+    End Class
+End Class
