@@ -3691,12 +3691,18 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_ventanas` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_activos` (
   `id_estado_activo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_activo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_activo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_ensayos` (
   `id_estado_ensayo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_ensayo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3704,6 +3710,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_fabricacion` (
   `id_estado_fabricacion` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_fabricacion` VARCHAR(255) NULL,
   `orden` INT NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_fabricacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

@@ -40,6 +40,33 @@ Public Class Trabajos_J43_J50
         Assert.Equal(2, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0))))
     End Sub
 
+    <Fact>
+    Public Sub J44_Resultados_END_por_remesa_e_informe()
+        Dim o As New Obra("J44", 2)
+        Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
+        Dim informe = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Using d As New Dialogos()
+            Dim frm = AbrirEnsayos(o)
+            SeleccionarUnionesYEnd(frm, o, 3, 0, 1)
+            ' Remesa elegida en el buscador: las uniones marcadas entran en ella.
+            Buscar(Of TextBox)(G(frm, "gb_remesas"), "id_end_remesa").Text = "(" & remesa & ") REM" & o.Nombre
+            Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_añadir_a_remesa"))
+            Esperar(Function() d.Textos.Count > 0)
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
+            ' Informe elegido: ACEPTADO libera el ensayo de cada unión.
+            Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
+            Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
+            Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "1_btaceptado"))
+            Assert.True(d.Textos.Where(Function(t) t.Contains("se ha liberado el ensayo completo")).Count() = 2, String.Join(" / ", d.Textos))
+            frm.Close()
+        End Using
+        For Each u In o.Uniones
+            Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
+            Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
+            Assert.Equal(6, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
+        Next
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
