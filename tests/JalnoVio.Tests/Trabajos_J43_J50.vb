@@ -67,6 +67,61 @@ Public Class Trabajos_J43_J50
         Next
     End Sub
 
+    <Fact>
+    Public Sub J46_Mantener_remesas()
+        Dim o As New Obra("J46", 2)
+        Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
+        Nuevo("INSERT INTO DodoM_laboratorio_inspector (nombre, id_laboratorio, activo) VALUES (@p0, @p1, 1)", "INSP" & o.Nombre, lab)
+        Dim ventana = Nuevo("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES (@p0)", "V" & o.Nombre)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre) VALUES (@p0, 'TECNICO', @p1)", o.Asunto, o.Nombre)
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f)
+                            If f.Text <> "Remesa END" Then Return
+                            Buscar(Of RadioButton)(f, "Crear remesa nueva").Checked = True
+                            Elegir(f, "Rx") : Elegir(f, "LAB" & o.Nombre) : Elegir(f, "V" & o.Nombre)
+                            TecnicoEn(f).Text = "(" & o.Asunto & ") TECNICO, " & o.Nombre
+                            Todos(Of CheckedListBox)(f).First().SetItemChecked(0, True)
+                            Buscar(Of Button)(f, "Aceptar").PerformClick()
+                        End Sub
+            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = ""})
+            Clic(Buscar(Of Button)(frm, "bt_remesa"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Remesa: ")), String.Join(" / ", d.Textos))
+            frm.Close()
+        End Using
+        Dim remesa = CInt(Bd.Escalar("SELECT id_end_remesa FROM gstpr_wm_end_remesas WHERE f_eliminar IS NULL AND id_asunto=@p0", o.Asunto))
+        Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_remesa WHERE f_eliminar IS NULL AND id_caracteristica=86 AND id_end_remesa=@p0", remesa))
+        ' ENDs de las dos uniones en la remesa (como los deja J44) y otra remesa abierta.
+        Dim cod = CStr(Bd.Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", remesa))
+        For Each u In o.Uniones
+            Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado, etiqueta) VALUES (@p0, 3, '0', @p1)", u, u Mod 1000)
+            Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req, remesa)
+        Next
+        Dim otra = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "OTRA" & o.Nombre, o.Asunto)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0",
+                                ._permisos = New ArrayList From {"acceso_form_cambiar_remesa"}, .texto_remesa = "(" & remesa & ") " & cod})
+            Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
+            Assert.Equal(2, grid.Rows.Count)
+            ' Documento de la remesa: libro Excel y PDF en Control_Calidad\Remesas.
+            Clic(Buscar(Of Button)(frm, "bt_remesa_pdf"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Excel generado correctamente")), String.Join(" / ", d.Textos))
+            Assert.True(IO.File.Exists(IO.Path.Combine(EndRemesaPlantillaConsultas.RutaDirRemesas, "(" & remesa & ") " & cod & ".xlsx")))
+            ' Cambiar de remesa el Rx de la primera unión.
+            grid.ClearSelection()
+            grid.Rows(0).Selected = True
+            Dim idUnionMovida = CInt(grid.Rows(0).Cells("id_union").Value)
+            Clic(Buscar(Of Button)(Buscar(Of GroupBox)(frm, "gb_tipos_end"), "(3)"))
+            Clic(Buscar(Of Button)(frm, "bt_cambiar_de_remesa"))
+            Dim cambiar = Application.OpenForms.OfType(Of Cambiar_remesa)().Single()
+            Buscar(Of TextBox)(cambiar, "txt_remesa").Text = "(" & otra & ") OTRA" & o.Nombre
+            Clic(Buscar(Of Button)(cambiar, "bt_cambiar_remesa"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("Proceso realizado")))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado")), String.Join(" / ", d.Textos))
+            Assert.Equal(CLng(otra), Bd.Escalar("SELECT ri.id_end_remesa FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND r.id_union=@p0", idUnionMovida))
+            frm.Close()
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
@@ -114,6 +169,38 @@ Public Class Trabajos_J43_J50
         Return frm
     End Function
 
+    ''' <summary>Muestra un formulario del programa como lo muestra su llamador.</summary>
+    Private Shared Function AbrirForm(Of T As Form)(frm As T) As T
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        frm.Show()
+        Application.DoEvents()
+        Return frm
+    End Function
+
+    ''' <summary>En el primer ComboBox que lo ofrece, elige el elemento con ese texto.</summary>
+    Private Shared Sub Elegir(raiz As Control, texto As String)
+        For Each cb In Todos(Of ComboBox)(raiz)
+            For i = 0 To cb.Items.Count - 1
+                If cb.GetItemText(cb.Items(i)) = texto Then cb.SelectedIndex = i : Return
+            Next
+        Next
+        Throw New InvalidOperationException("Ningún combo ofrece " & texto)
+    End Sub
+
+    ''' <summary>Caja del buscador de técnico (la que comparte panel con su lista).</summary>
+    Private Shared Function TecnicoEn(raiz As Control) As TextBox
+        Return Todos(Of TextBox)(raiz).First(Function(t) t.Parent.Controls.OfType(Of ListBox)().Any())
+    End Function
+
+    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
+        Dim r As New List(Of T)
+        For Each c As Control In raiz.Controls
+            If TypeOf c Is T Then r.Add(DirectCast(c, T))
+            r.AddRange(Todos(Of T)(c))
+        Next
+        Return r
+    End Function
+
     ''' <summary>Unidad → isométrico (construye spools y uniones) → marca las uniones pedidas y el END.</summary>
     Private Shared Sub SeleccionarUnionesYEnd(frm As Ensayos, o As Obra, idEnd As Integer, ParamArray indicesUnion() As Integer)
         Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
@@ -129,10 +216,12 @@ Public Class Trabajos_J43_J50
         Return frm.Controls.Find(nombre, True).First()
     End Function
 
-    ''' <summary>Un clic de ratón (los manejadores esperan MouseEventArgs).</summary>
+
     Private Shared Sub Clic(c As Control)
-        GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).
-            Invoke(c, New Object() {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+        For Each metodo In {"OnClick", "OnMouseClick"}
+            c.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {If(metodo = "OnClick", GetType(EventArgs), GetType(MouseEventArgs))}, Nothing).Invoke(c, New Object() {e})
+        Next
         Application.DoEvents()
     End Sub
 
@@ -158,6 +247,9 @@ Public Class Trabajos_J43_J50
     Private NotInheritable Class Dialogos
         Implements IDisposable
         Public ReadOnly Textos As New List(Of String)
+        ''' <summary>Se llama una vez con cada diálogo modal (no MessageBox) que abre el código.</summary>
+        Public AlAbrir As Action(Of Form)
+        Private ReadOnly _vistos As New HashSet(Of Form)
         Private ReadOnly _respuesta As Func(Of String, DialogResult)
         Private ReadOnly _timer As New System.Windows.Forms.Timer With {.Interval = 40}
 
@@ -174,6 +266,8 @@ Public Class Trabajos_J43_J50
                         Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) CStr(c.GetValue(f))))
                     Textos.Add(texto)
                     f.DialogResult = _respuesta(texto)
+                ElseIf f.Modal AndAlso f.Visible AndAlso AlAbrir IsNot Nothing AndAlso _vistos.Add(f) Then
+                    AlAbrir(f)
                 End If
             Next
         End Sub
