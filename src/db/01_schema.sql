@@ -1548,13 +1548,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_sobrescritura` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_configuracion_descarga` (
-  `id_cuenta_mail_solvirel` INT NULL,
+  `id_cuenta_mail_solvirel` INT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,
   `cuenta_mail_solvirel` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `ruta_destino_ficheros` VARCHAR(255) NULL,
   `ruta_previsualizar` VARCHAR(255) NULL,
-  `id_tipo_fichero` INT NULL
+  `id_tipo_fichero` INT NULL,
+  PRIMARY KEY (`id_cuenta_mail_solvirel`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_password` (
@@ -2811,6 +2812,7 @@ CREATE TABLE IF NOT EXISTS `gestorDocumental_gestion_upload` (
   `id_gestordocumental` INT NOT NULL AUTO_INCREMENT,
   `id_tipo_fichero` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `documento` VARCHAR(255) NULL,
   `tabla_upload` VARCHAR(255) NULL,
   `id_ruta` INT NULL,
   PRIMARY KEY (`id_gestordocumental`)

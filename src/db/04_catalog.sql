@@ -166,3 +166,11 @@ INSERT INTO gstpr_iso_materiales_end (id_materiales_porcentaje_end, material) VA
   (1, 'A/C'),
   (2, 'ALEADO'),
   (3, 'INOX');
+
+-- Gestor documental de los informes END (End_Informe: tipo de fichero 70, subir y ver; el trasmital lee
+-- los PDF llegados por correo del mismo tipo): tabla de vínculo, carpeta SFTP y campo principal.
+INSERT INTO rutas (id_ruta, ruta) VALUES (70, 'informes_laboratorio');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (70, 70, 'Informe laboratorio END', 'wm_uploads_informes_laboratorio', 70);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_end_informe', 1, 70, 1);

@@ -122,6 +122,54 @@ Public Class Trabajos_J43_J50
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J47_Mantener_informes()
+        Dim o As New Obra("J47", 1)
+        Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
+        Dim cod = "INF-" & o.Nombre
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f) InputBoxResponder(f, cod)
+            Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
+            Elegir(frm, "LAB" & o.Nombre)
+            Clic(Buscar(Of Button)(frm, "bt_informe"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Se ha creado el informe " & cod)), String.Join(" / ", d.Textos))
+            frm.Close()
+        End Using
+        Dim idInforme = CInt(Bd.Escalar("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_end_informe=@p1", o.Asunto, cod))
+        Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_informe WHERE f_eliminar IS NULL AND id_caracteristica=90 AND id_end_informe=@p0", idInforme))
+        ' PDF del informe al servidor SFTP y de vuelta al verlo. El diálogo de fichero queda fuera: se sube el
+        ' PDF elegido con el tipo que el botón pasa al gestor documental, como hace subir_documento tras el diálogo.
+        Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), cod & ".pdf")
+        IO.File.WriteAllText(pdf, "%PDF-1.4 " & cod)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = "(" & idInforme & ") " & cod})
+            Dim tipo = Buscar(Of Button)(frm, "bt_informe_pdf").Tag
+            Dim idUpload = New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", idInforme}}, 1)
+            Assert.Equal(CLng(idUpload), Bd.Escalar("SELECT id_upload FROM wm_uploads_informes_laboratorio WHERE id_end_informe=@p0", idInforme))
+            Dim local = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
+            If IO.File.Exists(local) Then IO.File.Delete(local)
+            Clic(Buscar(Of Button)(frm, "bt_informe_visor"))
+            Assert.Equal(IO.File.ReadAllText(pdf), IO.File.ReadAllText(local))
+            frm.Close()
+        End Using
+        ' Trasmital: un PDF llegado por correo (cuenta del asunto) se vincula a un informe nuevo con el código y la fecha de su nombre.
+        Dim cuenta = Nuevo("INSERT INTO DodoM_mail_configuracion_descarga (id_asunto, cuenta_mail_solvirel, id_tipo_fichero) VALUES (@p0, @p1, 70)", o.Asunto, "lab" & o.Asunto & "@jalnovio.local")
+        Dim uid = Nuevo("INSERT INTO DodoM_mail_uids_email_descargados (id_cuenta_mail_solvirel, cod_list_uid, is_completo) VALUES (@p0, @p1, 1)", cuenta, "UID" & o.Asunto)
+        Dim upMail = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "MAIL" & o.Asunto & "-20261201")
+        Dim hashFile = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "MAIL" & o.Asunto & "-20261201.pdf", uid, upMail)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
+            Elegir(frm, "LAB" & o.Nombre)
+            Clic(Buscar(Of Button)(frm, "bt_descargar_mail"))
+            Assert.Equal(1, Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows.Count)
+            Clic(Buscar(Of Button)(frm, "bt_gestionar"))
+            Esperar(Function() CLng(Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail)) = 1, 10)
+            frm.Close()
+        End Using
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail))
+        Assert.Equal("1", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
@@ -185,6 +233,12 @@ Public Class Trabajos_J43_J50
             Next
         Next
         Throw New InvalidOperationException("Ningún combo ofrece " & texto)
+    End Sub
+
+    ''' <summary>El InputBox de Microsoft.VisualBasic: escribe el texto y pulsa OK.</summary>
+    Private Shared Sub InputBoxResponder(f As Form, texto As String)
+        Todos(Of TextBox)(f).Single().Text = texto
+        Buscar(Of Button)(f, "OK").PerformClick()
     End Sub
 
     ''' <summary>Caja del buscador de técnico (la que comparte panel con su lista).</summary>
