@@ -412,6 +412,10 @@ Partial Public Class HomologacionSoldadoresForm
     End Sub
 
     Private Sub NuevaHomologacion()
+        ' Primero sin fila actual ni selección: así la selección vacía no recarga la homologación que
+        ' estaba en pantalla sobre los campos que se limpian abajo, y GuardarCabecera inserta.
+        dgvHomolog.CurrentCell = Nothing
+        dgvHomolog.ClearSelection()
         lblCabeceraId.Text = "Homologación: (nueva)"
         txtCodEmpleadoCab.ResetText()
         LimpiarCamposWps()
@@ -424,7 +428,6 @@ Partial Public Class HomologacionSoldadoresForm
         If btnPrepararWps IsNot Nothing Then btnPrepararWps.Visible = False
         If dgvCapacidades IsNot Nothing Then dgvCapacidades.DataSource = Nothing
         LimpiarFormularioCapacidad()
-        dgvHomolog.ClearSelection()
         EnfocarSelectorAsistente(selSoldadorAsist)
         ActualizarPieGuia()
     End Sub

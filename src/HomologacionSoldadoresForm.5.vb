@@ -280,8 +280,11 @@ Partial Public Class HomologacionSoldadoresForm
         If EjecutarGuardarWpsCatalogo(True) Then
             ' Reloading the grid loses the selection. The saved WPS is reselected by id
             ' afterwards, without refilling the fields.
+            Dim idGuardado As Integer = ObtenerIdWpsCatalogo()
+            _syncWpsCatEnCurso = True
             CargarListaWpsCat()
-            SeleccionarWpsEnGrid(ObtenerIdWpsCatalogo())
+            _syncWpsCatEnCurso = False
+            SeleccionarWpsEnGrid(idGuardado)
         End If
     End Sub
 

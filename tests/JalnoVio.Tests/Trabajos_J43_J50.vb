@@ -170,6 +170,57 @@ Public Class Trabajos_J43_J50
         Assert.Equal("1", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
     End Sub
 
+    <Fact>
+    Public Sub J48_Homologacion_de_soldador()
+        Dim o As New Obra("J48", 0)
+        Dim w = WpsPreparado(o)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre, cod_soldador) VALUES (@p0, 'SOLDADOR', @p1, @p2)", o.Asunto, o.Nombre, "S" & o.Asunto)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New HomologacionSoldadoresForm(o.Asunto, Auth, "0"))
+            Clic(Buscar(Of Button)(frm, "Nueva homologación"))
+            Campo(Of SelectorLista)(frm, "selSoldadorAsist").SeleccionarPorId(o.Asunto)
+            Campo(Of SelectorLista)(frm, "selWpsAsist").SeleccionarPorId(w)
+            Clic(Campo(Of Button)(frm, "btnGuardarHomolog"))
+            ' Una homologación nueva, con fecha de hoy (no la de la fila que estaba en pantalla).
+            Dim idHom = CInt(Bd.Escalar("SELECT id_homologacion FROM DodoM_HomologacionSoldadores WHERE f_eliminar IS NULL AND cod_empleado=@p0 AND id_wps=@p1 AND e_crear=@p2 AND f_homologacion=CURDATE()", o.Asunto, w, Auth))
+            ' Las capacidades salen de la plantilla del WPS y se ven en la rejilla de la derecha.
+            Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_HomologacionSoldadores_capacidad WHERE f_eliminar IS NULL AND id_homologacion=@p0 AND proceso='GTAW' AND id_wps_origen=@p1", idHom, w))
+            Assert.Equal(1, Campo(Of DataGridView)(frm, "dgvCapacidades").Rows.Count)
+            Clic(Buscar(Of Button)(frm, "Dar de baja"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Dar de baja homologacion " & idHom)), String.Join(" / ", d.Textos))
+            Assert.False(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM DodoM_HomologacionSoldadores WHERE id_homologacion=@p0", idHom)))
+            frm.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J49_Catalogo_WPS_y_combinaciones_hash()
+        Dim o As New Obra("J49", 0)
+        Dim espec = Nuevo("INSERT INTO gstpr_wm_uniones_especificacion (cod_especificacion) VALUES (@p0)", "ESP" & o.Nombre)
+        Dim wps = Nuevo("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0)", "WPS" & o.Nombre)
+        ' La plantilla no se copia a la homologación que haya seleccionada en la otra pestaña.
+        Using d As New Dialogos(Function(t) If(t.Contains("¿Copiar la plantilla"), DialogResult.No, DialogResult.Yes))
+            Dim frm = AbrirForm(New HomologacionSoldadoresForm(o.Asunto, Auth, "0"))
+            Campo(Of TabControl)(frm, "tabMain").SelectedIndex = 1
+            Dim grid = Campo(Of DataGridView)(frm, "dgvWpsCat")
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_wps").Value) = wps).Cells("id_wps")
+            Campo(Of TextBox)(frm, "txtEsp1Cat").Text = "3"
+            Campo(Of TextBox)(frm, "txtEsp2Cat").Text = "12,5"
+            Clic(Campo(Of Button)(frm, "btnGuardarDatosWps"))
+            ' Combinación proceso / especificación / tipo de unión / material → este WPS.
+            Clic(Campo(Of Button)(frm, "btnHashNuevaInline"))
+            Campo(Of SelectorLista)(frm, "selHashEspec").SeleccionarPorId(espec)
+            Campo(Of SelectorLista)(frm, "selHashTipo").SeleccionarPorId(o.TipoUnion)
+            Campo(Of SelectorLista)(frm, "selHashMaterial").SeleccionarPorId(o.Material)
+            Clic(Campo(Of Button)(frm, "btnHashGuardarInline"))
+            Clic(Buscar(Of Button)(frm, "Generar plantilla"))
+            frm.Close()
+        End Using
+        Assert.Equal("3.000/12.500", Bd.Escalar("SELECT CONCAT(espesor1, '/', espesor2) FROM gstpr_calidad_wps WHERE id_wps=@p0", wps))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_combinaciones_wps_hash WHERE f_eliminar IS NULL AND id_wps=@p0 AND id_especificacion=@p1 AND id_tipo_union=@p2 AND id_materiales=@p3 AND proceso_soldadura='GTAW'", wps, espec, o.TipoUnion, o.Material))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_calidad_wps_capacidad_plantilla WHERE f_eliminar IS NULL AND id_wps=@p0 AND proceso='GTAW'", wps))
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
@@ -253,6 +304,20 @@ Public Class Trabajos_J43_J50
             r.AddRange(Todos(Of T)(c))
         Next
         Return r
+    End Function
+
+    ''' <summary>WPS con una combinación GTAW y su plantilla de capacidades, por los procedimientos del catálogo WPS.</summary>
+    Private Shared Function WpsPreparado(o As Obra) As Integer
+        Dim espec = Nuevo("INSERT INTO gstpr_wm_uniones_especificacion (cod_especificacion) VALUES (@p0)", "ESP" & o.Nombre)
+        Dim wps = Nuevo("INSERT INTO gstpr_calidad_wps (procedimiento, espesor1, espesor2) VALUES (@p0, 3, 12)", "WPS" & o.Nombre)
+        Bd.Escalar("CALL sp_homolog_wps_hash_upsert(@p0, @p1, @p2, @p3, 'GTAW', NULL, @p4, 'INSERT')", wps, espec, o.TipoUnion, o.Material, Auth)
+        Bd.Escalar("CALL sp_generar_wps_capacidad_plantilla(@p0, @p1, 'REEMPLAZAR')", wps, Auth)
+        Return wps
+    End Function
+
+    ''' <summary>Campo privado de un formulario (los controles que el formulario construye en código).</summary>
+    Private Shared Function Campo(Of T)(obj As Object, nombre As String) As T
+        Return DirectCast(obj.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(obj), T)
     End Function
 
     ''' <summary>Unidad → isométrico (construye spools y uniones) → marca las uniones pedidas y el END.</summary>
