@@ -3616,7 +3616,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
   `v_b_ok` VARCHAR(255) NULL,
-  `n_a` INT NULL,
+  `n_a` DATETIME NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `tecnica_rx` VARCHAR(255) NULL,

@@ -221,6 +221,43 @@ Public Class Trabajos_J43_J50
         Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_calidad_wps_capacidad_plantilla WHERE f_eliminar IS NULL AND id_wps=@p0 AND proceso='GTAW'", wps))
     End Sub
 
+    <Fact>
+    Public Sub J50_Rechazos_de_soldadores()
+        Dim o As New Obra("J50", 2)
+        ' WDUMP del asunto (histórico): la soldadura 5 del soldador W50 se rechazó (5R1) y la 6 se aceptó.
+        Dim tabla = "DodoM_import_" & o.Nombre.ToLowerInvariant().Replace("-", "_") & "_wdump_csv"
+        Bd.Ejecutar("CREATE TABLE " & tabla & " (id_desglose_csv BIGINT AUTO_INCREMENT PRIMARY KEY, id_fichero BIGINT NOT NULL, ISO_Number TEXT, Weld_No TEXT, Welder TEXT, Weld_Type TEXT, Weld_Cat TEXT, Weld_Date TEXT, RT_Report TEXT)")
+        Dim fichero = Nuevo("INSERT INTO dodoM_import_ficheros (id_tipo_fichero, id_asunto, cod_fichero_csv) VALUES (1, @p0, 'WDUMP')", o.Asunto)
+        For Each w In {"5", "5R1", "6"}
+            Bd.Ejecutar("INSERT INTO " & tabla & " (id_fichero, ISO_Number, Weld_No, Welder, Weld_Type, Weld_Cat, Weld_Date, RT_Report) VALUES (@p0, @p1, @p2, 'W50', 'BW', 'F', '2026-05-04', @p3)", fichero, "ISO" & o.Nombre, w, "RT-" & w)
+        Next
+        ' BD (desde el corte): el Rx de la unión 2, soldada por S50, rechazado en un informe.
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre, cod_soldador) VALUES (@p0, 'SOLDADOR', @p1, 'S50')", o.Asunto, o.Nombre)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado) VALUES (@p0, @p1, '2026-09-01')", o.Uniones(1), o.Asunto)
+        Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", o.Uniones(1))
+        Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear) VALUES (@p0, @p1, '2026-09-10')", "INF" & o.Nombre, o.Asunto)
+        Dim ri = Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_informe, cerrado) VALUES (@p0, @p1, '1')", req, inf)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_end_requerido_r_i, id_sector_rx, resultado) VALUES (@p0, @p1, @p2, 2)", req, ri, o.SectorRx)
+        Dim ruta = IO.Path.Combine(IO.Path.GetTempPath(), o.Nombre & "_rechazos.xlsx")
+        If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f) GuardarComo(f, ruta)
+            Dim frm = AbrirForm(New RechazosSoldadoresForm(o.Asunto, Auth, 0))
+            Clic(Campo(Of Button)(frm, "_btnGenerar"))
+            Esperar(Function() Campo(Of Button)(frm, "_btnGenerar").Enabled)
+            Dim estado = Campo(Of Label)(frm, "_lblEstado").Text
+            Assert.True(estado.Contains("Resumen listo"), estado & " / " & String.Join(" / ", d.Textos))
+            Dim detalle = Campo(Of DataTable)(frm, "_dtFull")
+            Assert.Contains(detalle.Rows.Cast(Of DataRow)(), Function(r) CStr(r("fuente")) = "WDUMP" AndAlso CStr(r("soldador")) = "W50" AndAlso CStr(r("weld")) = "5")
+            Assert.Contains(detalle.Rows.Cast(Of DataRow)(), Function(r) CStr(r("fuente")) = "BD" AndAlso CStr(r("soldador")) = "S50" AndAlso CStr(r("weld")) = "2")
+            ' Excel: hoja Detalle y hojas de resumen por soldador, en la ruta elegida en el diálogo.
+            Clic(Campo(Of Button)(frm, "_btnExcel"))
+            Assert.True(IO.File.Exists(ruta), String.Join(" / ", d.Textos))
+            Assert.StartsWith("Excel: " & IO.Path.GetFileName(ruta), Campo(Of Label)(frm, "_lblEstado").Text)
+            frm.Close()
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
@@ -290,6 +327,12 @@ Public Class Trabajos_J43_J50
     Private Shared Sub InputBoxResponder(f As Form, texto As String)
         Todos(Of TextBox)(f).Single().Text = texto
         Buscar(Of Button)(f, "OK").PerformClick()
+    End Sub
+
+    ''' <summary>El diálogo Guardar como de WinForms (Mono): escribe la ruta y pulsa Save.</summary>
+    Private Shared Sub GuardarComo(f As Form, ruta As String)
+        Todos(Of ComboBox)(f).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = ruta
+        Buscar(Of Button)(f, "Save").PerformClick()
     End Sub
 
     ''' <summary>Caja del buscador de técnico (la que comparte panel con su lista).</summary>
