@@ -6,10 +6,43 @@ Partial Public Class Ensayos
     Public Async Sub generar_excel_resumen_end_remesas_informes(sender As Object, e As EventArgs)
         Dim funciones As New Funciones(asunto_, _auth_id, id_cliente_)
         Dim table As New DataTable
+        ' Estado actual de cada END del proyecto que está en una remesa o tiene informe (vínculos vivos);
+        ' el histórico con los vínculos retirados lo saca End_Remesa.
+        Dim sql As String = "SELECT a.asunto, un.cod_unidad, i.cod_isometrico, u.cod_union, d.diametro_pulgadas, t.tipo_union, b.cod_ubicacion,
+" & EndRemesaPlantillaConsultas.SqlCodSoldadorRemesa(asunto_, "emp") & " AS Soldador, " & End_Remesa.SqlExprItemRequerido("r") & " AS item,
+rm.cod_end_remesa, fr.valor AS fecha_end, e.cod_end, inf.cod_end_informe, ri.f_crear,
+IF(r.liberado = 1, 'liberado', IF(ri.id_end_informe IS NULL, 'remesa', 'rechazado')) AS estado
+FROM gstpr_wm_end_requeridos AS r
+INNER JOIN gstpr_wm_end_requeridos_r_i AS ri ON ri.id_end_requerido = r.id_end_requerido AND ri.f_eliminar IS NULL
+INNER JOIN gstpr_wm_uniones AS u ON u.id_union = r.id_union AND u.f_eliminar IS NULL
+INNER JOIN gstpr_wm_isometricos AS i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL
+LEFT JOIN asuntos AS a ON a.id_asunto = i.id_asunto
+LEFT JOIN DodoM_norravex_contrato_unidad AS cu ON cu.id_contrato_unidad = i.id_contrato_unidad
+LEFT JOIN DodoM_norravex_unidad AS un ON un.id_unidad = cu.id_unidad
+LEFT JOIN gstpr_wm_end AS e ON e.id_end = r.id_end
+LEFT JOIN gstpr_wm_end_remesas AS rm ON rm.id_end_remesa = ri.id_end_remesa AND rm.f_eliminar IS NULL
+LEFT JOIN gstpr_wm_datos_caracteristicas_end_remesa AS fr ON fr.id_end_remesa = rm.id_end_remesa AND fr.id_caracteristica = 87 AND fr.f_eliminar IS NULL
+LEFT JOIN gstpr_wm_end_informes AS inf ON inf.id_end_informe = ri.id_end_informe AND inf.f_eliminar IS NULL
+LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales AS g ON g.id_union = u.id_union AND g.f_eliminar IS NULL
+LEFT JOIN gstpr_iso_diametros AS d ON d.id_diametro = g.diametro
+LEFT JOIN gstpr_iso_tipo_union AS t ON t.id_tipo_union = g.tipo_union
+LEFT JOIN gstpr_wm_ubicacion AS b ON b.id_ubicacion = g.zona_trabajo
+LEFT JOIN gstpr_wm_datos_produccion_union AS p ON p.id_union = u.id_union AND p.f_eliminar IS NULL
+LEFT JOIN empleados AS emp ON emp.cod_empleado = p.soldador1
+WHERE r.f_eliminar IS NULL AND i.id_asunto = @id_asunto AND (rm.id_end_remesa IS NOT NULL OR inf.id_end_informe IS NOT NULL)
+ORDER BY un.cod_unidad, i.cod_isometrico, u.cod_union, e.orden"
         Await Task.Run(Async Function()
-
+                           table = funciones.Consulta_datatable_p(sql, New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id_asunto", asunto_)})
                        End Function)
 
+        ' Mismo nombre por día que el histórico (sin el sufijo), en la carpeta de informes.
+        Dim ruta As String = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+        Dim formato_excel As New Formatos_Excel(asunto_, _auth_id, id_cliente_)
+        If table IsNot Nothing AndAlso formato_excel.ExportarDataTableAExcel(table, ruta, "Resumen_END", "End_completo") Then
+            MsgBox("Proceso terminado")
+        Else
+            MsgBox("Se ha producido un error.proceso cancelado")
+        End If
     End Sub
 
     Private Async Sub generar_weldingbook(sender As Object, e As EventArgs)

@@ -68,6 +68,38 @@ Public Class Trabajos_J43_J50
     End Sub
 
     <Fact>
+    Public Sub J45_Welding_Book_y_resumen_END()
+        Dim o As New Obra("J45", 2)
+        ' Isométrico y uniones que van al Welding Book (la marca que deja la importación del cliente).
+        Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
+        Using d As New Dialogos(Function(t) If(t.Contains("weldingmap individuales"), DialogResult.No, DialogResult.Yes))
+            Dim frm = AbrirEnsayos(o)
+            ' Welding Book del área: unidad elegida, no solo campo (la zona de la obra no es FW/GW) y botón "Area".
+            Buscar(Of CheckBox)(G(frm, "gb_wb"), "ck_solo_campo").Checked = False
+            Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
+            Clic(Buscar(Of Button)(G(frm, "gb_wb"), "bt_wb_area"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("generado(s) correctamente") OrElse t.Contains("Error")), 120)
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Excel(s) generado(s) correctamente")), String.Join(" / ", d.Textos))
+            Dim libro = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains("Welding_Book\" & o.Nombre & "_") AndAlso f.EndsWith(".xlsx"))
+            Assert.Contains("ISO" & o.Nombre, TextoXlsx(libro))
+            ' Resumen END: el Rx de la unión 1 en remesa y con informe.
+            Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '1')", o.Uniones(0))
+            Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
+            Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, cerrado) VALUES (@p0, @p1, @p2, '1')", req, remesa, inf)
+            d.Textos.Clear()
+            Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_excel_control"))
+            Esperar(Function() d.Textos.Count > 0)
+            Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso terminado")), String.Join(" / ", d.Textos))
+            Dim resumen = TextoXlsx("C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx")
+            Assert.Contains("REM" & o.Nombre, resumen)
+            Assert.Contains("INF" & o.Nombre, resumen)
+            frm.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J46_Mantener_remesas()
         Dim o As New Obra("J46", 2)
         Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
@@ -334,6 +366,23 @@ Public Class Trabajos_J43_J50
         Todos(Of ComboBox)(f).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = ruta
         Buscar(Of Button)(f, "Save").PerformClick()
     End Sub
+
+    ''' <summary>Texto de todas las partes XML de un .xlsx (es un zip), para buscar lo que el libro contiene.</summary>
+    Private Shared Function TextoXlsx(ruta As String) As String
+        Dim zipFile = Type.GetType("System.IO.Compression.ZipFile, System.IO.Compression.FileSystem, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089", True)
+        Dim zip As Object = zipFile.GetMethod("OpenRead").Invoke(Nothing, New Object() {ruta})
+        Dim sb As New Text.StringBuilder()
+        Try
+            For Each entrada As Object In zip.Entries
+                Using lector As New IO.StreamReader(DirectCast(entrada.Open(), IO.Stream))
+                    sb.Append(lector.ReadToEnd())
+                End Using
+            Next
+        Finally
+            zip.Dispose()
+        End Try
+        Return sb.ToString()
+    End Function
 
     ''' <summary>Caja del buscador de técnico (la que comparte panel con su lista).</summary>
     Private Shared Function TecnicoEn(raiz As Control) As TextBox
