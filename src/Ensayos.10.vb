@@ -42,7 +42,8 @@ Partial Public Class Ensayos
                     tx_remesa = tb
                 Next
 
-                id_remesa = fn.id_dato(tx_remesa.Text)
+                ' Texto vacío o sin "(id)": queda -1 en vez de fallar la conversión (que el Catch callaba).
+                If IsNumeric(fn.id_dato(tx_remesa.Text)) Then id_remesa = fn.id_dato(tx_remesa.Text)
                 ' -1 means the text did not resolve to a batch. Adding to a batch without one is
                 ' refused before anything is written.
                 If id_remesa = -1 Then

@@ -92,8 +92,9 @@ Partial Public Class Funciones
                                         ht.Add("cambio", "True")
                                     End If
                                     Exit For
-                                ElseIf IsDBNull(vq.Value) Then
-                                    If "" = first_convert Then
+                                ElseIf IsDBNull(vq.Value) OrElse vq.Value.ToString = "" Then
+                                    ' valores_before_update guarda NULL como "", y convertir_dato da "Null" para vacío.
+                                    If "" = first_convert OrElse "Null" = first_convert Then
                                         ht.Add("cambio", "False")
                                     Else
                                         ht.Add("cambio", "True")

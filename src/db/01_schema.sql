@@ -3673,6 +3673,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos_r_i` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_end_sectores` (
   `id_end_sector` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_end_requerido_r_i` INT NULL,
   `id_end_requerido` INT NULL,
   `resultado` TEXT NULL,

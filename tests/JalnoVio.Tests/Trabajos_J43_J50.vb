@@ -291,6 +291,56 @@ Public Class Trabajos_J43_J50
     End Sub
 
     ' ---------------------------------------------------------------------------------------
+    ' Reglas y caminos de error de los trabajos
+    ' ---------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub Ensayos_avisos_y_rechazo_por_sector_con_vuelta_a_produccion()
+        Dim o As New Obra("ENS", 1)
+        Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
+        Dim informe = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Dim produccion = Nuevo("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado) VALUES (@p0, '1', NOW())", o.Uniones(0))
+        Using d As New Dialogos()
+            Dim frm = AbrirEnsayos(o)
+            ' Nada elegido: marcar se cancela.
+            Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
+            Esperar(Function() d.Textos.Count > 0)
+            Assert.Contains("No hay nada seleccionado. Proceso cancelado", d.Textos.Last())
+            SeleccionarUnionesYEnd(frm, o, 3, 0)
+            ' Añadir a remesa sin remesa elegida.
+            Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_añadir_a_remesa"))
+            Esperar(Function() d.Textos.Count > 1)
+            Assert.Contains("No ha seleccionado ningna remesa. Proceso cancelado", d.Textos.Last())
+            ' Resultado sin informe elegido.
+            Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
+            Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "1_btaceptado"))
+            Assert.Contains("No ha seleccionado ningún informe. Proceso cancelado", d.Textos.Last())
+            ' % requerido con un material a 0.
+            Dim cuadro = G(frm, "tlp_porcentaje_end")
+            For Each caja In {"tb_p_req_ac", "tb_p_req_aleado", "tb_p_req_inox"}
+                Buscar(Of TextBox)(cuadro, caja).Text = If(caja = "tb_p_req_inox", "0", "10")
+            Next
+            Clic(Buscar(Of Button)(cuadro, "bt_inox"))
+            Assert.Contains("Faltan datos para poder guardar el porcentaje indicado", d.Textos.Last())
+            ' En remesa y rechazado en un sector (RF): la unión vuelve a producción y el ensayo queda pendiente.
+            Buscar(Of TextBox)(G(frm, "gb_remesas"), "id_end_remesa").Text = "(" & remesa & ") REM" & o.Nombre
+            Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_añadir_a_remesa"))
+            Esperar(Function() d.Textos.Last().Contains("Proceso realizado correctamente"))
+            Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
+            Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
+            Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "bt_rechazado"))
+            Clic(Buscar(Of Button)(G(frm, "gb_resultado"), o.SectorRx & "_rf"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("supone volver a pasar por produccion")), String.Join(" / ", d.Textos))
+            Assert.Contains("quedan sectores del ensayo por liberar", d.Textos.Last())
+            frm.Close()
+        End Using
+        Assert.Equal("2", CStr(Bd.Escalar("SELECT s.resultado FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE s.f_eliminar IS NULL AND r.id_union=@p0 AND s.id_sector_rx=@p1", o.Uniones(0), o.SectorRx)))
+        Assert.False(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM gstpr_wm_datos_produccion_union WHERE id_datos_produccion_union=@p0", produccion)))
+        Assert.Equal(5, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0))))
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_porcentajes_end WHERE id_asunto=@p0", o.Asunto))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
 
