@@ -340,6 +340,84 @@ Public Class Trabajos_J43_J50
         Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_porcentajes_end WHERE id_asunto=@p0", o.Asunto))
     End Sub
 
+    <Fact>
+    Public Sub Remesas_quitar_ensayo_nombre_CND_permiso_historico_y_borrado()
+        Dim o As New Obra("REM", 2)
+        Dim cod = "CND_9" & (o.Asunto Mod 1000) & "_RX_TUV_151226"
+        Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", cod, o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor) VALUES (@p0, 87, 0, DATE_FORMAT(CURDATE(), '%Y-%m-%d'))", remesa)
+        Dim ri As New List(Of Integer)
+        For Each u In o.Uniones
+            Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", u)
+            ri.Add(Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req, remesa))
+        Next
+        Dim historico = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & "_historico.xlsx"
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f) InputBoxResponder(f, "REMESA LIBRE")
+            ' Sin permiso no se abre Cambiar remesa.
+            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") " & cod})
+            Clic(Buscar(Of Button)(frm, "bt_cambiar_de_remesa"))
+            Assert.Contains("No tiene permiso ""acceso_form_cambiar_remesa""", d.Textos.Last())
+            ' Renombrar exige el formato CND.
+            Clic(Buscar(Of Button)(frm, "bt_remesa_actualizar"))
+            Assert.Contains("El nombre debe seguir el formato CND_correlativo_END_LAB_fecha", d.Textos.Last())
+            ' Quitar de la remesa el Rx sin informe (_X_) de la primera unión: vuelve a estado 2.
+            Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
+            grid.ClearSelection()
+            Dim fila = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(0))
+            fila.Cells("Rx").Selected = True
+            Clic(Buscar(Of Button)(frm, "bt_eliminar"))
+            Esperar(Function() d.Textos.Last().Contains("ensayos de la remesa"))
+            Assert.Contains("Se han eliminado 1 ensayos de la remesa", d.Textos.Last())
+            Assert.Equal(1, Buscar(Of DataGridView)(frm, "dtg_desglose_remesa").Rows.Count)
+            ' Histórico de remesas del proyecto a Excel.
+            Clic(Buscar(Of Button)(frm, "bt_historico"))
+            Esperar(Function() d.Textos.Last().Contains("Proceso terminado") OrElse d.Textos.Last().Contains("error"))
+            Assert.Contains(cod, TextoXlsx(historico))
+            ' Remesa de hoy: se puede borrar y sus ensayos quedan fuera de remesa.
+            Clic(Buscar(Of Button)(frm, "bt_remesa_buscar"))
+            Esperar(Function() d.Textos.Last().Contains("Se ha eliminado la remesa indicada"))
+            frm.Close()
+        End Using
+        Assert.False(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM gstpr_wm_end_requeridos_r_i WHERE id_end_requerido_r_i=@p0", ri(0))))
+        Assert.Equal(2, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0))))
+        Assert.False(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", remesa)))
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE f_eliminar IS NULL AND id_end_remesa=@p0", remesa))
+    End Sub
+
+    <Fact>
+    Public Sub Informes_nombre_repetido_sin_laboratorio_no_borrables_y_no_vincular()
+        Dim o As New Obra("INF", 0)
+        Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
+        Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Dim cuenta = Nuevo("INSERT INTO DodoM_mail_configuracion_descarga (id_asunto, cuenta_mail_solvirel, id_tipo_fichero) VALUES (@p0, @p1, 70)", o.Asunto, "lab" & o.Asunto & "@jalnovio.local")
+        Dim uid = Nuevo("INSERT INTO DodoM_mail_uids_email_descargados (id_cuenta_mail_solvirel, cod_list_uid, is_completo) VALUES (@p0, @p1, 1)", cuenta, "UID" & o.Asunto)
+        Dim up = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "OTRO" & o.Asunto)
+        Dim hashFile = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "OTRO" & o.Asunto & ".pdf", uid, up)
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f) InputBoxResponder(f, "INF" & o.Nombre)
+            Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
+            ' Sin laboratorio elegido.
+            Buscar(Of ComboBox)(frm, "cb_laboratorio").SelectedIndex = -1
+            Clic(Buscar(Of Button)(frm, "bt_informe"))
+            Assert.Contains("Datos incorrectos", d.Textos.Last())
+            ' Mismo nombre que uno existente del asunto.
+            Elegir(frm, "LAB" & o.Nombre)
+            Clic(Buscar(Of Button)(frm, "bt_informe"))
+            Assert.Contains("Existe un informe con el mismo nombre. Proceso cancelado", d.Textos.Last())
+            Clic(Buscar(Of Button)(frm, "bt_informe_eliminar"))
+            Assert.Contains("Actualmente no se pueden eliminar informes", d.Textos.Last())
+            ' Un PDF de correo que no es un informe: "no vincular" lo saca de la lista pendiente.
+            Clic(Buscar(Of Button)(frm, "bt_descargar_mail"))
+            Dim grid = Buscar(Of DataGridView)(frm, "dtg_ficheros")
+            grid.Rows(0).Selected = True
+            Clic(Buscar(Of Button)(frm, "bt_no_vincular"))
+            frm.Close()
+        End Using
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto=@p0", o.Asunto))
+        Assert.NotEqual("0", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
