@@ -418,6 +418,61 @@ Public Class Trabajos_J43_J50
         Assert.NotEqual("0", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
     End Sub
 
+    <Fact>
+    Public Sub Homologacion_pasos_WPS_sin_combinaciones_capacidad_manual_y_baja_de_combinacion()
+        Dim o As New Obra("HOM", 0)
+        Dim w = WpsPreparado(o)
+        Dim wpsVacio = Nuevo("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0)", "VACIO" & o.Nombre)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre) VALUES (@p0, 'SOLDADOR', @p1)", o.Asunto, o.Nombre)
+        ' "¿Ir a Preparar este WPS?" se contesta No; lo demás Sí.
+        Using d As New Dialogos(Function(t) If(t.Contains("Ir a Preparar"), DialogResult.No, DialogResult.Yes))
+            Dim frm = AbrirForm(New HomologacionSoldadoresForm(o.Asunto, Auth, "0"))
+            Clic(Buscar(Of Button)(frm, "Nueva homologación"))
+            Clic(Campo(Of Button)(frm, "btnGuardarHomolog"))
+            Assert.Contains("Seleccione un soldador en el paso A.", d.Textos.Last())
+            Campo(Of SelectorLista)(frm, "selSoldadorAsist").SeleccionarPorId(o.Asunto)
+            Clic(Campo(Of Button)(frm, "btnGuardarHomolog"))
+            Assert.Contains("Seleccione un WPS en el paso B.", d.Textos.Last())
+            ' WPS sin combinaciones: la homologación se guarda pero sin capacidades.
+            Campo(Of SelectorLista)(frm, "selWpsAsist").SeleccionarPorId(wpsVacio)
+            Clic(Campo(Of Button)(frm, "btnGuardarHomolog"))
+            Assert.Contains("Este WPS aún no tiene combinaciones", d.Textos.Last())
+            Dim idHom = CInt(Bd.Escalar("SELECT id_homologacion FROM DodoM_HomologacionSoldadores WHERE f_eliminar IS NULL AND cod_empleado=@p0 AND id_wps=@p1", o.Asunto, wpsVacio))
+            Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_HomologacionSoldadores_capacidad WHERE id_homologacion=@p0", idHom))
+            ' Capacidad a mano (valores por defecto: primer proceso, MANUAL, sin límite) y su baja.
+            Clic(Campo(Of Button)(frm, "btnCapNuevaInline"))
+            Campo(Of TextBox)(frm, "txtCapComentario").Text = "manual " & o.Nombre
+            Clic(Campo(Of Button)(frm, "btnCapGuardarInline"))
+            Dim idCap = CLng(Bd.Escalar("SELECT id_capacidad FROM DodoM_HomologacionSoldadores_capacidad WHERE f_eliminar IS NULL AND id_homologacion=@p0 AND origen='MANUAL' AND proceso='SMAW' AND tipo_limite_espesor='SIN_LIMITE'", idHom))
+            Clic(Campo(Of Button)(frm, "btnCapBajaInline"))
+            Assert.Contains("Dar de baja capacidad " & idCap, d.Textos.Last())
+            Assert.False(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM DodoM_HomologacionSoldadores_capacidad WHERE id_capacidad=@p0", idCap)))
+            ' Catálogo WPS: baja de la combinación del WPS preparado.
+            Campo(Of TabControl)(frm, "tabMain").SelectedIndex = 1
+            Dim grid = Campo(Of DataGridView)(frm, "dgvWpsCat")
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_wps").Value) = w).Cells("id_wps")
+            Assert.Equal(1, Campo(Of DataGridView)(frm, "dgvHashWps").Rows.Count)
+            Clic(Buscar(Of Button)(Campo(Of Button)(frm, "btnHashNuevaInline").Parent, "Baja"))
+            Assert.Contains("Dar de baja esta combinacion hash?", d.Textos.Last())
+            frm.Close()
+        End Using
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_combinaciones_wps_hash WHERE f_eliminar IS NULL AND id_wps=@p0", w))
+    End Sub
+
+    <Fact>
+    Public Sub Rechazos_sin_WDUMP_importado_avisa_y_no_exporta()
+        Dim o As New Obra("RCH", 1)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New RechazosSoldadoresForm(o.Asunto, Auth, 0))
+            Clic(Campo(Of Button)(frm, "_btnGenerar"))
+            Esperar(Function() d.Textos.Count > 0)
+            Assert.Contains("No hay WDUMP importado para el asunto.", d.Textos.Last())
+            Assert.Equal("No hay WDUMP importado para el asunto.", Campo(Of Label)(frm, "_lblEstado").Text)
+            Assert.False(Campo(Of Button)(frm, "_btnExcel").Enabled)
+            frm.Close()
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------------------------------
     ' Datos de obra y ayudas de interfaz
     ' ---------------------------------------------------------------------------------------
