@@ -129,15 +129,17 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
 
--- Características de remesa e informe END con id fijo (constantes Car* del código).
+-- Características de remesa e informe END con id fijo (constantes Car* del código). datos_end_remesa y
+-- datos_end_informe devuelven el valor bajo cod_caracteristica, y End_Remesa/End_Informe/Ensayos leen
+-- "Laboratorio", "Fecha_end", "Ventana" y "Fecha_informe".
 INSERT INTO gstpr_wm_caracteristicas (id_caracteristica, cod_caracteristica, orden) VALUES
   (85, 'Código remesa', 85),
-  (86, 'Laboratorio remesa', 86),
-  (87, 'Fecha remesa', 87),
-  (88, 'Ventana END remesa', 88),
+  (86, 'Laboratorio', 86),
+  (87, 'Fecha_end', 87),
+  (88, 'Ventana', 88),
   (89, 'Código informe', 89),
-  (90, 'Laboratorio informe', 90),
-  (91, 'Fecha informe', 91),
+  (90, 'Laboratorio', 90),
+  (91, 'Fecha_informe', 91),
   (92, 'Técnico remesa', 92),
   (93, 'END remesa', 93),
   (94, 'Ubicación FS remesa', 94);

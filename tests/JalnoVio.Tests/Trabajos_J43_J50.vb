@@ -341,11 +341,15 @@ Public Class Trabajos_J43_J50
     End Sub
 
     <Fact>
-    Public Sub Remesas_quitar_ensayo_nombre_CND_permiso_historico_y_borrado()
+    Public Sub Remesas_permiso_nombre_CND_item_quitar_ensayo_historico_y_borrado()
         Dim o As New Obra("REM", 2)
         Dim cod = "CND_9" & (o.Asunto Mod 1000) & "_RX_TUV_151226"
         Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", cod, o.Asunto)
-        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor) VALUES (@p0, 87, 0, DATE_FORMAT(CURDATE(), '%Y-%m-%d'))", remesa)
+        Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
+        Dim ventana = Nuevo("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES (@p0)", "V" & o.Nombre)
+        For Each c In {New Object() {85, remesa, cod}, New Object() {86, lab, "LAB" & o.Nombre}, New Object() {87, 0, Now.ToString("yyyy-MM-dd")}, New Object() {88, ventana, "V" & o.Nombre}}
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor) VALUES (@p0, @p1, @p2, @p3)", remesa, c(0), c(1), c(2))
+        Next
         Dim ri As New List(Of Integer)
         For Each u In o.Uniones
             Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", u)
@@ -353,7 +357,15 @@ Public Class Trabajos_J43_J50
         Next
         Dim historico = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & "_historico.xlsx"
         Using d As New Dialogos()
-            d.AlAbrir = Sub(f) InputBoxResponder(f, "REMESA LIBRE")
+            Dim nuevoCod = "CND_8" & (o.Asunto Mod 1000) & "_RX_TUV_151226"
+            Dim nombres As New Queue(Of String)({"REMESA LIBRE", nuevoCod})
+            d.AlAbrir = Sub(f)
+                            Dim items = Todos(Of DataGridView)(f).FirstOrDefault()
+                            If items Is Nothing Then InputBoxResponder(f, nombres.Dequeue()) : Return
+                            ' Diálogo ITEM de la remesa: código alfanumérico para el primer ensayo.
+                            DirectCast(items.DataSource, DataTable).Rows(0)("cod_item") = "IT-" & o.Asunto
+                            Buscar(Of Button)(f, "Guardar").PerformClick()
+                        End Sub
             ' Sin permiso no se abre Cambiar remesa.
             Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") " & cod})
             Clic(Buscar(Of Button)(frm, "bt_cambiar_de_remesa"))
@@ -361,6 +373,16 @@ Public Class Trabajos_J43_J50
             ' Renombrar exige el formato CND.
             Clic(Buscar(Of Button)(frm, "bt_remesa_actualizar"))
             Assert.Contains("El nombre debe seguir el formato CND_correlativo_END_LAB_fecha", d.Textos.Last())
+            ' Con la remesa elegida en la caja (carga fecha, laboratorio y ventana) se renombra.
+            Dim caja = Buscar(Of TextBox)(frm, "id_end_remesa")
+            caja.Text = "" : caja.Text = "(" & remesa & ") " & cod
+            Clic(Buscar(Of Button)(frm, "bt_remesa_actualizar"))
+            Esperar(Function() d.Textos.Last().Contains("Se ha modificado la remesa"))
+            Assert.Equal(nuevoCod, Bd.Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", remesa))
+            ' ITEM alfanumérico de un ensayo de la remesa.
+            Clic(Buscar(Of Button)(frm, "bt_cod_item"))
+            Assert.Contains("ITEM guardados.", d.Textos.Last())
+            Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos r JOIN gstpr_wm_end_requeridos_r_i ri USING (id_end_requerido) WHERE ri.id_end_remesa=@p0 AND r.cod_item=@p1", remesa, "IT-" & o.Asunto))
             ' Quitar de la remesa el Rx sin informe (_X_) de la primera unión: vuelve a estado 2.
             Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
             grid.ClearSelection()
@@ -373,7 +395,7 @@ Public Class Trabajos_J43_J50
             ' Histórico de remesas del proyecto a Excel.
             Clic(Buscar(Of Button)(frm, "bt_historico"))
             Esperar(Function() d.Textos.Last().Contains("Proceso terminado") OrElse d.Textos.Last().Contains("error"))
-            Assert.Contains(cod, TextoXlsx(historico))
+            Assert.Contains(nuevoCod, TextoXlsx(historico))
             ' Remesa de hoy: se puede borrar y sus ensayos quedan fuera de remesa.
             Clic(Buscar(Of Button)(frm, "bt_remesa_buscar"))
             Esperar(Function() d.Textos.Last().Contains("Se ha eliminado la remesa indicada"))
