@@ -408,16 +408,20 @@ Public Class Trabajos_J43_J50
     End Sub
 
     <Fact>
-    Public Sub Informes_nombre_repetido_sin_laboratorio_no_borrables_y_no_vincular()
+    Public Sub Informes_sin_laboratorio_nombre_repetido_no_borrables_renombrar_corregir_y_no_vincular()
         Dim o As New Obra("INF", 0)
         Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
-        Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Dim informe = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        For Each c In {New Object() {89, informe, "INF" & o.Nombre}, New Object() {90, lab, "LAB" & o.Nombre}, New Object() {91, 0, "2026-12-01"}}
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_informe (id_end_informe, id_caracteristica, id_valor, valor) VALUES (@p0, @p1, @p2, @p3)", informe, c(0), c(1), c(2))
+        Next
         Dim cuenta = Nuevo("INSERT INTO DodoM_mail_configuracion_descarga (id_asunto, cuenta_mail_solvirel, id_tipo_fichero) VALUES (@p0, @p1, 70)", o.Asunto, "lab" & o.Asunto & "@jalnovio.local")
         Dim uid = Nuevo("INSERT INTO DodoM_mail_uids_email_descargados (id_cuenta_mail_solvirel, cod_list_uid, is_completo) VALUES (@p0, @p1, 1)", cuenta, "UID" & o.Asunto)
         Dim up = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "OTRO" & o.Asunto)
         Dim hashFile = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "OTRO" & o.Asunto & ".pdf", uid, up)
         Using d As New Dialogos()
-            d.AlAbrir = Sub(f) InputBoxResponder(f, "INF" & o.Nombre)
+            Dim nombres As New Queue(Of String)({"INF" & o.Nombre, "INF" & o.Nombre, "INF2" & o.Nombre})
+            d.AlAbrir = Sub(f) InputBoxResponder(f, nombres.Dequeue())
             Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
             ' Sin laboratorio elegido.
             Buscar(Of ComboBox)(frm, "cb_laboratorio").SelectedIndex = -1
@@ -429,14 +433,24 @@ Public Class Trabajos_J43_J50
             Assert.Contains("Existe un informe con el mismo nombre. Proceso cancelado", d.Textos.Last())
             Clic(Buscar(Of Button)(frm, "bt_informe_eliminar"))
             Assert.Contains("Actualmente no se pueden eliminar informes", d.Textos.Last())
+            ' Renombrar el informe elegido en la caja (carga su laboratorio y fecha).
+            Buscar(Of TextBox)(frm, "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
+            Clic(Buscar(Of Button)(frm, "bt_informe_actualizar"))
+            Esperar(Function() d.Textos.Last().Contains("Se ha modificado"))
+            Assert.Equal("INF2" & o.Nombre, Bd.Escalar("SELECT cod_end_informe FROM gstpr_wm_end_informes WHERE id_end_informe=@p0", informe))
             ' Un PDF de correo que no es un informe: "no vincular" lo saca de la lista pendiente.
             Clic(Buscar(Of Button)(frm, "bt_descargar_mail"))
             Dim grid = Buscar(Of DataGridView)(frm, "dtg_ficheros")
             grid.Rows(0).Selected = True
+            ' Corregir: código y fecha salen otra vez del nombre del fichero editado.
+            grid.Rows(0).Cells("nombre_file").Value = "COD" & o.Asunto & "-20261130.pdf"
+            Clic(Buscar(Of Button)(frm, "bt_corregir"))
+            Assert.Equal("COD" & o.Asunto, CStr(grid.Rows(0).Cells("cod_end_informe").Value))
+            Assert.Equal("2026-11-30", CStr(grid.Rows(0).Cells("f_informe").Value))
             Clic(Buscar(Of Button)(frm, "bt_no_vincular"))
             frm.Close()
         End Using
-        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto=@p0", o.Asunto))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE f_eliminar IS NULL AND id_asunto=@p0", o.Asunto))
         Assert.NotEqual("0", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
     End Sub
 
