@@ -973,8 +973,10 @@ BEGIN
     ELSE
         SELECT IF(g.id_union IS NULL, 0, 1) AS ok,
                IF(g.id_union IS NULL, 'La unión no tiene características generales.',
-                  CONCAT('Combinación ', IFNULL(e.cod_especificacion, '(todas)'), ' / ', IFNULL(t.tipo_union, '(todos)'), ' / ',
-                         IFNULL(m.material, '(todos)'), ' / ', fn_homolog_norm_proceso(p_proceso))) AS mensaje,
+                  IFNULL(ex.en_wps, CONCAT('Combinación ', IFNULL(e.cod_especificacion, '(todas)'), ' / ', IFNULL(t.tipo_union, '(todos)'), ' / ',
+                         IFNULL(m.material, '(todos)'), ' / ', fn_homolog_norm_proceso(p_proceso)))) AS mensaje,
+               -- La pestaña Preparar WPS avisa cuando la combinación de la unión ya está activa en algún WPS.
+               IF(ex.en_wps IS NULL, 0, 1) AS ya_existe,
                u.id_union, u.cod_union, i.cod_isometrico,
                g.cod_especificacion AS id_especificacion, e.cod_especificacion,
                g.tipo_union AS id_tipo_union, t.tipo_union, g.material AS id_materiales, m.material,
@@ -986,6 +988,13 @@ BEGIN
           LEFT JOIN gstpr_iso_tipo_union t ON t.id_tipo_union = g.tipo_union
           LEFT JOIN gstpr_iso_material m ON m.id_material = g.material
           LEFT JOIN gstpr_iso_schedule s ON s.id_schedule = g.`schedule`
+          LEFT JOIN (SELECT h.id_especificacion, h.id_tipo_union, h.id_materiales,
+                            CONCAT('Ya existe en el WPS ', GROUP_CONCAT(DISTINCT w.procedimiento ORDER BY w.procedimiento SEPARATOR ', '), '.') AS en_wps
+                       FROM DodoM_combinaciones_wps_hash h
+                       JOIN gstpr_calidad_wps w ON w.id_wps = h.id_wps AND w.f_eliminar IS NULL
+                      WHERE h.f_eliminar IS NULL AND h.proceso_soldadura = fn_homolog_norm_proceso(p_proceso)
+                      GROUP BY h.id_especificacion, h.id_tipo_union, h.id_materiales) ex
+                 ON ex.id_especificacion <=> g.cod_especificacion AND ex.id_tipo_union <=> g.tipo_union AND ex.id_materiales <=> g.material
          WHERE u.id_union = p_id_union AND u.f_eliminar IS NULL
          LIMIT 1;
     END IF;

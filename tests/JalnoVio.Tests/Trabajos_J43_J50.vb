@@ -455,9 +455,11 @@ Public Class Trabajos_J43_J50
     End Sub
 
     <Fact>
-    Public Sub Homologacion_pasos_WPS_sin_combinaciones_capacidad_manual_y_baja_de_combinacion()
-        Dim o As New Obra("HOM", 0)
+    Public Sub Homologacion_pasos_WPS_sin_combinaciones_capacidad_manual_y_combinaciones()
+        Dim o As New Obra("HOM", 1)
         Dim w = WpsPreparado(o)
+        Dim especUnion = Nuevo("INSERT INTO gstpr_wm_uniones_especificacion (cod_especificacion) VALUES (@p0)", "EU" & o.Nombre)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_union_generales SET cod_especificacion = @p0 WHERE id_union = @p1", especUnion, o.Uniones(0))
         Dim wpsVacio = Nuevo("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0)", "VACIO" & o.Nombre)
         Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre) VALUES (@p0, 'SOLDADOR', @p1)", o.Asunto, o.Nombre)
         ' "¿Ir a Preparar este WPS?" se contesta No; lo demás Sí.
@@ -490,9 +492,16 @@ Public Class Trabajos_J43_J50
             Assert.Equal(1, Campo(Of DataGridView)(frm, "dgvHashWps").Rows.Count)
             Clic(Buscar(Of Button)(Campo(Of Button)(frm, "btnHashNuevaInline").Parent, "Baja"))
             Assert.Contains("Dar de baja esta combinacion hash?", d.Textos.Last())
+            ' Combinación creada desde una unión del isométrico para el WPS sin combinaciones.
+            grid.CurrentCell = grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_wps").Value) = wpsVacio).Cells("id_wps")
+            Campo(Of SelectorLista)(frm, "selIsoHash").SeleccionarPorId(o.Iso)
+            Campo(Of SelectorLista)(frm, "selUnionHash").SeleccionarPorId(o.Uniones(0))
+            Assert.EndsWith("OK. Lista para crear en este WPS.", Campo(Of Label)(frm, "lblPreviewDesdeUnion").Text)
+            Clic(Campo(Of Button)(frm, "btnCrearDesdeUnion"))
             frm.Close()
         End Using
         Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_combinaciones_wps_hash WHERE f_eliminar IS NULL AND id_wps=@p0", w))
+        Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM DodoM_combinaciones_wps_hash WHERE f_eliminar IS NULL AND id_wps=@p0 AND id_especificacion=@p1 AND id_tipo_union=@p2 AND id_materiales=@p3", wpsVacio, especUnion, o.TipoUnion, o.Material))
     End Sub
 
     <Fact>
