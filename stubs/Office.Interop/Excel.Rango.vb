@@ -886,6 +886,8 @@ Namespace Microsoft.Office.Interop.Excel
                 Return _leer()
             End Get
             Set(value As Object)
+                ' Como el marshaling COM hacia Office, un System.Drawing.Color llega como OLE_COLOR (BGR).
+                If value IsNot Nothing AndAlso value.GetType().FullName = "System.Drawing.Color" Then value = CInt(value.R) Or (CInt(value.G) << 8) Or (CInt(value.B) << 16)
                 _poner(value)
             End Set
         End Property

@@ -73,6 +73,7 @@ Public Class Trabajos_J43_J50
         ' Isométrico y uniones que van al Welding Book (la marca que deja la importación del cliente).
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
         Bd.Ejecutar("UPDATE gstpr_wm_uniones SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_revision_isometrico (revision, id_isometrico, id_asunto) VALUES ('B', @p0, @p1)", o.Iso, o.Asunto)
         Using d As New Dialogos(Function(t) If(t.Contains("weldingmap individuales"), DialogResult.No, DialogResult.Yes))
             Dim frm = AbrirEnsayos(o)
             ' Welding Book del área: unidad elegida, no solo campo (la zona de la obra no es FW/GW) y botón "Area".
@@ -83,6 +84,14 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Any(Function(t) t.Contains("Excel(s) generado(s) correctamente")), String.Join(" / ", d.Textos))
             Dim libro = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains("Welding_Book\" & o.Nombre & "_") AndAlso f.EndsWith(".xlsx"))
             Assert.Contains("ISO" & o.Nombre, TextoXlsx(libro))
+            ' Reducido del isométrico elegido.
+            d.Textos.Clear()
+            Clic(Buscar(Of Button)(G(frm, "gb_isometricos"), "(" & o.Iso & ")"))
+            Clic(Buscar(Of Button)(G(frm, "gb_wb"), "bt_wb_reducido"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("generado(s) correctamente") OrElse t.Contains("Error")), 120)
+            Assert.True(d.Textos.Count = 1, String.Join(" / ", d.Textos))
+            Dim reducido = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains(o.Nombre & "_ISO" & o.Nombre) AndAlso f.EndsWith("_reducido.xlsx"))
+            Assert.Contains("WELDINGMAP reducido", TextoXlsx(reducido))
             ' Resumen END: el Rx de la unión 1 en remesa y con informe.
             Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '1')", o.Uniones(0))
             Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
