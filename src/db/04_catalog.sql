@@ -176,3 +176,10 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
   (70, 70, 'Informe laboratorio END', 'wm_uploads_informes_laboratorio', 70);
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_end_informe', 1, 70, 1);
+
+-- Tipos de fichero del importador de cliente LorneRel (importacion_datos_cliente: CodTipoFicheroWdump/Sdump/Fjdump);
+-- el código resuelve id_tipo_fichero por cod_tipo_fichero.
+INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUES
+  (1, 'WDUMP'),
+  (2, 'SDUMP'),
+  (3, 'FJDUMP');
