@@ -341,6 +341,14 @@ Public Class Trabajos_J43_J50
             Clic(Buscar(Of Button)(G(frm, "gb_resultado"), o.SectorRx & "_rf"))
             Assert.True(d.Textos.Any(Function(t) t.Contains("supone volver a pasar por produccion")), String.Join(" / ", d.Textos))
             Assert.Contains("quedan sectores del ensayo por liberar", d.Textos.Last())
+            ' Con permiso, los botones de la remesa y del informe abren sus ventanas con lo elegido.
+            frm._permisos = New ArrayList From {"acceso_form_end_remesa", "acceso_form_end_informe"}
+            Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_remesa"))
+            Dim ventanaRemesa = Application.OpenForms.OfType(Of End_Remesa)().Single()
+            Assert.Equal(2, Buscar(Of DataGridView)(ventanaRemesa, "dtg_desglose_remesa").Columns.Cast(Of DataGridViewColumn)().Count(Function(c) c.Name = "Rx" OrElse c.Name = "id_union"))
+            ventanaRemesa.Close()
+            Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_informe"))
+            Application.OpenForms.OfType(Of End_Informe)().Single().Close()
             frm.Close()
         End Using
         Assert.Equal("2", CStr(Bd.Escalar("SELECT s.resultado FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE s.f_eliminar IS NULL AND r.id_union=@p0 AND s.id_sector_rx=@p1", o.Uniones(0), o.SectorRx)))
