@@ -129,15 +129,17 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
 
--- Características de remesa e informe END con id fijo (constantes Car* del código).
+-- Características de remesa e informe END con id fijo (constantes Car* del código). datos_end_remesa y
+-- datos_end_informe devuelven el valor bajo cod_caracteristica, y End_Remesa/End_Informe/Ensayos leen
+-- "Laboratorio", "Fecha_end", "Ventana" y "Fecha_informe".
 INSERT INTO gstpr_wm_caracteristicas (id_caracteristica, cod_caracteristica, orden) VALUES
   (85, 'Código remesa', 85),
-  (86, 'Laboratorio remesa', 86),
-  (87, 'Fecha remesa', 87),
-  (88, 'Ventana END remesa', 88),
+  (86, 'Laboratorio', 86),
+  (87, 'Fecha_end', 87),
+  (88, 'Ventana', 88),
   (89, 'Código informe', 89),
-  (90, 'Laboratorio informe', 90),
-  (91, 'Fecha informe', 91),
+  (90, 'Laboratorio', 90),
+  (91, 'Fecha_informe', 91),
   (92, 'Técnico remesa', 92),
   (93, 'END remesa', 93),
   (94, 'Ubicación FS remesa', 94);
@@ -234,3 +236,25 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
   (98, 98, 'Certificado de colada', 'wm_uploads_certificados_coladas', 98);
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_certificado_colada', 1, 98, 1);
+
+-- Materiales del porcentaje END (Ensayos.5/.6): las columnas del pivote se llaman 'A/C', 'INOX' y 'ALEADO'
+-- y guardar_porcentaje_de_end fija 1 = A/C, 2 = aleado, 3 = inox.
+INSERT INTO gstpr_iso_materiales_end (id_materiales_porcentaje_end, material) VALUES
+  (1, 'A/C'),
+  (2, 'ALEADO'),
+  (3, 'INOX');
+
+-- Gestor documental de los informes END (End_Informe: tipo de fichero 70, subir y ver; el trasmital lee
+-- los PDF llegados por correo del mismo tipo): tabla de vínculo, carpeta SFTP y campo principal.
+INSERT INTO rutas (id_ruta, ruta) VALUES (70, 'informes_laboratorio');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (70, 70, 'Informe laboratorio END', 'wm_uploads_informes_laboratorio', 70);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_end_informe', 1, 70, 1);
+
+-- Tipos de fichero del importador de cliente LorneRel (importacion_datos_cliente: CodTipoFicheroWdump/Sdump/Fjdump);
+-- el código resuelve id_tipo_fichero por cod_tipo_fichero.
+INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUES
+  (1, 'WDUMP'),
+  (2, 'SDUMP'),
+  (3, 'FJDUMP');
