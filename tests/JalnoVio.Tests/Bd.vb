@@ -5,7 +5,10 @@ Imports MySqlConnector
 ''' para que cada prueba cree sus propias filas y compruebe lo que el programa deja escrito.
 ''' </summary>
 Friend Module Bd
-    Friend Const CadenaConexion As String = "Server=127.0.0.1;Port=3306;Database=intranet;User ID=jalnovio;Password=jalnovio;AllowUserVariables=True;Allow Zero Datetime=True"
+    ' Las mismas claves de App.config con las que Conexion apunta el programa a esta máquina.
+    Friend ReadOnly CadenaConexion As String = String.Format("Server={0};Port={1};Database=intranet;User ID={2};Password={3};AllowUserVariables=True;Allow Zero Datetime=True",
+        Configuration.ConfigurationManager.AppSettings("DB_HOST"), Configuration.ConfigurationManager.AppSettings("DB_PORT_PRO"),
+        Configuration.ConfigurationManager.AppSettings("DB_USER"), Configuration.ConfigurationManager.AppSettings("DB_PASS"))
 
     Friend Function Ejecutar(sql As String, ParamArray parametros() As Object) As Integer
         Using cn As New MySqlConnection(CadenaConexion)
