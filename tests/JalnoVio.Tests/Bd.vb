@@ -1,0 +1,36 @@
+Imports MySqlConnector
+
+''' <summary>
+''' Acceso directo a la base intranet local (la que cargan scripts/servicios.sh y src/db/load.sh)
+''' para que cada prueba cree sus propias filas y compruebe lo que el programa deja escrito.
+''' </summary>
+Friend Module Bd
+    ' Las mismas claves de App.config con las que Conexion apunta el programa a esta máquina.
+    Friend ReadOnly CadenaConexion As String = String.Format("Server={0};Port={1};Database=intranet;User ID={2};Password={3};AllowUserVariables=True;Allow Zero Datetime=True",
+        Configuration.ConfigurationManager.AppSettings("DB_HOST"), Configuration.ConfigurationManager.AppSettings("DB_PORT_PRO"),
+        Configuration.ConfigurationManager.AppSettings("DB_USER"), Configuration.ConfigurationManager.AppSettings("DB_PASS"))
+
+    Friend Function Ejecutar(sql As String, ParamArray parametros() As Object) As Integer
+        Using cn As New MySqlConnection(CadenaConexion)
+            cn.Open()
+            Using cmd As New MySqlCommand(sql, cn)
+                For i = 0 To parametros.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, parametros(i))
+                Next
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Function
+
+    Friend Function Escalar(sql As String, ParamArray parametros() As Object) As Object
+        Using cn As New MySqlConnection(CadenaConexion)
+            cn.Open()
+            Using cmd As New MySqlCommand(sql, cn)
+                For i = 0 To parametros.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, parametros(i))
+                Next
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+End Module
