@@ -256,6 +256,103 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J23 · Consulta 9 "BD sold., EP sin Weld": soldadas en BD cuyo Weld Date del WDUMP está vacío
+    ' =============================================================================================
+    <Fact>
+    Public Sub J23_Consulta9_bd_soldada_ep_sin_weld_date()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-9")
+        Dim wps = Obra.Insertar("gstpr_calidad_wps", "procedimiento", "SMAW", "wps_portugal", "J18-WPS9-" & o.Id)
+        Dim espec = Obra.Insertar("gstpr_wm_uniones_especificacion", "cod_especificacion", "J18-ESP-" & o.Id)   ' sin combinación WPS
+        Dim sinWeldEp = o.Union(iso, "W1"), conWeldEp = o.Union(iso, "W2"), sinSoldar = o.Union(iso, "W3"), naEp = o.Union(iso, "W4")
+        For Each u In {sinWeldEp, conWeldEp, sinSoldar, naEp}
+            o.Generales(u, "cod_especificacion", espec)
+        Next
+        For Each u In {sinWeldEp, conWeldEp, naEp}
+            o.Produccion(u, "fecha_soldado", New Date(2025, 3, 5), "wps", wps)
+        Next
+        Dim fic = o.Wdump()
+        o.FilaWdump(fic, sinWeldEp, "J18-ISO-9", "W1", "Weld_Date", "")
+        o.FilaWdump(fic, conWeldEp, "J18-ISO-9", "W2", "Weld_Date", "2025-03-05", "WPS_No", "J18-WPS9-" & o.Id, "Welder", "S9")
+        o.FilaWdump(fic, sinSoldar, "J18-ISO-9", "W3", "Weld_Date", "")
+        o.FilaWdump(fic, naEp, "J18-ISO-9", "W4", "Weld_Date", "NA")
+        Using ui As New Ui(o)
+            ui.Pulsar("Exportar Excel")
+            Dim celdas = Xlsx.Celdas(ui.Consulta(9, "bd_soldado_ep_sin_weld_date_"))("Consulta_9")
+            Assert.Contains("W1", celdas)
+            Assert.Contains("W4", celdas)
+            Assert.DoesNotContain("W2", celdas)
+            Assert.DoesNotContain("W3", celdas)
+            Assert.Equal(1, celdas.Where(Function(c) c = "W1").Count())
+            Assert.Contains("Sin hash WPS (características)", celdas)   ' motivo_resumen se exporta
+            ' La unión W2, ya subida con el mismo perfil, propone soldador y WPS para las demás.
+            Assert.Contains(celdas, Function(c) c.StartsWith("Capacidad histórica EP (perfil, 1 uniones): soldador S9 + WPS J18-WPS9-" & o.Id))
+            Assert.DoesNotContain("id_union", celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
+    ' J24 · Consulta 10 "Producción bridadas": uniones bridadas con su par de apriete y pernos
+    ' =============================================================================================
+    <Fact>
+    Public Sub J24_Consulta10_produccion_bridadas()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-10")
+        Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "8""", "diametro_centesimal", 8.0)
+        Dim perno = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "7/8""", "diametro_centesimal", 0.875)
+        Dim rating = Obra.Insertar("gstpr_iso_rating", "rating", "300#")
+        Dim mat = Obra.Insertar("gstpr_iso_material", "material", "J18-A105-" & o.Id)
+        Obra.Insertar("gstpr_wm_bridas_datos_par_apriete", "id_diametro", dia, "id_rating", rating, "id_serie", 1, "id_material", mat, "id_diametro_perno", perno, "n_pernos", 12, "par_100", "540")
+        Dim bridada = o.Union(iso, "B1"), soldada = o.Union(iso, "W1")
+        For Each u In {bridada, soldada}
+            o.Generales(u, "diametro", dia, "rating", rating, "material", mat)
+        Next
+        Obra.Insertar("gstpr_wm_datos_caracteristicas_union_bridada_generales", "id_union", bridada, "id_serie", 1, "par_apriete", 540)
+        o.Produccion(bridada, "fecha_embridado", New Date(2025, 3, 5), "fecha_apriete", New Date(2025, 3, 6))
+        Using ui As New Ui(o)
+            ui.EnVentana("Mando consulta 10", Sub(f) f.Close())
+            Dim celdas = Xlsx.Celdas(ui.Consulta(10, "datos_genericos_produccion_bridadas_"))("Produccion_bridadas")
+            Assert.Contains("B1", celdas)
+            Assert.DoesNotContain("W1", celdas)
+            Assert.Contains("12", celdas)                  ' n_pernos del catálogo de par de apriete
+            Assert.Contains("7/8""", celdas)              ' diámetro del perno
+            Assert.Contains("300#", celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
+    ' J25 · Consulta 11 "END sin producción": END pedidos o hechos sobre uniones sin producción
+    ' =============================================================================================
+    <Fact>
+    Public Sub J25_Consulta11_end_sin_produccion()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-11")
+        Dim rx = Obra.Insertar("gstpr_wm_end", "cod_end", "RX")
+        Dim sinFila = o.Union(iso, "W1"), sinSoldador = o.Union(iso, "W2"), completa = o.Union(iso, "W3")
+        o.Produccion(sinSoldador, "fecha_soldado", New Date(2025, 3, 5))
+        o.Produccion(completa, "fecha_soldado", New Date(2025, 3, 5), "soldador1", "918")
+        Dim remesa = Obra.Insertar("gstpr_wm_end_remesas", "cod_end_remesa", "REM-J18-" & o.Id, "id_asunto", o.Id)
+        Dim informe = Obra.Insertar("gstpr_wm_end_informes", "cod_end_informe", "INF-J18-" & o.Id, "id_asunto", o.Id, "f_crear", Now)
+        Dim rq1 = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", sinFila, "id_end", rx)
+        Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq1, "id_end_remesa", remesa)
+        Dim rq2 = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", sinSoldador, "id_end", rx)
+        Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq2, "id_end_informe", informe)
+        Obra.Insertar("gstpr_wm_end_requeridos", "id_union", completa, "id_end", rx)
+        Using ui As New Ui(o)
+            ui.EnVentana("Mando consulta 11", Sub(f) f.Close())
+            Dim celdas = Xlsx.Celdas(ui.Consulta(11, "end_sin_produccion_"))("END_sin_produccion")
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Uniones END sin producción: 2 (realizados: 1, marcadas: 1, en remesa: 1)"))
+            Assert.Contains("W1", celdas)
+            Assert.Contains("W2", celdas)
+            Assert.DoesNotContain("W3", celdas)
+            Assert.Contains("sin fila producción", celdas)
+            Assert.Contains("sin soldador", celdas)
+            Assert.Contains("REM-J18-" & o.Id, celdas)
+            Assert.Contains("INF-J18-" & o.Id, celdas)
+        End Using
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
