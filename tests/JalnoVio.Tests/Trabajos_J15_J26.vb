@@ -256,6 +256,39 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J22 · Consulta 8 "Resumen áreas": filtros de la vista previa y Excel Resumen / Detalle / Filtros
+    ' =============================================================================================
+    <Fact>
+    Public Sub J22_Consulta8_resumen_areas_con_filtros()
+        Dim o As New Obra()
+        Dim unidad = Obra.Insertar("DodoM_norravex_unidad", "cod_unidad", "J18-AREA8", "n_unidad", 8)
+        Dim contrato = Obra.Insertar("DodoM_norravex_contrato_unidad", "id_unidad", unidad)
+        Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-8", "id_contrato_unidad", contrato)
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "2""", "diametro_centesimal", 2.0)
+        Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F", "tipo_ubicacion", "1")
+        For Each cod In {"W1", "W2", "S1"}
+            Dim u = o.Union(iso, cod)
+            o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
+            o.Produccion(u, "fecha_soldado", Date.Today)
+        Next
+        Using ui As New Ui(o)
+            ui.EnVentana("Mando consulta 8", Sub(f)
+                                                  Ui.Todos(f).OfType(Of CheckBox)().First(Function(c) c.Text = "Sin uniones S%").Checked = True
+                                                  Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Aplicar filtros").PerformClick()
+                                              End Sub)
+            ui.Pulsar("Exportar Excel")
+            Dim hojas = Xlsx.Celdas(ui.Consulta(8, "resumen_areas_union_soportes_"))
+            Assert.Equal({"Resumen", "Detalle uniones", "Filtros"}, hojas.Keys.ToArray())
+            Assert.Contains("W1", hojas("Detalle uniones"))
+            Assert.Contains("W2", hojas("Detalle uniones"))
+            Assert.DoesNotContain("S1", hojas("Detalle uniones"))   ' filtro "Sin uniones S%"
+            Assert.Contains("J18-AREA8", hojas("Resumen"))
+            Assert.Contains("Filtros aplicados (consulta 8)", hojas("Filtros"))
+        End Using
+    End Sub
+
+    ' =============================================================================================
     ' J23 · Consulta 9 "BD sold., EP sin Weld": soldadas en BD cuyo Weld Date del WDUMP está vacío
     ' =============================================================================================
     <Fact>
