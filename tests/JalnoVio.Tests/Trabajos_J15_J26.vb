@@ -386,6 +386,35 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' J26 · Consulta 13 "Backlog END": cascada de END requeridos / ejecutados / pendientes por nivel
+    ' =============================================================================================
+    <Fact>
+    Public Sub J26_Consulta13_backlog_end()
+        Dim o As New Obra()
+        Dim unidad = Obra.Insertar("DodoM_norravex_unidad", "cod_unidad", "J18-AREA13", "n_unidad", 13)
+        Dim contrato = Obra.Insertar("DodoM_norravex_contrato_unidad", "id_unidad", unidad)
+        Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-13", "id_contrato_unidad", contrato)
+        Dim rx = Obra.Insertar("gstpr_wm_end", "cod_end", "RX")
+        Dim informe = Obra.Insertar("gstpr_wm_end_informes", "cod_end_informe", "INF-J18-13-" & o.Id, "id_asunto", o.Id, "f_crear", Now)
+        For Each cod In {"W1", "W2", "W3"}
+            Dim u = o.Union(iso, cod)
+            o.Produccion(u, "fecha_soldado", Date.Today.AddDays(-2), "soldador1", "918")
+            Dim rq = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", u, "id_end", rx, "f_crear", Now)
+            If cod = "W1" Then Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq, "id_end_informe", informe, "f_crear", Now)
+        Next
+        ' Panel_Informes_Consulta, como el panel resumen, crea sus Chart al cargar y bajo Mono no llega a
+        ' mostrarse; se comprueba lo que calcula su RefrescarAsync: instantánea del asunto y cascada por área.
+        Dim snap = InformesPorDiaConsultas.CargarSnapshotCache(o.Id, "", "")
+        Dim filtro As New InformesPorDiaConsultas.FiltroInformesConsulta With {.IdAsunto = o.Id, .FechaDesde = Date.Today.AddDays(-30), .FechaHasta = Date.Today, .Nivel = InformesPorDiaConsultas.NivelJerarquia.Area, .IncluirVisual = True, .IncluirRxAtt = True}
+        Dim fila = InformesPorDiaConsultas.ProyectarDashboardDesdeCache(snap, filtro).DetalleJerarquia.AsEnumerable().Single()
+        Assert.Equal("J18-AREA13", CStr(fila("dimension")))
+        Assert.Equal("RX", CStr(fila("cod_end")))
+        Assert.Equal(3, CInt(fila("requeridas")))
+        Assert.Equal(1, CInt(fila("ensayadas")))
+        Assert.Equal(2, CInt(fila("pendientes")))
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
