@@ -415,6 +415,81 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
+    ' Reglas y caminos de error de las consultas
+    ' =============================================================================================
+
+    ''' <summary>Sin el permiso de la consulta, o sin WDUMP importado, la consulta avisa y no escribe nada.</summary>
+    <Fact>
+    Public Sub Reglas_permiso_y_asunto_sin_wdump()
+        Dim o As New Obra()
+        o.Union(o.Iso("J18-ISO-R1"), "W1")
+        Using ui As New Ui(o, {"acceso_form_mando_consulta_4"})
+            Assert.Contains("No tiene permiso ""acceso_form_mando_consulta_1""", ui.Disparar(1))
+            Assert.Contains("Error ejecutando consulta 4: No existe último fichero WDUMP importado para el asunto " & o.Id, ui.Disparar(4))
+        End Using
+        Using ui As New Ui(o)
+            For Each n In {1, 5, 9}
+                Assert.Contains("No existe último fichero WDUMP", ui.Disparar(n))
+            Next
+            Assert.Contains("No existe último fichero WDUMP", ui.Disparar(7))
+        End Using
+        Assert.Null(Xlsx.Ultimo("datos_genericos_no_importables_" & o.Id & "_"))
+    End Sub
+
+    ''' <summary>Resultados vacíos: avisos propios, vista previa que no deja exportar y ningún fichero.</summary>
+    <Fact>
+    Public Sub Reglas_sin_datos_no_exporta()
+        Dim o As New Obra()
+        Dim u = o.Union(o.Iso("J18-ISO-R2"), "W1")
+        o.Produccion(u, "fecha_soldado", New Date(2020, 1, 10))   ' fuera del mes en curso
+        Using ui As New Ui(o)
+            Assert.Contains("No se encontraron uniones bridadas para el asunto.", ui.Disparar(10))
+            Assert.Contains("No hay uniones END sin producción en el asunto.", ui.Disparar(11))
+            ui.Pulsar("Exportar Excel")           ' consulta 2 sin producción en el mes: avisa y sigue abierta
+            ui.Pulsar("Cerrar sin exportar")
+            Assert.Contains("No hay datos para exportar.", ui.Disparar(2, "No hay datos para exportar."))
+        End Using
+        Assert.Null(Xlsx.Ultimo("datos_genericos_produccion_total_" & o.Id & "_"))
+    End Sub
+
+    ''' <summary>Vistas previas: "Generar" sin memoria, lote sin uniones pendientes y "Corregir distintos" sin filas elegidas.</summary>
+    <Fact>
+    Public Sub Reglas_vistas_previas_rechazan_acciones_vacias()
+        Dim o As New Obra()
+        Dim iso = o.Iso("J18-ISO-R3")
+        Dim w1 = o.Union(iso, "W1")
+        Dim mat = Obra.Insertar("gstpr_iso_material", "material", "J18-R3-A-" & o.Id)
+        Obra.Insertar("gstpr_iso_material", "material", "J18-R3-B-" & o.Id)
+        o.Generales(w1, "material", mat)
+        o.FilaWdump(o.Wdump(), w1, "J18-ISO-R3", "W1", "Material_Type", "J18-R3-B-" & o.Id)
+        Using ui As New Ui(o, {"acceso_form_mando_consulta_3", "acceso_form_mando_consulta_7", "acceso_form_desgloseproduccioninversiones"})
+            ui.Pulsar("Generar")
+            ui.EnVentana("Mando consulta 3", Sub(f)
+                                                  ' La unión se suelda mientras la vista previa está abierta: el lote la descarta.
+                                                  o.Produccion(w1, "fecha_soldado", Date.Today)
+                                                  Ui.Todos(f).OfType(Of DataGridView)().First().Rows(0).Cells("seleccionar").Value = True
+                                              End Sub)
+            ui.Pulsar("Guardar en memoria")
+            ui.Pulsar("Abrir en desglose producción")
+            ui.Pulsar("Cerrar sin exportar")
+            Dim m3 = ui.Disparar(3, "No quedan uniones pendientes")
+            Assert.Contains("No hay uniones guardadas en memoria.", m3)
+            Assert.Contains("No quedan uniones pendientes de soldadura en el lote.", m3)
+            Assert.False(Application.OpenForms.OfType(Of DesgloseProduccionInversiones)().Any())
+
+            ui.EnVentana("Mando consulta 7", Sub(f)
+                                                  Dim tabs = Ui.Todos(f).OfType(Of TabControl)().First()
+                                                  tabs.SelectedIndex = 1
+                                                  Ui.Todos(tabs.TabPages(1)).OfType(Of DataGridView)().First().ClearSelection()
+                                              End Sub)
+            ui.Pulsar("Corregir distintos (solo filas seleccionadas)")
+            ui.Pulsar("Cerrar sin exportar")
+            Assert.Contains("Seleccione una o más filas con diferencias en el grid.", ui.Disparar(7, "Seleccione una"))
+        End Using
+        Assert.Equal(CStr(mat), CStr(Obra.Fila("SELECT material FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NULL", w1)(0)))
+    End Sub
+
+    ' =============================================================================================
     ' Ayudas: datos de un asunto de prueba, conducción de la interfaz y lectura de .xlsx
     ' =============================================================================================
 
@@ -642,6 +717,15 @@ Public Class Trabajos_J15_J26
             Assert.True(errorMsg Is Nothing, errorMsg)
             Assert.True(fin, "La consulta " & n & " no terminó: " & String.Join(" | ", Mensajes))
             Return Xlsx.Ultimo(prefijo & Principal._asunto & "_")
+        End Function
+
+        ''' <summary>Pulsa el botón de la consulta n y devuelve los mensajes que muestra hasta que aparece el esperado (o el primero).</summary>
+        Public Function Disparar(n As Integer, Optional esperado As String = "") As String
+            Dim antes = Mensajes.Count
+            _limite = DateTime.UtcNow.AddSeconds(90)
+            Llamar("DispararMandoConsulta", n)
+            Esperar(Function() Mensajes.Skip(antes).Any(Function(m) m.Contains(esperado)))
+            Return String.Join(" | ", Mensajes.Skip(antes))
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
