@@ -851,6 +851,10 @@ WHERE p.f_eliminar IS NULL AND p.acceso = '1' AND p.cod_empleado = " & cod_emple
             End If
             sql = "INSERT INTO gstpr_acceso (usuario, fecha_acceso) VALUES (" & auth.id_empleado_auth & ", Now())"
             cnx.ManipuladorDatos(sql)
+            ' The main form closes this same row on exit (DodoMilenium_Closed uses id_acceso).
+            Using r = cnx.Consulta("SELECT LAST_INSERT_ID()")
+                If r.Read() Then frm.id_acceso = CInt(r(0))
+            End Using
 
             ' Hide rather than Close, so this form instance stays alive behind the main form.
             Me.Hide()
