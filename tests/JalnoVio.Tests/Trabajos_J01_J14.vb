@@ -42,6 +42,77 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J01_Rechaza_clave_erronea_campo_vacio_y_dominio_desconocido()
+        Using ui As New Ui()
+            Assert.Null(ui.Entrar(CorreoDemo, ""))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Rellene usuario (correo) y contraseña."))
+            Assert.Null(ui.Entrar(CorreoDemo, "otra-clave"))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Usuario o contraseña incorrectos."))
+            Assert.Null(ui.Entrar("nadie@dominio-sin-configurar.example", "x"))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Dominio no autorizado"))
+        End Using
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' J02 · Cambiar de entorno PRO ⇄ PRE (los dos apuntan a esta máquina por App.config)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J02_Cambiar_entorno_PRE_y_volver_a_PRO()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio")
+        Try
+            Using ui As New Ui()
+                EntornoPreMarcaVisual.Install()
+                Dim boton = Ui.Buscar(Of Button)(ui.Inicio, "btn_entorno")
+                boton.PerformClick()
+                ui.Bombear(300)
+                Assert.Equal("Preproduccion", Conexion.entorno)
+                Assert.Contains(ui.Mensajes, Function(m) m.Contains("Conectado a Preproducción"))
+                Assert.Equal("Entorno activo: PRE (41306)", Ui.Buscar(Of Label)(ui.Inicio, "lblEntornoActual").Text)
+                Assert.Equal("Preproduccion", New Conexion(Nothing).ModoEntornoResuelto)
+
+                ' Pulsar de nuevo vuelve a PRO sin preguntar.
+                boton.PerformClick()
+                ui.Bombear(300)
+                Assert.Equal("Produccion", Conexion.entorno)
+                Assert.Equal("modo pruebas (PRE)", boton.Text)
+
+                ' En PRE se entra igual: la sesión queda en la base del entorno y la ventana lleva la marca PRE.
+                boton.PerformClick()
+                ui.Bombear(300)
+                Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+                Assert.NotNull(shell)
+                Assert.True(ui.Esperar(Function() shell.Text.EndsWith(" · PRE"), 5000), shell.Text)
+                Assert.Equal(1L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM gstpr_acceso WHERE usuario = @p0", cod)))
+            End Using
+        Finally
+            Conexion.entorno = "Produccion"
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    ' J03 · Recordar credenciales 3 días en este equipo
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J03_Recordar_credenciales_tres_dias()
+        CrearUsuarioDemo("acceso_jalnovio")
+        Using ui As New Ui()
+            Assert.NotNull(ui.Entrar(CorreoDemo, ClaveDemo, recordar:=True))
+        End Using
+        Dim cache = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "JalnoVio", "login_cred_cache_v1.bin")
+        Assert.True(IO.File.Exists(cache))
+        Assert.DoesNotContain(ClaveDemo, IO.File.ReadAllText(cache))
+        ' El siguiente arranque rellena usuario y contraseña y deja marcada la casilla.
+        Using ui As New Ui()
+            Assert.Equal(CorreoDemo, Ui.Buscar(Of TextBox)(ui.Inicio, "email").Text)
+            Assert.Equal(ClaveDemo, Ui.Buscar(Of TextBox)(ui.Inicio, "password").Text)
+            Assert.True(Ui.Buscar(Of CheckBox)(ui.Inicio, "chk_recordar_credenciales").Checked)
+            ' Entrar sin la casilla borra lo recordado.
+            Assert.NotNull(ui.Entrar(CorreoDemo, ClaveDemo, recordar:=False))
+        End Using
+        Assert.False(IO.File.Exists(cache))
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
@@ -101,6 +172,8 @@ Public Class Trabajos_J01_J14
             Dim fin = DateTime.UtcNow.AddMilliseconds(ms)
             Do
                 Application.DoEvents()
+                ' Application.Run avisa de la inactividad; DoEvents no.
+                Application.RaiseIdle(EventArgs.Empty)
                 Thread.Sleep(10)
             Loop While DateTime.UtcNow < fin
         End Sub
@@ -109,6 +182,7 @@ Public Class Trabajos_J01_J14
             Dim fin = DateTime.UtcNow.AddMilliseconds(ms)
             Do
                 Application.DoEvents()
+                Application.RaiseIdle(EventArgs.Empty)
                 If condicion() Then Return True
                 Thread.Sleep(10)
             Loop While DateTime.UtcNow < fin
