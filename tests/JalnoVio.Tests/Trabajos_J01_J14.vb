@@ -113,6 +113,50 @@ Public Class Trabajos_J01_J14
         Assert.False(IO.File.Exists(cache))
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J06 · Elegir el asunto de trabajo (y reabrirlo al entrar)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J06_Elegir_asunto_y_reabrirlo_al_entrar()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio")
+        CrearAsunto(cod, "J06-A")
+        Dim a2 = CrearAsunto(cod, "J06-B")
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, a2)
+            Assert.Equal("(" & a2 & ") J06-B", Ui.Miembro(Of TextBox)(shell, "tb_asunto").Text)
+            Assert.Equal("Cliente J06-B", Ui.Miembro(Of Button)(shell, "bt_cliente").Text)
+            Dim idSub = Bd.Escalar("SELECT id_subasunto FROM subasuntos WHERE id_asunto = @p0 AND subasunto = '0'", a2)
+            Assert.Equal("(" & Convert.ToString(idSub) & ") 0_General", Ui.Buscar(Of TextBox)(shell, "tb_subasunto").Text)
+            shell.Close()
+        End Using
+        ' Al volver a entrar se reabre el último asunto elegido.
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            Assert.True(ui.Esperar(Function() Ui.Miembro(Of Button)(shell, "bt_cliente").Text = "Cliente J06-B", 10000))
+            Assert.Equal("(" & a2 & ") J06-B", Ui.Miembro(Of TextBox)(shell, "tb_asunto").Text)
+        End Using
+    End Sub
+
+    ''' <summary>Asunto visible para el empleado (permission_asunto) con cliente de contrato y subasunto 0.</summary>
+    Private Shared Function CrearAsunto(cod As Integer, nombre As String) As Integer
+        Dim id = CInt(Bd.Escalar("SELECT GREATEST(917000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos"))
+        Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", id, nombre)
+        Bd.Ejecutar("INSERT INTO permission_asunto (cod_empleado, id_asunto) VALUES (@p0, @p1)", cod, id)
+        Dim cli = Bd.Escalar("INSERT INTO clientes (cliente) VALUES (@p0) RETURNING id_cliente", "Cliente " & nombre)
+        Bd.Ejecutar("INSERT INTO DodoM_contrato_cliente (id_cliente, id_asunto) VALUES (@p0, @p1)", cli, id)
+        Bd.Ejecutar("INSERT INTO subasuntos (subasunto, nombre_subasunto, id_asunto) VALUES ('0', 'General', @p0)", id)
+        Return id
+    End Function
+
+    ''' <summary>Escribe el id en la caja de asunto de la cabecera y pulsa Intro, como el usuario.</summary>
+    Private Shared Sub ElegirAsunto(ui As Ui, shell As Form_DodoMilenium, idAsunto As Integer)
+        Dim tb = Ui.Miembro(Of TextBox)(shell, "tb_asunto")
+        tb.Text = idAsunto.ToString()
+        shell.Tb_asunto_KeyDown(tb, New KeyEventArgs(Keys.Enter))
+        ui.Bombear(300)
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
@@ -162,6 +206,14 @@ Public Class Trabajos_J01_J14
                     Yield n
                 Next
             Next
+        End Function
+
+        ''' <summary>Lee un campo o propiedad no público (controles Friend del diseñador, estado de la ventana).</summary>
+        Public Shared Function Miembro(Of T)(obj As Object, nombre As String) As T
+            Const f = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase
+            Dim p = obj.GetType().GetProperty(nombre, f)
+            If p IsNot Nothing Then Return CType(p.GetValue(obj), T)
+            Return CType(obj.GetType().GetField(nombre, f).GetValue(obj), T)
         End Function
 
         Public Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
