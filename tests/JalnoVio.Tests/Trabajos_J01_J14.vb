@@ -157,6 +157,35 @@ Public Class Trabajos_J01_J14
         ui.Bombear(300)
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J08 · Mi actividad · Actividad personal
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J08_Actividad_personal_del_dia_con_detalle()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mi_actividad")
+        Dim asunto = CrearAsunto(cod, "J08")
+        Dim alc = Bd.Escalar("INSERT INTO DodoM_porcentaje_end_alcance (id_asunto, nombre, n_filas, n_pares, e_crear, f_crear) VALUES (@p0, 'ALC-J08', 2, 1, @p1, NOW()) RETURNING id_alcance", asunto, cod.ToString())
+        For Each u In {"U1", "U2"}
+            Bd.Ejecutar("INSERT INTO DodoM_porcentaje_end_alcance_union (id_alcance, cod_isometrico, cod_union, cod_end) VALUES (@p0, 'ISO-J08', @p1, 'RX')", alc, u)
+        Next
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Rail(shell, "mi_log")
+            Dim dgv = Ui.Miembro(Of DataGridView)(shell, "_dgvActividad")
+            Dim fila = Function(concepto As String) dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("concepto").Value) = concepto)
+            Assert.Equal(1, CInt(fila("Alcances creados").Cells("n").Value))
+            Assert.Equal(2, CInt(fila("Uniones incluidas en ellos").Cells("n").Value))
+            Assert.Equal(0, CInt(fila("Remesas creadas").Cells("n").Value))
+            ' Doble clic en la cifra: los alcances del día; otro en el alcance: sus uniones.
+            ui.Llamar(shell, "OnActividadCellClick", dgv, New DataGridViewCellEventArgs(dgv.Columns("n").Index, fila("Alcances creados").Index))
+            Assert.Equal(1, dgv.Rows.Count)
+            Assert.Equal("ALC-J08", CStr(dgv.Rows(0).Cells("alcance").Value))
+            ui.Llamar(shell, "OnActividadCellClick", dgv, New DataGridViewCellEventArgs(0, 0))
+            Assert.Equal({"U1", "U2"}, dgv.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("union_cod").Value)).ToArray())
+        End Using
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
@@ -214,6 +243,23 @@ Public Class Trabajos_J01_J14
             Dim p = obj.GetType().GetProperty(nombre, f)
             If p IsNot Nothing Then Return CType(p.GetValue(obj), T)
             Return CType(obj.GetType().GetField(nombre, f).GetValue(obj), T)
+        End Function
+
+        ''' <summary>Pulsa el botón del carril lateral con esa clave (como el usuario).</summary>
+        Public Sub Rail(shell As Form_DodoMilenium, clave As String)
+            Dim b = Todos(shell).OfType(Of Button)().FirstOrDefault(Function(x) TypeOf x.Tag Is String AndAlso CStr(x.Tag) = clave)
+            Assert.True(b IsNot Nothing, "El carril no muestra " & clave)
+            Llamar(shell, "OnRailItemClick", b, EventArgs.Empty)
+            Bombear(300)
+        End Sub
+
+        ''' <summary>Llama a un manejador o método no público de la ventana.</summary>
+        Public Function Llamar(obj As Object, metodo As String, ParamArray args() As Object) As Object
+            Const f = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
+            Dim m = obj.GetType().GetMethods(f).First(Function(x) x.Name = metodo AndAlso x.GetParameters().Length = args.Length)
+            Dim r = m.Invoke(obj, args)
+            Bombear(100)
+            Return r
         End Function
 
         Public Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
