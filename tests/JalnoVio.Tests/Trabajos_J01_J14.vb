@@ -186,6 +186,33 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J09 · Mi actividad · Tareas pendientes
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J09_Tarea_nueva_y_marcada_hecha()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mi_actividad")
+        Dim asunto = CrearAsunto(cod, "J09")
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Rail(shell, "mi_tareas")
+            ui.Dialogo = Sub(dlg)
+                             Ui.Todos(dlg).OfType(Of TextBox)().First(Function(t) t.Multiline).Text = "Revisar soldaduras J09"
+                             Ui.Todos(dlg).OfType(Of Button)().First(Function(b) b.Text = "Guardar").PerformClick()
+                         End Sub
+            ui.Pulsar(shell, "Nueva tarea…")
+            Dim dgv = Ui.Miembro(Of DataGridView)(shell, "_dgvTareas")
+            Assert.True(ui.Esperar(Function() dgv.Rows.Count = 1, 10000))
+            Dim id = CInt(Bd.Escalar("SELECT id_tarea FROM DodoM_tarea_pendiente WHERE id_asunto = @p0 AND texto = 'Revisar soldaduras J09' AND prioridad = 2 AND e_asignado = @p1 AND e_crear = @p1 AND fecha_prevista = CURDATE() AND origen_tipo = 'LIBRE'", asunto, cod.ToString()))
+            Assert.Equal(id.ToString(), CStr(dgv.Rows(0).Cells(dgv.ColumnCount - 1).Value))
+            dgv.CurrentCell = dgv.Rows(0).Cells(1)
+            ui.Pulsar(shell, "Marcar hecha")
+            Assert.Equal(0, dgv.Rows.Count)
+            Assert.Equal(cod.ToString(), CStr(Bd.Escalar("SELECT e_concluir FROM DodoM_tarea_pendiente WHERE id_tarea = @p0 AND f_concluir IS NOT NULL", id)))
+        End Using
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
@@ -196,6 +223,9 @@ Public Class Trabajos_J01_J14
         Public ReadOnly Mensajes As New List(Of String)
         ''' <summary>Respuesta para cada MessageBox según su texto (por defecto Yes/OK).</summary>
         Public Respuesta As Func(Of String, DialogResult) = Function(t) DialogResult.Yes
+        ''' <summary>Lo que hace el "usuario" en cada diálogo modal propio del programa que se abre.</summary>
+        Public Dialogo As Action(Of Form)
+        Private ReadOnly _atendidos As New HashSet(Of Form)
         Public ReadOnly Inicio As Panel_Inicio
         Private ReadOnly _timer As New System.Windows.Forms.Timer() With {.Interval = 50}
 
@@ -215,6 +245,8 @@ Public Class Trabajos_J01_J14
                     Mensajes.Add(texto)
                     Dim r = Respuesta(texto)
                     f.DialogResult = If(r = DialogResult.None, DialogResult.OK, r)
+                ElseIf f.Modal AndAlso f.Visible AndAlso Dialogo IsNot Nothing AndAlso _atendidos.Add(f) Then
+                    Dialogo(f)
                 End If
             Next
         End Sub
@@ -250,6 +282,13 @@ Public Class Trabajos_J01_J14
             Dim b = Todos(shell).OfType(Of Button)().FirstOrDefault(Function(x) TypeOf x.Tag Is String AndAlso CStr(x.Tag) = clave)
             Assert.True(b IsNot Nothing, "El carril no muestra " & clave)
             Llamar(shell, "OnRailItemClick", b, EventArgs.Empty)
+            Bombear(300)
+        End Sub
+
+        ''' <summary>Pulsa el botón visible de la ventana que lleva ese texto.</summary>
+        Public Sub Pulsar(raiz As Control, texto As String)
+            Dim b = Todos(raiz).OfType(Of Button)().First(Function(x) x.Text = texto AndAlso x.Visible)
+            b.PerformClick()
             Bombear(300)
         End Sub
 
