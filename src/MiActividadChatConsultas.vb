@@ -85,7 +85,7 @@ Public NotInheritable Class MiActividadChatConsultas
             "       (SELECT GROUP_CONCAT(CASE WHEN " & SqlNombreEmpleado("e") & " <> '' THEN " & SqlNombreEmpleado("e") & " ELSE o.cod_empleado END" & vbCrLf &
             "                            ORDER BY e.apellidos, e.nombre SEPARATOR ', ')" & vbCrLf &
             "          FROM DodoM_chat_participante o" & vbCrLf &
-            "          LEFT JOIN empleados e ON CONVERT(e.cod_empleado, CHAR) = o.cod_empleado" & vbCrLf &
+            "          LEFT JOIN empleados e ON e.cod_empleado = o.cod_empleado" & vbCrLf &
             "         WHERE o.id_conversacion = c.id_conversacion AND o.f_abandonar IS NULL AND o.cod_empleado <> @cod) AS otros," & vbCrLf &
             "       um.texto AS ultimo_texto, um.f_crear AS f_ultimo," & vbCrLf &
             "       (SELECT COUNT(*) FROM DodoM_chat_mensaje m" & vbCrLf &
@@ -140,7 +140,7 @@ Public NotInheritable Class MiActividadChatConsultas
             "  FROM DodoM_chat_mensaje m" & vbCrLf &
             "  INNER JOIN DodoM_chat_participante p" & vbCrLf &
             "          ON p.id_conversacion = m.id_conversacion AND p.cod_empleado = @cod AND p.f_abandonar IS NULL" & vbCrLf &
-            "  LEFT JOIN empleados e ON CONVERT(e.cod_empleado, CHAR) = m.e_crear" & vbCrLf &
+            "  LEFT JOIN empleados e ON e.cod_empleado = m.e_crear" & vbCrLf &
             "  WHERE m.id_conversacion = @c" & vbCrLf &
             "  ORDER BY m.id_mensaje DESC LIMIT @max) x" & vbCrLf &
             "ORDER BY x.id_mensaje ASC"

@@ -213,6 +213,40 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J10 · Mi actividad · Comunicaciones internas
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J10_Conversacion_con_un_companero()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mi_actividad")
+        Dim asunto = CrearAsunto(cod, "J10")
+        Dim nombre = "Compañero J10 " & cod
+        Dim otro = CInt(Bd.Escalar("INSERT INTO empleados (nombre, apellidos) VALUES ('J10', @p0) RETURNING cod_empleado", nombre))
+        Bd.Ejecutar("INSERT INTO permission_user (user_id, permission_id) SELECT @p0, id FROM permissions WHERE slug = 'acceso_jalnovio'", otro)
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Rail(shell, "mi_chat")
+            ui.Dialogo = Sub(dlg)
+                             Ui.Todos(dlg).OfType(Of TextBox)().First().Text = nombre
+                             Ui.Todos(dlg).OfType(Of CheckedListBox)().First().SetItemChecked(0, True)
+                             Ui.Todos(dlg).OfType(Of Button)().First(Function(b) b.Text = "Abrir").PerformClick()
+                         End Sub
+            ui.Pulsar(shell, "Nueva…")
+            Dim conv = CInt(Bd.Escalar("SELECT id_conversacion FROM DodoM_chat_conversacion WHERE id_asunto = @p0 AND e_crear = @p1 AND es_grupo = 0", asunto, cod.ToString()))
+            Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_chat_participante WHERE id_conversacion = @p0 AND cod_empleado IN (@p1, @p2)", conv, cod.ToString(), otro.ToString())))
+            Dim txt = Ui.Miembro(Of TextBox)(shell, "_txtMensaje")
+            txt.Text = "Hola, revisa la unión 7"
+            ui.Pulsar(shell, "Enviar")
+            Assert.True(ui.Esperar(Function() txt.Text = "", 10000), "envío: " & String.Join(" | ", ui.Mensajes))
+            Assert.Equal("Hola, revisa la unión 7", CStr(Bd.Escalar("SELECT texto FROM DodoM_chat_mensaje WHERE id_conversacion = @p0 AND e_crear = @p1", conv, cod.ToString())))
+            Assert.True(ui.Esperar(Function() Ui.Todos(Ui.Miembro(Of Control)(shell, "_pnlMensajes")).Any(Function(c) c.Text.Contains("Hola, revisa la unión 7")), 5000), "burbuja: " & String.Join(" | ", ui.Mensajes))
+            ' Salir del hilo (se confirma con Sí).
+            ui.Pulsar(shell, "Salir del hilo")
+            Assert.Equal(1L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_chat_participante WHERE id_conversacion = @p0 AND cod_empleado = @p1 AND f_abandonar IS NOT NULL", conv, cod.ToString())))
+        End Using
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
