@@ -247,6 +247,45 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J11 · Simular los permisos de otro empleado (administradores)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J11_Simular_permisos_de_un_empleado_y_restaurar()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mandos_consultas", "acceso_form_mi_actividad")
+        Bd.Ejecutar("INSERT INTO role_user (user_id, role_id) SELECT @p0, id FROM roles WHERE slug = 'admin'", cod)
+        Dim asunto = CrearAsunto(cod, "J11-admin")
+        Dim otro = CInt(Bd.Escalar("INSERT INTO empleados (nombre, apellidos, nombre_completo) VALUES ('Sim', 'J11', 'J11, Sim') RETURNING cod_empleado"))
+        For Each slug In {"acceso_jalnovio", "acceso_form_mandos_consultas"}
+            Bd.Ejecutar("INSERT INTO permission_user (user_id, permission_id) SELECT @p0, id FROM permissions WHERE slug = @p1", otro, slug)
+        Next
+        Dim asuntoOtro = CrearAsunto(otro, "J11-otro")
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            Dim titulo = shell.Text
+            Dim rail = Function(clave As String) Ui.Todos(shell).OfType(Of Button)().Any(Function(b) TypeOf b.Tag Is String AndAlso CStr(b.Tag) = clave)
+            Assert.True(rail("mi_log"))
+            ui.Rail(shell, "consultas")
+            ui.Dialogo = Sub(dlg)
+                             Ui.Miembro(Of TextBox)(dlg, "_txtCodEmpleado").Text = otro.ToString()
+                             ui.Pulsar(dlg, "Cargar vista previa")
+                             ui.Pulsar(dlg, "Aplicar simulación")
+                         End Sub
+            ui.Pulsar(shell, "Simular permisos")
+            Assert.Contains("SIM: empleado " & otro & " · J11, Sim", shell.Text)
+            Assert.False(rail("mi_log"))
+            Assert.Equal({"(" & asuntoOtro & ") J11-otro"}, Ui.Miembro(Of List(Of String))(shell, "todos_datos").ToArray())
+            ' Restaurar devuelve el perfil real.
+            ui.Dialogo = Sub(dlg) ui.Pulsar(dlg, "Restaurar mis permisos")
+            ui.Rail(shell, "consultas")
+            ui.Pulsar(shell, "Simular permisos")
+            Assert.Equal(titulo, shell.Text)
+            Assert.True(rail("mi_log"))
+            Assert.Contains("(" & asunto & ") J11-admin", Ui.Miembro(Of List(Of String))(shell, "todos_datos"))
+        End Using
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
