@@ -148,9 +148,9 @@ Public Module TelemetriaUi
             If _versionResuelta Then Return _versionApp
             Dim ver As String = ""
             Try
-                If ApplicationDeployment.IsNetworkDeployed Then
-                    ver = ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString()
-                End If
+                ' In its own method: where System.Deployment is missing (Mono) the failure to load
+                ' the type is raised at this call and caught here.
+                ver = VersionClickOnce()
             Catch
             End Try
             If String.IsNullOrEmpty(ver) Then
@@ -222,6 +222,11 @@ Public Module TelemetriaUi
     End Sub
 
     ' Helpers de formato para el INSERT (evitando depender de otros modulos).
+    Private Function VersionClickOnce() As String
+        If ApplicationDeployment.IsNetworkDeployed Then Return ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString()
+        Return ""
+    End Function
+
     Private Function Nz(v As Integer?) As String
         ' Invariant culture keeps numbers free of locale digits or separators inside the SQL text.
         If v.HasValue Then Return v.Value.ToString(System.Globalization.CultureInfo.InvariantCulture)

@@ -2598,7 +2598,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_telemetria_ui` (
   `ms_cpu` INT NULL,
   `filas` VARCHAR(255) NULL,
   `usuario` VARCHAR(255) NULL,
-  `version_app` INT NULL,
+  `version_app` VARCHAR(20) NULL,
   `entorno` VARCHAR(255) NULL,
   `contexto` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,

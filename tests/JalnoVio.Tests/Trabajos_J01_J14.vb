@@ -286,6 +286,57 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J12 · Consulta de telemetría UI y su exportación a Excel
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J12_Telemetria_consulta_y_exportacion()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_telemetria_consulta")
+        Dim asunto = CrearAsunto(cod, "J12")
+        ' Lo que la aplicación anota en segundo plano (TelemetriaUi), con un usuario propio.
+        Dim usuario = "j12-" & cod
+        For Each t In {100, 200, 300}
+            TelemetriaUi.Registrar("j12.abrir_formulario", t, t \ 2, Nothing, 1, asunto, usuario)
+        Next
+        Assert.True(Esperar(Function() Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_telemetria_ui WHERE usuario = @p0", usuario)) = 3))
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Rail(shell, "telemetria")
+            Dim frm = Application.OpenForms.OfType(Of Telemetria_Consulta)().Single()
+            Ui.Miembro(Of TextBox)(frm, "txtUsuario").Text = usuario
+            ui.Pulsar(frm, "Actualizar")
+            Dim resumen = Ui.Miembro(Of DataGridView)(frm, "dgvResumen")
+            Assert.True(ui.Esperar(Function() resumen.Rows.Count = 1), String.Join(" | ", ui.Mensajes))
+            Dim fila = resumen.Rows(0)
+            Assert.Equal("j12.abrir_formulario", CStr(fila.Cells("accion").Value))
+            Assert.Equal(3L, Convert.ToInt64(fila.Cells("ejecuciones").Value))
+            Assert.Equal(200L, Convert.ToInt64(fila.Cells("media_ms").Value))
+            Assert.Equal(300L, Convert.ToInt64(fila.Cells("p95_ms").Value))
+            Assert.Equal(50L, Convert.ToInt64(fila.Cells("pct_sql").Value))
+            Assert.Equal(3, Ui.Miembro(Of DataGridView)(frm, "dgvDetalle").Rows.Count)
+            ui.Pulsar(frm, "Exportar Excel")
+            Dim aviso = ui.Mensajes.Last()
+            Assert.Contains("Excel generado correctamente", aviso)
+            Dim rutas = aviso.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.Trim().EndsWith(".xlsx")).Select(Function(l) l.Trim()).ToList()
+            Assert.Equal(2, rutas.Count)
+            For Each r In rutas
+                Assert.True(IO.File.Exists(r), r)
+                Assert.Equal("PK", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(r), 0, 2))
+                IO.File.Delete(r)
+            Next
+        End Using
+    End Sub
+
+    Private Shared Function Esperar(condicion As Func(Of Boolean), Optional ms As Integer = 10000) As Boolean
+        Dim fin = DateTime.UtcNow.AddMilliseconds(ms)
+        Do
+            If condicion() Then Return True
+            Thread.Sleep(50)
+        Loop While DateTime.UtcNow < fin
+        Return False
+    End Function
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
