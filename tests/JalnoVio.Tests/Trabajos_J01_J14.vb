@@ -337,6 +337,44 @@ Public Class Trabajos_J01_J14
         Return False
     End Function
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J13 · Automatización LorneRel en segundo plano: bandeja, ciclo de 15 min y ventana MFA
+    ' (robot sustituto de stubs/LorneRelRobot por LORNEREL_ROBOT_PATH)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J13_Automatizacion_LorneRel_ciclo_y_MFA()
+        Assert.False(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("LORNEREL_ROBOT_PATH")), "LORNEREL_ROBOT_PATH")
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_lornerel_encolar_informes")
+        Dim asunto = CrearAsunto(cod, "J13")
+        LorneRel_Credenciales.Guardar(cod, "tecnico.j13", "clave-portal", True, True)
+        Dim cola = Bd.Escalar("INSERT INTO DodoM_lornerel_cola_subida (id_asunto, estado, cod_isometrico, cod_union, cod_end, e_crear, e_autorizar, intentos, f_crear) VALUES (@p0, 'AUTORIZADO', 'ISO-J13', 'U1', 'RX', @p1, @p1, 0, NOW()) RETURNING id_cola", asunto, cod.ToString())
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            Assert.True(ui.Esperar(Function() Ui.Miembro(Of Object)(shell, "_lorneRelAutomation") IsNot Nothing, 5000))
+            Dim host = Ui.Miembro(Of LorneRel_AutomationHost)(shell, "_lorneRelAutomation")
+            Dim tray = Ui.Miembro(Of NotifyIcon)(host, "_tray")
+            Assert.Equal("LorneRel · OK", tray.Text)
+
+            ' Tic del ciclo de 15 minutos: lanza el robot con las filas AUTORIZADO del usuario.
+            ui.Llamar(host, "OnCicloTick", Nothing, EventArgs.Empty)
+            Assert.Equal("ERROR", CStr(Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_subida WHERE id_cola = @p0", cola)))
+            Assert.Equal(1, CInt(Bd.Escalar("SELECT intentos FROM DodoM_lornerel_cola_subida WHERE id_cola = @p0", cola)))
+            Assert.Contains("robot sustituto", CStr(Bd.Escalar("SELECT resultado_subida FROM DodoM_lornerel_cola_subida WHERE id_cola = @p0", cola)))
+            Assert.Contains("Robot lanzado", tray.BalloonTipText)
+            Assert.Equal("LorneRel · OK", tray.Text)
+
+            ' El robot espera la aprobación MFA en el móvil: aparece la ventana con el número.
+            IO.File.WriteAllText(LorneRel_MfaEstado.RutaFichero, "{""estado"": ""pending"", ""tipo"": ""number_matching"", ""numero"": ""47"", ""authId"": " & cod & ", ""expiresUtc"": """ & DateTimeOffset.UtcNow.AddMinutes(2).ToString("o") & """}")
+            Assert.True(ui.Esperar(Function() Application.OpenForms.OfType(Of LorneRel_MfaForm)().Any(Function(f) f.Visible), 5000))
+            Assert.Equal("LorneRel · MFA 47 · confirma en Authenticator", tray.Text)
+            ' Aprobada: la ventana se oculta y el estado vuelve a idle.
+            IO.File.WriteAllText(LorneRel_MfaEstado.RutaFichero, "{""estado"": ""ok""}")
+            Assert.True(ui.Esperar(Function() Not Application.OpenForms.OfType(Of LorneRel_MfaForm)().Any(Function(f) f.Visible), 5000))
+            Assert.Equal("idle", LorneRel_MfaEstado.Leer().Estado)
+            Assert.Equal("LorneRel · OK", tray.Text)
+        End Using
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
