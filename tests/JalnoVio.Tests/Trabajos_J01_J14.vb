@@ -375,6 +375,58 @@ Public Class Trabajos_J01_J14
         End Using
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J14 · Instalar o actualizar el robot LorneRel (la página de instalación y el servidor de
+    ' actualizaciones no se alcanzan aquí: se sigue hasta la pregunta y la comprobación)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J14_Instalar_robot_desde_origen_local_y_comprobar_actualizacion()
+        Dim exeSustituto = Environment.GetEnvironmentVariable("LORNEREL_ROBOT_PATH")
+        Dim saltar = Environment.GetEnvironmentVariable("LORNEREL_SKIP_UPDATE")
+        Assert.False(String.IsNullOrEmpty(exeSustituto), "LORNEREL_ROBOT_PATH")
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_lornerel_encolar_informes")
+        Dim asunto = CrearAsunto(cod, "J14")
+        Dim instalado = IO.Path.Combine(LorneRel_RobotLauncher.DirBinRobot, LorneRel_RobotLauncher.NombreExeRobot)
+        Dim junto = IO.Path.Combine(LorneRel_RobotLauncher.DirJuntoAJalnoVio(), "LorneRelRobot")
+        Dim limpiar = Sub()
+                          For Each d In {LorneRel_RobotLauncher.DirBinRobot, junto}
+                              If IO.Directory.Exists(d) Then IO.Directory.Delete(d, True)
+                          Next
+                      End Sub
+        Try
+            Environment.SetEnvironmentVariable("LORNEREL_ROBOT_PATH", Nothing)
+            limpiar()
+            Using ui As New Ui()
+                ui.Respuesta = Function(t) DialogResult.No
+                Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+                ui.Rail(shell, "lornerel_robot_install")
+                Assert.Contains(ui.Mensajes, Function(m) m.Contains("no está en este PC") AndAlso m.Contains(LorneRel_RobotLauncher.UrlInstalacionApps))
+            End Using
+            ' Con un origen local (LORNEREL_ROBOT_SOURCE) el arranque de la sesión lo instala en la carpeta estable.
+            Environment.SetEnvironmentVariable("LORNEREL_ROBOT_SOURCE", IO.Path.GetDirectoryName(exeSustituto))
+            Using ui As New Ui()
+                ui.Respuesta = Function(t) DialogResult.No
+                Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+                Assert.True(IO.File.Exists(instalado))
+                ui.Mensajes.Clear()
+                ui.Rail(shell, "lornerel_robot_install")
+                Assert.Contains(ui.Mensajes, Function(m) m.Contains("ya está instalado en este PC") AndAlso m.Contains(instalado))
+            End Using
+            ' Comprobación forzada de versión: latest.json no se alcanza; se queda la versión local.
+            Dim r = LorneRel_RobotUpdater.ComprobarYAplicarSiHaceFalta(True)
+            Assert.False(r.Actualizado)
+            Assert.Equal("0.0.0-sustituto", r.VersionLocal)
+            Assert.True(r.Mensaje.StartsWith("Update no aplicado") OrElse r.Mensaje.StartsWith("No se pudo leer latest.json"), r.Mensaje)
+            Environment.SetEnvironmentVariable("LORNEREL_SKIP_UPDATE", "1")
+            Assert.Equal("Update omitido (LORNEREL_SKIP_UPDATE).", LorneRel_RobotUpdater.ComprobarYAplicarSiHaceFalta().Mensaje)
+        Finally
+            Environment.SetEnvironmentVariable("LORNEREL_ROBOT_PATH", exeSustituto)
+            Environment.SetEnvironmentVariable("LORNEREL_ROBOT_SOURCE", Nothing)
+            Environment.SetEnvironmentVariable("LORNEREL_SKIP_UPDATE", saltar)
+            limpiar()
+        End Try
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
