@@ -33,7 +33,7 @@ CREATE TABLE IF NOT EXISTS `auth_externos_autorizados` (
   `activo` TINYINT(1) NULL,
   `id_proveedor` INT NULL,
   `email_externo` VARCHAR(255) NULL,
-  `email_externo_norm` VARCHAR(255) NULL,
+  `email_externo_norm` VARCHAR(255) AS (LOWER(TRIM(`email_externo`))) STORED,
   `f_modificar` DATETIME NULL,
   `observaciones` TEXT NULL,
   PRIMARY KEY (`id_aut_externo`)

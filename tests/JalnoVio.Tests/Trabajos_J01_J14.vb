@@ -427,6 +427,52 @@ Public Class Trabajos_J01_J14
         End Try
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J04 · Alta de un usuario externo (Microsoft 365) en su primer acceso. El inicio de sesión de
+    ' Microsoft no se alcanza aquí: se entra por lo que hace Panel_Inicio cuando el proveedor responde
+    ' «autenticado, pero sin registrar».
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J04_Alta_de_externo_nuevo_tras_Microsoft()
+        Dim sufijo = DateTime.UtcNow.Ticks Mod 10000000
+        Dim correo = "ext" & sufijo & "@contrata.example"
+        Dim dni = "Y" & sufijo.ToString("0000000") & "Z"
+        Using ui As New Ui()
+            ui.Dialogo = Sub(dlg)
+                             If dlg.Text.EndsWith("DNI/NIE") Then
+                                 Ui.Miembro(Of TextBox)(dlg, "txtDni").Text = " " & dni.ToLowerInvariant() & " "
+                             Else
+                                 Assert.Equal(dni, Ui.Miembro(Of TextBox)(dlg, "txtDni").Text)
+                                 Ui.Miembro(Of TextBox)(dlg, "txtNombre").Text = "Rui"
+                                 Ui.Miembro(Of TextBox)(dlg, "txtApellidos").Text = "Costa Silva"
+                                 Ui.Miembro(Of TextBox)(dlg, "txtNacionalidad").Text = "Portuguesa"
+                                 Ui.Miembro(Of TextBox)(dlg, "txtEmailPersonal").Text = "Rui.Costa@Correo.example"
+                             End If
+                             ui.Pulsar(dlg, "Aceptar")
+                         End Sub
+            Dim cod = RegistrarExterno(ui, correo, proveedor:=7, tenant:="tenant-j04")
+            Assert.True(cod > 0, String.Join(" | ", ui.Mensajes))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Usuario externo creado correctamente en empleados (cod_empleado=" & cod & ")"))
+            Assert.Equal("Costa Silva, Rui|Portuguesa|" & dni & "|" & dni & "||Dodo|0|rui.costa@correo.example",
+                         CStr(Bd.Escalar("SELECT CONCAT_WS('|', nombre_completo, nacionalidad, dni_sf, dni_x, dni_letra, is_origen, is_activo_doraemom, email_personal) FROM empleados WHERE cod_empleado = @p0", cod)))
+            Assert.Equal(cod.ToString() & "|7|tenant-j04|1", CStr(Bd.Escalar("SELECT CONCAT_WS('|', cod_empleado, id_proveedor, tenant_id, activo) FROM auth_externos_autorizados WHERE email_externo = @p0", correo)))
+            ' En el siguiente acceso el proveedor ya lo encuentra autorizado.
+            Dim autorizado = New AuthRepository().ResolveEmpleadoExternoAutorizado(correo.ToUpperInvariant(), 7)
+            Assert.Equal(cod, autorizado.CodEmpleado)
+            Assert.Equal("tenant-j04", autorizado.TenantId)
+        End Using
+    End Sub
+
+    ''' <summary>Lo que Panel_Inicio hace cuando Microsoft autentica a un externo sin registrar; devuelve el cod_empleado (0 si no se completa).</summary>
+    Private Shared Function RegistrarExterno(ui As Ui, correo As String, proveedor As Integer, tenant As String) As Integer
+        Dim respuesta As New AuthAttemptResult With {.ProviderType = AuthProviderType.MicrosoftOidc, .NeedsExternalRegistration = True,
+                                                     .ExternalEmail = correo, .ExternalProviderId = proveedor, .ExternalTenantId = tenant}
+        Dim args As Object() = {respuesta, 0}
+        Dim ok = CBool(GetType(Panel_Inicio).GetMethod("RegistrarNuevoUsuarioExternoTrasAutenticacion", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(ui.Inicio, args))
+        Assert.Equal(ok, CInt(args(1)) > 0)
+        Return CInt(args(1))
+    End Function
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
