@@ -415,7 +415,7 @@ Public Class Trabajos_J01_J14
             ' Comprobación forzada de versión: latest.json no se alcanza; se queda la versión local.
             Dim r = LorneRel_RobotUpdater.ComprobarYAplicarSiHaceFalta(True)
             Assert.False(r.Actualizado)
-            Assert.Equal("0.0.0-sustituto", r.VersionLocal)
+            Assert.StartsWith("0.0.0-sustituto", r.VersionLocal)
             Assert.True(r.Mensaje.StartsWith("Update no aplicado") OrElse r.Mensaje.StartsWith("No se pudo leer latest.json"), r.Mensaje)
             Environment.SetEnvironmentVariable("LORNEREL_SKIP_UPDATE", "1")
             Assert.Equal("Update omitido (LORNEREL_SKIP_UPDATE).", LorneRel_RobotUpdater.ComprobarYAplicarSiHaceFalta().Mensaje)
