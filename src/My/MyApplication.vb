@@ -11,7 +11,8 @@ Namespace My
         Public Sub New()
             MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
             Me.IsSingleInstance = False
-            Me.EnableVisualStyles = True
+            ' The console backfill opens no window; under Mono, visual styles would need an X server.
+            Me.EnableVisualStyles = Not Environment.GetCommandLineArgs().Skip(1).Take(1).Any(Function(a) String.Equals(a, "--backfill-liberado", StringComparison.OrdinalIgnoreCase))
             Me.SaveMySettingsOnExit = True
             Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
         End Sub

@@ -473,6 +473,70 @@ Public Class Trabajos_J01_J14
         Return CInt(args(1))
     End Function
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J05 · Backfill por consola de las etapas de liberación de spool (22–25)
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J05_Backfill_liberado_por_consola()
+        Dim o = ObraLiberacion()
+        Dim log = IO.Path.Combine(IO.Path.GetTempPath(), "backfill_j05_" & o.Asunto & ".txt")
+        Dim etapas = Function(tramo As Integer) CStr(Bd.Escalar("SELECT IFNULL(GROUP_CONCAT(id_etapa_produccion ORDER BY id_etapa_produccion), '') FROM DodoM_tramos_fechas_datos WHERE id_tramo = @p0 AND f_eliminar IS NULL AND e_crear = '1000'", tramo))
+        ' Ensayo: calcula y lo deshace todo.
+        Assert.Equal(0, Backfill(o.Asunto, "--dry-run", "--out", log))
+        Dim texto = IO.File.ReadAllText(log)
+        Assert.Contains("modo=DRY-RUN entorno=PRE", texto)
+        Assert.Contains("isometricos a procesar = 1", texto)
+        Assert.Contains("segmentos_procesados=2 tramos=2 omitidos=0 errores=0", texto)
+        Assert.Contains("etapa 24 (", texto)
+        Assert.Contains("DRY-RUN [PRE/Preproduccion]: rollback", texto)
+        Assert.Equal("", etapas(o.Spool1))
+        ' De verdad: el spool soldado con su END informado queda liberado (campo: 24 pintura, 25 END); el otro no.
+        Assert.Equal(0, Backfill(o.Asunto, "--out", log))
+        Assert.Contains("APPLY [PRE/Preproduccion]: commit realizado.", IO.File.ReadAllText(log))
+        Assert.Equal("24,25", etapas(o.Spool1))
+        Assert.Equal("", etapas(o.Spool2))
+        IO.File.Delete(log)
+    End Sub
+
+    ''' <summary>Isométrico con dos spools (zona S): SP01 soldado con su Visual (100 %) en remesa e informe; SP02 sin soldar.</summary>
+    Private Shared Function ObraLiberacion() As (Asunto As Integer, Spool1 As Integer, Spool2 As Integer)
+        Dim id = Function(sql As String, p() As Object) Convert.ToInt32(Bd.Escalar(sql, p))
+        Dim asunto = id("INSERT INTO asuntos (asunto) VALUES ('J05') RETURNING id_asunto", {})
+        Bd.Ejecutar("INSERT INTO dodom_especificacion_porcentaje_end (id_end, id_asunto, porcentaje, f_crear) VALUES (1, @p0, 100, NOW())", asunto)
+        Dim tipo = id("INSERT INTO gstpr_iso_tipo_union (tipo_union, cuenta_soldadas) VALUES ('BW J05', '1') RETURNING id_tipo_union", {})
+        Dim zona = id("INSERT INTO gstpr_wm_ubicacion (cod_ubicacion, tipo_ubicacion) VALUES ('S', 'Taller') RETURNING id_ubicacion", {})
+        Dim iso = id("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, 'ISO-J05', NOW()) RETURNING id_isometrico", {asunto})
+        Dim spools As New List(Of Integer)
+        For Each sp In {"SP01", "SP02"}
+            Dim tr = id("INSERT INTO gstpr_wm_tramos (id_isometrico, cod_tramo, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_tramo", {iso, sp})
+            Dim u = id("INSERT INTO gstpr_wm_uniones (id_isometrico, id_tramo, cod_union, f_crear) VALUES (@p0, @p1, @p2, NOW()) RETURNING id_union", {iso, tr, "U" & sp})
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, zona_trabajo, f_crear) VALUES (@p0, @p1, @p2, @p3, NOW())", u, iso, tipo, zona)
+            If sp = "SP01" Then
+                Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado, f_crear) VALUES (@p0, NOW() - INTERVAL 2 DAY, NOW())", u)
+                Dim req = id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 1, NOW()) RETURNING id_end_requerido", {u})
+                Dim remesa = id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES ('REM-J05', @p0, NOW()) RETURNING id_end_remesa", {asunto})
+                Dim inf = id("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear) VALUES ('VT-J05', @p0, NOW()) RETURNING id_end_informe", {asunto})
+                Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, f_crear) VALUES (@p0, @p1, @p2, NOW())", req, remesa, inf)
+            End If
+            spools.Add(tr)
+        Next
+        Return (asunto, spools(0), spools(1))
+    End Function
+
+    ''' <summary>Ejecuta JalnoVio.exe --backfill-liberado como por consola (mono, sin pantalla) y devuelve su código de salida.</summary>
+    Private Shared Function Backfill(asunto As Integer, ParamArray opciones() As String) As Integer
+        Dim exe = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "JalnoVio.exe")
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ --backfill-liberado " & asunto & " " & String.Join(" ", opciones)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = IO.Path.GetTempPath()}
+        ' Por consola, sin servidor X.
+        psi.EnvironmentVariables.Remove("DISPLAY")
+        Using p = Process.Start(psi)
+            p.StandardOutput.ReadToEnd()
+            Assert.True(p.WaitForExit(120000))
+            Return p.ExitCode
+        End Using
+    End Function
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
