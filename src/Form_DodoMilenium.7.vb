@@ -347,6 +347,9 @@ Partial Public Class Form_DodoMilenium
         bt_cliente.Text = fn.Consulta_string("SELECT cliente FROM clientes WHERE id_cliente = " & id_cliente, "cliente")
         bt_cliente.Visible = True
         _id_cliente = id_cliente
+        ' "Leer Excel" imports into the active asunto, so the header button (disabled in the
+        ' designer) works once there is one.
+        Bt_leer_excel.Enabled = True
 
         ' Groups from the previous matter are removed before MostrarHomeTrasAsunto and Subasuntos
         ' add the new ones.

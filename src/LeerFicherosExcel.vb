@@ -269,10 +269,10 @@ salida:
                         conjunto_primario.Contains(ExcelSheet.Cells(fila_titulos, Col).value)
                     Next
 
-                    ' The counter starts at the table's next AUTO_INCREMENT value from
-                    ' information_schema.
-                    Dim id_desglose As Integer = fnc.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='" & StrDB &
-                                   "' and TABLE_NAME='DodoM_ImportarExcel_ficheros_desglose'", "auto_increment")
+                    ' The counter starts at the last id used (AUTO_INCREMENT - 1, as in
+                    ' Conexion.UltimoID), so after every insert it equals the id of the last one.
+                    Dim id_desglose As Integer = CInt(fnc.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='" & StrDB &
+                                   "' and TABLE_NAME='DodoM_ImportarExcel_ficheros_desglose'", "auto_increment")) - 1
 
 
                     ' One row is inserted per cell, with a separate insert_tabla call each. For

@@ -1293,6 +1293,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros` (
   `f_importacion` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
   PRIMARY KEY (`id_fichero`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1314,18 +1315,30 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_desglose` (
   `valor` TEXT NULL,
   `is_gestionado` TINYINT(1) NULL,
   `e_crear` VARCHAR(64) NULL,
-  `f_crear` DATETIME NULL
+  `f_crear` DATETIME NULL,
+  `id_desglose` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_desglose`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_pestanas` (
   `f_eliminar` DATETIME NULL,
   `is_importable` TINYINT(1) NULL,
-  `id_tipo_fichero_subir` INT NULL
+  `id_tipo_fichero_subir` INT NULL,
+  `id_tipo_fichero_pestana` INT NOT NULL AUTO_INCREMENT,
+  `nombre_pestana` VARCHAR(255) NULL,
+  `primera_columna` VARCHAR(10) NULL,
+  `ultima_columna` VARCHAR(10) NULL,
+  `fila_titulos` INT NULL,
+  `primera_fila` INT NULL,
+  PRIMARY KEY (`id_tipo_fichero_pestana`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_tiposFicheros` (
   `id_tipo_fichero_subir` INT NOT NULL AUTO_INCREMENT,
   `cod_tipo_fichero_subir` VARCHAR(255) NULL,
+  `nombre` VARCHAR(255) NULL DEFAULT '',
+  `formato_fecha` VARCHAR(255) NULL DEFAULT '',
+  `orden` VARCHAR(255) NULL DEFAULT '',
   PRIMARY KEY (`id_tipo_fichero_subir`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

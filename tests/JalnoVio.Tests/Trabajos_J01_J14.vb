@@ -537,6 +537,52 @@ Public Class Trabajos_J01_J14
         End Using
     End Function
 
+    ' ---------------------------------------------------------------------------------------------
+    ' J07 · «Leer Excel»: importar un libro de un tipo configurado al asunto
+    ' ---------------------------------------------------------------------------------------------
+    <Fact>
+    Public Sub J07_Leer_Excel_importa_el_libro_al_asunto()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio")
+        Dim asunto = CrearAsunto(cod, "J07")
+        Dim tipo = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_tiposFicheros (cod_tipo_fichero_subir, nombre, formato_fecha, orden) VALUES (@p0, @p1, 'dd/MM/yyyy', '1') RETURNING id_tipo_fichero_subir", "Soldadores J07 " & asunto, "SOLD_J07_" & asunto))
+        Dim pestana = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos', 'A', 'B', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
+        Dim campos As New Dictionary(Of String, Integer)
+        For Each c In {"Soldador", "Sello"}
+            campos(c) = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_ficheros_campos (cod_campo_excel, type, id_tipo_fichero_subir) VALUES (@p0, 'texto', @p1) RETURNING id_campo_excel", c, tipo))
+        Next
+        ' El libro que elige el usuario (hoja Datos: títulos en la fila 1, datos desde la 2).
+        Dim libro = IO.Path.Combine(IO.Path.GetTempPath(), "soldadores_j07_" & asunto & ".xlsx")
+        Dim dt As New DataTable()
+        dt.Columns.Add("Soldador") : dt.Columns.Add("Sello")
+        dt.Rows.Add("Ana Ruiz", "S-01") : dt.Rows.Add("Luis Gil", "S-02")
+        Assert.True(ExcelOpenXmlExport.ExportarDataTable(dt, libro, "Datos"))
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Respuesta = Function(t) If(t.Contains("Los datos a importar se subirán al asunto J07"), DialogResult.OK, DialogResult.Yes)
+            ui.Dialogo = Sub(dlg) ElegirFichero(ui, dlg, libro)
+            Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
+            Dim combo = Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero")
+            combo.SelectedValue = tipo
+            ' El tipo se aplica al dejar el desplegable (LostFocus).
+            shell.seleccionar_tipo_fichero_subir(combo, EventArgs.Empty)
+            ui.Bombear(300)
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("El fichero se ha importado correctamente"))
+            Assert.DoesNotContain(combo, shell.Controls.Find("cb_subir_fichero", True))
+        End Using
+        Dim fichero = CInt(Bd.Escalar("SELECT id_fichero FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0 AND id_tipo_fichero_subir = @p1 AND nombre_fichero = @p2 AND f_importacion IS NOT NULL AND e_crear = @p3", asunto, tipo, "Soldadores J07 " & asunto, cod.ToString()))
+        Dim filas = Bd.Escalar("SELECT GROUP_CONCAT(CONCAT(linea_excel, ':', id_campo_excel, '=', valor) ORDER BY linea_excel, id_campo_excel) FROM DodoM_ImportarExcel_ficheros_desglose WHERE id_fichero = @p0 AND id_tipo_fichero_pestana = @p1", fichero, pestana)
+        Assert.Equal(String.Format("2:{0}=Ana Ruiz,2:{1}=S-01,3:{0}=Luis Gil,3:{1}=S-02", campos("Soldador"), campos("Sello")), CStr(filas))
+        IO.File.Delete(libro)
+    End Sub
+
+    ''' <summary>En el diálogo Abrir de Mono: escribe la ruta en «File name» y pulsa «Open».</summary>
+    Private Shared Sub ElegirFichero(ui As Ui, dlg As Form, ruta As String)
+        Dim dialogo = Ui.Miembro(Of Object)(dlg, "owner")
+        Ui.Miembro(Of ComboBox)(dialogo, "fileNameComboBox").Text = ruta
+        ui.Pulsar(dlg, "Open")
+    End Sub
+
     ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
@@ -595,10 +641,15 @@ Public Class Trabajos_J01_J14
 
         ''' <summary>Lee un campo o propiedad no público (controles Friend del diseñador, estado de la ventana).</summary>
         Public Shared Function Miembro(Of T)(obj As Object, nombre As String) As T
-            Const f = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase
+            Const f = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
             Dim p = obj.GetType().GetProperty(nombre, f)
             If p IsNot Nothing Then Return CType(p.GetValue(obj), T)
-            Return CType(obj.GetType().GetField(nombre, f).GetValue(obj), T)
+            ' Los campos privados de las clases base se buscan en cada una.
+            Dim tipo = obj.GetType()
+            While tipo.GetField(nombre, f) Is Nothing
+                tipo = tipo.BaseType
+            End While
+            Return CType(tipo.GetField(nombre, f).GetValue(obj), T)
         End Function
 
         ''' <summary>Pulsa el botón del carril lateral con esa clave (como el usuario).</summary>
