@@ -92,7 +92,9 @@ Partial Public Class Funciones
                                         ht.Add("cambio", "True")
                                     End If
                                     Exit For
-                                ElseIf IsDBNull(vq.Value) Then
+                                ElseIf vq.Value.ToString = "" Then
+                                    ' NULL before: valores_before_update stores values with ToString, so a
+                                    ' NULL arrives here as "" (never as DBNull).
                                     If "" = first_convert Then
                                         ht.Add("cambio", "False")
                                     Else

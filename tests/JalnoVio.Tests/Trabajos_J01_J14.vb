@@ -567,7 +567,7 @@ Public Class Trabajos_J01_J14
             ' El tipo se aplica al dejar el desplegable (LostFocus).
             shell.seleccionar_tipo_fichero_subir(combo, EventArgs.Empty)
             ui.Bombear(300)
-            Assert.Contains(ui.Mensajes, Function(m) m.Contains("El fichero se ha importado correctamente"))
+            Assert.True(ui.Mensajes.Any(Function(m) m.Contains("El fichero se ha importado correctamente")), String.Join(" | ", ui.Mensajes))
             Assert.DoesNotContain(combo, shell.Controls.Find("cb_subir_fichero", True))
         End Using
         Dim fichero = CInt(Bd.Escalar("SELECT id_fichero FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0 AND id_tipo_fichero_subir = @p1 AND nombre_fichero = @p2 AND f_importacion IS NOT NULL AND e_crear = @p3", asunto, tipo, "Soldadores J07 " & asunto, cod.ToString()))
@@ -584,6 +584,117 @@ Public Class Trabajos_J01_J14
     End Sub
 
     ' =============================================================================================
+    ' Reglas y caminos de error en los que se apoyan estos trabajos
+    ' =============================================================================================
+
+    ''' <summary>J04: un DNI/NIE vacío no se acepta; un DNI ya en plantilla solo enlaza el correo; cancelar no registra nada.</summary>
+    <Fact>
+    Public Sub Reglas_alta_externo_dni_existente_vacio_y_cancelacion()
+        Dim sufijo = DateTime.UtcNow.Ticks Mod 10000000
+        Dim dni = "X" & sufijo.ToString("0000000") & "R"
+        Dim existente = CInt(Bd.Escalar("INSERT INTO empleados (nombre, apellidos, dni_sf) VALUES ('Eva', 'Plantilla', @p0) RETURNING cod_empleado", dni))
+        Dim correo = "eva" & sufijo & "@contrata.example"
+        Using ui As New Ui()
+            Dim errores As New List(Of String)
+            ui.Dialogo = Sub(dlg)
+                             ui.Pulsar(dlg, "Aceptar")
+                             errores.Add(Ui.Miembro(Of Label)(dlg, "lblError").Text)
+                             Assert.True(dlg.Visible)
+                             Ui.Miembro(Of TextBox)(dlg, "txtDni").Text = dni
+                             ui.Pulsar(dlg, "Aceptar")
+                         End Sub
+            Assert.Equal(existente, RegistrarExterno(ui, correo, 7, ""))
+            Assert.Equal({"Indique el DNI/NIE."}, errores.ToArray())
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Empleado existente localizado (cod_empleado=" & existente & ")"))
+            Assert.Equal(1L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM empleados WHERE dni_sf = @p0", dni)))
+            Assert.Equal(existente.ToString(), CStr(Bd.Escalar("SELECT cod_empleado FROM auth_externos_autorizados WHERE email_externo = @p0 AND activo = 1", correo)))
+
+            ui.Dialogo = Sub(dlg) ui.Pulsar(dlg, "Cancelar")
+            Dim otro = "nadie" & sufijo & "@contrata.example"
+            Assert.Equal(0, RegistrarExterno(ui, otro, 7, ""))
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Alta de usuario externo cancelada"))
+            Assert.Equal(0L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM auth_externos_autorizados WHERE email_externo = @p0", otro)))
+        End Using
+    End Sub
+
+    ''' <summary>J09, J11: una tarea sin texto no se guarda; sin rol admin no hay «Simular permisos».</summary>
+    <Fact>
+    Public Sub Reglas_tarea_vacia_y_simulacion_solo_admin()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mi_actividad", "acceso_form_mandos_consultas")
+        Dim asunto = CrearAsunto(cod, "Reglas")
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+
+            ui.Rail(shell, "mi_tareas")
+            Dim intentos = 0
+            ui.Dialogo = Sub(dlg)
+                             intentos += 1
+                             ui.Pulsar(dlg, "Guardar")
+                             Assert.True(dlg.Visible)
+                             ui.Pulsar(dlg, "Cancelar")
+                         End Sub
+            ui.Pulsar(shell, "Nueva tarea…")
+            Assert.Equal(1, intentos)
+            Assert.Equal(0L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_tarea_pendiente WHERE id_asunto = @p0", asunto)))
+
+            ui.Rail(shell, "consultas")
+            Assert.DoesNotContain(Ui.Todos(shell).OfType(Of Button)(), Function(b) b.Text = "Simular permisos" AndAlso b.Visible)
+        End Using
+    End Sub
+
+    ''' <summary>J05: un asunto no válido se rechaza; con --solo-iso solo se tocan esas iso y se vuelca su detalle.</summary>
+    <Fact>
+    Public Sub Reglas_backfill_asunto_no_valido_y_solo_iso()
+        Dim log = IO.Path.Combine(IO.Path.GetTempPath(), "backfill_reglas_" & DateTime.UtcNow.Ticks & ".txt")
+        Assert.Equal(0, Backfill(0, "--out", log))
+        Assert.Contains("ERROR: idAsunto no válido.", IO.File.ReadAllText(log))
+        IO.File.Delete(log)
+        Dim o = ObraLiberacion()
+        Assert.Equal(0, Backfill(o.Asunto, "--solo-iso", "OTRA-ISO", "--out", log))
+        Assert.Contains("solo_iso=OTRA-ISO", IO.File.ReadAllText(log))
+        Assert.Equal(0L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_tramos_fechas_datos WHERE id_tramo = @p0", o.Spool1)))
+        Assert.Equal(0, Backfill(o.Asunto, "--solo-iso", "ISO-J05", "--out", log))
+        Assert.Contains("--- detalle por iso/spool (validación) ---", IO.File.ReadAllText(log))
+        Assert.Contains("ISO-J05 / SP01 · etapa 25", IO.File.ReadAllText(log))
+        IO.File.Delete(log)
+    End Sub
+
+    ''' <summary>J07 y J13: el mismo libro no se vuelve a importar; sin «auto 15 min» el ciclo no lanza el robot.</summary>
+    <Fact>
+    Public Sub Reglas_libro_ya_importado_y_ciclo_sin_auto_autorizar()
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_lornerel_encolar_informes")
+        Dim asunto = CrearAsunto(cod, "Reglas2")
+        Dim tipo = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_tiposFicheros (cod_tipo_fichero_subir, nombre, formato_fecha, orden) VALUES (@p0, @p0, '', '') RETURNING id_tipo_fichero_subir", "REGLAS_" & asunto))
+        Bd.Ejecutar("INSERT INTO DodoM_ImportarExcel_ficheros (id_asunto, nombre_fichero, id_tipo_fichero_subir, f_creacion_fichero) VALUES (@p0, @p1, @p2, NOW() + INTERVAL 1 DAY)", asunto, "REGLAS_" & asunto, tipo)
+        LorneRel_Credenciales.Guardar(cod, "tecnico", "clave", False, True)
+        Dim cola = Bd.Escalar("INSERT INTO DodoM_lornerel_cola_subida (id_asunto, estado, e_autorizar, intentos, f_crear) VALUES (@p0, 'AUTORIZADO', @p1, 0, NOW()) RETURNING id_cola", asunto, cod.ToString())
+        Dim libro = IO.Path.Combine(IO.Path.GetTempPath(), "reglas_" & asunto & ".xlsx")
+        Dim dt As New DataTable()
+        dt.Columns.Add("A")
+        dt.Rows.Add("x")
+        Assert.True(ExcelOpenXmlExport.ExportarDataTable(dt, libro, "Datos"))
+        Using ui As New Ui()
+            Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
+            ElegirAsunto(ui, shell, asunto)
+            ui.Respuesta = Function(t) DialogResult.OK
+            ui.Dialogo = Sub(dlg) ElegirFichero(ui, dlg, libro)
+            Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
+            Dim combo = Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero")
+            combo.SelectedValue = tipo
+            shell.seleccionar_tipo_fichero_subir(combo, EventArgs.Empty)
+            ui.Bombear(300)
+            Assert.Contains(ui.Mensajes, Function(m) m.Contains("Hay una version superior del fichero seleccionado"))
+            Assert.Equal(1L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0", asunto)))
+
+            Dim host = Ui.Miembro(Of LorneRel_AutomationHost)(shell, "_lorneRelAutomation")
+            ui.Llamar(host, "OnCicloTick", Nothing, EventArgs.Empty)
+            Assert.Equal("AUTORIZADO", CStr(Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_subida WHERE id_cola = @p0", cola)))
+        End Using
+        IO.File.Delete(libro)
+    End Sub
+
+    ' =============================================================================================
     ' Ayuda de interfaz: un Panel_Inicio real, los MessageBox se cierran solos (respuesta elegida por
     ' texto) y se anotan en Mensajes; Bombear procesa la cola de mensajes de WinForms.
     ' =============================================================================================
@@ -596,6 +707,8 @@ Public Class Trabajos_J01_J14
         ''' <summary>Lo que hace el "usuario" en cada diálogo modal propio del programa que se abre.</summary>
         Public Dialogo As Action(Of Form)
         Private ReadOnly _atendidos As New HashSet(Of Form)
+        ''' <summary>Fallos dentro de los diálogos; Dispose los hace fallar en la prueba.</summary>
+        Public ReadOnly Fallos As New List(Of Exception)
         Public ReadOnly Inicio As Panel_Inicio
         Private ReadOnly _timer As New System.Windows.Forms.Timer() With {.Interval = 50}
 
@@ -616,7 +729,15 @@ Public Class Trabajos_J01_J14
                     Dim r = Respuesta(texto)
                     f.DialogResult = If(r = DialogResult.None, DialogResult.OK, r)
                 ElseIf f.Modal AndAlso f.Visible AndAlso Dialogo IsNot Nothing AndAlso _atendidos.Add(f) Then
-                    Dialogo(f)
+                    ' Fuera del tic, para que los MessageBox que abra el diálogo también se atiendan.
+                    Dim d = Dialogo
+                    f.BeginInvoke(New MethodInvoker(Sub()
+                                                        Try
+                                                            d(f)
+                                                        Catch ex As Exception
+                                                            Fallos.Add(ex)
+                                                        End Try
+                                                    End Sub))
                 End If
             Next
         End Sub
@@ -729,6 +850,7 @@ Public Class Trabajos_J01_J14
             Try : Inicio.Close() : Catch : End Try
             _timer.Stop()
             _timer.Dispose()
+            If Fallos.Count > 0 Then Throw New AggregateException(Fallos)
         End Sub
     End Class
 
