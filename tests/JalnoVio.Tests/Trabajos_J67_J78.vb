@@ -414,7 +414,7 @@ Public Class Trabajos_J67_J78
         Dim u2 = Nuevo("DodoM_norravex_unidad", "cod_unidad, n_unidad", "V" & o.Asunto, 2)
         Dim cu2 = Nuevo("DodoM_norravex_contrato_unidad", "id_unidad, id_contrato_cliente", u2, o.Contrato)
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
-        Dim diametro = Id("SELECT MIN(id_diametro) FROM gstpr_iso_diametros")
+        Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
@@ -549,7 +549,7 @@ Public Class Trabajos_J67_J78
     <Fact>
     Public Sub J75_Datos_de_la_union_caracteristicas_copiar_pegar_nombre_y_produccion()
         Dim o = NuevaObra(2)
-        Dim tipo = Id("SELECT MAX(id_tipo_union) FROM gstpr_iso_tipo_union")
+        Dim tipo = Nuevo("gstpr_iso_tipo_union", "tipo_union, cod", "SOLDADA J23", "SW")
         Bd.Ejecutar("UPDATE gstpr_wm_uniones SET is_produccion = 1 WHERE id_union = @p0", o.Uniones(1))
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionUniones(o)
@@ -590,7 +590,7 @@ Public Class Trabajos_J67_J78
     Public Sub J76_Configuracion_de_la_union_y_certificado_de_colada()
         Dim o = NuevaObra(1)
         Dim pieza = Nuevo("gstpr_prod_list_tipos_piezas", "tipo_pieza", "CODO J23")
-        Dim diametro = Id("SELECT MIN(id_diametro) FROM gstpr_iso_diametros")
+        Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
         Dim certificado = Nuevo("gstpr_wm_certificados_coladas", "cod_certificado_colada, id_asunto", "CERT-" & o.Asunto, o.Asunto)
         Using dlg As New Dialogos()
             Dim frm As New Configurador_uniones(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico = o.Iso}
