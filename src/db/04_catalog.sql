@@ -129,15 +129,17 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
 
--- Características de remesa e informe END con id fijo (constantes Car* del código).
+-- Características de remesa e informe END con id fijo (constantes Car* del código). datos_end_remesa y
+-- datos_end_informe devuelven el valor bajo cod_caracteristica, y End_Remesa/End_Informe/Ensayos leen
+-- "Laboratorio", "Fecha_end", "Ventana" y "Fecha_informe".
 INSERT INTO gstpr_wm_caracteristicas (id_caracteristica, cod_caracteristica, orden) VALUES
   (85, 'Código remesa', 85),
-  (86, 'Laboratorio remesa', 86),
-  (87, 'Fecha remesa', 87),
-  (88, 'Ventana END remesa', 88),
+  (86, 'Laboratorio', 86),
+  (87, 'Fecha_end', 87),
+  (88, 'Ventana', 88),
   (89, 'Código informe', 89),
-  (90, 'Laboratorio informe', 90),
-  (91, 'Fecha informe', 91),
+  (90, 'Laboratorio', 90),
+  (91, 'Fecha_informe', 91),
   (92, 'Técnico remesa', 92),
   (93, 'END remesa', 93),
   (94, 'Ubicación FS remesa', 94);
@@ -159,3 +161,100 @@ INSERT INTO DodoM_tablas_dataset (indice, cod_tabla, dataset_principal) VALUES
   (11, 'dt_pendientes_spools', 'cronograma'),
   (12, 'dt_pendientes_soportes', 'cronograma'),
   (13, 'dt_cronograma_horizontal', 'cronograma');
+
+-- Estados de fabricación que escribe el desglose de producción (guardar_produccion: fase 1 sin
+-- producción, 2 armado, 3 punteado, 4 soldado, 5 corte, 10 embridado, 11 apriete) con su avance
+-- de producción (Produccion_equipos, resumen de avances por tareas): cuentan las terminadas.
+INSERT IGNORE INTO gstpr_wm_estados_fabricacion (id_estado_fabricacion, cod_estado_fabricacion, orden, avance_produccion) VALUES
+  (1, 'SIN PRODUCCION', 1, 0), (2, 'ARMADO', 2, 0), (3, 'PUNTEADO', 3, 0), (4, 'SOLDADO', 4, 1),
+  (5, 'CORTADO', 5, 0), (10, 'EMBRIDADO', 10, 1), (11, 'APRETADO', 11, 1);
+
+-- Tipos de equipo con sitio fijo en la plantilla Resumen_parada (Formatos_Excel.7, primera_fila
+-- y fila_total; Resumen_Produccion junta 14 y 18).
+INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) VALUES
+  (1, 'COLAS'), (2, 'CUERPO BAJO'), (3, 'EXTRADOS'), (4, 'RASPADOR'), (5, 'QM'), (6, 'PED'),
+  (7, 'CALDERERIA'), (8, 'PESTANOS'), (9, 'MASILLADO'), (10, 'ENCOLADO'), (11, 'RESANADO'),
+  (12, 'LIJADO'), (13, 'APAREJADO'), (14, 'PREPARACION SUPERFICIE'), (15, 'PINTURA'),
+  (16, 'PULIDO INTERIOR CRISOL'), (17, 'VARIOS EXTRA LIMPIEZA'), (18, 'IMAGEN');
+
+-- Características configurables de isométrico (id_elemento_general 1, Gestion_Isometricos) y de
+-- unión (3, Gestion_Uniones): cod_caracteristica es la columna de
+-- gstpr_wm_datos_caracteristicas_isometrico/union_generales que se escribe; los valores se eligen de
+-- tabla_caracteristica (campoid, campo_nombre) o, con id_cuadro_herramienta 2, en un cuadro de
+-- texto. 18 es el tipo de unión (id que nombra el código); la 4, la hoja, se añade al código del
+-- isométrico en las listas por tarea.
+INSERT IGNORE INTO gstpr_wm_caracteristicas (id_caracteristica, id_tipo_caracteristica, orden, cod_caracteristica, cod, id_elemento_general, id_cuadro_herramienta, tabla_caracteristica, campoid, campo_nombre, filtro_especifico, order_by, filtro_asunto) VALUES
+  (1, 1, 1, 'linea', 'linea', 1, 5, 'gstpr_iso_linea', 'id_linea', 'linea', ' WHERE f_eliminar IS NULL', 'linea', 1),
+  (2, 1, 2, 'diametro', 'diametro', 1, 5, 'gstpr_iso_diametros', 'id_diametro', 'diametro_pulgadas', '', 'diametro_centesimal', 0),
+  (3, 1, 3, 'categoria', 'categoria', 1, 5, 'gstpr_prod_categorias_clientes', 'id_categoria_cliente', 'categoria_cliente', '', 'categoria_cliente', 0),
+  (4, 1, 4, 'hoja', 'hoja', 1, 5, 'gstpr_iso_hoja', 'id_hoja', 'hoja', '', 'hoja', 0),
+  (5, 1, 5, 'especificacion', 'especificacion', 1, 5, 'gstpr_iso_especificacion', 'id_especificacion', 'especificacion', '', 'especificacion', 0),
+  (6, 1, 6, 'modulo', 'modulo', 1, 5, 'gstpr_iso_modulo', 'id_modulo', 'modulo', '', 'modulo', 0),
+  (7, 1, 7, 'servicio', 'servicio', 1, 5, 'gstpr_iso_servicio', 'id_servicio', 'servicio', '', 'servicio', 0),
+  (8, 1, 8, 'System', 'System', 1, 5, 'gstpr_iso_system', 'id_system', 'system', '', 'system', 0),
+  (9, 1, 9, 'unidad', 'unidad', 1, 5, 'gstpr_iso_unidad', 'id_unidad', 'unidad', '', 'unidad', 0),
+  (10, 1, 10, 'material_isometrico', 'material_isometrico', 1, 5, 'gstpr_iso_material', 'id_material', 'material', '', 'material', 0),
+  (11, 1, 11, 'tipo_aislamiento', 'tipo_aislamiento', 1, 5, 'gstpr_iso_tipo_aislamiento', 'id_tipo_aislamiento_isometrico', 'tipo_aislamiento', '', 'tipo_aislamiento', 0),
+  (12, 1, 12, 'espesor_aislamiento', 'espesor_aislamiento', 1, 5, 'gstpr_iso_espesor_aislamiento', 'id_espesor_aislamiento', 'espesor_aislamiento', '', 'espesor_aislamiento', 0),
+  (13, 1, 13, 'ubicacion', 'ubicacion', 1, 5, 'gstpr_wm_ubicacion', 'id_ubicacion', 'cod_ubicacion', '', 'cod_ubicacion', 0),
+  (14, 1, 14, 'diametro', 'diametro_union', 3, 5, 'gstpr_iso_diametros', 'id_diametro', 'diametro_pulgadas', '', 'diametro_centesimal', 0),
+  (15, 1, 15, 'schedule', 'schedule', 3, 5, 'gstpr_iso_schedule', 'id_schedule', '`schedule`', ' WHERE f_eliminar IS NULL', 'grosor_mm', 0),
+  (16, 1, 16, 'material', 'material', 3, 5, 'gstpr_iso_material', 'id_material', 'material', '', 'material', 0),
+  (17, 1, 17, 'zona_trabajo', 'zona_trabajo', 3, 5, 'gstpr_wm_ubicacion', 'id_ubicacion', 'cod_ubicacion', '', 'cod_ubicacion', 0),
+  (18, 1, 18, 'tipo_union', 'tipo_union', 3, 5, 'gstpr_iso_tipo_union', 'id_tipo_union', 'tipo_union', '', 'tipo_union', 0),
+  (19, 1, 19, 'rating', 'rating', 3, 5, 'gstpr_iso_rating', 'id_rating', 'rating', '', 'rating', 0),
+  (20, 1, 20, 'union_critica', 'union_critica', 3, 5, 'gstpr_iso_union_critica', 'id_union_critica', 'union_critica', '', 'union_critica', 0),
+  (21, 1, 21, 'tipo_conexion', 'tipo_conexion', 3, 5, 'gstpr_iso_tipo_conexion_union', 'id_tipo_conexion_union', 'tipo_conexion_union', '', 'tipo_conexion_union', 0),
+  (22, 1, 22, 'num_pernos', 'num_pernos', 3, 5, 'gstpr_wm_numero_pernos', 'id_n_pernos', 'cod_n_pernos', '', 'cod_n_pernos', 0),
+  (23, 1, 23, 'unidad_medida', 'unidad_medida', 3, 5, 'gstpr_wm_unidades_medida', 'id_unidad_media', 'unidad_medida', '', 'unidad_medida', 0),
+  (24, 1, 24, 'cod_especificacion', 'cod_especificacion', 3, 5, 'gstpr_wm_uniones_especificacion', 'id_especificacion', 'cod_especificacion', '', 'cod_especificacion', 0),
+  (25, 1, 25, 'Preciario', 'Preciario', 3, 5, 'gstpr_prod_preciario', 'id_preciario', 'linea', '', 'linea', 1),
+  (26, 3, 26, 'tie_in', 'tie_in', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
+  (27, 3, 27, 'peso', 'peso', 3, 2, NULL, NULL, NULL, NULL, NULL, 0),
+  (28, 3, 28, 'autorizacion_cambio', 'autorizacion_cambio', 3, 2, NULL, NULL, NULL, NULL, NULL, 0);
+
+-- Gestor documental del plano de cada revisión de isométrico (tipo 49: Gestion_Isometricos,
+-- Historial_revisiones_isometrico, Trasmital_isometricos), guardado en la carpeta SFTP isometricos.
+INSERT INTO rutas (id_ruta, ruta) VALUES (49, 'isometricos');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (49, 49, 'Plano isométrico (revisión)', 'wm_uploads_revision_isometrico', 49);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_revision', 1, 49, 1);
+
+-- Etapas de spool con id fijo: 15 inicio de prefabricación (primer punteado), 19 uniones de campo
+-- soldadas, 20 soldadas y con soportes (sp_tramo_recalc_etapas_zona_f, ResumenProyectoConsultas) y
+-- 22–25 liberado para pintura/ENDs en taller/campo (SpoolLiberacionRecalc). Gestion_Tramos
+-- muestra un botón de fecha por cada etapa is_spool.
+INSERT IGNORE INTO DodoM_norravex_etapas_produccion (id_etapa_produccion, etapa_produccion, is_spool) VALUES
+  (15, 'PREFABRICACION', 1), (19, 'SOLDADO', 1), (20, 'SOLDADO Y SOPORTES', 1),
+  (22, 'LIB PINTURA TALLER', 1), (23, 'LIB ENDS TALLER', 1), (24, 'LIB PINTURA CAMPO', 1), (25, 'LIB ENDS CAMPO', 1);
+
+-- Gestor documental de los certificados de colada (tipo 98, Configurador_uniones), carpeta SFTP
+-- certificados_coladas.
+INSERT INTO rutas (id_ruta, ruta) VALUES (98, 'certificados_coladas');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (98, 98, 'Certificado de colada', 'wm_uploads_certificados_coladas', 98);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_certificado_colada', 1, 98, 1);
+
+-- Materiales del porcentaje END (Ensayos.5/.6): las columnas del pivote se llaman 'A/C', 'INOX' y 'ALEADO'
+-- y guardar_porcentaje_de_end fija 1 = A/C, 2 = aleado, 3 = inox.
+INSERT INTO gstpr_iso_materiales_end (id_materiales_porcentaje_end, material) VALUES
+  (1, 'A/C'),
+  (2, 'ALEADO'),
+  (3, 'INOX');
+
+-- Gestor documental de los informes END (End_Informe: tipo de fichero 70, subir y ver; el trasmital lee
+-- los PDF llegados por correo del mismo tipo): tabla de vínculo, carpeta SFTP y campo principal.
+INSERT INTO rutas (id_ruta, ruta) VALUES (70, 'informes_laboratorio');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (70, 70, 'Informe laboratorio END', 'wm_uploads_informes_laboratorio', 70);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_end_informe', 1, 70, 1);
+
+-- Tipos de fichero del importador de cliente LorneRel (importacion_datos_cliente: CodTipoFicheroWdump/Sdump/Fjdump);
+-- el código resuelve id_tipo_fichero por cod_tipo_fichero.
+INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUES
+  (1, 'WDUMP'),
+  (2, 'SDUMP'),
+  (3, 'FJDUMP');
