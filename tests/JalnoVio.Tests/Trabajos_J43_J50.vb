@@ -546,7 +546,7 @@ Public Class Trabajos_J43_J50
         Public ReadOnly Uniones As New List(Of Integer)
 
         Public Sub New(nombre As String, nUniones As Integer)
-            Asunto = CInt(Bd.Escalar("SELECT GREATEST(900000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos"))
+            Asunto = CInt(Bd.Escalar("SELECT GREATEST(900000, IFNULL(MAX(id_asunto), 0) + 1, (SELECT IFNULL(MAX(cod_empleado), 0) + 1 FROM empleados)) FROM asuntos"))
             Me.Nombre = nombre & "-" & Asunto
             Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", Asunto, Me.Nombre)
             Contrato = Nuevo("INSERT INTO DodoM_contrato_cliente (id_asunto, cod_contrato, id_grupo_tu) VALUES (@p0, @p1, 1)", Asunto, Me.Nombre)
