@@ -33,7 +33,7 @@ CREATE TABLE IF NOT EXISTS `auth_externos_autorizados` (
   `activo` TINYINT(1) NULL,
   `id_proveedor` INT NULL,
   `email_externo` VARCHAR(255) NULL,
-  `email_externo_norm` VARCHAR(255) NULL,
+  `email_externo_norm` VARCHAR(255) AS (LOWER(TRIM(`email_externo`))) STORED,
   `f_modificar` DATETIME NULL,
   `observaciones` TEXT NULL,
   PRIMARY KEY (`id_aut_externo`)
@@ -1317,6 +1317,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros` (
   `f_importacion` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
   PRIMARY KEY (`id_fichero`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1338,18 +1339,30 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_desglose` (
   `valor` TEXT NULL,
   `is_gestionado` TINYINT(1) NULL,
   `e_crear` VARCHAR(64) NULL,
-  `f_crear` DATETIME NULL
+  `f_crear` DATETIME NULL,
+  `id_desglose` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_desglose`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_pestanas` (
   `f_eliminar` DATETIME NULL,
   `is_importable` TINYINT(1) NULL,
-  `id_tipo_fichero_subir` INT NULL
+  `id_tipo_fichero_subir` INT NULL,
+  `id_tipo_fichero_pestana` INT NOT NULL AUTO_INCREMENT,
+  `nombre_pestana` VARCHAR(255) NULL,
+  `primera_columna` VARCHAR(10) NULL,
+  `ultima_columna` VARCHAR(10) NULL,
+  `fila_titulos` INT NULL,
+  `primera_fila` INT NULL,
+  PRIMARY KEY (`id_tipo_fichero_pestana`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_tiposFicheros` (
   `id_tipo_fichero_subir` INT NOT NULL AUTO_INCREMENT,
   `cod_tipo_fichero_subir` VARCHAR(255) NULL,
+  `nombre` VARCHAR(255) NULL DEFAULT '',
+  `formato_fecha` VARCHAR(255) NULL DEFAULT '',
+  `orden` VARCHAR(255) NULL DEFAULT '',
   PRIMARY KEY (`id_tipo_fichero_subir`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2594,6 +2607,24 @@ CREATE TABLE IF NOT EXISTS `DodoM_tarea_pendiente` (
   `f_concluir` DATETIME NULL,
   `e_concluir` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  `origen_tipo` VARCHAR(32) NULL,
+  `texto` VARCHAR(500) NULL,
+  `prioridad` INT NULL,
+  `fecha_prevista` DATE NULL,
+  `referencia` VARCHAR(255) NULL,
+  `cod_isometrico` VARCHAR(255) NULL,
+  `id_union` INT NULL,
+  `id_end` INT NULL,
+  `id_end_requerido` INT NULL,
+  `id_end_remesa` INT NULL,
+  `id_end_informe` INT NULL,
+  `id_alcance` INT NULL,
+  `id_cola_lornerel` BIGINT NULL,
+  `id_circuito` INT NULL,
+  `id_isometrico` INT NULL,
+  `id_tramo` INT NULL,
+  `id_material` INT NULL,
   PRIMARY KEY (`id_tarea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2605,7 +2636,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_telemetria_ui` (
   `ms_cpu` INT NULL,
   `filas` VARCHAR(255) NULL,
   `usuario` VARCHAR(255) NULL,
-  `version_app` INT NULL,
+  `version_app` VARCHAR(20) NULL,
   `entorno` VARCHAR(255) NULL,
   `contexto` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
