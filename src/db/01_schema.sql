@@ -33,7 +33,7 @@ CREATE TABLE IF NOT EXISTS `auth_externos_autorizados` (
   `activo` TINYINT(1) NULL,
   `id_proveedor` INT NULL,
   `email_externo` VARCHAR(255) NULL,
-  `email_externo_norm` VARCHAR(255) NULL,
+  `email_externo_norm` VARCHAR(255) AS (LOWER(TRIM(`email_externo`))) STORED,
   `f_modificar` DATETIME NULL,
   `observaciones` TEXT NULL,
   PRIMARY KEY (`id_aut_externo`)
@@ -1342,6 +1342,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros` (
   `f_importacion` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
   PRIMARY KEY (`id_fichero`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1363,18 +1364,30 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_desglose` (
   `valor` TEXT NULL,
   `is_gestionado` TINYINT(1) NULL,
   `e_crear` VARCHAR(64) NULL,
-  `f_crear` DATETIME NULL
+  `f_crear` DATETIME NULL,
+  `id_desglose` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_desglose`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_pestanas` (
   `f_eliminar` DATETIME NULL,
   `is_importable` TINYINT(1) NULL,
-  `id_tipo_fichero_subir` INT NULL
+  `id_tipo_fichero_subir` INT NULL,
+  `id_tipo_fichero_pestana` INT NOT NULL AUTO_INCREMENT,
+  `nombre_pestana` VARCHAR(255) NULL,
+  `primera_columna` VARCHAR(10) NULL,
+  `ultima_columna` VARCHAR(10) NULL,
+  `fila_titulos` INT NULL,
+  `primera_fila` INT NULL,
+  PRIMARY KEY (`id_tipo_fichero_pestana`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_tiposFicheros` (
   `id_tipo_fichero_subir` INT NOT NULL AUTO_INCREMENT,
   `cod_tipo_fichero_subir` VARCHAR(255) NULL,
+  `nombre` VARCHAR(255) NULL DEFAULT '',
+  `formato_fecha` VARCHAR(255) NULL DEFAULT '',
+  `orden` VARCHAR(255) NULL DEFAULT '',
   PRIMARY KEY (`id_tipo_fichero_subir`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1597,13 +1610,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_sobrescritura` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_configuracion_descarga` (
-  `id_cuenta_mail_solvirel` INT NULL,
+  `id_cuenta_mail_solvirel` INT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,
   `cuenta_mail_solvirel` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `ruta_destino_ficheros` VARCHAR(255) NULL,
   `ruta_previsualizar` VARCHAR(255) NULL,
-  `id_tipo_fichero` INT NULL
+  `id_tipo_fichero` INT NULL,
+  PRIMARY KEY (`id_cuenta_mail_solvirel`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_password` (
@@ -2623,6 +2637,24 @@ CREATE TABLE IF NOT EXISTS `DodoM_tarea_pendiente` (
   `f_concluir` DATETIME NULL,
   `e_concluir` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  `origen_tipo` VARCHAR(32) NULL,
+  `texto` VARCHAR(500) NULL,
+  `prioridad` INT NULL,
+  `fecha_prevista` DATE NULL,
+  `referencia` VARCHAR(255) NULL,
+  `cod_isometrico` VARCHAR(255) NULL,
+  `id_union` INT NULL,
+  `id_end` INT NULL,
+  `id_end_requerido` INT NULL,
+  `id_end_remesa` INT NULL,
+  `id_end_informe` INT NULL,
+  `id_alcance` INT NULL,
+  `id_cola_lornerel` BIGINT NULL,
+  `id_circuito` INT NULL,
+  `id_isometrico` INT NULL,
+  `id_tramo` INT NULL,
+  `id_material` INT NULL,
   PRIMARY KEY (`id_tarea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2634,7 +2666,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_telemetria_ui` (
   `ms_cpu` INT NULL,
   `filas` VARCHAR(255) NULL,
   `usuario` VARCHAR(255) NULL,
-  `version_app` INT NULL,
+  `version_app` VARCHAR(20) NULL,
   `entorno` VARCHAR(255) NULL,
   `contexto` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
@@ -2865,6 +2897,7 @@ CREATE TABLE IF NOT EXISTS `gestorDocumental_gestion_upload` (
   `id_gestordocumental` INT NOT NULL AUTO_INCREMENT,
   `id_tipo_fichero` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `documento` VARCHAR(255) NULL,
   `tabla_upload` VARCHAR(255) NULL,
   `id_ruta` INT NULL,
   PRIMARY KEY (`id_gestordocumental`)
@@ -3193,6 +3226,26 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_dinamometricas` (
   PRIMARY KEY (`id_dinamometrica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=latin1 COLLATE=latin1_spanish_ci;
 
+-- Catálogo del par de apriete por diámetro, rating y serie, con clave material o especificación
+-- (BridasParAprieteConsultas.SqlJoinParAprieteUnion, alias pa).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_datos_par_apriete` (
+  `id_par_apriete` INT NOT NULL AUTO_INCREMENT,
+  `id_diametro` INT NULL,
+  `id_rating` INT NULL,
+  `id_serie` INT NULL,
+  `id_material` INT NULL,
+  `id_especificacion` INT NULL,
+  `id_diametro_perno` INT NULL,
+  `n_pernos` INT NULL,
+  `largo_perno` VARCHAR(50) NULL,
+  `par_30` VARCHAR(50) NULL,
+  `par_70` VARCHAR(50) NULL,
+  `par_100` VARCHAR(50) NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_par_apriete`),
+  KEY `ix_par_apriete_clave` (`id_diametro`, `id_rating`, `id_serie`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_series` (
   `id_serie` INT NOT NULL AUTO_INCREMENT,
   PRIMARY KEY (`id_serie`)
@@ -3219,6 +3272,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_caracteristicas` (
   `id_elemento_general` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_cuadro_herramienta` INT NULL,
+  `tabla_caracteristica` VARCHAR(255) NULL,
+  `filtro_especifico` VARCHAR(500) NULL,
+  `order_by` VARCHAR(255) NULL,
+  `filtro_asunto` TINYINT NULL,
   PRIMARY KEY (`id_caracteristica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3466,6 +3523,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_estados_isometrico` (
   `f_estado_activo` DATETIME NULL,
   `f_estado_fabricacion` DATETIME NULL,
   `f_estado_ensayo` DATETIME NULL,
+  `v_estado_ensayo` DATETIME NULL,
   `f_crear` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_estado_isometrico`)
@@ -3503,6 +3561,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_estados_union` (
   `id_equipo` INT NULL,
   `f_estado_activo` DATETIME NULL,
   `f_estado_ensayo` DATETIME NULL,
+  `v_estado_ensayo` DATETIME NULL,
   `f_crear` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_estado_union`)
@@ -3680,7 +3739,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
   `v_b_ok` VARCHAR(255) NULL,
-  `n_a` INT NULL,
+  `n_a` DATETIME NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `tecnica_rx` VARCHAR(255) NULL,
@@ -3737,6 +3796,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos_r_i` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_end_sectores` (
   `id_end_sector` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_end_requerido_r_i` INT NULL,
   `id_end_requerido` INT NULL,
   `resultado` TEXT NULL,
@@ -3757,12 +3817,18 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_ventanas` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_activos` (
   `id_estado_activo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_activo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_activo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_ensayos` (
   `id_estado_ensayo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_ensayo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3770,6 +3836,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_fabricacion` (
   `id_estado_fabricacion` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_fabricacion` VARCHAR(255) NULL,
   `orden` INT NULL,
+  `avance_produccion` DECIMAL(10,4) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_fabricacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3778,6 +3848,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_isometricos` (
   `f_eliminar` DATETIME NULL,
   `id_asunto` INT NULL,
   `cod_isometrico` VARCHAR(255) NULL,
+  `hash_cod_isometrico` VARCHAR(64) NULL,
   `id_contrato_unidad` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_subasunto` INT NULL,
@@ -3813,6 +3884,17 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end` (
   `f_crear` DATETIME NULL,
   `id_material_porcentaje_end` INT NULL,
   `porcentaje` DECIMAL(18,4) NULL,
+  PRIMARY KEY (`id_porcentaje_end`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+-- Porcentajes END genéricos del asunto (Ensayos.5: se leen cuando no hay porcentaje por tipo de unión y END).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end_generico_asunto` (
+  `id_porcentaje_end` INT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NULL,
+  `id_material_porcentaje_end` INT NULL,
+  `porcentaje` DECIMAL(18,4) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_porcentaje_end`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -4150,9 +4232,21 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_punto_llenado_venteo` (
   PRIMARY KEY (`id_upload_circuito`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+-- Certificados de colada subidos al gestor documental (tipo 98, Configurador_uniones)
+CREATE TABLE IF NOT EXISTS `wm_uploads_certificados_coladas` (
+  `id_upload_certificado_colada` INT NOT NULL AUTO_INCREMENT,
+  `id_certificado_colada` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_certificado_colada`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   `id_upload_isometrico` INT NOT NULL AUTO_INCREMENT,
   `id_revision` INT NULL,
+  `id_upload` INT NULL,
   `f_eliminar` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
