@@ -2311,7 +2311,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `id_parte` INT NOT NULL AUTO_INCREMENT,
   `fecha` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
-  `responsable` VARCHAR(255) CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci NULL,
+  `responsable` VARCHAR(255) NULL,
   `observaciones` TEXT NULL,
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,

@@ -526,9 +526,6 @@ Public Class Trabajos_J86_J97
                         ' Pluses: fecha de inicio.
                         Buscar(Of CheckBox)(frm, "ck_inicio").Checked = True
                         Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 3, 1)
-                        ' El guardado solo ve cambios si f_crear cambia (el valor NULL anterior no cuenta): como un
-                        ' usuario, no en el mismo segundo en que se guardó el contrato.
-                        Threading.Thread.Sleep(1100)
                         Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
                         Assert.Equal("2025-03-01", Txt("SELECT DATE_FORMAT(f_inicio_plus,'%Y-%m-%d') FROM DodoM_contrato_cliente WHERE id_asunto=@p0 AND f_eliminar IS NULL", asunto))
 
@@ -608,12 +605,10 @@ Public Class Trabajos_J86_J97
                 Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 4, 7)
                 Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
                 Assert.Equal("2025-04-07|2", Txt("SELECT CONCAT(DATE_FORMAT(f.f_inicio,'%Y-%m-%d'),'|',o.id_ot_t_estado) FROM DodoM_ots_fechas f JOIN DodoM_ots o ON o.id_ot=f.id_ot WHERE f.id_ot=@p0 AND f.f_eliminar IS NULL", ot))
-                Threading.Thread.Sleep(1100)
                 Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 4, 30)
                 Pulsar(Buscar(Of Button)(frm, "bt_fin"))
                 Assert.Equal("2025-04-30|3", Txt("SELECT CONCAT(DATE_FORMAT(f.f_fin,'%Y-%m-%d'),'|',o.id_ot_t_estado) FROM DodoM_ots_fechas f JOIN DodoM_ots o ON o.id_ot=f.id_ot WHERE f.id_ot=@p0 AND f.f_eliminar IS NULL", ot))
                 Assert.Equal(New Date(2025, 4, 30), Date.Parse(Buscar(Of TextBox)(frm, "tb_fin").Text, Globalization.CultureInfo.CurrentCulture))
-                Threading.Thread.Sleep(1100)
                 Pulsar(Buscar(Of Button)(frm, "bt_continua"))
                 Assert.Equal("", Txt("SELECT IFNULL(f_fin,'') FROM DodoM_ots_fechas WHERE id_ot=@p0 AND f_eliminar IS NULL", ot))
 
@@ -622,7 +617,6 @@ Public Class Trabajos_J86_J97
                 Buscar(Of TextBox)(frm, "tb_descripcion").Text = "Cambio de válvula"
                 Buscar(Of TextBox)(frm, "tb_supervisor").Text = "(" & sup & ") S" & asunto & ", SUPERVISOR J91"
                 Buscar(Of TextBox)(frm, "tb_contrato_certificacion").Text = "(" & asunto & ") CTR-" & asunto
-                Threading.Thread.Sleep(1100)
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_datos_requeridos"))
                 Assert.Equal("TAG-91|" & sup & "|Cambio de válvula|" & asunto, Txt("SELECT CONCAT(tag,'|',id_supervisor,'|',descripcion,'|',contrato_certificacion) FROM DodoM_ots_datos_cliente WHERE id_ot=@p0 AND f_eliminar IS NULL", ot))
 
@@ -746,7 +740,6 @@ Public Class Trabajos_J86_J97
                         ' Modificar las horas de la línea elegida en el resumen.
                         resumen.ClearSelection()
                         Filas(resumen)(0).Selected = True
-                        Threading.Thread.Sleep(1100)
                         Ctl(Of NumericUpDown)(frm, "nud_n").Value = 6
                         Ctl(Of Button)(frm, "bt_modificar_horas").PerformClick()
                         Assert.True(dlg.Contiene("Se ha modificado la horas"))
