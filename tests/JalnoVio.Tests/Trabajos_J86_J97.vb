@@ -961,4 +961,99 @@ Public Class Trabajos_J86_J97
     End Sub
 #End Region
 
+#Region "Reglas"
+    ''' <summary>
+    ''' Control de materiales: acciones sin selección avisan sin escribir; los filtros de suministro y
+    ''' de texto acotan las líneas; sin cantidades servidas la línea está pendiente.
+    ''' </summary>
+    <Fact>
+    Public Sub Reglas_control_materiales_sin_seleccion_y_filtros()
+        Dim m = NuevosMateriales()
+        Using dlg As New Dialogos()
+            Dim frm = AbrirControlMateriales(m)
+            Try
+                Dim lineas = DirectCast(Miembro(frm, "dgvLineas"), DataGridView)
+                lineas.ClearSelection()
+                Pulsar(DirectCast(Miembro(frm, "btCerrar"), Button))
+                Assert.True(dlg.Contiene("Selecciona en la rejilla las líneas que quieres dar por suministradas."))
+                Pulsar(DirectCast(Miembro(frm, "btReabrir"), Button))
+                Assert.True(dlg.Contiene("Selecciona en la rejilla las líneas que quieres reabrir."))
+                DirectCast(Miembro(frm, "dgvExcepciones"), DataGridView).ClearSelection()
+                Pulsar(DirectCast(Miembro(frm, "btAsignar"), Button))
+                Assert.True(dlg.Contiene("Solo se pueden asignar las que traen tag del cliente."))
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_asignacion WHERE id_asunto=@p0", m.Asunto))
+
+                ' Filtro de suministro: sin «parcial» la línea (4 de 10) no sale.
+                Dim clb = DirectCast(Miembro(frm, "clbEstado"), CheckedListBox)
+                clb.SetItemChecked(Enumerable.Range(0, clb.Items.Count).First(Function(i) clb.Items(i).ToString().StartsWith("parcial")), False)
+                Invocar(frm, "ConsultarAsync")
+                EsperarMateriales(frm)
+                Assert.Empty(Filas(lineas))
+                For i = 0 To clb.Items.Count - 1
+                    clb.SetItemChecked(i, True)
+                Next
+                ' Búsqueda por texto: un código que no está no deja líneas; el del isométrico, la suya.
+                DirectCast(Miembro(frm, "txtBuscar"), TextBox).Text = "NO-EXISTE-" & m.Asunto
+                Invocar(frm, "ConsultarAsync")
+                EsperarMateriales(frm)
+                Assert.Empty(Filas(lineas))
+                DirectCast(Miembro(frm, "txtBuscar"), TextBox).Text = m.CodIso
+                Invocar(frm, "ConsultarAsync")
+                EsperarMateriales(frm)
+                Assert.Single(Filas(lineas))
+            Finally
+                frm.Close()
+            End Try
+        End Using
+        ' Sin nada servido en la importación, la necesidad consolidada queda pendiente.
+        Bd.Ejecutar("UPDATE DodoM_cm_import_linea SET cant_servida = NULL WHERE id_import = @p0", m.Import)
+        ControlMaterialesConsultas.Reconsolidar(m.Asunto)
+        Dim f As New ControlMaterialesConsultas.FiltroMateriales With {.IdAsunto = m.Asunto}
+        Assert.Equal("pendiente", ControlMaterialesConsultas.ConsultarLineas(f).Rows(0)("estado"))
+    End Sub
+
+    ''' <summary>
+    ''' Proyecto: modificar horas sin líneas elegidas, aprobar sin parte elegido y comparar con una
+    ''' sola ejecución se rechazan sin escribir.
+    ''' </summary>
+    <Fact>
+    Public Sub Reglas_proyecto_sin_seleccion()
+        Dim asunto = NuevoAsunto()
+        Using dlg As New Dialogos()
+            ' Modificar horas sin líneas elegidas en el resumen del parte.
+            Dim horas As New HorasEmpleados With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1", .orden_trabajo = "#"}
+            horas.Show()
+            Esperar()
+            Try
+                Ctl(Of Button)(horas, "bt_modificar_horas").PerformClick()
+                Assert.True(dlg.Contiene("No se han seleccionado registros para modificar"))
+            Finally
+                horas.Close()
+            End Try
+
+            Dim ap As New AprobarPartes With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            ap.Show()
+            Esperar()
+            Try
+                Ctl(Of Button)(ap, "bt_aprobar").PerformClick()
+                Assert.True(dlg.Contiene("El parte no se ha aprobado."))
+            Finally
+                ap.Close()
+            End Try
+
+            Dim cr As New Cronograma With {._asunto = asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+            cr.Show()
+            Esperar()
+            Try
+                Ctl(Of Button)(cr, "bt_comparar").PerformClick()
+                Assert.True(dlg.Contiene("Selecciona al menos dos ejecuciones para comparar."))
+                Assert.Empty(Application.OpenForms.OfType(Of FormComparadorCronograma)())
+            Finally
+                cr.Close()
+            End Try
+        End Using
+    End Sub
+#End Region
+
 End Class
