@@ -235,11 +235,15 @@ Public Class Trabajos_J86_J97
                 Assert.Empty(Filas(excepciones))
                 Assert.Equal(7D, Convert.ToDecimal(Filas(lineas).Single().Cells("servido").Value))
 
-                ' Excel de la pestaña activa (lo que hace OnExportarExcel tras elegir el fichero).
+                ' Excel de la pestaña activa, en el fichero que se elige.
                 DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 0
                 Dim ruta = Path.Combine(Path.GetTempPath(), "j86_" & m.Asunto & ".xlsx")
-                Dim tabla = DirectCast(Invocar(GetType(Control_Materiales_Panel), "TablaVisible", lineas, DirectCast(lineas.DataSource, DataTable)), DataTable)
-                Assert.True(ExcelOpenXmlExport.ExportarDataTable(tabla, ruta, "Materiales"))
+                dlg.Manejador = Sub(f)
+                                    If f.GetType().Name <> "MessageBoxForm" Then ElegirFichero(f, ruta)
+                                End Sub
+                Pulsar(DirectCast(Miembro(frm, "btExcel"), Button))
+                dlg.Manejador = Nothing
+                Assert.Equal("Exportado a " & ruta, DirectCast(Miembro(frm, "lblEstado"), Label).Text)
                 Using wb As New NPOI.XSSF.UserModel.XSSFWorkbook(ruta)
                     Dim hoja = wb.GetSheet("Materiales")
                     Assert.Equal("Isométrico", hoja.GetRow(0).Cells.Select(Function(c) c.ToString()).First(Function(c) c = "Isométrico"))
