@@ -155,16 +155,20 @@ Partial Public Class Panel_Informes_Consulta
     Private Function CrearChart(idArea As String, idLegend As String) As Chart
         Dim ch As New Chart With {.Dock = DockStyle.Fill, .BackColor = Color.White}
         Dim a As New ChartArea(idArea)
-        a.AxisX.MajorGrid.LineColor = Color.FromArgb(220, 228, 238)
-        a.AxisY.MajorGrid.LineColor = Color.FromArgb(220, 228, 238)
-        a.AxisX.LabelStyle.Angle = -35
-        ' No descartar semanas en el eje (1 = cada punto categoría)
-        a.AxisX.Interval = 1
-        ' VariableCount lets the chart thin the labels when there are many categories, while
-        ' Interval 1 keeps every point on the axis.
-        a.AxisX.IntervalAutoMode = IntervalAutoMode.VariableCount
-        ch.ChartAreas.Add(a)
-        ch.Legends.Add(New Legend(idLegend) With {.Docking = Docking.Top, .Font = New Font("Tahoma", 7.5!)})
+        ' Si la librería de gráficos falla (Mono: ChartArea.AxisX es Nothing), el gráfico queda vacío, sin área.
+        Try
+            a.AxisX.MajorGrid.LineColor = Color.FromArgb(220, 228, 238)
+            a.AxisY.MajorGrid.LineColor = Color.FromArgb(220, 228, 238)
+            a.AxisX.LabelStyle.Angle = -35
+            ' No descartar semanas en el eje (1 = cada punto categoría)
+            a.AxisX.Interval = 1
+            ' VariableCount lets the chart thin the labels when there are many categories, while
+            ' Interval 1 keeps every point on the axis.
+            a.AxisX.IntervalAutoMode = IntervalAutoMode.VariableCount
+            ch.ChartAreas.Add(a)
+            ch.Legends.Add(New Legend(idLegend) With {.Docking = Docking.Top, .Font = New Font("Tahoma", 7.5!)})
+        Catch
+        End Try
         ' Every chart gets the double-click handler that enlarges or restores it.
         AddHandler ch.MouseDoubleClick, AddressOf OnChartMouseDoubleClick
         Return ch

@@ -465,10 +465,10 @@ Partial Public Class Panel_Informes_Consulta
     End Sub
 
     ''' <summary>
-    ''' True only when the chart exists and has not been disposed.
+    ''' True only when the chart exists, has not been disposed and has its area (none where the chart library failed).
     ''' </summary>
     Private Shared Function ChartVivo(ch As DataVisualization.Charting.Chart) As Boolean
-        Return ch IsNot Nothing AndAlso Not ch.IsDisposed
+        Return ch IsNot Nothing AndAlso Not ch.IsDisposed AndAlso ch.ChartAreas.Count > 0
     End Function
 
 End Class

@@ -265,18 +265,30 @@ Partial Public Class Panel_Resumen_Proyecto
             dialogo.FileName = nombreBase & ".png"
             If dialogo.ShowDialog(Me) <> DialogResult.OK Then Return
 
-            chartProd.SaveImage(dialogo.FileName, DataVisualization.Charting.ChartImageFormat.Png)
+            GuardarGraficoPng(chartProd, dialogo.FileName)
             ' The second chart is exported only while its panel is visible. It goes to the same
             ' folder with "_B" added, so "x.png" also produces "x_B.png".
             If panelChartB.Visible Then
                 Dim ruta As String = Path.Combine(Path.GetDirectoryName(dialogo.FileName),
                                                   Path.GetFileNameWithoutExtension(dialogo.FileName) & "_B.png")
-                chartProdB.SaveImage(ruta, DataVisualization.Charting.ChartImageFormat.Png)
+                GuardarGraficoPng(chartProdB, ruta)
                 MessageBox.Show("Gráficos exportados:" & vbCrLf & dialogo.FileName & vbCrLf & ruta, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 MessageBox.Show("Gráfico exportado.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
         End Using
+    End Sub
+
+    ''' <summary>Guarda el gráfico en PNG; donde la librería no implementa SaveImage (Mono), se guarda el control tal como se ve.</summary>
+    Private Shared Sub GuardarGraficoPng(ch As DataVisualization.Charting.Chart, ruta As String)
+        Try
+            ch.SaveImage(ruta, DataVisualization.Charting.ChartImageFormat.Png)
+        Catch ex As NotImplementedException
+            Using bmp As New Bitmap(Math.Max(1, ch.Width), Math.Max(1, ch.Height))
+                ch.DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+                bmp.Save(ruta, Imaging.ImageFormat.Png)
+            End Using
+        End Try
     End Sub
 
     Private Sub LeerOpcionesGraficoDesdeUi()

@@ -86,16 +86,20 @@ Partial Public Class Panel_Resumen_Proyecto
             .BackColor = Color.White
         }
 
-        area.AxisX.Interval = 1D
-        area.AxisX.LabelStyle.Angle = -35
-        area.AxisX.MajorGrid.LineColor = Color.FromArgb(220, 225, 235)
-        area.AxisY.MajorGrid.LineColor = Color.FromArgb(220, 225, 235)
-        ch.ChartAreas.Add(area)
+        ' Si la librería de gráficos falla (Mono: ChartArea.AxisX es Nothing), el gráfico queda vacío, sin área.
+        Try
+            area.AxisX.Interval = 1D
+            area.AxisX.LabelStyle.Angle = -35
+            area.AxisX.MajorGrid.LineColor = Color.FromArgb(220, 225, 235)
+            area.AxisY.MajorGrid.LineColor = Color.FromArgb(220, 225, 235)
+            ch.ChartAreas.Add(area)
 
-        ch.Legends.Add(New DataVisualization.Charting.Legend(idLegend) With {
-            .Docking = DataVisualization.Charting.Docking.Top,
-            .Font = FuenteGridNormal
-        })
+            ch.Legends.Add(New DataVisualization.Charting.Legend(idLegend) With {
+                .Docking = DataVisualization.Charting.Docking.Top,
+                .Font = FuenteGridNormal
+            })
+        Catch
+        End Try
 
         Return ch
     End Function

@@ -383,7 +383,7 @@ Partial Public Class Panel_Resumen_Proyecto
 
     ''' <summary>Redibuja el gráfico (y su dual en modo comparación) respetando el contexto activo.</summary>
     Private Sub ActualizarGrafico()
-        If chartProd Is Nothing Then Return
+        If chartProd Is Nothing OrElse chartProd.ChartAreas.Count = 0 Then Return
         LeerOpcionesGraficoDesdeUi()
 
         Dim pareja = ObtenerParejaComparacionActiva()

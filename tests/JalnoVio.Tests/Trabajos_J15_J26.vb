@@ -172,7 +172,7 @@ Public Class Trabajos_J15_J26
     End Sub
 
     ' =============================================================================================
-    ' J20 · Consulta 6 "Panel resumen": pulgadas por área del proyecto (sin gráfico bajo Mono)
+    ' J20 · Consulta 6 "Panel resumen": pulgadas por área del proyecto y gráfico exportado a PNG
     ' =============================================================================================
     <Fact>
     Public Sub J20_Consulta6_panel_resumen_pulgadas_por_area()
@@ -188,10 +188,8 @@ Public Class Trabajos_J15_J26
             o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today)
         Next
-        ' Panel_Resumen_Proyecto no llega a mostrarse bajo Mono: su Load crea los Chart de
-        ' System.Windows.Forms.DataVisualization, que en Mono no está implementado (ChartArea.AxisX es
-        ' Nothing). Se comprueba lo que el panel calcula al cargar (RefrescarTodoAsync →
-        ' RefrescarResumenesProduccion) para el total de proyecto y el día de referencia.
+        ' Lo que el panel calcula al cargar (RefrescarTodoAsync → RefrescarResumenesProduccion) para el
+        ' total de proyecto y el día de referencia.
         Dim detalle = ResumenProyectoConsultas.CargarDetalleProduccionUniones(o.Id, Nothing, Nothing, False)
         Dim resumen = ResumenProyectoConsultas.FiltrarDetalleProduccion(detalle, New ResumenProyectoConsultas.FiltrosResumen(), False)
         Dim zonas = ResumenProyectoConsultas.ObtenerZonasPulgadasAsunto(o.Id)
@@ -202,6 +200,27 @@ Public Class Trabajos_J15_J26
             Assert.Equal(2, CInt(fila("uniones")))
             Assert.Equal(8D, CDec(fila("campo_soldado")))
         Next
+        ' El botón de la consulta 6 abre el panel: sus resúmenes muestran el área y el gráfico se exporta a PNG
+        ' (bajo Mono, System.Windows.Forms.DataVisualization no dibuja: el gráfico queda vacío).
+        Dim png = IO.Path.Combine(IO.Path.GetTempPath(), "j20_grafico_" & o.Id & ".png")
+        Using ui As New Ui(o)
+            ui.Llamar("DispararMandoConsulta", 6)
+            Dim panel As Form = Nothing
+            Assert.True(ui.Esperar(Function()
+                                       panel = Application.OpenForms.OfType(Of Panel_Resumen_Proyecto)().FirstOrDefault()
+                                       Return panel IsNot Nothing AndAlso Ui.Todos(panel).OfType(Of DataGridView)().Any(Function(g) g.Rows.Cast(Of DataGridViewRow)().Any(Function(r) Convert.ToString(r.Cells(0).Value) = "J18-AREA"))
+                                   End Function), "El panel resumen no mostró el área: " & String.Join(" | ", ui.Mensajes))
+            Dim gb = Ui.Todos(panel).OfType(Of GroupBox)().First(Function(g) g.Text.StartsWith("Producción · total proyecto"))
+            GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(gb, {EventArgs.Empty})   ' pulsar el resumen abre el gráfico
+            ui.Pulsar("Exportar PNG…")
+            ui.EnVentana("Save", Sub(f)
+                                     Ui.Todos(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).Text = png
+                                     Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
+                                 End Sub)
+            Assert.True(ui.Esperar(Function() ui.Mensajes.Contains("Gráfico exportado.")), String.Join(" | ", ui.Mensajes))
+            Assert.True(New IO.FileInfo(png).Length > 0)
+            panel.Close()
+        End Using
     End Sub
 
     ' =============================================================================================
@@ -402,8 +421,7 @@ Public Class Trabajos_J15_J26
             Dim rq = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", u, "id_end", rx, "f_crear", Now)
             If cod = "W1" Then Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq, "id_end_informe", informe, "f_crear", Now)
         Next
-        ' Panel_Informes_Consulta, como el panel resumen, crea sus Chart al cargar y bajo Mono no llega a
-        ' mostrarse; se comprueba lo que calcula su RefrescarAsync: instantánea del asunto y cascada por área.
+        ' Lo que calcula el RefrescarAsync del panel: instantánea del asunto y cascada por área.
         Dim snap = InformesPorDiaConsultas.CargarSnapshotCache(o.Id, "", "")
         Dim filtro As New InformesPorDiaConsultas.FiltroInformesConsulta With {.IdAsunto = o.Id, .FechaDesde = Date.Today.AddDays(-30), .FechaHasta = Date.Today, .Nivel = InformesPorDiaConsultas.NivelJerarquia.Area, .IncluirVisual = True, .IncluirRxAtt = True}
         Dim fila = InformesPorDiaConsultas.ProyectarDashboardDesdeCache(snap, filtro).DetalleJerarquia.AsEnumerable().Single()
@@ -412,6 +430,21 @@ Public Class Trabajos_J15_J26
         Assert.Equal(3, CInt(fila("requeridas")))
         Assert.Equal(1, CInt(fila("ensayadas")))
         Assert.Equal(2, CInt(fila("pendientes")))
+        ' El botón de la consulta 13 abre el panel, que muestra la misma cascada en su detalle (sus gráficos,
+        ' bajo Mono, quedan vacíos).
+        Using ui As New Ui(o)
+            ui.Llamar("DispararMandoConsulta", 13)
+            Dim panel As Form = Nothing, detalle As DataGridViewRow = Nothing
+            Assert.True(ui.Esperar(Function()
+                                       panel = Application.OpenForms.OfType(Of Panel_Informes_Consulta)().FirstOrDefault()
+                                       If panel Is Nothing Then Return False
+                                       detalle = Ui.Todos(panel).OfType(Of DataGridView)().SelectMany(Function(g) g.Rows.Cast(Of DataGridViewRow)()).FirstOrDefault(Function(r) r.Cells.Cast(Of DataGridViewCell)().Any(Function(c) Convert.ToString(c.Value) = "J18-AREA13"))
+                                       Return detalle IsNot Nothing
+                                   End Function), "El panel Backlog END no mostró el área: " & String.Join(" | ", ui.Mensajes))
+            Dim valores = detalle.Cells.Cast(Of DataGridViewCell)().ToDictionary(Function(c) c.OwningColumn.DataPropertyName, Function(c) Convert.ToString(c.Value))
+            Assert.Equal({"3", "1", "2"}, {valores("requeridas"), valores("ensayadas"), valores("pendientes")})
+            panel.Close()
+        End Using
     End Sub
 
     ' =============================================================================================
