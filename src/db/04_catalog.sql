@@ -129,6 +129,12 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
 
+-- END que se suben a LorneRel (DodoM_lornerel_end_mapeo.flg_subible = 1): los que tienen columnas
+-- de report en el WDUMP (FN, MT, RT, HT, PMI, UT, PT, PWHT), los que leen LorneRelColaSincronizacion
+-- y LorneRel_ColaSubidaForm.
+INSERT INTO DodoM_lornerel_end_mapeo (id_end, flg_subible) VALUES
+  (11, 1), (6, 1), (3, 1), (9, 1), (10, 1), (5, 1), (2, 1), (13, 1);
+
 -- Características de remesa e informe END con id fijo (constantes Car* del código).
 INSERT INTO gstpr_wm_caracteristicas (id_caracteristica, cod_caracteristica, orden) VALUES
   (85, 'Código remesa', 85),

@@ -1,0 +1,175 @@
+Imports System.IO
+Imports System.Reflection
+
+''' <summary>
+''' Trabajos J51–J59: credenciales y colas LorneRel, robot (sustituto stubs/LorneRelRobot), informes
+''' visuales por remesa y NDE Field. Cada prueba crea sus filas (asuntos 95xxxx, empleados 95xxxx).
+''' </summary>
+Public Class Trabajos_J51_J59
+
+    <Fact>
+    Public Sub J51_Credenciales_LorneRel()
+        Const emp As Integer = 951001
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_credenciales_usuario WHERE cod_empleado = @p0", emp)
+        Dim vistos As New List(Of String)
+        Using f As New LorneRel_CredencialesForm(emp.ToString()), dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show()
+            Assert.StartsWith("Sin credenciales guardadas", Campo(Of Label)(f, "lblEstado").Text)
+            Campo(Of TextBox)(f, "txtUsuario").Text = " tecnico@cliente.example "
+            Campo(Of TextBox)(f, "txtPassword").Text = "Clave 951"
+            Campo(Of CheckBox)(f, "chkAuto15").Checked = True
+            Llamar(f, "GuardarClick", f, EventArgs.Empty)
+            Assert.Equal(DialogResult.OK, f.DialogResult)
+        End Using
+        Assert.Contains("Credenciales LorneRel guardadas.", vistos)
+        Dim enc As String = CStr(Bd.Escalar("SELECT ep_password_enc FROM DodoM_lornerel_credenciales_usuario WHERE cod_empleado = @p0", emp))
+        Assert.DoesNotContain("Clave", enc)
+        Dim cred = LorneRel_Credenciales.Cargar(emp)
+        Assert.Equal("tecnico@cliente.example", cred.Username)
+        Assert.Equal("Clave 951", cred.PasswordPlano)
+        Assert.True(cred.AutoAutorizar15Min)
+        ' Al volver a abrir, el formulario muestra lo guardado y que la contraseña se descifra.
+        Using f As New LorneRel_CredencialesForm(emp)
+            f.Show()
+            Assert.Equal("tecnico@cliente.example", Campo(Of TextBox)(f, "txtUsuario").Text)
+            Assert.True(Campo(Of CheckBox)(f, "chkAuto15").Checked)
+            Assert.EndsWith("password OK", Campo(Of Label)(f, "lblEstado").Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub J53_Lanzar_robot_con_dos_autorizadas()
+        Const asunto As Integer = 953001, emp As Integer = 953001
+        Dim d = Datos.Nuevo(asunto, emp, 2)
+        LorneRel_Credenciales.Guardar(emp, "robot@cliente.example", "Clave 953", False, True)
+        For Each u In d.Uniones
+            Datos.Encolar(asunto, u, "AUTORIZADO", emp)
+        Next
+        ' Lo que hace LanzarRobotClick (luego lo enseña en un MessageBox).
+        Dim outcome As String = LorneRel_RobotLauncher.LanzarAutorizados(20, False, emp, emp, Nothing, False, asunto, False, False, False)
+        Dim snap = LorneRel_ArranqueEstado.Leer()
+        Assert.Equal("portal_no_accesible", snap.Resultado)
+        Assert.Equal(0, snap.ExitCode)
+        Assert.StartsWith("Robot lanzado (PID " & snap.Pid.ToString() & ")", outcome)
+        Assert.Contains(snap.Mensaje, outcome)
+        Assert.Contains("2 de 2 fila(s) AUTORIZADO", outcome)
+        ' La pantalla de la cola enseña las dos filas en ERROR con el resultado del robot.
+        Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), Nothing)
+            Dim dt = CargarCola(f, "ERROR")
+            Assert.Equal(2, dt.Rows.Count)
+            For Each r As DataRow In dt.Rows
+                Assert.Contains("portal LorneRel no es accesible", CStr(r("resultado_subida")))
+                Assert.Equal(1, CInt(r("intentos")))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
+    Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
+        Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
+        If Campo(Of ComboBox)(f, "cboGestionEnd").Items.Count = 0 Then Llamar(f, "CargarCombosEnd")
+        Llamar(f, "CargarGridGestion")
+        Return DirectCast(Campo(Of BindingSource)(f, "bsGestion").DataSource, DataTable)
+    End Function
+
+#Region "Acceso a los miembros privados de los formularios"
+
+    Friend Shared Function Campo(Of T)(obj As Object, nombre As String) As T
+        Dim tipo = obj.GetType()
+        Do While tipo IsNot Nothing
+            Dim fi = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+            If fi IsNot Nothing Then Return DirectCast(fi.GetValue(obj), T)
+            tipo = tipo.BaseType
+        Loop
+        Throw New MissingFieldException(obj.GetType().Name, nombre)
+    End Function
+
+    Friend Shared Function Llamar(obj As Object, nombre As String, ParamArray args() As Object) As Object
+        Dim mi = obj.GetType().GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).
+            First(Function(m) m.Name = nombre AndAlso m.GetParameters().Length = args.Length)
+        Try
+            Return mi.Invoke(If(mi.IsStatic, Nothing, obj), args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+#End Region
+
+End Class
+
+''' <summary>Filas de obra para las pruebas: isométrico, uniones producidas, END requerido, informe y su RI.</summary>
+Friend NotInheritable Class Datos
+    Public IdAsunto As Integer
+    Public IdIsometrico As Integer
+    Public ReadOnly Uniones As New List(Of UnionEnd)
+
+    Friend NotInheritable Class UnionEnd
+        Public IdUnion As Integer
+        Public CodUnion As String
+        Public IdEnd As Integer
+        Public IdRequerido As Integer
+        Public IdInforme As Integer
+        Public CodInforme As String
+    End Class
+
+    ''' <summary>Borra lo que quede del asunto y crea n uniones soldadas con un informe PM (id_end 6) cada una.</summary>
+    Public Shared Function Nuevo(asunto As Integer, emp As Integer, n As Integer, Optional idEnd As Integer = 6) As Datos
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET f_eliminar = NOW() WHERE id_asunto = @p0 AND f_eliminar IS NULL", asunto)
+        Dim d As New Datos With {.IdAsunto = asunto}
+        d.IdIsometrico = Id("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_isometrico", asunto, "ISO-" & asunto)
+        For i = 1 To n
+            Dim u As New UnionEnd With {.CodUnion = i.ToString(), .IdEnd = idEnd, .CodInforme = "PM-" & asunto & "-" & i}
+            u.IdUnion = Id("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_union", d.IdIsometrico, u.CodUnion)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado, f_crear) VALUES (@p0, @p1, NOW() - INTERVAL 2 DAY, NOW())", u.IdUnion, emp)
+            u.IdRequerido = Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_end_requerido", u.IdUnion, idEnd)
+            u.IdInforme = Id("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2) RETURNING id_end_informe", u.CodInforme, asunto, emp)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_informe, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2)", u.IdRequerido, u.IdInforme, emp)
+            d.Uniones.Add(u)
+        Next
+        Return d
+    End Function
+
+    ''' <summary>Una fila de la cola de subida tal como la deja la sincronización.</summary>
+    Public Shared Function Encolar(asunto As Integer, u As UnionEnd, estado As String, eAutorizar As Integer) As Integer
+        Return Id("INSERT INTO DodoM_lornerel_cola_subida (id_asunto, id_union, id_informe, id_end, estado, cod_isometrico, cod_union, cod_end, cod_informe, e_crear, e_autorizar, intentos, f_crear) " &
+                  "SELECT @p0, @p1, @p2, @p3, @p4, CONCAT('ISO-', @p0), @p5, e.cod_end, @p6, @p7, @p7, 0, NOW() FROM gstpr_wm_end e WHERE e.id_end = @p3 RETURNING id_cola",
+                  asunto, u.IdUnion, u.IdInforme, u.IdEnd, estado, u.CodUnion, u.CodInforme, eAutorizar)
+    End Function
+
+    Public Shared Function Id(sql As String, ParamArray p() As Object) As Integer
+        Return Convert.ToInt32(Bd.Escalar(sql, p))
+    End Function
+End Class
+
+''' <summary>
+''' Contesta los MessageBox que abre el programa durante una prueba (bajo Xvfb no hay nadie que pulse):
+''' anota su texto y los cierra con las respuestas dadas, en orden, y luego con la de defecto.
+''' </summary>
+Friend NotInheritable Class Dialogos
+    Implements IDisposable
+    Private ReadOnly _t As New Timer With {.Interval = 100}
+    Private ReadOnly _vistos As List(Of String)
+    Private ReadOnly _respuestas As Queue(Of DialogResult)
+    Private ReadOnly _defecto As DialogResult
+
+    Public Sub New(vistos As List(Of String), defecto As DialogResult, ParamArray respuestas() As DialogResult)
+        _vistos = vistos : _defecto = defecto : _respuestas = New Queue(Of DialogResult)(respuestas)
+        AddHandler _t.Tick, AddressOf Tick
+        _t.Start()
+    End Sub
+
+    Private Sub Tick(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If f.GetType().Name <> "MessageBoxForm" Then Continue For
+            Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+            _vistos.Add(If(campo Is Nothing, f.Text, CStr(campo.GetValue(f))))
+            f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), _defecto)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _t.Stop() : _t.Dispose()
+    End Sub
+End Class
