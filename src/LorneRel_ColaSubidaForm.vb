@@ -568,6 +568,8 @@ Public Class LorneRel_ColaSubidaForm
         Next
         bs.RemoveFilter()
         bs.DataSource = dt
+        ' Mono no regenera las columnas si se reasigna el mismo BindingSource: se suelta antes.
+        dgvTarget.DataSource = Nothing
         dgvTarget.DataSource = bs
         If savedFilters.Values.Any(Function(v) Not String.IsNullOrEmpty(v)) Then
             suprimir = True

@@ -38,6 +38,50 @@ Public Class Trabajos_J51_J59
     End Sub
 
     <Fact>
+    Public Sub J52_Encolar_informes_LorneRel()
+        Const asunto As Integer = 952001, emp As Integer = 952001
+        Dim d = Datos.Nuevo(asunto, emp, 3)
+        LorneRel_Credenciales.Guardar(emp, "cola@cliente.example", "Clave 952", False, True)
+        ' Último WDUMP: la unión 1 seleccionada sin informe, la 2 con otro informe, la 3 no está.
+        Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"),
+                               (d.Uniones(1).IdUnion, "MT_Report", "PM-OTRO-77"))
+        Dim vistos As New List(Of String)
+        Dim permisos As New ArrayList From {"acceso_lornerel_sobrescribir_informe"}
+        Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), permisos),
+              dlg As New Dialogos(vistos, DialogResult.OK, AddressOf EscribirMotivo)
+            f.Show() : Application.DoEvents()   ' Load: sincroniza con el WDUMP y carga PENDIENTE
+            Assert.Equal("", String.Join("/", vistos))
+            Assert.Contains("1 nuevas pendientes · 1 nuevas sin LorneRel · 1 nuevas con nombre distinto", Campo(Of Label)(f, "lblGestionResumen").Text)
+            Dim grid = Campo(Of DataGridView)(f, "dgvGestion")
+            Assert.Equal(1, grid.Rows.Count)
+            ' Autorizar selección; a «¿Lanzar LorneRelRobot ahora?» se contesta No.
+            grid.SelectAll()
+            dlg.Responder(DialogResult.OK, DialogResult.No)
+            Llamar(f, "AutorizarSeleccion", f, EventArgs.Empty)
+            Assert.Equal("AUTORIZADO|" & emp, Bd.Escalar("SELECT CONCAT(estado, '|', e_autorizar) FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0 AND id_union = @p1 AND f_eliminar IS NULL", asunto, d.Uniones(0).IdUnion))
+            ' Sobrescribir la de nombre distinto, con motivo; no se lanza el robot.
+            Dim dt = CargarCola(f, "NOMBRE_DISTINTO")
+            Assert.Equal("PM-OTRO-77", dt.Rows(0)("rep_lornerel"))
+            grid.SelectAll()
+            dlg.Responder(DialogResult.No)
+            Llamar(f, "SobrescribirSeleccion", f, EventArgs.Empty)
+            Assert.Equal("SOBRESCRIBIR", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0 AND id_union = @p1 AND f_eliminar IS NULL", asunto, d.Uniones(1).IdUnion))
+            Assert.Equal("AUTORIZADA|PM-OTRO-77|PM-952001-2|Informe repetido por el laboratorio", Bd.Escalar("SELECT CONCAT_WS('|', estado, rep_esperado, rep_nuevo, motivo) FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto))
+            ' Autorización automática cada 15 min: se guarda al marcar.
+            Campo(Of CheckBox)(f, "chkAuto15Min").Checked = True
+            Assert.True(LorneRel_Credenciales.Cargar(emp).AutoAutorizar15Min)
+        End Using
+        Assert.Contains(vistos, Function(v) v.StartsWith("Autorizadas: 1 desde PENDIENTE"))
+    End Sub
+
+    Private Shared Function EscribirMotivo(f As Form) As Boolean
+        If f.GetType().Name <> "LorneRelDlgSobrescritura" Then Return False
+        Campo(Of TextBox)(f, "_txtMotivo").Text = "Informe repetido por el laboratorio"
+        Campo(Of Button)(f, "_btnAceptar").PerformClick()
+        Return True
+    End Function
+
+    <Fact>
     Public Sub J53_Lanzar_robot_con_dos_autorizadas()
         Const asunto As Integer = 953001, emp As Integer = 953001
         Dim d = Datos.Nuevo(asunto, emp, 2)
@@ -116,6 +160,7 @@ Friend NotInheritable Class Datos
     ''' <summary>Borra lo que quede del asunto y crea n uniones soldadas con un informe PM (id_end 6) cada una.</summary>
     Public Shared Function Nuevo(asunto As Integer, emp As Integer, n As Integer, Optional idEnd As Integer = 6) As Datos
         Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto)
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET f_eliminar = NOW() WHERE id_asunto = @p0 AND f_eliminar IS NULL", asunto)
         Dim d As New Datos With {.IdAsunto = asunto}
         d.IdIsometrico = Id("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_isometrico", asunto, "ISO-" & asunto)
@@ -126,6 +171,7 @@ Friend NotInheritable Class Datos
             u.IdRequerido = Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_end_requerido", u.IdUnion, idEnd)
             u.IdInforme = Id("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2) RETURNING id_end_informe", u.CodInforme, asunto, emp)
             Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_informe, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2)", u.IdRequerido, u.IdInforme, emp)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_informe (id_end_informe, id_caracteristica, valor, f_crear) VALUES (@p0, 91, '2026-12-10', NOW())", u.IdInforme)
             d.Uniones.Add(u)
         Next
         Return d
@@ -145,31 +191,75 @@ End Class
 
 ''' <summary>
 ''' Contesta los MessageBox que abre el programa durante una prueba (bajo Xvfb no hay nadie que pulse):
-''' anota su texto y los cierra con las respuestas dadas, en orden, y luego con la de defecto.
+''' anota su texto y los cierra con las respuestas dadas, en orden, y luego con la de defecto. Los
+''' demás diálogos modales se pasan a <c>otros</c>, que los rellena y acepta.
 ''' </summary>
 Friend NotInheritable Class Dialogos
     Implements IDisposable
     Private ReadOnly _t As New Timer With {.Interval = 100}
     Private ReadOnly _vistos As List(Of String)
-    Private ReadOnly _respuestas As Queue(Of DialogResult)
+    Private ReadOnly _respuestas As New Queue(Of DialogResult)
     Private ReadOnly _defecto As DialogResult
+    Private ReadOnly _otros As Func(Of Form, Boolean)
+    Private ReadOnly _tratados As New HashSet(Of Form)
 
-    Public Sub New(vistos As List(Of String), defecto As DialogResult, ParamArray respuestas() As DialogResult)
-        _vistos = vistos : _defecto = defecto : _respuestas = New Queue(Of DialogResult)(respuestas)
+    Public Sub New(vistos As List(Of String), defecto As DialogResult, Optional otros As Func(Of Form, Boolean) = Nothing)
+        _vistos = vistos : _defecto = defecto : _otros = otros
         AddHandler _t.Tick, AddressOf Tick
         _t.Start()
     End Sub
 
+    ''' <summary>Respuestas para los próximos MessageBox, en orden.</summary>
+    Public Sub Responder(ParamArray respuestas() As DialogResult)
+        _respuestas.Clear()
+        For Each r In respuestas : _respuestas.Enqueue(r) : Next
+    End Sub
+
     Private Sub Tick(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f.GetType().Name <> "MessageBoxForm" Then Continue For
-            Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-            _vistos.Add(If(campo Is Nothing, f.Text, CStr(campo.GetValue(f))))
-            f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), _defecto)
+            If f.GetType().Name = "MessageBoxForm" Then
+                Dim campo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                _vistos.Add(If(campo Is Nothing, f.Text, CStr(campo.GetValue(f))))
+                f.DialogResult = If(_respuestas.Count > 0, _respuestas.Dequeue(), _defecto)
+            ElseIf f.Modal AndAlso _otros IsNot Nothing AndAlso Not _tratados.Contains(f) AndAlso _otros(f) Then
+                _tratados.Add(f)
+            End If
         Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _t.Stop() : _t.Dispose()
     End Sub
+End Class
+
+''' <summary>
+''' El último WDUMP importado de un asunto, como lo deja la importación del cliente (J60): una fila en
+''' dodoM_import_ficheros y sus líneas en las tablas de carga DodoM_import_pm25_005_wdump_csv/_ids (las
+''' que leen la cola LorneRel y NDE Field), creadas aquí con las columnas que esas consultas leen.
+''' </summary>
+Friend NotInheritable Class Wdump
+    Private Shared ReadOnly Prefijos() As String = {"RT", "UT", "MT", "PT", "PMI", "FN", "PWHT", "HT", "PADLT", "ORIF"}
+
+    Public Shared Sub AsegurarTablas()
+        Bd.Ejecutar("CREATE TABLE IF NOT EXISTS DodoM_import_pm25_005_wdump_csv (id_desglose_csv BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY, id_fichero BIGINT NOT NULL, num_linea_fichero INT NULL) DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci")
+        Bd.Ejecutar("CREATE TABLE IF NOT EXISTS DodoM_import_pm25_005_wdump_ids (id_desglose_csv BIGINT NOT NULL UNIQUE, id_isometrico INT NULL, id_tramo INT NULL, id_union INT NULL)")
+        Dim cols As New List(Of String) From {"ISO_Number", "Weld_No", "Rework_Code"}
+        For Each p In Prefijos
+            cols.AddRange({p & "_Selected_Date", p & "_Batch_No", p & "_Report", p & "_Date"})
+        Next
+        Bd.Ejecutar("ALTER TABLE DodoM_import_pm25_005_wdump_csv " & String.Join(", ", cols.Select(Function(c) "ADD COLUMN IF NOT EXISTS `" & c & "` TEXT NULL")))
+    End Sub
+
+    ''' <summary>Nuevo fichero WDUMP del asunto con una línea por (unión, columna, valor); devuelve su id.</summary>
+    Public Shared Function Importar(asunto As Integer, ParamArray lineas() As (IdUnion As Integer, Columna As String, Valor As String)) As Integer
+        AsegurarTablas()
+        Dim idF = Datos.Id("INSERT INTO dodoM_import_ficheros (id_tipo_fichero, id_asunto, cod_fichero_csv, f_crear) VALUES (1, @p0, @p1, NOW()) RETURNING id_fichero_csv", asunto, "WDUMP_" & asunto & ".csv")
+        For Each l In lineas
+            Dim idD = Datos.Id("INSERT INTO DodoM_import_pm25_005_wdump_csv (id_fichero, ISO_Number, Weld_No, `" & l.Columna & "`) " &
+                               "SELECT @p0, i.cod_isometrico, u.cod_union, @p2 FROM gstpr_wm_uniones u JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico WHERE u.id_union = @p1 RETURNING id_desglose_csv",
+                               idF, l.IdUnion, l.Valor)
+            Bd.Ejecutar("INSERT INTO DodoM_import_pm25_005_wdump_ids (id_desglose_csv, id_isometrico, id_union) SELECT @p0, id_isometrico, id_union FROM gstpr_wm_uniones WHERE id_union = @p1", idD, l.IdUnion)
+        Next
+        Return idF
+    End Function
 End Class
