@@ -108,6 +108,45 @@ Public Class Trabajos_J51_J59
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J54_Encolar_creacion_de_uniones()
+        Const asunto As Integer = 954001, emp As Integer = 954001
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_union WHERE id_asunto = @p0", asunto)
+        Dim d = Datos.Nuevo(asunto, emp, 1)                         ' unión "1", ya en LorneRel
+        Dim u2 = Datos.UnionSoldada(d, "2", emp)                      ' nueva
+        Dim u1r1 = Datos.UnionSoldada(d, "1R1", emp)                  ' reparación de la 1, nueva
+        Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "Rework_Code", "RW-A"))
+        LorneRel_Credenciales.Guardar(emp, "uniones@cliente.example", "Clave 954", False, True)
+        Dim vistos As New List(Of String)
+        Dim permisos As New ArrayList From {LorneRel_ColaUnionForm.SlugPermisoAutorizar}
+        Using f As New LorneRel_ColaUnionForm(asunto, emp.ToString(), permisos),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+            Assert.Equal("Encoladas 2 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+            Dim grid = Campo(Of DataGridView)(f, "dgv")
+            Assert.Equal(2, grid.Rows.Count)
+            ' Autorizar las dos: la reparación sin Rework Code se queda fuera; se confirma y se lanza el robot.
+            grid.SelectAll()
+            dlg.Responder(DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.Yes, DialogResult.OK)
+            Llamar(f, "AutorizarClick", f, EventArgs.Empty)
+            Assert.Contains(vistos, Function(v) v.Contains("ISO-954001 / 1R1: reparación sin Rework Code"))
+            Assert.Contains(vistos, Function(v) v.StartsWith("Autorizadas 1"))
+            Assert.Contains(vistos, Function(v) v.StartsWith("Robot lanzado") AndAlso v.Contains("1 de 1 fila(s) AUTORIZADO de DodoM_lornerel_cola_union"))
+            ' Rework Code del catálogo del WDUMP a la reparación, y luego se descarta.
+            Campo(Of ComboBox)(f, "cboEstado").SelectedItem = "PENDIENTE"
+            grid.SelectAll()
+            Campo(Of ComboBox)(f, "cboReworkCode").SelectedItem = "RW-A"
+            Llamar(f, "AsignarReworkClick", f, EventArgs.Empty)
+            grid.SelectAll()
+            dlg.Responder(DialogResult.Yes, DialogResult.OK)
+            Llamar(f, "DescartarClick", f, EventArgs.Empty)
+        End Using
+        Assert.Equal("ERROR|1|" & emp, Bd.Escalar("SELECT CONCAT_WS('|', estado, intentos, e_autorizar) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2))
+        Assert.Contains("portal LorneRel no es accesible", CStr(Bd.Escalar("SELECT resultado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2)))
+        Assert.Equal("DESCARTADO|RW-A|" & d.Uniones(0).IdUnion, Bd.Escalar("SELECT CONCAT_WS('|', estado, rework_code, id_union_original) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1r1))
+    End Sub
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
@@ -176,6 +215,28 @@ Friend NotInheritable Class Datos
         Next
         Return d
     End Function
+
+    ''' <summary>Otra unión soldada del isométrico, con sus características generales.</summary>
+    Public Shared Function UnionSoldada(d As Datos, codUnion As String, emp As Integer) As Integer
+        Dim idU = Id("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_union", d.IdIsometrico, codUnion)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado, f_crear) VALUES (@p0, @p1, NOW() - INTERVAL 2 DAY, NOW())", idU, emp)
+        Caracteristicas(idU)
+        Return idU
+    End Function
+
+    Private Shared _tipo, _zona, _diam, _sch As Integer
+
+    ''' <summary>Tipo de unión que cuenta como soldada, zona de campo (F), 2" y 3,91 mm.</summary>
+    Public Shared Sub Caracteristicas(idUnion As Integer)
+        If _tipo = 0 Then
+            _tipo = Id("INSERT INTO gstpr_iso_tipo_union (tipo_union, cuenta_soldadas) VALUES ('BW prueba', '1') RETURNING id_tipo_union")
+            _zona = Id("INSERT INTO gstpr_wm_ubicacion (cod_ubicacion, tipo_ubicacion) VALUES ('F', 'Campo') RETURNING id_ubicacion")
+            _diam = Id("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('2', 2) RETURNING id_diametro")
+            _sch = Id("INSERT INTO gstpr_iso_schedule (`schedule`, grosor_mm) VALUES ('40', '3.91') RETURNING id_schedule")
+        End If
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, zona_trabajo, diametro, `schedule`, f_crear) VALUES (@p0, @p1, @p2, @p3, @p4, NOW())",
+                    idUnion, _tipo, _zona, _diam, _sch)
+    End Sub
 
     ''' <summary>Una fila de la cola de subida tal como la deja la sincronización.</summary>
     Public Shared Function Encolar(asunto As Integer, u As UnionEnd, estado As String, eAutorizar As Integer) As Integer
