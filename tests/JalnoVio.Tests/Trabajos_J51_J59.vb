@@ -147,6 +147,80 @@ Public Class Trabajos_J51_J59
         Assert.Equal("DESCARTADO|RW-A|" & d.Uniones(0).IdUnion, Bd.Escalar("SELECT CONCAT_WS('|', estado, rework_code, id_union_original) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1r1))
     End Sub
 
+    <Fact>
+    Public Sub J55_Informe_visual_por_remesa()
+        Const asunto As Integer = 955001, emp As Integer = 955001
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_weld WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_remesas SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_informes SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("INSERT IGNORE INTO asuntos (id_asunto, asunto) VALUES (@p0, 'PM26/955')", asunto)
+        Dim d = Datos.Nuevo(asunto, emp, 2, idEnd:=1)              ' Visual requerido en dos uniones soldadas
+        For Each u In d.Uniones : Datos.Caracteristicas(u.IdUnion) : Next
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET f_eliminar = NOW() WHERE id_end_requerido IN (@p0, @p1)", d.Uniones(0).IdRequerido, d.Uniones(1).IdRequerido)
+        Dim idRemesa = Datos.Id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES ('REM-VT-955', @p0, NOW()) RETURNING id_end_remesa", asunto)
+        ' Remesa Visual de taller (características 93 y 94, como al crearla en el marcaje) con fecha de hoy (87).
+        PorcentajeEndMarcajeAcciones.InsertarCaracteristicasRemesaMarcaje(New Funciones(asunto.ToString(), emp.ToString(), "0"), idRemesa, Nothing, 1, "S")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor, f_crear) VALUES (@p0, 87, 0, @p1, NOW())", idRemesa, Date.Today.ToString("yyyy-MM-dd"))
+        For Each u In d.Uniones
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2)", u.IdRequerido, idRemesa, emp)
+        Next
+        LorneRel_Credenciales.Guardar(emp, "visual@cliente.example", "Clave 955", False, True)
+        InstalarPlantillaVisual()
+        Dim vistos As New List(Of String)
+        Using f As New InformeVisualRemesaForm(asunto, emp.ToString()),
+              dlg As New Dialogos(vistos, DialogResult.Yes)
+            f.Show() : Application.DoEvents()
+            Dim grid = Campo(Of DataGridView)(f, "_dgv")
+            Assert.Equal(1, grid.Rows.Count)
+            Assert.Equal("Pendiente generar", grid.Rows(0).Cells("estado").Value)
+            Assert.Equal("VT-Report-S-26-001", grid.Rows(0).Cells("prox_nombre").Value)
+            ' Generar: crea el informe VT, vincula y acepta las uniones, Excel + PDF.
+            grid.Rows(0).Cells("sel").Value = True
+            Llamar(f, "OnGenerarClick", f, EventArgs.Empty)
+            Esperar(Function() vistos.Any(Function(v) v.Contains("remesa(s) generadas")))
+            Assert.StartsWith("1 de 1 remesa(s) generadas.", vistos.Last())
+            Assert.Equal("Generado JalnoVio", grid.Rows(0).Cells("estado").Value)
+            ' Lanzar robot Visual: encola y autoriza las dos uniones en la cola Weld y lanza el robot.
+            grid.Rows(0).Cells("sel").Value = True
+            dlg.Responder(DialogResult.Yes, DialogResult.OK)
+            Llamar(f, "OnLanzarRobotVisualClick", f, EventArgs.Empty)
+            Assert.StartsWith("Encolados: 2 · Autorizados: 2 · Ya en cola: 0", vistos.Last())
+            Assert.Contains("2 de 2 fila(s) AUTORIZADO de DodoM_lornerel_cola_weld", vistos.Last())
+        End Using
+        Dim idInf = Datos.Id("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'VT-Report-S-26-001' AND f_eliminar IS NULL", asunto)
+        Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE id_end_remesa = @p0 AND id_end_informe = @p1 AND f_eliminar IS NULL", idRemesa, idInf)))
+        Assert.Equal("ERROR,ERROR", Bd.Escalar("SELECT GROUP_CONCAT(estado) FROM DodoM_lornerel_cola_weld WHERE id_asunto = @p0 AND id_informe = @p1", asunto, idInf))
+        Dim carpeta = Path.Combine("C:\Solvirel_dodom\Control_Calidad\Inspeccion_Visual", "PM26_955")
+        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-26-001_*.xlsx").Any())
+        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-26-001_*.pdf").Any())
+    End Sub
+
+    ''' <summary>
+    ''' La plantilla SELRIRA-VT-S-26-001.xlsx del repositorio (docs/plantillas) en docs\plantillas junto
+    ''' al ejecutable, donde la busca InformeVisualRemesaForm.ResolverRutaPlantilla.
+    ''' </summary>
+    Private Shared Sub InstalarPlantillaVisual()
+        Dim exeDir = Path.GetDirectoryName(GetType(InformeVisualRemesaForm).Assembly.Location)
+        Dim destino = Path.Combine(exeDir, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx")
+        If File.Exists(destino) Then Return
+        Dim dir As New DirectoryInfo(exeDir)
+        Do Until dir Is Nothing OrElse File.Exists(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"))
+            dir = dir.Parent
+        Loop
+        Directory.CreateDirectory(Path.GetDirectoryName(destino))
+        File.Copy(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"), destino)
+    End Sub
+
+    ''' <summary>Deja correr la interfaz (los Async Sub de los botones) hasta que se cumple la condición.</summary>
+    Private Shared Sub Esperar(condicion As Func(Of Boolean), Optional segundos As Integer = 60)
+        Dim limite = Date.Now.AddSeconds(segundos)
+        Do Until condicion()
+            If Date.Now > limite Then Throw New TimeoutException("La acción no terminó en " & segundos & " s.")
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Loop
+    End Sub
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
