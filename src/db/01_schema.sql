@@ -1859,7 +1859,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_nde_field_fichero` (
   `tamano` INT NULL,
   `proyecto` VARCHAR(255) NULL,
   `sub_con_code` VARCHAR(255) NULL,
-  `contenido` TEXT NULL,
+  `contenido` LONGBLOB NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_fichero_nde`)

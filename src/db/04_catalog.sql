@@ -128,6 +128,14 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (15, 'LP_ATT', 15),
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
+-- Abreviatura de cada END (la de Formatos_Excel.9 AbrevEndRemesa): NDE Field (NdeFieldConsultas) agrupa
+-- los requeridos por ella con los tipos del fichero de LorneRel (RT, UT, MT, PT, PMI, FN, PWHT, HT).
+UPDATE gstpr_wm_end SET abreviatura = CASE cod_end
+  WHEN 'Visual' THEN 'VT' WHEN 'Rx' THEN 'RT' WHEN 'RxATT' THEN 'RT' WHEN 'RxDTT' THEN 'RT'
+  WHEN 'PM' THEN 'MT' WHEN 'PMI' THEN 'PMI' WHEN 'UT' THEN 'UT' WHEN 'PWHT' THEN 'PWHT'
+  WHEN 'Durezas' THEN 'HT' WHEN 'Ferrita' THEN 'FN' WHEN 'Ens_de_Fugas' THEN 'LT' WHEN 'Espesores' THEN 'UTT'
+  ELSE 'PT' END
+WHERE id_end BETWEEN 1 AND 17;
 
 -- END que se suben a LorneRel (DodoM_lornerel_end_mapeo.flg_subible = 1): los que tienen columnas
 -- de report en el WDUMP (FN, MT, RT, HT, PMI, UT, PT, PWHT), los que leen LorneRelColaSincronizacion

@@ -221,6 +221,33 @@ Public Class Trabajos_J51_J59
         Loop
     End Sub
 
+    <Fact>
+    Public Sub J56_NDE_Field_importar_y_calcular_el_dia()
+        Dim nde = NdeField.Nuevo(956001)
+        Dim vistos As New List(Of String)
+        Using f As New NdeFieldForm(nde.IdAsunto, NdeField.Emp.ToString()),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            ' Lo que hace OnImportar tras elegir el fichero y confirmar hoja, ámbito y fecha.
+            Dim r = NdeFieldFichero.Leer(nde.Ruta, nde.IdAsunto)
+            Assert.True(r.Ok, r.Error_)
+            Assert.Equal("C", r.Fichero.Ambito)
+            Assert.Equal(Date.Today, r.Fichero.FechaDatos)
+            Dim ya, sustituye As Boolean
+            nde.IdFichero = NdeFieldConsultas.GuardarFichero(r.Fichero, File.ReadAllBytes(nde.Ruta), NdeField.Emp, ya, sustituye)
+            Assert.True(nde.IdFichero > 0)
+            f.Show() : Application.DoEvents()        ' toma el fichero de campo de hoy
+            Llamar(f, "OnCalcular", f, EventArgs.Empty)
+            Assert.Empty(vistos)
+            Dim dt = DirectCast(Campo(Of DataGridView)(f, "grid").DataSource, DataTable)
+            Dim mt = dt.Select("cod_nde = 'MT'")(0)
+            ' MT: 5 por ensayar según LorneRel; una unión sin informe en Dodo, otra con informe que LorneRel no tiene.
+            Assert.Equal("1|1|3", String.Join("|", mt("pending_report"), mt("pending_lornerel"), mt("pending")))
+            Assert.Equal("0|0|0", String.Join("|", dt.Select("cod_nde = 'RT'")(0)("pending_report"), dt.Select("cod_nde = 'RT'")(0)("pending_lornerel"), dt.Select("cod_nde = 'RT'")(0)("pending")))
+            Dim desglose = NdeFieldConsultas.CargarDesglose(nde.IdAsunto, Date.Today, "C", "MT", "")
+            Assert.Equal("LORNEREL:1|REPORT:2", String.Join("|", desglose.AsEnumerable().Select(Function(x) x("Columna") & ":" & x("Union_"))))
+        End Using
+    End Sub
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
@@ -322,6 +349,62 @@ Friend NotInheritable Class Datos
     Public Shared Function Id(sql As String, ParamArray p() As Object) As Integer
         Return Convert.ToInt32(Bd.Escalar(sql, p))
     End Function
+End Class
+
+''' <summary>
+''' Escenario de NDE Field: el fichero «NDE Work Front» de LorneRel de hoy (campo) y, en un asunto,
+''' tres uniones de campo con MT requerido: la 1 con informe que el WDUMP no tiene, la 2 en remesa de
+''' laboratorio sin informe y la 3 con informe que el WDUMP ya recoge; las tres designadas en el WDUMP.
+''' </summary>
+Friend NotInheritable Class NdeField
+    Public Const Emp As Integer = 956999
+    Public IdAsunto As Integer
+    Public Ruta As String
+    Public IdFichero As Integer
+    Public D As Datos
+    Public IdRemesa As Integer
+
+    Public Shared Function Nuevo(asunto As Integer) As NdeField
+        Dim n As New NdeField With {.IdAsunto = asunto}
+        Bd.Ejecutar("UPDATE DodoM_nde_field_fichero SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_remesas SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        n.D = Datos.Nuevo(asunto, Emp, 3)
+        For Each u In n.D.Uniones : Datos.Caracteristicas(u.IdUnion) : Next
+        ' La 2 no tiene informe: va en una remesa de laboratorio de ayer.
+        Dim u2 = n.D.Uniones(1)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_informe = NULL WHERE id_end_requerido = @p0", u2.IdRequerido)
+        n.IdRemesa = Datos.Id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_end_remesa", "REM-MT-" & asunto, asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor, f_crear) VALUES (@p0, 87, 0, @p1, NOW())", n.IdRemesa, Date.Today.AddDays(-1).ToString("yyyy-MM-dd"))
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_remesa = @p0 WHERE id_end_requerido = @p1", n.IdRemesa, u2.IdRequerido)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_end_informe SET valor = @p0 WHERE id_end_informe IN (@p1, @p2)", Date.Today.AddDays(-1).ToString("yyyy-MM-dd"), n.D.Uniones(0).IdInforme, n.D.Uniones(2).IdInforme)
+        Wdump.Importar(asunto, (n.D.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"), (n.D.Uniones(1).IdUnion, "MT_Selected_Date", "2026-12-01"),
+                               (n.D.Uniones(2).IdUnion, "MT_Selected_Date", "2026-12-01"), (n.D.Uniones(2).IdUnion, "MT_Report", n.D.Uniones(2).CodInforme))
+        n.Ruta = Path.Combine(Path.GetTempPath(), "NDE_Work_Front_" & asunto & ".xls")
+        EscribirFicheroLorneRel(n.Ruta, {("MT", 12, 5, 7), ("RT", 4, 0, 4)})
+        Return n
+    End Function
+
+    ''' <summary>Un «NDE listing» de LorneRel: etiquetas (proyecto, área, fecha de impresión) y la tabla por tipo NDE.</summary>
+    Public Shared Sub EscribirFicheroLorneRel(ruta As String, filas As (Tipo As String, Requeridas As Integer, PorEnsayar As Integer, Ensayadas As Integer)())
+        Dim wb As New NPOI.HSSF.UserModel.HSSFWorkbook()
+        Dim sh = wb.CreateSheet("NDE listing")
+        Dim r0 = sh.CreateRow(0) : r0.CreateCell(0).SetCellValue("Project Name") : r0.CreateCell(1).SetCellValue("PM26 prueba")
+        Dim r1 = sh.CreateRow(1) : r1.CreateCell(0).SetCellValue("Area") : r1.CreateCell(1).SetCellValue("FIELD")
+        Dim r2 = sh.CreateRow(2) : r2.CreateCell(0).SetCellValue("Printed Date") : r2.CreateCell(1).SetCellValue(Date.Today.ToString("dd/MM/yyyy"))
+        Dim cab() As String = {"NDE Type", "Total No of Joints", "Total Joints Req'd to NDE", "No of Joints Welded", "No of Joints Required NDE",
+                               "No of Joints Tested", "No of Joints to Test", "No of Joints Accepted", "Remarks"}
+        Dim r4 = sh.CreateRow(4)
+        For c = 0 To cab.Length - 1 : r4.CreateCell(c).SetCellValue(cab(c)) : Next
+        For i = 0 To filas.Length - 1
+            Dim f = filas(i), r = sh.CreateRow(5 + i)
+            r.CreateCell(0).SetCellValue(f.Tipo)
+            For Each c In {1, 2, 3, 4} : r.CreateCell(c).SetCellValue(f.Requeridas) : Next
+            r.CreateCell(5).SetCellValue(f.Ensayadas) : r.CreateCell(6).SetCellValue(f.PorEnsayar) : r.CreateCell(7).SetCellValue(f.Ensayadas)
+        Next
+        Using fs = File.Create(ruta)
+            wb.Write(fs)
+        End Using
+    End Sub
 End Class
 
 ''' <summary>
