@@ -248,6 +248,34 @@ Public Class Trabajos_J51_J59
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J57_NDE_Field_Excel_cliente_e_historico()
+        Dim nde = NdeField.Nuevo(957001)
+        nde.ImportarYCalcular()
+        ' OnExcel: el fichero de LorneRel guardado, con las columnas SELRIRA del día.
+        Dim ruta = Path.Combine(Path.GetTempPath(), "NDEWorkFront_SELRIRA_FIELD_" & Date.Today.ToString("yyyyMMdd") & ".xls")
+        Dim aviso As String = ""
+        Assert.True(NdeFieldFichero.Generar(NdeFieldConsultas.CargarContenido(nde.IdFichero), ruta,
+                                            NdeFieldConsultas.CargarValoresSelrira(nde.IdAsunto, Date.Today, "C"), "C", aviso), aviso)
+        Dim sh = LeerXls(ruta).GetSheetAt(0)
+        Assert.Equal("NDE PENDING REPORT|NDE PENDING LORNEREL|NDE PENDING ACCESS|NDE PENDING", String.Join("|", Enumerable.Range(9, 4).Select(Function(c) sh.GetRow(4).GetCell(c).StringCellValue)))
+        Assert.Equal("MT 1 1  3", sh.GetRow(5).GetCell(0).StringCellValue & " " & String.Join(" ", Enumerable.Range(9, 4).Select(Function(c) sh.GetRow(5).GetCell(c).ToString())))
+        ' OnHistorico: resumen por semanas desde la primera remesa de laboratorio.
+        Dim rutaH = Path.Combine(Path.GetTempPath(), "ResumenNDE_Historico_FIELD_" & Date.Today.ToString("yyyyMMdd") & ".xls")
+        Assert.True(NdeFieldHistoricoFichero.Generar(nde.IdAsunto, "C", rutaH, aviso), aviso)
+        Dim wbH = LeerXls(rutaH)
+        Dim res = wbH.GetSheet("Resumen")
+        Assert.Equal("MT", res.GetRow(2).GetCell(3).StringCellValue)
+        ' Semana de la remesa: 1 unión remesada, 0 informes de laboratorio, 1 report pendiente (el del diario).
+        Assert.Equal("1 0 1", String.Join(" ", Enumerable.Range(3, 3).Select(Function(c) res.GetRow(4).GetCell(c).ToString())))
+    End Sub
+
+    Private Shared Function LeerXls(ruta As String) As NPOI.HSSF.UserModel.HSSFWorkbook
+        Using fs = File.OpenRead(ruta)
+            Return New NPOI.HSSF.UserModel.HSSFWorkbook(fs)
+        End Using
+    End Function
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
@@ -354,7 +382,7 @@ End Class
 ''' <summary>
 ''' Escenario de NDE Field: el fichero «NDE Work Front» de LorneRel de hoy (campo) y, en un asunto,
 ''' tres uniones de campo con MT requerido: la 1 con informe que el WDUMP no tiene, la 2 en remesa de
-''' laboratorio sin informe y la 3 con informe que el WDUMP ya recoge; las tres designadas en el WDUMP.
+''' laboratorio (hoy) sin informe y la 3 con informe que el WDUMP ya recoge; las tres designadas en el WDUMP.
 ''' </summary>
 Friend NotInheritable Class NdeField
     Public Const Emp As Integer = 956999
@@ -370,11 +398,11 @@ Friend NotInheritable Class NdeField
         Bd.Ejecutar("UPDATE gstpr_wm_end_remesas SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
         n.D = Datos.Nuevo(asunto, Emp, 3)
         For Each u In n.D.Uniones : Datos.Caracteristicas(u.IdUnion) : Next
-        ' La 2 no tiene informe: va en una remesa de laboratorio de ayer.
+        ' La 2 no tiene informe: va en una remesa de laboratorio de hoy.
         Dim u2 = n.D.Uniones(1)
         Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_informe = NULL WHERE id_end_requerido = @p0", u2.IdRequerido)
         n.IdRemesa = Datos.Id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_end_remesa", "REM-MT-" & asunto, asunto)
-        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor, f_crear) VALUES (@p0, 87, 0, @p1, NOW())", n.IdRemesa, Date.Today.AddDays(-1).ToString("yyyy-MM-dd"))
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor, f_crear) VALUES (@p0, 87, 0, @p1, NOW())", n.IdRemesa, Date.Today.ToString("yyyy-MM-dd"))
         Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_remesa = @p0 WHERE id_end_requerido = @p1", n.IdRemesa, u2.IdRequerido)
         Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_end_informe SET valor = @p0 WHERE id_end_informe IN (@p1, @p2)", Date.Today.AddDays(-1).ToString("yyyy-MM-dd"), n.D.Uniones(0).IdInforme, n.D.Uniones(2).IdInforme)
         Wdump.Importar(asunto, (n.D.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"), (n.D.Uniones(1).IdUnion, "MT_Selected_Date", "2026-12-01"),
@@ -383,6 +411,15 @@ Friend NotInheritable Class NdeField
         EscribirFicheroLorneRel(n.Ruta, {("MT", 12, 5, 7), ("RT", 4, 0, 4)})
         Return n
     End Function
+
+    ''' <summary>Lo que hacen Importar (tras sus diálogos) y Calcular día: guardar el fichero de campo de hoy y calcular.</summary>
+    Public Sub ImportarYCalcular()
+        Dim r = NdeFieldFichero.Leer(Ruta, IdAsunto)
+        Dim ya, sustituye As Boolean
+        IdFichero = NdeFieldConsultas.GuardarFichero(r.Fichero, File.ReadAllBytes(Ruta), Emp, ya, sustituye)
+        Dim aviso As String = ""
+        Assert.True(NdeFieldConsultas.CalcularDia(IdAsunto, Date.Today, IdFichero, "C", Emp, aviso))
+    End Sub
 
     ''' <summary>Un «NDE listing» de LorneRel: etiquetas (proyecto, área, fecha de impresión) y la tabla por tipo NDE.</summary>
     Public Shared Sub EscribirFicheroLorneRel(ruta As String, filas As (Tipo As String, Requeridas As Integer, PorEnsayar As Integer, Ensayadas As Integer)())
