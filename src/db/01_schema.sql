@@ -1150,6 +1150,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_end_nota_operativa` (
   `id_circuito` INT NULL,
   `cod_circuito` VARCHAR(255) NULL,
   `e_concluir` VARCHAR(255) NULL,
+  `fecha_limite` DATE NULL,
   PRIMARY KEY (`id_end_nota_operativa`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1253,7 +1254,29 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_diccionario` (
   `formato` VARCHAR(255) NULL,
   `is_id` TINYINT(1) NULL,
   `tabla_destino` VARCHAR(128) NULL,
-  `columna_destino` VARCHAR(128) NULL
+  `columna_destino` VARCHAR(128) NULL,
+  `id_tipo_fichero` INT NULL,
+  `is_principal` TINYINT(1) NULL,
+  `is_fecha` TINYINT(1) NULL,
+  `is_eliminar` TINYINT(1) NULL,
+  `orden_resolucion` INT NULL,
+  `tabla_origen` VARCHAR(128) NULL,
+  `col_or_id` VARCHAR(128) NULL,
+  `col_or_lectura` VARCHAR(128) NULL,
+  `campo_tabla_ids` VARCHAR(128) NULL,
+  `col_or_id_aux1` VARCHAR(128) NULL,
+  `col_or_id_aux2` VARCHAR(128) NULL,
+  `col_or_id_aux3` VARCHAR(128) NULL,
+  `col_or_id_aux4` VARCHAR(128) NULL,
+  `col_dt_lectura` VARCHAR(128) NULL,
+  `col_dt_id` VARCHAR(128) NULL,
+  `col_dt_id_aux1` VARCHAR(128) NULL,
+  `col_dt_id_aux2` VARCHAR(128) NULL,
+  `col_dt_id_aux3` VARCHAR(128) NULL,
+  `col_dt_id_aux4` VARCHAR(128) NULL,
+  `modo_dml` VARCHAR(30) NULL,
+  `id_etapa_destino` INT NULL,
+  KEY (`id_asunto`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
@@ -1262,6 +1285,7 @@ CREATE TABLE IF NOT EXISTS `dodoM_import_ficheros` (
   `id_asunto` INT NULL,
   `cod_fichero_csv` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
+  `e_crear` VARCHAR(50) NULL,
   `estado_fase1_staging` VARCHAR(50) NULL,
   `hash_fichero` VARCHAR(255) NULL,
   `tamano` INT NULL,
@@ -1548,13 +1572,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_sobrescritura` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_configuracion_descarga` (
-  `id_cuenta_mail_solvirel` INT NULL,
+  `id_cuenta_mail_solvirel` INT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,
   `cuenta_mail_solvirel` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `ruta_destino_ficheros` VARCHAR(255) NULL,
   `ruta_previsualizar` VARCHAR(255) NULL,
-  `id_tipo_fichero` INT NULL
+  `id_tipo_fichero` INT NULL,
+  PRIMARY KEY (`id_cuenta_mail_solvirel`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_password` (
@@ -2811,6 +2836,7 @@ CREATE TABLE IF NOT EXISTS `gestorDocumental_gestion_upload` (
   `id_gestordocumental` INT NOT NULL AUTO_INCREMENT,
   `id_tipo_fichero` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `documento` VARCHAR(255) NULL,
   `tabla_upload` VARCHAR(255) NULL,
   `id_ruta` INT NULL,
   PRIMARY KEY (`id_gestordocumental`)
@@ -3614,7 +3640,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
   `v_b_ok` VARCHAR(255) NULL,
-  `n_a` INT NULL,
+  `n_a` DATETIME NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `tecnica_rx` VARCHAR(255) NULL,
@@ -3671,6 +3697,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos_r_i` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_end_sectores` (
   `id_end_sector` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_end_requerido_r_i` INT NULL,
   `id_end_requerido` INT NULL,
   `resultado` TEXT NULL,
@@ -3691,12 +3718,18 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_ventanas` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_activos` (
   `id_estado_activo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_activo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_activo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_ensayos` (
   `id_estado_ensayo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_ensayo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3704,6 +3737,9 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_fabricacion` (
   `id_estado_fabricacion` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_fabricacion` VARCHAR(255) NULL,
   `orden` INT NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_fabricacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3747,6 +3783,17 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end` (
   `f_crear` DATETIME NULL,
   `id_material_porcentaje_end` INT NULL,
   `porcentaje` DECIMAL(18,4) NULL,
+  PRIMARY KEY (`id_porcentaje_end`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+-- Porcentajes END genéricos del asunto (Ensayos.5: se leen cuando no hay porcentaje por tipo de unión y END).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end_generico_asunto` (
+  `id_porcentaje_end` INT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NULL,
+  `id_material_porcentaje_end` INT NULL,
+  `porcentaje` DECIMAL(18,4) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_porcentaje_end`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
