@@ -567,9 +567,9 @@ Public Class LorneRel_ColaSubidaForm
             savedFilters(kvp.Key) = If(kvp.Value?.Text, "")
         Next
         bs.RemoveFilter()
-        bs.DataSource = dt
         ' Mono no regenera las columnas si se reasigna el mismo BindingSource: se suelta antes.
         dgvTarget.DataSource = Nothing
+        bs.DataSource = dt
         dgvTarget.DataSource = bs
         If savedFilters.Values.Any(Function(v) Not String.IsNullOrEmpty(v)) Then
             suprimir = True

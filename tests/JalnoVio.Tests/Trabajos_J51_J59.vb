@@ -98,8 +98,11 @@ Public Class Trabajos_J51_J59
         Assert.Contains(snap.Mensaje, outcome)
         Assert.Contains("2 de 2 fila(s) AUTORIZADO", outcome)
         ' La pantalla de la cola enseña las dos filas en ERROR con el resultado del robot.
-        Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), Nothing)
+        Dim vistos As New List(Of String)
+        Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), Nothing),
+              dlg As New Dialogos(vistos, DialogResult.OK)
             Dim dt = CargarCola(f, "ERROR")
+            Assert.Empty(vistos)
             Assert.Equal(2, dt.Rows.Count)
             For Each r As DataRow In dt.Rows
                 Assert.Contains("portal LorneRel no es accesible", CStr(r("resultado_subida")))
