@@ -279,6 +279,53 @@ Public Class Trabajos_J51_J59
         End Using
     End Function
 
+    <Fact>
+    Public Sub J58_NDE_Field_laboratorios_y_Outstanding()
+        Dim nde = NdeField.Nuevo(958001)
+        Dim idLab = Datos.Id("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES ('Laboratorio 958', 'LAB958') RETURNING id_laboratorio")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor, f_crear) VALUES (@p0, 86, @p1, 'Laboratorio 958', NOW())", nde.IdRemesa, idLab)
+        Dim vistos As New List(Of String)
+        ' Pendiente de laboratorios: pivote de campo laboratorio × técnica, sus remesas y sus uniones.
+        Using f As New NdeFieldLaboratoriosForm(nde.IdAsunto),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show()
+            Esperar(Function() Campo(Of Label)(f, "lbEstado").Text.Contains("sin informe"))
+            Assert.StartsWith("  Taller 0 uniones · campo 1 uniones sin informe.", Campo(Of Label)(f, "lbEstado").Text)
+            Dim pivote = Campo(Of DataGridView)(f, "gridLabCampo")
+            Assert.Equal("LAB958 1 1", String.Join(" ", pivote.Rows(0).Cells("Laboratorio").Value, pivote.Rows(0).Cells("PM_remesas_pte").Value, pivote.Rows(0).Cells("PM_uniones_pte").Value))
+            pivote.CurrentCell = pivote.Rows(0).Cells("PM_uniones_pte")
+            Dim remesas = Campo(Of DataGridView)(f, "gridRemesas")
+            Assert.Equal(1, remesas.Rows.Count)
+            remesas.CurrentCell = remesas.Rows(0).Cells("Remesa")
+            Assert.Equal("  REM-MT-958001: 1 ensayos, 1 sin informe", Campo(Of Label)(f, "lbUniones").Text)
+            Assert.Empty(vistos)
+        End Using
+        ' «Excel del laboratorio»: una hoja por remesa con informes pendientes.
+        Dim pendientes = NdeFieldLaboratoriosConsultas.CargarRemesasPendientes(nde.IdAsunto, idLab, 0, "", "", Nothing)
+        Dim hojas = pendientes.AsEnumerable().Select(Function(r) New NdeFieldLaboratoriosLibroRemesas.RemesaHoja With {.IdRemesa = CInt(r("id_end_remesa")), .Cod = CStr(r("Remesa"))}).ToList()
+        Dim ruta = Path.Combine(Path.GetTempPath(), "InformesPendientes_LAB958_" & Date.Today.ToString("yyyyMMdd") & ".xlsx")
+        Dim aviso As String = ""
+        Assert.True(NdeFieldLaboratoriosLibroRemesas.Generar(nde.IdAsunto, hojas, ruta, aviso), aviso)
+        Using fs = File.OpenRead(ruta)
+            Assert.Equal("REM-MT-958001", New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetName(0))
+        End Using
+        ' Outstanding NDE del cliente: reclama la 1 (con informe), la 2 (en remesa) y una 99 que no existe;
+        ' la 3 no la reclama y es nuestra con informe, así que no sale.
+        Dim rutaOut = Path.Combine(Path.GetTempPath(), "Outstanding_958001.xls")
+        NdeField.EscribirOutstanding(rutaOut, "ISO-958001", {"1", "2", "99"})
+        Using f As New NdeFieldOutstandingForm(nde.IdAsunto),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show()
+            CampoAsignar(f, "_ruta", rutaOut)
+            Llamar(f, "Comparar")
+            Esperar(Function() Campo(Of Label)(f, "lbEstado").Text.Contains("del cliente"))
+            Dim dt = Campo(Of DataTable)(f, "_dt")
+            Assert.Equal("1:CON INFORME::NO|2:EN REMESA::SI|99:SIN REQUERIDO:NO ESTA EN WM:NO",
+                         String.Join("|", dt.AsEnumerable().Select(Function(r) r("Weld No.") & ":" & r("ND Estado") & ":" & r("ND Motivo") & ":" & r("Coincide"))))
+            Assert.Empty(vistos)
+        End Using
+    End Sub
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
@@ -298,6 +345,10 @@ Public Class Trabajos_J51_J59
         Loop
         Throw New MissingFieldException(obj.GetType().Name, nombre)
     End Function
+
+    Friend Shared Sub CampoAsignar(obj As Object, nombre As String, valor As Object)
+        obj.GetType().GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(obj, valor)
+    End Sub
 
     Friend Shared Function Llamar(obj As Object, nombre As String, ParamArray args() As Object) As Object
         Dim mi = obj.GetType().GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).
@@ -422,6 +473,24 @@ Friend NotInheritable Class NdeField
         IdFichero = NdeFieldConsultas.GuardarFichero(r.Fichero, File.ReadAllBytes(Ruta), Emp, ya, sustituye)
         Dim aviso As String = ""
         Assert.True(NdeFieldConsultas.CalcularDia(IdAsunto, Date.Today, IdFichero, "C", Emp, aviso))
+    End Sub
+
+    ''' <summary>Un «Outstanding NDE» del cliente: cabecera con las columnas que se reconocen y una fila MT por weld.</summary>
+    Public Shared Sub EscribirOutstanding(ruta As String, iso As String, welds As String())
+        Dim wb As New NPOI.HSSF.UserModel.HSSFWorkbook()
+        Dim sh = wb.CreateSheet("Outstanding")
+        sh.CreateRow(0).CreateCell(0).SetCellValue("Outstanding NDE")
+        Dim cab() As String = {"Sl No", "Priority", "TestPack", "Iso Number", "Rev", "Spool No", "Weld No.", "Weld Type", "Weld Cat", "NDE Reqd"}
+        Dim r2 = sh.CreateRow(2)
+        For c = 0 To cab.Length - 1 : r2.CreateCell(c).SetCellValue(cab(c)) : Next
+        For i = 0 To welds.Length - 1
+            Dim r = sh.CreateRow(3 + i)
+            r.CreateCell(0).SetCellValue(i + 1) : r.CreateCell(3).SetCellValue(iso) : r.CreateCell(4).SetCellValue("0")
+            r.CreateCell(6).SetCellValue(welds(i)) : r.CreateCell(7).SetCellValue("BW") : r.CreateCell(8).SetCellValue("F") : r.CreateCell(9).SetCellValue("MT")
+        Next
+        Using fs = File.Create(ruta)
+            wb.Write(fs)
+        End Using
     End Sub
 
     ''' <summary>Un «NDE listing» de LorneRel: etiquetas (proyecto, área, fecha de impresión) y la tabla por tipo NDE.</summary>
