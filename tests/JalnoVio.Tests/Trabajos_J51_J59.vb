@@ -326,6 +326,36 @@ Public Class Trabajos_J51_J59
         End Using
     End Sub
 
+    <Fact>
+    Public Sub J59_NDE_Field_auditorias()
+        Dim nde = NdeField.Nuevo(959001)
+        nde.ImportarYCalcular()
+        Dim vistos As New List(Of String)
+        Using f As New NdeFieldForm(nde.IdAsunto, NdeField.Emp.ToString()),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            ' Auditoría Dodo: requeridos vivos por tipo NDE frente al fichero del día.
+            Llamar(f, "OnAuditarDodo", f, EventArgs.Empty)
+            Dim dodo = TablaAbierta("Auditoría contra Dodo")
+            Dim mt = dodo.Select("Tipo = 'MT'")(0)
+            Assert.Equal("3 1 2 5 1 1", String.Join(" ", mt("Uniones_con_requerido"), mt("En_remesa"), mt("Con_informe"), mt("EP_to_test"), mt("Pending_report"), mt("Pending_lornerel")))
+            ' Auditoría WDUMP: uniones con informe en el último WDUMP frente a lo ensayado según LorneRel.
+            Llamar(f, "OnAuditarWdump", f, EventArgs.Empty)
+            Dim wd = TablaAbierta("Auditoría contra el WDUMP")
+            Dim mtW = wd.Select("Tipo = 'MT'")(0)
+            Assert.Equal("1 7 -6", String.Join(" ", mtW("WDUMP_con_report"), mtW("EP_tested"), mtW("Dif_report_vs_tested")))
+            Assert.Empty(vistos)
+        End Using
+    End Sub
+
+    ''' <summary>La tabla de la ventana de resultados (MostrarTabla) cuyo título empieza así; la cierra.</summary>
+    Private Shared Function TablaAbierta(titulo As String) As DataTable
+        Dim f = Application.OpenForms.Cast(Of Form)().Last(Function(x) x.Text.StartsWith(titulo))
+        Dim dt = DirectCast(f.Controls.OfType(Of DataGridView)().First().DataSource, DataTable)
+        f.Close()
+        Return dt
+    End Function
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
