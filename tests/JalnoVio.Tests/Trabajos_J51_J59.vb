@@ -169,6 +169,8 @@ Public Class Trabajos_J51_J59
         Next
         LorneRel_Credenciales.Guardar(emp, "visual@cliente.example", "Clave 955", False, True)
         InstalarPlantillaVisual()
+        Dim carpeta = Path.Combine("C:\Solvirel_dodom\Control_Calidad\Inspeccion_Visual", "PM26_955")
+        If Directory.Exists(carpeta) Then Directory.Delete(carpeta, True)
         Dim vistos As New List(Of String)
         Using f As New InformeVisualRemesaForm(asunto, emp.ToString()),
               dlg As New Dialogos(vistos, DialogResult.Yes)
@@ -176,7 +178,8 @@ Public Class Trabajos_J51_J59
             Dim grid = Campo(Of DataGridView)(f, "_dgv")
             Assert.Equal(1, grid.Rows.Count)
             Assert.Equal("Pendiente generar", grid.Rows(0).Cells("estado").Value)
-            Assert.Equal("VT-Report-S-26-001", grid.Rows(0).Cells("prox_nombre").Value)
+            Dim vt = "VT-Report-S-" & (Date.Today.Year Mod 100).ToString("00") & "-001"
+            Assert.Equal(vt, grid.Rows(0).Cells("prox_nombre").Value)
             ' Generar: crea el informe VT, vincula y acepta las uniones, Excel + PDF.
             grid.Rows(0).Cells("sel").Value = True
             Llamar(f, "OnGenerarClick", f, EventArgs.Empty)
@@ -190,12 +193,11 @@ Public Class Trabajos_J51_J59
             Assert.StartsWith("Encolados: 2 · Autorizados: 2 · Ya en cola: 0", vistos.Last())
             Assert.Contains("2 de 2 fila(s) AUTORIZADO de DodoM_lornerel_cola_weld", vistos.Last())
         End Using
-        Dim idInf = Datos.Id("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'VT-Report-S-26-001' AND f_eliminar IS NULL", asunto)
+        Dim idInf = Datos.Id("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = @p1 AND f_eliminar IS NULL", asunto, "VT-Report-S-" & (Date.Today.Year Mod 100).ToString("00") & "-001")
         Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE id_end_remesa = @p0 AND id_end_informe = @p1 AND f_eliminar IS NULL", idRemesa, idInf)))
         Assert.Equal("ERROR,ERROR", Bd.Escalar("SELECT GROUP_CONCAT(estado) FROM DodoM_lornerel_cola_weld WHERE id_asunto = @p0 AND id_informe = @p1", asunto, idInf))
-        Dim carpeta = Path.Combine("C:\Solvirel_dodom\Control_Calidad\Inspeccion_Visual", "PM26_955")
-        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-26-001_*.xlsx").Any())
-        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-26-001_*.pdf").Any())
+        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.xlsx").Any())
+        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.pdf").Any())
     End Sub
 
     ''' <summary>
@@ -356,6 +358,191 @@ Public Class Trabajos_J51_J59
         Return dt
     End Function
 
+#Region "Reglas y casos de error en los que se apoyan los trabajos"
+
+    <Fact>
+    Public Sub Reglas_credenciales_y_lanzamiento_sin_credenciales()
+        Const emp As Integer = 951002
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_credenciales_usuario WHERE cod_empleado = @p0", emp)
+        Dim vistos As New List(Of String)
+        Using dlg As New Dialogos(vistos, DialogResult.OK)
+            Using f As New LorneRel_CredencialesForm(emp.ToString())
+                f.Show()
+                Llamar(f, "GuardarClick", f, EventArgs.Empty)                     ' sin usuario
+                Assert.EndsWith("Usuario LorneRel obligatorio", vistos.Last())
+                Campo(Of TextBox)(f, "txtUsuario").Text = "primero@cliente.example"
+                Llamar(f, "GuardarClick", f, EventArgs.Empty)                     ' primera vez sin contraseña
+                Assert.EndsWith("Indique la contraseña LorneRel (primera vez o para cambiarla).", vistos.Last())
+                Campo(Of TextBox)(f, "txtPassword").Text = "Primera 1"
+                Llamar(f, "GuardarClick", f, EventArgs.Empty)
+            End Using
+            Dim enc = Bd.Escalar("SELECT ep_password_enc FROM DodoM_lornerel_credenciales_usuario WHERE cod_empleado = @p0", emp)
+            ' Contraseña en blanco: se cambia el usuario y se desactivan, y la contraseña cifrada se queda.
+            Using f As New LorneRel_CredencialesForm(emp.ToString())
+                f.Show()
+                Campo(Of TextBox)(f, "txtUsuario").Text = "otro@cliente.example"
+                Campo(Of CheckBox)(f, "chkActivo").Checked = False
+                Llamar(f, "GuardarClick", f, EventArgs.Empty)
+            End Using
+            Assert.Equal(enc, Bd.Escalar("SELECT ep_password_enc FROM DodoM_lornerel_credenciales_usuario WHERE cod_empleado = @p0", emp))
+            Dim cred = LorneRel_Credenciales.Cargar(emp)
+            Assert.Equal("otro@cliente.example|Primera 1|False", cred.Username & "|" & cred.PasswordPlano & "|" & cred.Activo)
+            ' Con las credenciales inactivas el robot no se lanza.
+            Assert.StartsWith("No se lanzó el robot: sin credenciales LorneRel activas para empleado 951002",
+                              LorneRel_RobotLauncher.LanzarAutorizados(20, False, emp, emp, Nothing, False, 951002, False, False, False))
+            Using f As New LorneRel_CredencialesForm("sin id")
+                Llamar(f, "GuardarClick", f, EventArgs.Empty)
+            End Using
+            Assert.Equal("Sin empleado autenticado.", vistos.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_robot_sin_autorizadas_END100_y_modos()
+        Const asunto As Integer = 953002, emp As Integer = 953002
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0", asunto)
+        LorneRel_Credenciales.Guardar(emp, "robot2@cliente.example", "Clave 9532", False, True)
+        Dim sinCola = LorneRel_RobotLauncher.LanzarAutorizados(20, False, emp, emp, Nothing, False, asunto, False, False, False)
+        Assert.Contains("terminó al instante (exit 6)", sinCola)
+        Assert.Contains("0 filas AUTORIZADO en DodoM_lornerel_cola_subida para el asunto 953002", sinCola)
+        Assert.Contains("0 AUTORIZADOS en la BD del entorno del robot", sinCola)
+        Dim end100 = LorneRel_RobotLauncher.LanzarAutorizados(20, False, emp, emp, Nothing, False, 0, True, False, False)
+        Assert.Contains("(exit 1)", end100)
+        Assert.Contains("La rutina END100 / NDE100 falló o no completó.", end100)
+        Assert.Equal("No se pueden combinar --solo-nde100, --canal weld y --canal union.",
+                     LorneRel_RobotLauncher.LanzarAutorizados(20, False, emp, emp, Nothing, False, asunto, True, False, True))
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_cola_subida_sin_WDUMP_cierre_baja_y_quitar_autorizacion()
+        Const asunto As Integer = 952002, emp As Integer = 952002
+        Dim d = Datos.Nuevo(asunto, emp, 3)
+        Dim res = LorneRelColaSincronizacion.Sincronizar(asunto, emp)
+        Assert.Equal("Cola actualizada con el WDUMP (sin WDUMP importado): 3 nuevas sin LorneRel.", res.Texto())
+        ' WDUMP: la 1 ya con su informe, la 2 designada; la 3 pierde su informe en Dodo.
+        Dim idF = Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "MT_Report", d.Uniones(0).CodInforme), (d.Uniones(1).IdUnion, "MT_Selected_Date", "2026-12-01"))
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET f_eliminar = NOW() WHERE id_end_requerido = @p0", d.Uniones(2).IdRequerido)
+        res = LorneRelColaSincronizacion.Sincronizar(asunto, emp)
+        Assert.Equal("Cola actualizada con el WDUMP (fichero " & idF & "): 1 ya en LorneRel → pendientes · 1 cerradas por WDUMP · 1 dadas de baja.", res.Texto())
+        Assert.Equal("SUBIDO|Ya registrado en LorneRel segun WDUMP (fichero " & idF & ")", Bd.Escalar("SELECT CONCAT(estado, '|', resultado_subida) FROM DodoM_lornerel_cola_subida WHERE id_union = @p0 AND f_eliminar IS NULL", d.Uniones(0).IdUnion))
+        Assert.Equal(emp.ToString(), Bd.Escalar("SELECT e_eliminar FROM DodoM_lornerel_cola_subida WHERE id_union = @p0", d.Uniones(2).IdUnion))
+        Dim vistos As New List(Of String)
+        Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), Nothing),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            Dim grid = Campo(Of DataGridView)(f, "dgvGestion")
+            grid.ClearSelection()
+            Llamar(f, "AutorizarSeleccion", f, EventArgs.Empty)                   ' nada seleccionado
+            Assert.Equal("Seleccione filas en estado PENDIENTE (o ERROR para reintento).", vistos.Last())
+            grid.SelectAll()
+            dlg.Responder(DialogResult.OK, DialogResult.No)
+            Llamar(f, "AutorizarSeleccion", f, EventArgs.Empty)
+            CargarCola(f, "AUTORIZADO")
+            grid.SelectAll()
+            Llamar(f, "QuitarAutorizacionSeleccion", f, EventArgs.Empty)
+            Assert.Equal("Autorización retirada a 1 fila(s).", vistos.Last())
+        End Using
+        Assert.Equal("PENDIENTE|", Bd.Escalar("SELECT CONCAT(estado, '|', IFNULL(e_autorizar, '')) FROM DodoM_lornerel_cola_subida WHERE id_union = @p0 AND f_eliminar IS NULL", d.Uniones(1).IdUnion))
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_cola_uniones_sin_WDUMP_y_ya_creada_en_LorneRel()
+        Const asunto As Integer = 954002, emp As Integer = 954002
+        Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_union WHERE id_asunto = @p0", asunto)
+        Dim d = Datos.Nuevo(asunto, emp, 0)
+        Dim u1 = Datos.UnionSoldada(d, "1", emp), u2 = Datos.UnionSoldada(d, "2", emp)
+        Dim vistos As New List(Of String)
+        Dim permisos As New ArrayList From {LorneRel_ColaUnionForm.SlugPermisoAutorizar}
+        Using f As New LorneRel_ColaUnionForm(asunto, emp.ToString(), permisos),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+            Assert.StartsWith("El asunto no tiene ningún WDUMP importado", vistos.Last())
+            Wdump.Importar(asunto)
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+            Assert.Equal("Encoladas 2 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+            ' Antes de autorizar llega otro WDUMP que ya trae la 1: se descarta en vez de crearla otra vez.
+            Dim idF = Wdump.Importar(asunto, (u1, "MT_Selected_Date", "2026-12-01"))
+            Campo(Of DataGridView)(f, "dgv").SelectAll()
+            dlg.Responder(DialogResult.Yes, DialogResult.OK, DialogResult.No)
+            Llamar(f, "AutorizarClick", f, EventArgs.Empty)
+            Assert.Contains(vistos, Function(v) v = "Autorizadas 1 · descartadas por estar ya en LorneRel 1")
+            Assert.Equal("DESCARTADO|Ya existe en LorneRel segun el WDUMP " & idF & "; no se crea", Bd.Escalar("SELECT CONCAT(estado, '|', resultado) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1))
+            ' La descartada no vuelve a encolarse.
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+            Assert.Equal("Encoladas 0 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+        End Using
+        Assert.Equal("AUTORIZADO", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2))
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_informe_visual_estados_numeracion_y_seleccion()
+        Const asunto As Integer = 955002, emp As Integer = 955002
+        Bd.Ejecutar("UPDATE gstpr_wm_end_remesas SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_informes SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Dim d = Datos.Nuevo(asunto, emp, 1, idEnd:=1)
+        Dim yy = (Date.Today.Year Mod 100).ToString("00")
+        ' Ya hay un VT-Report de campo 004 en el asunto, y la remesa tiene un informe genérico de producción.
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear) VALUES (@p0, @p1, NOW())", "VT-Report-" & yy & "-004", asunto)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_informes SET cod_end_informe = 'Generico_955002' WHERE id_end_informe = @p0", d.Uniones(0).IdInforme)
+        Dim idRemesa = Datos.Id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES ('REM-VT-9552', @p0, NOW()) RETURNING id_end_remesa", asunto)
+        PorcentajeEndMarcajeAcciones.InsertarCaracteristicasRemesaMarcaje(New Funciones(asunto.ToString(), emp.ToString(), "0"), idRemesa, Nothing, 1, "S")
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET id_end_remesa = @p0 WHERE id_end_requerido = @p1", idRemesa, d.Uniones(0).IdRequerido)
+        Dim vistos As New List(Of String)
+        Using f As New InformeVisualRemesaForm(asunto, emp.ToString()),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            Dim fila = Campo(Of DataGridView)(f, "_dgv").Rows(0)
+            Assert.Equal("Generico produccion|VT-Report-S-" & yy & "-005", fila.Cells("estado").Value & "|" & fila.Cells("prox_nombre").Value)
+            Llamar(f, "OnGenerarClick", f, EventArgs.Empty)                       ' nada marcado
+            Assert.Equal("Marque al menos una remesa Pendiente o Generico.", vistos.Last())
+            fila.Cells("sel").Value = True
+            Llamar(f, "OnLanzarRobotVisualClick", f, EventArgs.Empty)             ' aún sin informe VT
+            Assert.Equal("Marque al menos una remesa en estado Generado JalnoVio (con informe VT creado).", vistos.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Reglas_NDE_Field_reimportar_sustituir_sin_WDUMP_y_sin_fichero()
+        Dim nde = NdeField.Nuevo(956002)
+        nde.ImportarYCalcular()
+        Dim r = NdeFieldFichero.Leer(nde.Ruta, nde.IdAsunto)
+        Dim ya, sustituye As Boolean
+        Assert.Equal(nde.IdFichero, NdeFieldConsultas.GuardarFichero(r.Fichero, File.ReadAllBytes(nde.Ruta), NdeField.Emp, ya, sustituye))
+        Assert.True(ya)
+        ' Otra descarga del mismo día y ámbito: la anterior queda de baja y su cálculo se borra.
+        NdeField.EscribirFicheroLorneRel(nde.Ruta, {("MT", 12, 4, 8)})
+        r = NdeFieldFichero.Leer(nde.Ruta, nde.IdAsunto)
+        Dim idNuevo = NdeFieldConsultas.GuardarFichero(r.Fichero, File.ReadAllBytes(nde.Ruta), NdeField.Emp, ya, sustituye)
+        Assert.True(sustituye)
+        Assert.NotNull(Bd.Escalar("SELECT f_eliminar FROM DodoM_nde_field_fichero WHERE id_fichero_nde = @p0", nde.IdFichero))
+        Assert.Empty(NdeFieldConsultas.CargarValoresSelrira(nde.IdAsunto, Date.Today, "C"))
+        ' Sin WDUMP no se sabe qué espera LorneRel: las columnas SELRIRA salen a cero.
+        Bd.Ejecutar("DELETE FROM dodoM_import_ficheros WHERE id_asunto = @p0", nde.IdAsunto)
+        Dim aviso As String = ""
+        Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, idNuevo, "C", NdeField.Emp, aviso))
+        Assert.StartsWith("No hay ningún WDUMP importado", aviso)
+        Dim mt = NdeFieldConsultas.CargarValoresSelrira(nde.IdAsunto, Date.Today, "C")("MT")
+        Assert.Equal("0 0 4", mt(0) & " " & mt(1) & " " & mt(3))
+        ' Un Excel sin la cabecera del listado no se importa.
+        Dim otro = Path.Combine(Path.GetTempPath(), "no_es_nde.xls")
+        Dim wb As New NPOI.HSSF.UserModel.HSSFWorkbook()
+        wb.CreateSheet("Hoja1").CreateRow(0).CreateCell(0).SetCellValue("Otra cosa")
+        Using fs = File.Create(otro) : wb.Write(fs) : End Using
+        Assert.StartsWith("Ninguna hoja del fichero tiene la cabecera del listado", NdeFieldFichero.Leer(otro, nde.IdAsunto).Error_)
+        ' Calcular sin fichero del ámbito: lo pide primero.
+        Bd.Ejecutar("UPDATE DodoM_nde_field_fichero SET f_eliminar = NOW() WHERE id_asunto = 956003")
+        Dim vistos As New List(Of String)
+        Using f As New NdeFieldForm(956003, NdeField.Emp.ToString()),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            f.Show() : Application.DoEvents()
+            Llamar(f, "OnCalcular", f, EventArgs.Empty)
+        End Using
+        Assert.Equal("Importa primero el fichero de LorneRel de campo: las filas de la tabla salen de él.", vistos.Single())
+    End Sub
+
+#End Region
+
     ''' <summary>Lo que la pantalla de la cola muestra con el filtro de estado dado.</summary>
     Private Shared Function CargarCola(f As LorneRel_ColaSubidaForm, estado As String) As DataTable
         Campo(Of ComboBox)(f, "cboGestionEstado").SelectedItem = estado
@@ -409,10 +596,11 @@ Friend NotInheritable Class Datos
         Public CodInforme As String
     End Class
 
-    ''' <summary>Borra lo que quede del asunto y crea n uniones soldadas con un informe PM (id_end 6) cada una.</summary>
+    ''' <summary>Borra lo que quede del asunto (cola, WDUMP) y crea n uniones soldadas con un informe PM (id_end 6) cada una.</summary>
     Public Shared Function Nuevo(asunto As Integer, emp As Integer, n As Integer, Optional idEnd As Integer = 6) As Datos
         Bd.Ejecutar("DELETE FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0", asunto)
         Bd.Ejecutar("DELETE FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto)
+        Bd.Ejecutar("DELETE FROM dodoM_import_ficheros WHERE id_asunto = @p0", asunto)
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET f_eliminar = NOW() WHERE id_asunto = @p0 AND f_eliminar IS NULL", asunto)
         Dim d As New Datos With {.IdAsunto = asunto}
         d.IdIsometrico = Id("INSERT INTO gstpr_wm_isometricos (id_asunto, cod_isometrico, f_crear) VALUES (@p0, @p1, NOW()) RETURNING id_isometrico", asunto, "ISO-" & asunto)
