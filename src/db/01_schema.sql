@@ -1464,7 +1464,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_log` (
 
 CREATE TABLE IF NOT EXISTS `DodoM_lornerel_cola_subida` (
   `id_cola` INT NOT NULL AUTO_INCREMENT,
-  `estado` VARCHAR(32) CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci NULL,
+  `estado` VARCHAR(32) NULL,
   `cod_isometrico` VARCHAR(255) NULL,
   `cod_tramo` VARCHAR(255) NULL,
   `cod_union` VARCHAR(255) NULL,
