@@ -89,6 +89,16 @@ CREATE TABLE IF NOT EXISTS `contratos_centros_trabajo` (
   `id_centro_trabajo` INT NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `cptcn_listados` (
+  `id_listado` INT NOT NULL AUTO_INCREMENT,
+  `id_proceso_seleccion` INT NULL,
+  `cod_empleado` INT NULL,
+  `inicio` DATETIME NULL,
+  `fin` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_listado`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `cptcn_categorias_jr` (
   `cod_empleado` VARCHAR(64) NULL,
   `f_eliminar` DATETIME NULL,
@@ -365,6 +375,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_campos` (
 CREATE TABLE IF NOT EXISTS `DodoM_categoria_cliente_asunto` (
   `id_categoria_cliente_asunto` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `cod_empleado` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `id_categoria_cliente` INT NULL,
@@ -787,10 +798,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_asignacion` (
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   `f_modificar` DATETIME NULL,
+  `e_modificar` VARCHAR(64) NULL,
   UNIQUE KEY `uk_id_asunto_tag` (`id_asunto`, `tag`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_cierre` (
+  `id_cierre` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_asunto` INT NULL,
   `id_isometrico` INT NULL,
   `id_spool` INT NULL,
@@ -807,7 +820,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_disponibilidad` (
   `id_spool` INT NULL,
   `id_material` INT NULL,
   `f_eliminar` DATETIME NULL,
-  `clase` VARCHAR(255) NULL
+  `clase` VARCHAR(255) NULL,
+  `unidad` VARCHAR(20) NULL,
+  `cantidad` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
@@ -828,7 +843,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import_linea` (
+  `id_import_linea` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_import` INT NULL,
+  `documento` VARCHAR(255) NULL,
+  `short_desc` VARCHAR(255) NULL,
+  `cod_material` VARCHAR(255) NULL,
+  `cant_servida` DECIMAL(18,4) NULL,
   `resolucion` VARCHAR(255) NULL,
   `tag` VARCHAR(191) NULL,
   `cod_isometrico` VARCHAR(255) NULL,
@@ -873,6 +893,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `id_contrato_cliente` INT NOT NULL AUTO_INCREMENT,
   `id_cliente` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `cod_contrato` VARCHAR(255) NULL,
   `responsable_faltas_cliente` VARCHAR(255) NULL,
@@ -880,6 +901,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `descripcion` TEXT NULL,
   `imprimir` VARCHAR(255) NULL,
   `id_proceso_seleccion` INT NULL,
+  `grupo_control_presencia` INT NULL,
   `id_grupo_tu` INT NULL,
   `f_inicio_plus` DATETIME NULL,
   `f_fin_plus` DATETIME NULL,
@@ -1194,8 +1216,11 @@ CREATE TABLE IF NOT EXISTS `dodom_especificacion_porcentaje_end` (
 CREATE TABLE IF NOT EXISTS `DodoM_estados_parte` (
   `id_estado_parte` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_tipo_estado` INT NULL,
   `id_parte` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_estado_parte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2152,6 +2177,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
   `id_ot_datos_cliente` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `contrato_certificacion` VARCHAR(255) NULL,
   `id_tipo_not` INT NULL,
@@ -2172,6 +2198,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_estados` (
   `id_ot_estado` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `id_ot_t_estado` INT NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2183,6 +2210,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_fechas` (
   `id_ot_fecha` INT NOT NULL AUTO_INCREMENT,
   `f_fin` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `f_inicio` DATETIME NULL,
   `f_certificacion` DATETIME NULL,
@@ -2284,6 +2312,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `fecha` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
   `responsable` VARCHAR(255) NULL,
+  `observaciones` TEXT NULL,
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2304,7 +2333,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas_datos` (
   `cod_empleado` VARCHAR(64) NULL,
   `id_tipo_hora_cliente` INT NULL,
   `id_tipo_hora` INT NULL,
-  `Nocturna` VARCHAR(255) NULL,
+  `nocturna` VARCHAR(255) NULL,
+  `festiva` VARCHAR(255) NULL,
   `id_cod_improductivo` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `hr` VARCHAR(255) NULL,
@@ -3124,7 +3154,14 @@ CREATE TABLE IF NOT EXISTS `gstpr_prod_list_material_cliente` (
   `id_diametro` INT NULL,
   `cod_material_cliente` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
-  `id_schedule` INT NULL
+  `id_schedule` INT NULL,
+  `id_diametro_menor` INT NULL,
+  `id_rating` INT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_cm_material_atributos` (
+  `id_material` INT NOT NULL PRIMARY KEY,
+  `familia` VARCHAR(255) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_prod_list_tipos_piezas` (
@@ -3410,6 +3447,11 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_union_bridada_general
   `verif_campo` VARCHAR(255) NULL,
   `grado_perno` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `alineacion` TINYINT NULL,
+  `paralelismo` TINYINT NULL,
+  `est_asiento_junta` TINYINT NULL,
+  `limp_lubr` TINYINT NULL,
+  `superf_contacto_tuerca` TINYINT NULL,
   PRIMARY KEY (`id_datos_caracteristicas_union_bridada`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -4102,6 +4144,16 @@ CREATE TABLE IF NOT EXISTS `uploads` (
   `id_estado` INT NULL,
   `id_tipo_fichero` INT NULL,
   PRIMARY KEY (`id_upload`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `wm_uploads_check_list_bridas` (
+  `id_upload_check_list` INT NOT NULL AUTO_INCREMENT,
+  `id_check_list_bridas` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_check_list`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `wm_uploads_circuitos_check_list_ddcc` (

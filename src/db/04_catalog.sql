@@ -272,3 +272,24 @@ INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUE
   (1, 'WDUMP'),
   (2, 'SDUMP'),
   (3, 'FJDUMP');
+
+-- Gestor documental del checklist de uniones bridadas (Check_list_bridas: tipo de fichero 66,
+-- subir el documento firmado y verlo): tabla de vínculo, carpeta SFTP y campo principal.
+INSERT INTO rutas (id_ruta, ruta) VALUES (66, 'check_list_bridas');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (66, 66, 'Check list uniones bridadas', 'wm_uploads_check_list_bridas', 66);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_check_list_bridas', 1, 66, 1);
+
+-- Hitos de producción de soportes (SoporteProduccion.IdFecha*: 1 necesidad … 5 soldado); sus
+-- columnas en Gestion_Soportes siguen orden_tabla.
+INSERT INTO DodoM_soportes_fechas (id_soporte_fechas, cod_soporte_fechas, orden_tabla) VALUES
+  (1, 'Necesidad', 1), (2, 'Recibido', 2), (3, 'Enviado', 3), (4, 'Punteado', 4), (5, 'Soldado', 5);
+
+-- Campos que HorasEmpleados sella al guardar (Funciones.recuperar_campos_de_tabla/casar_tabla_hashtable):
+-- elemento 2 = horas del parte (DodoM_partes_horas_datos), 3 = parte (DodoM_partes_horas),
+-- 4 = estado del parte (DodoM_estados_parte).
+INSERT INTO DodoM_campos (cod_campo, is_campo, is_casar_tabla_hashtable, id_element) VALUES
+  ('e_crear', 1, 1, 2), ('f_crear', 1, 1, 2),
+  ('e_crear', 1, 1, 3), ('f_crear', 1, 1, 3),
+  ('e_crear', 1, 1, 4), ('f_crear', 1, 1, 4);
