@@ -567,6 +567,8 @@ Public Class LorneRel_ColaSubidaForm
             savedFilters(kvp.Key) = If(kvp.Value?.Text, "")
         Next
         bs.RemoveFilter()
+        ' Mono no regenera las columnas si se reasigna el mismo BindingSource: se suelta antes.
+        dgvTarget.DataSource = Nothing
         bs.DataSource = dt
         dgvTarget.DataSource = bs
         If savedFilters.Values.Any(Function(v) Not String.IsNullOrEmpty(v)) Then
