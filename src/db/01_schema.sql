@@ -343,8 +343,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_union` (
   `batch_ensayo_realizado` VARCHAR(255) NULL,
   `id_grupo` INT NULL,
   `flg_cupo_req` VARCHAR(255) NULL,
-  `v_b_ok` TINYINT NULL,
-  `n_a` TINYINT NULL,
+  `v_b_ok` DATETIME NULL,
+  `n_a` DATETIME NULL,
   PRIMARY KEY (`id_union_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2325,6 +2325,15 @@ CREATE TABLE IF NOT EXISTS `DodoM_pe_accion_marcaje` (
   `detalle` TEXT NULL,
   `id_asunto` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `procedimiento` VARCHAR(255) NULL,
+  `id_union` INT NULL,
+  `id_end` INT NULL,
+  `id_end_requerido` INT NULL,
+  `id_end_requerido_r_i` INT NULL,
+  `id_end_remesa` INT NULL,
+  `id_end_informe` INT NULL,
+  `ids_afectados` TEXT NULL,
+  `id_dodo_log` INT NULL,
   PRIMARY KEY (`id_pe_accion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3637,7 +3646,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `id_end` INT NULL,
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
-  `v_b_ok` VARCHAR(255) NULL,
+  `v_b_ok` DATETIME NULL,
   `n_a` INT NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
