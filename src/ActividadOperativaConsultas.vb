@@ -128,7 +128,7 @@ Public Module ActividadOperativaConsultas
     ''' </summary>
     Public Function ObtenerResumen(filtro As FiltroActividad) As ResumenActividad
         If filtro Is Nothing Then Return New ResumenActividad()
-        Dim funciones As New Funciones(filtro.IdAsunto.ToString(Globalization.CultureInfo.InvariantCulture), TelemetriaUi.Usuario, "")
+        Dim funciones As New Funciones(filtro.IdAsunto.ToString(Globalization.CultureInfo.InvariantCulture), TelemetriaUi.Usuario, "0")
         Return CargarActividad(funciones, filtro)
     End Function
 

@@ -459,7 +459,9 @@ Partial Public Module PorcentajeEndGridEstilo
         e.CellStyle.Font = FuenteNormal
 
         ' Every grid in this mode must have a spool_color column. A value of 1 tints with the
-        ' remesa colour, 2 with the END colour, and anything else keeps the stripe.
+        ' remesa colour, 2 with the END colour, and anything else keeps the stripe. Mono formats
+        ' cells while it is still adding the bound columns one by one, before spool_color exists.
+        If Not dgv.Columns.Contains("spool_color") Then Return
         Dim estadoSpool As Integer = LeerEnteroCeldaGrid(dgv.Rows(e.RowIndex).Cells("spool_color").Value)
         Dim bgSpool As Color = colorBase
         Select Case estadoSpool

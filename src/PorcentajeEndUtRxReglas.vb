@@ -209,6 +209,8 @@ Public Module PorcentajeEndUtRxReglas
 
 #Region "Carga y validacion asunto"
 
+    <ThreadStatic> Private _sembrandoReglasUtRx As Boolean
+
     Public Function CargarReglasUtRxAsunto(idAsunto As Integer, Optional soloActivas As Boolean = False) As List(Of ReglaUtRxAsunto)
         Dim resultado As New List(Of ReglaUtRxAsunto)
         If idAsunto <= 0 Then Return resultado
@@ -249,9 +251,15 @@ Public Module PorcentajeEndUtRxReglas
         End Try
 
         ' Only the full load seeds defaults. Active-only loads return empty, so session caching
-        ' never writes to the database.
-        If resultado.Count = 0 AndAlso Not soloActivas Then
-            AsegurarReglasPredeterminadas(idAsunto, "seed-auto")
+        ' never writes to the database. The seeding itself reads the rules with this same load, so
+        ' that read returns what it finds instead of seeding again.
+        If resultado.Count = 0 AndAlso Not soloActivas AndAlso Not _sembrandoReglasUtRx Then
+            _sembrandoReglasUtRx = True
+            Try
+                AsegurarReglasPredeterminadas(idAsunto, "seed-auto")
+            Finally
+                _sembrandoReglasUtRx = False
+            End Try
             Return CargarReglasUtRxAsunto(idAsunto, soloActivas)
         End If
         If resultado.Count = 0 AndAlso soloActivas Then

@@ -6,6 +6,9 @@ Partial Public Class PorcentajeEnd_InformeAreas
 
     Private Function CrearChartActividad(titulo As String) As DataVisualization.Charting.Chart
         Dim c As New DataVisualization.Charting.Chart() With {.Dock = DockStyle.Fill, .BackColor = Color.White}
+        ' Mono no implementa las colecciones del gráfico (Titles es Nothing y Add lanza
+        ' NotImplementedException): el gráfico queda sin área, no se pinta y la pestaña se abre.
+        Try
         c.Titles.Add(New DataVisualization.Charting.Title(titulo, DataVisualization.Charting.Docking.Top,
                                                           New Font("Segoe UI", 8.5F, FontStyle.Bold),
                                                           Color.FromArgb(40, 70, 120)))
@@ -23,6 +26,8 @@ Partial Public Class PorcentajeEnd_InformeAreas
             .Font = New Font("Segoe UI", 7.0F),
             .Enabled = False}
         c.Legends.Add(leyenda)
+        Catch ex As Exception When TypeOf ex Is NotImplementedException OrElse TypeOf ex Is NullReferenceException
+        End Try
         Return c
     End Function
 

@@ -75,7 +75,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
 
     ' True si el Chart está vivo (no nulo y no descartado), para poder usarlo.
     Private Shared Function ChartActividadVivo(ch As System.Windows.Forms.DataVisualization.Charting.Chart) As Boolean
-        Return ch IsNot Nothing AndAlso Not ch.IsDisposed
+        Return ch IsNot Nothing AndAlso Not ch.IsDisposed AndAlso ch.ChartAreas.Count > 0
     End Function
 
     Private Sub OnActividadCeldaClicSimple(sender As Object, e As DataGridViewCellMouseEventArgs)

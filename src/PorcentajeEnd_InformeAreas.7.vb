@@ -133,6 +133,9 @@ Partial Public Class PorcentajeEnd_InformeAreas
         area.Position = New DataVisualization.Charting.ElementPosition(0.0F, 8.0F, 100.0F, 78.0F)
         ' Área interior generosa: el quesito ocupa casi todo el área.
         area.InnerPlotPosition = New DataVisualization.Charting.ElementPosition(2.0F, 2.0F, 96.0F, 96.0F)
+        ' Mono no implementa las colecciones del gráfico (NotImplementedException): el quesito queda
+        ' sin área y no se pinta; la pestaña se abre igual.
+        Try
         ch.ChartAreas.Add(area)
         Dim t As New DataVisualization.Charting.Title(titulo, DataVisualization.Charting.Docking.Top,
                                                       New Font("Tahoma", 8.5!, FontStyle.Bold), Color.FromArgb(40, 70, 120))
@@ -140,6 +143,8 @@ Partial Public Class PorcentajeEnd_InformeAreas
         Dim lg As New DataVisualization.Charting.Legend("leyenda") With {
             .Docking = DataVisualization.Charting.Docking.Bottom, .Alignment = StringAlignment.Center, .Font = New Font("Tahoma", 8.0!)}
         ch.Legends.Add(lg)
+        Catch ex As NotImplementedException
+        End Try
         Return ch
     End Function
 
@@ -147,7 +152,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
     ''' con valor y porcentaje visibles; el mismo detalle va también en el tooltip.</summary>
     Private Sub ActualizarQuesitoRemesas(ch As DataVisualization.Charting.Chart, titulo As String,
                                          realizado As Long, pendiente As Long)
-        If ch Is Nothing Then Return
+        If ch Is Nothing OrElse ch.ChartAreas.Count = 0 Then Return
         ch.Series.Clear()
         ' Long keeps the sum of large counts from overflowing Integer.
         Dim total As Long = realizado + pendiente
