@@ -409,7 +409,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                          End Sub
         Dim timeoutSeg As Integer = TimeoutConsultaPeSinLimiteSeg
         Dim construirSql = Function(idsLote As IList(Of Integer)) As String
-                               Dim sql As String = SqlAnalisisAgregadoUnificado(filtro, catalogoObra)
+                               Dim sql As String = "WITH " & SqlCteAnalisisUnionEndRankedCache(filtro, catalogoObra) & vbCrLf & "SELECT * FROM detalle_regla_rank WHERE rn_regla_prio = 1"
                                If idsLote Is Nothing Then Return sql
                                Dim condBase As String = "WHERE u.f_eliminar IS NULL AND IFNULL(u.f_anular, 0) = 0"
                                ' The ids come from the database as integers, so the inlined list

@@ -25,12 +25,12 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         Return vbCrLf & "WITH " & SqlCteAnalisisUnionEndRanked(f, False) & vbCrLf &
                "SELECT * FROM detalle_regla_rank" & vbCrLf &
                "WHERE rn_regla_prio = 1" & vbCrLf &
-               "ORDER BY cod_area, cod_circuito, cod_isometrico, id_union, cod_end"
+               "ORDER BY cod_area, id_union, cod_end"
     End Function
 
     Public Function ConsultarDetalleUnionXEnd(f As FiltroInformeEndAreas) As DataTable
         If f Is Nothing OrElse f.IdAsunto <= 0 Then Return New DataTable()
-        Return EjecutarConsulta(SqlDetalleCuadroLiberacionEnd(f), Sub(cmd) AsignarParamsInformeEnd(cmd, f), 0)
+        Return CargarDetalleLiberacionEnd(f)
     End Function
 
     ''' <summary>Uniones sin regla de porcentaje (sin criterio de criticidad): detalle por unión o
