@@ -48,8 +48,12 @@ Friend Class PorcentajeEndAlcanceFiltroBuscable
 
     Private Sub AplicarTextoGuia()
         ' wParam 1 keeps the guide text visible while the box has focus.
-        If Not String.IsNullOrEmpty(_textoGuia) AndAlso _txt.IsHandleCreated Then _
-            SendMessage(_txt.Handle, EmSetCueBanner, New IntPtr(1), _textoGuia)
+        ' Sin user32 (Mono) no hay texto guía; el buscador funciona igual.
+        If Not String.IsNullOrEmpty(_textoGuia) AndAlso _txt.IsHandleCreated Then
+            Try : SendMessage(_txt.Handle, EmSetCueBanner, New IntPtr(1), _textoGuia)
+            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            End Try
+        End If
     End Sub
 
     ' Caja del título (GroupBox) cuyo texto se actualiza con el recuento
