@@ -365,8 +365,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
                 ' DataGridView will not accept a hidden cell as CurrentCell, and every id_ column
                 ' is hidden on binding, so the first visible column is used. Only the first row
                 ' whose id matches is selected; if none matches, the selection stays as the rebind
-                ' left it.
-                dgv.CurrentCell = fila.Cells(dgv.Columns.GetFirstColumn(DataGridViewElementStates.Visible).Index)
+                ' left it. The first visible column is looked up by display order (Mono's
+                ' GetFirstColumn returns Nothing).
+                dgv.CurrentCell = fila.Cells(dgv.Columns.Cast(Of DataGridViewColumn)().OrderBy(Function(c) c.DisplayIndex).First(Function(c) c.Visible).Index)
                 Return
             End If
         Next

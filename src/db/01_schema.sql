@@ -3594,6 +3594,12 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_uniones_cortadas` (
   `cuenta_cliente` VARCHAR(255) NULL,
   `e_crear` VARCHAR(64) NULL,
   `id_isometrico` INT NULL,
+  `is_cortada` TINYINT(1) NULL,
+  `id_union_antes` INT NULL,
+  `id_union_despues` INT NULL,
+  `id_union_reemplazada` INT NULL,
+  `id_cadena` INT NULL,
+  `orden_snapshot` INT NULL,
   PRIMARY KEY (`id_datos_union_cortada`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
