@@ -251,15 +251,15 @@ CREATE TABLE IF NOT EXISTS `DodoM_asunto_porcentaje_end_config` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_asunto_porcentaje_end_criterio` (
-  `id_criterio` INT NOT NULL AUTO_INCREMENT,
+  `id_criterio` INT NOT NULL,
   `activo` TINYINT(1) NULL,
   `orden` INT NULL,
-  `id_asunto` INT NULL,
+  `id_asunto` INT NOT NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   `e_modif` VARCHAR(64) NULL,
   `f_modif` DATETIME NULL,
-  PRIMARY KEY (`id_criterio`),
+  PRIMARY KEY (`id_asunto`, `id_criterio`),
   UNIQUE KEY `uk_id_asunto_id_criterio` (`id_asunto`, `id_criterio`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 

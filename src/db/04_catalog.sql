@@ -166,3 +166,16 @@ INSERT INTO DodoM_import_tipos_fichero (id_tipo_fichero, cod_tipo_fichero) VALUE
   (1, 'WDUMP'),
   (2, 'SDUMP'),
   (3, 'FJDUMP');
+
+-- Dimensiones de las reglas de % END (Configurar_Porcentaje_End, CargarCatalogoCriterios): las
+-- 1-4 vienen activas por defecto; el SQL de listado y los joins los completa
+-- CompletarMetadataCriterio por código. soldador y wps quedan ocultas y no son regla.
+INSERT INTO DodoM_porcentaje_end_criterio (id_criterio, codigo, etiqueta, columna_regla, orden_default, obligatorio, visible_ui, es_regla) VALUES
+  (1, 'especificacion', 'Especificación', 'id_especificacion', 1, 0, 1, 1),
+  (2, 'tipo_union', 'Tipo unión', 'id_tipo_union', 2, 0, 1, 1),
+  (3, 'ubicacion', 'Ubicación', 'id_ubicacion', 3, 0, 1, 1),
+  (4, 'end', 'END', 'id_end', 4, 1, 1, 1),
+  (5, 'soldador', 'Soldador', 'id_soldador', 5, 0, 0, 0),
+  (6, 'wps', 'WPS', 'id_wps', 6, 0, 0, 0),
+  (7, 'diametro', 'Diámetro', 'id_diametro', 7, 0, 1, 1),
+  (8, 'material', 'Material', 'id_material', 8, 0, 1, 1);
