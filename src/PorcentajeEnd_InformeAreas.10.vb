@@ -61,6 +61,8 @@ Partial Public Class PorcentajeEnd_InformeAreas
             Dim dt As DataTable = Await Task.Run(
                 Function() PorcentajeEndLiberacionConsultas.ConsultarDetalleUnionXEnd(filtro))
             bsDetalle.DataSource = dt
+            ' Mono no crea las filas del grid al cambiar el origen del BindingSource: se vuelve a enlazar.
+            dgvDetalle.DataSource = Nothing : dgvDetalle.DataSource = bsDetalle
             _detalleCargado = True
             Dim n = If(dt Is Nothing, 0, dt.Rows.Count)
             lblDetalleVacio.Visible = n = 0
