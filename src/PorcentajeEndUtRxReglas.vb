@@ -209,7 +209,7 @@ Public Module PorcentajeEndUtRxReglas
 
 #Region "Carga y validacion asunto"
 
-    <ThreadStatic> Private _sembrandoReglasUtRx As Boolean
+    <ThreadStatic> Private _sembrando As Boolean
 
     Public Function CargarReglasUtRxAsunto(idAsunto As Integer, Optional soloActivas As Boolean = False) As List(Of ReglaUtRxAsunto)
         Dim resultado As New List(Of ReglaUtRxAsunto)
@@ -251,16 +251,16 @@ Public Module PorcentajeEndUtRxReglas
         End Try
 
         ' Only the full load seeds defaults. Active-only loads return empty, so session caching
-        ' never writes to the database. The seeding itself reads the rules with this same load, so
-        ' that read returns what it finds instead of seeding again.
-        If resultado.Count = 0 AndAlso Not soloActivas AndAlso Not _sembrandoReglasUtRx Then
-            _sembrandoReglasUtRx = True
+        ' never writes to the database.
+        If resultado.Count = 0 AndAlso Not soloActivas AndAlso Not _sembrando Then
+            ' La siembra vuelve a cargar las reglas: mientras dura, la carga no siembra otra vez.
+            _sembrando = True
             Try
                 AsegurarReglasPredeterminadas(idAsunto, "seed-auto")
+                Return CargarReglasUtRxAsunto(idAsunto, soloActivas)
             Finally
-                _sembrandoReglasUtRx = False
+                _sembrando = False
             End Try
-            Return CargarReglasUtRxAsunto(idAsunto, soloActivas)
         End If
         If resultado.Count = 0 AndAlso soloActivas Then
             Return New List(Of ReglaUtRxAsunto)

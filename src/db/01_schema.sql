@@ -33,7 +33,7 @@ CREATE TABLE IF NOT EXISTS `auth_externos_autorizados` (
   `activo` TINYINT(1) NULL,
   `id_proveedor` INT NULL,
   `email_externo` VARCHAR(255) NULL,
-  `email_externo_norm` VARCHAR(255) NULL,
+  `email_externo_norm` VARCHAR(255) AS (LOWER(TRIM(`email_externo`))) STORED,
   `f_modificar` DATETIME NULL,
   `observaciones` TEXT NULL,
   PRIMARY KEY (`id_aut_externo`)
@@ -87,6 +87,16 @@ CREATE TABLE IF NOT EXISTS `contratos_centros_trabajo` (
   `f_inicio` DATETIME NULL,
   `f_fin` DATETIME NULL,
   `id_centro_trabajo` INT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `cptcn_listados` (
+  `id_listado` INT NOT NULL AUTO_INCREMENT,
+  `id_proceso_seleccion` INT NULL,
+  `cod_empleado` INT NULL,
+  `inicio` DATETIME NULL,
+  `fin` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_listado`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `cptcn_categorias_jr` (
@@ -365,6 +375,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_campos` (
 CREATE TABLE IF NOT EXISTS `DodoM_categoria_cliente_asunto` (
   `id_categoria_cliente_asunto` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `cod_empleado` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `id_categoria_cliente` INT NULL,
@@ -787,10 +798,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_asignacion` (
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   `f_modificar` DATETIME NULL,
+  `e_modificar` VARCHAR(64) NULL,
   UNIQUE KEY `uk_id_asunto_tag` (`id_asunto`, `tag`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_cierre` (
+  `id_cierre` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_asunto` INT NULL,
   `id_isometrico` INT NULL,
   `id_spool` INT NULL,
@@ -807,7 +820,9 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_disponibilidad` (
   `id_spool` INT NULL,
   `id_material` INT NULL,
   `f_eliminar` DATETIME NULL,
-  `clase` VARCHAR(255) NULL
+  `clase` VARCHAR(255) NULL,
+  `unidad` VARCHAR(20) NULL,
+  `cantidad` DECIMAL(18,4) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
@@ -828,7 +843,12 @@ CREATE TABLE IF NOT EXISTS `DodoM_cm_import` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_cm_import_linea` (
+  `id_import_linea` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
   `id_import` INT NULL,
+  `documento` VARCHAR(255) NULL,
+  `short_desc` VARCHAR(255) NULL,
+  `cod_material` VARCHAR(255) NULL,
+  `cant_servida` DECIMAL(18,4) NULL,
   `resolucion` VARCHAR(255) NULL,
   `tag` VARCHAR(191) NULL,
   `cod_isometrico` VARCHAR(255) NULL,
@@ -873,6 +893,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `id_contrato_cliente` INT NOT NULL AUTO_INCREMENT,
   `id_cliente` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_asunto` INT NULL,
   `cod_contrato` VARCHAR(255) NULL,
   `responsable_faltas_cliente` VARCHAR(255) NULL,
@@ -880,6 +901,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_contrato_cliente` (
   `descripcion` TEXT NULL,
   `imprimir` VARCHAR(255) NULL,
   `id_proceso_seleccion` INT NULL,
+  `grupo_control_presencia` INT NULL,
   `id_grupo_tu` INT NULL,
   `f_inicio_plus` DATETIME NULL,
   `f_fin_plus` DATETIME NULL,
@@ -1194,8 +1216,11 @@ CREATE TABLE IF NOT EXISTS `dodom_especificacion_porcentaje_end` (
 CREATE TABLE IF NOT EXISTS `DodoM_estados_parte` (
   `id_estado_parte` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_tipo_estado` INT NULL,
   `id_parte` INT NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_estado_parte`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1317,6 +1342,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros` (
   `f_importacion` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
+  `f_eliminar` DATETIME NULL,
   PRIMARY KEY (`id_fichero`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1338,18 +1364,30 @@ CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_ficheros_desglose` (
   `valor` TEXT NULL,
   `is_gestionado` TINYINT(1) NULL,
   `e_crear` VARCHAR(64) NULL,
-  `f_crear` DATETIME NULL
+  `f_crear` DATETIME NULL,
+  `id_desglose` INT NOT NULL AUTO_INCREMENT,
+  PRIMARY KEY (`id_desglose`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_pestanas` (
   `f_eliminar` DATETIME NULL,
   `is_importable` TINYINT(1) NULL,
-  `id_tipo_fichero_subir` INT NULL
+  `id_tipo_fichero_subir` INT NULL,
+  `id_tipo_fichero_pestana` INT NOT NULL AUTO_INCREMENT,
+  `nombre_pestana` VARCHAR(255) NULL,
+  `primera_columna` VARCHAR(10) NULL,
+  `ultima_columna` VARCHAR(10) NULL,
+  `fila_titulos` INT NULL,
+  `primera_fila` INT NULL,
+  PRIMARY KEY (`id_tipo_fichero_pestana`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_ImportarExcel_tiposFicheros` (
   `id_tipo_fichero_subir` INT NOT NULL AUTO_INCREMENT,
   `cod_tipo_fichero_subir` VARCHAR(255) NULL,
+  `nombre` VARCHAR(255) NULL DEFAULT '',
+  `formato_fecha` VARCHAR(255) NULL DEFAULT '',
+  `orden` VARCHAR(255) NULL DEFAULT '',
   PRIMARY KEY (`id_tipo_fichero_subir`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -1572,13 +1610,14 @@ CREATE TABLE IF NOT EXISTS `DodoM_lornerel_sobrescritura` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_configuracion_descarga` (
-  `id_cuenta_mail_solvirel` INT NULL,
+  `id_cuenta_mail_solvirel` INT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,
   `cuenta_mail_solvirel` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
   `ruta_destino_ficheros` VARCHAR(255) NULL,
   `ruta_previsualizar` VARCHAR(255) NULL,
-  `id_tipo_fichero` INT NULL
+  `id_tipo_fichero` INT NULL,
+  PRIMARY KEY (`id_cuenta_mail_solvirel`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_mail_password` (
@@ -1883,7 +1922,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_nde_field_fichero` (
   `tamano` INT NULL,
   `proyecto` VARCHAR(255) NULL,
   `sub_con_code` VARCHAR(255) NULL,
-  `contenido` TEXT NULL,
+  `contenido` LONGBLOB NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_fichero_nde`)
@@ -2138,6 +2177,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
   `id_ot_datos_cliente` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `contrato_certificacion` VARCHAR(255) NULL,
   `id_tipo_not` INT NULL,
@@ -2158,6 +2198,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_datos_cliente` (
 CREATE TABLE IF NOT EXISTS `DodoM_ots_estados` (
   `id_ot_estado` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `id_ot_t_estado` INT NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2169,6 +2210,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_fechas` (
   `id_ot_fecha` INT NOT NULL AUTO_INCREMENT,
   `f_fin` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_ot` INT NULL,
   `f_inicio` DATETIME NULL,
   `f_certificacion` DATETIME NULL,
@@ -2270,6 +2312,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `fecha` DATETIME NULL,
   `f_eliminar` DATETIME NULL,
   `responsable` VARCHAR(255) NULL,
+  `observaciones` TEXT NULL,
   `id_parte_nobita` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `e_crear` VARCHAR(64) NULL,
@@ -2290,7 +2333,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_partes_horas_datos` (
   `cod_empleado` VARCHAR(64) NULL,
   `id_tipo_hora_cliente` INT NULL,
   `id_tipo_hora` INT NULL,
-  `Nocturna` VARCHAR(255) NULL,
+  `nocturna` VARCHAR(255) NULL,
+  `festiva` VARCHAR(255) NULL,
   `id_cod_improductivo` INT NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `hr` VARCHAR(255) NULL,
@@ -2602,6 +2646,24 @@ CREATE TABLE IF NOT EXISTS `DodoM_tarea_pendiente` (
   `f_concluir` DATETIME NULL,
   `e_concluir` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  `origen_tipo` VARCHAR(32) NULL,
+  `texto` VARCHAR(500) NULL,
+  `prioridad` INT NULL,
+  `fecha_prevista` DATE NULL,
+  `referencia` VARCHAR(255) NULL,
+  `cod_isometrico` VARCHAR(255) NULL,
+  `id_union` INT NULL,
+  `id_end` INT NULL,
+  `id_end_requerido` INT NULL,
+  `id_end_remesa` INT NULL,
+  `id_end_informe` INT NULL,
+  `id_alcance` INT NULL,
+  `id_cola_lornerel` BIGINT NULL,
+  `id_circuito` INT NULL,
+  `id_isometrico` INT NULL,
+  `id_tramo` INT NULL,
+  `id_material` INT NULL,
   PRIMARY KEY (`id_tarea`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2613,7 +2675,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_telemetria_ui` (
   `ms_cpu` INT NULL,
   `filas` VARCHAR(255) NULL,
   `usuario` VARCHAR(255) NULL,
-  `version_app` INT NULL,
+  `version_app` VARCHAR(20) NULL,
   `entorno` VARCHAR(255) NULL,
   `contexto` VARCHAR(255) NULL,
   `f_crear` DATETIME NULL,
@@ -2844,6 +2906,7 @@ CREATE TABLE IF NOT EXISTS `gestorDocumental_gestion_upload` (
   `id_gestordocumental` INT NOT NULL AUTO_INCREMENT,
   `id_tipo_fichero` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `documento` VARCHAR(255) NULL,
   `tabla_upload` VARCHAR(255) NULL,
   `id_ruta` INT NULL,
   PRIMARY KEY (`id_gestordocumental`)
@@ -3100,7 +3163,14 @@ CREATE TABLE IF NOT EXISTS `gstpr_prod_list_material_cliente` (
   `id_diametro` INT NULL,
   `cod_material_cliente` VARCHAR(255) NULL,
   `f_eliminar` DATETIME NULL,
-  `id_schedule` INT NULL
+  `id_schedule` INT NULL,
+  `id_diametro_menor` INT NULL,
+  `id_rating` INT NULL
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
+CREATE TABLE IF NOT EXISTS `DodoM_cm_material_atributos` (
+  `id_material` INT NOT NULL PRIMARY KEY,
+  `familia` VARCHAR(255) NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_prod_list_tipos_piezas` (
@@ -3165,6 +3235,26 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_dinamometricas` (
   PRIMARY KEY (`id_dinamometrica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=latin1 COLLATE=latin1_spanish_ci;
 
+-- Catálogo del par de apriete por diámetro, rating y serie, con clave material o especificación
+-- (BridasParAprieteConsultas.SqlJoinParAprieteUnion, alias pa).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_datos_par_apriete` (
+  `id_par_apriete` INT NOT NULL AUTO_INCREMENT,
+  `id_diametro` INT NULL,
+  `id_rating` INT NULL,
+  `id_serie` INT NULL,
+  `id_material` INT NULL,
+  `id_especificacion` INT NULL,
+  `id_diametro_perno` INT NULL,
+  `n_pernos` INT NULL,
+  `largo_perno` VARCHAR(50) NULL,
+  `par_30` VARCHAR(50) NULL,
+  `par_70` VARCHAR(50) NULL,
+  `par_100` VARCHAR(50) NULL,
+  `f_eliminar` DATETIME NULL,
+  PRIMARY KEY (`id_par_apriete`),
+  KEY `ix_par_apriete_clave` (`id_diametro`, `id_rating`, `id_serie`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `gstpr_wm_bridas_series` (
   `id_serie` INT NOT NULL AUTO_INCREMENT,
   PRIMARY KEY (`id_serie`)
@@ -3191,6 +3281,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_caracteristicas` (
   `id_elemento_general` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_cuadro_herramienta` INT NULL,
+  `tabla_caracteristica` VARCHAR(255) NULL,
+  `filtro_especifico` VARCHAR(500) NULL,
+  `order_by` VARCHAR(255) NULL,
+  `filtro_asunto` TINYINT NULL,
   PRIMARY KEY (`id_caracteristica`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3362,6 +3456,11 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_caracteristicas_union_bridada_general
   `verif_campo` VARCHAR(255) NULL,
   `grado_perno` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
+  `alineacion` TINYINT NULL,
+  `paralelismo` TINYINT NULL,
+  `est_asiento_junta` TINYINT NULL,
+  `limp_lubr` TINYINT NULL,
+  `superf_contacto_tuerca` TINYINT NULL,
   PRIMARY KEY (`id_datos_caracteristicas_union_bridada`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3433,6 +3532,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_estados_isometrico` (
   `f_estado_activo` DATETIME NULL,
   `f_estado_fabricacion` DATETIME NULL,
   `f_estado_ensayo` DATETIME NULL,
+  `v_estado_ensayo` DATETIME NULL,
   `f_crear` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_estado_isometrico`)
@@ -3470,6 +3570,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_estados_union` (
   `id_equipo` INT NULL,
   `f_estado_activo` DATETIME NULL,
   `f_estado_ensayo` DATETIME NULL,
+  `v_estado_ensayo` DATETIME NULL,
   `f_crear` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   PRIMARY KEY (`id_estado_union`)
@@ -3653,7 +3754,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
   `v_b_ok` DATETIME NULL,
-  `n_a` INT NULL,
+  `n_a` DATETIME NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
   `tecnica_rx` VARCHAR(255) NULL,
@@ -3710,6 +3811,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos_r_i` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_end_sectores` (
   `id_end_sector` INT NOT NULL AUTO_INCREMENT,
   `f_eliminar` DATETIME NULL,
+  `e_eliminar` VARCHAR(64) NULL,
   `id_end_requerido_r_i` INT NULL,
   `id_end_requerido` INT NULL,
   `resultado` TEXT NULL,
@@ -3730,12 +3832,18 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_ventanas` (
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_activos` (
   `id_estado_activo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_activo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_activo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_ensayos` (
   `id_estado_ensayo` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_ensayo` VARCHAR(255) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3743,6 +3851,10 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_estados_fabricacion` (
   `id_estado_fabricacion` INT NOT NULL AUTO_INCREMENT,
   `cod_estado_fabricacion` VARCHAR(255) NULL,
   `orden` INT NULL,
+  `avance_produccion` DECIMAL(10,4) NULL,
+  `bloqueo_estados_activos` VARCHAR(255) NULL,
+  `bloqueo_estados_ensayos` VARCHAR(255) NULL,
+  `bloqueo_estados_fabricacion` VARCHAR(255) NULL,
   PRIMARY KEY (`id_estado_fabricacion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3751,6 +3863,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_isometricos` (
   `f_eliminar` DATETIME NULL,
   `id_asunto` INT NULL,
   `cod_isometrico` VARCHAR(255) NULL,
+  `hash_cod_isometrico` VARCHAR(64) NULL,
   `id_contrato_unidad` INT NULL,
   `cod` VARCHAR(255) NULL,
   `id_subasunto` INT NULL,
@@ -3786,6 +3899,17 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end` (
   `f_crear` DATETIME NULL,
   `id_material_porcentaje_end` INT NULL,
   `porcentaje` DECIMAL(18,4) NULL,
+  PRIMARY KEY (`id_porcentaje_end`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+-- Porcentajes END genéricos del asunto (Ensayos.5: se leen cuando no hay porcentaje por tipo de unión y END).
+CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end_generico_asunto` (
+  `id_porcentaje_end` INT NOT NULL AUTO_INCREMENT,
+  `id_asunto` INT NULL,
+  `id_material_porcentaje_end` INT NULL,
+  `porcentaje` DECIMAL(18,4) NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_porcentaje_end`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -4037,6 +4161,16 @@ CREATE TABLE IF NOT EXISTS `uploads` (
   PRIMARY KEY (`id_upload`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+CREATE TABLE IF NOT EXISTS `wm_uploads_check_list_bridas` (
+  `id_upload_check_list` INT NOT NULL AUTO_INCREMENT,
+  `id_check_list_bridas` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_check_list`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `wm_uploads_circuitos_check_list_ddcc` (
   `id_upload_circuito` INT NOT NULL AUTO_INCREMENT,
   `id_circuito` INT NULL,
@@ -4113,9 +4247,21 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_punto_llenado_venteo` (
   PRIMARY KEY (`id_upload_circuito`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+-- Certificados de colada subidos al gestor documental (tipo 98, Configurador_uniones)
+CREATE TABLE IF NOT EXISTS `wm_uploads_certificados_coladas` (
+  `id_upload_certificado_colada` INT NOT NULL AUTO_INCREMENT,
+  `id_certificado_colada` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_certificado_colada`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   `id_upload_isometrico` INT NOT NULL AUTO_INCREMENT,
   `id_revision` INT NULL,
+  `id_upload` INT NULL,
   `f_eliminar` DATETIME NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,

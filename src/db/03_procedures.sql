@@ -30,7 +30,8 @@ BEGIN
     VALUES (v_id_tramo, 1, 1, 1, NOW(), NOW(), NOW(), NOW(), p_e_crear);
     INSERT INTO gstpr_wm_datos_caracteristicas_tramo_generales (id_tramo, posicion, f_crear, e_crear)
     VALUES (v_id_tramo, v_pos, NOW(), p_e_crear);
-    SELECT v_id_tramo AS id_tramo, v_pos AS posicion;
+    -- Gestion_Tramos lo llama con ejecutar_insert, que lee la columna LAST_INSERT_ID().
+    SELECT v_id_tramo AS `LAST_INSERT_ID()`;
 END $$
 
 -- Baja lógica de los tramos de la lista (ids separados por comas): tramo, estado y
@@ -68,7 +69,7 @@ BEGIN
                AND t.id_isometrico IN (SELECT DISTINCT id_isometrico FROM tmp_cf_tramos_baja)) x
         ON x.id_dct = tg.id_datos_caracteristicas_tramo
        SET tg.posicion = x.rn;
-    SELECT COUNT(*) AS tramos_eliminados FROM tmp_cf_tramos_baja;
+    SELECT COUNT(*) AS `LAST_INSERT_ID()` FROM tmp_cf_tramos_baja;
     DROP TEMPORARY TABLE IF EXISTS tmp_cf_tramos_baja;
 END $$
 
@@ -101,7 +102,7 @@ BEGIN
            SET posicion = v_dest
          WHERE id_tramo = p_id_tramo AND f_eliminar IS NULL;
     END IF;
-    SELECT p_id_tramo AS id_tramo, v_dest AS posicion;
+    SELECT p_id_tramo AS `LAST_INSERT_ID()`;
 END $$
 
 -- =============================================================================
@@ -973,8 +974,10 @@ BEGIN
     ELSE
         SELECT IF(g.id_union IS NULL, 0, 1) AS ok,
                IF(g.id_union IS NULL, 'La unión no tiene características generales.',
-                  CONCAT('Combinación ', IFNULL(e.cod_especificacion, '(todas)'), ' / ', IFNULL(t.tipo_union, '(todos)'), ' / ',
-                         IFNULL(m.material, '(todos)'), ' / ', fn_homolog_norm_proceso(p_proceso))) AS mensaje,
+                  IFNULL(ex.en_wps, CONCAT('Combinación ', IFNULL(e.cod_especificacion, '(todas)'), ' / ', IFNULL(t.tipo_union, '(todos)'), ' / ',
+                         IFNULL(m.material, '(todos)'), ' / ', fn_homolog_norm_proceso(p_proceso)))) AS mensaje,
+               -- La pestaña Preparar WPS avisa cuando la combinación de la unión ya está activa en algún WPS.
+               IF(ex.en_wps IS NULL, 0, 1) AS ya_existe,
                u.id_union, u.cod_union, i.cod_isometrico,
                g.cod_especificacion AS id_especificacion, e.cod_especificacion,
                g.tipo_union AS id_tipo_union, t.tipo_union, g.material AS id_materiales, m.material,
@@ -986,6 +989,13 @@ BEGIN
           LEFT JOIN gstpr_iso_tipo_union t ON t.id_tipo_union = g.tipo_union
           LEFT JOIN gstpr_iso_material m ON m.id_material = g.material
           LEFT JOIN gstpr_iso_schedule s ON s.id_schedule = g.`schedule`
+          LEFT JOIN (SELECT h.id_especificacion, h.id_tipo_union, h.id_materiales,
+                            CONCAT('Ya existe en el WPS ', GROUP_CONCAT(DISTINCT w.procedimiento ORDER BY w.procedimiento SEPARATOR ', '), '.') AS en_wps
+                       FROM DodoM_combinaciones_wps_hash h
+                       JOIN gstpr_calidad_wps w ON w.id_wps = h.id_wps AND w.f_eliminar IS NULL
+                      WHERE h.f_eliminar IS NULL AND h.proceso_soldadura = fn_homolog_norm_proceso(p_proceso)
+                      GROUP BY h.id_especificacion, h.id_tipo_union, h.id_materiales) ex
+                 ON ex.id_especificacion <=> g.cod_especificacion AND ex.id_tipo_union <=> g.tipo_union AND ex.id_materiales <=> g.material
          WHERE u.id_union = p_id_union AND u.f_eliminar IS NULL
          LIMIT 1;
     END IF;
@@ -2172,8 +2182,8 @@ BEGIN
 END $$
 
 -- =============================================================================
--- CONTROL DE MATERIALES: reconsolida la necesidad del asunto desde su última
--- importación (DodoM_cm_import / _linea) en DodoM_cm_necesidad.
+-- CONTROL DE MATERIALES: reconsolida la necesidad y lo servido del asunto desde su
+-- última importación (DodoM_cm_import / _linea) en DodoM_cm_necesidad / _disponibilidad.
 -- =============================================================================
 DROP PROCEDURE IF EXISTS sp_cm_reconsolidar $$
 CREATE PROCEDURE sp_cm_reconsolidar(IN p_id_asunto INT)
@@ -2182,16 +2192,32 @@ BEGIN
     SELECT id_import INTO v_import FROM DodoM_cm_import
      WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL ORDER BY IFNULL(f_generacion, f_crear) DESC, id_import DESC LIMIT 1;
     UPDATE DodoM_cm_necesidad SET f_eliminar = NOW() WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL;
+    UPDATE DodoM_cm_disponibilidad SET f_eliminar = NOW() WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL;
+    -- Las entregas identificadas solo por tag toman el destino asignado (DodoM_cm_asignacion)
+    -- y salen de las excepciones; si se quita la asignación vuelven a ellas.
+    UPDATE DodoM_cm_import_linea l JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.id_asunto = p_id_asunto
+      LEFT JOIN DodoM_cm_asignacion a ON a.id_asunto = p_id_asunto AND a.tag = l.tag
+       SET l.resolucion = IF(a.id_isometrico IS NULL, 'sin_isometrico', 'asignado')
+     WHERE l.resolucion IN ('sin_isometrico', 'asignado');
     IF v_import IS NOT NULL THEN
-        INSERT INTO DodoM_cm_necesidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad, f_crear)
-        SELECT p_id_asunto, i.id_isometrico, IFNULL(t.id_tramo, 0), l.id_material, MAX(l.clase), MAX(l.unidad), SUM(IFNULL(l.cant_necesaria, 0)), NOW()
+        DROP TEMPORARY TABLE IF EXISTS tmp_cm_lineas;
+        CREATE TEMPORARY TABLE tmp_cm_lineas AS
+        SELECT IFNULL(a.id_isometrico, i.id_isometrico) AS id_isometrico, IFNULL(a.id_spool, IFNULL(t.id_tramo, 0)) AS id_spool,
+               l.id_material, MAX(l.clase) AS clase, MAX(l.unidad) AS unidad,
+               SUM(IFNULL(l.cant_necesaria, 0)) AS necesaria, SUM(IFNULL(l.cant_servida, 0)) AS servida
           FROM DodoM_cm_import_linea l
-          JOIN gstpr_wm_isometricos i ON i.id_asunto = p_id_asunto AND i.f_eliminar IS NULL AND TRIM(i.cod_isometrico) = TRIM(l.cod_isometrico)
+          LEFT JOIN DodoM_cm_asignacion a ON a.id_asunto = p_id_asunto AND a.tag = l.tag AND l.resolucion = 'asignado'
+          LEFT JOIN gstpr_wm_isometricos i ON a.id_isometrico IS NULL AND i.id_asunto = p_id_asunto AND i.f_eliminar IS NULL AND TRIM(i.cod_isometrico) = TRIM(l.cod_isometrico)
           LEFT JOIN gstpr_wm_tramos t ON t.id_isometrico = i.id_isometrico AND t.f_eliminar IS NULL AND TRIM(t.cod_tramo) = TRIM(l.cod_spool)
-         WHERE l.id_import = v_import AND l.id_material IS NOT NULL
-         GROUP BY i.id_isometrico, IFNULL(t.id_tramo, 0), l.id_material;
+         WHERE l.id_import = v_import AND l.id_material IS NOT NULL AND IFNULL(a.id_isometrico, i.id_isometrico) IS NOT NULL
+         GROUP BY 1, 2, l.id_material;
+        INSERT INTO DodoM_cm_necesidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad, f_crear)
+        SELECT p_id_asunto, id_isometrico, id_spool, id_material, clase, unidad, necesaria, NOW() FROM tmp_cm_lineas WHERE necesaria > 0;
+        INSERT INTO DodoM_cm_disponibilidad (id_asunto, id_isometrico, id_spool, id_material, clase, unidad, cantidad)
+        SELECT p_id_asunto, id_isometrico, id_spool, id_material, clase, unidad, servida FROM tmp_cm_lineas WHERE servida > 0;
+        DROP TEMPORARY TABLE tmp_cm_lineas;
     END IF;
-    SELECT v_import AS id_import, ROW_COUNT() AS filas_necesidad;
+    SELECT v_import AS id_import, (SELECT COUNT(*) FROM DodoM_cm_necesidad WHERE id_asunto = p_id_asunto AND f_eliminar IS NULL) AS filas_necesidad;
 END $$
 
 DELIMITER ;
