@@ -55,7 +55,7 @@ Public Class Trabajos_J27_J42
         Implements IDisposable
         Public ReadOnly Textos As New List(Of String)
         Public Respuesta As DialogResult = DialogResult.OK
-        ''' <summary>Diálogos que la prueba rellena y acepta ella misma (por título).</summary>
+        ''' <summary>Diálogos que la prueba rellena y acepta ella misma (por el comienzo del título).</summary>
         Public ReadOnly Acciones As New Dictionary(Of String, Action(Of Form))
         Private ReadOnly _t As New Timer With {.Interval = 150}
         Private ReadOnly _propios As HashSet(Of Form)
@@ -74,8 +74,9 @@ Public Class Trabajos_J27_J42
                 Dim fi = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
                 If fi IsNot Nothing Then texto &= ": " & CStr(fi.GetValue(f))
                 Textos.Add(texto)
-                Dim accion As Action(Of Form) = Nothing
-                If Acciones.TryGetValue(f.Text, accion) Then
+                Dim clave = Acciones.Keys.FirstOrDefault(Function(k) f.Text.StartsWith(k, StringComparison.Ordinal))
+                If clave IsNot Nothing Then
+                    Dim accion = Acciones(clave)
                     _propios.Add(f)
                     accion(f)
                     Continue For
@@ -369,6 +370,16 @@ Public Class Trabajos_J27_J42
             Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(1)))
             PulsarMarcaje(frm, av, "OnSacarDeRemesaSeleccion", 2)
             Assert.Equal(CStr(o.Uniones(0)), Escalar(SqlRi, idRemesa))
+            ' ITEM del cliente para el ensayo que queda en la remesa (diálogo de la remesa).
+            av.Acciones("ITEM alfanumérico") = Sub(d)
+                                                   Dim grids = Controles(Of DataGridView)(d)
+                                                   If grids.Count = 0 Then d.Close() : Return ' aviso «ITEM guardados.»
+                                                   Dim g = grids.Single()
+                                                   CType(g.DataSource, DataTable).Rows(0)("cod_item") = "IT-919290"
+                                                   Pulsar(d, "Guardar")
+                                               End Sub
+            Llamar(frm, "OnAbrirItemRemesaSeleccionada", Nothing, EventArgs.Empty)
+            Assert.Equal("IT-919290", Escalar("SELECT cod_item FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union = @p0 AND id_end = 1", o.Uniones(0)))
             frm.Close()
         End Using
     End Sub
