@@ -261,15 +261,15 @@ CREATE TABLE IF NOT EXISTS `DodoM_asunto_porcentaje_end_config` (
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
 CREATE TABLE IF NOT EXISTS `DodoM_asunto_porcentaje_end_criterio` (
-  `id_criterio` INT NOT NULL AUTO_INCREMENT,
+  `id_criterio` INT NOT NULL,
   `activo` TINYINT(1) NULL,
   `orden` INT NULL,
-  `id_asunto` INT NULL,
+  `id_asunto` INT NOT NULL,
   `e_crear` VARCHAR(64) NULL,
   `f_crear` DATETIME NULL,
   `e_modif` VARCHAR(64) NULL,
   `f_modif` DATETIME NULL,
-  PRIMARY KEY (`id_criterio`),
+  PRIMARY KEY (`id_asunto`, `id_criterio`),
   UNIQUE KEY `uk_id_asunto_id_criterio` (`id_asunto`, `id_criterio`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -353,8 +353,8 @@ CREATE TABLE IF NOT EXISTS `DodoM_cache_backlog_union` (
   `batch_ensayo_realizado` VARCHAR(255) NULL,
   `id_grupo` INT NULL,
   `flg_cupo_req` VARCHAR(255) NULL,
-  `v_b_ok` TINYINT NULL,
-  `n_a` TINYINT NULL,
+  `v_b_ok` DATETIME NULL,
+  `n_a` DATETIME NULL,
   PRIMARY KEY (`id_union_ensayo`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -2383,6 +2383,15 @@ CREATE TABLE IF NOT EXISTS `DodoM_pe_accion_marcaje` (
   `detalle` TEXT NULL,
   `id_asunto` INT NULL,
   `f_eliminar` DATETIME NULL,
+  `procedimiento` VARCHAR(255) NULL,
+  `id_union` INT NULL,
+  `id_end` INT NULL,
+  `id_end_requerido` INT NULL,
+  `id_end_requerido_r_i` INT NULL,
+  `id_end_remesa` INT NULL,
+  `id_end_informe` INT NULL,
+  `ids_afectados` TEXT NULL,
+  `id_dodo_log` INT NULL,
   PRIMARY KEY (`id_pe_accion`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3700,6 +3709,12 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_datos_uniones_cortadas` (
   `cuenta_cliente` VARCHAR(255) NULL,
   `e_crear` VARCHAR(64) NULL,
   `id_isometrico` INT NULL,
+  `is_cortada` TINYINT(1) NULL,
+  `id_union_antes` INT NULL,
+  `id_union_despues` INT NULL,
+  `id_union_reemplazada` INT NULL,
+  `id_cadena` INT NULL,
+  `orden_snapshot` INT NULL,
   PRIMARY KEY (`id_datos_union_cortada`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
@@ -3752,7 +3767,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_end_requeridos` (
   `id_end` INT NULL,
   `f_eliminar` DATETIME NULL,
   `liberado` VARCHAR(255) NULL,
-  `v_b_ok` VARCHAR(255) NULL,
+  `v_b_ok` DATETIME NULL,
   `n_a` DATETIME NULL,
   `cod_item` VARCHAR(255) NULL,
   `e_eliminar` VARCHAR(64) NULL,
