@@ -306,3 +306,10 @@ INSERT INTO DodoM_porcentaje_end_criterio (id_criterio, codigo, etiqueta, column
   (6, 'wps', 'WPS', 'id_wps', 6, 0, 0, 0),
   (7, 'diametro', 'Diámetro', 'id_diametro', 7, 0, 1, 1),
   (8, 'material', 'Material', 'id_material', 8, 0, 1, 1);
+
+-- Tipos de unión bridada que el código nombra por id fijo (tipo_union IN (10,13,31): bridas, DDCC "TB",
+-- par de apriete); no cuentan como soldadas, soportes ni roscadas.
+INSERT INTO gstpr_iso_tipo_union (id_tipo_union, tipo_union, cod, cuenta_soldadas, cuenta_soportes, cuenta_roscadas) VALUES
+  (10, 'Bridada', 'B10', 0, 0, 0),
+  (13, 'Bridada', 'B13', 0, 0, 0),
+  (31, 'Bridada', 'B31', 0, 0, 0);
