@@ -10,4 +10,6 @@ dotnet build stubs/LorneRelRobot/LorneRelRobot.vbproj -c Release -nologo -v q
 export LORNEREL_ROBOT_PATH="$PWD/stubs/LorneRelRobot/bin/Release/net48/LorneRelRobot.exe"
 export LORNEREL_SKIP_UPDATE=1
 exe=src/bin/Release/net48/JalnoVio.exe
+# El programa trabaja con la cultura española (coma decimal), como en los puestos de obra.
+export LANG=es_ES.UTF-8
 if [ -n "${DISPLAY:-}" ]; then exec mono "$exe" "$@"; else exec xvfb-run -a mono "$exe" "$@"; fi

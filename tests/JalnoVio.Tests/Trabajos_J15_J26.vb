@@ -203,6 +203,7 @@ Public Class Trabajos_J15_J26
         ' El botón de la consulta 6 abre el panel: sus resúmenes muestran el área y el gráfico se exporta a PNG
         ' (bajo Mono, System.Windows.Forms.DataVisualization no dibuja: el gráfico queda vacío).
         Dim png = IO.Path.Combine(IO.Path.GetTempPath(), "j20_grafico_" & o.Id & ".png")
+        IO.File.Delete(png)
         Using ui As New Ui(o)
             ui.Llamar("DispararMandoConsulta", 6)
             Dim panel As Form = Nothing

@@ -472,6 +472,7 @@ Public Class Trabajos_J79_J85
         Dim c1 = Circ.NuevoCircuito(asunto, "R85-A"), c2 = Circ.NuevoCircuito(asunto, "R85-B")
         Bd.Ejecutar("INSERT INTO DodoM_circuitos_faltas (id_circuito, tipo_falta, origen, descripcion, f_falta) VALUES (@p0, 'A', 'CLIENTE', 'Falta A R85', NOW())", c1)
         Dim csv = IO.Path.Combine(IO.Path.GetTempPath(), "semaforo_" & c1.ToString(CultureInfo.InvariantCulture) & ".csv")
+        IO.File.Delete(csv)
         Using frm = Circ.Abrir(asunto)
             Dim errores = Circ.ConDialogos(Sub()
                                                Circ.Campo(Of Button)(frm, "_btSemaforo").PerformClick()
