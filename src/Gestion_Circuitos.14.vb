@@ -71,6 +71,8 @@ Partial Public Class Gestion_Circuitos
                     If pulgadas > 0 AndAlso soldadas / pulgadas >= UmbralAvanceSoldadura Then numAvanzados += 1
                 End If
             Next
+            ' Las tarjetas de circuito leen su avance de estas pulgadas.
+            llenar_gb_datos_circuitos()
             ' With no summary row, g is Nothing and the three counters are read from Nothing.
             Dim g As DataRow = If(tablas.Item2.Rows.Count > 0, tablas.Item2.Rows(0), Nothing)
             Dim total As Integer = ValorEntero(g, "total_circuitos")

@@ -264,8 +264,7 @@ Public Class Trabajos_J79_J85
         Using frm = Circ.Abrir(asunto)
             Dim kpis = Circ.Campo(Of Dictionary(Of String, Label))(frm, "_kpis")
             Assert.Equal({"2", "1", "1", "6", "2", "4"}, {"g_total", "g_faltas", "g_aceptados", "g_pulg_total", "g_pulg_sold", "g_pulg_pdte"}.Select(Function(k) kpis(k).Text).ToArray())
-            ' Tarjetas de circuitos ("Filtrar" sin prueba: todos): avance de soldadura por circuito.
-            Circ.Llamar(frm, "aplicar_filtro_datos_circuito", Nothing, EventArgs.Empty)
+            ' Tarjetas de circuitos al abrir: avance de soldadura por circuito.
             Dim dgv = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
             Dim filaC1 = dgv.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id_circuito").Value) = c1)
             Assert.Equal("33,3 %", CStr(filaC1.Cells("avance").Value))
