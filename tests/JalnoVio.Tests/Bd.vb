@@ -33,4 +33,19 @@ Friend Module Bd
             End Using
         End Using
     End Function
+
+    Friend Function Id(sql As String, ParamArray p() As Object) As Integer
+        Return Convert.ToInt32(Escalar(sql, p))
+    End Function
+
+    Friend Function Txt(sql As String, ParamArray p() As Object) As String
+        Return Convert.ToString(Escalar(sql, p))
+    End Function
+
+    ''' <summary>INSERT … RETURNING de la clave autoincremental de la tabla.</summary>
+    Friend Function Nuevo(tabla As String, campos As String, ParamArray valores() As Object) As Integer
+        Dim marcas = String.Join(",", Enumerable.Range(0, valores.Length).Select(Function(i) "@p" & i))
+        Dim clave = Escalar("SELECT column_name FROM information_schema.columns WHERE table_schema='intranet' AND table_name=@p0 AND extra LIKE '%auto_increment%'", tabla)
+        Return Id("INSERT INTO " & tabla & " (" & campos & ") VALUES (" & marcas & ") RETURNING " & Convert.ToString(clave), valores)
+    End Function
 End Module

@@ -55,20 +55,6 @@ Public Class Trabajos_J67_J78
         End Sub
     End Class
 
-    Private Shared Function Id(sql As String, ParamArray p() As Object) As Integer
-        Return Convert.ToInt32(Bd.Escalar(sql, p))
-    End Function
-
-    Private Shared Function Txt(sql As String, ParamArray p() As Object) As String
-        Return Convert.ToString(Bd.Escalar(sql, p))
-    End Function
-
-    Private Shared Function Nuevo(tabla As String, campos As String, ParamArray valores() As Object) As Integer
-        Dim marcas = String.Join(",", Enumerable.Range(0, valores.Length).Select(Function(i) "@p" & i))
-        Dim clave = Bd.Escalar("SELECT column_name FROM information_schema.columns WHERE table_schema='intranet' AND table_name=@p0 AND extra LIKE '%auto_increment%'", tabla)
-        Return Id("INSERT INTO " & tabla & " (" & campos & ") VALUES (" & marcas & ") RETURNING " & Convert.ToString(clave), valores)
-    End Function
-
     Private Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
         For Each c As Control In raiz.Controls
             If TypeOf c Is T AndAlso c.Name = nombre Then Return DirectCast(c, T)
