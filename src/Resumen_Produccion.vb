@@ -744,7 +744,7 @@ LEFT JOIN empleados as e on e.cod_empleado=c.cod_empleado
 LEFT JOIN desglose_picaje as d on d.id_historico_picaje=hp.id_hist_picaje 
 LEFT JOIN excel_empleados_categoria_superior as ec on ec.id_empleado=e.cod_empleado
 LEFT JOIN fr_puestos as f on f.id_puesto=ec.id_puesto
-WHERE s.id_asunto IN (SELECT id_asunto FROM DodoM_contrato_cliente WHERE id_proceso_seleccion IN (SELECT id_proceso_seleccion FROM DodoM_contrato_cliente WHERE id_asunto =168879))
+WHERE s.id_asunto IN (SELECT id_asunto FROM DodoM_contrato_cliente WHERE id_proceso_seleccion IN (SELECT id_proceso_seleccion FROM DodoM_contrato_cliente WHERE id_asunto =" & _asunto & "))
 GROUP BY MOD_I;")
             Dim horas_d, horas_i As Decimal
             For Each row As Object In dt_horas.Rows
@@ -763,9 +763,9 @@ GROUP BY MOD_I;")
             Dim avance_teorico As Decimal
             For Each row As Object In dt_teorico.Rows
                 ' Turns the sum into a fraction on the same scale as the weighted progress, so
-                ' 42.5 becomes 0.425. If no planned row qualifies, SUM returns NULL and dividing
-                ' that DBNull value throws.
-                avance_teorico = row("avance_teorico") / 100
+                ' 42.5 becomes 0.425. If no planned row qualifies, SUM returns NULL and the planned
+                ' progress counts as 0.
+                avance_teorico = If(IsDBNull(row("avance_teorico")), 0, row("avance_teorico") / 100)
             Next
 
             ' Indirect hours are passed before direct hours, and planned progress goes last as a

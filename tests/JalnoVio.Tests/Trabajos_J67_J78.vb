@@ -348,6 +348,10 @@ Public Class Trabajos_J67_J78
 #End Region
 
 #Region "J71 Resumen de producción"
+    ''' <summary>
+    ''' Sin avance planificado (tabla vacía) el Excel se genera con avance teórico 0, y las horas
+    ''' MOD/MOI son las picadas en los subasuntos de este asunto (empleado sin puesto: directo).
+    ''' </summary>
     <Fact>
     Public Sub J71_Resumen_produccion_excel()
         Dim o = NuevaObra(0)
@@ -362,7 +366,18 @@ Public Class Trabajos_J67_J78
         Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 100, NOW())", aplicada)
         Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT" & o.Asunto, 1, o.Asunto, "Ot")
         Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", ot, ue)
-        Bd.Ejecutar("INSERT INTO DodoM_tmp_avances_planificados (avance, f_avance) VALUES (40, NOW() - INTERVAL 3 DAY)")
+        ' Horas picadas en un subasunto del asunto: 7,5 de un puesto indirecto y 3,25 de un empleado sin puesto.
+        Dim subasunto = Nuevo("subasuntos", "subasunto, id_asunto", "SA" & o.Asunto, o.Asunto)
+        Dim puestoI = Nuevo("fr_puestos", "d_i", "I")
+        For Each h In {7.5D, 3.25D}
+            Dim emp = Nuevo("empleados", "nombre, apellidos", "J71", "J71EMP" & o.Asunto)
+            Dim contrato = Nuevo("historico_contratos", "cod_empleado", emp)
+            Dim picaje = Nuevo("historico_picajes", "id_historico_contrato, id_empleado, id_subasunto, f_picaje", contrato, emp, subasunto, Date.Today)
+            Bd.Ejecutar("INSERT INTO desglose_picaje (id_historico_picaje, id_tipo_hora, horas) VALUES (@p0, 1, @p1)", picaje, h)
+            If h = 7.5D Then Bd.Ejecutar("INSERT INTO excel_empleados_categoria_superior (id_empleado, id_puesto) VALUES (@p0, @p1)", emp, puestoI)
+        Next
+        ' Tabla temporal global que solo lee este informe: vacía, no hay avance planificado.
+        Bd.Ejecutar("DELETE FROM DodoM_tmp_avances_planificados")
         Dim salida = "C:\Solvirel_dodom\Resumen_produccion\AvanceParada_Zalreto 2024 " & Now.ToString("yyyyMMdd") & "Rev0.xlsx"
         If IO.File.Exists(salida) Then IO.File.Delete(salida)
         Using dlg As New Dialogos()
@@ -379,7 +394,12 @@ Public Class Trabajos_J67_J78
         Dim libro = xl.Workbooks.Open(salida)
         Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Worksheets("RESUMEN")
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 5).Value))
-        Assert.Equal(Convert.ToDecimal(Bd.Escalar("SELECT SUM(avance) / 100 FROM DodoM_tmp_avances_planificados WHERE f_avance <= NOW() - INTERVAL 1 DAY")), Convert.ToDecimal(hoja.Cells(217, 15).Value))
+        ' MOD (directas) en la columna 13 y MOI (indirectas) en la 18, filas 200 y 204.
+        For Each fila In {200, 204}
+            Assert.Equal(3.25D, Convert.ToDecimal(hoja.Cells(fila, 13).Value))
+            Assert.Equal(7.5D, Convert.ToDecimal(hoja.Cells(fila, 18).Value))
+        Next
+        Assert.Equal(0D, Convert.ToDecimal(hoja.Cells(217, 15).Value))
         libro.Close(False)
         xl.Quit()
     End Sub
