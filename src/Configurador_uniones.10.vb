@@ -59,19 +59,25 @@ Partial Public Class Configurador_uniones
     End Function
 
     ''' <summary>
-    ''' Da de alta en gstpr_wm_certificados_coladas el certificado escrito en el buscador de
-    ''' certificados (si ya es uno de la lista, "(id) cod", no hace nada) y lo deja elegido en él.
+    ''' Vuelve a crear el panel de crear_tlp_coladas para que los buscadores lean de nuevo sus
+    ''' tablas, y deja elegidos en ellos el certificado y la colada dados ("(id) cod").
+    ''' </summary>
+    Private Sub recargar_tlp_coladas(certificado As String, colada As String)
+        gb_coladas.Controls.Clear()
+        gb_coladas.Controls.Add(crear_tlp_coladas())
+        buscar_tb_coladas("tlp_buscar_certificados_filtro_certificados", "tb_certificado").Text = certificado
+        buscar_tb_coladas("tlp_buscar_coladas_filtro_coladas", "tb_colada").Text = colada
+    End Sub
+
+    ''' <summary>
+    ''' Da de alta en gstpr_wm_certificados_coladas el código de certificado que se pide y lo deja
+    ''' elegido en el buscador de certificados.
     ''' </summary>
     Private Sub guardar_certificado_colada(sender As Object, e As EventArgs)
         Dim f_ As New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim tb_certificado As TextBox = buscar_tb_coladas("tlp_buscar_certificados_filtro_certificados", "tb_certificado")
-        Dim cod As String = If(tb_certificado Is Nothing, "", tb_certificado.Text.Trim())
+        Dim cod As String = InputBox("Introduce el código del nuevo certificado", "CREAR CERTIFICADO", "").Trim()
         If cod = "" Then
-            MsgBox("Escriba el código del certificado en el buscador de certificados.")
-            Exit Sub
-        End If
-        If cod.StartsWith("(") AndAlso cod.Contains(")") Then
-            MsgBox("El certificado ya existe.")
+            MsgBox("Escriba el código del certificado.")
             Exit Sub
         End If
         Dim dt As DataTable = f_.Consulta_datatable_p("INSERT INTO gstpr_wm_certificados_coladas (cod_certificado_colada, id_asunto) VALUES (@cod, @id_asunto) RETURNING id_certificado_colada",
@@ -80,7 +86,7 @@ Partial Public Class Configurador_uniones
             MsgBox("No se ha podido guardar el certificado.")
             Exit Sub
         End If
-        tb_certificado.Text = "(" & dt.Rows(0)("id_certificado_colada").ToString() & ") " & cod
+        recargar_tlp_coladas("(" & dt.Rows(0)("id_certificado_colada").ToString() & ") " & cod, "")
         MsgBox("Certificado guardado.")
     End Sub
 
@@ -108,9 +114,7 @@ Partial Public Class Configurador_uniones
             MsgBox("No se ha podido guardar la colada.")
             Exit Sub
         End If
-        Dim tb_colada As TextBox = buscar_tb_coladas("tlp_buscar_coladas_filtro_coladas", "tb_colada")
-        If tb_colada IsNot Nothing Then tb_colada.Text = "(" & dt.Rows(0)("id_colada").ToString() & ") " & cod
-        tb_num_colada.Clear()
+        recargar_tlp_coladas(If(tb_certificado Is Nothing, "", tb_certificado.Text), "(" & dt.Rows(0)("id_colada").ToString() & ") " & cod)
         MsgBox("Colada guardada.")
     End Sub
 

@@ -577,7 +577,6 @@ Public Class Trabajos_J67_J78
         Dim o = NuevaObra(1)
         Dim pieza = Nuevo("gstpr_prod_list_tipos_piezas", "tipo_pieza", "CODO J23")
         Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
-        Dim certificado = Nuevo("gstpr_wm_certificados_coladas", "cod_certificado_colada, id_asunto", "CERT-" & o.Asunto, o.Asunto)
         Using dlg As New Dialogos()
             Dim frm As New Configurador_uniones(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico = o.Iso}
             frm.Show()
@@ -591,15 +590,25 @@ Public Class Trabajos_J67_J78
                 Esperar(Function() dlg.Contiene("Proceso realizado") OrElse dlg.Contiene("No se ha podido"))
                 Assert.Equal(pieza, Id("SELECT id_elemento1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
                 Assert.Equal(diametro, Id("SELECT id_diametro1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
-                ' Certificado de colada: lo que hace subir_documento_certificado_colada tras el diálogo, y verlo.
+                ' Certificado nuevo con su botón (el código se pide con InputBox): queda elegido en su buscador.
+                dlg.Entradas.Enqueue("CERT-" & o.Asunto)
+                Pulsar(Buscar(Of Button)(frm, "bt_añadir_certificado"))
+                Dim certificado = Id("SELECT id_certificado_colada FROM gstpr_wm_certificados_coladas WHERE cod_certificado_colada=@p0 AND id_asunto=@p1", "CERT-" & o.Asunto, o.Asunto)
+                Assert.Equal("(" & certificado & ") CERT-" & o.Asunto, Buscar(Of TextBox)(frm, "tb_certificado").Text)
+                ' Su documento: lo que hace subir_documento_certificado_colada tras el diálogo, y verlo.
                 Dim idUpload = New GestorDocumental(o.Asunto.ToString(), Usuario, "1", "98").subir_documento_archivo(PdfDePrueba("certificado"), New Hashtable From {{"id_certificado_colada", certificado}}, 1)
                 Assert.Equal(idUpload, Id("SELECT id_upload FROM wm_uploads_certificados_coladas WHERE id_certificado_colada=@p0", certificado))
                 Assert.True(ExisteEnSftp("certificados_coladas/" & idUpload & ".pdf"))
                 Dim descargado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
                 If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
-                Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_buscar_certificados_filtro_certificados"), "tb_certificado").Text = "(" & certificado & ") CERT-" & o.Asunto
                 Pulsar(Buscar(Of Button)(frm, "bt_ver_certificado"))
                 Assert.True(IO.File.Exists(descargado), String.Join(" | ", dlg.Textos))
+                ' Colada nueva, ligada al certificado elegido, que queda elegida en su buscador.
+                Buscar(Of TextBox)(frm, "tb_num_colada").Text = "COL-" & o.Asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_añadir_colada"))
+                Dim colada = Id("SELECT id_colada FROM gstpr_wm_colada WHERE cod_colada=@p0 AND id_certificado_colada=@p1", "COL-" & o.Asunto, certificado)
+                Assert.Equal("(" & colada & ") COL-" & o.Asunto, Buscar(Of TextBox)(frm, "tb_colada").Text)
+                Assert.Equal("(" & certificado & ") CERT-" & o.Asunto, Buscar(Of TextBox)(frm, "tb_certificado").Text)
             Finally
                 frm.Close()
             End Try
