@@ -235,6 +235,10 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_revision', 1, 49, 1);
 
+-- Carpeta SFTP fija (id_ruta 15) de los documentos de circuitos: Formatos_Word.InsertarPDFs busca en ella
+-- los documentos del dosier clásico y DocumentoPlantillaXlsx, las plantillas del dosier.
+INSERT INTO rutas (id_ruta, ruta) VALUES (15, 'circuitos');
+
 -- Etapas de spool con id fijo: 15 inicio de prefabricación (primer punteado), 19 uniones de campo
 -- soldadas, 20 soldadas y con soportes (sp_tramo_recalc_etapas_zona_f, ResumenProyectoConsultas) y
 -- 22–25 liberado para pintura/ENDs en taller/campo (SpoolLiberacionRecalc). Gestion_Tramos

@@ -47,7 +47,7 @@ Namespace Microsoft.Office.Interop
         End Function
     End Class
 
-    ''' <summary>Texto por párrafos a PDF A4 con saltos de línea por ancho (documentos Word combinados).</summary>
+    ''' <summary>Texto por párrafos a PDF A4 con saltos de línea por ancho y los saltos de página del documento (documentos Word combinados).</summary>
     Friend Module PdfTexto
         Friend Sub Escribir(parrafos As IEnumerable(Of Tuple(Of String, Boolean, Double)), ruta As String)
             ResolutorFuentes.Registrar()
@@ -66,7 +66,9 @@ Namespace Microsoft.Office.Interop
                     Dim f As New XFont("DejaVu Sans", If(p.Item3 > 0, p.Item3, 11), If(p.Item2, XFontStyleEx.Bold, XFontStyleEx.Regular))
                     Dim alto = f.GetHeight() * 1.15
                     Dim ancho = pagina.Width.Point - 2 * margen
-                    For Each linea In Partir(g, f, p.Item1, ancho)
+                    For Each linea In Partir(g, f, p.Item1.Replace(vbFormFeed, vbLf & vbFormFeed & vbLf), ancho)
+                        ' Salto de página del documento: la página siguiente.
+                        If linea = vbFormFeed Then nueva() : Continue For
                         If y + alto > pagina.Height.Point - margen Then nueva()
                         g.DrawString(linea, f, XBrushes.Black, New XPoint(margen, y + f.GetHeight() * 0.8))
                         y += alto

@@ -134,7 +134,9 @@ Namespace Microsoft.Office.Interop.Word
                 If TypeOf x Is W.Text Then
                     sb.Append(DirectCast(x, W.Text).Text)
                 ElseIf TypeOf x Is W.Break Then
-                    sb.Append(vbLf)
+                    ' Un salto de página de Word pasa como salto de página (FF) al PDF.
+                    Dim salto = DirectCast(x, W.Break)
+                    sb.Append(If(salto.Type IsNot Nothing AndAlso salto.Type.Value = W.BreakValues.Page, vbFormFeed, vbLf))
                 ElseIf TypeOf x Is W.TabChar Then
                     sb.Append("    ")
                 End If

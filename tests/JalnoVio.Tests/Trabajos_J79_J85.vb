@@ -160,9 +160,17 @@ Public Class Trabajos_J79_J85
     Public Sub J83_Documentos_notas_log_y_protocolo()
         Dim asunto As Integer = 924083
         Dim c1 = Circ.NuevoCircuito(asunto, "J83")
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_revisiones (id_circuito, ordinal, motivo, f_crear) VALUES (@p0, 1, 'Emisión', NOW())", c1)
+        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
+        Dim nombre = CStr(Bd.Escalar("SELECT CONCAT('PM24_044-', nomenclatura, '_rev1') FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1))
         Dim idTipo = Circ.TipoFicheroCircuito()
         Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), "j83_" & c1.ToString(CultureInfo.InvariantCulture) & ".pdf")
         IO.File.WriteAllText(pdf, "%PDF-1.4 J83")
+        ' La lista de faltas que el usuario guarda en la carpeta de circuitos (apartado 10 del dosier).
+        Using faltas As New PdfSharp.Pdf.PdfDocument()
+            faltas.AddPage()
+            faltas.Save("C:\Solvirel_dodom\Control_Calidad\Circuitos\DI-A.01 r3 LISTA DE FALTAS.PDF")
+        End Using
         Using frm = Circ.Abrir(asunto)
             Circ.Elegir(frm, c1)
             Circ.Campo(Of SelectorLista)(frm, "_selCircuitos").Marcar(c1)
@@ -173,19 +181,26 @@ Public Class Trabajos_J79_J85
             Assert.Equal(1, dgvNotas.Rows.Count)
             dgvNotas.CurrentCell = dgvNotas.Rows(0).Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
             Circ.ConDialogos(Sub() Circ.Llamar(frm, "ConcluirNotaSeleccionada", Nothing, EventArgs.Empty))
-            ' Documento: el botón del tipo de fichero sube el PDF elegido al gestor (SFTP).
+            ' Protocolo de prueba: ningún botón abre "Generar Documento"; el programa lo genera en el
+            ' "Dosier de marcados" sin plantilla (dosier clásico) cuando no hay protocolo subido.
+            Circ.Pestana(frm, "tp_dosier_config")
+            Dim avisos = Circ.ConDialogos(Sub() Circ.Boton(frm, "bt_dosier_marcados").PerformClick(), Nothing, hasta:="guardado circuito")
+            Assert.Contains("guardado circuito " & nombre, String.Join("|", avisos))
+            ' Documento: el tipo de fichero sube el protocolo firmado al gestor (SFTP).
             Dim bt As New Button With {.Tag = idTipo}
-            Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "subir_documento_circuito", bt, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)),
-                                          Sub(f As Form) Circ.ElegirFichero(f, pdf), 2)
+            avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "subir_documento_circuito", bt, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)),
+                                      Sub(f As Form) Circ.ElegirFichero(f, pdf), 2)
             Assert.Contains("Documento subido", String.Join("|", avisos))
-            ' Protocolo de prueba ("Generar Documento" del botón del protocolo).
-            avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "opciones_documentos_protocolo", Nothing, EventArgs.Empty))
-            Assert.Contains("Protocolo generado", String.Join("|", avisos))
-            ' Log del circuito: recoge la nota y el protocolo.
+            ' Log del circuito: recoge la nota.
             Circ.Llamar(frm, "CargarLogCircuito")
-            Dim log = Circ.Campo(Of RichTextBox)(frm, "_txtLog").Text
-            Assert.Contains("Nota J83", log)
-            Assert.Contains("Protocolo de prueba", log)
+            Assert.Contains("Nota J83", Circ.Campo(Of RichTextBox)(frm, "_txtLog").Text)
+        End Using
+        ' El protocolo del circuito va tras su separador (página 9 de la plantilla del dosier).
+        Using dosier = UglyToad.PdfPig.PdfDocument.Open(IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Circuitos\Dosieres\", nombre & ".pdf"))
+            Dim paginas = dosier.GetPages().Select(Function(pg) pg.Text).ToList()
+            Dim protocolo = paginas(paginas.FindIndex(Function(t) t.StartsWith("9. Protocolo de prueba", StringComparison.Ordinal)) + 1)
+            Assert.Contains("PROTOCOLO", protocolo)
+            Assert.Contains(CStr(Bd.Escalar("SELECT nomenclatura FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1)), protocolo)
         End Using
         Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_end_nota_operativa WHERE id_circuito = @p0 AND texto = 'Nota J83' AND f_concluir IS NOT NULL", c1)))
         Dim idUpload = Circ.Entero("SELECT id_upload FROM wm_uploads_circuitos_protocolo_pruebas WHERE f_eliminar IS NULL AND id_circuito = @p0", c1)
@@ -520,24 +535,6 @@ Public Class Trabajos_J79_J85
         End Using
         Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_doc_dosier_indice WHERE f_eliminar IS NULL AND id_asunto = @p0", asunto)))
         Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_doc_dosier_seccion WHERE f_eliminar IS NULL AND id_dosier_indice = @p0", idCli)))
-    End Sub
-
-    <Fact>
-    Public Sub Dosier_clasico_sin_plantilla()
-        Dim asunto As Integer = 924484
-        Dim c1 = Circ.NuevoCircuito(asunto, "R84N")
-        Bd.Ejecutar("INSERT INTO DodoM_circuitos_revisiones (id_circuito, ordinal, motivo, f_crear) VALUES (@p0, 1, 'Emisión', NOW())", c1)
-        Bd.Ejecutar("UPDATE DodoM_doc_dosier_indice SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
-        Using frm = Circ.Abrir(asunto)
-            Circ.Elegir(frm, c1)
-            Circ.Campo(Of SelectorLista)(frm, "_selCircuitos").Marcar(c1)
-            Circ.Pestana(frm, "tp_dosier_config")
-            ' Sin índice compuesto, "Dosier de marcados" sigue el camino clásico (Word combinado, PDF base).
-            Dim avisos = Circ.ConDialogos(Sub() Circ.Boton(frm, "bt_dosier_marcados").PerformClick(), Nothing, hasta:="guardado circuito")
-            Dim nombre = CStr(Bd.Escalar("SELECT CONCAT('PM24_044-', nomenclatura, '_rev1') FROM gstpr_wm_circuitos WHERE id_circuito = @p0", c1))
-            Assert.Contains("guardado circuito " & nombre, String.Join("|", avisos))
-            Assert.True(IO.File.Exists(IO.Path.Combine("C:\Solvirel_dodom\Control_Calidad\Circuitos\Dosieres\", nombre & ".pdf")))
-        End Using
     End Sub
 
 End Class
