@@ -275,7 +275,7 @@ WHERE cc.f_eliminar IS NULL AND cc.id_union = " & id_union & " AND cc.id_union I
     ''' <summary>
     ''' The button's Tag carries the employee id handed to GestorDocumental.
     ''' </summary>
-    Public Async Sub subir_documento_certificado_colada(sender As Button, e As MouseEventArgs)
+    Public Async Sub subir_documento_certificado_colada(sender As Button, e As EventArgs)
         Dim f_ As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim bt As New Button
 

@@ -304,7 +304,8 @@ Partial Public Class Funciones
     ''' that group and then marks the sender (Tag 1, PaleGreen). A right click clears only the
     ''' sender.
     ''' </summary>
-    Public Sub seleccionar_boton_unico(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_unico(sender As Button, ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)) ' Bajo Mono el clic llega con EventArgs.Empty: sin datos del ratón es un clic izquierdo.
         Dim btn As New Button
         btn = sender
         Dim Gpb As New GroupBox
@@ -330,7 +331,8 @@ Partial Public Class Funciones
         End If
     End Sub
 
-    Public Sub seleccionar_boton_unico_tlp(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_unico_tlp(sender As Button, ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Dim btn As New Button
         btn = sender
         Dim tlp As New TableLayoutPanel
@@ -358,7 +360,8 @@ Partial Public Class Funciones
     ''' Works like seleccionar_boton_unico_tlp, but keeps the "0"/"1" state in AccessibleDescription
     ''' and leaves Tag alone.
     ''' </summary>
-    Public Sub seleccionar_boton_unico_tlp_gpt(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_unico_tlp_gpt(sender As Button, ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Dim btn As New Button
         btn = sender
         Dim tlp As New TableLayoutPanel
@@ -386,7 +389,7 @@ Partial Public Class Funciones
     ''' Looks up to four parent levels for a GroupBox and leaves everything unchanged if none is
     ''' found. Any mouse button selects; nothing here deselects.
     ''' </summary>
-    Public Sub seleccionar_boton_unico_groupbox(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_unico_groupbox(sender As Button, e As EventArgs)
         Dim btn As New Button
         btn = sender
         Dim Gpb As New GroupBox
@@ -430,7 +433,7 @@ Partial Public Class Funciones
     ''' Same search as seleccionar_boton_unico_groupbox, with the state kept in
     ''' AccessibleDescription.
     ''' </summary>
-    Public Sub seleccionar_boton_unico_groupbox_gpt(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_unico_groupbox_gpt(sender As Button, e As EventArgs)
         Dim btn As New Button
         btn = sender
         Dim Gpb As New GroupBox
@@ -472,7 +475,7 @@ Partial Public Class Funciones
     ''' <summary>
     ''' Expects the group box two levels up. Any mouse button selects the sender.
     ''' </summary>
-    Public Sub seleccionar_boton(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton(sender As Button, e As EventArgs)
         Dim btn As New Button
         btn = sender
         Dim Gpb As New GroupBox
@@ -492,7 +495,8 @@ Partial Public Class Funciones
     ''' <summary>
     ''' Toggles only the clicked button on a left click, so several buttons can be selected at once.
     ''' </summary>
-    Public Sub seleccionar_boton_tlp(sender As Button, e As MouseEventArgs)
+    Public Sub seleccionar_boton_tlp(sender As Button, ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Dim btn As New Button
         btn = sender
 

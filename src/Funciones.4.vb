@@ -287,7 +287,8 @@ Partial Public Class Funciones
 
         Return tlp_botones
     End Function
-    Public Sub activar_boton(ByVal sender As System.Windows.Forms.Button, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Public Sub activar_boton(ByVal sender As System.Windows.Forms.Button, ByVal ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)) ' Bajo Mono el clic llega con EventArgs.Empty: sin datos del ratón es un clic izquierdo.
         Dim boton As New Button
         boton = sender
         ' Only left clicks toggle.
@@ -303,7 +304,8 @@ Partial Public Class Funciones
             End If
         End If
     End Sub
-    Public Sub activar_boton_gpt(ByVal sender As System.Windows.Forms.Button, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Public Sub activar_boton_gpt(ByVal sender As System.Windows.Forms.Button, ByVal ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
         Dim boton As New Button
         boton = sender
         If e.Button = MouseButtons.Left Then

@@ -320,7 +320,7 @@ Public Class Gestion_Isometricos
         Return tlp_valores
     End Function
 
-    Sub guardar_caracteristica(sender As Button, e As MouseEventArgs)
+    Sub guardar_caracteristica(sender As Button, e As EventArgs)
         Dim fn As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim crear_tlp As Funciones_crear_tlp = New Funciones_crear_tlp(_asunto, _auth_id, _id_cliente)
 
@@ -1052,7 +1052,7 @@ WHERE i.f_eliminar IS NULL AND ci.f_eliminar IS NULL AND di.f_eliminar IS NULL A
             llenar_gb_datos_isometricos()
         End If
     End Sub
-    Sub rellenar_localizacion_isometrico(sender As Object, e As MouseEventArgs)
+    Sub rellenar_localizacion_isometrico(sender As Object, e As EventArgs)
         Dim fn As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim btn_sender = New Button
         btn_sender = CType(sender, Button)
@@ -1349,7 +1349,7 @@ WHERE cu.id_contrato_unidad IN (SELECT id_contrato_unidad FROM gstpr_wm_isometri
             End If
         End If
     End Sub
-    Sub activar_campos_revision(sender As Button, e As MouseEventArgs)
+    Sub activar_campos_revision(sender As Button, e As EventArgs)
         Dim fn As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim tlp_seleccionar_ubicacion As New TableLayoutPanel
         For Each tlp As TableLayoutPanel In fn.ObtenerControles(Of TableLayoutPanel)(gb_seleccionar_ubicación)
@@ -1554,7 +1554,7 @@ WHERE cu.id_contrato_unidad IN (SELECT id_contrato_unidad FROM gstpr_wm_isometri
 
 
     End Sub
-    Public Async Sub subir_documento_isometrico(sender As Button, e As MouseEventArgs)
+    Public Async Sub subir_documento_isometrico(sender As Button, e As EventArgs)
         Dim fn As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim id_revision_iso As String = ""
         Dim id_unidad As Integer = 49

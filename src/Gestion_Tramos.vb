@@ -699,7 +699,8 @@ WHERE t.id_isometrico = @id_isometrico AND t.f_eliminar IS NULL ORDER BY tg.posi
         Return tlp
     End Function
 
-    Private Sub guardar_fechas(sender As Object, e As MouseEventArgs)
+    Private Sub guardar_fechas(sender As Object, ev As EventArgs)
+        Dim e = If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)) ' Bajo Mono el clic llega con EventArgs.Empty: sin datos del ratón es un clic izquierdo.
         Dim fx As New Funciones(id_asunto_, _auth_id, id_cliente_)
         Dim cx As New Funciones_crear_tlp(id_asunto_, _auth_id, id_cliente_)
 

@@ -681,7 +681,7 @@ ORDER BY LPAD(u.cod_union, 3, '0') ASC")
 
         Return tlp
     End Function
-    Public Sub guardar_caracteristica(sender As Button, e As MouseEventArgs)
+    Public Sub guardar_caracteristica(sender As Button, e As EventArgs)
         Dim func As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim func_crear As New Funciones_crear_tlp(_asunto, _auth_id, _id_cliente)
         'Necesitamos obtener las uniones, las caracteristicas y el valor
@@ -840,7 +840,7 @@ f_eliminar IS NULL AND id_union IN (" & text_uniones & ");")
         ' The grid is refreshed on every path that gets past validation, including errors.
         llenar_gb_datos_uniones()
     End Sub
-    Public Sub guardar_ubicacion(sender As Button, e As MouseEventArgs)
+    Public Sub guardar_ubicacion(sender As Button, e As EventArgs)
         Dim func As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim func_crear As New Funciones_crear_tlp(_asunto, _auth_id, _id_cliente)
         'Necesitamos obtener las uniones, las caracteristicas y el valor
@@ -1103,7 +1103,7 @@ f_eliminar IS NULL AND id_union IN (" & text_uniones & ");")
         End If
     End Sub
 
-    Public Sub eliminar_caracteristica(sender As Button, e As MouseEventArgs)
+    Public Sub eliminar_caracteristica(sender As Button, e As EventArgs)
         Dim func As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim func_crear As New Funciones_crear_tlp(_asunto, _auth_id, _id_cliente)
         'Necesitamos obtener las uniones, las caracteristicas y el valor

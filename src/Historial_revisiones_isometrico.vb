@@ -238,7 +238,7 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
     ''' This opens the document manager for the selected revision and reports whether the upload
     ''' went ahead.
     ''' </summary>
-    Public Async Sub subir_documento_isometrico(sender As Button, e As MouseEventArgs)
+    Public Async Sub subir_documento_isometrico(sender As Button, e As EventArgs)
         'Funcion que abrira el gestor documental y la podremos usar para vincular un documento a un elemento mas
         'Primero llamamos al la funcion y le pasamos la tabla y el cuadro de herramienta
         'El id_gestor_sum es el identificador del tipo de documento que quiero sumar o subir

@@ -57,7 +57,7 @@ Partial Public Class Produccion_equipos
     ''' Opens the production breakdown for the selected task, contract unit and equipment type,
     ''' replacing any breakdown that is already open.
     ''' </summary>
-    Sub Abrir_form_desglose_produccion(sender As Object, e As MouseEventArgs)
+    Sub Abrir_form_desglose_produccion(sender As Object, e As EventArgs)
         Dim Funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim Boton As New Button : Boton = DirectCast(sender, Button) : Dim NombreForm As New DesgloseProduccionInversiones
         Dim NombreForm2 As String = "DesgloseProduccionInversiones" : Dim Formulario_existente As Boolean = Funciones.existe_formulario_abierto(NombreForm2)
