@@ -59,9 +59,11 @@ Public Class Desglose_ejecutado
 
         Dim dtg_comparar_comprometido_ejecutado As New DataGridView
         dtg_comparar_comprometido_ejecutado = crear_dtg_comparar_comprometido_ejecutado(id_ot)
-        tlp_desglose_ejecutado.Controls.Add(dtg_comparar_comprometido_ejecutado, 0, 7)
-        tlp_desglose_ejecutado.SetColumnSpan(dtg_comparar_comprometido_ejecutado, 3)
-        tlp_desglose_ejecutado.SetRowSpan(dtg_comparar_comprometido_ejecutado, 1)
+        If Not IsNothing(dtg_comparar_comprometido_ejecutado) Then
+            tlp_desglose_ejecutado.Controls.Add(dtg_comparar_comprometido_ejecutado, 0, 7)
+            tlp_desglose_ejecutado.SetColumnSpan(dtg_comparar_comprometido_ejecutado, 3)
+            tlp_desglose_ejecutado.SetRowSpan(dtg_comparar_comprometido_ejecutado, 1)
+        End If
 
     End Sub
     Public Function crear_dtg_comparar_comprometido_ejecutado(ByVal id_ot As Integer) As DataGridView
@@ -150,7 +152,7 @@ SET @id_ot =" & Val(id_ot) & ";
 SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.linea = ""', a.linea, '"" THEN b.cantidad ELSE NULL END) AS ""', a.linea, '""' )) INTO @sql 
 FROM (SELECT DISTINCT LPAD(p.linea, 3, 0) as linea
 FROM gstpr_prod_preciario as p WHERE p.id_preciario IN (SELECT id_preciario FROM DodoM_norravex_ce_comprometido WHERE id_ot = @id_ot AND f_eliminar IS NULL) OR p.id_preciario IN (SELECT id_preciario FROM DodoM_norravex_ce_ejecutado WHERE id_ot = @id_ot AND f_eliminar IS NULL) ORDER BY LPAD(p.linea, 3, 0) ASC) as a;
-	SET @sql = CONCAT( 'SELECT b.Control_Economico, ',@sql, ' FROM (SELECT LPAD(p.linea, 3, 0) as linea,
+	SET @sql = CONCAT( 'SELECT b.Control_Economico', IF(ISNULL(@sql), '', CONCAT(',', @sql)), ' FROM (SELECT LPAD(p.linea, 3, 0) as linea,
 \'Comprometido\' as Control_Economico, 
 IF(c.id_norravex_ce_comprometido IS NULL, 0, c.c_comprometido) AS Cantidad, 
 c.id_norravex_ce_comprometido as id, 
@@ -508,9 +510,11 @@ DEALLOCATE PREPARE stmt;")
                 End If
             Next
             dtg_comparar_comprometido_ejecutado = crear_dtg_comparar_comprometido_ejecutado(id_ot)
-            tlp_desglose_ejecutado.Controls.Add(dtg_comparar_comprometido_ejecutado, 0, 7)
-            tlp_desglose_ejecutado.SetColumnSpan(dtg_comparar_comprometido_ejecutado, 3)
-            tlp_desglose_ejecutado.SetRowSpan(dtg_comparar_comprometido_ejecutado, 1)
+            If Not IsNothing(dtg_comparar_comprometido_ejecutado) Then
+                tlp_desglose_ejecutado.Controls.Add(dtg_comparar_comprometido_ejecutado, 0, 7)
+                tlp_desglose_ejecutado.SetColumnSpan(dtg_comparar_comprometido_ejecutado, 3)
+                tlp_desglose_ejecutado.SetRowSpan(dtg_comparar_comprometido_ejecutado, 1)
+            End If
         Else
             MsgBox("Proceso cancelado")
         End If
