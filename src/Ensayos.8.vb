@@ -405,7 +405,7 @@ Partial Public Class Ensayos
 
     End Sub
 
-    Public Sub pintar_color_botones_uniones_desde_tipos_end(sender As Button, e As MouseEventArgs)
+    Public Sub pintar_color_botones_uniones_desde_tipos_end(sender As Button, e As EventArgs)
         Dim bt As New Button
         bt = sender
         Dim FUNCION_COLORES As New Funciones(asunto_, _auth_id, id_cliente_)

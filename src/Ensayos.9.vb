@@ -46,7 +46,7 @@ Partial Public Class Ensayos
         End If
     End Sub
 
-    Public Sub pintar_color_botones_uniones_desde_tipos_union(sender As Button, e As MouseEventArgs)
+    Public Sub pintar_color_botones_uniones_desde_tipos_union(sender As Button, e As EventArgs)
         Dim func As New Funciones(CStr(asunto_), _auth_id, CStr(id_cliente_))
         For Each ctrl As Control In func.ObtenerControles(Of TableLayoutPanel)(gb_tipos_end)
             Dim tabla As New TableLayoutPanel
