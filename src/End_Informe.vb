@@ -1701,7 +1701,7 @@ DEALLOCATE PREPARE stmt;"
     ''' Uploads a document for the report shown in the box. The file type comes from the button's
     ''' Tag. A return of -1 from subir_documento means the user cancelled.
     ''' </summary>
-    Public Async Sub subir_documento_informe(sender As Button, e As MouseEventArgs)
+    Public Async Sub subir_documento_informe(sender As Button, e As EventArgs)
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim bt_informe As New Button
         Dim id_tipo_file As Integer = CInt(sender.Tag)

@@ -1640,7 +1640,7 @@ WHERE ri.f_eliminar IS NULL AND ri.id_end_remesa = " & id_remesa, "id_end_requer
     ''' buttons. It serves ACEPTADO and each sector's A, RF and NA buttons: the button's Tag gives
     ''' the result type and its Name gives the sector.
     ''' </summary>
-    Public Async Sub informe_end(sender As Button, e As MouseEventArgs)
+    Public Async Sub informe_end(sender As Button, e As EventArgs)
         Dim funcion As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim boton_estado As Button = sender
         Dim end_liberar As Integer = -1
@@ -1889,7 +1889,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
     ''' Builds the batch workbook from two tables: the template's detail rows first, then the
     ''' per-union test count. excel_remesa_end also receives the box text.
     ''' </summary>
-    Public Sub subir_documento_remesa(sender As Button, e As MouseEventArgs)
+    Public Sub subir_documento_remesa(sender As Button, e As EventArgs)
         Dim funcion As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim bt_cargar_documento As New Button
         Dim id_documento As Integer = sender.Tag
@@ -1931,7 +1931,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
     ''' Only one End_Informe window at a time: an open one is focused, and the permission check
     ''' applies only when a new one is created.
     ''' </summary>
-    Public Sub listar_informe(sender As Button, e As MouseEventArgs)
+    Public Sub listar_informe(sender As Button, e As EventArgs)
         Dim funcion As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim bt_informe_end As New Button
         bt_informe_end = sender
@@ -2275,7 +2275,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
     ''' Each click discards what gb_resultado held and shows the ACEPTADO and RECHAZADO choice
     ''' again.
     ''' </summary>
-    Public Sub mostrar_resultados_informe(sender As Button, e As MouseEventArgs)
+    Public Sub mostrar_resultados_informe(sender As Button, e As EventArgs)
 
         Dim funcion As New Funciones(_asunto, _auth_id, _id_cliente)
 
@@ -2352,7 +2352,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
     ''' <summary>
     ''' Builds sector buttons for the first union and test pair of the selection only.
     ''' </summary>
-    Public Sub mostrar_resultados_sectores(sender As Button, e As MouseEventArgs)
+    Public Sub mostrar_resultados_sectores(sender As Button, e As EventArgs)
         Dim funcion As New Funciones(_asunto, _auth_id, _id_cliente)
 
         MsgBox("Solo se aplica a la union y ensayo")

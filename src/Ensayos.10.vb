@@ -18,7 +18,7 @@ Partial Public Class Ensayos
     ''' sender's Name. Only the latter asks for a batch, so id_remesa stays -1 for the plain button
     ''' and that value picks the branches below.
     ''' </summary>
-    Public Async Sub marcar_end(sender As Button, e As MouseEventArgs)
+    Public Async Sub marcar_end(sender As Button, e As EventArgs)
 
         Dim fn as New Funciones(asunto_, _auth_id, id_cliente_)
         Dim bt_sender As New Button

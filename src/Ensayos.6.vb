@@ -368,7 +368,7 @@ WHERE p.id_asunto=@id_asunto AND p.id_tipo_union=@id_tipo_union AND p.id_tipoens
     ''' Opens End_Remesa for the code typed in the search box, or reuses the window if it is already
     ''' open.
     ''' </summary>
-    Public Sub listar_remesa(sender As System.Windows.Forms.Button, e As System.Windows.Forms.MouseEventArgs)
+    Public Sub listar_remesa(sender As System.Windows.Forms.Button, e As EventArgs)
         Dim clase_end = New Funciones(asunto_, _auth_id, id_cliente_)
         Dim tb_remesa As New TextBox
         ' Keeps the last TextBox found in gb_remesas, so the search box must be the only or last

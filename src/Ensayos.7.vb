@@ -172,7 +172,7 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		AddHandler listabox_informes_.KeyUp, AddressOf empleado_.lista_autocomplete_KeyUp
 	End Sub
 
-	Sub listar_informe(sender As Button, e As MouseEventArgs)
+	Sub listar_informe(sender As Button, e As EventArgs)
 		Dim funciones_ As New Funciones(asunto_, _auth_id, id_cliente_)
 		'RECUPERAMOS EL ID
 		Dim tb_id_end_informe As New TextBox
@@ -330,14 +330,14 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		Return tlp_sectores
 	End Function
 
-	Sub mostrar_resultados_informe(sender As Button, e As MouseEventArgs)
+	Sub mostrar_resultados_informe(sender As Button, e As EventArgs)
 		Dim tlp_resultado As New TableLayoutPanel
 		tlp_resultado = crear_tlp_resultado()
 		' Clearing the group also drops any sector grid from an earlier RECHAZADO click.
 		gb_resultado.Controls.Clear()
 		gb_resultado.Controls.Add(tlp_resultado)
 	End Sub
-	Sub mostrar_resultados_sectores(sender As Button, e As MouseEventArgs)
+	Sub mostrar_resultados_sectores(sender As Button, e As EventArgs)
 		Dim funciones_ As New Funciones(asunto_, _auth_id, id_cliente_)
 		' The message appears on every click, even when no test is found below.
 		MsgBox("Solo se aplica a la union y ensayo")

@@ -4,7 +4,7 @@ Imports Extensions
 Partial Public Class Ensayos
     Inherits System.Windows.Forms.Form
 
-    Public Sub marcar_end_inicial(sender As Button, e As MouseEventArgs)
+    Public Sub marcar_end_inicial(sender As Button, e As EventArgs)
 
         Dim FUNCION As New Funciones(asunto_, _auth_id, id_cliente_)
         Dim bt As New Button
@@ -189,7 +189,7 @@ Partial Public Class Ensayos
             MsgBox("Se han guardado los END marcados en la remesa indicada")
         End If
     End Sub
-    Public Sub informe_end(sender As Button, e As MouseEventArgs)
+    Public Sub informe_end(sender As Button, e As EventArgs)
         Dim FUNCION As New Funciones(asunto_, _auth_id, id_cliente_)
 
         Dim bt As New Button

@@ -398,7 +398,7 @@ Public Class GestorDocumental
 
         Return id_upload
     End Function
-    Public Sub ver_documento(sender As System.Windows.Forms.Button, e As System.Windows.Forms.MouseEventArgs)
+    Public Sub ver_documento(sender As System.Windows.Forms.Button, e As EventArgs)
         Try
 
             Dim Bbddintranet As New Funciones(_asunto, _auth_id, _id_cliente)

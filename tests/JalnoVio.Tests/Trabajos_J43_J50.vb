@@ -673,10 +673,11 @@ Public Class Trabajos_J43_J50
     End Function
 
 
+    ''' <summary>Pulsa el control como el ratón bajo Mono: un Button recibe Click con EventArgs.Empty (ButtonBase.OnMouseUp), MouseClick con MouseEventArgs.</summary>
     Private Shared Sub Clic(c As Control)
         Dim e As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
         For Each metodo In {"OnClick", "OnMouseClick"}
-            c.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {If(metodo = "OnClick", GetType(EventArgs), GetType(MouseEventArgs))}, Nothing).Invoke(c, New Object() {e})
+            c.GetType().GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {If(metodo = "OnClick", GetType(EventArgs), GetType(MouseEventArgs))}, Nothing).Invoke(c, New Object() {If(metodo = "OnClick" AndAlso TypeOf c Is Button, EventArgs.Empty, e)})
         Next
         Application.DoEvents()
     End Sub
