@@ -1046,7 +1046,7 @@ Partial Public Class Check_list_bridas
     End Sub
 #End Region
     ' Generar archivo excel del check list seleccionado
-    Public Sub crear_excel_check_list(sender As Button, e As System.Windows.Forms.MouseEventArgs)
+    Public Sub crear_excel_check_list(sender As Button, e As EventArgs)
         Dim funciones = New Funciones(_asunto, _auth_id, _id_cliente)
         Dim boton_tlp = New Button
         Dim tlp_check_list_bridas As New TableLayoutPanel

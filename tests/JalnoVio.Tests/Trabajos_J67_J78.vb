@@ -97,10 +97,10 @@ Public Class Trabajos_J67_J78
         Return If(p IsNot Nothing, p.GetValue(obj), obj.GetType().GetField(nombre, bf).GetValue(obj))
     End Function
 
-    ''' <summary>Clic izquierdo sobre el control, como el del ratón (OnClick con MouseEventArgs).</summary>
+    ''' <summary>Clic izquierdo sobre el control, como el del ratón bajo Mono: un Button recibe Click con EventArgs.Empty (ButtonBase.OnMouseUp).</summary>
     Private Shared Sub Pulsar(c As Control)
         Assert.NotNull(c)
-        c.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+        c.GetType().GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {If(TypeOf c Is Button, EventArgs.Empty, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))})
         Application.DoEvents()
     End Sub
 
