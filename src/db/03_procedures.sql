@@ -1117,7 +1117,7 @@ BEGIN
            v_comp AS wps_compatibles, v_comp_txt AS wps_compatibles_texto,
            v_req_txt AS wps_requeridos_union_texto, v_hom_txt AS wps_homologados_soldador_texto,
            v_proc_hom AS procedimiento_homologado,
-           (SELECT procedimiento FROM tmp_val_req ORDER BY exacto DESC, id_wps LIMIT 1) AS procedimiento_requerido,
+           (SELECT procedimiento FROM tmp_val_req ORDER BY (id_wps <=> v_id_wps) DESC, exacto DESC, id_wps LIMIT 1) AS procedimiento_requerido,
            v_tipo AS tipo_compatibilidad_proceso, v_proc AS proceso, p_id_union AS id_union, p_cod_soldador AS cod_soldador, v_f AS fecha;
     DROP TEMPORARY TABLE IF EXISTS tmp_val_req;
     DROP TEMPORARY TABLE IF EXISTS tmp_val_hom;
