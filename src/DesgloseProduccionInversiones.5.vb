@@ -81,6 +81,7 @@ Partial Public Class DesgloseProduccionInversiones
 
     Private Sub CrearPanelTarea(f As Funciones)
         Dim tlp As TableLayoutPanel = f.crear_tlp(5, 1, "tlp_tarea", 0)
+        gb_tareas.Controls.Add(tlp)
         Dim bt_avance As Button = f.crear_cuadro_herramienta(5, "bt_avance_tarea", "", "0", 1)
         AddHandler bt_avance.Click, Sub() bt_avance.Text = calculo_avance_tarea(id_tipificado_tarea) & " %"
         If ModoLoteConsulta3 Then
@@ -91,6 +92,7 @@ Partial Public Class DesgloseProduccionInversiones
             cmb.DropDownStyle = ComboBoxStyle.DropDownList
             cmb.DisplayMember = "Nombre"
             cmb.ValueMember = "Id"
+            tlp.Controls.Add(cmb, 0, 0)
             cmb.DataSource = f.Consulta_datatable_p("SELECT t.id_tipificado_tarea AS Id, CONCAT('(', t.id_tipificado_tarea, ') ', IFNULL(re.cod_equipo, ''), ' · ', IFNULL(t.descripcion, '')) AS Nombre " &
                 "FROM DodoM_tipificado_tareas t INNER JOIN DodoM_norravex_unidad_equipo ue ON ue.id_unidad_equipo = t.id_unidad_equipo AND ue.f_eliminar IS NULL " &
                 "INNER JOIN DodoM_norravex_contrato_unidad cu ON cu.id_contrato_unidad = ue.id_contrato_unidad " &
@@ -99,14 +101,12 @@ Partial Public Class DesgloseProduccionInversiones
             cmb.SelectedIndex = -1
             _pendienteSeleccionTarea = True
             AddHandler cmb.SelectionChangeCommitted, AddressOf seleccionar_tarea
-            tlp.Controls.Add(cmb, 0, 0)
         Else
             tlp.Controls.Add(f.crear_cuadro_herramienta(4, "lb_tarea", "(" & id_tipificado_tarea & ") " & f.Consulta_string("SELECT descripcion FROM DodoM_tipificado_tareas WHERE id_tipificado_tarea = " & id_tipificado_tarea, "descripcion"), "0", 1), 0, 0)
         End If
         tlp.SetColumnSpan(tlp.GetControlFromPosition(0, 0), 4)
         bt_avance.Text = calculo_avance_tarea(id_tipificado_tarea) & " %"
         tlp.Controls.Add(bt_avance, 4, 0)
-        gb_tareas.Controls.Add(tlp)
     End Sub
 
     Private Sub seleccionar_tarea(sender As Object, e As EventArgs)

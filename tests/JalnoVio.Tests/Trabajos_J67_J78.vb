@@ -168,6 +168,10 @@ Public Class Trabajos_J67_J78
     <Fact>
     Public Sub J69_Desglose_produccion_armado_y_soldado_con_wps()
         Dim o = NuevaObra()
+        ' La unión requiere dos WPS y el soldador solo está homologado en el segundo.
+        Dim wps2 = Nuevo("gstpr_calidad_wps", "procedimiento", "WPS2-" & o.Asunto)
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_especificacion, id_tipo_union, id_materiales, id_wps, proceso_soldadura) VALUES (@p0, 1, @p0, @p1, 'GTAW')", o.Asunto, wps2)
+        Bd.Ejecutar("UPDATE DodoM_HomologacionSoldadores SET id_wps = @p1 WHERE cod_empleado = @p0", o.Soldador, wps2)
         Using dlg As New Dialogos()
             Dim frm = AbrirDesglose(o)
             Try
@@ -184,12 +188,14 @@ Public Class Trabajos_J67_J78
                 ' Soldado: el soldador 1 casa el WPS de la unión y se guarda con la producción.
                 ElegirEmpleado(frm, o.Soldador, "bt_sold1")
                 Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances_union")
-                Assert.Contains("[" & o.Wps & "]", Convert.ToString(dtg.Rows(0).Cells("wps").Value))
+                Assert.Contains("[" & wps2 & "]", Convert.ToString(dtg.Rows(0).Cells("wps").Value))
                 Pulsar(Buscar(Of Button)(DirectCast(Miembro(frm, "gb_uniones"), Control), "bt_todos"))
                 Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
                 Esperar()
+                ' El resumen nombra el procedimiento del WPS casado.
+                Assert.Contains("requerido=" & wps2 & " (WPS2-" & o.Asunto & ")", frm.OwnedForms.Last(Function(a) a.Text = "Proceso producción").Controls.OfType(Of Label)().Single().Text)
                 For Each u In o.Uniones
-                    Assert.Equal(o.Wps.ToString(), Txt("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
+                    Assert.Equal(wps2.ToString(), Txt("SELECT wps FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
                     Assert.Equal(o.Soldador.ToString(), Txt("SELECT soldador1 FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union=@p0", u))
                     Assert.Equal(4, Id("SELECT id_estado_fabricacion FROM gstpr_wm_datos_estados_union WHERE id_union=@p0", u))
                 Next
@@ -787,11 +793,12 @@ Public Class Trabajos_J67_J78
             Finally
                 lote.Close()
             End Try
-            ' Desde el raíl no llega tarea: se elige en el combo y se cargan sus isométricos.
+            ' Desde el raíl no llega tarea: el combo no muestra ninguna hasta que se elige, y entonces se cargan sus isométricos.
             Dim rail As New DesgloseProduccionInversiones With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .ModoSeleccionTarea = True}
             rail.Show()
             Try
                 Dim cmb = Buscar(Of ComboBox)(rail, "cmb_tarea")
+                Assert.Equal(-1, cmb.SelectedIndex)
                 Assert.Null(Buscar(Of Button)(rail, "bt_iso_" & o.Iso))
                 cmb.SelectedValue = o.Tarea
                 cmb.GetType().GetMethod("OnSelectionChangeCommitted", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(cmb, {EventArgs.Empty})
