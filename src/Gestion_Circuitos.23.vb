@@ -547,6 +547,7 @@ Partial Public Class Gestion_Circuitos
             If _tbDescripcionEnFalta IsNot Nothing Then _tbDescripcionEnFalta.Clear()
         End If
         datos_circuitos_individuales_faltas(idCircuito)
+        PintarCabeceraCircuito(idCircuito, LeerReferenciaFichaAlcance(idCircuito))
         CargarLogCircuito()
     End Sub
 
@@ -582,6 +583,7 @@ Partial Public Class Gestion_Circuitos
         CircuitoAccionLog.Registrar(New Funciones(_asunto, _auth_id, _id_cliente), _auth_id, _asunto, {idCircuito}, "FALTA", "FALTAS", "DodoM_circuitos_faltas",
                                     ids.Count.ToString(Inv) & " faltas " & accion & " " & fecha.ToString("dd-MM-yyyy", Inv))
         datos_circuitos_individuales_faltas(idCircuito)
+        PintarCabeceraCircuito(idCircuito, LeerReferenciaFichaAlcance(idCircuito))
         CargarLogCircuito()
     End Sub
 

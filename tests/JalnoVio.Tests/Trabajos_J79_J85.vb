@@ -101,12 +101,17 @@ Public Class Trabajos_J79_J85
                 Circ.Campo(Of TextBox)(frm, "_tbDescripcionFalta").Text = "Falta J81 " & origen
                 Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_faltas", Circ.Boton(frm, origen), EventArgs.Empty))
             Next
+            ' La pestaña y la tarjeta de faltas abiertas cuentan ya las dos.
+            Dim kpis = Circ.Campo(Of Dictionary(Of String, Label))(frm, "_kpis")
+            Assert.Equal("Faltas (2)", Circ.Campo(Of TabPage)(frm, "tp_faltas").Text)
+            Assert.Equal("2 de 2", kpis("c_faltas").Text)
             ' La falta del cliente, seleccionada en el resumen, queda corregida.
             Dim dgv = Circ.Campo(Of DataGridView)(frm, "_dgvFaltas")
             Assert.Equal(2, dgv.Rows.Count)
             dgv.ClearSelection()
             dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("origen").Value) = "CLIENTE").Selected = True
             Circ.ConDialogos(Sub() Circ.Llamar(frm, "guardar_fechas_corregido_okcalidad", Circ.Boton(frm, "bt_corregida"), EventArgs.Empty))
+            Assert.Equal("1 de 2", kpis("c_faltas").Text)
             ' Imprimir todas: punch list del asunto en Excel y PDF.
             Circ.Campo(Of RadioButton)(frm, "_rbImpFaltasTodas").Checked = True
             Dim avisos = Circ.ConDialogos(Sub() Circ.Llamar(frm, "imprimir_excel_lista_faltas", Circ.Boton(frm, "bt_imprimir"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)), Nothing, 1)
