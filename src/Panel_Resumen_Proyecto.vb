@@ -359,9 +359,9 @@ Partial Public Class Panel_Resumen_Proyecto
         Dim grid = GridDelResumen(gb)
         If grid IsNot Nothing Then
             grid.Font = FuenteResumenMini
-            ' Mini rows are 15 px high against 22 px in the other two styles, so more rows fit in
-            ' the small cells.
-            grid.RowTemplate.Height = 15
+            ' Mini rows are 18 px high against 22 px in the other two styles, so more rows fit in
+            ' the small cells (under Mono a row shorter than its text draws the cell empty).
+            grid.RowTemplate.Height = 18
             If Equals(grid.Tag, "grid_produccion") Then grid.ColumnHeadersHeight = 36 _
             Else grid.ColumnHeadersHeight = 22
             grid.ColumnHeadersDefaultCellStyle.Font = FuenteResumenMiniTitulo

@@ -212,6 +212,9 @@ Public Class Trabajos_J15_J26
                                        Return panel IsNot Nothing AndAlso Ui.Todos(panel).OfType(Of DataGridView)().Any(Function(g) g.Rows.Cast(Of DataGridViewRow)().Any(Function(r) Convert.ToString(r.Cells(0).Value) = "J18-AREA"))
                                    End Function), "El panel resumen no mostró el área: " & String.Join(" | ", ui.Mensajes))
             Dim gb = Ui.Todos(panel).OfType(Of GroupBox)().First(Function(g) g.Text.StartsWith("Producción · total proyecto"))
+            ' El total de proyecto arranca en miniatura: su celda de área se pinta con texto (bajo Mono, una
+            ' fila más baja que su texto se pinta vacía).
+            Assert.True(TextoPintado(gb.Controls.OfType(Of DataGridView)().First(), 0, 0), "La miniatura del total de proyecto se pinta vacía")
             GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(gb, {EventArgs.Empty})   ' pulsar el resumen abre el gráfico
             ui.Pulsar("Exportar PNG…")
             ui.EnVentana("Save", Sub(f)
@@ -223,6 +226,21 @@ Public Class Trabajos_J15_J26
             panel.Close()
         End Using
     End Sub
+
+    ''' <summary>True si la celda, dibujada como en pantalla, tiene algún píxel distinto de su fondo.</summary>
+    Private Shared Function TextoPintado(g As DataGridView, fila As Integer, col As Integer) As Boolean
+        Dim r = g.GetCellDisplayRectangle(col, fila, False)
+        Using bmp As New Drawing.Bitmap(Math.Max(1, g.Width), Math.Max(1, g.Height))
+            g.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, bmp.Width, bmp.Height))
+            Dim fondo = bmp.GetPixel(r.Left + 2, r.Top + 2)
+            For x = r.Left + 1 To r.Right - 3
+                For y = r.Top + 1 To r.Bottom - 3
+                    If bmp.GetPixel(x, y) <> fondo Then Return True
+                Next
+            Next
+        End Using
+        Return False
+    End Function
 
     ' =============================================================================================
     ' J21 · Consulta 7 "WDUMP caract. sin BD": Excel y volcado de faltantes y distintos con histórico
