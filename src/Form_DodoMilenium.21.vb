@@ -323,9 +323,9 @@ Partial Public Class Form_DodoMilenium
         If n_seleccionado <> -1 Then
             array_datos_fichero = f.RegistrarFichero(n_seleccionado, texto_seleccionado) 'devuelve un array con los datos del fichero, cod_tipo_fichero, ruta del fichero, primera fila y las cabeceras.
 
-            ' The import only runs when RegistrarFichero returned file data. An empty list is
-            ' reported as no file imported.
-            If array_datos_fichero.Count > 0 Then
+            ' The import only runs when RegistrarFichero returned file data. An empty list, or none
+            ' when the user cancels, is reported as no file imported.
+            If array_datos_fichero IsNot Nothing AndAlso array_datos_fichero.Count > 0 Then
                 fichero_Subido = f.importarfichero(array_datos_fichero)
             End If
 

@@ -559,14 +559,20 @@ Public Class Trabajos_J01_J14
         Using ui As New Ui()
             Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
             ElegirAsunto(ui, shell, asunto)
-            ui.Respuesta = Function(t) If(t.Contains("Los datos a importar se subirán al asunto J07"), DialogResult.OK, DialogResult.Yes)
+            ' Primero el usuario cancela la pregunta: no se importa nada; después la acepta.
+            Dim respuesta = DialogResult.Cancel
+            ui.Respuesta = Function(t) If(t.Contains("Los datos a importar se subirán al asunto J07"), respuesta, DialogResult.Yes)
             ui.Dialogo = Sub(dlg) ElegirFichero(ui, dlg, libro)
-            Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
-            Dim combo = Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero")
-            combo.SelectedValue = tipo
-            ' El tipo se aplica al dejar el desplegable (LostFocus).
-            shell.seleccionar_tipo_fichero_subir(combo, EventArgs.Empty)
-            ui.Bombear(300)
+            Dim combo As ComboBox = Nothing
+            For Each respuesta In {DialogResult.Cancel, DialogResult.OK}
+                Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
+                combo = Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero")
+                combo.SelectedValue = tipo
+                ' El tipo se aplica al dejar el desplegable (LostFocus).
+                shell.seleccionar_tipo_fichero_subir(combo, EventArgs.Empty)
+                ui.Bombear(300)
+            Next
+            Assert.EndsWith("No se han importado ficheros", ui.Mensajes.First(Function(m) m.Contains("importado")))
             Assert.True(ui.Mensajes.Any(Function(m) m.Contains("El fichero se ha importado correctamente")), String.Join(" | ", ui.Mensajes))
             Assert.DoesNotContain(combo, shell.Controls.Find("cb_subir_fichero", True))
         End Using
