@@ -339,7 +339,7 @@ Public Class Configurar_ot
         contrato_certificacion_lbx = funciones.crear_cuadro_herramienta(cuadros.Lista, "lbx_contrato_certificacion", "", "", 1)
         contrato_certificacion_lbx.Visible = False
         orden_cs = "SELECT DISTINCT id_asunto as id, cod_contrato as cod FROM DodoM_contrato_cliente WHERE id_proceso_seleccion = (SELECT id_proceso_seleccion FROM 
-DodoM_contrato_cliente WHERE id_asunto = " & _asunto & ") AND cod_contrato IS NOT NULL AND f_eliminar IS NULL
+DodoM_contrato_cliente WHERE id_asunto = " & _asunto & " AND f_eliminar IS NULL) AND cod_contrato IS NOT NULL AND f_eliminar IS NULL
 UNION 
 SELECT id_asunto as id, cod_contrato as cod FROM DodoM_contrato_cliente WHERE id_asunto = " & _asunto & " and f_eliminar IS NULL
 GROUP BY cod HAVING cod is NOT NULL;

@@ -80,6 +80,8 @@ Partial Public Module PorcentajeEndGridEstilo
     Public Sub PrepararGrid(dgv As DataGridView, modo As String)
         If dgv Is Nothing Then Return
         AplicarPielGrid(dgv)
+        ' La rejilla ocupa su contenedor (pestaña o diálogo) salvo que el llamador la acople de otra forma.
+        dgv.Dock = DockStyle.Fill
         dgv.SelectionMode = DataGridViewSelectionMode.FullRowSelect
         dgv.MultiSelect = True
         dgv.ReadOnly = True

@@ -176,6 +176,8 @@ Public Class Trabajos_J86_J97
             Dim frm = AbrirControlMateriales(m)
             Try
                 Dim lineas = DirectCast(Miembro(frm, "dgvLineas"), DataGridView)
+                ' La rejilla llena su pestaña: sin acoplar, bajo Mono quedaba en 240x150 y ocultaba las columnas.
+                Assert.Equal(DockStyle.Fill, lineas.Dock)
                 Dim fila = Filas(lineas).Single()
                 Assert.Equal(m.CodIso, fila.Cells("isometrico").Value)
                 Assert.Equal("SP1", fila.Cells("spool").Value)
@@ -574,6 +576,8 @@ Public Class Trabajos_J86_J97
     Public Sub J91_Ordenes_de_trabajo_crear_fechas_datos_cliente_y_eliminar()
         Dim asunto = NuevoAsunto()
         Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato", asunto, 1, "CTR-" & asunto)
+        ' La versión anterior del contrato que deja Configurar_Asunto al modificarlo (f_eliminar): Load no debe cerrar el programa.
+        Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato, f_eliminar", asunto, 1, "CTR-" & asunto, Date.Now)
         Dim sup = Nuevo("gstpr_prod_supervisores", "cod_supervisor, supervisor", "S" & asunto, "SUPERVISOR J91")
         Using dlg As New Dialogos()
             Dim frm = AbrirOt(asunto)
