@@ -2323,7 +2323,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_ots_tnps_valoracion_revision_estados` (
 
 CREATE TABLE IF NOT EXISTS `DodoM_partes_horas` (
   `id_parte` INT NOT NULL AUTO_INCREMENT,
-  `fecha` DATETIME NULL,
+  `fecha` DATE NULL,
   `f_eliminar` DATETIME NULL,
   `responsable` VARCHAR(255) NULL,
   `observaciones` TEXT NULL,

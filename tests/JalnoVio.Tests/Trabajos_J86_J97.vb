@@ -853,7 +853,8 @@ Public Class Trabajos_J86_J97
                 Using dlg As New Dialogos()
                     Dim horas = AbrirHoras(p)
                     Try
-                        GuardarParte(horas, p, New Date(2025, 6, 13))
+                        ' El selector lleva la hora del momento; el rango acaba ese mismo día.
+                        GuardarParte(horas, p, New Date(2025, 6, 13, 10, 30, 0))
                     Finally
                         horas.Close()
                     End Try
@@ -862,7 +863,7 @@ Public Class Trabajos_J86_J97
                     Try
                         Esperar()
                         Ctl(Of DateTimePicker)(ap, "dtp_inicio").Value = New Date(2025, 6, 1)
-                        Ctl(Of DateTimePicker)(ap, "dtp_fin").Value = New Date(2025, 6, 30)
+                        Ctl(Of DateTimePicker)(ap, "dtp_fin").Value = New Date(2025, 6, 13)
                         Dim ruta = "C:\Solvirel_dodom\Partes_trabajo\control_presencia\control_presencia_DodoM_hr_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
                         If File.Exists(ruta) Then File.Delete(ruta)
                         ClicRaton(Ctl(Of Button)(ap, "bt_presencia"))
