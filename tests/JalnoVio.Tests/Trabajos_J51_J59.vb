@@ -185,6 +185,8 @@ Public Class Trabajos_J51_J59
             Llamar(f, "OnGenerarClick", f, EventArgs.Empty)
             Esperar(Function() vistos.Any(Function(v) v.Contains("remesa(s) generadas")))
             Assert.StartsWith("1 de 1 remesa(s) generadas.", vistos.Last())
+            ' Las uniones sin fila de estados no cambian de estado, sin error SQL (IN vacío).
+            Assert.DoesNotContain(vistos, Function(v) v.StartsWith("Error al consultar"))
             Assert.Equal("Generado JalnoVio", grid.Rows(0).Cells("estado").Value)
             ' Lanzar robot Visual: encola y autoriza las dos uniones en la cola Weld y lanza el robot.
             grid.Rows(0).Cells("sel").Value = True
