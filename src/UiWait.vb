@@ -85,6 +85,12 @@ Public Module UiWait
                 Exit Sub
             End Try
             If abiertos Is Nothing Then Exit Sub
+            ' Mono no lanza Application.EnterThreadModal: si hay un Form modal abierto, el overlay
+            ' se cierra aquí como lo haría OnEnterThreadModal, para no tapar la ventana modal.
+            If _overlay IsNot Nothing AndAlso abiertos.Any(Function(m) m IsNot Nothing AndAlso Not m.IsDisposed AndAlso m.Modal AndAlso Not TypeOf m Is DodoWaitOverlay) Then
+                OnEnterThreadModal(Nothing, EventArgs.Empty)
+                OnLeaveThreadModal(Nothing, EventArgs.Empty)
+            End If
             For Each f In abiertos
                 If f Is Nothing OrElse f.IsDisposed Then Continue For
                 ' The overlay and the splash are excluded, so their bars never start a wait.

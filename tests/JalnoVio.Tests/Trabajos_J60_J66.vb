@@ -336,6 +336,24 @@ Public Class Trabajos_J60_J66
             frm.Show()
             Application.DoEvents()
             Assert.True(CType(Valor(frm, "btnFase1Cargar"), Button).Enabled)
+            ' Con el overlay «Procesando…» de la fase 1 a la vista, la revisión modal que se abre no queda debajo.
+            UiWait.Install()
+            UiWait.Begin("Procesando…", frm, 1)
+            Dim limite = Date.Now.AddSeconds(5)
+            Do Until Application.OpenForms.OfType(Of DodoWaitOverlay)().Any() OrElse Date.Now > limite
+                Application.DoEvents() : Threading.Thread.Sleep(50)
+            Loop
+            Dim tapada As Boolean = True
+            Dim t As New Timer With {.Interval = 1500}
+            AddHandler t.Tick, Sub()
+                                   t.Stop()
+                                   tapada = Application.OpenForms.OfType(Of DodoWaitOverlay)().Any()
+                                   For Each m In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Modal).ToList() : m.DialogResult = DialogResult.OK : Next
+                               End Sub
+            t.Start()
+            MessageBox.Show(frm, "Revise diferencias fichero vs BD")
+            Assert.False(tapada)
+            UiWait.End()
             Dim idFichero = CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-1;SP01;W1;BW;2;01-Mar-2025", "J60-ISO-1;SP01;W2;SW;1;")
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
