@@ -66,6 +66,8 @@ Partial Public Class Funciones
 				Dim tabla_estados As New List(Of Hashtable)
 				' Ids that do not parse as Long are dropped before being joined into the IN list.
 				Dim ruta As String = String.Join(",", ids.Where(Function(x) Long.TryParse(x, Nothing)))
+				' Sin ids no hay fila de estado que actualizar (IN () sería un SQL inválido).
+				If ruta = "" Then Return 0
 				Dim ruta_estado As New DataTable
 				ruta_estado = funcion.Consulta_datatable("SELECT id_estado_union, id_union, " & columna_h & " FROM gstpr_wm_datos_estados_union WHERE 
 f_eliminar IS NULL AND id_union IN (" & ruta & ");")

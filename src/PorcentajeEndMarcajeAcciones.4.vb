@@ -111,10 +111,10 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             If liberado = 1 Then
                 funciones.update_requerido(idEndReq)
                 Dim lst_e = funciones.desbloqueo_estado("gstpr_wm_estados_ensayos", 6, union_Id_cancel)
-                If lst_e.Count > 0 Then funciones.añadir_estado_uniones("update", lst_e, 6, "id_estado_ensayo", Now)
+                funciones.añadir_estado_uniones("update", lst_e, 6, "id_estado_ensayo", Now)
             Else
                 Dim lst_e = funciones.desbloqueo_estado("gstpr_wm_estados_ensayos", 5, union_Id_cancel)
-                If lst_e.Count > 0 Then funciones.añadir_estado_uniones("update", lst_e, 5, "id_estado_ensayo", Now)
+                funciones.añadir_estado_uniones("update", lst_e, 5, "id_estado_ensayo", Now)
             End If
         Catch
         End Try
