@@ -376,7 +376,6 @@ WHERE p.id_asunto=@id_asunto AND p.id_tipo_union=@id_tipo_union AND p.id_tipoens
         For Each imput_remesa As TextBox In clase_end.ObtenerControles(Of TextBox)(gb_remesas)
             tb_remesa = imput_remesa
         Next
-        Dim id_reme As Integer = clase_end.id_dato(tb_remesa.Text)
 
         Dim form_remesa As New End_Remesa
 

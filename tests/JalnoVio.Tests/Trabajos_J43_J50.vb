@@ -124,10 +124,15 @@ Public Class Trabajos_J43_J50
                             Todos(Of CheckedListBox)(f).First().SetItemChecked(0, True)
                             Buscar(Of Button)(f, "Aceptar").PerformClick()
                         End Sub
-            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = ""})
+            ' Desde Ensayos, "+" de remesas con el buscador vacío abre End_Remesa para crear una.
+            Dim ensayos = AbrirEnsayos(o)
+            ensayos._permisos = New ArrayList From {"acceso_form_end_remesa"}
+            Clic(Buscar(Of Button)(G(ensayos, "gb_remesas"), "bt_remesa"))
+            Dim frm = Application.OpenForms.OfType(Of End_Remesa)().Single()
             Clic(Buscar(Of Button)(frm, "bt_remesa"))
             Assert.True(d.Textos.Any(Function(t) t.Contains("Remesa: ")), String.Join(" / ", d.Textos))
             frm.Close()
+            ensayos.Close()
         End Using
         Dim remesa = CInt(Bd.Escalar("SELECT id_end_remesa FROM gstpr_wm_end_remesas WHERE f_eliminar IS NULL AND id_asunto=@p0", o.Asunto))
         Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_remesa WHERE f_eliminar IS NULL AND id_caracteristica=86 AND id_end_remesa=@p0", remesa))
