@@ -284,6 +284,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         End If
         Dim codEnd As String = ResolverCodEndActivoParaLabel()
         lblEndSeleccionado.Text = ResolverTextoLabelEnd(codEnd)
+        ' «Marcar todas 100%» se crea deshabilitado: se habilita con un END elegido en el combo.
+        If btMarcarTodasPct100 IsNot Nothing Then btMarcarTodasPct100.Enabled = IdEndPct100Seleccionado() > 0
     End Sub
 
     Private Function IdEndPct100Seleccionado() As Integer

@@ -335,7 +335,12 @@ Public Class Trabajos_J27_J42
             Assert.Equal("1", Escalar("SELECT COUNT(*) FROM DodoM_marcado_union_en_campo WHERE f_eliminar IS NULL AND id_union = @p0", o.Uniones(0)))
             ' Visual al 100 % en el ámbito: marca las 3 que faltan (confirmando el aviso).
             av.Respuesta = DialogResult.Yes
-            PulsarMarcaje(frm, av, "OnMarcarTodasPct100", 2)
+            ' Con Visual elegido en el combo, el botón «Marcar todas 100%» se puede pulsar.
+            Dim antes = av.Textos.Count
+            CType(Valor(frm, "btMarcarTodasPct100"), Button).PerformClick()
+            Esperar(Function() av.Textos.Count >= antes + 2, 15000)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            Esperar(Function() False, 500)
             Assert.Contains(av.Textos, Function(t) t.Contains("3 marcada(s)"))
             Dim u = o.Uniones
             Assert.Equal($"{u(0)}:1:-:-,{u(1)}:1:ok:-,{u(2)}:1:-:na,{u(3)}:1:-:-,{u(4)}:1:-:-", Escalar(SqlRequeridos, o.IdAsunto))
