@@ -677,6 +677,8 @@ Public Class Trabajos_J27_J42
             av.Respuesta = DialogResult.Yes
             Llamar(f, "OnEliminarUnionClick", Nothing, EventArgs.Empty)
             Assert.Equal("W1,W2,W3(baja)", Escalar(SqlUniones, o.IdIso))
+            ' Su estado activo pasa a 2 (baja): el estado anterior se retira con f_eliminar y e_eliminar.
+            Assert.Equal("2", Escalar("SELECT id_estado_activo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union = @p0", idW9))
             Llamar(f, "CargarUnionesEliminadas")
             Dim dgvE = CType(Valor(f, "dgvEliminadas"), DataGridView)
             Dim fila = dgvE.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = idW9)
