@@ -709,7 +709,7 @@ Public Class Funciones_crear_tlp
         bt_more.TextImageRelation = TextImageRelation.ImageAboveText
         bt_more.BackColor = SystemColors.Control
 
-        bt_mas.Controls.Add(bt_more, 1, 0)
+        bt_mas.Controls.Add(bt_more, 0, 0)
 
         Return bt_mas
     End Function

@@ -370,7 +370,9 @@ Public Class Trabajos_J86_J97
                 Dim gbSoportes = DirectCast(Miembro(frm, "gb_soportes"), GroupBox)
                 Dim panel = Function(gb As Control, tag As String) Todos(Of TableLayoutPanel)(gb).First(Function(t) Convert.ToString(t.Tag) = tag)
 
-                ' Alta: sin nombre se rechaza; con el nombre escrito en el buscador se crea.
+                ' Alta: el «+» se ve; sin nombre se rechaza; con el nombre escrito en el buscador se crea.
+                Dim btMas = Todos(Of Button)(panel(gbSoportes, "MAS")).First()
+                Assert.InRange(btMas.Right, 1, btMas.Parent.ClientSize.Width)
                 Pulsar(Todos(Of Button)(panel(gbSoportes, "MAS")).First())
                 Assert.True(dlg.Contiene("Introduzca el código del soporte"))
                 Buscar(Of TextBox)(panel(gbSoportes, "LUPA"), "tb_buscar").Text = "SP7"
