@@ -2020,9 +2020,10 @@ END $$
 -- =============================================================================
 
 -- Mete en batches (DodoM_porcentaje_end_batch / _batch_union) las uniones soldadas con
--- END requerido que aún no tienen batch: un batch abierto por asunto, END, soldador y WPS,
--- que se cierra al llegar a su tamaño de bloque (10 si no se indicó). Etiqueta batch_no_ep
--- provisional B<id_batch> mientras el cliente no da la suya.
+-- END requerido que aún no tienen batch: un batch abierto por asunto, END, soldador, WPS y
+-- porcentaje de la regla que aplica a la unión (la más específica, como en el programa), que se
+-- cierra al llegar a su tamaño de bloque (10 si no se indicó). Etiqueta batch_no_ep provisional
+-- B<id_batch> mientras el cliente no da la suya; la primera unión queda como recomendada.
 DROP PROCEDURE IF EXISTS asignar_etiquetas_batch $$
 CREATE PROCEDURE asignar_etiquetas_batch()
 BEGIN
@@ -2035,6 +2036,7 @@ BEGIN
     DECLARE v_batch INT;
     DECLARE v_tam INT;
     DECLARE v_n INT;
+    DECLARE v_pct DECIMAL(18,4);
     DECLARE cur CURSOR FOR
         SELECT u.id_union, i.id_asunto, rq.id_end, p.soldador1, p.wps
           FROM gstpr_wm_end_requeridos rq
@@ -2052,15 +2054,26 @@ BEGIN
         FETCH cur INTO v_union, v_asunto, v_end, v_sold, v_wps;
         IF v_fin = 1 THEN LEAVE bucle; END IF;
         SET v_batch = NULL;
+        SET v_pct = (SELECT r.porcentaje FROM dodom_especificacion_porcentaje_end r
+          JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union = v_union AND g.f_eliminar IS NULL
+         WHERE r.f_eliminar IS NULL AND r.id_asunto = v_asunto AND r.id_end = v_end
+           AND (r.id_especificacion IS NULL OR r.id_especificacion = g.cod_especificacion)
+           AND (r.id_tipo_union IS NULL OR r.id_tipo_union = g.tipo_union OR EXISTS (SELECT 1 FROM gstpr_iso_tipo_union tu_r JOIN gstpr_iso_tipo_union tu_g
+                ON tu_g.id_tipo_union = g.tipo_union AND UPPER(TRIM(tu_r.tipo_union)) = UPPER(TRIM(tu_g.tipo_union)) WHERE tu_r.id_tipo_union = r.id_tipo_union))
+           AND (r.id_ubicacion IS NULL OR r.id_ubicacion = g.zona_trabajo) AND (r.id_diametro IS NULL OR r.id_diametro = g.diametro)
+           AND (r.id_material IS NULL OR r.id_material = g.material)
+         ORDER BY (r.id_especificacion = g.cod_especificacion) DESC, r.id_especificacion IS NOT NULL DESC, r.id_tipo_union IS NOT NULL DESC,
+                  r.id_ubicacion IS NOT NULL DESC, r.id_diametro IS NOT NULL DESC, r.id_material IS NOT NULL DESC, r.id_especificacion_porc_end
+         LIMIT 1);
         SELECT bh.id_batch, IFNULL(bh.tamano_bloque, 10) INTO v_batch, v_tam
           FROM DodoM_porcentaje_end_batch bh
          WHERE bh.id_asunto = v_asunto AND bh.id_end = v_end AND bh.id_soldador <=> v_sold AND bh.id_wps <=> v_wps
-           AND bh.f_eliminar IS NULL AND bh.f_cierre IS NULL
+           AND bh.porcentaje <=> v_pct AND bh.f_eliminar IS NULL AND bh.f_cierre IS NULL
          ORDER BY bh.id_batch DESC LIMIT 1;
         SET v_fin = 0;
         IF v_batch IS NULL THEN
-            INSERT INTO DodoM_porcentaje_end_batch (id_asunto, id_end, id_soldador, id_wps, tamano_bloque, uniones_asignadas, f_crear)
-            VALUES (v_asunto, v_end, v_sold, v_wps, 10, 0, NOW());
+            INSERT INTO DodoM_porcentaje_end_batch (id_asunto, id_end, id_soldador, id_wps, porcentaje, id_union_ensayo_recomendada, tamano_bloque, uniones_asignadas, f_crear)
+            VALUES (v_asunto, v_end, v_sold, v_wps, v_pct, v_union, 10, 0, NOW());
             SET v_batch = LAST_INSERT_ID();
             SET v_tam = 10;
             UPDATE DodoM_porcentaje_end_batch SET batch_no_ep = CONCAT('B', v_batch) WHERE id_batch = v_batch AND batch_no_ep IS NULL;

@@ -597,6 +597,28 @@ Public Class Trabajos_J27_J42
     End Sub
 
     <Fact>
+    Public Sub Reglas_Alcance_batch_al_10_solo_lista_la_recomendada()
+        ' Dos uniones con Rx requerido y regla del 10 %: al meterlas en batch solo la primera
+        ' (recomendada del batch) sigue en el alcance de Rx.
+        Dim o = PrepararObra(919362, 2)
+        For Each u In o.Uniones
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, e_crear, f_crear) VALUES (@p0, 3, @p1, NOW())", u, Usuario)
+        Next
+        Bd.Ejecutar("CALL asignar_etiquetas_batch()")
+        Using av As New Avisos()
+            Dim f = AbrirAlcanceConsultado(o, av)
+            Dim clb = CType(Valor(f, "clbEnds"), CheckedListBox)
+            clb.SetItemChecked(clb.Items.Cast(Of Object)().ToList().FindIndex(Function(x) x.ToString() = "Visual"), False)
+            clb.SetItemChecked(clb.Items.Cast(Of Object)().ToList().FindIndex(Function(x) x.ToString() = "Rx"), True)
+            Llamar(f, "OnConsultar", Nothing, EventArgs.Empty)
+            Esperar(Function() Not CBool(Valor(f, "_consultaEnCurso")))
+            Dim dgv = CType(Valor(f, "dgv"), DataGridView)
+            Assert.Equal({o.Uniones(0)}, dgv.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CInt(r.Cells("id_union").Value)).ToArray())
+            f.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub J37_Imprimir_alcance()
         Dim o = PrepararObra(919370, 2)
         Using av As New Avisos()
