@@ -19,6 +19,7 @@ export LORNEREL_SKIP_UPDATE=1
 out=tests/JalnoVio.Tests/bin/Release/net48
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 rc=0
+rm -f /tmp/jalnovio-tests.xml
 timeout 3000 xvfb-run -a -s "-screen 0 1400x1000x24" mono "$runner" "$out/JalnoVio.Tests.dll" -noshadow -xml /tmp/jalnovio-tests.xml || rc=$?
 python3 - <<'PY'
 import xml.etree.ElementTree as ET
