@@ -193,6 +193,9 @@ Public Class Trabajos_J01_J14
     Public Sub J09_Tarea_nueva_y_marcada_hecha()
         Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mi_actividad")
         Dim asunto = CrearAsunto(cod, "J09")
+        ' La lista de empleados asignables del diálogo se guarda una vez por proceso: otra prueba pudo
+        ' cargarla antes de crear este usuario, que entonces no estaría en ella.
+        GetType(MiActividadDlgTarea).GetField("_cacheEmpleados", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         Using ui As New Ui()
             Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
             ElegirAsunto(ui, shell, asunto)
