@@ -639,14 +639,6 @@ Public Class Trabajos_J43_J50
         Return Todos(Of TextBox)(raiz).First(Function(t) t.Parent.Controls.OfType(Of ListBox)().Any())
     End Function
 
-    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
-        Dim r As New List(Of T)
-        For Each c As Control In raiz.Controls
-            If TypeOf c Is T Then r.Add(DirectCast(c, T))
-            r.AddRange(Todos(Of T)(c))
-        Next
-        Return r
-    End Function
 
     ''' <summary>WPS con una combinación GTAW y su plantilla de capacidades, por los procedimientos del catálogo WPS.</summary>
     Private Shared Function WpsPreparado(o As Obra) As Integer

@@ -55,23 +55,7 @@ Public Class Trabajos_J67_J78
         End Sub
     End Class
 
-    Private Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
-        For Each c As Control In raiz.Controls
-            If TypeOf c Is T AndAlso c.Name = nombre Then Return DirectCast(c, T)
-            Dim h = Buscar(Of T)(c, nombre)
-            If h IsNot Nothing Then Return h
-        Next
-        Return Nothing
-    End Function
 
-    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
-        Dim l As New List(Of T)
-        For Each c As Control In raiz.Controls
-            If TypeOf c Is T Then l.Add(DirectCast(c, T))
-            l.AddRange(Todos(Of T)(c))
-        Next
-        Return l
-    End Function
 
     Private Shared Function BotonTexto(raiz As Control, texto As String) As Button
         Return Todos(Of Button)(raiz).First(Function(b) b.Text = texto)

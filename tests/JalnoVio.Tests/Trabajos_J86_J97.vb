@@ -65,23 +65,7 @@ Public Class Trabajos_J86_J97
         Return a
     End Function
 
-    Private Shared Function Buscar(Of T As Control)(raiz As Control, nombre As String) As T
-        For Each c As Control In raiz.Controls
-            If TypeOf c Is T AndAlso c.Name = nombre Then Return DirectCast(c, T)
-            Dim h = Buscar(Of T)(c, nombre)
-            If h IsNot Nothing Then Return h
-        Next
-        Return Nothing
-    End Function
 
-    Private Shared Function Todos(Of T As Control)(raiz As Control) As List(Of T)
-        Dim l As New List(Of T)
-        For Each c As Control In raiz.Controls
-            If TypeOf c Is T Then l.Add(DirectCast(c, T))
-            l.AddRange(Todos(Of T)(c))
-        Next
-        Return l
-    End Function
 
     Private Shared Sub Esperar(Optional condicion As Func(Of Boolean) = Nothing, Optional ms As Integer = 20000)
         Dim fin = Date.Now.AddMilliseconds(If(condicion Is Nothing, 300, ms))
