@@ -639,7 +639,6 @@ Public Class Trabajos_J43_J50
         Return Todos(Of TextBox)(raiz).First(Function(t) t.Parent.Controls.OfType(Of ListBox)().Any())
     End Function
 
-
     ''' <summary>WPS con una combinación GTAW y su plantilla de capacidades, por los procedimientos del catálogo WPS.</summary>
     Private Shared Function WpsPreparado(o As Obra) As Integer
         Dim espec = Nuevo("INSERT INTO gstpr_wm_uniones_especificacion (cod_especificacion) VALUES (@p0)", "ESP" & o.Nombre)

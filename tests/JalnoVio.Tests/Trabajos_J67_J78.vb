@@ -55,8 +55,6 @@ Public Class Trabajos_J67_J78
         End Sub
     End Class
 
-
-
     Private Shared Function BotonTexto(raiz As Control, texto As String) As Button
         Return Todos(Of Button)(raiz).First(Function(b) b.Text = texto)
     End Function

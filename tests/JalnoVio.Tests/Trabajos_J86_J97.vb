@@ -65,8 +65,6 @@ Public Class Trabajos_J86_J97
         Return a
     End Function
 
-
-
     Private Shared Sub Esperar(Optional condicion As Func(Of Boolean) = Nothing, Optional ms As Integer = 20000)
         Dim fin = Date.Now.AddMilliseconds(If(condicion Is Nothing, 300, ms))
         Do
