@@ -1778,6 +1778,7 @@ WHERE ri.f_eliminar IS NULL AND ri.id_end_remesa = " & id_remesa, "id_end_requer
     Public Async Sub generar_excel_resumen_end_remesas_informes_historico(sender As Object, e As EventArgs)
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim resultado As New DataTable
+        Dim exito As Boolean
         Await Task.Run(
         Async Function()
 
@@ -1872,13 +1873,14 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
             Dim ruta As String = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & "_historico" & ".xlsx"
 
             Dim formato_excel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-            Dim exito = formato_excel.ExportarDataTableAExcel(resultado, ruta, "Resumen_END", "End_completo")
-            If exito Then
-                MsgBox("Proceso terminado")
-            Else
-                MsgBox("Se ha producido un error.proceso cancelado")
-            End If
+            exito = formato_excel.ExportarDataTableAExcel(resultado, ruta, "Resumen_END", "End_completo")
         End Function)
+        ' El aviso se abre de vuelta en el hilo de la ventana, no en el de Task.Run.
+        If exito Then
+            MsgBox("Proceso terminado")
+        Else
+            MsgBox("Se ha producido un error.proceso cancelado")
+        End If
     End Sub
 
     Public Sub historico_remesas_cambiadas(sender As Button, e As MouseEventArgs)
