@@ -155,7 +155,7 @@ WHERE id_isometrico = " & Val(string_t_isometrico) & ";", "area")
 
         'Inicializamos parametros en la clase con los datos generales que nos indique el usuario.
 
-        Dim F_gestor As New ContenedorDeListas
+        Dim F_gestor As New ContenedorDeListas With {.formulario = Me}
 
         F_gestor.f_u = U 'frm
 

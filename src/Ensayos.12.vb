@@ -56,7 +56,7 @@ ORDER BY un.cod_unidad, i.cod_isometrico, u.cod_union, e.orden"
         ' The sender must be a Button whose Tag converts to an integer: 1 selects a unit, 2 an
         ' isometric, 3 a circuit.
         Dim btt As Button = CType(sender, Button)
-        Dim ContenedorDeListas As New ContenedorDeListas
+        Dim ContenedorDeListas As New ContenedorDeListas With {.formulario = Me}
         Dim tipo As Integer = CInt(btt.Tag)
         Dim sufijo_union As String = ""
         ' -1 means nothing selected; cases 1 to 3 cancel when their id is still -1 after the

@@ -449,6 +449,9 @@ Public Class ContenedorDeListas
 
     ' Datos del welding book que se pide (Ensayos.generar_weldingbook / generar_weldingbook_anterior).
     Public f_u As Funciones
+    ' Formulario que pide el welding book: Funciones.GenerarWeldingBook usa sus funciones de apoyo desde
+    ' el hilo de fondo, sin crear allí otro formulario.
+    Public formulario As Ensayos
     Public id_cdu As Integer
     Public id_unidad As Integer = -1
     Public id_isometrico As Integer = -1

@@ -179,7 +179,7 @@ Partial Public Class Funciones
         Dim tarea As New Ensayos.adz(Nothing) With {
             .jbn = Me, .jbo = modo, .jbp = id_unidad, .jbq = id_iso, .jbr = id_circuito,
             .jbs = solvirel, .jbt = contenedor, .jbu = solo_campo, .jbv = If(sufijo, ""), .jbw = individuales,
-            .jbx = New Ensayos(_asunto, _auth_id, _id_cliente)}
+            .jbx = contenedor.formulario}
         Return tarea.jbz()
     End Function
 
