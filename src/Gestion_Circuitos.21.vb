@@ -18,7 +18,8 @@ Partial Public Class Gestion_Circuitos
 
             ' With nothing marked, no query runs and only the notice is shown.
             If circuitos.Count = 0 Then
-                MsgBox("No hay circuitos seleccionados. Proceso cancelado")
+                ' Esto corre en Task.Run: los avisos se abren en el hilo de la ventana.
+                formulario.Invoke(New MethodInvoker(Sub() MsgBox("No hay circuitos seleccionados. Proceso cancelado")))
             Else
                 Dim resumen_dosieres As String = ""
                 Dim c_r As New DataTable
@@ -232,10 +233,10 @@ WHERE f_eliminar IS NULL AND id_circuito = @id_circuito")
                             If Not s_e_l.Contains("Error") Then
                                 diccionary_path_excels.Add(4, s_e_l)
                             End If
-                            ' Generar Welding 
-                            Dim ensayos_e As New Ensayos(formulario._asunto,
+                            ' Generar Welding (el formulario de apoyo también se crea en el hilo de la ventana)
+                            Dim ensayos_e As Ensayos = formulario.Invoke(New Func(Of Ensayos)(Function() New Ensayos(formulario._asunto,
                                     formulario._auth_id,
-                                    formulario._id_cliente)
+                                    formulario._id_cliente)))
                             Dim s_welding_book As String = ensayos_e.Generar_weldingbook_para_dosier(3, id_circuito, False, False)
                             If Not s_welding_book.Contains("Error") Then
                                 diccionary_path_excels.Add(6, s_welding_book)
@@ -315,7 +316,7 @@ WHERE l.f_eliminar IS NULL
                     resumen = resumen & System.Environment.NewLine & M_box
                 Next
 
-                MsgBox(resumen)
+                formulario.Invoke(New MethodInvoker(Sub() MsgBox(resumen)))
             End If
         End Function
 
