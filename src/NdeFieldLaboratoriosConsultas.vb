@@ -223,8 +223,8 @@ Public NotInheritable Class NdeFieldLaboratoriosConsultas
             "SELECT CASE WHEN inf.id_end_informe IS NULL THEN 1 ELSE 0 END AS pendiente," & vbCrLf &
             "       u.id_union, rq.id_end_requerido, rem.id_end_remesa, rem.cod_end_remesa AS Remesa," & vbCrLf &
             "       iso.cod_isometrico AS Isometrico, u.cod_union AS Union_," & vbCrLf &
-            "       IFNULL(g.tipo_union, u.tipo_union) AS Tipo_union, g.diametro AS Diametro, g.schedule AS Schedule_," & vbCrLf &
-            "       g.cod_especificacion AS Especificacion, en.cod_end AS Ensayo," & vbCrLf &
+            "       tu.tipo_union AS Tipo_union, dia.diametro_pulgadas AS Diametro, sch.schedule AS Schedule_," & vbCrLf &
+            "       ue.cod_especificacion AS Especificacion, en.cod_end AS Ensayo," & vbCrLf &
             "       COALESCE(NULLIF(TRIM(rem.tecnica_rx), ''), NULLIF(TRIM(rq.tecnica_rx), ''), '') AS Tecnica," & vbCrLf &
             "       inf.cod_end_informe AS Informe," & vbCrLf &
             "       CASE WHEN inf.id_end_informe IS NULL THEN NULL ELSE COALESCE((" & fInforme & "), DATE(inf.f_crear)) END AS F_informe" & vbCrLf &
@@ -237,6 +237,10 @@ Public NotInheritable Class NdeFieldLaboratoriosConsultas
             "LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g" & vbCrLf &
             "       ON g.id_datos_caracteristicas_union = (SELECT MAX(g2.id_datos_caracteristicas_union)" & vbCrLf &
             "            FROM gstpr_wm_datos_caracteristicas_union_generales g2 WHERE g2.id_union = u.id_union AND g2.f_eliminar IS NULL)" & vbCrLf &
+            "LEFT JOIN gstpr_iso_tipo_union tu ON tu.id_tipo_union = IFNULL(g.tipo_union, u.tipo_union)" & vbCrLf &
+            "LEFT JOIN gstpr_iso_diametros dia ON dia.id_diametro = g.diametro" & vbCrLf &
+            "LEFT JOIN gstpr_iso_schedule sch ON sch.id_schedule = g.schedule" & vbCrLf &
+            "LEFT JOIN gstpr_wm_uniones_especificacion ue ON ue.id_especificacion = g.cod_especificacion" & vbCrLf &
             "LEFT JOIN gstpr_wm_end_informes inf ON inf.id_end_informe = ri.id_end_informe AND inf.f_eliminar IS NULL" & vbCrLf &
             "WHERE rem.id_end_remesa = @r AND rem.id_asunto = @a AND rem.f_eliminar IS NULL" & vbCrLf &
             "ORDER BY pendiente DESC, iso.cod_isometrico, u.cod_union, en.cod_end"

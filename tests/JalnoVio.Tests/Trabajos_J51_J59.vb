@@ -302,6 +302,8 @@ Public Class Trabajos_J51_J59
             Assert.Equal(1, remesas.Rows.Count)
             remesas.CurrentCell = remesas.Rows(0).Cells("Remesa")
             Assert.Equal("  REM-MT-958001: 1 ensayos, 1 sin informe", Campo(Of Label)(f, "lbUniones").Text)
+            Dim union = Campo(Of DataGridView)(f, "gridUniones").Rows(0)
+            Assert.Equal("BW prueba 2 40", String.Join(" ", union.Cells("Tipo_union").Value, union.Cells("Diametro").Value, union.Cells("Schedule_").Value))
             Assert.Empty(vistos)
         End Using
         ' «Excel del laboratorio»: una hoja por remesa con informes pendientes.
@@ -311,7 +313,9 @@ Public Class Trabajos_J51_J59
         Dim aviso As String = ""
         Assert.True(NdeFieldLaboratoriosLibroRemesas.Generar(nde.IdAsunto, hojas, ruta, aviso), aviso)
         Using fs = File.OpenRead(ruta)
-            Assert.Equal("REM-MT-958001", New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetName(0))
+            Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetAt(0)
+            Assert.Equal("REM-MT-958001", hoja.SheetName)
+            Assert.Equal("BW prueba 2 40", String.Join(" ", Enumerable.Range(2, 3).Select(Function(c) hoja.GetRow(3).GetCell(c).StringCellValue)))
         End Using
         ' Outstanding NDE del cliente: reclama la 1 (con informe), la 2 (en remesa) y una 99 que no existe;
         ' la 3 no la reclama y es nuestra con informe, así que no sale.
