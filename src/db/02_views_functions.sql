@@ -123,7 +123,7 @@ SELECT b.id_asunto, b.is_desglose, b.id_contrato_unidad, b.id_isometrico, b.id_u
                t.id_tarea_tipo, t.id_tipificado_tarea, u.id_union, NULL AS id_material,
                IFNULL(t.descripcion, tt.descripcion) AS TAREA,
                NULL AS tipo_pieza, NULL AS descripcion, NULL AS cantidad, 1 AS pz,
-               d.diametro_pulgadas AS diametro, ti.avance_tarea AS avance
+               d.diametro_centesimal AS diametro, ti.avance_tarea AS avance
           FROM DodoM_tipificado_tareas_iso ti
          INNER JOIN DodoM_tipificado_tareas t ON t.id_tipificado_tarea = ti.id_tipificado_tarea AND t.f_eliminar IS NULL
          INNER JOIN gstpr_wm_isometricos i ON i.id_isometrico = ti.id_isometrico AND i.f_eliminar IS NULL
@@ -198,7 +198,7 @@ SELECT x.*,
                ub.cod_ubicacion, tu.tipo_union, m.material, um.unidad_medida,
                g.peso, g.num_pernos, d.diametro_pulgadas,
                IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1)) AS cuenta,
-               d.diametro_pulgadas * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1)) AS pulgadas,
+               d.diametro_centesimal * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1)) AS pulgadas,
                IF(p.fecha_armado IS NOT NULL OR p.fecha_punteado IS NOT NULL, 1, 0) AS is_corte,
                IF(p.fecha_armado IS NOT NULL OR p.fecha_punteado IS NOT NULL, 1, 0) AS is_bisel,
                IF(p.fecha_soldado IS NOT NULL, 1, 0) AS is_soldadura,
@@ -243,10 +243,10 @@ SELECT y.*,
                IFNULL(um.unidad_medida, pr.unidad) AS unidad_medida,
                IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1)) AS cuenta,
                CASE WHEN IFNULL(um.unidad_medida, pr.unidad) = 'Pulgadas'
-                    THEN d.diametro_pulgadas * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1))
+                    THEN d.diametro_centesimal * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1))
                     ELSE IFNULL(g.peso, 1) END AS cantidad,
                CASE WHEN IFNULL(um.unidad_medida, pr.unidad) = 'Pulgadas'
-                    THEN d.diametro_pulgadas * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1))
+                    THEN d.diametro_centesimal * IFNULL(p.cuenta, IFNULL(tu.cuenta_soldadas, 1))
                     ELSE IFNULL(g.peso, 1) END AS UD_estimado,
                IF(p.fecha_soldado IS NOT NULL OR p.fecha_apriete IS NOT NULL OR p.fecha_embridado IS NOT NULL, 100, 0) AS avance_equipo
           FROM gstpr_wm_uniones u

@@ -408,7 +408,7 @@ BEGIN
                                           cod_unidad VARCHAR(255), total_pulg DECIMAL(18,4), fecha_fabricable DATE, orden INT, idx INT);
     INSERT INTO tmp_cr_tramos (id_tramo, id_isometrico, cod_isometrico, cod_tramo, cod_unidad, total_pulg)
     SELECT t.id_tramo, i.id_isometrico, i.cod_isometrico, t.cod_tramo, MAX(ru.cod_unidad),
-           SUM(IFNULL(dia.diametro_pulgadas, 0))
+           SUM(IFNULL(dia.diametro_centesimal, 0))
       FROM gstpr_wm_tramos t
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_asunto
       JOIN gstpr_wm_uniones u ON u.id_tramo = t.id_tramo AND u.f_eliminar IS NULL AND IFNULL(u.f_anular, 0) = 0
