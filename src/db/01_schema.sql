@@ -4284,6 +4284,18 @@ CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico` (
   PRIMARY KEY (`id_upload_isometrico`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
+-- Planos trameados de cada revisión subidos al gestor documental (tipo 90, «Ver trameado» de
+-- Historial_revisiones_isometrico)
+CREATE TABLE IF NOT EXISTS `wm_uploads_revision_isometrico_trameado` (
+  `id_upload_isometrico` INT NOT NULL AUTO_INCREMENT,
+  `id_revision` INT NULL,
+  `id_upload` INT NULL,
+  `f_eliminar` DATETIME NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
+  PRIMARY KEY (`id_upload_isometrico`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
+
 -- Comunicaciones internas de «Mi actividad» (MiActividadChatConsultas)
 CREATE TABLE IF NOT EXISTS `DodoM_chat_conversacion` (
   `id_conversacion` INT NOT NULL AUTO_INCREMENT,

@@ -235,9 +235,24 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_revision', 1, 49, 1);
 
+-- Gestor documental del plano trameado de cada revisión de isométrico (tipo 90: Historial_revisiones_isometrico
+-- con «Ver trameado» marcado, al subir y al ver), guardado en la carpeta SFTP isometricos_trameados.
+INSERT INTO rutas (id_ruta, ruta) VALUES (90, 'isometricos_trameados');
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (90, 90, 'Plano isométrico trameado (revisión)', 'wm_uploads_revision_isometrico_trameado', 90);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_revision', 1, 90, 1);
+
 -- Carpeta SFTP fija (id_ruta 15) de los documentos de circuitos: Formatos_Word.InsertarPDFs busca en ella
 -- los documentos del dosier clásico y DocumentoPlantillaXlsx, las plantillas del dosier.
 INSERT INTO rutas (id_ruta, ruta) VALUES (15, 'circuitos');
+
+-- Gestor documental de las plantillas del dosier (tipo 101, DocumentoPlantillaXlsx: subir la plantilla
+-- y descargarla), en esa misma carpeta; el vínculo con la plantilla va en DodoM_uploads_plantilla_dosier.
+INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_fichero, documento, tabla_upload, id_ruta) VALUES
+  (101, 101, 'Plantilla dosier', 'DodoM_uploads_plantilla_dosier', 15);
+INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
+  ('id_doc_plantilla', 1, 101, 1);
 
 -- Etapas de spool con id fijo: 15 inicio de prefabricación (primer punteado), 19 uniones de campo
 -- soldadas, 20 soldadas y con soportes (sp_tramo_recalc_etapas_zona_f, ResumenProyectoConsultas) y

@@ -464,8 +464,15 @@ Public Class Trabajos_J67_J78
         Assert.True(idUpload > 0)
         Assert.Equal(idUpload, Id("SELECT id_upload FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", revision))
         Assert.True(ExisteEnSftp("isometricos/" & idUpload & ".pdf"))
+        ' Con «Ver trameado» marcado sube el tipo 90: su carpeta y su propio vínculo con la revisión.
+        Dim trameado = PdfDePrueba("plano trameado " & o.CodIso)
+        Dim idTrameado = New GestorDocumental(o.Asunto.ToString(), Usuario, "1", "90").subir_documento_archivo(trameado, New Hashtable From {{"id_revision", revision.ToString()}}, 1)
+        Assert.Equal(idTrameado, Id("SELECT id_upload FROM wm_uploads_revision_isometrico_trameado WHERE id_revision=@p0", revision))
+        Assert.True(ExisteEnSftp("isometricos_trameados/" & idTrameado & ".pdf"))
         Dim descargado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
+        Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
+        If IO.File.Exists(descargadoTrameado) Then IO.File.Delete(descargadoTrameado)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
@@ -479,6 +486,9 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(hist, "bt_ver_documento"))
                 Assert.True(IO.File.Exists(descargado), String.Join(" | ", dlg.Textos))
                 Assert.Equal(IO.File.ReadAllText(pdf), IO.File.ReadAllText(descargado))
+                Buscar(Of CheckBox)(hist, "ck_trameado").Checked = True
+                Pulsar(Buscar(Of Button)(hist, "bt_ver_documento"))
+                Assert.Equal(IO.File.ReadAllText(trameado), IO.File.ReadAllText(descargadoTrameado))
                 hist.Close()
             Finally
                 frm.Close()
