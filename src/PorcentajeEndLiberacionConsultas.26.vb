@@ -276,6 +276,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         dtPivot.Columns.Add("cod_soldado", GetType(String))
         dtPivot.Columns.Add("wps_produccion", GetType(String))
         dtPivot.Columns.Add("n_soldador_prod", GetType(Integer))
+        dtPivot.Columns.Add("id_wps_prod", GetType(Integer))
         dtPivot.Columns.Add("aviso_produccion", GetType(String))
         dtPivot.Columns.Add("id_contrato_unidad", GetType(Integer))
         dtPivot.Columns.Add("fecha_soldado", GetType(DateTime))

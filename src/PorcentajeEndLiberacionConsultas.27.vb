@@ -73,6 +73,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                     If dtLong.Columns.Contains("n_soldador_prod") Then
                         CopiarCampoPivotDetalle(d, fila, "n_soldador_prod", "")
                     End If
+                    CopiarCampoPivotDetalle(d, fila, "id_wps_prod", "")
                     If dtLong.Columns.Contains("fecha_soldado") Then
                         CopiarCampoPivotDetalle(d, fila, "fecha_soldado", "")
                     End If

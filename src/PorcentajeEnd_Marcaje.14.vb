@@ -46,13 +46,13 @@ Partial Class PorcentajeEnd_Marcaje
         If dgvDetalle.Columns.Contains("cod_end") Then
             codEndDraft = Convert.ToString(row.Cells("cod_end").Value, Globalization.CultureInfo.InvariantCulture).Trim()
         End If
-        ' Lookups are reloaded on the UI thread before the background resolution uses the draft
-        ' codes.
+        ' Lookups are reloaded on the UI thread before the correction dialog uses them.
         Dim lk = CargarLookups(_asunto)
 
-        ' Runs off the UI thread; the correction dialog itself is shown on the UI thread. A Nothing
-        ' result means no welder/WPS pair was chosen, and the method ends without a message.
-        Dim draftSoldadorWps = Await Task.Run(Of (Integer, Integer)?)(Function() MostrarDialogoCorregirProduccion(codIso, codUnion, codSoldadorDraft, codWpsDraft, idSoldador, idWps, nSoldadorProd, idWpsProd, batchNoEpDraft, codEndDraft, lk))
+        ' The correction dialog is shown modally on the UI thread, so its answer is read once the
+        ' user closes it. A Nothing result means no welder/WPS pair was chosen, and the method
+        ' ends without a message.
+        Dim draftSoldadorWps = MostrarDialogoCorregirProduccion(codIso, codUnion, codSoldadorDraft, codWpsDraft, idSoldador, idWps, nSoldadorProd, idWpsProd, batchNoEpDraft, codEndDraft, lk)
         If Not draftSoldadorWps.HasValue Then Return
 
         Dim msgProduccion As String = Await ActualizarProduccionSoldadorWpsAsync(_funciones, _auth_id, idUnion, draftSoldadorWps.Value.Item1, draftSoldadorWps.Value.Item2)

@@ -351,6 +351,20 @@ Public Class Trabajos_J27_J42
             Assert.Equal("PAUT", Escalar("SELECT end_ut_rx FROM DodoM_porcentaje_end_ut_rx_override WHERE f_eliminar IS NULL AND id_union = @p0", u(3)))
             ' Las acciones quedan en la actividad del marcaje.
             Assert.Equal("ok_sin_informe", Escalar("SELECT tipo_accion FROM DodoM_pe_accion_marcaje WHERE id_asunto = @p0 AND id_union = @p1", o.IdAsunto, u(1)))
+            ' «Corregir producción»: el diálogo propone el soldador y el WPS de producción; se elige otro WPS y se acepta.
+            Dim idWps2 = Id("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0) RETURNING id_wps", "WPS2-" & o.IdAsunto)
+            Dim propuesto = ""
+            av.Acciones("Corregir producción") = Sub(d)
+                                                     Dim cbos = Controles(Of ComboBox)(d)
+                                                     propuesto = String.Join("|", cbos.Select(Function(c) CType(c.SelectedItem, KeyValuePair(Of Integer, String)).Key))
+                                                     cbos(1).SelectedItem = cbos(1).Items.Cast(Of KeyValuePair(Of Integer, String))().First(Function(kv) kv.Key = idWps2)
+                                                     Pulsar(d, "Aceptar")
+                                                 End Sub
+            Seleccionar(dgv, FilaDe(dgv, u(4)))
+            PulsarMarcaje(frm, av, "OnCorregirProduccionClick", 2)
+            Assert.Equal(o.CodSoldador & "|" & o.IdWps, propuesto)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Producción actualizada: " & o.Codigo & "-ISO-1 / W5"))
+            Assert.Equal(o.CodSoldador & "|" & idWps2, Escalar("SELECT CONCAT(soldador1, '|', wps) FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union = @p0", u(4)))
             frm.Close()
         End Using
     End Sub
