@@ -1530,7 +1530,7 @@ Public Class LorneRel_ColaSubidaForm
             If drv.Row.Table.Columns.Contains("fecha_informe") AndAlso
                Not drv.Row.IsNull("fecha_informe") AndAlso
                Date.TryParse(Convert.ToString(drv("fecha_informe"), Globalization.CultureInfo.InvariantCulture),
-                             Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, fechaDt) Then
+                             Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, fechaDt) Then
                 fechaNew = fechaDt
             End If
 

@@ -45,6 +45,8 @@ Public Class Trabajos_J51_J59
         ' Último WDUMP: la unión 1 seleccionada sin informe, la 2 con otro informe, la 3 no está.
         Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"),
                                (d.Uniones(1).IdUnion, "MT_Report", "PM-OTRO-77"))
+        ' El informe de la 2 es del 14/12/2026: con día mayor que 12, día y mes no se pueden confundir.
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_end_informe SET valor = '2026-12-14' WHERE id_end_informe = @p0 AND id_caracteristica = 91", d.Uniones(1).IdInforme)
         Dim vistos As New List(Of String)
         Dim permisos As New ArrayList From {"acceso_lornerel_sobrescribir_informe"}
         Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), permisos),
@@ -64,9 +66,16 @@ Public Class Trabajos_J51_J59
             Assert.Equal("PM-OTRO-77", dt.Rows(0)("rep_lornerel"))
             grid.SelectAll()
             dlg.Responder(DialogResult.No)
-            Llamar(f, "SobrescribirSeleccion", f, EventArgs.Empty)
+            ' Con la cultura del programa (scripts/start.sh: es_ES), día antes que mes.
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+            Try
+                Llamar(f, "SobrescribirSeleccion", f, EventArgs.Empty)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
             Assert.Equal("SOBRESCRIBIR", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0 AND id_union = @p1 AND f_eliminar IS NULL", asunto, d.Uniones(1).IdUnion))
-            Assert.Equal("AUTORIZADA|PM-OTRO-77|PM-952001-2|Informe repetido por el laboratorio", Bd.Escalar("SELECT CONCAT_WS('|', estado, rep_esperado, rep_nuevo, motivo) FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto))
+            Assert.Equal("AUTORIZADA|PM-OTRO-77|PM-952001-2|Informe repetido por el laboratorio|2026-12-14", Bd.Escalar("SELECT CONCAT_WS('|', estado, rep_esperado, rep_nuevo, motivo, DATE(fecha_nueva)) FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto))
             ' Autorización automática cada 15 min: se guarda al marcar.
             Campo(Of CheckBox)(f, "chkAuto15Min").Checked = True
             Assert.True(LorneRel_Credenciales.Cargar(emp).AutoAutorizar15Min)
