@@ -53,7 +53,7 @@ Partial Public Class Formatos_Excel
             Dim rangeDat As String = String.Format("A6:{0}{1}", endCol, (dt.Rows.Count + 5)) ' General. El + 5 se debe a los encabezados
             ws = CType(wb.Sheets("END's"), Worksheet)
             ws.Range(rangeDat).Value2 = values 'ahora mi hoja dispone de las columnas de 1 sola vez
-            ws.Range("G3").Value2 = WeekdayName(Weekday(appt_dater))
+            ws.Range("G3").Value2 = WeekdayName(Weekday(appt_dater), False, FirstDayOfWeek.Sunday)
 
             ws.Range("C3").Value2 = asunto
             ws.Range("E3").Value2 = DateTime.Parse(appt_dater).ToString("yyyy-MM-dd")

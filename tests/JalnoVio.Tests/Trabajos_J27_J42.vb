@@ -409,7 +409,8 @@ Public Class Trabajos_J27_J42
         Using av As New Avisos()
             Dim frm = AbrirMarcaje(o, av)
             CType(Valor(frm, "cboEndPct100"), ComboBox).SelectedItem = "Visual"
-            Dim idRemesa = CrearRemesa(CType(Valor(frm, "_funciones"), Funciones), o, 1)
+            ' Remesa del martes 15/12/2026.
+            Dim idRemesa = CrearRemesa(CType(Valor(frm, "_funciones"), Funciones), o, 1, New Date(2026, 12, 15))
             Llamar(frm, "RefrescarComboRemesaMarcaje", idRemesa)
             Seleccionar(GridDetalle(frm), 0, 1)
             av.Respuesta = DialogResult.Yes
@@ -417,9 +418,17 @@ Public Class Trabajos_J27_J42
             Dim cod = Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa = @p0", idRemesa)
             Dim ruta = IO.Path.Combine(EndRemesaPlantillaConsultas.AsegurarDirectorioRemesas(), cod & ".xlsx")
             If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
-            PulsarMarcaje(frm, av, "OnExcelRemesaSeleccionada", 1)
+            ' Con la cultura del programa (scripts/start.sh: es_ES), cuya semana empieza el lunes.
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+            Try
+                PulsarMarcaje(frm, av, "OnExcelRemesaSeleccionada", 1)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
             Assert.True(IO.File.Exists(ruta), ruta)
             Dim texto = TextoXlsx(ruta)
+            Assert.Contains("|martes|", texto)
             Assert.Contains("|W1|", texto)
             Assert.Contains("|W2|", texto)
             Assert.Contains(o.Codigo & "-ISO-1", texto)
