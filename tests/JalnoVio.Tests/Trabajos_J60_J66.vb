@@ -120,6 +120,12 @@ Public Class Trabajos_J60_J66
             Dim ruta = CStr(Llamar(frm, "GuardarDatasetProduccionClienteEnExcel", exportable, fecha, False, CType(fecha, Date?)))
             Assert.EndsWith("07042025-Import_Weld Progress.xls", ruta)
             Assert.True(File.Exists(ruta), ruta)
+            Using fs = File.OpenRead(ruta)
+                ' Cabeceras de la plantilla en la fila 8, sobre los datos desde la fila 9.
+                Dim hoja = NPOI.SS.UserModel.WorkbookFactory.Create(fs).GetSheetAt(0)
+                Assert.Equal("ISO Number|Weld Date|Welder", hoja.GetRow(7).GetCell(0).StringCellValue & "|" & hoja.GetRow(7).GetCell(13).StringCellValue & "|" & hoja.GetRow(7).GetCell(19).StringCellValue)
+                Assert.Equal("J62-ISO-1", hoja.GetRow(8).GetCell(0).StringCellValue)
+            End Using
             Dim idLote = CLng(Valor(res, "IdEnvioLote"))
             Assert.True(idLote > 0)
             Assert.Equal(CLng(idSoldada), CLng(Bd.Escalar("SELECT id_union FROM DodoM_cliente_uniones_envio_det WHERE id_envio_lote = @p0", idLote)))
