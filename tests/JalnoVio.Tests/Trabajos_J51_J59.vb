@@ -198,8 +198,13 @@ Public Class Trabajos_J51_J59
         Dim idInf = Datos.Id("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = @p1 AND f_eliminar IS NULL", asunto, "VT-Report-S-" & (Date.Today.Year Mod 100).ToString("00") & "-001")
         Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE id_end_remesa = @p0 AND id_end_informe = @p1 AND f_eliminar IS NULL", idRemesa, idInf)))
         Assert.Equal("ERROR,ERROR", Bd.Escalar("SELECT GROUP_CONCAT(estado) FROM DodoM_lornerel_cola_weld WHERE id_asunto = @p0 AND id_informe = @p1", asunto, idInf))
-        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.xlsx").Any())
         Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.pdf").Any())
+        Using fs = File.OpenRead(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.xlsx").Single())
+            ' Fecha del informe (J10) con formato de fecha de la plantilla, no un número.
+            Dim celda = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("UNA SOLO HOJA").GetRow(9).GetCell(9)
+            Assert.True(NPOI.SS.UserModel.DateUtil.IsCellDateFormatted(celda))
+            Assert.Equal(Date.Today, CDate(celda.DateCellValue))
+        End Using
     End Sub
 
     ''' <summary>
@@ -209,13 +214,12 @@ Public Class Trabajos_J51_J59
     Private Shared Sub InstalarPlantillaVisual()
         Dim exeDir = Path.GetDirectoryName(GetType(InformeVisualRemesaForm).Assembly.Location)
         Dim destino = Path.Combine(exeDir, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx")
-        If File.Exists(destino) Then Return
-        Dim dir As New DirectoryInfo(exeDir)
+        Dim dir = New DirectoryInfo(exeDir).Parent
         Do Until dir Is Nothing OrElse File.Exists(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"))
             dir = dir.Parent
         Loop
         Directory.CreateDirectory(Path.GetDirectoryName(destino))
-        File.Copy(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"), destino)
+        File.Copy(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"), destino, True)
     End Sub
 
     ''' <summary>Deja correr la interfaz (los Async Sub de los botones) hasta que se cumple la condición.</summary>
