@@ -84,6 +84,11 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Any(Function(t) t.Contains("Excel(s) generado(s) correctamente")), String.Join(" / ", d.Textos))
             Dim libro = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains("Welding_Book\" & o.Nombre & "_") AndAlso f.EndsWith(".xlsx"))
             Assert.Contains("ISO" & o.Nombre, TextoXlsx(libro))
+            Using fs = IO.File.OpenRead(libro)
+                ' Cabeceras de la plantilla (fila 5) sobre las columnas de fecha de soldadura y soldador.
+                Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("WB")
+                Assert.Equal("F_SOLDADO|SOLDADOR1", hoja.GetRow(4).GetCell(27).StringCellValue & "|" & hoja.GetRow(4).GetCell(28).StringCellValue)
+            End Using
             ' Reducido del isométrico elegido.
             d.Textos.Clear()
             Clic(Buscar(Of Button)(G(frm, "gb_isometricos"), "(" & o.Iso & ")"))
