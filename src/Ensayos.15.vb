@@ -49,6 +49,8 @@ Partial Public Class Ensayos
                 Next
             Next
         End If
+        ' id_union pasa detrás de las columnas END, que en la plantilla empiezan en la columna AK.
+        tabla.Columns("id_union").SetOrdinal(tabla.Columns.Count - 1)
 
         For Each origen As DataTable In {tabla_union, tabla_welding_book}
             If origen Is Nothing Then Continue For

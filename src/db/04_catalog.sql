@@ -136,6 +136,10 @@ UPDATE gstpr_wm_end SET abreviatura = CASE cod_end
   WHEN 'Durezas' THEN 'HT' WHEN 'Ferrita' THEN 'FN' WHEN 'Ens_de_Fugas' THEN 'LT' WHEN 'Espesores' THEN 'UTT'
   ELSE 'PT' END
 WHERE id_end BETWEEN 1 AND 17;
+-- Orden de los grupos de columnas END del Welding Book (Ensayos ORDER BY orden_wm): el de la plantilla
+-- weldingbook_limpio (AK:CO), que siguen WeldingBookRapido y los grupos que oculta Formatos_Excel.19; RxDTT (14) no lleva columnas.
+UPDATE gstpr_wm_end SET orden_wm = FIELD(id_end, 1, 2, 3, 17, 4, 6, 11, 15, 16, 5, 8, 7, 9, 10, 13, 12, 14)
+WHERE id_end BETWEEN 1 AND 17;
 
 -- END que se suben a LorneRel (DodoM_lornerel_end_mapeo.flg_subible = 1): los que tienen columnas
 -- de report en el WDUMP (FN, MT, RT, HT, PMI, UT, PT, PWHT), los que leen LorneRelColaSincronizacion
