@@ -231,8 +231,8 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
             Dim dic_elements_weldingbook = New Dictionary(Of Long, List(Of Hashtable))
 
             If datatable_welding_book IsNot Nothing AndAlso datatable_welding_book.Rows.Count > 0 Then
-                ' One joint can have several welding-book rows; only the first one's WPS is copied
-                ' below.
+                ' One joint can have several welding-book rows; only the first one's WPS, fitter,
+                ' weld date and welder are copied below.
                 dic_elements_weldingbook = datatable_welding_book.AsEnumerable().
     GroupBy(Function(r) CLng(r("id_union"))).
     ToDictionary(Function(g) g.Key,
@@ -262,9 +262,11 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                 Dim hashTableListWeldingBook As List(Of Hashtable) = Nothing
                 If dic_elements_weldingbook.TryGetValue(id_un, hashTableListWeldingBook) AndAlso hashTableListWeldingBook.Count > 0 Then
                     Dim hashtableWeldingBook As Hashtable = hashTableListWeldingBook(0)
-                    If datatable_filtrado.Columns.Contains("WPS") AndAlso hashtableWeldingBook.ContainsKey("WPS") Then
-                        dr("WPS") = hashtableWeldingBook("WPS")
-                    End If
+                    For Each campo As String In {"WPS", "TUBERO", "F_SOLDADO", "SOLDADOR1"}
+                        If datatable_filtrado.Columns.Contains(campo) AndAlso hashtableWeldingBook.ContainsKey(campo) Then
+                            dr(campo) = hashtableWeldingBook(campo)
+                        End If
+                    Next
 
                 End If
 

@@ -74,6 +74,9 @@ Public Class Trabajos_J43_J50
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
         Bd.Ejecutar("UPDATE gstpr_wm_uniones SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
         Bd.Ejecutar("INSERT INTO gstpr_wm_revision_isometrico (revision, id_isometrico, id_asunto) VALUES ('B', @p0, @p1)", o.Iso, o.Asunto)
+        ' La unión 1 soldada: soldador y fecha de soldadura (el Welding Book y el reducido los muestran).
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre, cod_soldador) VALUES (@p0, 'SOLDADOR', @p1, @p2)", o.Asunto, o.Nombre, "R4W1-" & o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado) VALUES (@p0, @p1, '2026-03-05')", o.Uniones(0), o.Asunto)
         Using d As New Dialogos(Function(t) If(t.Contains("weldingmap individuales"), DialogResult.No, DialogResult.Yes))
             Dim frm = AbrirEnsayos(o)
             ' Welding Book del área: unidad elegida, no solo campo (la zona de la obra no es FW/GW) y botón "Area".
@@ -85,9 +88,12 @@ Public Class Trabajos_J43_J50
             Dim libro = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains("Welding_Book\" & o.Nombre & "_") AndAlso f.EndsWith(".xlsx"))
             Assert.Contains("ISO" & o.Nombre, TextoXlsx(libro))
             Using fs = IO.File.OpenRead(libro)
-                ' Cabeceras de la plantilla (fila 5) sobre las columnas de fecha de soldadura y soldador.
+                ' Cabeceras de la plantilla (fila 5) sobre las columnas de fecha de soldadura y soldador; la unión 1 con los suyos.
                 Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("WB")
                 Assert.Equal("F_SOLDADO|SOLDADOR1", hoja.GetRow(4).GetCell(27).StringCellValue & "|" & hoja.GetRow(4).GetCell(28).StringCellValue)
+                Dim fila = {hoja.GetRow(5), hoja.GetRow(6)}.Single(Function(r) r.GetCell(18).ToString() = "1")
+                Assert.StartsWith("2026-03-05", fila.GetCell(27).ToString())
+                Assert.Equal("R4W1-" & o.Asunto, fila.GetCell(28).ToString())
             End Using
             ' Reducido del isométrico elegido.
             d.Textos.Clear()
@@ -97,6 +103,8 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Count = 1, String.Join(" / ", d.Textos))
             Dim reducido = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains(o.Nombre & "_ISO" & o.Nombre) AndAlso f.EndsWith("_reducido.xlsx"))
             Assert.Contains("WELDINGMAP reducido", TextoXlsx(reducido))
+            Assert.Contains("R4W1-" & o.Asunto, TextoXlsx(reducido))
+            Assert.Contains("2026-03-05", TextoXlsx(reducido))
             ' Resumen END: el Rx de la unión 1 en remesa y con informe.
             Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '1')", o.Uniones(0))
             Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
