@@ -207,6 +207,7 @@ Public Class Trabajos_J86_J97
                 ' Excel de la pestaña activa, en el fichero que se elige.
                 DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 0
                 Dim ruta = Path.Combine(Path.GetTempPath(), "j86_" & m.Asunto & ".xlsx")
+                File.Delete(ruta)
                 dlg.Manejador = Sub(f)
                                     If f.GetType().Name <> "MessageBoxForm" Then ElegirFichero(f, ruta)
                                 End Sub
