@@ -351,6 +351,20 @@ Public Class Trabajos_J27_J42
             Assert.Equal("PAUT", Escalar("SELECT end_ut_rx FROM DodoM_porcentaje_end_ut_rx_override WHERE f_eliminar IS NULL AND id_union = @p0", u(3)))
             ' Las acciones quedan en la actividad del marcaje.
             Assert.Equal("ok_sin_informe", Escalar("SELECT tipo_accion FROM DodoM_pe_accion_marcaje WHERE id_asunto = @p0 AND id_union = @p1", o.IdAsunto, u(1)))
+            ' «Corregir producción»: el diálogo propone el soldador y el WPS de producción; se elige otro WPS y se acepta.
+            Dim idWps2 = Id("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0) RETURNING id_wps", "WPS2-" & o.IdAsunto)
+            Dim propuesto = ""
+            av.Acciones("Corregir producción") = Sub(d)
+                                                     Dim cbos = Controles(Of ComboBox)(d)
+                                                     propuesto = String.Join("|", cbos.Select(Function(c) CType(c.SelectedItem, KeyValuePair(Of Integer, String)).Key))
+                                                     cbos(1).SelectedItem = cbos(1).Items.Cast(Of KeyValuePair(Of Integer, String))().First(Function(kv) kv.Key = idWps2)
+                                                     Pulsar(d, "Aceptar")
+                                                 End Sub
+            Seleccionar(dgv, FilaDe(dgv, u(4)))
+            PulsarMarcaje(frm, av, "OnCorregirProduccionClick", 2)
+            Assert.Equal(o.CodSoldador & "|" & o.IdWps, propuesto)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Producción actualizada: " & o.Codigo & "-ISO-1 / W5"))
+            Assert.Equal(o.CodSoldador & "|" & idWps2, Escalar("SELECT CONCAT(soldador1, '|', wps) FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union = @p0", u(4)))
             frm.Close()
         End Using
     End Sub
@@ -395,7 +409,8 @@ Public Class Trabajos_J27_J42
         Using av As New Avisos()
             Dim frm = AbrirMarcaje(o, av)
             CType(Valor(frm, "cboEndPct100"), ComboBox).SelectedItem = "Visual"
-            Dim idRemesa = CrearRemesa(CType(Valor(frm, "_funciones"), Funciones), o, 1)
+            ' Remesa del martes 15/12/2026.
+            Dim idRemesa = CrearRemesa(CType(Valor(frm, "_funciones"), Funciones), o, 1, New Date(2026, 12, 15))
             Llamar(frm, "RefrescarComboRemesaMarcaje", idRemesa)
             Seleccionar(GridDetalle(frm), 0, 1)
             av.Respuesta = DialogResult.Yes
@@ -403,9 +418,17 @@ Public Class Trabajos_J27_J42
             Dim cod = Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa = @p0", idRemesa)
             Dim ruta = IO.Path.Combine(EndRemesaPlantillaConsultas.AsegurarDirectorioRemesas(), cod & ".xlsx")
             If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
-            PulsarMarcaje(frm, av, "OnExcelRemesaSeleccionada", 1)
+            ' Con la cultura del programa (scripts/start.sh: es_ES), cuya semana empieza el lunes.
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+            Try
+                PulsarMarcaje(frm, av, "OnExcelRemesaSeleccionada", 1)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
             Assert.True(IO.File.Exists(ruta), ruta)
             Dim texto = TextoXlsx(ruta)
+            Assert.Contains("|martes|", texto)
             Assert.Contains("|W1|", texto)
             Assert.Contains("|W2|", texto)
             Assert.Contains(o.Codigo & "-ISO-1", texto)

@@ -45,6 +45,8 @@ Public Class Trabajos_J51_J59
         ' Último WDUMP: la unión 1 seleccionada sin informe, la 2 con otro informe, la 3 no está.
         Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"),
                                (d.Uniones(1).IdUnion, "MT_Report", "PM-OTRO-77"))
+        ' El informe de la 2 es del 14/12/2026: con día mayor que 12, día y mes no se pueden confundir.
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_end_informe SET valor = '2026-12-14' WHERE id_end_informe = @p0 AND id_caracteristica = 91", d.Uniones(1).IdInforme)
         Dim vistos As New List(Of String)
         Dim permisos As New ArrayList From {"acceso_lornerel_sobrescribir_informe"}
         Using f As New LorneRel_ColaSubidaForm(asunto, emp.ToString(), permisos),
@@ -64,9 +66,16 @@ Public Class Trabajos_J51_J59
             Assert.Equal("PM-OTRO-77", dt.Rows(0)("rep_lornerel"))
             grid.SelectAll()
             dlg.Responder(DialogResult.No)
-            Llamar(f, "SobrescribirSeleccion", f, EventArgs.Empty)
+            ' Con la cultura del programa (scripts/start.sh: es_ES), día antes que mes.
+            Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+            Try
+                Llamar(f, "SobrescribirSeleccion", f, EventArgs.Empty)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = cultura
+            End Try
             Assert.Equal("SOBRESCRIBIR", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_subida WHERE id_asunto = @p0 AND id_union = @p1 AND f_eliminar IS NULL", asunto, d.Uniones(1).IdUnion))
-            Assert.Equal("AUTORIZADA|PM-OTRO-77|PM-952001-2|Informe repetido por el laboratorio", Bd.Escalar("SELECT CONCAT_WS('|', estado, rep_esperado, rep_nuevo, motivo) FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto))
+            Assert.Equal("AUTORIZADA|PM-OTRO-77|PM-952001-2|Informe repetido por el laboratorio|2026-12-14", Bd.Escalar("SELECT CONCAT_WS('|', estado, rep_esperado, rep_nuevo, motivo, DATE(fecha_nueva)) FROM DodoM_lornerel_sobrescritura WHERE id_asunto = @p0", asunto))
             ' Autorización automática cada 15 min: se guarda al marcar.
             Campo(Of CheckBox)(f, "chkAuto15Min").Checked = True
             Assert.True(LorneRel_Credenciales.Cargar(emp).AutoAutorizar15Min)
@@ -198,8 +207,13 @@ Public Class Trabajos_J51_J59
         Dim idInf = Datos.Id("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = @p1 AND f_eliminar IS NULL", asunto, "VT-Report-S-" & (Date.Today.Year Mod 100).ToString("00") & "-001")
         Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE id_end_remesa = @p0 AND id_end_informe = @p1 AND f_eliminar IS NULL", idRemesa, idInf)))
         Assert.Equal("ERROR,ERROR", Bd.Escalar("SELECT GROUP_CONCAT(estado) FROM DodoM_lornerel_cola_weld WHERE id_asunto = @p0 AND id_informe = @p1", asunto, idInf))
-        Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.xlsx").Any())
         Assert.True(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.pdf").Any())
+        Using fs = File.OpenRead(Directory.GetFiles(carpeta, "VT-Report-S-*-001_*.xlsx").Single())
+            ' Fecha del informe (J10) con formato de fecha de la plantilla, no un número.
+            Dim celda = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("UNA SOLO HOJA").GetRow(9).GetCell(9)
+            Assert.True(NPOI.SS.UserModel.DateUtil.IsCellDateFormatted(celda))
+            Assert.Equal(Date.Today, CDate(celda.DateCellValue))
+        End Using
     End Sub
 
     ''' <summary>
@@ -209,13 +223,12 @@ Public Class Trabajos_J51_J59
     Private Shared Sub InstalarPlantillaVisual()
         Dim exeDir = Path.GetDirectoryName(GetType(InformeVisualRemesaForm).Assembly.Location)
         Dim destino = Path.Combine(exeDir, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx")
-        If File.Exists(destino) Then Return
-        Dim dir As New DirectoryInfo(exeDir)
+        Dim dir = New DirectoryInfo(exeDir).Parent
         Do Until dir Is Nothing OrElse File.Exists(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"))
             dir = dir.Parent
         Loop
         Directory.CreateDirectory(Path.GetDirectoryName(destino))
-        File.Copy(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"), destino)
+        File.Copy(Path.Combine(dir.FullName, "docs", "plantillas", "SELRIRA-VT-S-26-001.xlsx"), destino, True)
     End Sub
 
     ''' <summary>Deja correr la interfaz (los Async Sub de los botones) hasta que se cumple la condición.</summary>
@@ -302,6 +315,8 @@ Public Class Trabajos_J51_J59
             Assert.Equal(1, remesas.Rows.Count)
             remesas.CurrentCell = remesas.Rows(0).Cells("Remesa")
             Assert.Equal("  REM-MT-958001: 1 ensayos, 1 sin informe", Campo(Of Label)(f, "lbUniones").Text)
+            Dim union = Campo(Of DataGridView)(f, "gridUniones").Rows(0)
+            Assert.Equal("BW prueba 2 40", String.Join(" ", union.Cells("Tipo_union").Value, union.Cells("Diametro").Value, union.Cells("Schedule_").Value))
             Assert.Empty(vistos)
         End Using
         ' «Excel del laboratorio»: una hoja por remesa con informes pendientes.
@@ -311,7 +326,9 @@ Public Class Trabajos_J51_J59
         Dim aviso As String = ""
         Assert.True(NdeFieldLaboratoriosLibroRemesas.Generar(nde.IdAsunto, hojas, ruta, aviso), aviso)
         Using fs = File.OpenRead(ruta)
-            Assert.Equal("REM-MT-958001", New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetName(0))
+            Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheetAt(0)
+            Assert.Equal("REM-MT-958001", hoja.SheetName)
+            Assert.Equal("BW prueba 2 40", String.Join(" ", Enumerable.Range(2, 3).Select(Function(c) hoja.GetRow(3).GetCell(c).StringCellValue)))
         End Using
         ' Outstanding NDE del cliente: reclama la 1 (con informe), la 2 (en remesa) y una 99 que no existe;
         ' la 3 no la reclama y es nuestra con informe, así que no sale.
