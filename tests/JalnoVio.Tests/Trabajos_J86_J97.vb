@@ -875,9 +875,9 @@ Public Class Trabajos_J86_J97
     Public Sub J97_Cronograma_calcular_excel_comparar_y_eliminar()
         Dim asunto = NuevoAsunto()
         Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", asunto, "ISO-CR-" & asunto)
-        Dim dia = Nuevo("gstpr_iso_diametros", "diametro_pulgadas", "4")
-        ' Dos spools con una unión de 4" sin soldar cada uno: 8" pendientes.
+        ' Dos spools con una unión sin soldar cada uno, de 6" y de 5/8" (etiquetas del catálogo con la marca de pulgada): 6,625" pendientes.
         For Each sp In {"SP01", "SP02"}
+            Dim dia = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, diametro_centesimal", If(sp = "SP01", "6""", "5/8"""), If(sp = "SP01", 6, 0.625))
             Dim t = Nuevo("gstpr_wm_tramos", "id_isometrico, cod_tramo", iso, sp)
             Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union", iso, t, "U" & sp)
             Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, diametro) VALUES (@p0, @p1, @p2)", u, iso, dia)
@@ -902,7 +902,7 @@ Public Class Trabajos_J86_J97
                 Dim ejecuciones = DirectCast(Miembro(frm, "ejecuciones"), Dictionary(Of String, DataSet))
                 Assert.Equal(2, ejecuciones.Count)
                 Dim total = ejecuciones.Values.First().Tables("dt_ejecucion_spools").AsEnumerable().Sum(Function(r) r.Field(Of Decimal)("total_pulg"))
-                Assert.Equal(8D, total)
+                Assert.Equal(6.625D, total)
 
                 ' Se eligen las dos opciones (fila 0) y la tabla de ejecución de spools.
                 Dim opciones = Buscar(Of TableLayoutPanel)(frm, "tlp_datos_opciones")
