@@ -426,9 +426,9 @@ Public Class FormComparadorCronograma
             If col.Name.StartsWith("Dif ") Then
                 col.DefaultCellStyle.BackColor = Color.AliceBlue
             End If
+            ' Ancho ajustado en cada columna y no en la rejilla: con el ajuste de la rejilla activo, Mono falla al cambiar el origen de datos.
+            col.AutoSizeMode = DataGridViewAutoSizeColumnMode.DisplayedCells
         Next
-
-        dtg_comparador.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
     End Sub
 
     Private Sub btnCompararTotales_Click(sender As Object, e As EventArgs) Handles bt_comparar_totales.Click

@@ -929,6 +929,26 @@ Public Class Trabajos_J86_J97
                 Assert.Equal(2, filasComp.Count)
                 Assert.All(filasComp, Sub(r) Assert.Equal(ejecuciones(CStr(r.Cells("Ejecución").Value)).Tables("dt_ejecucion_spools").AsEnumerable().Sum(Function(x) x.Field(Of Decimal)("total_pulg")),
                                                           Convert.ToDecimal(r.Cells("Total Pulgadas").Value)))
+                ' Primero una tabla con su filtro de fecha (la rejilla ajusta el ancho de sus columnas) y después
+                ' cada botón y otra tabla: la rejilla muestra cada vez lo suyo y la ventana sigue abierta.
+                Dim rejilla = Ctl(Of DataGridView)(comp, "dtg_comparador")
+                Dim columnas = Function() String.Join("|", rejilla.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.Name))
+                Ctl(Of ComboBox)(comp, "cb_tablas").SelectedItem = "dt_ejecucion_spools"
+                Ctl(Of ComboBox)(comp, "cb_fecha").SelectedIndex = 1
+                Esperar()
+                Assert.StartsWith("cod_unidad|", columnas())
+                For Each paso In {("bt_comparar_totales", "Ejecución|Total Pulgadas|Total KG Soportes", 2),
+                                  ("bt_comparar_fechas", "Ejecución|Fecha Fabricable Mínima|Fecha Fabricable Máxima", 2),
+                                  ("bt_comparar_cronograma", "Periodo|" & String.Join("|", ejecuciones.Keys), 4)}
+                    Ctl(Of Button)(comp, paso.Item1).PerformClick()
+                    Esperar()
+                    Assert.Equal(paso.Item2, columnas())
+                    Assert.Equal(paso.Item3, Filas(rejilla).Count)
+                Next
+                Ctl(Of ComboBox)(comp, "cb_tablas").SelectedItem = "dt_isometricos"
+                Esperar()
+                Assert.Contains("kg (suma)", columnas())
+                Assert.False(comp.IsDisposed)
                 comp.Close()
 
                 ' Eliminar las opciones elegidas.
