@@ -398,7 +398,7 @@ Public Class Trabajos_J15_J26
     Public Sub J25_Consulta11_end_sin_produccion()
         Dim o As New Obra()
         Dim iso = o.Iso("J18-ISO-11")
-        Dim rx = Obra.Insertar("gstpr_wm_end", "cod_end", "RX")
+        Dim rx = Bd.Id("SELECT id_end FROM gstpr_wm_end WHERE cod_end = 'Rx' ORDER BY id_end LIMIT 1")   ' el tipo Rx del catálogo
         Dim sinFila = o.Union(iso, "W1"), sinSoldador = o.Union(iso, "W2"), completa = o.Union(iso, "W3")
         o.Produccion(sinSoldador, "fecha_soldado", New Date(2025, 3, 5))
         o.Produccion(completa, "fecha_soldado", New Date(2025, 3, 5), "soldador1", "918")
@@ -432,7 +432,7 @@ Public Class Trabajos_J15_J26
         Dim unidad = Obra.Insertar("DodoM_norravex_unidad", "cod_unidad", "J18-AREA13", "n_unidad", 13)
         Dim contrato = Obra.Insertar("DodoM_norravex_contrato_unidad", "id_unidad", unidad)
         Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-13", "id_contrato_unidad", contrato)
-        Dim rx = Obra.Insertar("gstpr_wm_end", "cod_end", "RX")
+        Dim rx = Bd.Id("SELECT id_end FROM gstpr_wm_end WHERE cod_end = 'Rx' ORDER BY id_end LIMIT 1")   ' el tipo Rx del catálogo
         Dim informe = Obra.Insertar("gstpr_wm_end_informes", "cod_end_informe", "INF-J18-13-" & o.Id, "id_asunto", o.Id, "f_crear", Now)
         For Each cod In {"W1", "W2", "W3"}
             Dim u = o.Union(iso, cod)
@@ -445,7 +445,7 @@ Public Class Trabajos_J15_J26
         Dim filtro As New InformesPorDiaConsultas.FiltroInformesConsulta With {.IdAsunto = o.Id, .FechaDesde = Date.Today.AddDays(-30), .FechaHasta = Date.Today, .Nivel = InformesPorDiaConsultas.NivelJerarquia.Area, .IncluirVisual = True, .IncluirRxAtt = True}
         Dim fila = InformesPorDiaConsultas.ProyectarDashboardDesdeCache(snap, filtro).DetalleJerarquia.AsEnumerable().Single()
         Assert.Equal("J18-AREA13", CStr(fila("dimension")))
-        Assert.Equal("RX", CStr(fila("cod_end")))
+        Assert.Equal("Rx", CStr(fila("cod_end")))
         Assert.Equal(3, CInt(fila("requeridas")))
         Assert.Equal(1, CInt(fila("ensayadas")))
         Assert.Equal(2, CInt(fila("pendientes")))

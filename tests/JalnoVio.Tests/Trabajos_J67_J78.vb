@@ -344,8 +344,7 @@ Public Class Trabajos_J67_J78
     Public Sub J71_Resumen_produccion_excel()
         Dim o = NuevaObra(0)
         Bd.Ejecutar("UPDATE DodoM_contrato_cliente SET id_proceso_seleccion = @p0 WHERE id_contrato_cliente = @p1", o.Asunto, o.Contrato)
-        ' Tipo 1 (COLAS): su bloque de la plantilla empieza en la fila 4; la fase de orden 1 va a la columna E.
-        Bd.Ejecutar("INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) VALUES (1, 'COLAS')")
+        ' Tipo 1 (COLAS, del catálogo): su bloque de la plantilla empieza en la fila 4; la fase de orden 1 va a la columna E.
         Dim equipo = Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "COLA" & o.Asunto, 1, 1)
         Dim ue = Nuevo("DodoM_norravex_unidad_equipo", "id_contrato_unidad, id_equipo", o.ContratoUnidad, equipo)
         Dim fase = Nuevo("DodoM_norravex_fases", "cod_fase", "MONTAJE" & o.Asunto)
