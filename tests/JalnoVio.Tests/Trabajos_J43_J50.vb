@@ -77,6 +77,12 @@ Public Class Trabajos_J43_J50
         ' La unión 1 soldada: soldador y fecha de soldadura (el Welding Book y el reducido los muestran).
         Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre, cod_soldador) VALUES (@p0, 'SOLDADOR', @p1, @p2)", o.Asunto, o.Nombre, "R4W1-" & o.Asunto)
         Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado) VALUES (@p0, @p1, '2026-03-05')", o.Uniones(0), o.Asunto)
+        ' Su Rx en remesa y con informe del 10/12/2026 (la FECHA del grupo Rx del Welding Book).
+        Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '1')", o.Uniones(0))
+        Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
+        Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, cerrado) VALUES (@p0, @p1, @p2, '1')", req, remesa, inf)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_informe (id_end_informe, id_caracteristica, valor) VALUES (@p0, 91, '2026-12-10')", inf)
         Using d As New Dialogos(Function(t) If(t.Contains("weldingmap individuales"), DialogResult.No, DialogResult.Yes))
             Dim frm = AbrirEnsayos(o)
             ' Welding Book del área: unidad elegida, no solo campo (la zona de la obra no es FW/GW) y botón "Area".
@@ -94,6 +100,10 @@ Public Class Trabajos_J43_J50
                 Dim fila = {hoja.GetRow(5), hoja.GetRow(6)}.Single(Function(r) r.GetCell(18).ToString() = "1")
                 Assert.StartsWith("2026-03-05", fila.GetCell(27).ToString())
                 Assert.Equal("R4W1-" & o.Asunto, fila.GetCell(28).ToString())
+                ' La FECHA del informe, con el formato de fecha de la plantilla.
+                Dim fecha = fila.Cells.Single(Function(x) x.CellType = NPOI.SS.UserModel.CellType.Numeric AndAlso hoja.GetRow(4).GetCell(x.ColumnIndex)?.ToString() = "FECHA")
+                Assert.True(NPOI.SS.UserModel.DateUtil.IsCellDateFormatted(fecha), fecha.CellStyle.GetDataFormatString())
+                Assert.Equal(#12/10/2026#, CDate(fecha.DateCellValue))
             End Using
             ' Reducido del isométrico elegido.
             d.Textos.Clear()
@@ -105,11 +115,7 @@ Public Class Trabajos_J43_J50
             Assert.Contains("WELDINGMAP reducido", TextoXlsx(reducido))
             Assert.Contains("R4W1-" & o.Asunto, TextoXlsx(reducido))
             Assert.Contains("2026-03-05", TextoXlsx(reducido))
-            ' Resumen END: el Rx de la unión 1 en remesa y con informe.
-            Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '1')", o.Uniones(0))
-            Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
-            Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
-            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, cerrado) VALUES (@p0, @p1, @p2, '1')", req, remesa, inf)
+            ' Resumen END: el Rx de la unión 1 en remesa y con informe (el de antes del Welding Book).
             d.Textos.Clear()
             Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_excel_control"))
             Esperar(Function() d.Textos.Count > 0)
