@@ -297,7 +297,7 @@ Public Class Trabajos_J01_J14
         Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_telemetria_consulta")
         Dim asunto = CrearAsunto(cod, "J12")
         ' Lo que la aplicación anota en segundo plano (TelemetriaUi), con un usuario propio.
-        Dim usuario = "j12-" & cod
+        Dim usuario = "j12-" & asunto
         For Each t In {100, 200, 300}
             TelemetriaUi.Registrar("j12.abrir_formulario", t, t \ 2, Nothing, 1, asunto, usuario)
         Next

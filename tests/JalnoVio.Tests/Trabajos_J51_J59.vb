@@ -648,7 +648,8 @@ Friend NotInheritable Class Datos
 
     ''' <summary>Tipo de unión que cuenta como soldada, zona de campo (F), 2" y 3,91 mm.</summary>
     Public Shared Sub Caracteristicas(idUnion As Integer)
-        If _tipo = 0 Then
+        ' Las filas de catálogo se quitan al acabar la prueba que las creó (RestaurarCatalogosAttribute): se crean si ya no están.
+        If Id("SELECT COUNT(*) FROM gstpr_iso_tipo_union WHERE id_tipo_union = @p0", _tipo) = 0 Then
             _tipo = Id("INSERT INTO gstpr_iso_tipo_union (tipo_union, cuenta_soldadas) VALUES ('BW prueba', '1') RETURNING id_tipo_union")
             _zona = Id("INSERT INTO gstpr_wm_ubicacion (cod_ubicacion, tipo_ubicacion) VALUES ('F', 'Campo') RETURNING id_ubicacion")
             _diam = Id("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('2', 2) RETURNING id_diametro")
