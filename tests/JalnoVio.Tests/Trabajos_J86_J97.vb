@@ -61,7 +61,6 @@ Public Class Trabajos_J86_J97
     Private Shared Function NuevoAsunto() As Integer
         ' Un asunto que ninguna pasada anterior usó: sus filas se quedan en la base y un id repetido las mostraría.
         Dim a = Bd.Id("SELECT GREATEST(925000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos WHERE id_asunto BETWEEN 925000 AND 929999")
-        Bd.Ejecutar("DELETE FROM asuntos WHERE id_asunto=@p0", a)
         Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, @p1)", a, "ASUNTO J25 " & a)
         Return a
     End Function
