@@ -365,9 +365,11 @@ LEFT JOIN gstpr_wm_circuitos ct
 LEFT JOIN gstpr_wm_datos_produccion_union p
        ON p.id_union = u.id_union
       AND p.f_eliminar IS NULL
-LEFT JOIN gstpr_wm_datos_uniones_cortadas corte
+LEFT JOIN (SELECT c.id_union, MAX(c.f_corte) AS f_corte
+           FROM gstpr_wm_datos_uniones_cortadas c
+           WHERE c.f_eliminar IS NULL
+           GROUP BY c.id_union) corte
        ON corte.id_union = u.id_union
-      AND corte.f_eliminar IS NULL
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales gu
        ON gu.id_union = u.id_union
       AND gu.f_eliminar IS NULL

@@ -52,12 +52,16 @@ Public Class Trabajos_J15_J26
         Next
         o.Produccion(delMes, "fecha_soldado", Date.Today)
         o.Produccion(delMesAnterior, "fecha_soldado", New Date(Date.Today.Year, Date.Today.Month, 1).AddDays(-3))
+        For Each corte In {1, 2}                              ' W1 cortada dos veces: sigue siendo una fila
+            Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", delMes, "f_corte", Date.Today)
+        Next
         o.Wdump()
         Using ui As New Ui(o)
             ui.Pulsar("Exportar Excel")
             Dim hojas = Xlsx.Celdas(ui.Consulta(2, "datos_genericos_produccion_total_"))
             Assert.Equal({"Detalle", "Resumen", "Desglose", "No importables"}, hojas.Keys.ToArray())
             Assert.Contains("W1", hojas("Detalle"))
+            Assert.Single(hojas("Detalle").Where(Function(c) c = "W1"))
             Assert.DoesNotContain("W2", hojas("Detalle"))
             Assert.DoesNotContain("W3", hojas("Detalle"))
             Assert.Contains("J18-CAMPO", hojas("Resumen"))
