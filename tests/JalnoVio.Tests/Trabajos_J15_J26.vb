@@ -413,6 +413,10 @@ Public Class Trabajos_J15_J26
         Dim rq2 = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", sinSoldador, "id_end", rx)
         Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq2, "id_end_informe", informe)
         Obra.Insertar("gstpr_wm_end_requeridos", "id_union", completa, "id_end", rx)
+        Dim bridadaPorTipo = o.Union(iso, "B1")              ' bridada por su tipo (10), sin fila de datos de bridada
+        o.Generales(bridadaPorTipo, "tipo_union", 10)
+        o.Produccion(bridadaPorTipo, "fecha_embridado", New Date(2025, 3, 5), "fecha_apriete", New Date(2025, 3, 6))
+        Obra.Insertar("gstpr_wm_end_requeridos", "id_union", bridadaPorTipo, "id_end", rx)
         Using ui As New Ui(o)
             ui.EnVentana("Mando consulta 11", Sub(f) f.Close())
             Dim celdas = Xlsx.Celdas(ui.Consulta(11, "end_sin_produccion_"))("END_sin_produccion")
@@ -420,6 +424,7 @@ Public Class Trabajos_J15_J26
             Assert.Contains("W1", celdas)
             Assert.Contains("W2", celdas)
             Assert.DoesNotContain("W3", celdas)
+            Assert.DoesNotContain("B1", celdas)
             Assert.Contains("sin fila producción", celdas)
             Assert.Contains("sin soldador", celdas)
             Assert.Contains("REM-J18-" & o.Id, celdas)
