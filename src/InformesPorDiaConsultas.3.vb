@@ -283,7 +283,7 @@ ORDER BY uniones_total DESC, dimension, cod_end"
             "LEFT JOIN gstpr_wm_ubicacion ub ON ub.id_ubicacion = gu.zona_trabajo " &
             "LEFT JOIN DodoM_norravex_contrato_unidad cu ON cu.id_contrato_unidad = i.id_contrato_unidad " &
             "LEFT JOIN DodoM_norravex_unidad ru ON ru.id_unidad = cu.id_unidad AND ru.f_eliminar IS NULL " &
-            "WHERE rq.f_eliminar IS NULL" & wDef & " " &
+            "WHERE rq.f_eliminar IS NULL" & wDef & SqlCondCampoTaller(f) & " " &
             "GROUP BY " & dimAlias & ", " & codEndExpr & " " &
             "ORDER BY total_uniones DESC, " & dimAlias & ", cod_end"
 

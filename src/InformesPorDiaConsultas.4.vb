@@ -441,14 +441,14 @@ GROUP BY en.cod_end", Nothing, Nothing)
 
     ''' <summary>
     ''' The key must be built the same way here and in both producer maps, which all call this
-    ''' function. It is "id:N" when dim_id is present (0 gives "id:0"), otherwise "cod:" plus the
+    ''' function. It is "id:N" when dim_id is present and not 0, otherwise "cod:" plus the
     ''' dimension, and empty when neither exists.
     ''' </summary>
     Private Function ClaveMapaDimensionFila(r As DataRow) As String
         If r Is Nothing Then Return ""
         If r.Table.Columns.Contains("dim_id") AndAlso Not r.IsNull("dim_id") Then
             Dim idDim = Convert.ToInt32(r("dim_id"), CultureInfo.InvariantCulture)
-            Return If(idDim <> 0, "id:" & idDim.ToString(CultureInfo.InvariantCulture), "id:0")
+            If idDim <> 0 Then Return "id:" & idDim.ToString(CultureInfo.InvariantCulture)
         End If
         Dim codDim = TextoCelda(r, "dimension")
         Return If(String.IsNullOrWhiteSpace(codDim), "", "cod:" & codDim)

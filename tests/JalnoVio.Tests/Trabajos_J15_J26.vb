@@ -443,8 +443,11 @@ Public Class Trabajos_J15_J26
         Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-13", "id_contrato_unidad", contrato)
         Dim rx = Bd.Id("SELECT id_end FROM gstpr_wm_end WHERE cod_end = 'Rx' ORDER BY id_end LIMIT 1")   ' el tipo Rx del catálogo
         Dim informe = Obra.Insertar("gstpr_wm_end_informes", "cod_end_informe", "INF-J18-13-" & o.Id, "id_asunto", o.Id, "f_crear", Now)
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F")   ' zona de campo: «Taller» las deja fuera
         For Each cod In {"W1", "W2", "W3"}
             Dim u = o.Union(iso, cod)
+            o.Generales(u, "tipo_union", tu, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today.AddDays(-2), "soldador1", "918")
             Dim rq = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", u, "id_end", rx, "f_crear", Now)
             If cod = "W1" Then Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq, "id_end_informe", informe, "f_crear", Now)
@@ -458,6 +461,9 @@ Public Class Trabajos_J15_J26
         Assert.Equal(3, CInt(fila("requeridas")))
         Assert.Equal(1, CInt(fila("ensayadas")))
         Assert.Equal(2, CInt(fila("pendientes")))
+        Assert.Equal(3, CInt(fila("total_uniones")))          ' «Producidas» del área
+        filtro.CampoTaller = "T"
+        Assert.Empty(InformesPorDiaConsultas.ProyectarDashboardDesdeCache(InformesPorDiaConsultas.CargarSnapshotCache(o.Id, "T", ""), filtro).DetalleJerarquia.Rows)
         ' El botón de la consulta 13 abre el panel, que muestra la misma cascada en su detalle (sus gráficos,
         ' bajo Mono, quedan vacíos).
         Using ui As New Ui(o)
@@ -471,6 +477,7 @@ Public Class Trabajos_J15_J26
                                    End Function), "El panel Backlog END no mostró el área: " & String.Join(" | ", ui.Mensajes))
             Dim valores = detalle.Cells.Cast(Of DataGridViewCell)().ToDictionary(Function(c) c.OwningColumn.DataPropertyName, Function(c) Convert.ToString(c.Value))
             Assert.Equal({"3", "1", "2"}, {valores("requeridas"), valores("ensayadas"), valores("pendientes")})
+            Assert.Equal("3", valores("total_uniones"))
             panel.Close()
         End Using
     End Sub
