@@ -52,12 +52,16 @@ Public Class Trabajos_J15_J26
         Next
         o.Produccion(delMes, "fecha_soldado", Date.Today)
         o.Produccion(delMesAnterior, "fecha_soldado", New Date(Date.Today.Year, Date.Today.Month, 1).AddDays(-3))
+        For Each corte In {1, 2}                              ' W1 cortada dos veces: sigue siendo una fila
+            Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", delMes, "f_corte", Date.Today)
+        Next
         o.Wdump()
         Using ui As New Ui(o)
             ui.Pulsar("Exportar Excel")
             Dim hojas = Xlsx.Celdas(ui.Consulta(2, "datos_genericos_produccion_total_"))
             Assert.Equal({"Detalle", "Resumen", "Desglose", "No importables"}, hojas.Keys.ToArray())
             Assert.Contains("W1", hojas("Detalle"))
+            Assert.Single(hojas("Detalle").Where(Function(c) c = "W1"))
             Assert.DoesNotContain("W2", hojas("Detalle"))
             Assert.DoesNotContain("W3", hojas("Detalle"))
             Assert.Contains("J18-CAMPO", hojas("Resumen"))
@@ -409,6 +413,10 @@ Public Class Trabajos_J15_J26
         Dim rq2 = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", sinSoldador, "id_end", rx)
         Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq2, "id_end_informe", informe)
         Obra.Insertar("gstpr_wm_end_requeridos", "id_union", completa, "id_end", rx)
+        Dim bridadaPorTipo = o.Union(iso, "B1")              ' bridada por su tipo (10), sin fila de datos de bridada
+        o.Generales(bridadaPorTipo, "tipo_union", 10)
+        o.Produccion(bridadaPorTipo, "fecha_embridado", New Date(2025, 3, 5), "fecha_apriete", New Date(2025, 3, 6))
+        Obra.Insertar("gstpr_wm_end_requeridos", "id_union", bridadaPorTipo, "id_end", rx)
         Using ui As New Ui(o)
             ui.EnVentana("Mando consulta 11", Sub(f) f.Close())
             Dim celdas = Xlsx.Celdas(ui.Consulta(11, "end_sin_produccion_"))("END_sin_produccion")
@@ -416,6 +424,7 @@ Public Class Trabajos_J15_J26
             Assert.Contains("W1", celdas)
             Assert.Contains("W2", celdas)
             Assert.DoesNotContain("W3", celdas)
+            Assert.DoesNotContain("B1", celdas)
             Assert.Contains("sin fila producción", celdas)
             Assert.Contains("sin soldador", celdas)
             Assert.Contains("REM-J18-" & o.Id, celdas)
@@ -434,8 +443,11 @@ Public Class Trabajos_J15_J26
         Dim iso = Obra.Insertar("gstpr_wm_isometricos", "id_asunto", o.Id, "cod_isometrico", "J18-ISO-13", "id_contrato_unidad", contrato)
         Dim rx = Bd.Id("SELECT id_end FROM gstpr_wm_end WHERE cod_end = 'Rx' ORDER BY id_end LIMIT 1")   ' el tipo Rx del catálogo
         Dim informe = Obra.Insertar("gstpr_wm_end_informes", "cod_end_informe", "INF-J18-13-" & o.Id, "id_asunto", o.Id, "f_crear", Now)
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F")   ' zona de campo: «Taller» las deja fuera
         For Each cod In {"W1", "W2", "W3"}
             Dim u = o.Union(iso, cod)
+            o.Generales(u, "tipo_union", tu, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today.AddDays(-2), "soldador1", "918")
             Dim rq = Obra.Insertar("gstpr_wm_end_requeridos", "id_union", u, "id_end", rx, "f_crear", Now)
             If cod = "W1" Then Obra.Insertar("gstpr_wm_end_requeridos_r_i", "id_end_requerido", rq, "id_end_informe", informe, "f_crear", Now)
@@ -449,6 +461,9 @@ Public Class Trabajos_J15_J26
         Assert.Equal(3, CInt(fila("requeridas")))
         Assert.Equal(1, CInt(fila("ensayadas")))
         Assert.Equal(2, CInt(fila("pendientes")))
+        Assert.Equal(3, CInt(fila("total_uniones")))          ' «Producidas» del área
+        filtro.CampoTaller = "T"
+        Assert.Empty(InformesPorDiaConsultas.ProyectarDashboardDesdeCache(InformesPorDiaConsultas.CargarSnapshotCache(o.Id, "T", ""), filtro).DetalleJerarquia.Rows)
         ' El botón de la consulta 13 abre el panel, que muestra la misma cascada en su detalle (sus gráficos,
         ' bajo Mono, quedan vacíos).
         Using ui As New Ui(o)
@@ -462,6 +477,7 @@ Public Class Trabajos_J15_J26
                                    End Function), "El panel Backlog END no mostró el área: " & String.Join(" | ", ui.Mensajes))
             Dim valores = detalle.Cells.Cast(Of DataGridViewCell)().ToDictionary(Function(c) c.OwningColumn.DataPropertyName, Function(c) Convert.ToString(c.Value))
             Assert.Equal({"3", "1", "2"}, {valores("requeridas"), valores("ensayadas"), valores("pendientes")})
+            Assert.Equal("3", valores("total_uniones"))
             panel.Close()
         End Using
     End Sub
