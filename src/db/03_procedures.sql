@@ -1181,12 +1181,12 @@ DROP PROCEDURE IF EXISTS sp_colada_vigencia_listar $$
 CREATE PROCEDURE sp_colada_vigencia_listar(IN p_id_asunto INT, IN p_id_material_base INT, IN p_solo_vigentes TINYINT)
 BEGIN
     SELECT v.id_colada_vigencia, v.id_asunto, v.id_material_base, mb.material_base, mb.f_number, v.colada, v.f_inicio, v.f_fin,
-           IF(v.f_fin IS NULL, 1, 0) AS es_vigente, v.f_crear, v.e_crear
+           IF(CURDATE() BETWEEN v.f_inicio AND COALESCE(v.f_fin, DATE('9999-12-31')), 1, 0) AS es_vigente, v.f_crear, v.e_crear
       FROM DodoM_material_aporte_colada_vigencia v
       LEFT JOIN gstpr_calidad_material_base mb ON mb.id_material_base = v.id_material_base
      WHERE v.id_asunto = p_id_asunto AND v.f_eliminar IS NULL
        AND (p_id_material_base IS NULL OR v.id_material_base = p_id_material_base)
-       AND (IFNULL(p_solo_vigentes, 0) = 0 OR v.f_fin IS NULL OR v.f_fin >= CURDATE())
+       AND (IFNULL(p_solo_vigentes, 0) = 0 OR CURDATE() BETWEEN v.f_inicio AND COALESCE(v.f_fin, DATE('9999-12-31')))
      ORDER BY mb.material_base, v.f_inicio DESC;
 END $$
 
@@ -1290,7 +1290,7 @@ BEGIN
             WHEN id_wps_compatible IS NOT NULL AND wps_guardado IS NULL THEN 'CASADA_SIN_WPS'
             WHEN id_wps_compatible IS NOT NULL AND wps_guardado <> id_wps_compatible
                  AND fn_homolog_wps_union(id_union, cod_empleado, fecha_soldado, proceso_soldadura) IS NOT NULL
-                 AND NOT EXISTS (SELECT 1 FROM DodoM_HomologacionSoldadores hs WHERE hs.id_wps = wps_guardado AND hs.cod_empleado = tmp_nh.cod_empleado AND hs.f_eliminar IS NULL)
+                 AND NOT EXISTS (SELECT 1 FROM DodoM_HomologacionSoldadores hs WHERE hs.id_wps = wps_guardado AND hs.cod_empleado = tmp_nh.cod_empleado AND hs.f_eliminar IS NULL AND hs.f_homologacion <= IFNULL(tmp_nh.fecha_soldado, CURDATE()) AND DATE_ADD(hs.f_homologacion, INTERVAL 3 YEAR) >= IFNULL(tmp_nh.fecha_soldado, CURDATE()))
                  THEN 'CASADA_OTRO_WPS'
             WHEN id_wps_compatible IS NOT NULL THEN 'CASABLE'
             WHEN id_wps_otro_proceso IS NOT NULL THEN 'CASADA_OTRO_PROCESO'

@@ -268,6 +268,19 @@ Public Class Trabajos_J60_J66
             Assert.Equal("WPS-J66-GTAW", CStr(dataset.Rows(0)("WPS No.")))
             Assert.Equal("REENVIADA", CStr(Bd.Escalar("SELECT estado_control FROM DodoM_cliente_uniones_control WHERE id_union = @p0", idUnion)))
         End Using
+        ' J5: soldada el 01/04/2026 con el WPS guardado en que la homologación del soldador caducó el 10/01/2026; WPS-J66-GTAW es compatible y vigente.
+        Dim idJ5 = CrearUnionSoldada(idAsunto, "J66-ISO-2", "SP01", "J5", New Date(2026, 4, 1))
+        Dim idWpsCaducado = CInt(Bd.Escalar("INSERT INTO gstpr_calidad_wps (procedimiento, e_todos) VALUES ('WPS-J66-SMAW', 0) RETURNING id_wps"))
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET soldador1 = 922066, proceso_soldadura = 'GTAW', wps = @p1 WHERE id_union = @p0", idJ5, idWpsCaducado)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, f_crear) VALUES (@p0, 'BW', NOW())", idJ5)
+        Bd.Ejecutar("INSERT INTO DodoM_HomologacionSoldadores (cod_empleado, id_wps, f_homologacion, f_crear) VALUES ('922066', @p0, '2023-01-10', NOW())", idWpsCaducado)
+        Bd.Ejecutar("INSERT INTO DodoM_wps_no_homologado_log (id_union, cod_empleado, f_soldado, proceso_soldadura, f_crear) VALUES (@p0, '922066', '2026-04-01', 'GTAW', NOW())", idJ5)
+        Using frm As New LorneRel_NoHomologadasForm(idAsunto, "j22test")
+            Llamar(frm, "CargarRevalidacion", CObj(Nothing))
+            Dim dt = CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable)
+            Assert.Equal("CASADA_OTRO_WPS", CStr(dt.Select("cod_union = 'J5'")(0)("estado")))
+            Assert.Contains("otro WPS: 1 |", CType(Valor(frm, "lblResumen"), Label).Text)
+        End Using
         ' Coladas: buscar el material de aporte, guardar dos vigencias (la segunda cierra la primera) y listar.
         Dim idMat = CInt(Bd.Escalar("INSERT INTO gstpr_calidad_material_base (material_base, f_number) VALUES ('ER70S-J66', '6') RETURNING id_material_base"))
         Using frm As New MaterialAporteColadaVigenciaForm(idAsunto, "j22test")
@@ -287,6 +300,15 @@ Public Class Trabajos_J60_J66
             Assert.Equal(1, CInt(Bd.Escalar("CALL sp_colada_vigencia_migrar_legacy(@p0, '2020-01-01', 'j22test')", idAsunto)))
             Llamar(frm, "RefrescarLista", Nothing, EventArgs.Empty)
             Assert.Equal("L-2", CStr(CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable).Select("f_inicio = #2020-01-01#")(0)("colada")))
+            ' C2 vigente hoy y C3 guardada desde una fecha futura: «Solo vigentes» lista C2 (y L-2), no C3.
+            For Each v In {("C2", Date.Today.AddMonths(-11)), ("C3", Date.Today.AddMonths(2))}
+                Bd.Escalar("CALL sp_colada_vigencia_guardar(@p0, @p1, @p2, @p3, 'j22test')", idAsunto, idMat, v.Item1, v.Item2)
+            Next
+            CType(Valor(frm, "chkSoloVigentes"), CheckBox).Checked = True
+            Llamar(frm, "RefrescarLista", Nothing, EventArgs.Empty)
+            dt = CType(CType(Valor(frm, "dgv"), DataGridView).DataSource, DataTable)
+            Assert.Equal({"C2", "L-2"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("colada"))).OrderBy(Function(c) c).ToArray())
+            Assert.Equal(1, CInt(dt.Select("colada = 'C2'")(0)("es_vigente")))
         End Using
     End Sub
 
