@@ -204,7 +204,7 @@ Partial Public Class DesgloseProduccionInversiones
         Dim dt As DataTable = f.Consulta_datatable_p("SELECT u.id_union, u.cod_union, p.fecha_armado, p.tubero1, p.fecha_punteado, p.punteado1, " &
             "p.fecha_soldado, p.soldador1, p.soldador2, p.proceso_soldadura, p.wps, p.fecha_embridado, p.fecha_apriete " &
             "FROM gstpr_wm_uniones u LEFT JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL " &
-            "WHERE u.f_eliminar IS NULL AND u.id_isometrico = @id_isometrico ORDER BY u.cod_union",
+            "WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL AND u.id_isometrico = @id_isometrico ORDER BY u.cod_union",
             New List(Of MySqlParameter) From {New MySqlParameter("@id_isometrico", idIsometrico)})
         Dim tlp As New TableLayoutPanel With {.Name = "tlp_avances_union", .Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 1}
         Dim dtg As New DataGridView With {.Name = "dtg_avances_union", .Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
@@ -225,7 +225,8 @@ Partial Public Class DesgloseProduccionInversiones
         Dim f As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim dt As DataTable = f.Consulta_datatable_p("SELECT COUNT(DISTINCT u.id_union) AS total, " &
             "COUNT(DISTINCT IF(p.fecha_soldado IS NOT NULL OR p.fecha_embridado IS NOT NULL, u.id_union, NULL)) AS hechas " &
-            "FROM DodoM_tipificado_tareas_iso ti INNER JOIN gstpr_wm_uniones u ON u.id_isometrico = ti.id_isometrico AND u.f_eliminar IS NULL " &
+            "FROM DodoM_tipificado_tareas_iso ti INNER JOIN gstpr_wm_isometricos i ON i.id_isometrico = ti.id_isometrico AND i.f_eliminar IS NULL " &
+            "INNER JOIN gstpr_wm_uniones u ON u.id_isometrico = ti.id_isometrico AND u.f_eliminar IS NULL AND u.f_anular IS NULL " &
             "LEFT JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL " &
             "WHERE ti.f_eliminar IS NULL AND ti.id_tipificado_tarea = @id",
             New List(Of MySqlParameter) From {New MySqlParameter("@id", idTipificadoTarea)})

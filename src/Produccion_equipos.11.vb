@@ -348,9 +348,9 @@ LEFT JOIN gstpr_wm_isometricos as i on i.id_isometrico=t.id_isometrico
 LEFT JOIN gstpr_wm_uniones as u on u.id_isometrico=i.id_isometrico
 LEFT JOIN gstpr_wm_datos_estados_union as e on e.id_union=u.id_union
 LEFT JOIN gstpr_wm_estados_fabricacion as f on f.id_estado_fabricacion=e.id_estado_fabricacion
-LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales as g on g.id_union=u.id_union
+LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales as g on g.id_union=u.id_union AND g.f_eliminar IS NULL
 LEFT JOIN gstpr_iso_diametros as d on d.id_diametro=diametro
-WHERE u.f_eliminar IS NULL AND e.f_eliminar IS NULL AND i.f_eliminar IS NULL AND t.f_eliminar IS NULL AND t.id_tipificado_tarea IN (SELECT id_tipificado_tarea FROM DodoM_tipificado_tareas WHERE id_unidad_equipo IN (SELECT id_unidad_equipo FROM DodoM_norravex_unidad_equipo WHERE id_contrato_unidad=@id_contrato_unidad))
+WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL AND e.f_eliminar IS NULL AND i.f_eliminar IS NULL AND t.f_eliminar IS NULL AND t.id_tipificado_tarea IN (SELECT id_tipificado_tarea FROM DodoM_tipificado_tareas WHERE id_unidad_equipo IN (SELECT id_unidad_equipo FROM DodoM_norravex_unidad_equipo WHERE id_contrato_unidad=@id_contrato_unidad))
 GROUP BY t.id_tipificado_tarea
 window  w as (PARTITION BY t.id_tipificado_tarea)
 ORDER BY t.id_tipificado_tarea) as a GROUP BY a.id_tipificado_tarea ), 

@@ -277,7 +277,7 @@ SET @sql = CONCAT(
 LEFT JOIN DodoM_norravex_equipos as re on re.id_equipo= e.id_equipo AND re.f_eliminar IS NULL 
 LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_unidad_equipo=e.id_unidad_equipo and fa.f_eliminar IS NULL
 LEFT JOIN DodoM_norravex_avances_equipos as a on a.id_fase_aplicada=fa.id_fase_aplicada and a.f_eliminar IS NULL and a.f_anular IS NULL 
-LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo
+LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo AND fe.f_eliminar IS NULL
 LEFT JOIN DodoM_norravex_fases as f on f.id_fase=fe.id_fase
 WHERE e.f_eliminar IS NULL AND fe.id_asunto = " & _asunto & " AND e.id_contrato_unidad IN (" & sql_ids_contraro_unidad & ") AND re.id_tipo_equipo IN (" & sql_ids_tipo_equipo & ") ORDER BY e.id_equipo) as e
 GROUP BY e.id_unidad_equipo -- WITH ROLLUP');

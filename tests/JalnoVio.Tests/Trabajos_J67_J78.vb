@@ -154,6 +154,12 @@ Public Class Trabajos_J67_J78
         Dim wps2 = Nuevo("gstpr_calidad_wps", "procedimiento", "WPS2-" & o.Asunto)
         Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_especificacion, id_tipo_union, id_materiales, id_wps, proceso_soldadura) VALUES (@p0, 1, @p0, @p1, 'GTAW')", o.Asunto, wps2)
         Bd.Ejecutar("UPDATE DodoM_HomologacionSoldadores SET id_wps = @p1 WHERE cod_empleado = @p0", o.Soldador, wps2)
+        ' Ni la unión anulada U3, ni la fila de características antigua de U1, ni la unión de un isométrico quitado de la tarea cuentan.
+        Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union, f_anular", o.Iso, "U3", Date.Now)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, f_eliminar) VALUES (@p0, @p1, 1, NOW())", o.Uniones(0), o.Iso)
+        Dim isoQuitado = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad, f_eliminar", o.Asunto, "ISOQ-" & o.Asunto, o.ContratoUnidad, Date.Now)
+        Bd.Ejecutar("INSERT INTO DodoM_tipificado_tareas_iso (id_tipificado_tarea, id_isometrico) VALUES (@p0, @p1)", o.Tarea, isoQuitado)
+        Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", isoQuitado, "Q1")
         Using dlg As New Dialogos()
             Dim frm = AbrirDesglose(o)
             Try
@@ -170,6 +176,7 @@ Public Class Trabajos_J67_J78
                 ' Soldado: el soldador 1 casa el WPS de la unión y se guarda con la producción.
                 ElegirEmpleado(frm, o.Soldador, "bt_sold1")
                 Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances_union")
+                Assert.Equal(2, dtg.Rows.Count)
                 Assert.Contains("[" & wps2 & "]", Convert.ToString(dtg.Rows(0).Cells("wps").Value))
                 Pulsar(Buscar(Of Button)(DirectCast(Miembro(frm, "gb_uniones"), Control), "bt_todos"))
                 Pulsar(Buscar(Of Button)(frm, "bt_fase_3"))
@@ -248,7 +255,11 @@ Public Class Trabajos_J67_J78
 
     <Fact>
     Public Sub J67_Produccion_equipos_alta_fases_y_avance()
-        Dim o = NuevaObra(0)
+        Dim o = NuevaObra(3)
+        ' La tarea: U4 anulada, U1 con una fila de características antigua (quitada), U1 y U2 soldadas (2 de 3).
+        Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union, f_anular", o.Iso, "U4", Date.Now)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, f_eliminar) VALUES (@p0, @p1, 1, NOW())", o.Uniones(0), o.Iso)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_estados_union SET id_estado_fabricacion = 4 WHERE id_union IN (@p0, @p1)", o.Uniones(0), o.Uniones(1))
         Dim fase = Nuevo("DodoM_norravex_fases", "cod_fase, is_soldada", "SOLD" & o.Asunto, 1)
         Dim faseTipo = Nuevo("DodoM_norravex_fases_tipo_equipo", "id_fase, id_asunto, id_tipo_equipo, orden, peso", fase, o.Asunto, o.TipoEquipo, 1, 0.5)
         Using dlg As New Dialogos()
@@ -269,12 +280,16 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_fases_equipo"))
                 Dim aplicada = Id("SELECT id_fase_aplicada FROM DodoM_norravex_fases_aplicadas WHERE f_eliminar IS NULL AND id_unidad_equipo=@p0 AND id_fase_tipo_equipo=@p1", unidadEquipo, faseTipo)
                 Assert.Equal(0D, Convert.ToDecimal(Bd.Escalar("SELECT avance FROM DodoM_norravex_avances_equipos WHERE f_eliminar IS NULL AND id_fase_aplicada=@p0", aplicada)))
+                Bd.Ejecutar("INSERT INTO DodoM_tipificado_fase_tarea (id_fase_aplicada, id_tipificado_tarea) VALUES (@p0, @p1)", aplicada, o.Tarea)
                 ' Avance al 50 %.
                 Buscar(Of RadioButton)(frm, "rb_avances").Checked = True
                 Pulsar(BotonId(Grupo(frm, "gb_equipos"), unidadEquipo))
                 Pulsar(BotonId(Grupo(frm, "gb_fases"), faseTipo))
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_avance_050"))
                 Assert.Equal(50D, Convert.ToDecimal(Bd.Escalar("SELECT avance FROM DodoM_norravex_avances_equipos WHERE f_eliminar IS NULL AND id_fase_aplicada=@p0", aplicada)))
+                ' Una fase del mismo nombre quitada del tipo, que el equipo tenía al 100 %, no suma en la rejilla.
+                Dim faseQuitada = Nuevo("DodoM_norravex_fases_tipo_equipo", "id_fase, id_asunto, id_tipo_equipo, orden, peso, f_eliminar", fase, o.Asunto, o.TipoEquipo, 1, 0.5, Date.Now)
+                Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance) VALUES (@p0, 100)", Nuevo("DodoM_norravex_fases_aplicadas", "id_unidad_equipo, id_fase_tipo_equipo", unidadEquipo, faseQuitada))
                 ' La rejilla de estado pivota el avance por fase.
                 Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
                 Dim dtg = Buscar(Of DataGridView)(frm, "dtg_avances")
@@ -282,7 +297,8 @@ Public Class Trabajos_J67_J78
                 Assert.Equal(50D, Convert.ToDecimal(fila.Cells(3).Value))
                 ' Resumen de avances por tareas.
                 Pulsar(Buscar(Of Button)(frm, "bt_resumen_avances"))
-                Assert.NotNull(Buscar(Of DataGridView)(frm, "dtg_avances_tareas"))
+                Dim resumen = Buscar(Of DataGridView)(frm, "dtg_avances_tareas")
+                Assert.Equal("66.67 %", Convert.ToString(resumen.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("cod_equipo").Value) = "EQN" & o.Asunto).Cells(3).Value))
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
             Finally
                 frm.Close()
