@@ -1110,9 +1110,9 @@ Partial Public Class Check_list_bridas
             "SELECT" & vbCrLf &
             "u.cod_union" & vbCrLf &
             ", IF(ISNULL(g.tie_in), i.cod_isometrico, CONCAT(i.cod_isometrico, ' ', g.tie_in )) as cod_isometrico" & vbCrLf &
-            ", CONCAT('\'', dm.diametro_pulgadas) as diametro" & vbCrLf &
+            ", " & If(paraExcel, "dm.diametro_pulgadas", "CONCAT('\'', dm.diametro_pulgadas)") & " as diametro" & vbCrLf &
             ", rt.rating" & vbCrLf &
-            ", CONCAT('\'', dp.diametro_pulgadas) as diametro_perno" & vbCrLf &
+            ", " & If(paraExcel, "dp.diametro_pulgadas", "CONCAT('\'', dp.diametro_pulgadas)") & " as diametro_perno" & vbCrLf &
             ", IFNULL(pa.largo_perno, '') as long_perno" & vbCrLf &
             ", e.calidad_perno" & vbCrLf &
             ", pa.n_pernos" & vbCrLf &

@@ -249,9 +249,12 @@ Public Class Trabajos_J86_J97
         Dim asunto = NuevoAsunto()
         Dim iso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", asunto, "ISO-BR-" & asunto)
         Dim uniones As New List(Of Integer)
+        ' Uniones de 6" con pernos de 3/4" (par de apriete del catálogo por diámetro, rating, serie y material).
+        Dim d6 = Nuevo("gstpr_iso_diametros", "diametro_pulgadas", "6"), d34 = Nuevo("gstpr_iso_diametros", "diametro_pulgadas", "3/4")
+        Nuevo("gstpr_wm_bridas_datos_par_apriete", "id_diametro, id_rating, id_serie, id_material, id_diametro_perno, n_pernos", d6, 9250, 1, 9250, d34, 12)
         For i = 1 To 2
             Dim u = Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", iso, "B" & i)
-            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union) VALUES (@p0, @p1, 10)", u, iso)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, diametro, rating, material) VALUES (@p0, @p1, 10, @p2, 9250, 9250)", u, iso, d6)
             Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_bridada_generales (id_union, id_serie) VALUES (@p0, 1)", u)
             uniones.Add(u)
         Next
@@ -309,6 +312,9 @@ Public Class Trabajos_J86_J97
                     Dim hoja = wb.GetSheet("Hoja1")
                     Assert.Equal("B1", hoja.GetRow(7).GetCell(0).ToString())
                     Assert.Equal("B2", hoja.GetRow(8).GetCell(0).ToString())
+                    ' Diámetro (C) y diámetro de perno (E) como números.
+                    Assert.Equal(6.0, hoja.GetRow(7).GetCell(2).NumericCellValue)
+                    Assert.Equal(0.75, hoja.GetRow(7).GetCell(4).NumericCellValue)
                 End Using
 
                 ' Documento firmado: se elige el PDF y se sube al SFTP, vinculado al checklist.
