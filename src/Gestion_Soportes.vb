@@ -1059,7 +1059,7 @@ Public Class Gestion_Soportes
             "COUNT(DISTINCT su.id_soporte) AS vinc " &
             "FROM DodoM_soportes s " &
             "LEFT JOIN DodoM_soportes_despiece d ON d.id_soporte = s.id_soporte AND d.f_eliminar IS NULL " &
-            "LEFT JOIN DodoM_soportes_union su ON su.id_soporte = s.id_soporte AND su.f_eliminar IS NULL " &
+            "LEFT JOIN (SELECT DISTINCT id_soporte FROM DodoM_soportes_union WHERE f_eliminar IS NULL) su ON su.id_soporte = s.id_soporte " &
             "WHERE s.f_eliminar IS NULL " & sql_stat_sop
         )
 

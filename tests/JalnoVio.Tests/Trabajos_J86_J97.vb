@@ -410,6 +410,11 @@ Public Class Trabajos_J86_J97
                 Assert.Equal("2025-05-14", Txt("SELECT DATE_FORMAT(fecha_soldado,'%Y-%m-%d') FROM gstpr_wm_datos_produccion_union WHERE id_union=@p0 AND f_eliminar IS NULL", u2))
                 Assert.Equal("14-05-2025", btHito.Text)
 
+                ' El soporte vinculado también a U1: el resumen suma sus kg una sola vez.
+                Bd.Ejecutar("INSERT INTO DodoM_soportes_union (id_soporte, id_union, f_crear) VALUES (@p0, @p1, NOW())", sop, u1)
+                Invocar(frm, "Actualizar_resumen")
+                Assert.Equal("Soportes: 1 (vinc. 1) | Piezas: 1 | Kg: 12.5 | Uniones: 2", DirectCast(Miembro(frm, "lb_resumen"), Label).Text)
+
                 ' Baja del soporte marcado.
                 btSop = Todos(Of Button)(panel(gbSoportes, "BTT")).First(Function(b) b.AccessibleName = sop.ToString())
                 btSop.AccessibleDescription = "1"
