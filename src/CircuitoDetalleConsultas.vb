@@ -241,7 +241,8 @@ Public Module CircuitoDetalleConsultas
     ''' Identificadores de las uniones del circuito por el spool de ubicación.
     ''' </summary>
     Public Function SqlIdsUniones(ByVal idCircuito As Integer, ByVal idAsunto As Integer) As String
-        Return "SELECT u.id_union " & CircuitoSpoolAsignacion.SqlFromUnionesConTramo(idAsunto, "trm") & SqlWhereCircuito(idCircuito, idAsunto)
+        Return "SELECT u.id_union " & CircuitoSpoolAsignacion.SqlFromUnionesConTramo(idAsunto, "trm") &
+               "INNER JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL " & SqlWhereCircuito(idCircuito, idAsunto)
     End Function
 
     ''' <summary>

@@ -86,7 +86,7 @@ Partial Public Class Gestion_Circuitos
         Dim colCircuito = CircuitoSpoolAsignacion.SqlColIdCircuitoUnion(idAsunto, "trm")
         ' Reused alone and combined with the field/shop conditions, so every welded total uses the
         ' same test.
-        Dim condSoldada = "p.fecha_soldado IS NOT NULL"
+        Dim condSoldada = CircuitoDetalleConsultas.SqlExprFabricada()
         ' The join to p keeps only welded production rows, so p.fecha_soldado is non-null exactly
         ' when the joint has one. The circuit expression is repeated in GROUP BY, so both must
         ' come from the same colCircuito.
@@ -100,6 +100,7 @@ Partial Public Class Gestion_Circuitos
                CircuitoSpoolAsignacion.SqlFromUnionesConTramo(idAsunto, "trm") &
                "LEFT JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico " &
                "AND i.f_eliminar IS NULL " &
+               "INNER JOIN gstpr_wm_circuitos c ON c.id_circuito = " & colCircuito & " AND c.f_eliminar IS NULL " &
                "LEFT JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union " &
                "AND p.f_eliminar IS NULL AND p.fecha_soldado IS NOT NULL " &
                "LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union = u.id_union " &

@@ -142,7 +142,7 @@ Partial Public Class Gestion_Circuitos
         Return "SELECT COUNT(DISTINCT u.id_union) AS uniones, " &
                "COUNT(DISTINCT i.id_isometrico) AS isometricos " &
                CircuitoSpoolAsignacion.SqlFromUnionesConTramo(idAsunto, "trm") &
-               "LEFT JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico " &
+               "INNER JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico " &
                "AND i.f_eliminar IS NULL " &
                "WHERE u.f_eliminar IS NULL AND " &
                CircuitoSpoolAsignacion.SqlFiltroUnionPorCircuito(sc, idAsunto, "trm") & ";"

@@ -30,6 +30,7 @@ Partial Public Class Gestion_Circuitos
                " WHERE fd.id_circuito = " & id & " AND fd.f_eliminar IS NULL AND fd.f_etapa IS NOT NULL " &
                " ORDER BY fd.f_etapa DESC, fd.id_circ_fechas DESC LIMIT 1) AS ultima_etapa, " &
                "(SELECT MAX(fd.f_etapa) FROM DodoM_circuitos_fechas_datos fd " &
+               " INNER JOIN DodoM_circuitos_fechas cf ON cf.id_circ_fechas = fd.id_circ_fechas AND cf.f_eliminar IS NULL " &
                " WHERE fd.id_circuito = " & id & " AND fd.f_eliminar IS NULL) AS ultima_fecha " &
                "FROM gstpr_wm_circuitos c " &
                "LEFT JOIN DodoM_circuitos_datos_pruebas p ON p.id_circuito = c.id_circuito AND p.f_eliminar IS NULL " &

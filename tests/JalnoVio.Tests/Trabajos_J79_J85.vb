@@ -276,7 +276,21 @@ Public Class Trabajos_J79_J85
             Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0, is_produccion = 1 WHERE id_union = @p1", c1, u)
             Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, diametro) VALUES (@p0, @p1, @p2)", u, tu, d)
             If par(1) > 0 Then Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado) VALUES (@p0, NOW())", u)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 1, NOW())", u)
         Next
+        ' Un circuito eliminado con una unión de 8" soldada, y en c1 la unión X01 (con su END) de un isométrico eliminado: no cuentan.
+        Dim c3 = Circ.NuevoCircuito(asunto, "J85-C")
+        Dim u3 = Circ.NuevaUnion(iso, 0, "W8")
+        Dim d8 = Circ.Entero("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('J85-8', 8) RETURNING id_diametro")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0, is_produccion = 1 WHERE id_union = @p1", c3, u3)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, tipo_union, diametro) VALUES (@p0, @p1, @p2)", u3, tu, d8)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado) VALUES (@p0, NOW())", u3)
+        Bd.Ejecutar("UPDATE gstpr_wm_circuitos SET f_eliminar = NOW() WHERE id_circuito = @p0", c3)
+        Dim isoX = Circ.NuevoIsometrico(asunto, "J85-ISO-X")
+        Dim x01 = Circ.NuevaUnion(isoX, 0, "X01")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0 WHERE id_union = @p1", c1, x01)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 1, NOW())", x01)
+        Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET f_eliminar = NOW() WHERE id_isometrico = @p0", isoX)
         Dim etFinal = Circ.Etapa(asunto, "ACEPTACION_CLIENTE", "CLIENTE", "Aceptación")
         Bd.Ejecutar("INSERT INTO DodoM_circuitos_fechas_datos (id_circuito, id_circ_fechas, f_etapa, f_crear) VALUES (@p0, @p1, NOW(), NOW())", c1, etFinal)
         ' c2: una falta abierta.
@@ -288,6 +302,9 @@ Public Class Trabajos_J79_J85
             Dim dgv = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
             Dim filaC1 = dgv.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id_circuito").Value) = c1)
             Assert.Equal("33,3 %", CStr(filaC1.Cells("avance").Value))
+            ' Tarjeta END del circuito: los dos END de sus uniones vivas.
+            Circ.Elegir(frm, c1)
+            Assert.Equal("2", kpis("c_end_req").Text)
         End Using
     End Sub
 
