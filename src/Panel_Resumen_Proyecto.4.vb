@@ -133,6 +133,7 @@ Partial Public Class Panel_Resumen_Proyecto
         grid.ColumnHeadersHeight = 32
         grid.DefaultCellStyle = New DataGridViewCellStyle With {
             .Font = FuenteGridNormal,
+            .ForeColor = Color.Black,
             .Alignment = System.Windows.Forms.DataGridViewContentAlignment.MiddleRight,
             .SelectionBackColor = Color.FromArgb(170, 200, 235),
             .SelectionForeColor = Color.Black
