@@ -29,10 +29,12 @@ Partial Public Class Panel_Resumen_Proyecto
         End If
         ConstruirInterfaz()
         _diaInicioSemana = ResumenProyectoConsultas.ObtenerDiaInicioSemanaAsunto(_asunto)
-        ' The combo exists only after ConstruirInterfaz, and this assignment already raises
-        ' OnFechaReferenciaChanged, before the filter combos are loaded. It matches only if
-        ' NombreDia returns exactly one of the listed day strings.
+        ' The combo exists only after ConstruirInterfaz. Its change event is suppressed here, so
+        ' it does not save the defaults over the user's settings before CargarConfiguracionUsuario
+        ' reads them. It matches only if NombreDia returns exactly one of the listed day strings.
+        _suprimirEventosGrafico = True
         cbInicioSemana.SelectedItem = NombreDia(_diaInicioSemana)
+        _suprimirEventosGrafico = False
         CargarCombosFiltro()
         CargarConfiguracionUsuario()
         ' Closes the floating chart window together with this form, so it does not stay open on

@@ -223,6 +223,14 @@ Public Class Trabajos_J15_J26
                                  End Sub)
             Assert.True(ui.Esperar(Function() ui.Mensajes.Contains("Gráfico exportado.")), String.Join(" | ", ui.Mensajes))
             Assert.True(New IO.FileInfo(png).Length > 0)
+            ' El área elegida se guarda y sigue elegida al reabrir el panel.
+            Dim comboArea As Func(Of ComboBox) = Function() Ui.Todos(panel).OfType(Of ComboBox)().First(Function(c) c.Items.Count > 0 AndAlso c.Items(0).ToString() = "(todas)")
+            comboArea().SelectedIndex = comboArea().FindStringExact("J18-AREA")
+            panel.Close()
+            ui.Llamar("DispararMandoConsulta", 6)
+            panel = Application.OpenForms.OfType(Of Panel_Resumen_Proyecto)().First()
+            Assert.Equal("J18-AREA", comboArea().Text)
+            Assert.True(ui.Esperar(Function() Ui.Todos(panel).OfType(Of DataGridView)().Any(Function(g) g.Rows.Count > 0)))
             panel.Close()
         End Using
     End Sub
