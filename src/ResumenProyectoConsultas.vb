@@ -1270,7 +1270,14 @@ Public Module ResumenProyectoConsultas
         Dim conn As New Conexion(Nothing)
         Try
             If Not conn.IsOpen() Then conn.AbrirConexion(True)
-            Using cmd As New MySqlCommand(SqlResumenWdumpDiffPorArea(), conn.conexion)
+            ' The asunto's own WDUMP tables, named as in its sibling queries (Form_DodoMilenium.14):
+            ' "AB-12 / X" gives DodoM_import_ab_12_x_wdump_ids and DodoM_import_ab_12_x_wdump_csv.
+            Dim sufijo As String
+            Using cmdAsunto As New MySqlCommand("SELECT asunto FROM asuntos WHERE id_asunto = @id_asunto LIMIT 1;", conn.conexion)
+                cmdAsunto.Parameters.AddWithValue("@id_asunto", idAsunto)
+                sufijo = System.Text.RegularExpressions.Regex.Replace(Convert.ToString(cmdAsunto.ExecuteScalar()), "[^a-zA-Z0-9]+", "_").Trim("_"c).ToLowerInvariant()
+            End Using
+            Using cmd As New MySqlCommand(SqlResumenWdumpDiffPorArea(sufijo), conn.conexion)
                 cmd.Parameters.AddWithValue("@id_asunto", idAsunto)
                 cmd.CommandTimeout = 180
                 Using da As New MySqlDataAdapter(cmd)
@@ -1924,10 +1931,10 @@ ORDER BY x.area"
 
     ''' <summary>
     ''' Checks run in order: no weld date in the database, then no file date, then differing
-    ''' days, otherwise coherent. Each union gets one class, and MAX keeps the latest file date
-    ''' per union.
+    ''' days, otherwise coherent. Each union gets one class, and MAX keeps the latest date per
+    ''' union within the asunto's latest WDUMP file.
     ''' </summary>
-    Private Function SqlResumenWdumpDiffPorArea() As String
+    Private Function SqlResumenWdumpDiffPorArea(sufijo As String) As String
         Dim wf As String = ExprParsearFechaWdumpSql("c", "Weld_Date")
         Return "
 SELECT
@@ -1956,9 +1963,10 @@ FROM (
         SELECT d.id_union, MAX(" & wf & ") AS weld_fic
         FROM dodoM_import_ficheros f
         INNER JOIN DodoM_import_tipos_fichero tf ON tf.id_tipo_fichero = f.id_tipo_fichero AND tf.cod_tipo_fichero = 'WDUMP'
-        INNER JOIN DodoM_import_pm25_005_wdump_ids d ON 1=1
-        INNER JOIN DodoM_import_pm25_005_wdump_csv c ON c.id_desglose_csv = d.id_desglose_csv AND c.id_fichero = f.id_fichero_csv
+        INNER JOIN `DodoM_import_" & sufijo & "_wdump_ids` d ON 1=1
+        INNER JOIN `DodoM_import_" & sufijo & "_wdump_csv` c ON c.id_desglose_csv = d.id_desglose_csv AND c.id_fichero = f.id_fichero_csv
         WHERE f.id_asunto = @id_asunto
+          AND f.id_fichero_csv = (SELECT MAX(f2.id_fichero_csv) FROM dodoM_import_ficheros f2 INNER JOIN DodoM_import_tipos_fichero tf2 ON tf2.id_tipo_fichero = f2.id_tipo_fichero AND tf2.cod_tipo_fichero = 'WDUMP' WHERE f2.id_asunto = @id_asunto)
         GROUP BY d.id_union
     ) w ON w.id_union = u.id_union
     WHERE u.f_eliminar IS NULL

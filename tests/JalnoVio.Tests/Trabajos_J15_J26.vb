@@ -183,11 +183,19 @@ Public Class Trabajos_J15_J26
         Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
         Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "4""", "diametro_centesimal", 4.0)
         Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F", "tipo_ubicacion", "1")
+        Dim uniones As New List(Of Integer)
         For Each cod In {"W1", "W2"}
             Dim u = o.Union(iso, cod)
+            uniones.Add(u)
             o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today)
         Next
+        ' «Diferencias último WDUMP» lee las tablas WDUMP del asunto y solo su último fichero: W2 está
+        ' solo en uno anterior, así que queda «WDUMP sin weld».
+        o.FilaWdump(o.Wdump(), uniones(1), "J18-ISO-6", "W2", "Weld_Date", Date.Today.ToString("yyyy-MM-dd"))
+        o.FilaWdump(o.Wdump(), uniones(0), "J18-ISO-6", "W1", "Weld_Date", Date.Today.ToString("yyyy-MM-dd"))
+        Dim wd = ResumenProyectoConsultas.CargarResumenWdumpDiff(o.Id).AsEnumerable().Select(Function(r) String.Join(" ", r.ItemArray)).ToList()
+        Assert.Contains("J18-AREA 1 0 1 0 2", wd)
         ' Lo que el panel calcula al cargar (RefrescarTodoAsync → RefrescarResumenesProduccion) para el
         ' total de proyecto y el día de referencia.
         Dim detalle = ResumenProyectoConsultas.CargarDetalleProduccionUniones(o.Id, Nothing, Nothing, False)
