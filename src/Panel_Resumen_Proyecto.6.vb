@@ -21,11 +21,12 @@ Partial Public Class Panel_Resumen_Proyecto
             detalleRango = ResumenProyectoConsultas.FiltrarDetallePorActividadEnRango(_detalleBase, rango.Item1, rango.Item2)
         End If
 
-        ' 2. Soportes en el mismo rango.
+        ' 2. Soportes en el mismo rango y del área elegida.
         Dim soportesRango As DataTable = _soportesGrafico
         If rango IsNot Nothing AndAlso rango.Item1.HasValue AndAlso rango.Item2.HasValue AndAlso _soportesGrafico IsNot Nothing Then
             soportesRango = FiltrarSoportesPorRango(_soportesGrafico, rango.Item1.Value, rango.Item2.Value)
         End If
+        soportesRango = ResumenProyectoConsultas.FiltrarTablaResumenPorArea(soportesRango, _filtros.CodArea)
 
         ' Only the granularity is copied. The other filters from _filtros were already applied
         ' when _detalleBase was built in RefrescarTodoAsync.

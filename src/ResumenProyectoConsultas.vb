@@ -526,9 +526,10 @@ Public Module ResumenProyectoConsultas
             End If
             ' Kilograms count as pending when the support has no weld date, or when it was
             ' welded on or after the range end. This means still pending at the end of the
-            ' range.
+            ' range. A support welded after the range counts with its whole weight (kg_despiece),
+            ' because its kg_pendiente is 0.
             If fS Is Nothing OrElse fS.Value >= fechaHastaExclusiva Then
-                agg(area)(2) += kgPend
+                agg(area)(2) += If(fS Is Nothing, kgPend, LeerDecimal(r, "kg_despiece"))
             End If
         Next
 
@@ -1429,9 +1430,9 @@ Public Module ResumenProyectoConsultas
                 dt.Rows.Add(lab, v(0), v(1), v(2))
             Next
         Else
-            ' Without comparison slots, rows are ordered by label text using ordinal
-            ' comparison.
-            For Each kv In New SortedDictionary(Of String, Decimal())(agg, StringComparer.Ordinal)
+            ' Without comparison slots, rows are ordered by date: the parts of a dd/MM/yyyy or
+            ' MM/yyyy label are compared from the year down; week labels keep their text order.
+            For Each kv In agg.OrderBy(Function(x) String.Join("/", x.Key.Split("/"c).Reverse()), StringComparer.Ordinal)
                 dt.Rows.Add(kv.Key, kv.Value(0), kv.Value(1), kv.Value(2))
             Next
         End If
