@@ -136,7 +136,7 @@ Public Module ProduccionPulgadasSql
     End Class
 
     ''' <summary>
-    ''' Suma los kg de la tabla de soportes (kg_soldado; si no está, kg o kg_despiece)
+    ''' Suma los kg de la tabla de soportes (kg_soldado; si no está, kg o kg_despiece), sin su fila TOTAL,
     ''' y las pulgadas del detalle («pulgadas sop» + «pulgadas sin sop», o «total pulgadas»).
     ''' El detalle ya viene filtrado por la vista previa (zonas incluidas), así que se suman todas sus filas.
     ''' </summary>
@@ -151,6 +151,7 @@ Public Module ProduccionPulgadasSql
             If colKg IsNot Nothing Then
                 For Each r As DataRow In soportes.Rows
                     If r.RowState = DataRowState.Deleted Then Continue For
+                    If soportes.Columns.Contains("area") AndAlso String.Equals(Convert.ToString(r("area")).Trim(), "TOTAL", StringComparison.OrdinalIgnoreCase) Then Continue For
                     res.Kg += LeerDecimal(r, colKg)
                 Next
             End If

@@ -640,7 +640,7 @@ Public Module ResumenProyectoConsultas
         If Not String.IsNullOrWhiteSpace(filtros.CodArea) AndAlso detalle.Columns.Contains("area") Then
             q = q.Where(Function(r) String.Equals(
                 Convert.ToString(r("area"), System.Globalization.CultureInfo.InvariantCulture).Trim(),
-                filtros.CodArea.Trim(),
+                If(filtros.CodArea.Trim() = "(sin área)", "", filtros.CodArea.Trim()),
                 StringComparison.OrdinalIgnoreCase))
         End If
 
@@ -690,7 +690,7 @@ Public Module ResumenProyectoConsultas
         If Not String.IsNullOrWhiteSpace(filtros.CodArea) AndAlso detalle.Columns.Contains("area") Then
             q = q.Where(Function(r) String.Equals(
                 Convert.ToString(r("area"), System.Globalization.CultureInfo.InvariantCulture).Trim(),
-                filtros.CodArea.Trim(),
+                If(filtros.CodArea.Trim() = "(sin área)", "", filtros.CodArea.Trim()),
                 StringComparison.OrdinalIgnoreCase))
         End If
 

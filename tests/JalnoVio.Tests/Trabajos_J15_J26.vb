@@ -326,8 +326,23 @@ Public Class Trabajos_J15_J26
             o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today)
         Next
+        ' Un isométrico sin área, con la unión W30 y un soporte de 100.5 kg soldado.
+        Dim isoSinArea = o.Iso("J18-ISO-8B")
+        Dim w30 = o.Union(isoSinArea, "W30")
+        o.Generales(w30, "tipo_union", tu, "diametro", dia)
+        o.Produccion(w30, "fecha_soldado", Date.Today)
+        Dim sop = Obra.Insertar("DodoM_soportes", "nombre", "SP-J22", "id_isometrico", isoSinArea)
+        Obra.Insertar("DodoM_soportes_despiece", "id_soporte", sop, "peso", 100.5D)
+        Obra.Insertar("DodoM_soportes_fechas_datos", "id_soporte", sop, "id_soporte_fechas", 5, "f_etapa", Date.Today)
         Using ui As New Ui(o)
             ui.EnVentana("Mando consulta 8", Sub(f)
+                                                  ' El área «(sin área)» muestra W30, y la etiqueta los kg del soporte (sin contar la fila TOTAL).
+                                                  Dim area = Ui.Todos(f).OfType(Of ComboBox)().First(Function(c) c.Items.Contains("(sin área)"))
+                                                  area.SelectedItem = "(sin área)"
+                                                  Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Aplicar filtros").PerformClick()
+                                                  Assert.Contains("Total: 100.50 kg", Ui.Todos(f).OfType(Of Label)().First(Function(l) l.Text.StartsWith("Total:")).Text)
+                                                  Assert.Equal({"W30"}, Ui.Todos(f).OfType(Of DataGridView)().First().Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("cod_union").Value)))
+                                                  area.SelectedIndex = 0
                                                   Ui.Todos(f).OfType(Of CheckBox)().First(Function(c) c.Text = "Sin uniones S%").Checked = True
                                                   Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Aplicar filtros").PerformClick()
                                               End Sub)
