@@ -187,11 +187,19 @@ Public Class Trabajos_J15_J26
         Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
         Dim dia = Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "4""", "diametro_centesimal", 4.0)
         Dim campo = Obra.Insertar("gstpr_wm_ubicacion", "cod_ubicacion", "F", "tipo_ubicacion", "1")
+        Dim uniones As New List(Of Integer)
         For Each cod In {"W1", "W2"}
             Dim u = o.Union(iso, cod)
+            uniones.Add(u)
             o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today)
         Next
+        ' «Diferencias último WDUMP» lee las tablas WDUMP del asunto y solo su último fichero: W2 está
+        ' solo en uno anterior, así que queda «WDUMP sin weld».
+        o.FilaWdump(o.Wdump(), uniones(1), "J18-ISO-6", "W2", "Weld_Date", Date.Today.ToString("yyyy-MM-dd"))
+        o.FilaWdump(o.Wdump(), uniones(0), "J18-ISO-6", "W1", "Weld_Date", Date.Today.ToString("yyyy-MM-dd"))
+        Dim wd = ResumenProyectoConsultas.CargarResumenWdumpDiff(o.Id).AsEnumerable().Select(Function(r) String.Join(" ", r.ItemArray)).ToList()
+        Assert.Contains("J18-AREA 1 0 1 0 2", wd)
         ' Lo que el panel calcula al cargar (RefrescarTodoAsync → RefrescarResumenesProduccion) para el
         ' total de proyecto y el día de referencia.
         Dim detalle = ResumenProyectoConsultas.CargarDetalleProduccionUniones(o.Id, Nothing, Nothing, False)
@@ -227,6 +235,14 @@ Public Class Trabajos_J15_J26
                                  End Sub)
             Assert.True(ui.Esperar(Function() ui.Mensajes.Contains("Gráfico exportado.")), String.Join(" | ", ui.Mensajes))
             Assert.True(New IO.FileInfo(png).Length > 0)
+            ' El área elegida se guarda y sigue elegida al reabrir el panel.
+            Dim comboArea As Func(Of ComboBox) = Function() Ui.Todos(panel).OfType(Of ComboBox)().First(Function(c) c.Items.Count > 0 AndAlso c.Items(0).ToString() = "(todas)")
+            comboArea().SelectedIndex = comboArea().FindStringExact("J18-AREA")
+            panel.Close()
+            ui.Llamar("DispararMandoConsulta", 6)
+            panel = Application.OpenForms.OfType(Of Panel_Resumen_Proyecto)().First()
+            Assert.Equal("J18-AREA", comboArea().Text)
+            Assert.True(ui.Esperar(Function() Ui.Todos(panel).OfType(Of DataGridView)().Any(Function(g) g.Rows.Count > 0)))
             panel.Close()
         End Using
     End Sub
@@ -314,8 +330,23 @@ Public Class Trabajos_J15_J26
             o.Generales(u, "tipo_union", tu, "diametro", dia, "zona_trabajo", campo)
             o.Produccion(u, "fecha_soldado", Date.Today)
         Next
+        ' Un isométrico sin área, con la unión W30 y un soporte de 100.5 kg soldado.
+        Dim isoSinArea = o.Iso("J18-ISO-8B")
+        Dim w30 = o.Union(isoSinArea, "W30")
+        o.Generales(w30, "tipo_union", tu, "diametro", dia)
+        o.Produccion(w30, "fecha_soldado", Date.Today)
+        Dim sop = Obra.Insertar("DodoM_soportes", "nombre", "SP-J22", "id_isometrico", isoSinArea)
+        Obra.Insertar("DodoM_soportes_despiece", "id_soporte", sop, "peso", 100.5D)
+        Obra.Insertar("DodoM_soportes_fechas_datos", "id_soporte", sop, "id_soporte_fechas", 5, "f_etapa", Date.Today)
         Using ui As New Ui(o)
             ui.EnVentana("Mando consulta 8", Sub(f)
+                                                  ' El área «(sin área)» muestra W30, y la etiqueta los kg del soporte (sin contar la fila TOTAL).
+                                                  Dim area = Ui.Todos(f).OfType(Of ComboBox)().First(Function(c) c.Items.Contains("(sin área)"))
+                                                  area.SelectedItem = "(sin área)"
+                                                  Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Aplicar filtros").PerformClick()
+                                                  Assert.Contains("Total: 100.50 kg", Ui.Todos(f).OfType(Of Label)().First(Function(l) l.Text.StartsWith("Total:")).Text)
+                                                  Assert.Equal({"W30"}, Ui.Todos(f).OfType(Of DataGridView)().First().Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("cod_union").Value)))
+                                                  area.SelectedIndex = 0
                                                   Ui.Todos(f).OfType(Of CheckBox)().First(Function(c) c.Text = "Sin uniones S%").Checked = True
                                                   Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Aplicar filtros").PerformClick()
                                               End Sub)
