@@ -121,7 +121,7 @@ Public Module NdeFieldHistoricoConsultas
     '=============================================================================
     ' REPORT PENDIENTE: uniones DISTINTAS del detalle diario con categoría 'REPORT'
     ' en la fecha y ámbito dados, agrupadas por el laboratorio de la última remesa
-    ' de laboratorio del requerido y por tipo (cod_nde).
+    ' de laboratorio del requerido y por tipo (abreviatura del END, como remesas e informes).
     '=============================================================================
     Public Function CargarReportPendiente(ByVal idAsunto As Integer, ByVal ambito As String,
             ByVal fecha As Date) As List(Of CeldaDia)
@@ -129,9 +129,10 @@ Public Module NdeFieldHistoricoConsultas
         ' batch. If no such link exists, lab is blank and TextoLab shows LabDesconocido.
         Dim dt As DataTable = Ejecutar(
             vbCrLf & "SELECT IFNULL(CONVERT(lab.abreviatura USING latin1), '') AS lab," & vbCrLf &
-            "       CONVERT(d.cod_nde USING latin1) AS tipo," & vbCrLf &
+            "       CONVERT(en.abreviatura USING latin1) AS tipo," & vbCrLf &
             "       COUNT(DISTINCT d.id_union) AS n" & vbCrLf &
             "FROM DodoM_nde_field_dia_detalle d" & vbCrLf &
+            "INNER JOIN gstpr_wm_end en ON en.id_end = d.id_end" & vbCrLf &
             "LEFT JOIN gstpr_wm_end_requeridos_r_i ri" & vbCrLf &
             "       ON ri.id_end_requerido_r_i = (" & vbCrLf &
             "            SELECT MAX(ri2.id_end_requerido_r_i)" & vbCrLf &

@@ -271,6 +271,13 @@ Public Class Trabajos_J51_J59
     <Fact>
     Public Sub J57_NDE_Field_Excel_cliente_e_historico()
         Dim nde = NdeField.Nuevo(957001)
+        ' La 4, socket weld, con RT en la remesa de laboratorio de hoy, sin informe y designada en el WDUMP.
+        Dim u4 = Datos.UnionSoldada(nde.D, "4", NdeField.Emp)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_union_generales SET tipo_union = @p0 WHERE id_union = @p1", Datos.Id("INSERT INTO gstpr_iso_tipo_union (tipo_union) VALUES ('SW') RETURNING id_tipo_union"), u4)
+        Dim rq4 = Datos.Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 3, NOW()) RETURNING id_end_requerido", u4)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, f_crear) VALUES (@p0, @p1, NOW())", rq4, nde.IdRemesa)
+        Wdump.Importar(nde.IdAsunto, (nde.D.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"), (nde.D.Uniones(1).IdUnion, "MT_Selected_Date", "2026-12-01"), (nde.D.Uniones(2).IdUnion, "MT_Selected_Date", "2026-12-01"),
+                       (nde.D.Uniones(2).IdUnion, "MT_Report", nde.D.Uniones(2).CodInforme), (u4, "RT_Selected_Date", "2026-12-01"))
         nde.ImportarYCalcular()
         ' OnExcel: el fichero de LorneRel guardado, con las columnas SELRIRA del día.
         Dim ruta = Path.Combine(Path.GetTempPath(), "NDEWorkFront_SELRIRA_FIELD_" & Date.Today.ToString("yyyyMMdd") & ".xls")
@@ -288,6 +295,9 @@ Public Class Trabajos_J51_J59
         Assert.Equal("MT", res.GetRow(2).GetCell(3).StringCellValue)
         ' Semana de la remesa: 1 unión remesada, 0 informes de laboratorio, 1 report pendiente (el del diario).
         Assert.Equal("1 0 1", String.Join(" ", Enumerable.Range(3, 3).Select(Function(c) res.GetRow(4).GetCell(c).ToString())))
+        ' El RT de la 4 (socket weld): su remesa y su report pendiente bajo el mismo tipo.
+        Assert.Equal("RT|TOTAL", res.GetRow(2).GetCell(6).StringCellValue & "|" & res.GetRow(2).GetCell(9).StringCellValue)
+        Assert.Equal("1 0 1", String.Join(" ", Enumerable.Range(6, 3).Select(Function(c) res.GetRow(4).GetCell(c).ToString())))
     End Sub
 
     Private Shared Function LeerXls(ruta As String) As NPOI.HSSF.UserModel.HSSFWorkbook
