@@ -646,7 +646,7 @@ Public Module NdeFieldConsultas
 
         ' One row per live requirement of the asunto, keyed by id_end_requerido. Each LEFT JOIN
         ' takes the highest id_end_requerido_r_i of its kind: rirem only among laboratory remesas,
-        ' rigen only among solo-marcada remesas, riinf among any link with a report. fecha_remesa
+        ' rigen only among solo-marcada remesas, riinf among any link with a live report. fecha_remesa
         ' comes from characteristic 87 of the laboratory remesa and otherwise from its creation
         ' date. fecha_informe comes from characteristic 91 and otherwise from the report's
         ' creation date.
@@ -694,7 +694,8 @@ INNER JOIN gstpr_wm_uniones u ON u.id_union = rq.id_union AND u.f_eliminar IS NU
 INNER JOIN gstpr_wm_isometricos iso ON iso.id_isometrico = u.id_isometrico
        AND iso.f_eliminar IS NULL AND iso.id_asunto = @a
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g
-       ON g.id_union = u.id_union AND g.f_eliminar IS NULL
+       ON g.id_datos_caracteristicas_union = (SELECT MAX(g2.id_datos_caracteristicas_union)
+            FROM gstpr_wm_datos_caracteristicas_union_generales g2 WHERE g2.id_union = u.id_union AND g2.f_eliminar IS NULL)
 LEFT JOIN gstpr_iso_tipo_union tu ON tu.id_tipo_union = g.tipo_union
 LEFT JOIN gstpr_wm_ubicacion ub ON ub.id_ubicacion = g.zona_trabajo
 LEFT JOIN gstpr_wm_end_requeridos_r_i rirem
@@ -719,6 +720,7 @@ LEFT JOIN gstpr_wm_end_requeridos_r_i riinf
        ON riinf.id_end_requerido_r_i = (
             SELECT MAX(ri3.id_end_requerido_r_i)
             FROM gstpr_wm_end_requeridos_r_i ri3
+            INNER JOIN gstpr_wm_end_informes inf3 ON inf3.id_end_informe = ri3.id_end_informe AND inf3.f_eliminar IS NULL
             WHERE ri3.id_end_requerido = rq.id_end_requerido AND ri3.f_eliminar IS NULL
               AND ri3.id_end_informe IS NOT NULL)
 LEFT JOIN gstpr_wm_end_remesas rem
@@ -927,7 +929,8 @@ FROM (
   INNER JOIN gstpr_wm_isometricos iso ON iso.id_isometrico = u.id_isometrico
          AND iso.f_eliminar IS NULL AND iso.id_asunto = @a
   LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g
-         ON g.id_union = u.id_union AND g.f_eliminar IS NULL
+         ON g.id_datos_caracteristicas_union = (SELECT MAX(g2.id_datos_caracteristicas_union)
+              FROM gstpr_wm_datos_caracteristicas_union_generales g2 WHERE g2.id_union = u.id_union AND g2.f_eliminar IS NULL)
   LEFT JOIN gstpr_iso_tipo_union tu ON tu.id_tipo_union = g.tipo_union
   LEFT JOIN gstpr_wm_ubicacion ub ON ub.id_ubicacion = g.zona_trabajo
   LEFT JOIN gstpr_wm_end_requeridos_r_i ri
@@ -989,7 +992,8 @@ ORDER BY x.cod_nde", Sub(cmd)
  FROM DodoM_import_pm25_005_wdump_csv c
  INNER JOIN DodoM_import_pm25_005_wdump_ids ids ON ids.id_desglose_csv = c.id_desglose_csv
  LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g
-        ON g.id_union = ids.id_union AND g.f_eliminar IS NULL
+        ON g.id_datos_caracteristicas_union = (SELECT MAX(g2.id_datos_caracteristicas_union)
+             FROM gstpr_wm_datos_caracteristicas_union_generales g2 WHERE g2.id_union = ids.id_union AND g2.f_eliminar IS NULL)
  LEFT JOIN gstpr_wm_ubicacion ub ON ub.id_ubicacion = g.zona_trabajo
  WHERE c.id_fichero = @f AND ids.id_union IS NOT NULL" & SqlFiltroAmbito(idAsunto, ambito, "ub"))
         Next

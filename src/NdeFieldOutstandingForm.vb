@@ -461,7 +461,7 @@ Public Class NdeFieldOutstandingForm
         ' The CASE order sets precedence: released beats having a report, which beats being in
         ' a remittance. A required test with none of these counts as pending.
         sql.AppendLine("         WHEN IFNULL(rq.liberado,0) = 1 THEN 'LIBERADO'")
-        sql.AppendLine("         WHEN MAX(ri.id_end_informe) IS NOT NULL THEN 'CON INFORME'")
+        sql.AppendLine("         WHEN MAX(inf.id_end_informe) IS NOT NULL THEN 'CON INFORME'")
         sql.AppendLine("         WHEN MAX(ri.id_end_remesa) IS NOT NULL THEN 'EN REMESA'")
         sql.AppendLine("         ELSE 'PENDIENTE' END AS estado,")
         sql.AppendLine("       IFNULL(GROUP_CONCAT(DISTINCT CONVERT(rem.cod_end_remesa USING latin1) ORDER BY rem.cod_end_remesa SEPARATOR ', '),'') AS remesa,")

@@ -244,6 +244,18 @@ Public Class Trabajos_J51_J59
     <Fact>
     Public Sub J56_NDE_Field_importar_y_calcular_el_dia()
         Dim nde = NdeField.Nuevo(956001)
+        ' La 4, en la remesa con su informe anulado (la RI sigue viva), y la 5, en la remesa y pasada de taller a campo con su
+        ' fila de características de taller aún viva; las dos con MT designado en el WDUMP.
+        Dim u4 = Datos.UnionSoldada(nde.D, "4", NdeField.Emp), u5 = Datos.UnionSoldada(nde.D, "5", NdeField.Emp)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_union_generales SET zona_trabajo = @p0 WHERE id_union = @p1", Datos.Id("INSERT INTO gstpr_wm_ubicacion (cod_ubicacion, tipo_ubicacion) VALUES ('S', 'Taller') RETURNING id_ubicacion"), u5)
+        Datos.Caracteristicas(u5)
+        Dim inf4 = Datos.Id("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear, f_eliminar) VALUES ('PM-956001-4', @p0, NOW(), NOW()) RETURNING id_end_informe", nde.IdAsunto)
+        For Each u In {u4, u5}
+            Dim rq = Datos.Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 6, NOW()) RETURNING id_end_requerido", u)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, f_crear) VALUES (@p0, @p1, @p2, NOW())", rq, nde.IdRemesa, If(u = u4, CObj(inf4), DBNull.Value))
+        Next
+        Wdump.Importar(nde.IdAsunto, (nde.D.Uniones(0).IdUnion, "MT_Selected_Date", "2026-12-01"), (nde.D.Uniones(1).IdUnion, "MT_Selected_Date", "2026-12-01"), (nde.D.Uniones(2).IdUnion, "MT_Selected_Date", "2026-12-01"),
+                       (nde.D.Uniones(2).IdUnion, "MT_Report", nde.D.Uniones(2).CodInforme), (u4, "MT_Selected_Date", "2026-12-01"), (u5, "MT_Selected_Date", "2026-12-01"))
         Dim vistos As New List(Of String)
         Using f As New NdeFieldForm(nde.IdAsunto, NdeField.Emp.ToString()),
               dlg As New Dialogos(vistos, DialogResult.OK)
@@ -260,11 +272,16 @@ Public Class Trabajos_J51_J59
             Assert.Empty(vistos)
             Dim dt = DirectCast(Campo(Of DataGridView)(f, "grid").DataSource, DataTable)
             Dim mt = dt.Select("cod_nde = 'MT'")(0)
-            ' MT: 5 por ensayar según LorneRel; una unión sin informe en Dodo, otra con informe que LorneRel no tiene.
-            Assert.Equal("1|1|3", String.Join("|", mt("pending_report"), mt("pending_lornerel"), mt("pending")))
+            ' MT: 5 por ensayar según LorneRel; tres uniones sin informe vivo en Dodo (la 4 con el suyo anulado), otra con informe que LorneRel no tiene.
+            Assert.Equal("3|1|1", String.Join("|", mt("pending_report"), mt("pending_lornerel"), mt("pending")))
             Assert.Equal("0|0|0", String.Join("|", dt.Select("cod_nde = 'RT'")(0)("pending_report"), dt.Select("cod_nde = 'RT'")(0)("pending_lornerel"), dt.Select("cod_nde = 'RT'")(0)("pending")))
             Dim desglose = NdeFieldConsultas.CargarDesglose(nde.IdAsunto, Date.Today, "C", "MT", "")
-            Assert.Equal("LORNEREL:1|REPORT:2", String.Join("|", desglose.AsEnumerable().Select(Function(x) x("Columna") & ":" & x("Union_"))))
+            Assert.Equal("LORNEREL:1|REPORT:2|REPORT:4|REPORT:5", String.Join("|", desglose.AsEnumerable().Select(Function(x) x("Columna") & ":" & x("Union_"))))
+            ' Taller: la 5 ya es de campo (su fila de características más nueva). «Todos» calcula con una fila por requerido.
+            Dim aviso As String = ""
+            Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "T", NdeField.Emp, aviso))
+            Assert.Equal(0, NdeFieldConsultas.CargarDesglose(nde.IdAsunto, Date.Today, "T", "MT", "").Rows.Count)
+            Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "*", NdeField.Emp, aviso))
         End Using
     End Sub
 
@@ -340,10 +357,14 @@ Public Class Trabajos_J51_J59
             Assert.Equal("REM-MT-958001", hoja.SheetName)
             Assert.Equal("BW prueba 2 40", String.Join(" ", Enumerable.Range(2, 3).Select(Function(c) hoja.GetRow(3).GetCell(c).StringCellValue)))
         End Using
-        ' Outstanding NDE del cliente: reclama la 1 (con informe), la 2 (en remesa) y una 99 que no existe;
-        ' la 3 no la reclama y es nuestra con informe, así que no sale.
+        ' La 4, en la remesa con su informe anulado (la RI sigue viva).
+        Dim rq4 = Datos.Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) VALUES (@p0, 6, NOW()) RETURNING id_end_requerido", Datos.UnionSoldada(nde.D, "4", NdeField.Emp))
+        Dim inf4 = Datos.Id("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear, f_eliminar) VALUES ('PM-958001-4', @p0, NOW(), NOW()) RETURNING id_end_informe", nde.IdAsunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, f_crear) VALUES (@p0, @p1, @p2, NOW())", rq4, nde.IdRemesa, inf4)
+        ' Outstanding NDE del cliente: reclama la 1 (con informe), la 2 (en remesa), la 4 (en remesa, su informe anulado)
+        ' y una 99 que no existe; la 3 no la reclama y es nuestra con informe, así que no sale.
         Dim rutaOut = Path.Combine(Path.GetTempPath(), "Outstanding_958001.xls")
-        NdeField.EscribirOutstanding(rutaOut, "ISO-958001", {"1", "2", "99"})
+        NdeField.EscribirOutstanding(rutaOut, "ISO-958001", {"1", "2", "4", "99"})
         Using f As New NdeFieldOutstandingForm(nde.IdAsunto),
               dlg As New Dialogos(vistos, DialogResult.OK)
             f.Show()
@@ -351,7 +372,7 @@ Public Class Trabajos_J51_J59
             Llamar(f, "Comparar")
             Esperar(Function() Campo(Of Label)(f, "lbEstado").Text.Contains("del cliente"))
             Dim dt = Campo(Of DataTable)(f, "_dt")
-            Assert.Equal("1:CON INFORME::NO|2:EN REMESA::SI|99:SIN REQUERIDO:NO ESTA EN WM:NO",
+            Assert.Equal("1:CON INFORME::NO|2:EN REMESA::SI|4:EN REMESA::SI|99:SIN REQUERIDO:NO ESTA EN WM:NO",
                          String.Join("|", dt.AsEnumerable().Select(Function(r) r("Weld No.") & ":" & r("ND Estado") & ":" & r("ND Motivo") & ":" & r("Coincide"))))
             Assert.Empty(vistos)
         End Using
