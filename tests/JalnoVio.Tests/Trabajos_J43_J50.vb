@@ -303,6 +303,12 @@ Public Class Trabajos_J43_J50
         Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto, f_crear) VALUES (@p0, @p1, '2026-09-10')", "INF" & o.Nombre, o.Asunto)
         Dim ri = Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_informe, cerrado) VALUES (@p0, @p1, '1')", req, inf)
         Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_end_requerido_r_i, id_sector_rx, resultado) VALUES (@p0, @p1, @p2, 2)", req, ri, o.SectorRx)
+        ' El Rx de la unión 1, soldada por S50, rechazado en el mismo informe con «volver a pasar por producción»:
+        ' su producción queda eliminada y la viva, la que crea el programa, en blanco.
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado, f_eliminar) VALUES (@p0, @p1, '2026-09-02', NOW())", o.Uniones(0), o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, f_crear) VALUES (@p0, NOW())", o.Uniones(0))
+        Dim req1 = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", o.Uniones(0))
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_end_requerido_r_i, id_sector_rx, resultado) VALUES (@p0, @p1, @p2, 2)", req1, Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_informe, cerrado) VALUES (@p0, @p1, '1')", req1, inf), o.SectorRx)
         Dim ruta = IO.Path.Combine(IO.Path.GetTempPath(), o.Nombre & "_rechazos.xlsx")
         If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
         Using d As New Dialogos()
@@ -315,6 +321,7 @@ Public Class Trabajos_J43_J50
             Dim detalle = Campo(Of DataTable)(frm, "_dtFull")
             Assert.Contains(detalle.Rows.Cast(Of DataRow)(), Function(r) CStr(r("fuente")) = "WDUMP" AndAlso CStr(r("soldador")) = "W50" AndAlso CStr(r("weld")) = "5")
             Assert.Contains(detalle.Rows.Cast(Of DataRow)(), Function(r) CStr(r("fuente")) = "BD" AndAlso CStr(r("soldador")) = "S50" AndAlso CStr(r("weld")) = "2")
+            Assert.Contains(detalle.Rows.Cast(Of DataRow)(), Function(r) CStr(r("fuente")) = "BD" AndAlso CStr(r("soldador")) = "S50" AndAlso CStr(r("weld")) = "1")
             ' Excel: hoja Detalle y hojas de resumen por soldador, en la ruta elegida en el diálogo.
             Clic(Campo(Of Button)(frm, "_btnExcel"))
             Assert.True(IO.File.Exists(ruta), String.Join(" / ", d.Textos))
