@@ -1964,7 +1964,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_carga` (
 CREATE TABLE IF NOT EXISTS `DodoM_norravex_ce_comprometido` (
   `id_norravex_ce_comprometido` INT NOT NULL AUTO_INCREMENT,
   `id_ot` INT NULL,
-  `c_comprometido` VARCHAR(255) NULL,
+  `c_comprometido` DECIMAL(18,4) NULL,
   `id_preciario` INT NULL,
   `f_eliminar` DATETIME NULL,
   `comprometido` VARCHAR(255) NULL,
@@ -1983,7 +1983,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_ce_comprometido` (
 CREATE TABLE IF NOT EXISTS `DodoM_norravex_ce_ejecutado` (
   `id_norravex_ce_ejecutado` INT NOT NULL AUTO_INCREMENT,
   `id_ot` INT NULL,
-  `c_ejecutado` VARCHAR(255) NULL,
+  `c_ejecutado` DECIMAL(18,4) NULL,
   `id_preciario` INT NULL,
   `f_eliminar` DATETIME NULL,
   `ejecutado` VARCHAR(255) NULL,
@@ -1999,7 +1999,7 @@ CREATE TABLE IF NOT EXISTS `DodoM_norravex_ce_ejecutado` (
 CREATE TABLE IF NOT EXISTS `DodoM_norravex_ce_estimado` (
   `id_norravex_ce_estimado` INT NOT NULL AUTO_INCREMENT,
   `id_ot` INT NULL,
-  `c_estimado` VARCHAR(255) NULL,
+  `c_estimado` DECIMAL(18,4) NULL,
   `id_preciario` INT NULL,
   `f_eliminar` DATETIME NULL,
   `estimado` TINYINT(1) NULL,

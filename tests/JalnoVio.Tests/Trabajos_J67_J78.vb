@@ -209,7 +209,7 @@ Public Class Trabajos_J67_J78
                 Buscar(Of DateTimePicker)(tlp, "dtp_fecha").Value = New Date(2024, 3, 5)
                 Pulsar(Buscar(Of Button)(tlp, "bt_mas"))
                 Assert.True(dlg.Contiene("¿Desea añadir una nueva linea ejecutada?"))
-                Assert.Equal("5", Txt("SELECT c_ejecutado FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_preciario=@p1 AND DATE(f_ejecutar)='2024-03-05'", ot, linea))
+                Assert.Equal(5D, Convert.ToDecimal(Escalar("SELECT c_ejecutado FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_preciario=@p1 AND DATE(f_ejecutar)='2024-03-05'", ot, linea)))
                 ' La rejilla pivota por día: tras las siete columnas fijas, una columna "03-05" con la cantidad.
                 Dim dtg = Buscar(Of DataGridView)(frm, "dtg_desglose_ejecutado")
                 Assert.Equal("03-05", dtg.Columns(7).Name)
@@ -221,6 +221,18 @@ Public Class Trabajos_J67_J78
                 dtg.Rows(0).Selected = True
                 Pulsar(Buscar(Of Button)(tlp, "bt_menos"))
                 Assert.Equal("", Txt("SELECT c_ejecutado FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0", ot))
+                ' Una cantidad con decimales, escrita con coma como en los equipos (es-ES), se guarda y se suma como 2,5.
+                Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+                Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("es-ES")
+                Try
+                    Buscar(Of TextBox)(tlp, "tb_cantidad").Text = "2,5"
+                    Buscar(Of DateTimePicker)(tlp, "dtp_fecha").Value = New Date(2026, 12, 2)
+                    Pulsar(Buscar(Of Button)(tlp, "bt_mas"))
+                Finally
+                    Threading.Thread.CurrentThread.CurrentCulture = cultura
+                End Try
+                Assert.Equal(2.5D, Convert.ToDecimal(Escalar("SELECT SUM(c_ejecutado) FROM DodoM_norravex_ce_ejecutado WHERE f_eliminar IS NULL AND id_ot=@p0", ot)))
+                Assert.Equal(2.5D, Convert.ToDecimal(Buscar(Of DataGridView)(frm, "dtg_desglose_ejecutado").Rows(0).Cells("12-02").Value))
             Finally
                 frm.Close()
             End Try
