@@ -290,7 +290,7 @@ Public Class AprobarPartes
     LEFT JOIN DodoM_partes_horas_datos AS d ON d.id_parte=p.id_parte and d.f_eliminar IS NULL
 	LEFT JOIN empleados AS em ON em.cod_empleado = p.responsable 
     WHERE
-	    p.f_eliminar IS NULL AND e.id_tipo_estado IN (1,2) GROUP BY em.nombre_completo, p.fecha HAVING total_horas > 0 ORDER BY fecha ASC, responsable ASC")
+	    p.f_eliminar IS NULL AND e.id_tipo_estado IN (1,2) GROUP BY em.nombre_completo, p.fecha, p.id_parte HAVING total_horas > 0 ORDER BY fecha ASC, responsable ASC")
         Dim numfilas As Integer = dt.Rows.Count
         Dim controles As List(Of TableLayoutPanel) = Me.ObtenerControles(Of TableLayoutPanel)(gb_partes_ptes)
         Dim tlp_pp As TableLayoutPanel

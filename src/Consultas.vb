@@ -322,7 +322,7 @@ WHERE d.f_eliminar IS NULL AND d.cod_empleado = " & cod_empleado & " AND p.fecha
         sum(d.hr) as total_horas
     FROM DodoM_partes_horas AS p
 	LEFT JOIN DodoM_estados_parte AS e ON e.id_parte = p.id_parte AND e.f_eliminar IS NULL 
-    LEFT JOIN DodoM_partes_horas_datos AS d ON d.id_parte=p.id_parte
+    LEFT JOIN DodoM_partes_horas_datos AS d ON d.id_parte=p.id_parte and d.f_eliminar IS NULL
 	LEFT JOIN empleados AS em ON em.cod_empleado = p.responsable 
     WHERE
 	    p.f_eliminar IS NULL AND p.e_crear IN (" & where_grupo & ") " & rs & ps & fs & ts & " GROUP BY em.nombre_completo, p.fecha, p.id_parte HAVING total_horas > 0 ORDER BY fecha ASC, responsable ASC"
@@ -798,7 +798,7 @@ SELECT GROUP_CONCAT(
 FROM (
 SELECT  
 p.fecha
-FROM DodoM_partes_horas as p WHERE fecha BETWEEN @f_inicio AND @f_fin 
+FROM DodoM_partes_horas as p WHERE fecha BETWEEN @f_inicio AND @f_fin AND p.f_eliminar IS NULL 
 			) as a;
 -- creamos la consulta agregando las columnas		
 	SET @sql = CONCAT(
@@ -845,6 +845,7 @@ LEFT JOIN DodoM_partes_horas as p on p.id_parte=d.id_parte and p.f_eliminar IS N
 LEFT JOIN empleados as e on e.cod_empleado=l.cod_empleado
 LEFT JOIN jr on jr.cod_empleado=l.cod_empleado
 WHERE NOT l.cod_empleado IS NULL AND l.f_eliminar IS NULL AND l.id_proceso_seleccion = @id_proceso_seleccion AND p.fecha BETWEEN @f_inicio AND @f_fin 
+AND p.fecha BETWEEN IFNULL(DATE(l.inicio), p.fecha) AND IFNULL(DATE(l.fin), p.fecha) 
 GROUP BY l.cod_empleado, p.fecha ORDER BY l.cod_empleado, p.fecha) as b GROUP BY b.cod_empleado ORDER BY b.inicio, b.cod_empleado');	
 -- ejecutamos la consulta
 PREPARE stmt FROM @sql;
@@ -924,6 +925,7 @@ grupo_control_presencia FROM DodoM_contrato_cliente WHERE id_asunto=@id_asunto))
 LEFT JOIN empleados as e on e.cod_empleado=l.cod_empleado 
 LEFT JOIN jr on jr.cod_empleado=l.cod_empleado
 WHERE l.cod_empleado IS NOT NULL AND l.f_eliminar IS NULL AND l.id_proceso_seleccion = @id_proceso_seleccion AND p.f_picaje BETWEEN @f_inicio AND @f_fin 
+AND DATE(p.f_picaje) BETWEEN IFNULL(DATE(l.inicio), DATE(p.f_picaje)) AND IFNULL(DATE(l.fin), DATE(p.f_picaje)) 
 GROUP BY l.cod_empleado, p.f_picaje ORDER BY l.cod_empleado, p.f_picaje) as b GROUP BY b.cod_empleado ORDER BY b.inicio, b.cod_empleado');	
 -- ejecutamos la consulta
 PREPARE stmt FROM @sql;

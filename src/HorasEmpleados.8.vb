@@ -156,7 +156,7 @@ LEFT JOIN DodoM_partes_horas as p on p.id_parte=d.id_parte and p.f_eliminar IS N
 LEFT JOIN empleados as e on e.cod_empleado=d.cod_empleado
 LEFT JOIN DodoM_ots as o on o.id_ot=d.id_ot and o.f_eliminar IS NULL
 LEFT JOIN (SELECT c.cod_empleado, l.categoria_cliente FROM DodoM_categoria_cliente_asunto as c LEFT JOIN gstpr_prod_categorias_clientes as l 
-on l.id_categoria_cliente=c.id_categoria_cliente WHERE c.id_categoria_cliente AND c.id_asunto = " & _asunto & ") as c on c.cod_empleado=d.cod_empleado 
+on l.id_categoria_cliente=c.id_categoria_cliente WHERE c.id_categoria_cliente AND c.f_eliminar IS NULL AND c.id_asunto = " & _asunto & ") as c on c.cod_empleado=d.cod_empleado 
 WHERE d.id_ot= " & id_ot_linea & " and p.fecha='" & fecha & "' and d.f_eliminar IS NULL
 GROUP BY p.fecha, nombre")
 

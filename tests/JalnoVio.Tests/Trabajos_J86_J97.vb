@@ -688,14 +688,14 @@ Public Class Trabajos_J86_J97
         Return frm
     End Function
 
-    ''' <summary>Parte del día con el jefe de equipo y el operario, 8 h normales en la OT y el subasunto.</summary>
-    Private Shared Function GuardarParte(frm As HorasEmpleados, p As Partes, dia As Date) As Integer
+    ''' <summary>Parte del día con el jefe de equipo y el operario, 8 h normales (u otras) en la OT y el subasunto.</summary>
+    Private Shared Function GuardarParte(frm As HorasEmpleados, p As Partes, dia As Date, Optional horas As Decimal = 8) As Integer
         Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = dia
         Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoJefe
         Ctl(Of Button)(frm, "bt_sel_jefe_equipo").PerformClick()
         Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoOperario
         Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
-        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 8
+        Ctl(Of NumericUpDown)(frm, "nud_n").Value = horas
         Buscar(Of TextBox)(frm, "tb_orden_trabajo").Text = "(" & p.Ot & ") OT93-" & p.Asunto & "-1"
         Ctl(Of Button)(frm, "bt_guardar").PerformClick()
         Return Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL", p.Jefe)
@@ -742,6 +742,10 @@ Public Class Trabajos_J86_J97
                         Ctl(Of Button)(frm, "bt_eliminar_parte").PerformClick()
                         Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", copia))
                         Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_partes_horas WHERE id_parte=@p0", copia))
+
+                        ' Horas con decimales: 7,5 se guardan y se suman como 7,5.
+                        Dim medio = GuardarParte(frm, p, New Date(2025, 6, 12), 7.5D)
+                        Assert.Equal(7.5D, Convert.ToDecimal(Escalar("SELECT SUM(hr) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", medio, p.Operario)))
                     Finally
                         frm.Close()
                     End Try
@@ -795,11 +799,16 @@ Public Class Trabajos_J86_J97
                     Dim parte As Integer
                     Try
                         parte = GuardarParte(horas, p, New Date(2025, 6, 12))
+                        ' Un parte cuya única línea se quitó no queda pendiente de aprobar.
+                        Dim vacio = Nuevo("DodoM_partes_horas", "fecha, responsable, e_crear", New Date(2025, 6, 13), p.Jefe, Usuario)
+                        Nuevo("DodoM_estados_parte", "id_parte, id_tipo_estado", vacio, 1)
+                        Nuevo("DodoM_partes_horas_datos", "id_parte, cod_empleado, id_ot, id_subasunto, id_tipo_hora, hr, hcl, f_eliminar", vacio, p.Operario, p.Ot, p.Subasunto, 1, 8, 8, Now)
                         ' «Aprobar / Cerrar» abre la aprobación de partes.
                         Ctl(Of Button)(horas, "bt_aprobar_cerrar").PerformClick()
                         Dim ap = Application.OpenForms.OfType(Of AprobarPartes)().Single()
                         Esperar()
                         Dim pendientes = Ctl(Of GroupBox)(ap, "gb_partes_ptes")
+                        Assert.DoesNotContain(Todos(Of Button)(pendientes), Function(b) b.Name = vacio.ToString())
                         ' Cerrar sin aprobar se rechaza.
                         ClicRaton(Todos(Of Button)(pendientes).Single(Function(b) b.Name = parte.ToString()))
                         Ctl(Of Button)(ap, "bt_cerrar").PerformClick()
@@ -836,6 +845,8 @@ Public Class Trabajos_J86_J97
                 ' El asunto con su contrato (proceso de selección) y el operario en el listado de ese proceso.
                 Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato, id_proceso_seleccion", p.Asunto, 1, "CTR-" & p.Asunto, p.Asunto)
                 Nuevo("cptcn_listados", "id_proceso_seleccion, cod_empleado, inicio", p.Asunto, p.Operario, New Date(2025, 6, 1))
+                ' Una fila anterior del mismo operario (se fue y volvió): no cuenta para el día 13.
+                Nuevo("cptcn_listados", "id_proceso_seleccion, cod_empleado, inicio, fin", p.Asunto, p.Operario, New Date(2025, 5, 1), New Date(2025, 5, 20))
                 Using dlg As New Dialogos()
                     Dim horas = AbrirHoras(p)
                     Try
