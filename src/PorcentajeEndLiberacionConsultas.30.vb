@@ -264,8 +264,8 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                " AND ri_r.id_end_requerido = rq.id_end_requerido AND ri_r.id_end_remesa IS NOT NULL)"
     End Function
 
-    Private Function SqlExprUnionEndLiberadaAnalisisCol() As String
-        Return "(IFNULL(liberado, 0) = 1 OR " & SqlExprEndInformeAceptadoPorRequerido("id_end_requerido") &
+    Private Function SqlExprUnionEndLiberadaAnalisisCol(requeridoExpr As String) As String
+        Return "(IFNULL(liberado, 0) = 1 OR " & SqlExprEndInformeAceptadoPorRequerido(requeridoExpr) &
                " OR (id_end_remesa IS NULL AND ((v_b_ok IS NOT NULL AND YEAR(IFNULL(v_b_ok, '1900-01-01')) > 1)" &
                " OR (n_a IS NOT NULL AND YEAR(IFNULL(n_a, '1900-01-01')) > 1))))"
     End Function

@@ -282,7 +282,7 @@ LEFT JOIN gstpr_wm_end_requeridos rq
         Dim condProd As String = SqlCondicionUnionConProduccion("p")
         ' A joint counts as tested when its requirement is released or its latest report accepts
         ' it.
-        Dim condOk As String = "(IFNULL(liberado, 0) = 1 OR " & SqlExprEndInformeAceptadoPorRequerido("id_end_requerido") & ")"
+        Dim condOk As String = "(IFNULL(liberado, 0) = 1 OR " & SqlExprEndInformeAceptadoPorRequerido("winners.id_end_requerido") & ")"
         ' Joints without production count in uniones_total but never in required, done, marked,
         ' in-batch or tested.
         Dim prod As String = "COUNT(DISTINCT CASE WHEN tiene_produccion = 1 THEN id_union END)"

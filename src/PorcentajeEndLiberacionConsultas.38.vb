@@ -194,7 +194,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                "  COUNT(DISTINCT CASE WHEN tiene_produccion = 1 AND id_end_remesa IS NOT NULL THEN id_union END) AS remesa," & vbCrLf &
                "  COUNT(DISTINCT CASE WHEN tiene_produccion = 1 AND v_b_ok IS NOT NULL AND YEAR(IFNULL(v_b_ok, '1900-01-01')) > 1" & vbCrLf &
                "    AND id_end_informe IS NULL AND id_end_remesa IS NULL AND IFNULL(liberado, 0) = 0 THEN id_union END) AS ok_sin_informe," & vbCrLf &
-               "  COUNT(DISTINCT CASE WHEN tiene_produccion = 1 AND " & SqlExprUnionEndLiberadaAnalisisCol() & " THEN id_union END) AS informe_liberadas," & vbCrLf &
+               "  COUNT(DISTINCT CASE WHEN tiene_produccion = 1 AND " & SqlExprUnionEndLiberadaAnalisisCol("detalle_regla_rank.id_end_requerido") & " THEN id_union END) AS informe_liberadas," & vbCrLf &
                "  COUNT(DISTINCT CASE WHEN porcentaje > 0 AND porcentaje < 100 AND TRIM(IFNULL(batch_no_ep, '')) <> '' THEN batch_no_ep END) AS batches_distintos" & vbCrLf &
                "FROM detalle_regla_rank" & vbCrLf &
                "WHERE rn_regla_prio = 1" & vbCrLf &

@@ -808,6 +808,16 @@ Public Class Trabajos_J27_J42
         Dim idRemesa = CrearRemesa(fn, o, 1, Date.Today)
         Esperado(PorcentajeEndMarcajeAcciones.AnadirUnionesSeleccionRemesaAsync(fn, Usuario, {(o.Uniones(0), 1, "marcado"), (o.Uniones(1), 1, "marcado")}, idRemesa, 0))
         Dim codRemesa = Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa = @p0", idRemesa)
+        ' W1 con informe aceptado (ningún sector rechazado suyo) y, en otro asunto, un sector rechazado.
+        Bd.Ejecutar("DELETE FROM gstpr_wm_end_informes WHERE cod_end_informe = 'INF-919420'")
+        Dim idInf = PorcentajeEndMarcajeAcciones.CrearInformeEnd(fn, Usuario, o.IdAsunto, "INF-919420", 0, New Date(2025, 4, 2)).ok
+        Dim idReqW1 = Id("SELECT id_end_requerido FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_end = 1 AND id_union = @p0", o.Uniones(0))
+        Assert.Equal(1, Esperado(PorcentajeEndMarcajeAcciones.VincularRequeridosInformeAsync(fn, Usuario, o.IdAsunto, idInf, {idReqW1})).Item1)
+        Dim otra = PrepararObra(919421, 1)
+        Dim idReqOtra = Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, e_crear, f_crear) VALUES (@p0, 1, @p1, NOW()) RETURNING id_end_requerido", otra.Uniones(0), Usuario)
+        Dim idRiOtra = Id("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, f_crear) VALUES (@p0, NOW()) RETURNING id_end_requerido_r_i", idReqOtra)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_end_sectores WHERE e_crear = 'J42'")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido_r_i, id_end_requerido, resultado, e_crear, f_crear) VALUES (@p0, @p1, '0', 'J42', NOW())", idRiOtra, idReqOtra)
         Using av As New Avisos()
             Dim f As New PorcentajeEnd_InformeAreas With {._asunto = o.IdAsunto, ._auth_id = Usuario, ._id_cliente = 1}
             av.Conservar(f)
@@ -822,6 +832,8 @@ Public Class Trabajos_J27_J42
             Dim req = filas.AsEnumerable().GroupBy(Function(r) CStr(r("cod_end"))).ToDictionary(Function(g) g.Key, Function(g) g.Sum(Function(r) CInt(r("uniones"))))
             Assert.Equal(4, req("Rx"))
             Assert.Equal(4, req("Visual"))
+            ' Ejecución: Informe/liberadas de Visual cuenta W1.
+            Assert.Equal(1, filas.AsEnumerable().Where(Function(r) Convert.ToString(r("cod_end")) = "Visual").Sum(Function(r) CInt(r("informe_liberadas"))))
             ' Spool: un segmento (el spool de las 4 uniones).
             tc.SelectedTab = CType(Valor(f, "_tabSpool"), TabPage)
             Esperar(Function() CType(Valor(f, "dgvAnalisisSpool"), DataGridView).Rows.Count > 0, 15000)
@@ -836,6 +848,9 @@ Public Class Trabajos_J27_J42
             Llamar(f, "OnCalcularMetricasReglasClick", Nothing, EventArgs.Empty)
             Esperar(Function() CBool(Valor(f, "_combinacionesMetricasCargadas")), 15000)
             Assert.True(CBool(Valor(f, "_combinacionesMetricasCargadas")))
+            ' La regla Visual cuenta W1 (informe aceptado) como ensayada, sea cual sea el otro asunto.
+            Dim visual = CType(CType(Valor(f, "dgvCombinaciones"), DataGridView).DataSource, DataTable).AsEnumerable().Single(Function(r) CStr(r("cod_end")) = "Visual")
+            Assert.Equal(1, CInt(visual("ensayos_realizados")))
             ' Remesas: el cuadro del rango de hoy y su exportación a Excel.
             tc.SelectedTab = CType(Valor(f, "_tabRemesas"), TabPage)
             Dim dgvRem = CType(Valor(f, "dgvRemesasResumen"), DataGridView)
