@@ -312,6 +312,20 @@ Public Class Trabajos_J27_J42
             PulsarMarcaje(frm, av, "OnDeshacer", 1)
             Assert.DoesNotContain(av.Textos, Function(t) t.Contains("Error"))
             Assert.Contains(av.Textos, Function(t) t.Contains("No hay ninguna acción que deshacer."))
+            ' Batch B61 y después «Ver uniones» de una remesa: la remesa sustituye al batch y W1 muestra su batch B60.
+            Dim fn = CType(Valor(frm, "_funciones"), Funciones)
+            Dim idB60 = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B60', @p0, @p1, 10, 3, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Dim idB61 = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B61', @p0, @p1, 10, 3, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Bd.Ejecutar("INSERT INTO DodoM_porcentaje_end_batch_union (id_union, id_batch, posicion_en_batch) VALUES (@p0, @p1, 1), (@p2, @p3, 1)", o.Uniones(0), idB60, o.Uniones(1), idB61)
+            Dim idRemesa = CrearRemesa(fn, o, 3)
+            Esperado(PorcentajeEndMarcajeAcciones.AnadirUnionesSeleccionRemesaAsync(fn, Usuario, {(o.Uniones(0), 3, "sin_marcar"), (o.Uniones(1), 3, "sin_marcar")}, idRemesa, 0))
+            Llamar(frm, "CargarComboBatch")
+            Llamar(frm, "RefrescarComboRemesaMarcaje", idRemesa)
+            CType(Valor(frm, "selBatch"), SelectorLista).SeleccionarPorId(idB61)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            PulsarMarcaje(frm, av, "OnFiltrarDetalleRemesa", 0)
+            Assert.Equal("B60", Convert.ToString(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Rx_batch").Value))
             frm.Close()
         End Using
     End Sub
