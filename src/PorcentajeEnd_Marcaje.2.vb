@@ -303,13 +303,14 @@ Partial Class PorcentajeEnd_Marcaje
 
         gbResumenBatchAmbito = New GroupBox() With {
             .Text = "Resumen batches (asunto completo)",
-            .Dock = DockStyle.Fill,
+            .Dock = DockStyle.Right,
+            .Width = 280,
             .Padding = New Padding(6)
         }
         gbResumenBatchAmbito.Controls.Add(pnlResumenBatchCont)
-        ' The batch summary group is built hidden and is not added to any parent in this method.
-        ' btVolverResumenBatch inside it also starts hidden.
-        gbResumenBatchAmbito.Visible = False
+        ' The batch summary sits at the right of the scope group, whose grid fills the rest.
+        ' btVolverResumenBatch inside it starts hidden.
+        gbAmbitoMarcaje.Controls.Add(gbResumenBatchAmbito)
 
         btRecalcular = New Button() With {
             .Text = "Recalcular ahora",

@@ -326,6 +326,13 @@ Public Class Trabajos_J27_J42
             Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
             PulsarMarcaje(frm, av, "OnFiltrarDetalleRemesa", 0)
             Assert.Equal("B60", Convert.ToString(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Rx_batch").Value))
+            ' «Recalcular» carga el resumen de batches, que está en la ventana: 2 batches de Rx.
+            Llamar(frm, "OnRecalcular", Nothing, EventArgs.Empty)
+            Esperar(Function() CType(Valor(frm, "btRecalcular"), Button).Enabled AndAlso Not CBool(Valor(frm, "_cargando")), 15000)
+            Dim rb = CType(Valor(frm, "dgvResumenBatchAmbito"), DataGridView)
+            Assert.Same(frm, rb.FindForm())
+            Assert.True(rb.Visible)
+            Assert.Equal(2, CInt(rb.Rows(0).Cells("Rx").Value))
             frm.Close()
         End Using
     End Sub
