@@ -779,8 +779,10 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                                        End Sub
             ' Setting CancelButton makes Esc click btCerrar. On the data step that cancels, but on
             ' the results step Esc starts the confirm-and-save flow instead of dismissing the
-            ' dialog.
+            ' dialog. CancelButton also gives btCerrar DialogResult Cancel, which would close the
+            ' dialog at the save's first Await, so the button's own handler closes it instead.
             dlg.CancelButton = btCerrar
+            btCerrar.DialogResult = DialogResult.None
             dlg.ShowDialog(owner)
             ' Always returns r, whether the dialog was saved, cancelled or closed from the title
             ' bar.

@@ -485,6 +485,23 @@ Public Class Trabajos_J27_J42
             Llamar(frm, "OnCargarDetalle", Nothing, EventArgs.Empty)
             Esperar(Function() Not CBool(Valor(frm, "_cargando")) AndAlso CStr(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Visual_informe").Value) <> "", 15000)
             Assert.Equal("INF-919310", CStr(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Visual_informe").Value))
+            ' «Añadir selección a informe» con W3: el diálogo graba ACEPTADO y cierra, el marcaje avisa del vínculo y «Deshacer» lo quita.
+            av.Respuesta = DialogResult.Yes
+            av.Acciones("Informe END - resultados") = Sub(d)
+                                                          If Not Controles(Of Button)(d).Any(Function(b) b.Text = "Continuar") Then d.DialogResult = DialogResult.Yes : d.Close() : Return
+                                                          Pulsar(d, "Continuar")
+                                                          Pulsar(d, "ACEPTADO")
+                                                          d.BeginInvoke(New Action(Sub() Pulsar(d, "Cerrar")))
+                                                      End Sub
+            CType(Valor(frm, "cboEndPct100"), ComboBox).SelectedItem = "Visual"
+            Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(2)))
+            PulsarMarcaje(frm, av, "OnAnadirSeleccionInforme", 3)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Informe INF-919310: 1 unión(es) vinculada(s)"))
+            Const SqlW3 = "SELECT COUNT(*) FROM gstpr_wm_end_requeridos rq JOIN gstpr_wm_end_requeridos_r_i ri ON ri.id_end_requerido = rq.id_end_requerido AND ri.f_eliminar IS NULL " &
+                          "WHERE rq.f_eliminar IS NULL AND rq.id_union = @p0 AND ri.id_end_informe = @p1"
+            Assert.Equal("1", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            PulsarMarcaje(frm, av, "OnDeshacer", 2)
+            Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
             frm.Close()
         End Using
     End Sub
