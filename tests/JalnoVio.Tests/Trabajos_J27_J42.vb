@@ -312,6 +312,27 @@ Public Class Trabajos_J27_J42
             PulsarMarcaje(frm, av, "OnDeshacer", 1)
             Assert.DoesNotContain(av.Textos, Function(t) t.Contains("Error"))
             Assert.Contains(av.Textos, Function(t) t.Contains("No hay ninguna acción que deshacer."))
+            ' Batch B61 y después «Ver uniones» de una remesa: la remesa sustituye al batch y W1 muestra su batch B60.
+            Dim fn = CType(Valor(frm, "_funciones"), Funciones)
+            Dim idB60 = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B60', @p0, @p1, 10, 3, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Dim idB61 = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B61', @p0, @p1, 10, 3, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Bd.Ejecutar("INSERT INTO DodoM_porcentaje_end_batch_union (id_union, id_batch, posicion_en_batch) VALUES (@p0, @p1, 1), (@p2, @p3, 1)", o.Uniones(0), idB60, o.Uniones(1), idB61)
+            Dim idRemesa = CrearRemesa(fn, o, 3)
+            Esperado(PorcentajeEndMarcajeAcciones.AnadirUnionesSeleccionRemesaAsync(fn, Usuario, {(o.Uniones(0), 3, "sin_marcar"), (o.Uniones(1), 3, "sin_marcar")}, idRemesa, 0))
+            Llamar(frm, "CargarComboBatch")
+            Llamar(frm, "RefrescarComboRemesaMarcaje", idRemesa)
+            CType(Valor(frm, "selBatch"), SelectorLista).SeleccionarPorId(idB61)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            PulsarMarcaje(frm, av, "OnFiltrarDetalleRemesa", 0)
+            Assert.Equal("B60", Convert.ToString(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Rx_batch").Value))
+            ' «Recalcular» carga el resumen de batches, que está en la ventana: 2 batches de Rx.
+            Llamar(frm, "OnRecalcular", Nothing, EventArgs.Empty)
+            Esperar(Function() CType(Valor(frm, "btRecalcular"), Button).Enabled AndAlso Not CBool(Valor(frm, "_cargando")), 15000)
+            Dim rb = CType(Valor(frm, "dgvResumenBatchAmbito"), DataGridView)
+            Assert.Same(frm, rb.FindForm())
+            Assert.True(rb.Visible)
+            Assert.Equal(2, CInt(rb.Rows(0).Cells("Rx").Value))
             frm.Close()
         End Using
     End Sub
@@ -464,6 +485,23 @@ Public Class Trabajos_J27_J42
             Llamar(frm, "OnCargarDetalle", Nothing, EventArgs.Empty)
             Esperar(Function() Not CBool(Valor(frm, "_cargando")) AndAlso CStr(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Visual_informe").Value) <> "", 15000)
             Assert.Equal("INF-919310", CStr(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Visual_informe").Value))
+            ' «Añadir selección a informe» con W3: el diálogo graba ACEPTADO y cierra, el marcaje avisa del vínculo y «Deshacer» lo quita.
+            av.Respuesta = DialogResult.Yes
+            av.Acciones("Informe END - resultados") = Sub(d)
+                                                          If Not Controles(Of Button)(d).Any(Function(b) b.Text = "Continuar") Then d.DialogResult = DialogResult.Yes : d.Close() : Return
+                                                          Pulsar(d, "Continuar")
+                                                          Pulsar(d, "ACEPTADO")
+                                                          d.BeginInvoke(New Action(Sub() Pulsar(d, "Cerrar")))
+                                                      End Sub
+            CType(Valor(frm, "cboEndPct100"), ComboBox).SelectedItem = "Visual"
+            Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(2)))
+            PulsarMarcaje(frm, av, "OnAnadirSeleccionInforme", 3)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Informe INF-919310: 1 unión(es) vinculada(s)"))
+            Const SqlW3 = "SELECT COUNT(*) FROM gstpr_wm_end_requeridos rq JOIN gstpr_wm_end_requeridos_r_i ri ON ri.id_end_requerido = rq.id_end_requerido AND ri.f_eliminar IS NULL " &
+                          "WHERE rq.f_eliminar IS NULL AND rq.id_union = @p0 AND ri.id_end_informe = @p1"
+            Assert.Equal("1", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            PulsarMarcaje(frm, av, "OnDeshacer", 2)
+            Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
             frm.Close()
         End Using
     End Sub
@@ -808,6 +846,16 @@ Public Class Trabajos_J27_J42
         Dim idRemesa = CrearRemesa(fn, o, 1, Date.Today)
         Esperado(PorcentajeEndMarcajeAcciones.AnadirUnionesSeleccionRemesaAsync(fn, Usuario, {(o.Uniones(0), 1, "marcado"), (o.Uniones(1), 1, "marcado")}, idRemesa, 0))
         Dim codRemesa = Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa = @p0", idRemesa)
+        ' W1 con informe aceptado (ningún sector rechazado suyo) y, en otro asunto, un sector rechazado.
+        Bd.Ejecutar("DELETE FROM gstpr_wm_end_informes WHERE cod_end_informe = 'INF-919420'")
+        Dim idInf = PorcentajeEndMarcajeAcciones.CrearInformeEnd(fn, Usuario, o.IdAsunto, "INF-919420", 0, New Date(2025, 4, 2)).ok
+        Dim idReqW1 = Id("SELECT id_end_requerido FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_end = 1 AND id_union = @p0", o.Uniones(0))
+        Assert.Equal(1, Esperado(PorcentajeEndMarcajeAcciones.VincularRequeridosInformeAsync(fn, Usuario, o.IdAsunto, idInf, {idReqW1})).Item1)
+        Dim otra = PrepararObra(919421, 1)
+        Dim idReqOtra = Id("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, e_crear, f_crear) VALUES (@p0, 1, @p1, NOW()) RETURNING id_end_requerido", otra.Uniones(0), Usuario)
+        Dim idRiOtra = Id("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, f_crear) VALUES (@p0, NOW()) RETURNING id_end_requerido_r_i", idReqOtra)
+        Bd.Ejecutar("DELETE FROM gstpr_wm_end_sectores WHERE e_crear = 'J42'")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido_r_i, id_end_requerido, resultado, e_crear, f_crear) VALUES (@p0, @p1, '0', 'J42', NOW())", idRiOtra, idReqOtra)
         Using av As New Avisos()
             Dim f As New PorcentajeEnd_InformeAreas With {._asunto = o.IdAsunto, ._auth_id = Usuario, ._id_cliente = 1}
             av.Conservar(f)
@@ -822,6 +870,8 @@ Public Class Trabajos_J27_J42
             Dim req = filas.AsEnumerable().GroupBy(Function(r) CStr(r("cod_end"))).ToDictionary(Function(g) g.Key, Function(g) g.Sum(Function(r) CInt(r("uniones"))))
             Assert.Equal(4, req("Rx"))
             Assert.Equal(4, req("Visual"))
+            ' Ejecución: Informe/liberadas de Visual cuenta W1.
+            Assert.Equal(1, filas.AsEnumerable().Where(Function(r) Convert.ToString(r("cod_end")) = "Visual").Sum(Function(r) CInt(r("informe_liberadas"))))
             ' Spool: un segmento (el spool de las 4 uniones).
             tc.SelectedTab = CType(Valor(f, "_tabSpool"), TabPage)
             Esperar(Function() CType(Valor(f, "dgvAnalisisSpool"), DataGridView).Rows.Count > 0, 15000)
@@ -836,6 +886,9 @@ Public Class Trabajos_J27_J42
             Llamar(f, "OnCalcularMetricasReglasClick", Nothing, EventArgs.Empty)
             Esperar(Function() CBool(Valor(f, "_combinacionesMetricasCargadas")), 15000)
             Assert.True(CBool(Valor(f, "_combinacionesMetricasCargadas")))
+            ' La regla Visual cuenta W1 (informe aceptado) como ensayada, sea cual sea el otro asunto.
+            Dim visual = CType(CType(Valor(f, "dgvCombinaciones"), DataGridView).DataSource, DataTable).AsEnumerable().Single(Function(r) CStr(r("cod_end")) = "Visual")
+            Assert.Equal(1, CInt(visual("ensayos_realizados")))
             ' Remesas: el cuadro del rango de hoy y su exportación a Excel.
             tc.SelectedTab = CType(Valor(f, "_tabRemesas"), TabPage)
             Dim dgvRem = CType(Valor(f, "dgvRemesasResumen"), DataGridView)
