@@ -411,7 +411,7 @@ BEGIN
            SUM(IFNULL(dia.diametro_centesimal, 0))
       FROM gstpr_wm_tramos t
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_asunto
-      JOIN gstpr_wm_uniones u ON u.id_tramo = t.id_tramo AND u.f_eliminar IS NULL AND IFNULL(u.f_anular, 0) = 0
+      JOIN gstpr_wm_uniones u ON u.id_tramo = t.id_tramo AND u.f_eliminar IS NULL AND u.f_anular IS NULL
       LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union = u.id_union AND g.f_eliminar IS NULL
       LEFT JOIN gstpr_iso_diametros dia ON dia.id_diametro = g.diametro
       LEFT JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL
