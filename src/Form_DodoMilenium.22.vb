@@ -52,7 +52,7 @@ Partial Public Class Form_DodoMilenium
     IFNULL(CONVERT(t.cod_tramo USING latin1), '') AS cod_tramo,
     u.cod_union,
     u.id_union,
-    CASE WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN (10,13,31)) THEN 'BRIDADA' ELSE 'SOLDADA' END AS tipo_produccion,
+    CASE WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN " & BridasParAprieteConsultas.SqlTipoUnionBridadaInList & ") THEN 'BRIDADA' ELSE 'SOLDADA' END AS tipo_produccion,
     IFNULL(tu.tipo_union, '') AS tipo_union,
     IFNULL(esp.cod_especificacion, '') AS cod_especificacion,
     IFNULL(CAST(dia.diametro_pulgadas AS CHAR), '') AS diametro,
@@ -80,7 +80,7 @@ Partial Public Class Form_DodoMilenium
         THEN rem.id_end_remesa END) AS n_remesas,
     CASE
         WHEN p.id_union IS NULL THEN 'sin fila producción'
-        WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN (10,13,31)) THEN 'bridada sin fecha embridado/apriete'
+        WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN " & BridasParAprieteConsultas.SqlTipoUnionBridadaInList & ") THEN 'bridada sin fecha embridado/apriete'
         WHEN p.fecha_soldado IS NULL OR YEAR(IFNULL(p.fecha_soldado, '1900-01-01')) <= 1 THEN 'sin fecha_soldado'
         ELSE 'sin soldador'
     END AS motivo_sin_produccion,
@@ -180,7 +180,7 @@ LEFT JOIN empleados emp_sold
 WHERE u.f_eliminar IS NULL
   AND u.f_anular IS NULL
   AND NOT (
-        CASE WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN (10,13,31)) THEN
+        CASE WHEN (bg.id_union IS NOT NULL OR IFNULL(tu.id_tipo_union, 0) IN " & BridasParAprieteConsultas.SqlTipoUnionBridadaInList & ") THEN
             (p.id_union IS NOT NULL AND (
                    (p.fecha_embridado IS NOT NULL AND YEAR(IFNULL(p.fecha_embridado, '1900-01-01')) > 1)
                 OR (p.fecha_apriete   IS NOT NULL AND YEAR(IFNULL(p.fecha_apriete,   '1900-01-01')) > 1)))
