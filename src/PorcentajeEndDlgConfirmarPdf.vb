@@ -75,7 +75,7 @@ Public NotInheritable Class PorcentajeEndDlgConfirmarPdf
                 .Format = DateTimePickerFormat.Short,
                 .Value = fechaStart
             }
-            Dim cmb = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill}
+            Dim cmb = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill, .BindingContext = New BindingContext()}
             If funciones IsNot Nothing AndAlso dtLaboratorios IsNot Nothing Then
                 funciones.cargar_combobox2(cmb, dtLaboratorios, "cod", "id")
             End If

@@ -67,8 +67,8 @@ Public NotInheritable Class PorcentajeEndDlgEditarRemesa
 
             Dim txtNombre As New TextBox() With {.Text = datos.CodRemesa, .Dock = DockStyle.Fill}
             Dim dtpFecha As New DateTimePicker() With {.Value = datos.Fecha, .Format = DateTimePickerFormat.Short, .Dock = DockStyle.Fill}
-            Dim cmbLab As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill}
-            Dim cmbVent As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill}
+            Dim cmbLab As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill, .BindingContext = New BindingContext()}
+            Dim cmbVent As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill, .BindingContext = New BindingContext()}
             funciones.cargar_combobox2(cmbLab, laboratorios, "cod", "id")
             funciones.cargar_combobox2(cmbVent, ventanas, "cod", "id")
             If datos.IdLaboratorio > 0 Then

@@ -420,6 +420,16 @@ Public Class Trabajos_J27_J42
                                                End Sub
             Llamar(frm, "OnAbrirItemRemesaSeleccionada", Nothing, EventArgs.Empty)
             Assert.Equal("IT-919290", Escalar("SELECT cod_item FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union = @p0 AND id_end = 1", o.Uniones(0)))
+            ' «Editar remesa» abre con su laboratorio, su ventana y su inspector, no con los primeros de las listas.
+            Bd.Ejecutar("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES ('A-919290', 'LB')")
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES ('A')")
+            Dim abierto = ""
+            av.Acciones("Editar remesa") = Sub(d)
+                                               abierto = String.Join("|", Controles(Of ComboBox)(d).Take(2).Select(Function(c) c.Text)) & "|" & Controles(Of CheckedListBox)(d).Single().CheckedItems.Count
+                                               d.Close()
+                                           End Sub
+            PorcentajeEndDlgEditarRemesa.Mostrar(frm, CType(Valor(frm, "_funciones"), Funciones), Usuario, idRemesa)
+            Assert.Equal("LAB-919290|V1|1", abierto)
             frm.Close()
         End Using
     End Sub
@@ -532,6 +542,9 @@ Public Class Trabajos_J27_J42
             Dim msgVer = PorcentajeEndMarcajeAcciones.AbrirPdfInformeEnd(o.IdAsunto, Usuario, 1, fn, idInforme, False, 0, frm)
             Assert.True(IO.File.Exists(descarga), descarga & " " & msgVer)
             Assert.Equal(New IO.FileInfo(ruta).Length, New IO.FileInfo(descarga).Length)
+            ' La confirmación de datos del PDF abre con el laboratorio dado, no con el primero de la lista.
+            Bd.Ejecutar("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES ('A-919320', 'LB')")
+            Assert.Equal(idLab, PorcentajeEndDlgConfirmarPdf.Mostrar(frm, "", analisis, "", Date.Today, idLab, PorcentajeEndAsuntoConsultas.CargarLaboratoriosEnd(), fn).IdLaboratorio)
             frm.Close()
         End Using
     End Sub
