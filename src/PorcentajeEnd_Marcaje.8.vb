@@ -79,8 +79,10 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' Re-applying the same exclusive type leaves the filters alone. For that case the caller's
         ' own clearing steps do the work.
         If _tipoFiltroExclusivo = tipo Then Return
-        ' Leaving the batch scope also clears the batch picker, since only one exclusive scope is kept.
-        If _tipoFiltroExclusivo = 1 Then LimpiarFiltrosExclusivosDetalle()
+        ' Leaving an exclusive scope clears it, since only one is kept: a batch also takes its END
+        ' label and pivot with it, as when the picker is cleared by hand; a remesa, report or alcance its id.
+        If _tipoFiltroExclusivo = 1 Then LimpiarFiltrosExclusivosDetalle() : ActualizarLabelEndSeleccionado() : CargarSoloAmbitoAsync(False)
+        If _tipoFiltroExclusivo <> 0 Then LimpiarFiltrosExclusivosDetalle()
         ' The snapshot is taken only on the first switch from no exclusive filter. Going from
         ' batch to remesa keeps the state saved before the batch, so clearing returns to what the
         ' user had before any exclusive filter.

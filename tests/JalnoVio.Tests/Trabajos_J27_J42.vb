@@ -326,6 +326,11 @@ Public Class Trabajos_J27_J42
             Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
             PulsarMarcaje(frm, av, "OnFiltrarDetalleRemesa", 0)
             Assert.Equal("B60", Convert.ToString(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Rx_batch").Value))
+            ' También en el pivot, que vuelve a las 4 uniones del asunto, y en la etiqueta END, que deja el RX del batch.
+            Dim totalPivot = Function() CInt(CType(Valor(frm, "dgvAmbito"), DataGridView).Rows(0).Cells("total_uniones").Value)
+            Esperar(Function() totalPivot() = 4, 5000)
+            Assert.Equal(4, totalPivot())
+            Assert.Equal("-", CType(Valor(frm, "lblEndSeleccionado"), Label).Text)
             ' «Recalcular» carga el resumen de batches, que está en la ventana: 2 batches de Rx.
             Llamar(frm, "OnRecalcular", Nothing, EventArgs.Empty)
             Esperar(Function() CType(Valor(frm, "btRecalcular"), Button).Enabled AndAlso Not CBool(Valor(frm, "_cargando")), 15000)
@@ -333,6 +338,11 @@ Public Class Trabajos_J27_J42
             Assert.Same(frm, rb.FindForm())
             Assert.True(rb.Visible)
             Assert.Equal(2, CInt(rb.Rows(0).Cells("Rx").Value))
+            ' Con la remesa activa, el batch B60 la sustituye: el detalle lista solo W1.
+            CType(Valor(frm, "selBatch"), SelectorLista).SeleccionarPorId(idB60)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            Assert.Equal(o.Uniones(0), CInt(Assert.Single(GridDetalle(frm).Rows.Cast(Of DataGridViewRow)()).Cells("id_union").Value))
             frm.Close()
         End Using
     End Sub
