@@ -326,6 +326,11 @@ Public Class Trabajos_J27_J42
             Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
             PulsarMarcaje(frm, av, "OnFiltrarDetalleRemesa", 0)
             Assert.Equal("B60", Convert.ToString(GridDetalle(frm).Rows(FilaDe(GridDetalle(frm), o.Uniones(0))).Cells("Rx_batch").Value))
+            ' También en el pivot, que vuelve a las 4 uniones del asunto, y en la etiqueta END, que deja el RX del batch.
+            Dim totalPivot = Function() CInt(CType(Valor(frm, "dgvAmbito"), DataGridView).Rows(0).Cells("total_uniones").Value)
+            Esperar(Function() totalPivot() = 4, 5000)
+            Assert.Equal(4, totalPivot())
+            Assert.Equal("-", CType(Valor(frm, "lblEndSeleccionado"), Label).Text)
             ' «Recalcular» carga el resumen de batches, que está en la ventana: 2 batches de Rx.
             Llamar(frm, "OnRecalcular", Nothing, EventArgs.Empty)
             Esperar(Function() CType(Valor(frm, "btRecalcular"), Button).Enabled AndAlso Not CBool(Valor(frm, "_cargando")), 15000)
@@ -333,6 +338,11 @@ Public Class Trabajos_J27_J42
             Assert.Same(frm, rb.FindForm())
             Assert.True(rb.Visible)
             Assert.Equal(2, CInt(rb.Rows(0).Cells("Rx").Value))
+            ' Con la remesa activa, el batch B60 la sustituye: el detalle lista solo W1.
+            CType(Valor(frm, "selBatch"), SelectorLista).SeleccionarPorId(idB60)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            Assert.Equal(o.Uniones(0), CInt(Assert.Single(GridDetalle(frm).Rows.Cast(Of DataGridViewRow)()).Cells("id_union").Value))
             frm.Close()
         End Using
     End Sub
@@ -420,6 +430,16 @@ Public Class Trabajos_J27_J42
                                                End Sub
             Llamar(frm, "OnAbrirItemRemesaSeleccionada", Nothing, EventArgs.Empty)
             Assert.Equal("IT-919290", Escalar("SELECT cod_item FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union = @p0 AND id_end = 1", o.Uniones(0)))
+            ' «Editar remesa» abre con su laboratorio, su ventana y su inspector, no con los primeros de las listas.
+            Bd.Ejecutar("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES ('A-919290', 'LB')")
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES ('A')")
+            Dim abierto = ""
+            av.Acciones("Editar remesa") = Sub(d)
+                                               abierto = String.Join("|", Controles(Of ComboBox)(d).Take(2).Select(Function(c) c.Text)) & "|" & Controles(Of CheckedListBox)(d).Single().CheckedItems.Count
+                                               d.Close()
+                                           End Sub
+            PorcentajeEndDlgEditarRemesa.Mostrar(frm, CType(Valor(frm, "_funciones"), Funciones), Usuario, idRemesa)
+            Assert.Equal("LAB-919290|V1|1", abierto)
             frm.Close()
         End Using
     End Sub
@@ -532,6 +552,9 @@ Public Class Trabajos_J27_J42
             Dim msgVer = PorcentajeEndMarcajeAcciones.AbrirPdfInformeEnd(o.IdAsunto, Usuario, 1, fn, idInforme, False, 0, frm)
             Assert.True(IO.File.Exists(descarga), descarga & " " & msgVer)
             Assert.Equal(New IO.FileInfo(ruta).Length, New IO.FileInfo(descarga).Length)
+            ' La confirmación de datos del PDF abre con el laboratorio dado, no con el primero de la lista.
+            Bd.Ejecutar("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES ('A-919320', 'LB')")
+            Assert.Equal(idLab, PorcentajeEndDlgConfirmarPdf.Mostrar(frm, "", analisis, "", Date.Today, idLab, PorcentajeEndAsuntoConsultas.CargarLaboratoriosEnd(), fn).IdLaboratorio)
             frm.Close()
         End Using
     End Sub
