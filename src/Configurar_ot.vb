@@ -781,7 +781,7 @@ FROM DodoM_ots WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & " AND cod_
             funciones.insert_tabla(dt_ot_cliente_datos_requeridos, "DodoM_ots_datos_cliente")
 
             If tipo_filiacion_ot = "Tnp" Then
-                Dim num_tnp As String = funciones.Consulta_string("SELECT max(t.numero_tnp) + 1 as tnp FROM DodoM_ots as o LEFT JOIN DodoM_ots_tnps as t on t.id_ot=o.id_ot and t.f_eliminar IS NULL WHERE o.id_asunto = " & _asunto, "tnp")
+                Dim num_tnp As String = funciones.Consulta_string("SELECT IFNULL(max(t.numero_tnp),0) + 1 as tnp FROM DodoM_ots as o LEFT JOIN DodoM_ots_tnps as t on t.id_ot=o.id_ot and t.f_eliminar IS NULL WHERE o.id_asunto = " & _asunto, "tnp")
                 Dim id_tlp_tnp_estado As Integer = 1
                 Dim dt_ot_tnp As New DataTable
                 dt_ot_tnp.Columns.Add("id_ot")
@@ -1419,7 +1419,7 @@ ORDER BY cod_ot ASC;")
         If id_ot.Length > 0 Then
             Dim cod_carpeta As String = funciones.Consulta_string("SELECT CONCAT(cod_ot, '_', indice) as cod_ot FROM DodoM_ots WHERE id_ot = " & id_ot, "cod_ot")
             Dim cod_contrato_certificacion As String = funciones.Consulta_string("SELECT c.cod_contrato FROM DodoM_ots as o LEFT JOIN DodoM_contrato_cliente As c On c.id_asunto=o.id_asunto
-WHERE o.f_eliminar IS NULL AND o.id_ot = " & id_ot, "cod_contrato")
+WHERE o.f_eliminar IS NULL AND c.f_eliminar IS NULL AND o.id_ot = " & id_ot, "cod_contrato")
 
             _ruta = crear_directorio("\\nas.example\Parada\3.- Produccion\3_1 Control de Costes\Certificaciones\" & cod_contrato_certificacion.Replace("/", "_") & "\" & cod_carpeta & "\")
 
@@ -1442,7 +1442,7 @@ WHERE o.f_eliminar IS NULL AND o.id_ot = " & id_ot, "cod_contrato")
             Next
 
             Dim dialog As New OpenFileDialog
-            dialog.ShowDialog()
+            If dialog.ShowDialog() <> DialogResult.OK Then Exit Sub
             If dialog.FileName <> "" Then
                 Dim extension As String = dialog.FileName.Split(".")(dialog.FileName.Split(".").Count - 1)
 

@@ -7,18 +7,18 @@ Partial Public Class Funciones
         Dim todo_bien As Boolean = True
         Dim dt As New DataTable
         dt = Consulta_datatable("SET @id_ot= " & id_ot & ";
-WITH e as (SELECT e.id_ot, SUM(e.c_estimado)*p.precio_unitario as estimado
+WITH e as (SELECT e.id_ot, SUM(e.c_estimado*p.precio_unitario) as estimado
 FROM DodoM_norravex_ce_estimado as e
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=e.id_preciario
-WHERE e.f_eliminar IS NULL AND e.id_ot = @id_ot GROUP BY e.id_preciario),
-c as (SELECT c.id_ot, SUM(c.c_comprometido)*p.precio_unitario as comprometido
+WHERE e.f_eliminar IS NULL AND e.id_ot = @id_ot GROUP BY e.id_ot),
+c as (SELECT c.id_ot, SUM(c.c_comprometido*p.precio_unitario) as comprometido
 FROM DodoM_norravex_ce_comprometido as c
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=c.id_preciario
-WHERE c.f_eliminar IS NULL AND c.id_ot = @id_ot GROUP BY c.id_preciario),
-j as (SELECT j.id_ot, SUM(j.c_ejecutado)*p.precio_unitario as ejecutado
+WHERE c.f_eliminar IS NULL AND c.id_ot = @id_ot GROUP BY c.id_ot),
+j as (SELECT j.id_ot, SUM(j.c_ejecutado*p.precio_unitario) as ejecutado
 FROM DodoM_norravex_ce_ejecutado as j
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=j.id_preciario
-WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot GROUP BY j.id_preciario),
+WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot GROUP BY j.id_ot),
 h as (SELECT id_ot, SUM(hr) as hr, SUM(hcl) as hcl
 FROM DodoM_partes_horas_datos 
 WHERE f_eliminar IS NULL AND id_ot = @id_ot GROUP BY id_ot)

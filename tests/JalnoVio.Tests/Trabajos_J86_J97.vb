@@ -589,7 +589,10 @@ Public Class Trabajos_J86_J97
                 ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
                 Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
                 Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                ' Ejecutado en dos líneas del preciario (2 × 12 + 1 × 30): «Datos Economicos» da el total de la OT.
+                Bd.Ejecutar("INSERT INTO DodoM_norravex_ce_ejecutado (id_ot, id_preciario, c_ejecutado) VALUES (@p0, @p1, 2), (@p0, @p2, 1)", ot, Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "71", asunto, 12), Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "72", asunto, 30))
                 Pulsar(btOrden)
+                Assert.Equal(54D, CDec(Buscar(Of TextBox)(frm, "tb_ejecutado").Text))
 
                 ' Fechas: inicio (en curso), fin (terminada) y «continua» quita el fin.
                 Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 4, 7)
@@ -614,6 +617,10 @@ Public Class Trabajos_J86_J97
                 Pulsar(Buscar(Of Button)(frm, "bt_eliminar"))
                 Assert.True(dlg.Contiene("La ot seleccionada se ha eliminado"))
                 Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_ots WHERE id_ot=@p0", ot))
+
+                ' La primera Tnp del asunto lleva el número 1.
+                Buscar(Of RadioButton)(frm, "rb_tnp").Checked = True
+                Assert.Equal("1", Txt("SELECT IFNULL(numero_tnp,'') FROM DodoM_ots_tnps WHERE id_ot=@p0", CrearOt(frm, "TNP-" & asunto, dlg)))
             Finally
                 frm.Close()
             End Try
@@ -624,6 +631,8 @@ Public Class Trabajos_J86_J97
     Public Sub J92_Documento_de_ot_en_la_carpeta_del_contrato_y_ots_por_contrato()
         Dim asunto = NuevoAsunto()
         Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato", asunto, 1, "CTR/" & asunto)
+        ' Copia eliminada del contrato (la que deja Configurar_Asunto al modificarlo): el documento no va a su carpeta.
+        Nuevo("DodoM_contrato_cliente", "id_asunto, id_cliente, cod_contrato, f_eliminar", asunto, 1, "CTR/" & asunto & "-V0", Date.Now)
         Using dlg As New Dialogos()
             Dim frm = AbrirOt(asunto)
             Try
@@ -633,6 +642,10 @@ Public Class Trabajos_J86_J97
                 Dim origen = Path.Combine(Path.GetTempPath(), "oferta_" & asunto & ".pdf")
                 File.WriteAllText(origen, "oferta " & asunto)
                 Buscar(Of TextBox)(frm, "tb_observaciones").Text = "Oferta firmada"
+                ' Cancelar el diálogo de fichero no guarda nada.
+                dlg.Manejador = Sub(f) f.DialogResult = DialogResult.Cancel
+                Pulsar(Buscar(Of Button)(frm, "bt_añadir_documento"))
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_norravex_documentacion WHERE id_ot=@p0", ot))
                 dlg.Manejador = Sub(f)
                                     If f.GetType().Name <> "MessageBoxForm" Then ElegirFichero(f, origen)
                                 End Sub
