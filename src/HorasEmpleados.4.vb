@@ -184,9 +184,9 @@ Partial Public Class HorasEmpleados
             txt_obs = ctrl
             id_parte = fc.id_dato(txt_obs.Text)
         Next
-        ' The text must contain "d" with the source report's date after it, in short-date format.
+        ' The text is "(id) Parte dia yyyy-MM-dd", as cargar_partes lists it; its fourth word is the source report's date.
         ' Duplicating onto that same date is refused.
-        If dtp_fecha.Value.ToShortDateString = txt_obs.Text.Split("d")(1) Then
+        If dtp_fecha.Value.ToString("yyyy-MM-dd") = txt_obs.Text.Split(" ")(3) Then
             MsgBox("No puede duplicar el mismo parte en el mismo día. Proceso cancelado")
             Exit Sub
         End If

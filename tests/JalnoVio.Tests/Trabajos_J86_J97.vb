@@ -752,6 +752,13 @@ Public Class Trabajos_J86_J97
                         Ctl(Of Button)(frm, "bt_desglose_ot").PerformClick()
                         Assert.Equal(p.Operario, Convert.ToInt32(Filas(resumen).Single().Cells("cod_empleado").Value))
 
+                        ' Duplicarlo en su propio día, con el texto que la lista pone en la caja, se rechaza.
+                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & parte & ") Parte dia 2025-06-10"
+                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 10)
+                        Ctl(Of Button)(frm, "bt_duplicar_parte").PerformClick()
+                        Assert.True(dlg.Contiene("No puede duplicar el mismo parte en el mismo día"))
+                        Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-10'", p.Jefe))
+
                         ' Duplicar el parte elegido en la lista a otro día.
                         Dim tbParte = Buscar(Of TextBox)(frm, "tb_parte_trabajo")
                         tbParte.Text = "(" & parte & ") Parte dia 2025-06-10 00:00:00"
