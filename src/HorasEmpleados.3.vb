@@ -70,7 +70,7 @@ Partial Public Class HorasEmpleados
         ' "S" ticks Grabar and "N" clears it. Any other result, including no matching row, keeps
         ' the state crear_cuadro_herramienta gave the box.
         Dim resultado = funciones.Consulta_string("SELECT IF(cc.tipo_m_obra='Directo','S','N')  as grabar FROM DodoM_categoria_cliente_asunto as c 
-LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_categoria_cliente WHERE c.cod_empleado = " & nombre & " AND c.id_asunto = " & _asunto, "grabar")
+LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_categoria_cliente WHERE c.f_eliminar IS NULL AND c.cod_empleado = " & nombre & " AND c.id_asunto = " & _asunto, "grabar")
         If resultado = "N" Then
             ck_grabar.Checked = False
         ElseIf resultado = "S" Then

@@ -200,6 +200,7 @@ WHERE r.f_eliminar IS NULL AND r.id_ot IN (" & id_ot & ");")
                 Dim i = dt_preciario_v.Rows.IndexOf(datarow)
                 Dim bt_preciario_v = New Button
                 bt_preciario_v = cl_funciones.crear_cuadro_herramienta(5, "bt_" & datarow("id_preciario"), "(" & datarow("id_preciario") & ") " & datarow("cod_linea"), 0, 1)
+                AddHandler bt_preciario_v.Click, AddressOf seleccionar_boton_unico
 
                 Dim bt_presupuestado As New Button
                 bt_presupuestado = cl_funciones.crear_cuadro_herramienta(5, "bt_ot_cantidad" & datarow("id_preciario"), "", 0, 1)
@@ -323,7 +324,7 @@ WHERE r.f_eliminar IS NULL AND r.id_ot IN (" & id_ot & ");")
 
         Dim dt_ot_v As New DataTable
         dt_ot_v = cl_funciones.Consulta_datatable("SELECT r.id_ot, CONCAT(o.cod_ot, ' - ', o.indice) as cod_ot FROM DodoM_norravex_equipos_ots_produccion as r 
-LEFT JOIN DodoM_ots as o on o.id_ot=r.id_ot and o.f_eliminar IS NULL
+JOIN DodoM_ots as o on o.id_ot=r.id_ot and o.f_eliminar IS NULL
 WHERE r.f_eliminar IS NULL AND r.id_unidad_equipo = " & id_equipo_v)
         Dim filas_ot = 3
         If dt_ot_v.Rows.Count >= 3 Then

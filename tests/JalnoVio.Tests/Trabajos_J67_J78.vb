@@ -325,6 +325,10 @@ Public Class Trabajos_J67_J78
         Dim o = NuevaObra(0)
         Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto", "OT" & o.Asunto, 1, o.Asunto)
         Dim linea = Nuevo("gstpr_prod_preciario", "linea, descripcion, id_asunto", "9", "Prefabricado J23", o.Asunto)
+        ' Otra OT del equipo, ya eliminada en Configurar_ot, y otra línea ya vinculada a la OT.
+        Nuevo("DodoM_norravex_equipos_ots_produccion", "id_ot, id_unidad_equipo", Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, f_eliminar", "OTB" & o.Asunto, 1, o.Asunto, Date.Now), o.UnidadEquipo)
+        Dim linea2 = Nuevo("gstpr_prod_preciario", "linea, descripcion, id_asunto", "10", "Montaje J68", o.Asunto)
+        Nuevo("DodoM_ots_lineas_preciario", "id_ot, id_preciario", ot, linea2)
         Dim tipoTarea = Nuevo("DodoM_tipificado_tareas_tipo", "descripcion", "Tipo J23 " & o.Asunto)
         Using dlg As New Dialogos()
             ' El diálogo de tipo de tarea: se marca el tipo de la prueba y se acepta.
@@ -346,6 +350,12 @@ Public Class Trabajos_J67_J78
                 Buscar(Of TextBox)(Buscar(Of TableLayoutPanel)(frm, "tlp_filtro_preciario"), "tb_ot").Text = "(" & linea & ")"
                 Pulsar(Buscar(Of Button)(frm, "bt_vincular_preciario"))
                 Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_ots_lineas_preciario WHERE f_eliminar IS NULL AND id_ot=@p0 AND id_preciario=@p1", ot, linea))
+                ' La OT eliminada no sale entre las vinculadas; una línea se marca y se desvincula.
+                Assert.Single(Todos(Of Button)(Buscar(Of GroupBox)(frm, "gb_ot_v")))
+                Pulsar(BotonId(Buscar(Of GroupBox)(frm, "gb_ot_v"), ot))
+                Pulsar(BotonId(Buscar(Of GroupBox)(frm, "gb_preciario_v"), linea))
+                Pulsar(Buscar(Of Button)(frm, "bt_desvincular_preciario"))
+                Assert.Equal(linea2.ToString(), Txt("SELECT GROUP_CONCAT(id_preciario) FROM DodoM_ots_lineas_preciario WHERE f_eliminar IS NULL AND id_ot=@p0", ot))
                 ' Nueva tarea del equipo, con su tipo, y vínculo con el isométrico.
                 Pulsar(Buscar(Of Button)(frm, "bt_tareas_equipo"))
                 Buscar(Of TextBox)(frm, "tb_tareas").Text = "Montaje J23"

@@ -797,6 +797,7 @@ Public Class Trabajos_J86_J97
             Sub()
                 Dim p = NuevosPartes()
                 Dim cat = Nuevo("gstpr_prod_categorias_clientes", "categoria_cliente, tipo_m_obra, id_cliente", "OFICIAL J94", "Directo", 1)
+                Dim peon = Nuevo("gstpr_prod_categorias_clientes", "categoria_cliente, tipo_m_obra, id_cliente", "PEON J94", "Indirecto", 1)
                 Using dlg As New Dialogos()
                     Dim frm = AbrirHoras(p)
                     Try
@@ -813,6 +814,14 @@ Public Class Trabajos_J86_J97
                         Assert.Equal(cat, Id("SELECT id_categoria_cliente FROM DodoM_categoria_cliente_asunto WHERE cod_empleado=@p0 AND id_asunto=@p1 AND f_eliminar IS NULL", p.Operario, p.Asunto))
                         Assert.Equal(SystemColors.Control, btDatos.BackColor)
                         Assert.True(de.IsDisposed)
+                        ' Pasa a PEON (Indirecto): al volver a añadirlo, «Grabar» sigue la categoría viva.
+                        btDatos.PerformClick()
+                        Esperar()
+                        ClicRaton(Todos(Of Button)(Application.OpenForms.OfType(Of DatosEmpleados)().Single()).Single(Function(b) b.Name = peon.ToString()))
+                        Buscar(Of Button)(gb, "bt_eliminar").PerformClick()
+                        Ctl(Of TextBox)(frm, "tb_empleado").Text = p.TextoOperario
+                        Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
+                        Assert.False(Buscar(Of CheckBox)(Buscar(Of GroupBox)(frm, p.Operario.ToString()), "ck").Checked)
                     Finally
                         frm.Close()
                     End Try
