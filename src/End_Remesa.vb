@@ -849,7 +849,7 @@ DEALLOCATE PREPARE stmt;"
 SET @id_asunto =" & asunto & ";
 SELECT u.id_union, u.id_isometrico, r.id_end_requerido, r.id_end_requerido_r_i, m.fecha_end, i.asunto, d.cod_ubicacion, 
 r.etiqueta, i.cod_unidad, '' as Num_OT, i.cod_isometrico, r.cod_end, u.cod_union, d.tipo_union, 
-CONCAT(d.diametro_pulgadas, ' ""') as diametro, d.`schedule`, d.material, p.weld1 as Soldador, CONCAT(r.observaciones, ' - ', d.tie_in) as observaciones,
+d.diametro_pulgadas as diametro, d.`schedule`, d.material, p.weld1 as Soldador, CONCAT(r.observaciones, ' - ', d.tie_in) as observaciones,
 d.cod_especificacion, lab.laboratorio, r.end_abreviatura, rem_hdr.cod_end_remesa
 FROM gstpr_wm_uniones as u
 LEFT JOIN 

@@ -152,7 +152,7 @@ GROUP BY u.id_union, r.id_end_requerido;"
         LEFT JOIN gstpr_wm_uniones_especificacion as e on e.id_especificacion=g.cod_especificacion
         LEFT JOIN DodoM_circuitos_datos_pruebas as p on p.id_circuito=c.id_circuito and p.f_eliminar IS NULL
         LEFT JOIN DodoM_circuitos_categoria as cc on cc.id_circ_categoria=p.id_circ_categoria
-        LEFT JOIN DodoM_combinaciones_wps_hash as w on w.id_especificacion=g.cod_especificacion AND w.id_tipo_union = g.tipo_union AND w.id_tipo_conexion_union = g.tipo_conexion AND w.f_eliminar IS NULL
+        LEFT JOIN DodoM_combinaciones_wps_hash as w on w.id_especificacion=g.cod_especificacion AND w.id_tipo_union = g.tipo_union AND w.f_eliminar IS NULL
         LEFT JOIN gstpr_calidad_wps as cw on cw.id_wps=w.id_wps
         LEFT JOIN gstpr_calidad_material_base as b1 on b1.id_material_base=cw.metal_aportacion_varilla
         LEFT JOIN gstpr_calidad_material_base as b2 on b2.id_material_base=cw.metal_aportacion_electrodo

@@ -115,7 +115,7 @@ Public Module InformeVisualRemesaConsultas
         sb.AppendLine("    insp.nombre AS nombre_inspector,")
         ' DISTINCT stops the report join from inflating the count. A batch with no live welds gets
         ' 0 here, which ClasificarEstado reports as "Sin uniones".
-        sb.AppendLine("    COUNT(DISTINCT ri.id_end_requerido) AS n_uniones,")
+        sb.AppendLine("    COUNT(DISTINCT rq.id_end_requerido) AS n_uniones,")
         ' Only one report is shown per batch. Each MAX is taken over its own column, so with
         ' several reports you get the highest id and the highest code.
         sb.AppendLine("    MAX(ri.id_end_informe) AS id_end_informe,")
@@ -170,6 +170,8 @@ Public Module InformeVisualRemesaConsultas
         sb.AppendLine("       ON insp.id_inspector = dri.id_inspector AND insp.f_eliminar IS NULL")
         sb.AppendLine("LEFT JOIN gstpr_wm_end_requeridos_r_i ri")
         sb.AppendLine("       ON ri.id_end_remesa = r.id_end_remesa AND ri.f_eliminar IS NULL")
+        sb.AppendLine("LEFT JOIN (gstpr_wm_end_requeridos rq INNER JOIN gstpr_wm_uniones u ON u.id_union = rq.id_union AND u.f_eliminar IS NULL)")
+        sb.AppendLine("       ON rq.id_end_requerido = ri.id_end_requerido AND rq.f_eliminar IS NULL")
         sb.AppendLine("LEFT JOIN gstpr_wm_end_informes inf")
         sb.AppendLine("       ON inf.id_end_informe = ri.id_end_informe AND inf.f_eliminar IS NULL")
         sb.AppendLine("WHERE r.f_eliminar IS NULL")

@@ -158,7 +158,7 @@ LEFT JOIN (SELECT lc.id_linea, f.cod_circ_fluido
 LEFT JOIN gstpr_wm_uniones_especificacion esp ON esp.id_especificacion = g.cod_especificacion
 LEFT JOIN DodoM_combinaciones_wps_hash w
   ON w.id_especificacion = g.cod_especificacion AND w.id_tipo_union = g.tipo_union
- AND w.id_tipo_conexion_union = g.tipo_conexion AND w.f_eliminar IS NULL
+ AND w.f_eliminar IS NULL
 LEFT JOIN gstpr_calidad_wps cw ON cw.id_wps = w.id_wps
 LEFT JOIN gstpr_calidad_material_base b1 ON b1.id_material_base = cw.metal_aportacion_varilla
 LEFT JOIN gstpr_calidad_material_base b2 ON b2.id_material_base = cw.metal_aportacion_electrodo

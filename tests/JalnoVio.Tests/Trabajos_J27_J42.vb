@@ -453,6 +453,10 @@ Public Class Trabajos_J27_J42
             Assert.Contains("|W1|", texto)
             Assert.Contains("|W2|", texto)
             Assert.Contains(o.Codigo & "-ISO-1", texto)
+            ' Ø (columna H) de la primera fila: 2".
+            Using fs = IO.File.OpenRead(ruta)
+                Assert.Equal(2.0, New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("END's").GetRow(5).GetCell(7).NumericCellValue)
+            End Using
             frm.Close()
         End Using
     End Sub
@@ -566,6 +570,8 @@ Public Class Trabajos_J27_J42
     <Fact>
     Public Sub J34_Excel_detalle_proyecto_y_Welding_Book()
         Dim o = PrepararObra(919340, 3)
+        ' Combinación WPS de la especificación y el tipo de unión, como la graba «Crear» (J49).
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_wps, id_especificacion, id_tipo_union, f_crear) VALUES (@p0, @p1, @p2, NOW())", o.IdWps, o.IdEsp, o.IdTipoUnion)
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "j19_wb")
         IO.Directory.CreateDirectory(dir)
         Dim rDetalle = IO.Path.Combine(dir, "detalle919340.xlsx"), rWb = IO.Path.Combine(dir, "wb919340.xlsx")
@@ -588,6 +594,7 @@ Public Class Trabajos_J27_J42
             Dim wb = TextoXlsx(rWb)
             Assert.Contains(o.Codigo & "-ISO-1", wb)
             Assert.Contains("S" & o.IdAsunto, wb)
+            Assert.Contains("|WPS-" & o.IdAsunto & "|", wb)
             frm.Close()
         End Using
     End Sub

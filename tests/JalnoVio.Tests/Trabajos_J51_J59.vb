@@ -166,9 +166,9 @@ Public Class Trabajos_J51_J59
         Bd.Ejecutar("UPDATE gstpr_wm_end_remesas SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
         Bd.Ejecutar("UPDATE gstpr_wm_end_informes SET f_eliminar = NOW() WHERE id_asunto = @p0", asunto)
         Bd.Ejecutar("INSERT IGNORE INTO asuntos (id_asunto, asunto) VALUES (@p0, 'PM26/955')", asunto)
-        Dim d = Datos.Nuevo(asunto, emp, 2, idEnd:=1)              ' Visual requerido en dos uniones soldadas
+        Dim d = Datos.Nuevo(asunto, emp, 3, idEnd:=1)              ' Visual requerido en tres uniones soldadas
         For Each u In d.Uniones : Datos.Caracteristicas(u.IdUnion) : Next
-        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET f_eliminar = NOW() WHERE id_end_requerido IN (@p0, @p1)", d.Uniones(0).IdRequerido, d.Uniones(1).IdRequerido)
+        Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos_r_i SET f_eliminar = NOW() WHERE id_end_requerido IN (@p0, @p1, @p2)", d.Uniones(0).IdRequerido, d.Uniones(1).IdRequerido, d.Uniones(2).IdRequerido)
         Dim idRemesa = Datos.Id("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto, f_crear) VALUES ('REM-VT-955', @p0, NOW()) RETURNING id_end_remesa", asunto)
         ' Remesa Visual de taller (características 93 y 94, como al crearla en el marcaje) con fecha de hoy (87).
         PorcentajeEndMarcajeAcciones.InsertarCaracteristicasRemesaMarcaje(New Funciones(asunto.ToString(), emp.ToString(), "0"), idRemesa, Nothing, 1, "S")
@@ -176,6 +176,8 @@ Public Class Trabajos_J51_J59
         For Each u In d.Uniones
             Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, f_crear, e_crear) VALUES (@p0, @p1, NOW(), @p2)", u.IdRequerido, idRemesa, emp)
         Next
+        ' La 3 se elimina («Eliminar unión…») después de añadirla a la remesa.
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_eliminar = NOW() WHERE id_union = @p0", d.Uniones(2).IdUnion)
         LorneRel_Credenciales.Guardar(emp, "visual@cliente.example", "Clave 955", False, True)
         InstalarPlantillaVisual()
         Dim carpeta = Path.Combine("C:\Solvirel_dodom\Control_Calidad\Inspeccion_Visual", "PM26_955")
@@ -187,6 +189,7 @@ Public Class Trabajos_J51_J59
             Dim grid = Campo(Of DataGridView)(f, "_dgv")
             Assert.Equal(1, grid.Rows.Count)
             Assert.Equal("Pendiente generar", grid.Rows(0).Cells("estado").Value)
+            Assert.Equal(2, CInt(grid.Rows(0).Cells("n_uniones").Value))
             Dim vt = "VT-Report-S-" & (Date.Today.Year Mod 100).ToString("00") & "-001"
             Assert.Equal(vt, grid.Rows(0).Cells("prox_nombre").Value)
             ' Generar: crea el informe VT, vincula y acepta las uniones, Excel + PDF.
