@@ -85,7 +85,7 @@ Public Class WeldingBookRapido
     IFNULL(s.`schedule`, rat.rating) AS `SCHEDULE`,
     ub.cod_ubicacion AS UBICACION,
     g.tie_in AS TIE_IN,
-    cw.procedimiento AS WPS,
+    IFNULL(wp.procedimiento, cw.procedimiento) AS WPS,
     REPLACE(IFNULL(pu.fecha_armado, pu.fecha_embridado), '/', '-') AS F_FABRICACION,
     pu.tubero1 AS TUBERO,
     REPLACE(pu.fecha_soldado, '/', '-') AS F_SOLDADO,
@@ -167,6 +167,7 @@ LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc1
 LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc2
   ON mc2.id_material_base = cw.metal_aportacion_electrodo AND mc2.id_asunto = " & a & "
 LEFT JOIN gstpr_wm_datos_produccion_union pu ON pu.id_union = u.id_union AND pu.f_eliminar IS NULL
+LEFT JOIN gstpr_calidad_wps wp ON wp.id_wps = pu.wps
 LEFT JOIN empleados es1 ON es1.cod_empleado = pu.soldador1
 LEFT JOIN empleados es2 ON es2.cod_empleado = pu.soldador2
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_configuracion cfg

@@ -570,8 +570,10 @@ Public Class Trabajos_J27_J42
     <Fact>
     Public Sub J34_Excel_detalle_proyecto_y_Welding_Book()
         Dim o = PrepararObra(919340, 3)
-        ' Combinación WPS de la especificación y el tipo de unión, como la graba «Crear» (J49).
-        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_wps, id_especificacion, id_tipo_union, f_crear) VALUES (@p0, @p1, @p2, NOW())", o.IdWps, o.IdEsp, o.IdTipoUnion)
+        ' Combinación WPS (otra) de la especificación y el tipo de unión, como la graba «Crear» (J49); W1 soldada sin WPS.
+        Dim idWpsC = Id("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0) RETURNING id_wps", "WPSC-" & o.IdAsunto)
+        Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_wps, id_especificacion, id_tipo_union, f_crear) VALUES (@p0, @p1, @p2, NOW())", idWpsC, o.IdEsp, o.IdTipoUnion)
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union p JOIN gstpr_wm_uniones u ON u.id_union = p.id_union SET p.wps = NULL WHERE u.id_isometrico = @p0 AND u.cod_union = 'W1'", o.IdIso)
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "j19_wb")
         IO.Directory.CreateDirectory(dir)
         Dim rDetalle = IO.Path.Combine(dir, "detalle919340.xlsx"), rWb = IO.Path.Combine(dir, "wb919340.xlsx")
@@ -595,6 +597,7 @@ Public Class Trabajos_J27_J42
             Assert.Contains(o.Codigo & "-ISO-1", wb)
             Assert.Contains("S" & o.IdAsunto, wb)
             Assert.Contains("|WPS-" & o.IdAsunto & "|", wb)
+            Assert.Contains("|WPSC-" & o.IdAsunto & "|", wb)
             frm.Close()
         End Using
     End Sub
