@@ -85,7 +85,7 @@ Public Class WeldingBookRapido
     IFNULL(s.`schedule`, rat.rating) AS `SCHEDULE`,
     ub.cod_ubicacion AS UBICACION,
     g.tie_in AS TIE_IN,
-    cw.procedimiento AS WPS,
+    IFNULL(wp.procedimiento, cw.procedimiento) AS WPS,
     REPLACE(IFNULL(pu.fecha_armado, pu.fecha_embridado), '/', '-') AS F_FABRICACION,
     pu.tubero1 AS TUBERO,
     REPLACE(pu.fecha_soldado, '/', '-') AS F_SOLDADO,
@@ -158,7 +158,7 @@ LEFT JOIN (SELECT lc.id_linea, f.cod_circ_fluido
 LEFT JOIN gstpr_wm_uniones_especificacion esp ON esp.id_especificacion = g.cod_especificacion
 LEFT JOIN DodoM_combinaciones_wps_hash w
   ON w.id_especificacion = g.cod_especificacion AND w.id_tipo_union = g.tipo_union
- AND w.id_tipo_conexion_union = g.tipo_conexion AND w.f_eliminar IS NULL
+ AND w.f_eliminar IS NULL
 LEFT JOIN gstpr_calidad_wps cw ON cw.id_wps = w.id_wps
 LEFT JOIN gstpr_calidad_material_base b1 ON b1.id_material_base = cw.metal_aportacion_varilla
 LEFT JOIN gstpr_calidad_material_base b2 ON b2.id_material_base = cw.metal_aportacion_electrodo
@@ -167,6 +167,7 @@ LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc1
 LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc2
   ON mc2.id_material_base = cw.metal_aportacion_electrodo AND mc2.id_asunto = " & a & "
 LEFT JOIN gstpr_wm_datos_produccion_union pu ON pu.id_union = u.id_union AND pu.f_eliminar IS NULL
+LEFT JOIN gstpr_calidad_wps wp ON wp.id_wps = pu.wps
 LEFT JOIN empleados es1 ON es1.cod_empleado = pu.soldador1
 LEFT JOIN empleados es2 ON es2.cod_empleado = pu.soldador2
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_configuracion cfg
