@@ -1558,7 +1558,7 @@ BEGIN
     CREATE TEMPORARY TABLE tmp_wp_sel (id_union INT PRIMARY KEY);
     INSERT IGNORE INTO tmp_wp_sel
     SELECT p.id_union FROM gstpr_wm_datos_produccion_union p
-      JOIN gstpr_wm_uniones u ON u.id_union = p.id_union AND u.f_eliminar IS NULL
+      JOIN gstpr_wm_uniones u ON u.id_union = p.id_union AND u.f_eliminar IS NULL AND u.f_anular IS NULL
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
      WHERE p.f_eliminar IS NULL AND p.fecha_soldado IS NOT NULL AND YEAR(p.fecha_soldado) > 1
        AND ((IFNULL(p_modo_atrasada, 0) = 0 AND DATE(p.fecha_soldado) = p_fecha_produccion)
@@ -1682,7 +1682,7 @@ BEGIN
            MAX(IF(f.id_etapa_produccion IN (24, 25), f.f_etapa, NULL)) AS fecha_shipment_date
       FROM gstpr_wm_tramos t
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
-      LEFT JOIN DodoM_tramos_fechas_datos f ON f.id_tramo = t.id_tramo AND f.f_eliminar IS NULL
+      LEFT JOIN DodoM_tramos_fechas_datos f ON f.id_tramo = t.id_tramo AND f.f_eliminar IS NULL AND DATE(f.f_etapa) <= CURDATE()
      WHERE t.f_eliminar IS NULL AND UPPER(TRIM(t.cod_tramo)) <> 'SP00'
      GROUP BY t.id_tramo, i.cod_isometrico, t.cod_tramo
      ORDER BY i.cod_isometrico, t.cod_tramo;
@@ -1848,7 +1848,7 @@ BEGIN
       FROM gstpr_wm_uniones u
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL AND p.fecha_apriete IS NOT NULL AND YEAR(p.fecha_apriete) > 1
-     WHERE u.f_eliminar IS NULL
+     WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL
        AND NOT EXISTS (SELECT 1 FROM tmp_fj_dump fd WHERE fd.id_union = u.id_union)
      GROUP BY u.id_union, i.cod_isometrico, u.cod_union;
     SELECT (SELECT COUNT(*) FROM tmp_fj) AS total_solicitud, v_idf AS id_fichero_fjdump_ultimo;
@@ -1871,7 +1871,7 @@ BEGIN
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       JOIN gstpr_wm_datos_produccion_union p ON p.id_union = u.id_union AND p.f_eliminar IS NULL AND p.fecha_apriete IS NOT NULL AND YEAR(p.fecha_apriete) > 1
       LEFT JOIN empleados e ON e.cod_empleado = p.mont_apriete1
-     WHERE u.f_eliminar IS NULL
+     WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL
      GROUP BY u.id_union, i.cod_isometrico, u.cod_union
      ORDER BY i.cod_isometrico, u.cod_union;
 END $$

@@ -109,6 +109,8 @@ Public Class Trabajos_J60_J66
         Dim fecha As New Date(2025, 4, 7)
         Dim idSoldada = CrearUnionSoldada(idAsunto, "J62-ISO-1", "SP01", "W1", fecha.AddHours(10))
         CrearUnionSoldada(idAsunto, "J62-ISO-2", "SP01", "W9", fecha.AddDays(-1))
+        ' Soldada el mismo día y anulada (Gestion_Uniones «anular»): no va al fichero.
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_anular = NOW() WHERE id_union = @p0", CrearUnionSoldada(idAsunto, "J62-ISO-3", "SP01", "W2", fecha.AddHours(12)))
         Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
             ' Lo que hace btnClienteGenerarProduccionFecha tras la vista previa y el «Sí».
             Dim res = Llamar(frm, "EjecutarDatasetProduccionClientePorFecha", fecha, True, True, False, CType(fecha, Date?))
@@ -143,6 +145,8 @@ Public Class Trabajos_J60_J66
         ' Hito ERECTED (etapa 15) del spool, aún no solicitado a LorneRel.
         Bd.Ejecutar("INSERT INTO DodoM_tramos_fechas_datos (id_tramo, id_etapa_produccion, f_etapa, f_crear) VALUES (@p0, 15, '2025-05-02', NOW())", idTramo)
         Dim hoy = Date.Today
+        ' WELDED BOLT (etapa 19) con fecha futura: ni se solicita ni se rellena.
+        Bd.Ejecutar("INSERT INTO DodoM_tramos_fechas_datos (id_tramo, id_etapa_produccion, f_etapa, f_crear) VALUES (@p0, 19, @p1, NOW())", idTramo, hoy.AddDays(5))
         Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
             ' Botón 1: solicitud confirmada (segunda llamada del handler) y fichero 1.
             Dim sol = Llamar(frm, "EjecutarSolicitudSpoolsCliente", hoy, True)
@@ -155,7 +159,7 @@ Public Class Trabajos_J60_J66
             ' Botón 2: LorneRel devuelve la plantilla con el spool y la columna ERECTED vacía.
             Assert.Equal(idLote, CLng(Llamar(frm, "ResolverIdEnvioLoteSpoolsActivo")))
             Dim rutaPlantilla = Path.Combine(Path.GetTempPath(), "j63_ep_" & Guid.NewGuid().ToString("N") & ".xlsx")
-            EscribirXlsx(rutaPlantilla, {"ISO Number", "Spool No.", "FABRICATED", "ERECTED"}, {"J63-ISO-1", "SP01", "", ""})
+            EscribirXlsx(rutaPlantilla, {"ISO Number", "Spool No.", "FABRICATED", "ERECTED", "WELDED BOLT"}, {"J63-ISO-1", "SP01", "", "", ""})
             Dim fechas = Llamar(frm, "CargarFechasSpoolsExportBd")
             Dim det = Llamar(frm, "CargarDetalleLoteSpools", idLote)
             Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", rutaPlantilla, fechas, det, idLote)
@@ -176,6 +180,8 @@ Public Class Trabajos_J60_J66
         Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
         Dim idUnion = CrearUnionSoldada(idAsunto, "J64-ISO-1", "SP01", "BT7", DBNull.Value)
         Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_apriete = '2025-06-03' WHERE id_union = @p0", idUnion)
+        ' Otra BT7 de la ISO, apretada y anulada (Gestion_Uniones «anular»): ni se solicita ni hace ambigua la clave del relleno.
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union p JOIN gstpr_wm_uniones u ON u.id_union = p.id_union SET p.fecha_apriete = '2025-06-04', u.f_anular = NOW() WHERE u.id_union = @p0", CrearUnionSoldada(idAsunto, "J64-ISO-1", "SP02", "BT7", DBNull.Value))
         Using frm As New LorneRel_ResumenImportacionForm(NuevoImportador(idAsunto))
             ' Botón 1: aprietes pendientes y fichero 1 sobre la plantilla Flange_Solicitud_LorneRel.
             Dim sol = Llamar(frm, "CargarDatasetSolicitudBridadas")
@@ -438,6 +444,22 @@ Public Class Trabajos_J60_J66
             Dim auditoria = imp.AuditarClavesBdVsFichero(id2, Nothing, True, True, 5000)
             Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
             Assert.NotNull(auditoria)
+            ' W1 sin fecha en BD y un WDUMP que la trae, decidido «gana BD»: la revisión de fase 2 no lista ese UPDATE.
+            Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_soldado = NULL WHERE id_union = @p0", CInt(conf("id_union")))
+            Dim id3 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;09-Mar-2025")
+            Assert.Equal(1, imp.DetectarConflictosImportacion(id3, Nothing))
+            Assert.True(imp.GuardarDecisionConflictoImportacion(CLng(imp.ListarConflictosImportacion(id3, True).Rows(0)("id_conflicto")), "BD"))
+            Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(id3, False, Nothing, Nothing), imp.UltimoError)
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing)), "Ok")))
+            Dim revision As String = ""
+            Using New Dialogos(New List(Of String), DialogResult.OK, Function(f)
+                                                                         revision = CType(Valor(f, "lblEstado"), Label).Text
+                                                                         f.DialogResult = DialogResult.Cancel
+                                                                         Return True
+                                                                     End Function)
+                Llamar(frm, "btnCompaneroConflictos_Click", frm, EventArgs.Empty)
+            End Using
+            Assert.StartsWith("DML a ejecutar: 0 INSERT, 0 UPDATE", revision)
         End Using
     End Sub
 
