@@ -235,15 +235,17 @@ Public Module LorneRelColaUnionAcciones
     ''' usa "Descartada a mano".</summary>
     Public Function Descartar(ByVal cnx As Conexion, ByVal idAsunto As Integer,
                               ByVal ids As IList(Of Long),
-                              ByVal motivo As String) As Integer
+                              ByVal motivo As String, Optional ByVal soloUnionesAnuladas As Boolean = False) As Integer
         If ids Is Nothing OrElse ids.Count = 0 Then Return 0
         Dim idsSql As String = String.Join(",", ids.Select(Function(i) i.ToString(CultureInfo.InvariantCulture)))
         ' Overwrites resultado, so the warnings stored by Encolar are replaced by the reason.
-        ' CREADO rows are never touched.
+        ' CREADO rows are never touched. soloUnionesAnuladas keeps only rows whose union is
+        ' annulled or removed.
         Dim sql As String = "UPDATE `DodoM_lornerel_cola_union` SET estado = 'DESCARTADO', resultado = @m" &
                             " WHERE id_asunto = @a AND f_eliminar IS NULL" &
                             "   AND estado <> 'CREADO'" &
-                            "   AND id_cola IN (" & idsSql & ")"
+                            "   AND id_cola IN (" & idsSql & ")" &
+                            If(soloUnionesAnuladas, " AND id_union NOT IN (SELECT u.id_union FROM gstpr_wm_uniones u WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL)", "")
         Using cmd As New MySqlCommand(sql, cnx.conexion)
             cmd.CommandTimeout = TimeoutSeg
             cmd.Parameters.AddWithValue("@a", idAsunto)

@@ -476,6 +476,8 @@ Public Class LorneRel_ColaUnionForm
             End If
 
             If autorizablesIds.Count > 0 Then
+                ' Rows whose union is annulled or removed are discarded, so the changes below skip them.
+                LorneRelColaUnionAcciones.Descartar(con, _idAsunto, autorizablesIds, "Unión anulada o eliminada; no se crea", True)
                 ' The list can mix PENDIENTE and ERROR rows, so each source state gets its own
                 ' call and the two returned counts are added together.
                 autorizadas += LorneRelColaUnionAcciones.CambiarEstado(con, _idAsunto, autorizablesIds, "PENDIENTE", "AUTORIZADO", _authIdInt)

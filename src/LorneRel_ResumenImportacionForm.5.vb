@@ -390,7 +390,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             "INNER JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL " &
             "LEFT JOIN tmp_uniones_fichero_ref fr ON fr.id_union = u.id_union " &
             "LEFT JOIN (   SELECT p.id_union, MAX(p.fecha_soldado) AS fecha_soldado    FROM gstpr_wm_datos_produccion_union p    WHERE p.f_eliminar IS NULL    GROUP BY p.id_union) pmax ON pmax.id_union = u.id_union " &
-            "WHERE u.f_eliminar IS NULL   AND i.id_asunto = @id_asunto   AND fr.id_union IS NULL   AND pmax.fecha_soldado IS NOT NULL;"
+            "WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL   AND i.id_asunto = @id_asunto   AND fr.id_union IS NULL   AND pmax.fecha_soldado IS NOT NULL;"
 
         ' Column order and headers follow the template, which starts filling at column A, so
         ' reordering here shifts every column in the sheet. Each MAX subquery collapses several
@@ -412,7 +412,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             "LEFT JOIN gstpr_calidad_wps w ON w.id_wps = p.wps AND w.f_eliminar IS NULL " &
             "LEFT JOIN empleados emp ON emp.cod_empleado = p.soldador1 " &
             "LEFT JOIN tmp_uniones_fichero_ref fr ON fr.id_union = u.id_union " &
-            "WHERE u.f_eliminar IS NULL   AND i.id_asunto = @id_asunto   AND fr.id_union IS NULL   AND p.fecha_soldado IS NOT NULL " &
+            "WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL   AND i.id_asunto = @id_asunto   AND fr.id_union IS NULL   AND p.fecha_soldado IS NOT NULL " &
             "ORDER BY i.cod_isometrico, u.cod_union;"
 
         ' The count table is added before the report table, matching the order of the list

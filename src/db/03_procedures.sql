@@ -1642,7 +1642,7 @@ BEGIN
     CREATE TEMPORARY TABLE tmp_wp_sel (id_union INT PRIMARY KEY);
     INSERT IGNORE INTO tmp_wp_sel
     SELECT p.id_union FROM gstpr_wm_datos_produccion_union p
-      JOIN gstpr_wm_uniones u ON u.id_union = p.id_union AND u.f_eliminar IS NULL
+      JOIN gstpr_wm_uniones u ON u.id_union = p.id_union AND u.f_eliminar IS NULL AND u.f_anular IS NULL
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       LEFT JOIN tmp_uniones_fichero_ref fr ON fr.id_union = u.id_union
      WHERE p.f_eliminar IS NULL AND p.fecha_soldado IS NOT NULL AND fr.id_union IS NULL

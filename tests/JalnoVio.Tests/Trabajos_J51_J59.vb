@@ -127,6 +127,7 @@ Public Class Trabajos_J51_J59
         Dim d = Datos.Nuevo(asunto, emp, 1)                         ' unión "1", ya en LorneRel
         Dim u2 = Datos.UnionSoldada(d, "2", emp)                      ' nueva
         Dim u1r1 = Datos.UnionSoldada(d, "1R1", emp)                  ' reparación de la 1, nueva
+        Dim u3 = Datos.UnionSoldada(d, "3", emp)                      ' nueva, anulada tras encolarla
         Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "Rework_Code", "RW-A"))
         LorneRel_Credenciales.Guardar(emp, "uniones@cliente.example", "Clave 954", False, True)
         Dim vistos As New List(Of String)
@@ -135,10 +136,11 @@ Public Class Trabajos_J51_J59
               dlg As New Dialogos(vistos, DialogResult.OK)
             f.Show() : Application.DoEvents()
             Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
-            Assert.Equal("Encoladas 2 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+            Assert.Equal("Encoladas 3 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
             Dim grid = Campo(Of DataGridView)(f, "dgv")
-            Assert.Equal(2, grid.Rows.Count)
-            ' Autorizar las dos: la reparación sin Rework Code se queda fuera; se confirma y se lanza el robot.
+            Assert.Equal(3, grid.Rows.Count)
+            Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_anular = NOW() WHERE id_union = @p0", u3)   ' Gestion_Uniones «anular»
+            ' Autorizar las tres: la reparación sin Rework Code se queda fuera, la anulada se descarta; se confirma y se lanza el robot.
             grid.SelectAll()
             dlg.Responder(DialogResult.OK, DialogResult.Yes, DialogResult.OK, DialogResult.Yes, DialogResult.OK)
             Llamar(f, "AutorizarClick", f, EventArgs.Empty)
@@ -156,6 +158,7 @@ Public Class Trabajos_J51_J59
         End Using
         Assert.Equal("ERROR|1|" & emp, Bd.Escalar("SELECT CONCAT_WS('|', estado, intentos, e_autorizar) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2))
         Assert.Contains("portal LorneRel no es accesible", CStr(Bd.Escalar("SELECT resultado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2)))
+        Assert.Equal("DESCARTADO", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u3))
         Assert.Equal("DESCARTADO|RW-A|" & d.Uniones(0).IdUnion, Bd.Escalar("SELECT CONCAT_WS('|', estado, rework_code, id_union_original) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1r1))
     End Sub
 

@@ -215,6 +215,8 @@ Public Class Trabajos_J60_J66
         Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto = @p0", idAsunto)
         Dim idEnFichero = CrearUnionSoldada(idAsunto, "J65-ISO-1", "SP01", "W1", New Date(2025, 7, 1))
         Dim idNueva = CrearUnionSoldada(idAsunto, "J65-ISO-2", "SP01", "W2", New Date(2025, 7, 2))
+        ' Soldada, fuera del fichero y anulada: no se compara ni se registra.
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_anular = NOW() WHERE id_union = @p0", CrearUnionSoldada(idAsunto, "J65-ISO-3", "SP01", "W3", New Date(2025, 7, 3)))
         Bd.Ejecutar("INSERT INTO DodoM_cliente_uniones_control (id_asunto, id_union, estado_control, cliente_motivo_rechazo) VALUES (@p0, @p1, 'ENVIADA', 'Falta WPS')", idAsunto, idEnFichero)
         ' Fichero de referencia (último WDUMP descargado) con la unión W1 casada en sus tablas de control.
         Bd.Ejecutar("DROP TABLE IF EXISTS DodoM_import_j65test_wdump_ids")
