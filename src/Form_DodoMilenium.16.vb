@@ -212,8 +212,12 @@ LEFT JOIN (
     ) px
     WHERE px.rn_prod = 1
 ) p ON p.id_union = u.id_union
+LEFT JOIN (SELECT c.id_union, MAX(c.id_datos_union_cortada) AS id_max
+           FROM gstpr_wm_datos_uniones_cortadas c
+           WHERE c.f_eliminar IS NULL
+           GROUP BY c.id_union) cx ON cx.id_union = u.id_union
 LEFT JOIN gstpr_wm_datos_uniones_cortadas corte
-       ON corte.id_union = u.id_union AND corte.f_eliminar IS NULL
+       ON corte.id_datos_union_cortada = cx.id_max
 LEFT JOIN DodoM_motivos_genericos_nueva_union mot
        ON mot.id_motivo_nueva_union = corte.id_motivo_nueva_union AND mot.f_eliminar IS NULL
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales gu

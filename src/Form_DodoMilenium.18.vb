@@ -116,9 +116,11 @@ LEFT JOIN gstpr_wm_tramos t_ref
 LEFT JOIN gstpr_wm_datos_produccion_union p
        ON p.id_union = u.id_union
       AND p.f_eliminar IS NULL
-LEFT JOIN gstpr_wm_datos_uniones_cortadas corte
+LEFT JOIN (SELECT c.id_union, MAX(c.f_corte) AS f_corte
+           FROM gstpr_wm_datos_uniones_cortadas c
+           WHERE c.f_eliminar IS NULL
+           GROUP BY c.id_union) corte
        ON corte.id_union = u.id_union
-      AND corte.f_eliminar IS NULL
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales gu
        ON gu.id_union = u.id_union
       AND gu.f_eliminar IS NULL
@@ -169,6 +171,7 @@ LEFT JOIN gstpr_calidad_wps wps_calc
        ON wps_calc.id_wps = w_pref.id_wps_pref
       AND wps_calc.f_eliminar IS NULL
 WHERE u.f_eliminar IS NULL
+  AND u.f_anular IS NULL
   AND p.fecha_soldado IS NULL
 ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
 

@@ -26,10 +26,13 @@ Public Class Trabajos_J15_J26
         Dim fic = o.Wdump()
         o.FilaWdump(fic, w1, "J18-ISO-1", "W1")      ' casada por id
         o.FilaWdump(fic, Nothing, "J18-ISO-1", "W2") ' casada por clave ISO + soldadura
+        For Each corte In {1, 2}                      ' W3 cortada dos veces y marcada nueva en ambas: una fila
+            Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", w3, "f_corte", Date.Today, "is_nueva", 1)
+        Next
         Using ui As New Ui(o)
             ui.Pulsar("Exportar Excel")
             Dim celdas = Xlsx.Celdas(ui.Consulta(1, "datos_genericos_no_importables_"))("Hoja1")
-            Assert.Contains("W3", celdas)
+            Assert.Single(celdas.Where(Function(c) c = "W3"))
             Assert.DoesNotContain("W1", celdas)
             Assert.DoesNotContain("W2", celdas)
             Assert.Contains("En BD, ausente en último WDUMP importado", celdas)
@@ -79,11 +82,15 @@ Public Class Trabajos_J15_J26
         Dim iso = o.Iso("J18-ISO-3")
         Dim w1 = o.Union(iso, "W1"), w2 = o.Union(iso, "W2"), soldada = o.Union(iso, "W3")
         o.Produccion(soldada, "fecha_soldado", Date.Today)
+        For Each corte In {1, 2}                              ' W2 cortada dos veces: sigue siendo una fila
+            Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", w2, "f_corte", Date.Today.AddDays(-corte))
+        Next
+        Obra.Insertar("gstpr_wm_uniones", "id_isometrico", iso, "cod_union", "W4", "is_produccion", 1, "f_anular", Now)   ' anulada: no sale
         Dim lote As List(Of Integer) = Nothing
         Using ui As New Ui(o, {"acceso_form_mando_consulta_3", "acceso_form_desgloseproduccioninversiones"})
             ui.EnVentana("Mando consulta 3", Sub(f)
                                                   Dim dgv = Ui.Todos(f).OfType(Of DataGridView)().First()
-                                                  Assert.Equal(2, dgv.Rows.Count)   ' la soldada no sale
+                                                  Assert.Equal(2, dgv.Rows.Count)   ' la soldada y la anulada no salen
                                                   Dim fila = dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("cod_union").Value) = "W1")
                                                   fila.Cells("seleccionar").Value = True
                                               End Sub)
@@ -155,8 +162,13 @@ Public Class Trabajos_J15_J26
         o.Produccion(punteada, "fecha_punteado", New Date(2025, 3, 4))
         o.Produccion(enWdump, "fecha_soldado", New Date(2025, 3, 5))
         o.FilaWdump(o.Wdump(), enWdump, "J18-ISO-5", "W3")
+        o.Generales(soldada, "diametro", Obra.Insertar("gstpr_iso_diametros", "diametro_pulgadas", "3""", "diametro_centesimal", 3.0))
+        For Each corte In {1, 2}                              ' W1 cortada dos veces: una unión, 3 pulgadas
+            Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", soldada, "f_corte", New Date(2025, 3, corte))
+        Next
         Using ui As New Ui(o)
             ui.EnVentana("Mando consulta 5", Sub(f)
+                                                  Assert.Equal("Total uniones: 2  |  Total pulgadas centesimales: 3", Ui.Todos(f).OfType(Of Label)().First(Function(l) l.Text.StartsWith("Total uniones")).Text)
                                                   Dim resumen = Ui.Todos(f).OfType(Of DataGridView)().First(Function(g) g.Name = "dgv_resumen_motivos_consulta_5")
                                                   Dim motivos = resumen.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells("Motivo").Value)).ToList()
                                                   Assert.Equal({"Ausente en último WDUMP importado", "Producción parcial sin fecha soldadura", "TOTAL"}, motivos)
