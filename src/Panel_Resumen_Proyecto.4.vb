@@ -453,6 +453,7 @@ Partial Public Class Panel_Resumen_Proyecto
         SincronizarEstadoDesgloseUi()
         GuardarConfiguracionUsuario()
         If _detalleCrudo IsNot Nothing Then
+            _detalleBase = ResumenProyectoConsultas.FiltrarDetalleProduccion(_detalleCrudo, _filtros, True)
             RefrescarResumenesProduccion()
         End If
     End Sub

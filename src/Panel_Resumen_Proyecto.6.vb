@@ -29,7 +29,7 @@ Partial Public Class Panel_Resumen_Proyecto
         soportesRango = ResumenProyectoConsultas.FiltrarTablaResumenPorArea(soportesRango, _filtros.CodArea)
 
         ' Only the granularity is copied. The other filters from _filtros were already applied
-        ' when _detalleBase was built in RefrescarTodoAsync.
+        ' when _detalleBase was built in RefrescarTodoAsync or OnFiltrosAreaODesgloseChanged.
         Dim filtrosGrafico As New ResumenProyectoConsultas.FiltrosResumen With {
             .Granularidad = _filtros.Granularidad
         }

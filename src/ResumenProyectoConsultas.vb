@@ -1430,9 +1430,9 @@ Public Module ResumenProyectoConsultas
                 dt.Rows.Add(lab, v(0), v(1), v(2))
             Next
         Else
-            ' Without comparison slots, rows are ordered by date: the parts of a dd/MM/yyyy or
-            ' MM/yyyy label are compared from the year down; week labels keep their text order.
-            For Each kv In agg.OrderBy(Function(x) String.Join("/", x.Key.Split("/"c).Reverse()), StringComparer.Ordinal)
+            ' Without comparison slots, rows are ordered by date: the parts of a dd/MM/yyyy,
+            ' MM/yyyy or S<n>-yyyy label are compared from the year down, padded to one width.
+            For Each kv In agg.OrderBy(Function(x) String.Join("/", x.Key.Split("/"c, "-"c).Reverse().Select(Function(p) p.PadLeft(4))), StringComparer.Ordinal)
                 dt.Rows.Add(kv.Key, kv.Value(0), kv.Value(1), kv.Value(2))
             Next
         End If

@@ -224,6 +224,15 @@ Public Class Trabajos_J15_J26
             Assert.Equal(2, CInt(fila("uniones")))
             Assert.Equal(8D, CDec(fila("campo_soldado")))
         Next
+        ' Por semana, los periodos del gráfico van por fecha también al cambiar de año.
+        Dim semanas = resumen.Copy()
+        semanas.ImportRow(semanas.Rows(0))
+        Dim fechas = {New Date(2026, 3, 5), New Date(2025, 12, 30), New Date(2026, 2, 26)}
+        For i = 0 To 2
+            semanas.Rows(i)("fecha_soldado") = fechas(i)
+        Next
+        Dim series = ResumenProyectoConsultas.ConstruirSeriesGrafico(semanas, Nothing, New ResumenProyectoConsultas.FiltrosResumen With {.Granularidad = ResumenProyectoConsultas.GranularidadGrafico.Semana}, DayOfWeek.Monday, zonas)
+        Assert.Equal({"S53-2025", "S9-2026", "S10-2026"}, series.AsEnumerable().Select(Function(r) CStr(r("periodo"))))
         ' El botón de la consulta 6 abre el panel: sus resúmenes muestran el área y el gráfico se exporta a PNG
         ' (bajo Mono, System.Windows.Forms.DataVisualization no dibuja: el gráfico queda vacío).
         Dim png = IO.Path.Combine(IO.Path.GetTempPath(), "j20_grafico_" & o.Id & ".png")
