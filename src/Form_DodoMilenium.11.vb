@@ -139,6 +139,9 @@ Partial Public Class Form_DodoMilenium
 
                 Dim msgCambios As String
                 If rtaVolcado.TotalCambios > 0 Then
+                    If filasSelec IsNot Nothing Then ActualizarFilasConsulta7TrasVolcado(filasSelec, modo) Else ActualizarFilasConsulta7TrasVolcado(datosActuales, modo)
+                    lblTotales.Text = FormatearEtiquetaTotalesConsulta7Volcado(datosActuales, modo)
+                    btn.Enabled = ResumirVolcadoConsulta7(datosActuales, modo).Volcables > 0
                     msgCambios =
                         "Se aplicaron cambios en BD:" &
                         Environment.NewLine & "• Características registradas (INSERT): " & rtaVolcado.RegistrosInsertados.ToString() &

@@ -311,6 +311,10 @@ Public Class Trabajos_J15_J26
 
             ui.Pulsar("Volcar faltantes WDUMP → BD")
             ui.EnVentana("Mando consulta 7", Sub(f)
+                                                  ' Segunda pulsación: ya no queda nada que volcar y no escribe histórico.
+                                                  Dim volcar = Ui.Todos(f).OfType(Of Button)().First(Function(b) b.Text = "Volcar faltantes WDUMP → BD")
+                                                  Assert.False(volcar.Enabled)
+                                                  GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(volcar, {EventArgs.Empty})
                                                   Dim tabs = Ui.Todos(f).OfType(Of TabControl)().First()
                                                   tabs.SelectedIndex = 1
                                                   Ui.Todos(tabs.TabPages(1)).OfType(Of DataGridView)().First().SelectAll()
@@ -331,7 +335,7 @@ Public Class Trabajos_J15_J26
         Next
         ' Las filas cambiadas dejan su versión anterior como histórico (f_eliminar puesto).
         Assert.Equal(CStr(matViejo), CStr(Obra.Fila("SELECT material FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NOT NULL", distinta)(0)))
-        Assert.NotNull(Obra.Fila("SELECT 1 FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NOT NULL", incompleta))
+        Assert.Equal(1, CInt(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_datos_caracteristicas_union_generales WHERE id_union = @p0 AND f_eliminar IS NOT NULL", incompleta)))
     End Sub
 
     ' =============================================================================================
