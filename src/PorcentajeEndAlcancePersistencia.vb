@@ -152,6 +152,7 @@ Public Module PorcentajeEndAlcancePersistencia
                "FROM DodoM_porcentaje_end_alcance a " &
                "INNER JOIN DodoM_porcentaje_end_alcance_union au ON au.id_alcance = a.id_alcance AND au.f_eliminar IS NULL " &
                "INNER JOIN gstpr_wm_end_requeridos rq ON rq.id_union = au.id_union AND rq.id_end = au.id_end AND rq.f_eliminar IS NULL " &
+               "INNER JOIN gstpr_wm_uniones u ON u.id_union = au.id_union AND u.f_eliminar IS NULL AND u.f_anular IS NULL " &
                "LEFT JOIN empleados e ON CAST(e.cod_empleado AS CHAR) = a.cod_empleado " &
                "WHERE a.id_asunto = @a AND a.f_eliminar IS NULL " &
                "AND (UPPER(TRIM(IFNULL(a.nombre_tecnico, ''))) = UPPER(@t) " &
@@ -198,6 +199,7 @@ Public Module PorcentajeEndAlcancePersistencia
         sb.AppendLine("LEFT JOIN gstpr_iso_schedule sch ON sch.id_schedule = g.`schedule` AND sch.f_eliminar IS NULL")
         sb.AppendLine("LEFT JOIN gstpr_wm_uniones_especificacion esp ON esp.id_especificacion = g.cod_especificacion")
         sb.AppendLine("LEFT JOIN empleados emp ON emp.cod_empleado = p.soldador1")
+        sb.AppendLine("WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL")
         sb.AppendLine("GROUP BY pa.id_union")
         sb.AppendLine("ORDER BY isometrico, spool, uniones")
         Return sb.ToString()

@@ -151,6 +151,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
             ' skips the refresh.
             WmUnionBajaHist.Registrar(fun, idUnion, _Auth_id, "RESTAURAR", "config_uniones")
             fun.ejecutar_update(PorcentajeEndConfigUnionesConsultas.SqlRestaurarUnion(idUnion, _Auth_id))
+            ' The active state retired last (by «Eliminar unión…») is given back.
+            Dim dtPrevio = fun.Consulta_datatable_p("SELECT id_estado_activo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NOT NULL AND id_union = @id ORDER BY id_estado_union DESC LIMIT 1", New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id", idUnion)})
+            If dtPrevio.Rows.Count > 0 AndAlso Not IsDBNull(dtPrevio.Rows(0)(0)) Then fun.wm_anadir_estado(3, idUnion, dtPrevio.Rows(0)(0), -1, -1, -1)
         Catch ex As Exception
             MessageBox.Show(Me, "Error al restaurar: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return

@@ -648,6 +648,12 @@ Public Class Trabajos_J27_J42
             Dim idAlcance = Escalar("SELECT id_alcance FROM DodoM_porcentaje_end_alcance WHERE f_eliminar IS NULL AND id_asunto = @p0 AND nombre = 'Alcance J36'", o.IdAsunto)
             Assert.Equal(o.CodSoldador.ToString(), Escalar("SELECT cod_empleado FROM DodoM_porcentaje_end_alcance WHERE id_alcance = @p0", idAlcance))
             Assert.Equal(EnLista(o.Uniones), Escalar("SELECT GROUP_CONCAT(id_union ORDER BY id_union) FROM DodoM_porcentaje_end_alcance_union WHERE f_eliminar IS NULL AND id_alcance = @p0", idAlcance))
+            ' Con sus requeridos, una unión del alcance eliminada después sale del pendiente del técnico y del alcance guardado.
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, f_crear) SELECT id_union, id_end, NOW() FROM DodoM_porcentaje_end_alcance_union WHERE id_alcance = @p0", idAlcance)
+            Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_eliminar = NOW() WHERE id_union = @p0", o.Uniones(0))
+            Dim tecnico = CStr(Escalar("SELECT nombre_tecnico FROM DodoM_porcentaje_end_alcance WHERE id_alcance = @p0", idAlcance))
+            Assert.Equal(2, PorcentajeEndAlcancePersistencia.CargarGridPendienteTecnico(o.IdAsunto, tecnico).Rows.Count)
+            Assert.Equal(2, PorcentajeEndAlcancePersistencia.CargarGridAlcance(CInt(idAlcance)).Rows.Count)
             ' Eliminar el alcance guardado (seleccionado en su combo, con confirmación).
             av.Respuesta = DialogResult.Yes
             Llamar(f, "OnEliminarAlcance", Nothing, EventArgs.Empty)
@@ -768,6 +774,7 @@ Public Class Trabajos_J27_J42
             dgvE.CurrentCell = fila.Cells(dgvE.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Visible).Index)
             Llamar(f, "OnRestaurarEliminada", Nothing, EventArgs.Empty)
             Assert.Equal("W1,W2,W3", Escalar(SqlUniones, o.IdIso))
+            Assert.Equal("1", Escalar("SELECT id_estado_activo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union = @p0", idW9))
             Assert.Equal("ELIMINAR,RENOMBRAR,RESTAURAR", Escalar("SELECT GROUP_CONCAT(accion ORDER BY accion) FROM DodoM_wm_union_baja_hist WHERE id_union = @p0", idW9))
             f.Close()
         End Using
