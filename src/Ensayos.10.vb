@@ -73,7 +73,7 @@ Partial Public Class Ensayos
 
             ' The checks run in order, and the first non-empty key decides: report, then batch,
             ' then batch link, then no required row at all. A row that has id_end_requerido but
-            ' none of the other three keys lands in no list and is not processed.
+            ' none of the other three keys (marked, not in a batch) is linked as a batch link is.
             For Each ht_fila As Hashtable In end_requeridos_r_i
                 Dim ht_aux As New Hashtable
                 ht_aux = ht_fila.Clone
@@ -86,7 +86,7 @@ Partial Public Class Ensayos
                 ElseIf ht_fila("id_end_requerido") = Nothing Then
                     rx_completos.Add(ht_aux)
                 Else
-
+                    rx_en_remesa.Add(ht_aux)
                 End If
             Next
 

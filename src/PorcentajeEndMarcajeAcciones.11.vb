@@ -17,9 +17,9 @@ Partial Public Module PorcentajeEndMarcajeAcciones
         Dim hayError As Boolean = resultado = 1
         Dim idEstadoEnsayo As Integer = If(resultado = 1, 6, 5)
         Dim uniones_in = String.Join(",", uniones)
-        Dim sectores_join_extra As String = ""
-        ' A negative idSectorRx leaves sectors unfiltered. Zero or above limits the pending
-        ' sectors to that RX sector.
+        Dim sectores_join_extra As String = " AND e.id_end_requerido_r_i IS NULL AND e.resultado = 0"
+        ' A negative idSectorRx takes every pending sector. Zero or above takes that RX sector's
+        ' live row, pending or already judged, so a changed result updates it.
         If idSectorRx >= 0 Then
             sectores_join_extra = " AND e.id_sector_rx = " & idSectorRx.ToString(CultureInfo.InvariantCulture)
         End If
@@ -30,7 +30,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                       "GROUP_CONCAT(DISTINCT e.id_end_sector) AS id_end_sector " &
                       "FROM gstpr_wm_end_requeridos AS r " &
                       "LEFT JOIN gstpr_wm_end_requeridos_r_i AS ri ON ri.id_end_requerido = r.id_end_requerido AND ri.f_eliminar IS NULL " &
-                      "LEFT JOIN gstpr_wm_end_sectores AS e ON e.id_end_requerido = r.id_end_requerido AND e.id_end_requerido_r_i IS NULL AND e.resultado = 0 AND e.f_eliminar IS NULL" & sectores_join_extra &
+                      "LEFT JOIN gstpr_wm_end_sectores AS e ON e.id_end_requerido = r.id_end_requerido AND e.f_eliminar IS NULL" & sectores_join_extra &
                       " WHERE r.f_eliminar IS NULL AND r.id_union IN (" & uniones_in & ") AND r.id_end = " & idEnd.ToString(CultureInfo.InvariantCulture) &
                       " GROUP BY r.id_end_requerido"
             Dim dt As DataTable = funciones.Consulta_datatable(sql)
@@ -161,6 +161,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                 ' requirement is released.
                 If liberadoEnd <> 1 Then
                     hayError = False
+                    listaEstadosUniones.Add(New Hashtable From {{"id_estado_union", row("id_estado_union")}, {"id_union", row("id_union")}, {"id_estado_ensayo", 5}, {"e_crear", authId}, {"f_crear", Now}})
                     Continue For
                 End If
                 listaEndLiberados.Add(New Hashtable From {
@@ -169,8 +170,8 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                                      {"e_crear", authId},
                                      {"f_crear", Now}
                                  })
-                ' Only joints of released requirements change their test state, to 6 or 5
-                ' depending on the input resultado.
+                ' Joints of released requirements change their test state to 6 or 5 depending on
+                ' the input resultado; the others get 5 above, as in Ensayos.
                 listaEstadosUniones.Add(New Hashtable From {
                                         {"id_estado_union", row("id_estado_union")},
                                         {"id_union", row("id_union")},

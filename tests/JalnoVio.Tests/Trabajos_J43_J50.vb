@@ -42,12 +42,16 @@ Public Class Trabajos_J43_J50
 
     <Fact>
     Public Sub J44_Resultados_END_por_remesa_e_informe()
-        Dim o As New Obra("J44", 2)
+        Dim o As New Obra("J44", 3)
         Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
         Dim informe = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
         Using d As New Dialogos()
             Dim frm = AbrirEnsayos(o)
             SeleccionarUnionesYEnd(frm, o, 3, 0, 1)
+            ' Marcadas antes: su requerido ya existe y entra en la remesa igual.
+            Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
+            Esperar(Function() d.Textos.Count > 0)
+            d.Textos.Clear()
             ' Remesa elegida en el buscador: las uniones marcadas entran en ella.
             Buscar(Of TextBox)(G(frm, "gb_remesas"), "id_end_remesa").Text = "(" & remesa & ") REM" & o.Nombre
             Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_añadir_a_remesa"))
@@ -60,7 +64,29 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Where(Function(t) t.Contains("se ha liberado el ensayo completo")).Count() = 2, String.Join(" / ", d.Textos))
             frm.Close()
         End Using
-        For Each u In o.Uniones
+        ' Tercera unión en la remesa; en End_Remesa su sector Rx rechazado (RF) y después aceptado (A).
+        Dim req3 = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", o.Uniones(2))
+        Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req3, remesa)
+        Nuevo("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_sector_rx, resultado) VALUES (@p0, @p1, 0)", req3, o.SectorRx)
+        Using d As New Dialogos()
+            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") REM" & o.Nombre})
+            Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
+            grid.ClearSelection()
+            grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(2)).Selected = True
+            Clic(Buscar(Of Button)(Buscar(Of GroupBox)(frm, "gb_tipos_end"), "(3)"))
+            Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
+            For Each r In {"_rf:5", "_a:6"}
+                d.Textos.Clear()
+                Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
+                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "bt_rechazado"))
+                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), o.SectorRx & r.Split(":"c)(0)))
+                Esperar(Function() d.Textos.Any(Function(t) t.StartsWith("Se han guardado")))
+                Assert.Equal(r.Split(":"c)(1), CStr(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(2))))
+            Next
+            frm.Close()
+        End Using
+        Assert.Equal("1:1", CStr(Bd.Escalar("SELECT CONCAT(COUNT(*), ':', MAX(s.resultado)) FROM gstpr_wm_end_sectores s WHERE s.f_eliminar IS NULL AND s.id_end_requerido=@p0", req3)))
+        For Each u In o.Uniones.Take(2)
             Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
             Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
             Assert.Equal(6, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
@@ -129,11 +155,11 @@ Public Class Trabajos_J43_J50
 
     <Fact>
     Public Sub J46_Mantener_remesas()
-        Dim o As New Obra("J46", 2)
+        Dim o As New Obra("J46", 3)
         Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
         Nuevo("INSERT INTO DodoM_laboratorio_inspector (nombre, id_laboratorio, activo) VALUES (@p0, @p1, 1)", "INSP" & o.Nombre, lab)
         Dim ventana = Nuevo("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES (@p0)", "V" & o.Nombre)
-        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre) VALUES (@p0, 'TECNICO', @p1)", o.Asunto, o.Nombre)
+        Bd.Ejecutar("INSERT INTO empleados (cod_empleado, apellidos, nombre, cod_soldador) VALUES (@p0, 'TECNICO', @p1, @p2)", o.Asunto, o.Nombre, "W" & o.Asunto)
         Using d As New Dialogos()
             d.AlAbrir = Sub(f)
                             If f.Text <> "Remesa END" Then Return
