@@ -821,7 +821,7 @@ u.id_union
 , IFNULL(p.fecha_soldado, p.fecha_embridado) as `date`
 , " & EndRemesaPlantillaConsultas.SqlCodSoldadorRemesa(asunto, "e") & " as weld1
 FROM gstpr_wm_uniones as u
-LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND p.f_eliminar IS NULL 
+LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) 
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
 WHERE u.f_eliminar IS NULL AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido and ri.f_eliminar IS NULL 
@@ -937,7 +937,7 @@ u.id_union
 FROM gstpr_wm_uniones as u
 LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
-WHERE u.f_eliminar IS NULL AND p.f_eliminar IS NULL AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
+WHERE u.f_eliminar IS NULL AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido 
 WHERE r.f_eliminar IS NULL AND ri.id_end_remesa = @id_end_remesa) GROUP BY id_union) as p on p.id_union=u.id_union
 LEFT JOIN gstpr_wm_end_remesas rem_hdr ON rem_hdr.id_end_remesa = @id_end_remesa AND rem_hdr.f_eliminar IS NULL
@@ -1083,7 +1083,7 @@ u.id_union
 FROM gstpr_wm_uniones as u
 LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
-WHERE u.f_eliminar IS NULL AND p.f_eliminar IS NULL AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
+WHERE u.f_eliminar IS NULL AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido 
 WHERE r.f_eliminar IS NULL AND ri.id_end_remesa = @id_end_remesa) GROUP BY id_union) as p on p.id_union=u.id_union
 LEFT JOIN gstpr_wm_end_remesas rem_hdr ON rem_hdr.id_end_remesa = @id_end_remesa AND rem_hdr.f_eliminar IS NULL
@@ -1290,7 +1290,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL GROUP BY u.id_union ORDER
                 tlp_informes_vinculados = tlp
             End If
         Next
-        Dim contador_tlp_informe As Integer = tlp_informes_vinculados.Controls.Count
+        Dim contador_tlp_informe As Integer = funcion.Consulta_datatable_p("SELECT COUNT(*) FROM gstpr_wm_end_requeridos_r_i WHERE f_eliminar IS NULL AND id_end_informe IS NOT NULL AND id_end_remesa = @id", New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id", id_remesa)}).Rows(0)(0)
 
         Dim fecha_remesa As String = funcion.Consulta_string("SELECT valor FROM gstpr_wm_datos_caracteristicas_end_remesa WHERE f_eliminar IS NULL AND id_caracteristica = 87 AND id_end_remesa = " & id_remesa, "valor")
         ' fecha_remesa must parse as a date; actualizar_remesa writes it as yyyy-MM-dd. dias
@@ -1298,9 +1298,9 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL GROUP BY u.id_union ORDER
         Dim dias As Integer = DateDiff(DateInterval.Day, Date.Parse(fecha_remesa), Date.Parse(Now))
 
 
-        ' Deletion goes ahead when the linked-reports panel has no controls, or when the batch
-        ' date is not in the past. Example: a batch dated three days ago with controls in that
-        ' panel is refused; one dated today is allowed either way.
+        ' Deletion goes ahead when no live link of the batch carries a report, or when the batch
+        ' date is not in the past. Example: a batch dated three days ago with a linked report
+        ' is refused; one dated today is allowed either way.
         If (contador_tlp_informe <= 0) Or dias <= 0 Then
             If MsgBox("Está seguro de eliminar la remesa indicada", vbYesNo) = vbYes Then
                 Dim consulta_update As String = "UPDATE gstpr_wm_end_remesas SET f_eliminar = Now(), e_eliminar = " & _auth_id & " WHERE id_end_remesa = " & id_remesa
@@ -1863,7 +1863,7 @@ u.id_union
 , " & EndRemesaPlantillaConsultas.SqlCodSoldadorRemesa(_asunto, "e") & " as weld1
 FROM gstpr_wm_uniones as u
 INNER JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union and r.f_eliminar IS NULL 
-LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND p.f_eliminar IS NULL 
+LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL), p.f_eliminar IS NULL) 
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
 WHERE u.f_eliminar IS NULL GROUP BY id_union) as p on p.id_union=r.id_union
 WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS NOT NULL OR cod_end_informe IS NOT NULL;")

@@ -116,6 +116,7 @@ Partial Public Class Ensayos
                         {"f_crear", Now},
                         {"id_end_requerido", fila_end_requerido("id_end_requerido")},
                         {"id_end_remesa", id_remesa},
+                        {"id_datos_produccion_union", fn.existe_produccion_union(fila_end_requerido("union"))},
                         {"cerrado", "0"}
                     }
                     insert_capa.Add(insert_capa_row)
@@ -348,6 +349,7 @@ WHERE f_eliminar IS NULL AND id_union IN (" & String.Join(",", caps) & ")")
                         {"f_crear", Now},
                         {"id_end_requerido", fila_end("id_end_requerido")},
                         {"id_end_remesa", id_remesa},
+                        {"id_datos_produccion_union", fn.existe_produccion_union(rx_completos(dt_auxiliar_1.Rows.IndexOf(fila_end))("union"))},
                         {"cerrado", 0}
                     }
                     insert_rem_rx.Add(insert_rem_rx_row)

@@ -87,7 +87,7 @@ Public Class Trabajos_J43_J50
         End Using
         Assert.Equal("1:1", CStr(Bd.Escalar("SELECT CONCAT(COUNT(*), ':', MAX(s.resultado)) FROM gstpr_wm_end_sectores s WHERE s.f_eliminar IS NULL AND s.id_end_requerido=@p0", req3)))
         For Each u In o.Uniones.Take(2)
-            Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
+            Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_datos_produccion_union IS NOT NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
             Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
             Assert.Equal(6, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
         Next
@@ -183,7 +183,7 @@ Public Class Trabajos_J43_J50
         Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_remesa WHERE f_eliminar IS NULL AND id_caracteristica=86 AND id_end_remesa=@p0", remesa))
         ' ENDs de las dos uniones en la remesa (como los deja J44) y otra remesa abierta.
         Dim cod = CStr(Bd.Escalar("SELECT cod_end_remesa FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", remesa))
-        For Each u In o.Uniones
+        For Each u In o.Uniones.Take(2)
             Dim req = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado, etiqueta) VALUES (@p0, 3, '0', @p1)", u, u Mod 1000)
             Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req, remesa)
         Next
@@ -211,6 +211,31 @@ Public Class Trabajos_J43_J50
             Assert.Equal(CLng(otra), Bd.Escalar("SELECT ri.id_end_remesa FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND r.id_union=@p0", idUnionMovida))
             frm.Close()
         End Using
+        ' La tercera unión, soldada, entra en OTRA (de hace 6 días) desde Ensayos y se rechaza con vuelta a producción.
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1) VALUES (@p0, @p1)", o.Uniones(2), o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_remesa (id_end_remesa, id_caracteristica, id_valor, valor) VALUES (@p0, 87, 0, @p1)", otra, Now.AddDays(-6).ToString("yyyy-MM-dd"))
+        Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
+        Using d As New Dialogos()
+            Dim ens = AbrirEnsayos(o)
+            SeleccionarUnionesYEnd(ens, o, 3, 2)
+            Buscar(Of TextBox)(G(ens, "gb_remesas"), "id_end_remesa").Text = "(" & otra & ") OTRA" & o.Nombre
+            Clic(Buscar(Of Button)(G(ens, "gb_remesas"), "bt_añadir_a_remesa"))
+            Esperar(Function() d.Textos.Count > 0)
+            Buscar(Of TextBox)(G(ens, "gb_informes"), "id_end_informe").Text = "(" & inf & ") INF" & o.Nombre
+            Clic(Buscar(Of Button)(G(ens, "gb_informes"), "bt_añadir_resultado"))
+            Clic(Buscar(Of Button)(G(ens, "gb_resultado"), "bt_rechazado"))
+            Clic(Buscar(Of Button)(G(ens, "gb_resultado"), o.SectorRx & "_rf"))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("supone volver a pasar por produccion")), String.Join(" / ", d.Textos))
+            ens.Close()
+            ' La remesa muestra el soldador de la soldadura ensayada y, con un informe vinculado, no se borra.
+            Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & otra & ") OTRA" & o.Nombre})
+            Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
+            Assert.Equal("W" & o.Asunto, Convert.ToString(grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(2)).Cells("Soldador").Value))
+            Clic(Buscar(Of Button)(frm, "bt_remesa_buscar"))
+            Assert.Contains("tiene informes vinculados", d.Textos.Last())
+            frm.Close()
+        End Using
+        Assert.True(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", otra)))
     End Sub
 
     <Fact>
