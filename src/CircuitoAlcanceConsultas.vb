@@ -111,24 +111,30 @@ Public Module CircuitoAlcanceConsultas
     End Function
 
     ''' <summary>
-    ''' Mete (idCircuito &gt; 0) o saca (idCircuito = 0) del circuito lo marcado en el nivel dado.
+    ''' Mete (idCircuito &gt; 0) o saca (idCircuito = 0) del circuito idCircuitoQuitar lo marcado en el nivel dado.
     ''' Devuelve el aviso para el pie, o "" si no se ha cambiado nada.
     ''' </summary>
-    Public Function Aplicar(n As Nivel, ids As List(Of Integer), idCircuito As Integer, idAsunto As Integer, authId As String) As String
+    Public Function Aplicar(n As Nivel, ids As List(Of Integer), idCircuito As Integer, idAsunto As Integer, authId As String, Optional idCircuitoQuitar As Integer = 0) As String
         Dim validos As List(Of Integer) = If(ids, New List(Of Integer)).Where(Function(x) x > 0).Distinct().ToList()
         If validos.Count = 0 Then Return ""
         Dim hechos As Integer = 0
         Try
             If CircuitoSpoolAsignacion.EsModoSpool(idAsunto) Then
+                ' Al quitar, solo los spools (o las uniones) de lo marcado que están en el circuito idCircuitoQuitar.
+                Dim delCircuito As List(Of Integer) = If(idCircuito > 0, validos, IdsEnCircuito(n, validos, idCircuitoQuitar, idAsunto))
                 Select Case n
                     Case Nivel.Isometrico
-                        For Each idIso In validos
-                            If CircuitoSpoolAsignacion.AsignarCircuitoIsometrico(idIso, idCircuito, authId, False) Then hechos += 1
-                        Next
+                        If idCircuito <= 0 Then
+                            If CircuitoSpoolAsignacion.AsignarCircuitoTramos(delCircuito, 0, authId, False).Ok > 0 Then hechos = validos.Count
+                        Else
+                            For Each idIso In validos
+                                If CircuitoSpoolAsignacion.AsignarCircuitoIsometrico(idIso, idCircuito, authId, False) Then hechos += 1
+                            Next
+                        End If
                     Case Nivel.Spool
-                        hechos = CircuitoSpoolAsignacion.AsignarCircuitoTramos(validos, idCircuito, authId, False).Ok
+                        hechos = CircuitoSpoolAsignacion.AsignarCircuitoTramos(delCircuito, idCircuito, authId, False).Ok
                     Case Else
-                        If CircuitoSpoolAsignacion.AsignarCircuitoUnionExcepcion(validos.Select(Function(x) Num(x)), idCircuito, authId, False) Then hechos = validos.Count
+                        If CircuitoSpoolAsignacion.AsignarCircuitoUnionExcepcion(delCircuito.Select(Function(x) Num(x)), idCircuito, authId, False) Then hechos = delCircuito.Count
                 End Select
             Else
                 Dim columna As String = If(n = Nivel.Isometrico, "id_isometrico", If(n = Nivel.Spool, "id_tramo", "id_union"))
@@ -136,8 +142,9 @@ Public Module CircuitoAlcanceConsultas
                 Try
                     If Not cnl.IsOpen() Then cnl.AbrirConexion(True)
                     Using cmd As New MySqlCommand("UPDATE gstpr_wm_uniones SET id_circuito = @c, e_crear = @e, f_crear = NOW() " &
-                                                  "WHERE f_eliminar IS NULL AND " & columna & " IN (" & Lista(validos) & ")", cnl.conexion)
+                                                  "WHERE f_eliminar IS NULL AND " & columna & " IN (" & Lista(validos) & ")" & If(idCircuito > 0, "", " AND id_circuito = @q"), cnl.conexion)
                         cmd.Parameters.AddWithValue("@c", If(idCircuito > 0, CType(idCircuito, Object), DBNull.Value))
+                        cmd.Parameters.AddWithValue("@q", idCircuitoQuitar)
                         cmd.Parameters.AddWithValue("@e", If(String.IsNullOrWhiteSpace(authId), "sistema", authId.Trim()))
                         If cmd.ExecuteNonQuery() > 0 Then hechos = validos.Count
                     End Using
@@ -152,6 +159,29 @@ Public Module CircuitoAlcanceConsultas
         If hechos = 0 Then Return ""
         Return hechos.ToString("N0", CultureInfo.CurrentCulture) & " " & TituloNivel(n) &
                If(idCircuito > 0, " añadidos al circuito", " quitados del circuito")
+    End Function
+
+    ''' <summary>Modo SPOOL: spools (uniones en nivel Unión) de lo marcado que están en el circuito.</summary>
+    Private Function IdsEnCircuito(n As Nivel, ids As List(Of Integer), idCircuito As Integer, idAsunto As Integer) As List(Of Integer)
+        Dim r As New List(Of Integer)
+        Dim sql As String = If(n = Nivel.Union,
+            "SELECT u.id_union " & CircuitoSpoolAsignacion.SqlFromUnionesConTramo(idAsunto, "trm") & "WHERE u.f_eliminar IS NULL AND u.id_union IN (" & Lista(ids) & ") AND " & CircuitoSpoolAsignacion.SqlFiltroUnionPorCircuito("@q", idAsunto, "trm"),
+            "SELECT id_tramo FROM gstpr_wm_tramos WHERE f_eliminar IS NULL AND id_circuito = @q AND " & If(n = Nivel.Isometrico, "id_isometrico", "id_tramo") & " IN (" & Lista(ids) & ")")
+        Dim cnl As New Conexion(Nothing)
+        Try
+            If Not cnl.IsOpen() Then cnl.AbrirConexion(True)
+            Using cmd As New MySqlCommand(sql, cnl.conexion)
+                cmd.Parameters.AddWithValue("@q", idCircuito)
+                Using rd = cmd.ExecuteReader()
+                    While rd.Read()
+                        r.Add(Convert.ToInt32(rd(0)))
+                    End While
+                End Using
+            End Using
+        Finally
+            cnl.CerrarConexion()
+        End Try
+        Return r
     End Function
 
 End Module

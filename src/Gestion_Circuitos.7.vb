@@ -238,9 +238,9 @@ Partial Public Class Gestion_Circuitos
                       MsgBoxStyle.YesNo Or MsgBoxStyle.Question) <> MsgBoxResult.Yes Then Exit Sub
         End If
 
-        ' Removal sends 0 as the circuit id. The active circuit is still required above, because
-        ' it is used for logging and refreshing.
-        Dim aviso As String = CircuitoAlcanceConsultas.Aplicar(destino.Nivel, destino.Ids, If(anadir, idCircuito, 0), _asunto, _auth_id)
+        ' Removal sends 0 as the circuit id and the active circuit as the one to take the marked
+        ' items out of, so other circuits keep their joints.
+        Dim aviso As String = CircuitoAlcanceConsultas.Aplicar(destino.Nivel, destino.Ids, If(anadir, idCircuito, 0), _asunto, _auth_id, idCircuito)
         TrasCambiarAlcance(aviso, destino.Nivel, destino.Ids.Count, anadir)
     End Sub
 

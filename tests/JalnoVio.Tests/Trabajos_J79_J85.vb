@@ -82,6 +82,16 @@ Public Class Trabajos_J79_J85
         End Using
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0 AND id_union IN (@p1,@p2)", c1, u1, u2)))
         Assert.IsType(Of DBNull)(Bd.Escalar("SELECT id_circuito FROM gstpr_wm_uniones WHERE id_union = @p0", u3))
+        ' «Quitar» con J80 activo el isométrico partido entre dos circuitos: W3 sigue en el otro.
+        Dim c2 = Circ.NuevoCircuito(asunto, "J80-B")
+        Bd.Ejecutar("UPDATE gstpr_wm_uniones SET id_circuito = @p0 WHERE id_union = @p1", c2, u3)
+        Using frm = Circ.Abrir(asunto)
+            Circ.Elegir(frm, c1)
+            Circ.Campo(Of SelectorLista)(frm, "_selIsoAlcance").Marcar(iso)
+            Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlQuitarAlcance", Nothing, EventArgs.Empty))
+        End Using
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0", c1)))
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0", c2)))
     End Sub
 
     <Fact>
