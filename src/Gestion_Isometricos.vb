@@ -600,7 +600,7 @@ f_eliminar IS NULL AND id_isometrico IN (" & str_isometricos & ");")
             End If
         Next
         For Each bt_localizacion As Button In fn.ObtenerControles(Of Button)(tlp_localizacion)
-            If bt_localizacion.AccessibleName = 1 Then
+            If bt_localizacion.Tag = 1 Then
                 id_tabla = bt_localizacion.Name
             End If
         Next
@@ -615,7 +615,7 @@ f_eliminar IS NULL AND id_isometrico IN (" & str_isometricos & ");")
         For Each boton As Button In fn.ObtenerControles(Of Button)(tlp_ubicación)
             Dim boton2 As New Button
             boton2 = CType(boton, Button)
-            If boton2.Tag = 1 Then
+            If boton2.AccessibleDescription = 1 Then
                 lista_ubicación.Add(fn.id_dato(boton2.Text))
                 Exit For
             End If
@@ -802,7 +802,7 @@ f_eliminar IS NULL AND id_isometrico IN (" & str_isometricos & ");")
             fn.update_insert_select_multiple_tabla(lista_update, "gstpr_wm_revision_isometrico", "id_revision")
             Dim datos_id_revisiones As New DataTable
             Dim sql As String = "SELECT MAX(id_revision) as id_revision, id_isometrico, revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL 
-AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & ");"
+AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & ") GROUP BY id_isometrico;"
             datos_id_revisiones = fn.Consulta_datatable(sql)
 
             Dim lista_id_revision As New List(Of String)
@@ -813,36 +813,29 @@ AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & 
             'hay que buscar el documento, el id_revision
 
             Dim dt_revision_anterior_con_doc As New DataTable
-            sql = "SELECT id_upload_isometrico, id_revision FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision IN (" & String.Join(",", lista_id_revision) & ");"
+            sql = "SELECT u.id_upload_isometrico, u.id_revision, r.id_isometrico FROM wm_uploads_revision_isometrico u INNER JOIN gstpr_wm_revision_isometrico r ON r.id_revision = u.id_revision WHERE u.f_eliminar IS NULL AND u.id_revision IN (" & String.Join(",", lista_id_revision) & ");"
             dt_revision_anterior_con_doc = fn.Consulta_datatable(sql)
             Dim lista_update_uploads_isometricos As New List(Of Hashtable)
             Dim dt_revision_anterior_anulada As New DataTable
-            sql = "SELECT MAX(id_revision) as id_revision, id_isometrico, revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NOT NULL 
-AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & ") AND id_revision = (SELECT MAX(id_revision) as id_revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NOT NULL 
-AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & "));"
+            ' La copia eliminada más reciente de cada isométrico (la que acaba de escribir la revisión).
+            sql = "SELECT id_revision, id_isometrico, revision FROM gstpr_wm_revision_isometrico WHERE id_revision IN (SELECT MAX(id_revision) as id_revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NOT NULL 
+AND id_isometrico IN (" & String.Join(",", lista_isometricos_insert_revision) & ") GROUP BY id_isometrico);"
 
             dt_revision_anterior_anulada = fn.Consulta_datatable(sql)
-            Dim id_revision_antigua = ""
-            Dim rev_antigua = ""
-            For Each hash In dt_revision_anterior_anulada.Rows
-                id_revision_antigua = hash("id_revision")
-                rev_antigua = hash("revision")
+
+            For Each hash In dt_revision_anterior_con_doc.Rows
+                ' Cada plano pasa a la copia eliminada de su propio isométrico, si su revisión cambia.
+                Dim anulada As DataRow = dt_revision_anterior_anulada.Select("id_isometrico = " & hash("id_isometrico"))(0)
+                If anulada("revision") = revision Then Continue For
+                Dim hsh_up_uploads As New Hashtable()
+                hsh_up_uploads.Add("id_upload_isometrico", hash("id_upload_isometrico"))
+                hsh_up_uploads.Add("id_revision", anulada("id_revision"))
+                hsh_up_uploads.Add("f_crear", Now)
+                hsh_up_uploads.Add("e_crear", _auth_id)
+                lista_update_uploads_isometricos.Add(hsh_up_uploads)
             Next
-
-            If rev_antigua <> revision Then
-
-                For Each hash In dt_revision_anterior_con_doc.Rows
-                    Dim hsh_up_uploads As New Hashtable()
-                    hsh_up_uploads.Add("id_upload_isometrico", hash("id_upload_isometrico"))
-                    hsh_up_uploads.Add("id_revision", id_revision_antigua)
-                    hsh_up_uploads.Add("f_crear", Now)
-                    hsh_up_uploads.Add("e_crear", _auth_id)
-                    lista_update_uploads_isometricos.Add(hsh_up_uploads)
-                Next
-                If lista_update_uploads_isometricos.Count <> 0 Then
-                    fn.update_insert_select_multiple_tabla(lista_update_uploads_isometricos, "wm_uploads_revision_isometrico", "id_upload_isometrico")
-
-                End If
+            If lista_update_uploads_isometricos.Count <> 0 Then
+                fn.update_insert_select_multiple_tabla(lista_update_uploads_isometricos, "wm_uploads_revision_isometrico", "id_upload_isometrico")
 
             End If
 

@@ -40,10 +40,10 @@ Public Class Historial_revisiones_isometrico
 
         'Ahora tomaremos los datos de las revisiones del isometrico y se las mostraremos al usuario en un data grid view
         Dim dt_revisiones As New DataTable
-        ' Grouping by revision gives one row per revision number, carrying its highest
-        ' id_revision. The aliases id_revision and revision are read by name when a row is
-        ' selected.
-        dt_revisiones = funciones.Consulta_datatable("SELECT MAX(id_revision) as id_revision, CONCAT('Rev.- ', revision) as revision, fecha_revision as fecha, revision_texto as descripcion, 
+        ' Grouping by revision gives one row per revision number, carrying its live id_revision
+        ' (the one that keeps the drawing when a revision is edited in place) or else its highest.
+        ' The aliases id_revision and revision are read by name when a row is selected.
+        dt_revisiones = funciones.Consulta_datatable("SELECT IFNULL(MAX(IF(f_eliminar IS NULL, id_revision, NULL)), MAX(id_revision)) as id_revision, CONCAT('Rev.- ', revision) as revision, fecha_revision as fecha, revision_texto as descripcion, 
 observaciones, plano, IF(ISNULL(f_eliminar),'EN VIGOR', 'OBSOLETA') as Vigente FROM gstpr_wm_revision_isometrico WHERE id_isometrico = " & id_isometrico & " GROUP BY revision;")
         Dim dtg_revisiones_is As New DataGridView
         dtg_revisiones_is = funciones.crear_datagridview(dt_revisiones, "dtg_revisiones_isometrico", 21, "1")

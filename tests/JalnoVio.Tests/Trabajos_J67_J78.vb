@@ -436,6 +436,7 @@ Public Class Trabajos_J67_J78
         Dim cu2 = Nuevo("DodoM_norravex_contrato_unidad", "id_unidad, id_contrato_cliente", u2, o.Contrato)
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
         Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
+        Dim subasunto = Nuevo("subasuntos", "id_asunto, nombre_subasunto", o.Asunto, "Zona Sur " & o.Asunto)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
@@ -446,6 +447,11 @@ Public Class Trabajos_J67_J78
                 Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), cu2))
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
                 Assert.Equal(cu2, Id("SELECT id_contrato_unidad FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
+                ' Ubicación: subasunto del asunto.
+                Pulsar(Buscar(Of Button)(frm, "bt_subasunto"))
+                Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), subasunto))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                Assert.Equal(subasunto, Id("SELECT id_subasunto FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
                 ' Característica diámetro (catálogo id 2).
                 Pulsar(BotonId(Grupo(frm, "gb_configurar"), 2))
                 Pulsar(BotonId(Grupo(frm, "gb_valores"), diametro))
@@ -500,11 +506,19 @@ Public Class Trabajos_J67_J78
         Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
         If IO.File.Exists(descargadoTrameado) Then IO.File.Delete(descargadoTrameado)
+        ' D2, otro isométrico en revisión 0 con su plano.
+        Dim iso2 = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "D2-" & o.Asunto, o.ContratoUnidad)
+        Dim pdf2 = PdfDePrueba("plano D2-" & o.Asunto)
+        Dim idUpload2 = gestor.subir_documento_archivo(pdf2, New Hashtable From {{"id_revision", Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", iso2, "0", o.Asunto).ToString()}}, 1)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
                 Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), o.Iso))
                 Pulsar(Buscar(Of Button)(frm, "bt_revision"))
+                ' La revisión 0 se guarda de nuevo como 0 con el plano corregido: su historial sigue abriendo el plano.
+                Buscar(Of TextBox)(frm, "tb_revision").Text = "0"
+                Buscar(Of TextBox)(frm, "tb_plano").Text = "PL-CORREGIDO"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
                 Pulsar(Buscar(Of Button)(frm, "bt_historico_revisiones"))
                 Dim hist = Application.OpenForms.OfType(Of Historial_revisiones_isometrico)().Single()
                 Dim dtg = Buscar(Of DataGridView)(hist, "dtg_revisiones_isometrico")
@@ -517,6 +531,21 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(hist, "bt_ver_documento"))
                 Assert.Equal(IO.File.ReadAllText(trameado), IO.File.ReadAllText(descargadoTrameado))
                 hist.Close()
+                ' Revisión 1 para los dos a la vez: cada plano queda en la fila «Rev.- 0» de su propio historial.
+                Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), iso2))
+                Buscar(Of TextBox)(frm, "tb_revision").Text = "1"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                For Each par In {(o.Iso, pdf, descargado), (iso2, pdf2, IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload2 & ".pdf"))}
+                    If IO.File.Exists(par.Item3) Then IO.File.Delete(par.Item3)
+                    Dim h As New Historial_revisiones_isometrico With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .id_isometrico = par.Item1}
+                    h.Show()
+                    Dim dtgH = Buscar(Of DataGridView)(h, "dtg_revisiones_isometrico")
+                    dtgH.ClearSelection()
+                    dtgH.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("revision").Value) = "Rev.- 0").Selected = True
+                    Pulsar(Buscar(Of Button)(h, "bt_ver_documento"))
+                    Assert.Equal(IO.File.ReadAllText(par.Item2), IO.File.ReadAllText(par.Item3))
+                    h.Close()
+                Next
             Finally
                 frm.Close()
             End Try
