@@ -192,7 +192,7 @@ LEFT JOIN gstpr_wm_numero_pernos as n on n.id_n_pernos=g.num_pernos
 LEFT JOIN gstpr_wm_unidades_medida as um on um.id_unidad_media=g.unidad_medida
 LEFT JOIN gstpr_wm_uniones_especificacion as ep on ep.id_especificacion=g.cod_especificacion
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=g.Preciario
-WHERE u.f_eliminar IS NULL AND u.id_isometrico = " & id_isometrico & ";")
+WHERE u.f_eliminar IS NULL AND u.f_anular IS NULL AND u.id_isometrico = " & id_isometrico & ";")
         Dim dgv As New DataGridView
         ' The grid must stay bound through a BindingSource over a DataTable, because
         ' bt_clonar_Click reads it back that way.
@@ -207,9 +207,11 @@ WHERE u.f_eliminar IS NULL AND u.id_isometrico = " & id_isometrico & ";")
         tb_iso = DirectCast(sender, TextBox)
         Dim val_isometrico As String = fn.id_dato(tb_iso.Text)
         Dim dgv As New DataGridView
+        For Each i In gb_datos_origen.Controls
+            gb_datos_origen.Controls.Remove(i)
+        Next
         dgv = crear_datagridview_origen(val_isometrico)
 
-        ' Earlier grids are not removed here, unlike in desglose_isometrico_origen1.
         Me.gb_datos_origen.Controls.Add(dgv)
     End Sub
     Private Async Sub desglose_isometrico_origen1(sender As Object, e As EventArgs)

@@ -321,6 +321,18 @@ f_eliminar IS NULL AND id_isometrico IN (" & texto_ids & ");")
 
             filas_afectadas = update_insert_select_multiple_tabla(hsh_revision, "gstpr_wm_revision_isometrico", "id_revision")
 
+            ' Como guardar_revision de Gestion_Isometricos: los planos de la revisión anterior pasan a la
+            ' copia eliminada que se acaba de escribir para su isométrico.
+            Dim hsh_uploads_anteriores As New List(Of Hashtable)
+            For Each hash In hsh_revision
+                For Each row As DataRow In Consulta_datatable_p("SELECT u.id_upload_isometrico, (SELECT MAX(c.id_revision) FROM gstpr_wm_revision_isometrico c WHERE c.f_eliminar IS NOT NULL AND c.id_isometrico = r.id_isometrico) AS id_revision " &
+                        "FROM wm_uploads_revision_isometrico u INNER JOIN gstpr_wm_revision_isometrico r ON r.id_revision = u.id_revision WHERE u.f_eliminar IS NULL AND u.id_revision = @id_revision",
+                        New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id_revision", hash("id_revision"))}).Rows
+                    hsh_uploads_anteriores.Add(New Hashtable From {{"id_upload_isometrico", row("id_upload_isometrico")}, {"id_revision", row("id_revision")}, {"f_crear", Now}, {"e_crear", _auth_id}})
+                Next
+            Next
+            If hsh_uploads_anteriores.Count <> 0 Then update_insert_select_multiple_tabla(hsh_uploads_anteriores, "wm_uploads_revision_isometrico", "id_upload_isometrico")
+
             Dim hsh_uploads As New List(Of Hashtable)
             For Each hash In hsh_revision_update
                 ' Removing every revision-only key leaves just the columns for

@@ -141,7 +141,7 @@ WHERE h.id_tipo_fichero = " & id_tipo_fichero & " AND h.is_gestionado = '0' AND 
                     ' has several live revisions.
                     consulta_isometricos = f.Consulta_datatable("SELECT i.id_isometrico, r.id_revision, r.revision FROM gstpr_wm_isometricos as i 
 LEFT JOIN gstpr_wm_revision_isometrico as r on r.id_isometrico=i.id_isometrico AND r.f_eliminar IS NULL
-WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' LIMIT 1")
+WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' AND i.id_asunto = " & _asunto & " LIMIT 1")
 
                     If consulta_isometricos.Rows.Count = 1 Then
                         ' The registered revision goes to "ultima_revision". The revision read
@@ -178,7 +178,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                     num_rev_hoja = nombre_fichero_sin_extension.Split("-")(nombre_fichero_sin_extension.Split("-").Count - 1).Replace("R", "")
                     consulta_isometricos = f.Consulta_datatable("SELECT i.id_isometrico, r.id_revision, r.revision FROM gstpr_wm_isometricos as i 
 LEFT JOIN gstpr_wm_revision_isometrico as r on r.id_isometrico=i.id_isometrico AND r.f_eliminar IS NULL
-WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' LIMIT 1")
+WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' AND i.id_asunto = " & _asunto & " LIMIT 1")
 
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
@@ -212,7 +212,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
 
                     consulta_isometricos = f.Consulta_datatable("SELECT i.id_isometrico, r.id_revision, r.revision FROM gstpr_wm_isometricos as i 
 LEFT JOIN gstpr_wm_revision_isometrico as r on r.id_isometrico=i.id_isometrico AND r.f_eliminar IS NULL
-WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' LIMIT 1")
+WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' AND i.id_asunto = " & _asunto & " LIMIT 1")
 
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
@@ -244,7 +244,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
 
                     consulta_isometricos = f.Consulta_datatable("SELECT i.id_isometrico, r.id_revision, r.revision FROM gstpr_wm_isometricos as i 
 LEFT JOIN gstpr_wm_revision_isometrico as r on r.id_isometrico=i.id_isometrico AND r.f_eliminar IS NULL
-WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' LIMIT 1")
+WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\", "\\").Replace("'", "''") & "' AND i.id_asunto = " & _asunto & " LIMIT 1")
 
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString

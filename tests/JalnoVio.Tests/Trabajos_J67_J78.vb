@@ -700,11 +700,18 @@ Public Class Trabajos_J67_J78
     Public Sub J77_Clonar_isometrico_copia_uniones_y_caracteristicas()
         Dim o = NuevaObra(2)
         Dim destino = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-D-" & o.Asunto, o.ContratoUnidad)
+        ' E: su única unión, W02, está anulada.
+        Dim isoE = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-E-" & o.Asunto, o.ContratoUnidad)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_anular) VALUES (@p0, 'W02', NOW())", isoE)
         Using dlg As New Dialogos()
             Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
             frm.Show()
             Try
                 Dim tbOrigen = Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_origen"), "tb_iso")
+                ' Primero E (sin uniones vivas), después el origen de verdad.
+                tbOrigen.Text = "(" & isoE & ")"
+                Intro(tbOrigen)
+                Assert.Equal(0, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 tbOrigen.Text = "(" & o.Iso & ")"
                 Intro(tbOrigen)
                 Assert.Equal(2, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
@@ -730,6 +737,12 @@ Public Class Trabajos_J67_J78
     Public Sub J78_Trasmital_registra_isometrico_nuevo_y_revision_nueva()
         Dim o = NuevaObra(0)
         Dim revision0 = Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", o.Iso, "0", o.Asunto)
+        ' C: otro asunto tiene un isométrico con el mismo código (dado de alta antes) en revisión 7.
+        Dim codC = "C-" & o.Asunto
+        Dim otroIso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto + 100000, codC)
+        Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", otroIso, "7", o.Asunto + 100000)
+        Dim isoC = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, codC, o.ContratoUnidad)
+        Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", isoC, "1", o.Asunto)
         ' Ficheros ya descargados del correo (Panel_descargas, POP3), con su upload.
         Dim cuenta = Nuevo("DodoM_mail_configuracion_descarga", "id_asunto, cuenta_mail_solvirel, id_tipo_fichero", o.Asunto, "planos@jalnovio.local", 49)
         Dim correo = Nuevo("DodoM_mail_uids_email_descargados", "id_cuenta_mail_solvirel, cod_list_uid", cuenta, "UID-" & o.Asunto)
@@ -756,6 +769,20 @@ Public Class Trabajos_J67_J78
                 Assert.Equal(upRev, Id("SELECT MAX(id_upload) FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", revision0))
                 Assert.Equal("1,1", Txt("SELECT GROUP_CONCAT(is_gestionado ORDER BY id_hash_file) FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file IN (@p0, @p1)", hNuevo, hRev))
                 frm.Close()
+                ' Segundo correo: C en R2 y el isométrico existente en R3.
+                Dim correo2 = Nuevo("DodoM_mail_uids_email_descargados", "id_cuenta_mail_solvirel, cod_list_uid", cuenta, "UID2-" & o.Asunto)
+                Dim upRev3 = Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", o.CodIso & "-R3.pdf", "pdf", 49)
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", codC & "-R2.pdf", correo2, 49, "0", Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", codC & "-R2.pdf", "pdf", 49))
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", o.CodIso & "-R3.pdf", correo2, 49, "0", upRev3)
+                Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
+                frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
+                Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
+                frm.Close()
+                Assert.Equal("2", Txt("SELECT revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0", isoC))
+                Assert.Equal("7", Txt("SELECT revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0", otroIso))
+                ' El plano de R2 pasa a su fila del historial; la revisión viva solo lleva el de R3.
+                Assert.Equal("2", Txt("SELECT r.revision FROM wm_uploads_revision_isometrico u JOIN gstpr_wm_revision_isometrico r ON r.id_revision=u.id_revision WHERE u.f_eliminar IS NULL AND u.id_upload=@p0", upRev))
+                Assert.Equal(upRev3.ToString(), Txt("SELECT GROUP_CONCAT(id_upload) FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision=@p0", revision0))
             Finally
                 gi.Close()
             End Try
