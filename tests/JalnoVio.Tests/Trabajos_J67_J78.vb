@@ -446,6 +446,7 @@ Public Class Trabajos_J67_J78
         Dim cu2 = Nuevo("DodoM_norravex_contrato_unidad", "id_unidad, id_contrato_cliente", u2, o.Contrato)
         Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET is_welding_book = 1 WHERE id_isometrico = @p0", o.Iso)
         Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
+        Dim subasunto = Nuevo("subasuntos", "id_asunto, nombre_subasunto", o.Asunto, "Zona Sur " & o.Asunto)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
@@ -456,6 +457,11 @@ Public Class Trabajos_J67_J78
                 Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), cu2))
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
                 Assert.Equal(cu2, Id("SELECT id_contrato_unidad FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
+                ' Ubicación: subasunto del asunto.
+                Pulsar(Buscar(Of Button)(frm, "bt_subasunto"))
+                Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), subasunto))
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                Assert.Equal(subasunto, Id("SELECT id_subasunto FROM gstpr_wm_isometricos WHERE id_isometrico=@p0", o.Iso))
                 ' Característica diámetro (catálogo id 2).
                 Pulsar(BotonId(Grupo(frm, "gb_configurar"), 2))
                 Pulsar(BotonId(Grupo(frm, "gb_valores"), diametro))
@@ -510,11 +516,19 @@ Public Class Trabajos_J67_J78
         Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
         If IO.File.Exists(descargadoTrameado) Then IO.File.Delete(descargadoTrameado)
+        ' D2, otro isométrico en revisión 0 con su plano.
+        Dim iso2 = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "D2-" & o.Asunto, o.ContratoUnidad)
+        Dim pdf2 = PdfDePrueba("plano D2-" & o.Asunto)
+        Dim idUpload2 = gestor.subir_documento_archivo(pdf2, New Hashtable From {{"id_revision", Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", iso2, "0", o.Asunto).ToString()}}, 1)
         Using dlg As New Dialogos()
             Dim frm = AbrirGestionIsometricos(o)
             Try
                 Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), o.Iso))
                 Pulsar(Buscar(Of Button)(frm, "bt_revision"))
+                ' La revisión 0 se guarda de nuevo como 0 con el plano corregido: su historial sigue abriendo el plano.
+                Buscar(Of TextBox)(frm, "tb_revision").Text = "0"
+                Buscar(Of TextBox)(frm, "tb_plano").Text = "PL-CORREGIDO"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
                 Pulsar(Buscar(Of Button)(frm, "bt_historico_revisiones"))
                 Dim hist = Application.OpenForms.OfType(Of Historial_revisiones_isometrico)().Single()
                 Dim dtg = Buscar(Of DataGridView)(hist, "dtg_revisiones_isometrico")
@@ -527,6 +541,21 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(hist, "bt_ver_documento"))
                 Assert.Equal(IO.File.ReadAllText(trameado), IO.File.ReadAllText(descargadoTrameado))
                 hist.Close()
+                ' Revisión 1 para los dos a la vez: cada plano queda en la fila «Rev.- 0» de su propio historial.
+                Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), iso2))
+                Buscar(Of TextBox)(frm, "tb_revision").Text = "1"
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                For Each par In {(o.Iso, pdf, descargado), (iso2, pdf2, IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload2 & ".pdf"))}
+                    If IO.File.Exists(par.Item3) Then IO.File.Delete(par.Item3)
+                    Dim h As New Historial_revisiones_isometrico With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .id_isometrico = par.Item1}
+                    h.Show()
+                    Dim dtgH = Buscar(Of DataGridView)(h, "dtg_revisiones_isometrico")
+                    dtgH.ClearSelection()
+                    dtgH.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("revision").Value) = "Rev.- 0").Selected = True
+                    Pulsar(Buscar(Of Button)(h, "bt_ver_documento"))
+                    Assert.Equal(IO.File.ReadAllText(par.Item2), IO.File.ReadAllText(par.Item3))
+                    h.Close()
+                Next
             Finally
                 frm.Close()
             End Try
@@ -681,11 +710,18 @@ Public Class Trabajos_J67_J78
     Public Sub J77_Clonar_isometrico_copia_uniones_y_caracteristicas()
         Dim o = NuevaObra(2)
         Dim destino = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-D-" & o.Asunto, o.ContratoUnidad)
+        ' E: su única unión, W02, está anulada.
+        Dim isoE = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-E-" & o.Asunto, o.ContratoUnidad)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_anular) VALUES (@p0, 'W02', NOW())", isoE)
         Using dlg As New Dialogos()
             Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
             frm.Show()
             Try
                 Dim tbOrigen = Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_origen"), "tb_iso")
+                ' Primero E (sin uniones vivas), después el origen de verdad.
+                tbOrigen.Text = "(" & isoE & ")"
+                Intro(tbOrigen)
+                Assert.Equal(0, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 tbOrigen.Text = "(" & o.Iso & ")"
                 Intro(tbOrigen)
                 Assert.Equal(2, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
@@ -711,6 +747,12 @@ Public Class Trabajos_J67_J78
     Public Sub J78_Trasmital_registra_isometrico_nuevo_y_revision_nueva()
         Dim o = NuevaObra(0)
         Dim revision0 = Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", o.Iso, "0", o.Asunto)
+        ' C: otro asunto tiene un isométrico con el mismo código (dado de alta antes) en revisión 7.
+        Dim codC = "C-" & o.Asunto
+        Dim otroIso = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto + 100000, codC)
+        Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", otroIso, "7", o.Asunto + 100000)
+        Dim isoC = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, codC, o.ContratoUnidad)
+        Nuevo("gstpr_wm_revision_isometrico", "id_isometrico, revision, id_asunto", isoC, "1", o.Asunto)
         ' Ficheros ya descargados del correo (Panel_descargas, POP3), con su upload.
         Dim cuenta = Nuevo("DodoM_mail_configuracion_descarga", "id_asunto, cuenta_mail_solvirel, id_tipo_fichero", o.Asunto, "planos@jalnovio.local", 49)
         Dim correo = Nuevo("DodoM_mail_uids_email_descargados", "id_cuenta_mail_solvirel, cod_list_uid", cuenta, "UID-" & o.Asunto)
@@ -737,6 +779,20 @@ Public Class Trabajos_J67_J78
                 Assert.Equal(upRev, Id("SELECT MAX(id_upload) FROM wm_uploads_revision_isometrico WHERE id_revision=@p0", revision0))
                 Assert.Equal("1,1", Txt("SELECT GROUP_CONCAT(is_gestionado ORDER BY id_hash_file) FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file IN (@p0, @p1)", hNuevo, hRev))
                 frm.Close()
+                ' Segundo correo: C en R2 y el isométrico existente en R3.
+                Dim correo2 = Nuevo("DodoM_mail_uids_email_descargados", "id_cuenta_mail_solvirel, cod_list_uid", cuenta, "UID2-" & o.Asunto)
+                Dim upRev3 = Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", o.CodIso & "-R3.pdf", "pdf", 49)
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", codC & "-R2.pdf", correo2, 49, "0", Nuevo("uploads", "nombre_fichero, extension, id_tipo_fichero", codC & "-R2.pdf", "pdf", 49))
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", o.CodIso & "-R3.pdf", correo2, 49, "0", upRev3)
+                Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
+                frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
+                Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
+                frm.Close()
+                Assert.Equal("2", Txt("SELECT revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0", isoC))
+                Assert.Equal("7", Txt("SELECT revision FROM gstpr_wm_revision_isometrico WHERE f_eliminar IS NULL AND id_isometrico=@p0", otroIso))
+                ' El plano de R2 pasa a su fila del historial; la revisión viva solo lleva el de R3.
+                Assert.Equal("2", Txt("SELECT r.revision FROM wm_uploads_revision_isometrico u JOIN gstpr_wm_revision_isometrico r ON r.id_revision=u.id_revision WHERE u.f_eliminar IS NULL AND u.id_upload=@p0", upRev))
+                Assert.Equal(upRev3.ToString(), Txt("SELECT GROUP_CONCAT(id_upload) FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision=@p0", revision0))
             Finally
                 gi.Close()
             End Try
