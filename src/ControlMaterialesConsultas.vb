@@ -201,8 +201,8 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("    ELSE " & SqlLit("Revisar"))
         sb.AppendLine("  END AS motivo")
         sb.AppendLine("FROM DodoM_cm_import_linea l")
-        ' Lines of deleted imports are left out.
-        sb.AppendLine("INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL")
+        ' Only the latest live import's lines, the one sp_cm_reconsolidar totals.
+        sb.AppendLine("INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL AND im.id_import = (SELECT im2.id_import FROM DodoM_cm_import im2 WHERE im2.id_asunto = im.id_asunto AND im2.f_eliminar IS NULL ORDER BY IFNULL(im2.f_generacion, im2.f_crear) DESC, im2.id_import DESC LIMIT 1)")
         sb.AppendLine("LEFT JOIN gstpr_prod_list_material_cliente m ON m.id_material = l.id_material AND m.f_eliminar IS NULL")
         sb.AppendLine("WHERE im.id_asunto = " & Num(f.IdAsunto))
         sb.AppendLine("  AND l.resolucion IN (" & SqlLit("sin_material") & ", " & SqlLit("sin_isometrico") & ")")
@@ -590,8 +590,8 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("     IFNULL(CONVERT(t.cod_tramo USING latin1), " & SqlLit(SinSpool) & ")) AS spool,")
         sb.AppendLine("  (SELECT COUNT(*) FROM DodoM_cm_import_linea l")
         sb.AppendLine("    INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL")
-        sb.AppendLine("    WHERE im.id_asunto = a.id_asunto")
-        ' This counts every import line of the asunto with that tag, whatever its resolution.
+        sb.AppendLine("    WHERE im.id_asunto = a.id_asunto AND im.id_import = (SELECT im2.id_import FROM DodoM_cm_import im2 WHERE im2.id_asunto = im.id_asunto AND im2.f_eliminar IS NULL ORDER BY IFNULL(im2.f_generacion, im2.f_crear) DESC, im2.id_import DESC LIMIT 1)")
+        ' This counts every line of the latest live import with that tag, whatever its resolution.
         ' Blank and NULL tags compare as the same.
         sb.AppendLine("      AND CONVERT(IFNULL(l.tag,'') USING latin1) = CONVERT(a.tag USING latin1)) AS lineas,")
         sb.AppendLine("  IFNULL(CONVERT(a.motivo USING latin1), " & SqlVacio & ") AS motivo,")
@@ -762,7 +762,7 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("      FROM gstpr_wm_datos_caracteristicas_union_configuracion c")
         sb.AppendLine("     WHERE c.f_eliminar IS NULL AND c.id_material2 IS NOT NULL")
         sb.AppendLine("  ) e")
-        sb.AppendLine("  INNER JOIN gstpr_wm_uniones u2 ON u2.id_union = e.id_union AND u2.f_eliminar IS NULL")
+        sb.AppendLine("  INNER JOIN gstpr_wm_uniones u2 ON u2.id_union = e.id_union AND u2.f_eliminar IS NULL AND u2.f_anular IS NULL")
         ' Limiting to this asunto inside the derived table keeps the aggregate to its own unions.
         sb.AppendLine("  INNER JOIN gstpr_wm_isometricos i2 ON i2.id_isometrico = u2.id_isometrico")
         sb.AppendLine("         AND i2.f_eliminar IS NULL AND i2.id_asunto = " & Num(idAsunto))
@@ -791,7 +791,7 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("  INNER JOIN gstpr_wm_isometricos i3 ON i3.id_isometrico = u3.id_isometrico")
         sb.AppendLine("         AND i3.f_eliminar IS NULL AND i3.id_asunto = " & Num(idAsunto))
         sb.AppendLine("  LEFT JOIN gstpr_wm_datos_produccion_union p3 ON p3.id_union = u3.id_union AND p3.f_eliminar IS NULL")
-        sb.AppendLine("  WHERE u3.f_eliminar IS NULL")
+        sb.AppendLine("  WHERE u3.f_eliminar IS NULL AND u3.f_anular IS NULL")
         sb.AppendLine("  GROUP BY u3.id_isometrico, id_spool")
         sb.AppendLine(") sp ON sp.id_isometrico = k.id_isometrico AND sp.id_spool = k.id_spool")
 

@@ -2211,7 +2211,7 @@ BEGIN
     UPDATE DodoM_cm_import_linea l JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.id_asunto = p_id_asunto
       LEFT JOIN DodoM_cm_asignacion a ON a.id_asunto = p_id_asunto AND a.tag = l.tag
        SET l.resolucion = IF(a.id_isometrico IS NULL, 'sin_isometrico', 'asignado')
-     WHERE l.resolucion IN ('sin_isometrico', 'asignado');
+     WHERE l.resolucion IN ('sin_isometrico', 'asignado') AND l.id_import = v_import;
     IF v_import IS NOT NULL THEN
         DROP TEMPORARY TABLE IF EXISTS tmp_cm_lineas;
         CREATE TEMPORARY TABLE tmp_cm_lineas AS

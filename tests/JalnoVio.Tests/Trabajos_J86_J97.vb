@@ -154,6 +154,15 @@ Public Class Trabajos_J86_J97
     <Fact>
     Public Sub J86_Control_de_materiales_cerrar_reabrir_asignar_y_excel()
         Dim m = NuevosMateriales()
+        ' Tubo (M) en un spool de dos uniones, U1 soldada y U2 anulada: soldado del todo. Una importación anterior repite el tag.
+        Bd.Ejecutar("UPDATE DodoM_cm_import_linea SET unidad = 'M' WHERE id_import = @p0", m.Import)
+        Dim u1 = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union", m.Iso, m.Spool, "U1")
+        Dim u2 = Nuevo("gstpr_wm_uniones", "id_isometrico, id_tramo, cod_union, f_anular", m.Iso, m.Spool, "U2", Date.Now)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_configuracion (id_union, id_material1) VALUES (@p0, @p2), (@p1, @p2)", u1, u2, m.Material)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, fecha_soldado) VALUES (@p0, NOW())", u1)
+        Dim viejo = Nuevo("DodoM_cm_import", "id_asunto, fichero, tipo_documento, f_generacion, f_crear", m.Asunto, "reparto_a.xlsx", "REPARTO", Date.Now.AddDays(-1), Date.Now)
+        Bd.Ejecutar("INSERT INTO DodoM_cm_import_linea (id_import, resolucion, tag, id_material, cod_material, clase, unidad, cant_servida) VALUES (@p0, 'sin_isometrico', @p1, @p2, @p3, 'A1', 'M', 3)", viejo, "TAG-" & m.Asunto, m.Material, "MAT-" & m.Material)
+        ControlMaterialesConsultas.Reconsolidar(m.Asunto)
         Using dlg As New Dialogos() With {.TextoEntrada = "Recibido en obra"}
             Dim frm = AbrirControlMateriales(m)
             Try
@@ -166,6 +175,9 @@ Public Class Trabajos_J86_J97
                 Assert.Equal(10D, Convert.ToDecimal(fila.Cells("necesario").Value))
                 Assert.Equal(4D, Convert.ToDecimal(fila.Cells("servido").Value))
                 Assert.Equal("parcial", fila.Cells("estado").Value)
+                ' U2 anulada no cuenta: 1 extremo aplicado y el tubo del spool soldado, consumido entero.
+                Assert.Equal(1, Convert.ToInt32(fila.Cells("aplicado").Value))
+                Assert.Equal(10D, Convert.ToDecimal(fila.Cells("consumido").Value))
                 Dim excepciones = DirectCast(Miembro(frm, "dgvExcepciones"), DataGridView)
                 Assert.Equal("TAG-" & m.Asunto, Filas(excepciones).Single().Cells("tag").Value)
 
@@ -202,6 +214,7 @@ Public Class Trabajos_J86_J97
                 dlg.Manejador = Nothing
                 Assert.Equal(m.Spool, Id("SELECT id_spool FROM DodoM_cm_asignacion WHERE id_asunto=@p0 AND tag=@p1 AND id_isometrico=@p2", m.Asunto, "TAG-" & m.Asunto, m.Iso))
                 Assert.Empty(Filas(excepciones))
+                Assert.Equal("sin_isometrico", Txt("SELECT resolucion FROM DodoM_cm_import_linea WHERE id_import=@p0", viejo))
                 Assert.Equal(7D, Convert.ToDecimal(Filas(lineas).Single().Cells("servido").Value))
 
                 ' Excel de la pestaña activa, en el fichero que se elige.
@@ -227,6 +240,7 @@ Public Class Trabajos_J86_J97
                 Esperar()
                 Dim grids = Todos(Of DataGridView)(ant)
                 Assert.Equal("TAG-" & m.Asunto, Filas(grids(2)).Single().Cells("tag").Value)
+                Assert.Equal(1, Convert.ToInt32(Filas(grids(2)).Single().Cells("lineas").Value))
                 ant.Close()
             Finally
                 frm.Close()
