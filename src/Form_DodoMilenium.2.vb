@@ -12,10 +12,10 @@ Partial Public Class Form_DodoMilenium
         If _railScroll IsNot Nothing AndAlso Not _railScroll.IsDisposed Then
             ConstruirItemsRail(_railScroll)
         End If
-        ' After a permission change the query panel is shown again only if "consultas" is still
-        ' allowed. Otherwise the view falls back to the home cards.
+        ' After a permission change the home cards are rebuilt, and the query panel is shown again
+        ' only if "consultas" is still allowed. Otherwise the view falls back to the home cards.
         If String.Equals(_moduloActual, "consultas", StringComparison.OrdinalIgnoreCase) Then
-            If PuedeVerClaveRail("consultas") Then MostrarPanelConsultasMandos() Else MostrarHomeModulos()
+            If PuedeVerClaveRail("consultas") Then MostrarAtajosHome() : MostrarPanelConsultasMandos() Else MostrarHomeModulos()
         Else
             MostrarHomeModulos()
         End If
@@ -131,9 +131,9 @@ Partial Public Class Form_DodoMilenium
 
     Private Sub MostrarPanelConsultasMandos()
         If _hostSubmenu Is Nothing Then Return
-        ' With no query allowed at all, the user is told and sent back home. No empty panel is
-        ' shown.
-        If Not TieneAlgunaConsultaMandos() Then
+        ' With no query allowed at all, a user who is not a real admin (who keeps «Simular permisos»)
+        ' is told and sent back home. No empty panel is shown.
+        If Not TieneAlgunaConsultaMandos() AndAlso Not _authEsAdministrador Then
             MessageBox.Show(Me, "No tiene permiso para consultas Mandos en este entorno.", "Autenticación", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             MostrarHomeModulos()
             Return

@@ -54,7 +54,7 @@ Partial Public Class Form_DodoMilenium
         If String.IsNullOrWhiteSpace(clave) Then Return False
         If String.Equals(clave, "inicio", StringComparison.OrdinalIgnoreCase) Then Return True
         If String.Equals(clave, "telemetria", StringComparison.OrdinalIgnoreCase) Then Return EsUsuarioConsultaTelemetria()
-        If String.Equals(clave, "consultas", StringComparison.OrdinalIgnoreCase) Then Return TieneAlgunaConsultaMandos()
+        If String.Equals(clave, "consultas", StringComparison.OrdinalIgnoreCase) Then Return TieneAlgunaConsultaMandos() OrElse _authEsAdministrador
 
         Dim slug As String = PermisoSlugPorClaveRail(clave)
         If slug Is Nothing Then Return False

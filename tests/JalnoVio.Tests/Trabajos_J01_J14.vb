@@ -255,11 +255,12 @@ Public Class Trabajos_J01_J14
     ' ---------------------------------------------------------------------------------------------
     <Fact>
     Public Sub J11_Simular_permisos_de_un_empleado_y_restaurar()
-        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mandos_consultas", "acceso_form_mi_actividad")
+        Dim cod = CrearUsuarioDemo("acceso_jalnovio", "acceso_form_mandos_consultas", "acceso_form_mi_actividad", "acceso_form_configurar_asunto")
         Bd.Ejecutar("INSERT INTO role_user (user_id, role_id) SELECT @p0, id FROM roles WHERE slug = 'admin'", cod)
         Dim asunto = CrearAsunto(cod, "J11-admin")
         Dim otro = CInt(Bd.Escalar("INSERT INTO empleados (nombre, apellidos, nombre_completo) VALUES ('Sim', 'J11', 'J11, Sim') RETURNING cod_empleado"))
-        For Each slug In {"acceso_jalnovio", "acceso_form_mandos_consultas"}
+        ' El perfil simulado no tiene Consultas: el administrador real conserva la entrada para restaurar.
+        For Each slug In {"acceso_jalnovio"}
             Bd.Ejecutar("INSERT INTO permission_user (user_id, permission_id) SELECT @p0, id FROM permissions WHERE slug = @p1", otro, slug)
         Next
         Dim asuntoOtro = CrearAsunto(otro, "J11-otro")
@@ -268,7 +269,9 @@ Public Class Trabajos_J01_J14
             ElegirAsunto(ui, shell, asunto)
             Dim titulo = shell.Text
             Dim rail = Function(clave As String) Ui.Todos(shell).OfType(Of Button)().Any(Function(b) TypeOf b.Tag Is String AndAlso CStr(b.Tag) = clave)
+            Dim tarjeta = Function() Ui.Todos(Ui.Miembro(Of Control)(shell, "_homeTarjetasWrap")).OfType(Of Label)().Any(Function(l) l.Text = "Configurar asunto")
             Assert.True(rail("mi_log"))
+            Assert.True(tarjeta())
             ui.Rail(shell, "consultas")
             ui.Dialogo = Sub(dlg)
                              Ui.Miembro(Of TextBox)(dlg, "_txtCodEmpleado").Text = otro.ToString()
@@ -278,6 +281,7 @@ Public Class Trabajos_J01_J14
             ui.Pulsar(shell, "Simular permisos")
             Assert.Contains("SIM: empleado " & otro & " · J11, Sim", shell.Text)
             Assert.False(rail("mi_log"))
+            Assert.False(tarjeta())
             Assert.Equal({"(" & asuntoOtro & ") J11-otro"}, Ui.Miembro(Of List(Of String))(shell, "todos_datos").ToArray())
             ' Restaurar devuelve el perfil real.
             ui.Dialogo = Sub(dlg) ui.Pulsar(dlg, "Restaurar mis permisos")
@@ -285,6 +289,7 @@ Public Class Trabajos_J01_J14
             ui.Pulsar(shell, "Simular permisos")
             Assert.Equal(titulo, shell.Text)
             Assert.True(rail("mi_log"))
+            Assert.True(tarjeta())
             Assert.Contains("(" & asunto & ") J11-admin", Ui.Miembro(Of List(Of String))(shell, "todos_datos"))
         End Using
     End Sub
