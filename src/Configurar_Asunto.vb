@@ -1261,7 +1261,7 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         For Each control As TextBox In funciones.ObtenerControles(Of TextBox)(gb_asunto)
             If control.Name = "tb_asuntos" Then
                 tb_asunto = control
-                id_asunto = funciones.id_dato(tb_asunto.Text)
+                If Not Integer.TryParse(funciones.id_dato(tb_asunto.Text), id_asunto) Then Exit Sub
                 ' This is the only place in the form where _asunto changes. Every
                 ' Funciones/Consultas created afterwards, and the phase queries that use _asunto,
                 ' work on this asunto from here on.

@@ -320,7 +320,7 @@ Partial Public Class Form_DodoMilenium
         ' clicked again.
         Tlp_encabezado.Controls.Remove(cb_sendO)
 
-        If n_seleccionado <> -1 Then
+        If n_seleccionado <> 0 Then
             array_datos_fichero = f.RegistrarFichero(n_seleccionado, texto_seleccionado) 'devuelve un array con los datos del fichero, cod_tipo_fichero, ruta del fichero, primera fila y las cabeceras.
 
             ' The import only runs when RegistrarFichero returned file data. An empty list, or none

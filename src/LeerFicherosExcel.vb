@@ -101,7 +101,7 @@ Public Class LeerFicherosExcel
             nombre_fichero_subir = nombre_pestana + "_" + fecha_creacion_fichero.Replace("/", "_").Replace(":", "_") + ext_fichero
 
             'Cuando tengamos todos los registros revisamos si hay uno con un fichero posterior a la fecha de creacion
-            Dim dts_fichero As DataTable = fnc.Consulta_datatable("SELECT MAX(id_fichero), f_creacion_fichero FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = " + _asunto.ToString + " AND nombre_fichero LIKE '%" + nombre_pestana + "%';")
+            Dim dts_fichero As DataTable = fnc.Consulta_datatable("SELECT f_creacion_fichero FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = " + _asunto.ToString + " AND id_tipo_fichero_subir = " + id_tipo_fichero_subir.ToString + " ORDER BY id_fichero DESC LIMIT 1;")
 
             ' This baseline stays in place when no earlier file is recorded, so the first file of
             ' a sheet always counts as newer.
@@ -166,8 +166,8 @@ salida:
     End Function
 
     ''' <summary>
-    ''' Only the first entry of hsh_list is processed, because both the Try and the Catch return. An
-    ''' empty list returns False.
+    ''' Every entry of hsh_list is processed, unless one throws: the Catch returns False. An empty
+    ''' list returns False.
     ''' </summary>
     Function importarfichero(hsh_list As Generic.List(Of Hashtable)) As Boolean
         Dim fnc As New Funciones(_asunto, _auth_id, _id_cliente)
@@ -323,8 +323,6 @@ salida:
                         importacion_ok = True
                     End If
 
-                    Return importacion_ok
-
                 Catch ex As Exception
                     Console.WriteLine("Excepcion: " & ex.Message)
                     ' Single quotes in the message become double quotes so they do not end the SQL
@@ -354,6 +352,7 @@ salida:
 
             Next
         End If
+        Return importacion_ok
     End Function
 
 End Class

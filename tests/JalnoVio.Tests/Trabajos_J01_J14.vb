@@ -554,25 +554,31 @@ Public Class Trabajos_J01_J14
         Dim asunto = CrearAsunto(cod, "J07")
         Dim tipo = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_tiposFicheros (cod_tipo_fichero_subir, nombre, formato_fecha, orden) VALUES (@p0, @p1, 'dd/MM/yyyy', '1') RETURNING id_tipo_fichero_subir", "Soldadores J07 " & asunto, "SOLD_J07_" & asunto))
         Dim pestana = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos', 'A', 'B', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
+        Dim pestana2 = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos2', 'A', 'B', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
         Dim campos As New Dictionary(Of String, Integer)
         For Each c In {"Soldador", "Sello"}
             campos(c) = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_ficheros_campos (cod_campo_excel, type, id_tipo_fichero_subir) VALUES (@p0, 'texto', @p1) RETURNING id_campo_excel", c, tipo))
         Next
-        ' El libro que elige el usuario (hoja Datos: títulos en la fila 1, datos desde la 2).
+        ' El libro que elige el usuario (hojas Datos y Datos2: títulos en la fila 1, datos desde la 2).
         Dim libro = IO.Path.Combine(IO.Path.GetTempPath(), "soldadores_j07_" & asunto & ".xlsx")
-        Dim dt As New DataTable()
+        Dim dt As New DataTable("Datos")
         dt.Columns.Add("Soldador") : dt.Columns.Add("Sello")
         dt.Rows.Add("Ana Ruiz", "S-01") : dt.Rows.Add("Luis Gil", "S-02")
-        Assert.True(ExcelOpenXmlExport.ExportarDataTable(dt, libro, "Datos"))
+        Dim ds As New DataSet()
+        ds.Tables.Add(dt.Copy()) : dt.TableName = "Datos2" : ds.Tables.Add(dt)
+        Assert.True(ExcelOpenXmlExport.ExportarDataSet(ds, libro))
         Using ui As New Ui()
             Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
             ElegirAsunto(ui, shell, asunto)
-            ' Primero el usuario cancela la pregunta: no se importa nada; después la acepta.
+            ' Primero el usuario cancela la pregunta: no se importa nada; después la acepta. Luego el libro
+            ' creado 9 días después (v2) y uno anterior a v2 (v0), que se rechaza.
             Dim respuesta = DialogResult.Cancel
             ui.Respuesta = Function(t) If(t.Contains("Los datos a importar se subirán al asunto J07"), respuesta, DialogResult.Yes)
             ui.Dialogo = Sub(dlg) ElegirFichero(ui, dlg, libro)
             Dim combo As ComboBox = Nothing
-            For Each respuesta In {DialogResult.Cancel, DialogResult.OK}
+            For Each paso In {(DialogResult.Cancel, -10), (DialogResult.OK, -10), (DialogResult.OK, -1), (DialogResult.OK, -5)}
+                respuesta = paso.Item1
+                IO.File.SetLastWriteTime(libro, Date.Now.AddDays(paso.Item2))
                 Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
                 combo = Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero")
                 combo.SelectedValue = tipo
@@ -583,10 +589,17 @@ Public Class Trabajos_J01_J14
             Assert.EndsWith("No se han importado ficheros", ui.Mensajes.First(Function(m) m.Contains("importado")))
             Assert.True(ui.Mensajes.Any(Function(m) m.Contains("El fichero se ha importado correctamente")), String.Join(" | ", ui.Mensajes))
             Assert.DoesNotContain(combo, shell.Controls.Find("cb_subir_fichero", True))
+            ' Sin tipo elegido no se importa nada.
+            Ui.Miembro(Of Button)(shell, "Bt_leer_excel").PerformClick()
+            shell.seleccionar_tipo_fichero_subir(Ui.Buscar(Of ComboBox)(shell, "cb_subir_fichero"), EventArgs.Empty)
+            ui.Bombear(300)
         End Using
-        Dim fichero = CInt(Bd.Escalar("SELECT id_fichero FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0 AND id_tipo_fichero_subir = @p1 AND nombre_fichero = @p2 AND f_importacion IS NOT NULL AND e_crear = @p3", asunto, tipo, "Soldadores J07 " & asunto, cod.ToString()))
-        Dim filas = Bd.Escalar("SELECT GROUP_CONCAT(CONCAT(linea_excel, ':', id_campo_excel, '=', valor) ORDER BY linea_excel, id_campo_excel) FROM DodoM_ImportarExcel_ficheros_desglose WHERE id_fichero = @p0 AND id_tipo_fichero_pestana = @p1", fichero, pestana)
-        Assert.Equal(String.Format("2:{0}=Ana Ruiz,2:{1}=S-01,3:{0}=Luis Gil,3:{1}=S-02", campos("Soldador"), campos("Sello")), CStr(filas))
+        Assert.Equal(2L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0", asunto)))
+        Dim fichero = CInt(Bd.Escalar("SELECT MAX(id_fichero) FROM DodoM_ImportarExcel_ficheros WHERE id_asunto = @p0 AND id_tipo_fichero_subir = @p1 AND nombre_fichero = @p2 AND f_importacion IS NOT NULL AND e_crear = @p3", asunto, tipo, "Soldadores J07 " & asunto, cod.ToString()))
+        For Each hoja In {pestana, pestana2}
+            Dim filas = Bd.Escalar("SELECT GROUP_CONCAT(CONCAT(linea_excel, ':', id_campo_excel, '=', valor) ORDER BY linea_excel, id_campo_excel) FROM DodoM_ImportarExcel_ficheros_desglose WHERE id_fichero = @p0 AND id_tipo_fichero_pestana = @p1", fichero, hoja)
+            Assert.Equal(String.Format("2:{0}=Ana Ruiz,2:{1}=S-01,3:{0}=Luis Gil,3:{1}=S-02", campos("Soldador"), campos("Sello")), CStr(filas))
+        Next
         IO.File.Delete(libro)
     End Sub
 

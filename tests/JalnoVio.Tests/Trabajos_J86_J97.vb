@@ -557,6 +557,12 @@ Public Class Trabajos_J86_J97
                         Dim pe = Application.OpenForms.OfType(Of Configurar_Porcentaje_End)().Single()
                         Assert.Equal(asunto, pe._asunto)
                         pe.Close()
+
+                        ' Caja de asunto vacía: al perder el foco no cae el programa y Guardar da su propio aviso.
+                        tbAsunto.Text = ""
+                        Invocar(frm, "actualizar_unidad_contrato_asunto", tbAsunto, EventArgs.Empty)
+                        Pulsar(DirectCast(Miembro(frm, "bt_guardar"), Button))
+                        Assert.True(dlg.Contiene("Proceso cancelado"))
                     Finally
                         frm.Close()
                     End Try
