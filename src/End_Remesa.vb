@@ -726,6 +726,16 @@ LEFT JOIN gstpr_wm_end as e on e.id_end=r.id_end WHERE ri.id_end_remesa= @id_end
             MsgBox("Remesa: " & res.CodRemesa)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Condition on the production row p of union u: the row kept by the union's live remesa link
+    ''' (filtroEnlace narrows the link, e.g. to @id_end_remesa), or else the live row. A joint sent
+    ''' back to production keeps the welder of the tested weld.
+    ''' </summary>
+    Private Shared Function SqlProduccionDelEnlace(filtroEnlace As String) As String
+        Return "IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL" & filtroEnlace & "), p.f_eliminar IS NULL)"
+    End Function
+
     ''' <summary>
     ''' Returns the SQL that fills dtg_desglose_remesa: id_union first, then fixed description
     ''' columns, then one column per test code. asunto and remesa are concatenated into the text as
@@ -821,7 +831,7 @@ u.id_union
 , IFNULL(p.fecha_soldado, p.fecha_embridado) as `date`
 , " & EndRemesaPlantillaConsultas.SqlCodSoldadorRemesa(asunto, "e") & " as weld1
 FROM gstpr_wm_uniones as u
-LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) 
+LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND " & SqlProduccionDelEnlace(" AND ri2.id_end_remesa = @id_end_remesa") & " 
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
 WHERE u.f_eliminar IS NULL AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido and ri.f_eliminar IS NULL 
@@ -937,7 +947,7 @@ u.id_union
 FROM gstpr_wm_uniones as u
 LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
-WHERE u.f_eliminar IS NULL AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
+WHERE u.f_eliminar IS NULL AND " & SqlProduccionDelEnlace(" AND ri2.id_end_remesa = @id_end_remesa") & " AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido 
 WHERE r.f_eliminar IS NULL AND ri.id_end_remesa = @id_end_remesa) GROUP BY id_union) as p on p.id_union=u.id_union
 LEFT JOIN gstpr_wm_end_remesas rem_hdr ON rem_hdr.id_end_remesa = @id_end_remesa AND rem_hdr.f_eliminar IS NULL
@@ -1083,7 +1093,7 @@ u.id_union
 FROM gstpr_wm_uniones as u
 LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
-WHERE u.f_eliminar IS NULL AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL AND ri2.id_end_remesa = @id_end_remesa), p.f_eliminar IS NULL) AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
+WHERE u.f_eliminar IS NULL AND " & SqlProduccionDelEnlace(" AND ri2.id_end_remesa = @id_end_remesa") & " AND u.id_union IN (SELECT r.id_union FROM gstpr_wm_end_requeridos as r 
 LEFT JOIN gstpr_wm_end_requeridos_r_i as ri on ri.id_end_requerido=r.id_end_requerido 
 WHERE r.f_eliminar IS NULL AND ri.id_end_remesa = @id_end_remesa) GROUP BY id_union) as p on p.id_union=u.id_union
 LEFT JOIN gstpr_wm_end_remesas rem_hdr ON rem_hdr.id_end_remesa = @id_end_remesa AND rem_hdr.f_eliminar IS NULL
@@ -1863,7 +1873,7 @@ u.id_union
 , " & EndRemesaPlantillaConsultas.SqlCodSoldadorRemesa(_asunto, "e") & " as weld1
 FROM gstpr_wm_uniones as u
 INNER JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union and r.f_eliminar IS NULL 
-LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND IFNULL(p.id_datos_produccion_union = (SELECT MAX(ri2.id_datos_produccion_union) FROM gstpr_wm_end_requeridos_r_i as ri2 INNER JOIN gstpr_wm_end_requeridos as r2 on r2.id_end_requerido=ri2.id_end_requerido WHERE r2.id_union=u.id_union AND ri2.f_eliminar IS NULL), p.f_eliminar IS NULL) 
+LEFT JOIN gstpr_wm_datos_produccion_union as p on p.id_union=u.id_union AND " & SqlProduccionDelEnlace("") & " 
 LEFT JOIN empleados as e on e.cod_empleado=p.soldador1
 WHERE u.f_eliminar IS NULL GROUP BY id_union) as p on p.id_union=r.id_union
 WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS NOT NULL OR cod_end_informe IS NOT NULL;")
