@@ -34,6 +34,10 @@ Public Module ControlMaterialesConsultas
     ''' </summary>
     Private ReadOnly SqlClase As String = "COALESCE(g.clase, d.clase)"
     Private ReadOnly SqlUnidad As String = "COALESCE(g.unidad, d.unidad)"
+    ''' <summary>
+    ''' The asunto's latest live import (alias im), the one sp_cm_reconsolidar totals.
+    ''' </summary>
+    Private ReadOnly SqlImportVigente As String = "(SELECT im2.id_import FROM DodoM_cm_import im2 WHERE im2.id_asunto = im.id_asunto AND im2.f_eliminar IS NULL ORDER BY IFNULL(im2.f_generacion, im2.f_crear) DESC, im2.id_import DESC LIMIT 1)"
 
     ''' <summary>
     ''' Id 0 means unassigned. A non-zero id whose isometric is deleted or missing shows the same
@@ -202,7 +206,7 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("  END AS motivo")
         sb.AppendLine("FROM DodoM_cm_import_linea l")
         ' Only the latest live import's lines, the one sp_cm_reconsolidar totals.
-        sb.AppendLine("INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL AND im.id_import = (SELECT im2.id_import FROM DodoM_cm_import im2 WHERE im2.id_asunto = im.id_asunto AND im2.f_eliminar IS NULL ORDER BY IFNULL(im2.f_generacion, im2.f_crear) DESC, im2.id_import DESC LIMIT 1)")
+        sb.AppendLine("INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL AND im.id_import = " & SqlImportVigente)
         sb.AppendLine("LEFT JOIN gstpr_prod_list_material_cliente m ON m.id_material = l.id_material AND m.f_eliminar IS NULL")
         sb.AppendLine("WHERE im.id_asunto = " & Num(f.IdAsunto))
         sb.AppendLine("  AND l.resolucion IN (" & SqlLit("sin_material") & ", " & SqlLit("sin_isometrico") & ")")
@@ -590,7 +594,7 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("     IFNULL(CONVERT(t.cod_tramo USING latin1), " & SqlLit(SinSpool) & ")) AS spool,")
         sb.AppendLine("  (SELECT COUNT(*) FROM DodoM_cm_import_linea l")
         sb.AppendLine("    INNER JOIN DodoM_cm_import im ON im.id_import = l.id_import AND im.f_eliminar IS NULL")
-        sb.AppendLine("    WHERE im.id_asunto = a.id_asunto AND im.id_import = (SELECT im2.id_import FROM DodoM_cm_import im2 WHERE im2.id_asunto = im.id_asunto AND im2.f_eliminar IS NULL ORDER BY IFNULL(im2.f_generacion, im2.f_crear) DESC, im2.id_import DESC LIMIT 1)")
+        sb.AppendLine("    WHERE im.id_asunto = a.id_asunto AND im.id_import = " & SqlImportVigente)
         ' This counts every line of the latest live import with that tag, whatever its resolution.
         ' Blank and NULL tags compare as the same.
         sb.AppendLine("      AND CONVERT(IFNULL(l.tag,'') USING latin1) = CONVERT(a.tag USING latin1)) AS lineas,")
