@@ -81,8 +81,9 @@ Partial Public Class PorcentajeEnd_Marcaje
         If _tipoFiltroExclusivo = tipo Then Return
         ' Leaving an exclusive scope clears it, since only one is kept: a batch also takes its END
         ' label and pivot with it, as when the picker is cleared by hand; a remesa, report or alcance its id.
-        If _tipoFiltroExclusivo = 1 Then LimpiarFiltrosExclusivosDetalle() : ActualizarLabelEndSeleccionado() : CargarSoloAmbitoAsync(False)
+        Dim dejaBatch As Boolean = _tipoFiltroExclusivo = 1
         If _tipoFiltroExclusivo <> 0 Then LimpiarFiltrosExclusivosDetalle()
+        If dejaBatch Then ActualizarLabelEndSeleccionado() : CargarSoloAmbitoAsync(False)
         ' The snapshot is taken only on the first switch from no exclusive filter. Going from
         ' batch to remesa keeps the state saved before the batch, so clearing returns to what the
         ' user had before any exclusive filter.
