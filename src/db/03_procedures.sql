@@ -1487,7 +1487,7 @@ BEGIN
            IFNULL(w.metal_aportacion_varilla, 0) AS aporte_varilla, IFNULL(w.metal_aportacion_electrodo, 0) AS aporte_electrodo,
            p.fecha_soldado
       FROM tmp_wp_sel sel
-      JOIN gstpr_wm_uniones u ON u.id_union = sel.id_union AND u.f_eliminar IS NULL
+      JOIN gstpr_wm_uniones u ON u.id_union = sel.id_union AND u.f_eliminar IS NULL AND u.f_anular IS NULL
       JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = p_id_asunto
       LEFT JOIN gstpr_wm_tramos t ON t.id_tramo = u.id_tramo
       LEFT JOIN (SELECT g.id_union, MAX(g.tipo_union) AS tipo_union, MAX(g.diametro) AS diametro, MAX(g.material) AS material, MAX(g.`schedule`) AS `schedule`

@@ -131,6 +131,12 @@ Public Class Trabajos_J60_J66
             Dim idLote = CLng(Valor(res, "IdEnvioLote"))
             Assert.True(idLote > 0)
             Assert.Equal(CLng(idSoldada), CLng(Bd.Escalar("SELECT id_union FROM DodoM_cliente_uniones_envio_det WHERE id_envio_lote = @p0", idLote)))
+            ' Marcada para reenvío en «No homologadas» y luego anulada: «Generar reenvío homologadas» tampoco la envía.
+            Bd.Escalar("CALL sp_cliente_uniones_marcar_resuelta_para_reenvio(@p0, 'j62', 'j22test')", idSoldada)
+            Bd.Ejecutar("UPDATE gstpr_wm_uniones SET f_anular = NOW() WHERE id_union = @p0", idSoldada)
+            Dim reenvio = Llamar(frm, "EjecutarDatasetReenvioHomologadasCliente", True, True)
+            Assert.Equal(0, CType(Llamar(frm, "ObtenerTablaDatasetEnvioCliente", Valor(reenvio, "Tablas")), DataTable).Rows.Count)
+            Assert.Equal(0L, CLng(Valor(reenvio, "IdEnvioLote")))
         End Using
     End Sub
 
