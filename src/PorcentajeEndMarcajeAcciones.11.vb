@@ -129,7 +129,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             End If
 
             ' Sector results must be written before the release query below, because that query
-            ' adds up the stored resultado values.
+            ' counts the sectors with a stored resultado 1.
             If lista_sectores_update.Count > 0 Then
                 Await funciones.update_manteniendo_historico(lista_sectores_update, "gstpr_wm_end_sectores", "id_end_sector", ProcInformeEndRemesa)
             End If
@@ -145,7 +145,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                   "FROM gstpr_wm_datos_estados_union AS e " &
                   "LEFT JOIN gstpr_wm_end_requeridos AS req ON req.id_union = e.id_union AND req.f_eliminar IS NULL " &
                   "WHERE e.f_eliminar IS NULL AND req.id_end_requerido IN (" & String.Join(",", endRequeridosIn) & ")) " &
-                  "SELECT s.id_end_requerido, r.id_union, r.id_estado_union, IF(SUM(s.resultado) = COUNT(s.resultado), 1, 0) AS liberado " &
+                  "SELECT s.id_end_requerido, r.id_union, r.id_estado_union, IF(COUNT(DISTINCT IF(s.resultado = 1, s.id_sector_rx, NULL)) = COUNT(DISTINCT s.id_sector_rx), 1, 0) AS liberado " &
                   "FROM gstpr_wm_end_sectores AS s " &
                   "INNER JOIN r ON r.id_end_requerido = s.id_end_requerido " &
                   "WHERE s.f_eliminar IS NULL AND s.id_end_requerido IN (" & String.Join(",", endRequeridosIn) & ") " &

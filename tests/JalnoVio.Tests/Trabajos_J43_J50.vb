@@ -64,10 +64,14 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Where(Function(t) t.Contains("se ha liberado el ensayo completo")).Count() = 2, String.Join(" / ", d.Textos))
             frm.Close()
         End Using
-        ' Tercera unión en la remesa; en End_Remesa su sector Rx rechazado (RF) y después aceptado (A).
+        ' Tercera unión en la remesa, con dos sectores Rx; en End_Remesa el primero rechazado (RF) y después aceptado (A),
+        ' sin liberar mientras el segundo sigue pendiente; aceptado el segundo, se libera.
         Dim req3 = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 3, '0')", o.Uniones(2))
         Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req3, remesa)
-        Nuevo("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_sector_rx, resultado) VALUES (@p0, @p1, 0)", req3, o.SectorRx)
+        Dim s2 = Nuevo("INSERT INTO gstpr_wm_sectores_rx (cod_sector_rx, placas) VALUES (@p0, @p1)", "T" & o.Asunto, "P" & o.Asunto)
+        For Each s In {o.SectorRx, s2}
+            Nuevo("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_sector_rx, resultado) VALUES (@p0, @p1, 0)", req3, s)
+        Next
         Using d As New Dialogos()
             Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") REM" & o.Nombre})
             Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
@@ -75,17 +79,17 @@ Public Class Trabajos_J43_J50
             grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(2)).Selected = True
             Clic(Buscar(Of Button)(Buscar(Of GroupBox)(frm, "gb_tipos_end"), "(3)"))
             Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
-            For Each r In {"_rf:5", "_a:6"}
+            For Each r In {o.SectorRx & "_rf:5:0", o.SectorRx & "_a:5:0", s2 & "_a:6:1"}
                 d.Textos.Clear()
                 Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
                 Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "bt_rechazado"))
-                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), o.SectorRx & r.Split(":"c)(0)))
+                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), r.Split(":"c)(0)))
                 Esperar(Function() d.Textos.Any(Function(t) t.StartsWith("Se han guardado")))
-                Assert.Equal(r.Split(":"c)(1), CStr(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(2))))
+                Assert.Equal(r.Split({":"c}, 2)(1), CStr(Bd.Escalar("SELECT CONCAT(e.id_estado_ensayo, ':', r.liberado) FROM gstpr_wm_datos_estados_union e JOIN gstpr_wm_end_requeridos r ON r.id_union=e.id_union AND r.f_eliminar IS NULL WHERE e.f_eliminar IS NULL AND e.id_union=@p0", o.Uniones(2))))
             Next
             frm.Close()
         End Using
-        Assert.Equal("1:1", CStr(Bd.Escalar("SELECT CONCAT(COUNT(*), ':', MAX(s.resultado)) FROM gstpr_wm_end_sectores s WHERE s.f_eliminar IS NULL AND s.id_end_requerido=@p0", req3)))
+        Assert.Equal("2:1", CStr(Bd.Escalar("SELECT CONCAT(COUNT(*), ':', MAX(s.resultado)) FROM gstpr_wm_end_sectores s WHERE s.f_eliminar IS NULL AND s.id_end_requerido=@p0", req3)))
         For Each u In o.Uniones.Take(2)
             Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_datos_produccion_union IS NOT NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
             Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
