@@ -214,7 +214,7 @@ Partial Public Class Formatos_Excel
         End Try
     End Function
 
-    ''' <summary>Convierte un string a Double para Excel (admite &quot;9/16&quot; como división 9÷16 y &quot;18,5&quot; con coma). Si no se puede, devuelve Nothing.</summary>
+    ''' <summary>Convierte un string a Double para Excel (admite &quot;9/16&quot; como división 9÷16, &quot;1 1/2&quot; como 1,5 y &quot;18,5&quot; con coma). Si no se puede, devuelve Nothing.</summary>
     Private Shared Function TextoADoubleExcelONothing(texto As String) As Object
         If String.IsNullOrWhiteSpace(texto) Then Return Nothing
         ' The comma becomes a decimal point, so "18,5" gives 18.5.
@@ -227,6 +227,8 @@ Partial Public Class Formatos_Excel
         ' This needs a numerator before the slash and a nonzero denominator. For example, "9/16"
         ' gives 0.5625, while "9/0" and "/16" give Nothing.
         If idx > 0 AndAlso idx < t.Length - 1 AndAlso Double.TryParse(t.Substring(0, idx).Trim(), NumberStyles.Any, CultureInfo.InvariantCulture, n) AndAlso Double.TryParse(t.Substring(idx + 1).Trim(), NumberStyles.Any, CultureInfo.InvariantCulture, den) AndAlso den <> 0 Then Return n / den
+        Dim mixta = ParseFraccionPulgadasTexto(t)
+        If mixta.HasValue Then Return CDbl(mixta.Value)
         Return Nothing
     End Function
 

@@ -447,6 +447,9 @@ Public Class Trabajos_J27_J42
     <Fact>
     Public Sub J30_Excel_remesa()
         Dim o = PrepararObra(919300, 2)
+        ' W2 es de 1 1/2" (texto del catálogo «1 1/2»).
+        Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_union_generales SET diametro = @p0 WHERE id_union = @p1",
+                    Id("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('1 1/2', 1.5) RETURNING id_diametro"), o.Uniones(1))
         Using av As New Avisos()
             Dim frm = AbrirMarcaje(o, av)
             CType(Valor(frm, "cboEndPct100"), ComboBox).SelectedItem = "Visual"
@@ -473,9 +476,11 @@ Public Class Trabajos_J27_J42
             Assert.Contains("|W1|", texto)
             Assert.Contains("|W2|", texto)
             Assert.Contains(o.Codigo & "-ISO-1", texto)
-            ' Ø (columna H) de la primera fila: 2".
+            ' Ø (columna H) de W1: 2"; de W2: 1 1/2".
             Using fs = IO.File.OpenRead(ruta)
-                Assert.Equal(2.0, New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("END's").GetRow(5).GetCell(7).NumericCellValue)
+                Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("END's")
+                Assert.Equal(2.0, hoja.GetRow(5).GetCell(7).NumericCellValue)
+                Assert.Equal(1.5, hoja.GetRow(6).GetCell(7).NumericCellValue)
             End Using
             frm.Close()
         End Using
