@@ -159,15 +159,15 @@ LEFT JOIN gstpr_wm_uniones_especificacion esp ON esp.id_especificacion = g.cod_e
 LEFT JOIN DodoM_combinaciones_wps_hash w
   ON w.id_especificacion = g.cod_especificacion AND w.id_tipo_union = g.tipo_union
  AND w.f_eliminar IS NULL
-LEFT JOIN gstpr_calidad_wps cw ON cw.id_wps = w.id_wps
+LEFT JOIN gstpr_wm_datos_produccion_union pu ON pu.id_union = u.id_union AND pu.f_eliminar IS NULL
+LEFT JOIN gstpr_calidad_wps wp ON wp.id_wps = pu.wps
+LEFT JOIN gstpr_calidad_wps cw ON cw.id_wps = COALESCE(wp.id_wps, w.id_wps)
 LEFT JOIN gstpr_calidad_material_base b1 ON b1.id_material_base = cw.metal_aportacion_varilla
 LEFT JOIN gstpr_calidad_material_base b2 ON b2.id_material_base = cw.metal_aportacion_electrodo
 LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc1
   ON mc1.id_material_base = cw.metal_aportacion_varilla AND mc1.id_asunto = " & a & "
 LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto mc2
   ON mc2.id_material_base = cw.metal_aportacion_electrodo AND mc2.id_asunto = " & a & "
-LEFT JOIN gstpr_wm_datos_produccion_union pu ON pu.id_union = u.id_union AND pu.f_eliminar IS NULL
-LEFT JOIN gstpr_calidad_wps wp ON wp.id_wps = pu.wps
 LEFT JOIN empleados es1 ON es1.cod_empleado = pu.soldador1
 LEFT JOIN empleados es2 ON es2.cod_empleado = pu.soldador2
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_configuracion cfg

@@ -597,6 +597,10 @@ Public Class Trabajos_J27_J42
         Dim idWpsC = Id("INSERT INTO gstpr_calidad_wps (procedimiento) VALUES (@p0) RETURNING id_wps", "WPSC-" & o.IdAsunto)
         Bd.Ejecutar("INSERT INTO DodoM_combinaciones_wps_hash (id_wps, id_especificacion, id_tipo_union, f_crear) VALUES (@p0, @p1, @p2, NOW())", idWpsC, o.IdEsp, o.IdTipoUnion)
         Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union p JOIN gstpr_wm_uniones u ON u.id_union = p.id_union SET p.wps = NULL WHERE u.id_isometrico = @p0 AND u.cod_union = 'W1'", o.IdIso)
+        ' Cada WPS con su aporte: W1 lleva el de la combinación; W2 y W3, el del WPS de su soldadura.
+        For Each w In {o.IdWps, idWpsC}
+            Bd.Ejecutar("UPDATE gstpr_calidad_wps SET metal_aportacion_varilla = @p1 WHERE id_wps = @p0", w, Id("INSERT INTO gstpr_calidad_material_base (material_base) VALUES (@p0) RETURNING id_material_base", "AP" & w))
+        Next
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "j19_wb")
         IO.Directory.CreateDirectory(dir)
         Dim rDetalle = IO.Path.Combine(dir, "detalle919340.xlsx"), rWb = IO.Path.Combine(dir, "wb919340.xlsx")
@@ -621,6 +625,8 @@ Public Class Trabajos_J27_J42
             Assert.Contains("S" & o.IdAsunto, wb)
             Assert.Contains("|WPS-" & o.IdAsunto & "|", wb)
             Assert.Contains("|WPSC-" & o.IdAsunto & "|", wb)
+            Assert.Contains("|AP" & o.IdWps & "|", wb)
+            Assert.Contains("|AP" & idWpsC & "|", wb)
             frm.Close()
         End Using
     End Sub
