@@ -373,7 +373,6 @@ Partial Public Class LorneRel_ResumenImportacionForm
         ' When _planes is loaded, the pre-DML review runs. Without plans, only the phase 1 staging
         ' differences can be shown.
         If _planes IsNot Nothing Then
-            _imp.AplicarDecisionesConflictosImportacionAPlanes(idFichero, _planes)
             Dim revisionDml = _imp.ListarRevisionDmlFase2DesdePlanes(idFichero, _planes, Nothing)
             Dim listado = _imp.ListarConflictosImportacion(idFichero, True)
             If LorneRel_CompaneroConflictosForm.MostrarPreDml(_imp, idFichero, _planes, Me, listado, revisionDml) Then

@@ -41,6 +41,9 @@ Partial Public Class importacion_datos_cliente
             Return revisionDml
         End If
 
+        ' Saved conflict decisions are applied first, as the write step does, so the list shows what phase 2 runs.
+        AplicarDecisionesConflictosImportacionAPlanes(idFichero, planes)
+
         ' id_revision -> fila decisionesPrevias (decision_usuario / estado)
         Dim previasPorRevision As New Dictionary(Of String, DataRow)(StringComparer.OrdinalIgnoreCase)
         ' Keys compare case-insensitively. If two earlier rows share an id_revision, the later

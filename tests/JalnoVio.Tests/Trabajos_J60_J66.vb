@@ -453,6 +453,10 @@ Public Class Trabajos_J60_J66
             Assert.True(imp.GuardarDecisionConflictoImportacion(CLng(imp.ListarConflictosImportacion(id3, True).Rows(0)("id_conflicto")), "BD"))
             Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(id3, False, Nothing, Nothing), imp.UltimoError)
             Assert.True(CBool(Valor(Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing)), "Ok")))
+            ' Ni la revisión que se abre sola tras el análisis (RevisarConflictosTrasAnalisisFase2), con su misma lista.
+            Dim lista As DataTable = Nothing
+            imp.DetectarActualizarDiferenciasPreInsert(id3, 0, lista, Nothing, "", CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)))
+            Assert.Equal(0, imp.ContarRevisionDmlFase2Pendiente(lista))
             Dim revision As String = ""
             Using New Dialogos(New List(Of String), DialogResult.OK, Function(f)
                                                                          revision = CType(Valor(f, "lblEstado"), Label).Text
