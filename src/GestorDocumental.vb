@@ -494,7 +494,7 @@ Public Class GestorDocumental
             Dim ruta As String = Bbddintranet.Consulta_string($"SELECT ruta FROM rutas WHERE id_ruta = {id_ruta}", "ruta")
             Dim cod_campo As String = Bbddintranet.Consulta_string($"SELECT cod_campo FROM gestorDocumental_gestion_upload_campos WHERE is_principal = '1' AND f_eliminar IS NULL AND id_gestordocumental = {id_gestor_doc} LIMIT 1;", "cod_campo")
 
-            Dim consulta As String = $"SELECT id_upload FROM {tabla_upload} WHERE {cod_campo} = {id} ORDER BY id_upload DESC LIMIT 1;"
+            Dim consulta As String = $"SELECT id_upload FROM {tabla_upload} WHERE f_eliminar IS NULL AND {cod_campo} = {id} ORDER BY id_upload DESC LIMIT 1;"
 
             Dim id_upload As String = Bbddintranet.Consulta_string(consulta, "id_upload")
             If String.IsNullOrWhiteSpace(id_upload) Then

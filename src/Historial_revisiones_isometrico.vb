@@ -166,7 +166,7 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
 
         ' The highest id_upload is the newest document linked to this revision. cod_campo is the
         ' main link column of the chosen document manager.
-        Dim id_upload As String = funcion.Consulta_string("SELECT id_upload FROM " & tabla_upload & " WHERE " & cod_campo & " = " & id_revision & " ORDER BY id_upload DESC  LIMIT 1;", "id_upload")
+        Dim id_upload As String = funcion.Consulta_string("SELECT id_upload FROM " & tabla_upload & " WHERE f_eliminar IS NULL AND " & cod_campo & " = " & id_revision & " ORDER BY id_upload DESC  LIMIT 1;", "id_upload")
 
         If id_upload = "" Then
             MsgBox("No hay documentacion vinculada")

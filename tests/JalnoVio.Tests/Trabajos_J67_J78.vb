@@ -545,11 +545,22 @@ Public Class Trabajos_J67_J78
                 Pulsar(BotonId(Grupo(frm, "gb_isometricos_iso"), iso2))
                 Buscar(Of TextBox)(frm, "tb_revision").Text = "1"
                 Pulsar(Buscar(Of Button)(frm, "bt_guardar_ubicacion"))
+                ' La revisión 1 no tiene plano hasta que se suba uno: «Ver» no abre el de la 0.
+                If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
+                Pulsar(Buscar(Of Button)(frm, "bt_ver_documento"))
+                Assert.False(IO.File.Exists(descargado), String.Join(" | ", dlg.Textos))
+                Assert.Equal("No hay documentación vinculada.", dlg.Textos.Last())
                 For Each par In {(o.Iso, pdf, descargado), (iso2, pdf2, IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload2 & ".pdf"))}
                     If IO.File.Exists(par.Item3) Then IO.File.Delete(par.Item3)
                     Dim h As New Historial_revisiones_isometrico With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1", .id_isometrico = par.Item1}
                     h.Show()
                     Dim dtgH = Buscar(Of DataGridView)(h, "dtg_revisiones_isometrico")
+                    ' Ni su fila «Rev.- 1»; la «Rev.- 0» sigue abriendo el suyo.
+                    dtgH.ClearSelection()
+                    dtgH.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("revision").Value) = "Rev.- 1").Selected = True
+                    Pulsar(Buscar(Of Button)(h, "bt_ver_documento"))
+                    Assert.False(IO.File.Exists(par.Item3), String.Join(" | ", dlg.Textos))
+                    Assert.Equal("No hay documentacion vinculada", dlg.Textos.Last())
                     dtgH.ClearSelection()
                     dtgH.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("revision").Value) = "Rev.- 0").Selected = True
                     Pulsar(Buscar(Of Button)(h, "bt_ver_documento"))
