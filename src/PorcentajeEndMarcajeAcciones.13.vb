@@ -247,6 +247,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                 {"f_crear", Now},
                 {"id_end_requerido", idReq},
                 {"id_end_remesa", idRemesa},
+                {"id_datos_produccion_union", funciones.existe_produccion_union(funciones.Consulta_datatable_p("SELECT id_union FROM gstpr_wm_end_requeridos WHERE id_end_requerido = @id", New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id", idReq)}).Rows(0)(0))},
                 {"cerrado", 0}
             }
             If incluirInspector Then h("id_inspector") = idInspector

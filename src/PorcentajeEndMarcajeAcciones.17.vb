@@ -28,6 +28,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                     {"f_crear", Now},
                     {"id_end_requerido", idEndReq},
                     {"id_end_remesa", idRemesa},
+                    {"id_datos_produccion_union", funciones.existe_produccion_union(idUnion)},
                     {"cerrado", 0}
                 }
             }

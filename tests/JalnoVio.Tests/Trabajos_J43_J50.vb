@@ -155,7 +155,7 @@ Public Class Trabajos_J43_J50
 
     <Fact>
     Public Sub J46_Mantener_remesas()
-        Dim o As New Obra("J46", 3)
+        Dim o As New Obra("J46", 5)
         Dim lab = Nuevo("INSERT INTO gstpr_calidad_laboratorios (laboratorio, abreviatura) VALUES (@p0, 'TUV')", "LAB" & o.Nombre)
         Nuevo("INSERT INTO DodoM_laboratorio_inspector (nombre, id_laboratorio, activo) VALUES (@p0, @p1, 1)", "INSP" & o.Nombre, lab)
         Dim ventana = Nuevo("INSERT INTO gstpr_wm_end_ventanas (ventana_end) VALUES (@p0)", "V" & o.Nombre)
@@ -236,6 +236,53 @@ Public Class Trabajos_J43_J50
             frm.Close()
         End Using
         Assert.True(IsDBNull(Bd.Escalar("SELECT f_eliminar FROM gstpr_wm_end_remesas WHERE id_end_remesa=@p0", otra)))
+        ' La cuarta y la quinta unión, soldadas, entran en la remesa Rx desde Marcaje END («Añadir a remesa»; menú de fila «Marcar y enviar a remesa»),
+        ' vuelven a producción en End_Remesa y conservan su soldador.
+        For Each u In o.Uniones.Skip(3)
+            Bd.Ejecutar("INSERT INTO gstpr_wm_datos_produccion_union (id_union, soldador1, fecha_soldado) VALUES (@p0, @p1, NOW())", u, o.Asunto)
+        Next
+        Bd.Ejecutar("INSERT INTO dodom_especificacion_porcentaje_end (id_asunto, id_end, porcentaje) VALUES (@p0, 3, 100)", o.Asunto)
+        Using d As New Dialogos()
+            d.AlAbrir = Sub(f) Buscar(Of Button)(f, "Aceptar").PerformClick()
+            Dim marcaje = AbrirForm(New PorcentajeEnd_Marcaje With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = 1, ._permisos = New ArrayList()})
+            Esperar(Function() Not Campo(Of Boolean)(marcaje, "_cargando") AndAlso Campo(Of ComboBox)(marcaje, "cboEndPct100").Items.Count > 1)
+            Clic(Campo(Of Button)(marcaje, "btCargarDetalle"))
+            Dim det = Campo(Of DataGridView)(marcaje, "dgvDetalle")
+            Esperar(Function() det.Rows.Count > 0 AndAlso Not Campo(Of Boolean)(marcaje, "_cargando"))
+            Campo(Of ComboBox)(marcaje, "cboEndPct100").SelectedItem = "Rx"
+            marcaje.GetType().GetMethod("RefrescarComboRemesaMarcaje", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(marcaje, New Object() {remesa})
+            det.ClearSelection()
+            det.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(3)).Selected = True
+            Clic(Campo(Of Button)(marcaje, "btAnadirSeleccionRemesa"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("1 procesada(s)")))
+            Esperar(Function() False, 1)
+            Esperar(Function() Not Campo(Of Boolean)(marcaje, "_cargando"))
+            det.ClearSelection()
+            det.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(4)).Selected = True
+            Campo(Of ContextMenuStrip)(marcaje, "_ctxDetalle").Items("mnuMarcarYRemesa").PerformClick()
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("enviado a remesa")))
+            Assert.True(d.Textos.Any(Function(t) t.Contains("1 procesada(s)")) AndAlso d.Textos.Any(Function(t) t.Contains("enviado a remesa")), String.Join(" / ", d.Textos))
+            marcaje.Close()
+            For Each u In o.Uniones.Skip(3)
+                Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") " & cod})
+                Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
+                grid.ClearSelection()
+                grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = u).Selected = True
+                Clic(Buscar(Of Button)(Buscar(Of GroupBox)(frm, "gb_tipos_end"), "(3)"))
+                Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & inf & ") INF" & o.Nombre
+                Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
+                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), "bt_rechazado"))
+                d.Textos.Clear()
+                Clic(Buscar(Of Button)(G(frm, "gb_resultado"), o.SectorRx & "_rf"))
+                Esperar(Function() d.Textos.Any(Function(t) t.Contains("supone volver a pasar por produccion")))
+                Assert.True(d.Textos.Any(Function(t) t.Contains("supone volver a pasar por produccion")), String.Join(" / ", d.Textos))
+                frm.Close()
+            Next
+            Dim remesaFrm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") " & cod})
+            Dim filas = Buscar(Of DataGridView)(remesaFrm, "dtg_desglose_remesa").Rows.Cast(Of DataGridViewRow)()
+            Assert.Equal("W" & o.Asunto & "|W" & o.Asunto, String.Join("|", o.Uniones.Skip(3).Select(Function(u) Convert.ToString(filas.First(Function(r) CInt(r.Cells("id_union").Value) = u).Cells("Soldador").Value))))
+            remesaFrm.Close()
+        End Using
     End Sub
 
     <Fact>
