@@ -226,27 +226,31 @@ Public Class AuthRepository
                     lect.Close() ' Cerramos para poder hacer el Update posterior
 
                     ' Actualizamos proveedor/activo
-                    If codPerfil > 0 AndAlso resultado.CodEmpleado > 0 Then
-                        Dim setValues As New List(Of String) From {"activo = 1"}
-                        If ExisteColumna(cnx, "auth_externos_autorizados", "id_proveedor") Then
-                            setValues.Add("id_proveedor = @prov")
-                        End If
+                    Try
+                        If codPerfil > 0 AndAlso resultado.CodEmpleado > 0 Then
+                            Dim setValues As New List(Of String) From {"activo = 1"}
+                            If ExisteColumna(cnx, "auth_externos_autorizados", "id_proveedor") Then
+                                setValues.Add("id_proveedor = @prov")
+                            End If
 
-                        If setValues.Count > 0 Then
-                            Dim sqlU As String = "UPDATE auth_externos_autorizados SET " &
-                                                 String.Join(", ", setValues) &
-                                                 " WHERE id_aut_externo = @id"
-                            Using cmdU As New MySqlCommand(sqlU, cnx.conexion)
-                                cmdU.Parameters.AddWithValue("@id", codPerfil)
-                                If ExisteColumna(cnx, "auth_externos_autorizados", "id_proveedor") Then
-                                    ' A providerId of 0 or less clears id_proveedor to NULL, and
-                                    ' the ranking query treats NULL as matching any provider.
-                                    cmdU.Parameters.AddWithValue("@prov", If(providerId > 0, CType(providerId, Object), DBNull.Value))
-                                End If
-                                cmdU.ExecuteNonQuery()
-                            End Using
+                            If setValues.Count > 0 Then
+                                Dim sqlU As String = "UPDATE auth_externos_autorizados SET " &
+                                                     String.Join(", ", setValues) &
+                                                     " WHERE id_aut_externo = @id"
+                                Using cmdU As New MySqlCommand(sqlU, cnx.conexion)
+                                    cmdU.Parameters.AddWithValue("@id", codPerfil)
+                                    If ExisteColumna(cnx, "auth_externos_autorizados", "id_proveedor") Then
+                                        ' A providerId of 0 or less clears id_proveedor to NULL, and
+                                        ' the ranking query treats NULL as matching any provider.
+                                        cmdU.Parameters.AddWithValue("@prov", If(providerId > 0, CType(providerId, Object), DBNull.Value))
+                                    End If
+                                    cmdU.ExecuteNonQuery()
+                                End Using
+                            End If
                         End If
-                    End If
+                    Catch
+                        ' La autorización ya leída sigue siendo válida aunque falle la actualización.
+                    End Try
                 End Using
                 Return resultado
             End Using
