@@ -47,7 +47,7 @@ Public Module BridasParAprieteConsultas
         End SyncLock
 
         ' Material is the fallback when there is no row, the value is NULL or unrecognized, or the
-        ' query throws; that fallback is cached below like a real setting.
+        ' query throws; only a result from a completed query is cached below.
         Dim modo As String = ModoClaveMaterial
         Dim cnx As New Conexion(Nothing)
         Try
@@ -63,6 +63,7 @@ Public Module BridasParAprieteConsultas
                 End If
             End Using
         Catch
+            Return modo
         Finally
             cnx.CerrarConexion()
         End Try
