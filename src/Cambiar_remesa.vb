@@ -40,6 +40,7 @@ Public Class Cambiar_remesa
         Dim tlp_seleccionar_remesas As New TableLayoutPanel
         tlp_seleccionar_remesas = fc.crear_tlp(1, 2, "tlp_seleccionar_remesas", 0)
         tlp_seleccionar_remesas.RowStyles.Clear()
+        tlp_seleccionar_remesas.RowCount = 3
         ' Row 0 holds the search box at 30 px and row 2 the button at 90 px; other rows share the
         ' leftover height.
         For id_row = 0 To tlp_seleccionar_remesas.RowCount - 1
@@ -107,6 +108,8 @@ Public Class Cambiar_remesa
 
         tlp_seleccionar_remesas.Controls.Remove(txtb)
         tlp_seleccionar_remesas.Controls.Remove(lstbx)
+        txtb.Dispose()
+        lstbx.Dispose()
 
         Dim txt_remesa As New TextBox
         txt_remesa = fc.crear_cuadro_herramienta(2, "txt_remesa", "", 0, 1)
@@ -137,7 +140,7 @@ Public Class Cambiar_remesa
 
     End Sub
 
-    Public Sub boton_cambiar_remesa(sender As System.Windows.Forms.Button, e As MouseEventArgs)
+    Public Async Sub boton_cambiar_remesa(sender As System.Windows.Forms.Button, e As MouseEventArgs)
         Dim fc As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim txt_remesa As New TextBox
         Dim id_remesa As Integer = -1
@@ -151,9 +154,12 @@ Public Class Cambiar_remesa
 
         ' Stays -1 when no box is found or no id comes from its text; nothing is moved then.
         If id_remesa <> -1 Then
-            ' The task is not awaited, so Close runs without waiting for the update or its
-            ' messages.
-            extraer_datos_cambio_remesa(id_remesa)
+            ' The task is awaited, so Close runs after the update and its messages.
+            Try
+                Await extraer_datos_cambio_remesa(id_remesa)
+            Catch ex As Exception
+                MsgBox("No se ha podido concluir el proceso." & vbCrLf & ex.Message)
+            End Try
         Else
             MsgBox("Proceso cancelado")
         End If

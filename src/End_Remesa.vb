@@ -401,6 +401,8 @@ Public Class End_Remesa
 
         tlp_seleccionar_remesas.Controls.Remove(txtb)
         tlp_seleccionar_remesas.Controls.Remove(lstbx)
+        txtb.Dispose()
+        lstbx.Dispose()
 
         Dim id_end_remesa As New TextBox
 
@@ -2205,6 +2207,8 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
         Next
         tlp_informes.Controls.Remove(id_end_informe)
         tlp_informes.Controls.Remove(lbx_informe)
+        id_end_informe.Dispose()
+        lbx_informe.Dispose()
 
 
         id_end_informe = funcion.crear_cuadro_herramienta(2, "id_end_informe", "", 0, 1)
