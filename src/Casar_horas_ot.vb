@@ -431,8 +431,8 @@ Public Class Casar_horas_ot
             If hay_registro = True Then
                 Dim hs_ot_fechas As New Hashtable From {
                                 {"id_ot_fecha", id_ot_fechas},
-                                {"f_inicio", CDate(f_inicio).ToString("yyyy-MM-dd")},
-                                {"f_fin", CDate(f_fin).ToString("yyyy-MM-dd")},
+                                {"f_inicio", If(f_inicio = "", f_inicio, CDate(f_inicio).ToString("yyyy-MM-dd"))},
+                                {"f_fin", If(f_fin = "", f_fin, CDate(f_fin).ToString("yyyy-MM-dd"))},
                                 {"e_crear", _auth_id},
                                 {"f_crear", Now}
                             }
@@ -570,6 +570,7 @@ Public Class Casar_horas_ot
         'Recojemos y almacenamos los datos
         Dim dt_ot As New DataTable
         dt_ot = funciones.Consulta_datatable(consultas.consulta_casar_ot(fecha, precio_hora))
+        dt_original = dt_ot.Copy
         dt_copy = dt_ot
         dt_filtrar = dt_copy
         'Enviamos los datos y el nombre del datagrid creado a la funcion de crear datagridview
@@ -585,6 +586,7 @@ Public Class Casar_horas_ot
         'Recojemos y almacenamos los datos
         Dim dt_horas As New DataTable
         dt_horas = funciones.Consulta_datatable(consultas.consulta_casar_Horas(fecha, id_ot))
+        dt_original_hr = dt_horas.Copy
         dt_copy_hr = dt_horas
         dt_filtrar_hr = dt_copy_hr
         'Enviamos los datos y el nombre del datagrid creado a la funcion de crear datagridview
@@ -622,6 +624,7 @@ Public Class Casar_horas_ot
         'Recojemos y almacenamos los datos
         Dim dt_horas As New DataTable
         dt_horas = funciones.Consulta_datatable(consultas.consulta_ot_eliminadas_con_horas())
+        dt_original_hr = dt_horas.Copy
         dt_copy_hr = dt_horas
         dt_filtrar_hr = dt_copy_hr
         'Enviamos los datos y el nombre del datagrid creado a la funcion de crear datagridview
@@ -934,8 +937,11 @@ Public Class Casar_horas_ot
         tlp_resumen.Controls.Add(tb_total_exceso_hr, 2, 4)
 
         tlp_resumen.Controls.Add(tb_total_hr, 3, 1)
-        tlp_resumen.Controls.Add(lb_total_hcl_cargarda, 3, 3)
-        tlp_resumen.Controls.Add(tb_total_hcl_cargarda, 3, 4)
+        tlp_resumen.Controls.Add(tb_ok_hr, 3, 2)
+        tlp_resumen.Controls.Add(tb_pte_hr, 3, 3)
+        tlp_resumen.Controls.Add(tb_exceso_hr, 3, 4)
+        tlp_resumen.Controls.Add(lb_total_hcl_cargarda, 4, 3)
+        tlp_resumen.Controls.Add(tb_total_hcl_cargarda, 4, 4)
 
         Return tlp_resumen
 
@@ -1062,7 +1068,7 @@ Public Class Casar_horas_ot
         Next
 
         Dim divisor As Integer = Int(bt_boton.Text)
-        Dim resto_1 As Integer = divisor
+        Dim resto_1 As Decimal = divisor
 
 
         Dim hcl As Decimal = 0
@@ -1090,7 +1096,7 @@ Public Class Casar_horas_ot
             Dim contador_horas As Integer = 0
 
             'Esto es para añadir dos casos extremos. Que sea entero: 6/2=3exacto No resto. Que haya resto: 5/2: 2 enteros y sobra un 1 
-            Dim resto As New Decimal(horas Mod divisor)
+            Dim resto As Decimal = hcl Mod divisor
 
             contador_horas = Int(horas / divisor)
             If Not resto = 0 Then
