@@ -48,7 +48,7 @@ Public Class Certificacion_contrato
         gb_selector.Controls.Add(tlp_selector)
         gb_acciones.Controls.Add(tlp_acciones)
         ' Runs after all panels are attached. It shows the latest certification and, through
-        ' PerformClick, its latest revision.
+        ' bt_orden_revision, its latest revision.
         gb_total_asunto.Controls.Add(tlp_totales_asunto)
         '--eventos
         bt_orden_certificacion()
@@ -1432,6 +1432,8 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         tlp_totales_avances_produccion.SetColumnSpan(bt_avance_asunto, 4)
         tlp_totales_avances_produccion.Controls.Add(bt_pte_certif_asunto, 14, fila_totales)
         tlp_totales_avances_produccion.SetColumnSpan(bt_pte_certif_asunto, 4)
+        tlp_totales_avances_produccion.Controls.Add(importepropuesto, 18, fila_totales)
+        tlp_totales_avances_produccion.SetColumnSpan(importepropuesto, 4)
         tlp_totales_avances_produccion.Controls.Add(bt_certif_asunto, 22, fila_totales)
         tlp_totales_avances_produccion.SetColumnSpan(bt_certif_asunto, 4)
         tlp_totales_avances_produccion.Controls.Add(bt_enacta_asunto, 26, fila_totales)
@@ -1652,7 +1654,7 @@ ORDER BY LPAD(p.linea, 4, 0)"
 
     ''' <summary>
     ''' Sets bt_numero_certificacion to the highest-numbered certification of the asunto's contract
-    ''' and clicks it to load its revision. Nothing changes when the contract has no certification.
+    ''' and loads its latest revision. Nothing changes when the contract has no certification.
     ''' </summary>
     Private Sub bt_orden_certificacion()
         Dim mis_funciones As New Funciones(_asunto, _auth_id, _id_cliente)
@@ -1687,9 +1689,9 @@ ORDER BY LPAD(p.linea, 4, 0)"
             bt_numero_certificacion.ForeColor = Color.Transparent
             bt_numero_certificacion.TextAlign = ContentAlignment.BottomLeft
             bt_numero_certificacion.Font = New Font("arial", 3, FontStyle.Regular)
-            ' PerformClick fires bt_orden_revision so the revision shown always belongs to the
+            ' Calling bt_orden_revision directly keeps the revision shown in step with the
             ' certification shown.
-            bt_numero_certificacion.PerformClick()
+            bt_orden_revision(bt_numero_certificacion, EventArgs.Empty)
         End If
     End Sub
     ''' <summary>
@@ -1731,7 +1733,7 @@ ORDER BY LPAD(p.linea, 4, 0)"
 
     ''' <summary>
     ''' Merges the chosen grid lines into the revision shown. Existing ot/price-list pairs get their
-    ''' quantity replaced and new pairs are inserted. Pairs stored but not chosen are left as they
+    ''' quantity increased by the chosen amount and new pairs are inserted. Pairs stored but not chosen are left as they
     ''' are, and nothing is deleted.
     ''' </summary>
     Private Sub certificar(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -1910,7 +1912,7 @@ ORDER BY LPAD(p.linea, 4, 0)"
                 End If
 
             Next
-            ' Both present: update the stored line with the new quantity, replacing the old value.
+            ' Both present: update the stored line, adding the new quantity to the stored one.
             ' Only chosen: insert a new line in this revision. Only stored: no change.
             Dim nueva_linea_rev As New Hashtable
             If en_rev And en_nueva_cert_marcada Then
@@ -1920,7 +1922,7 @@ ORDER BY LPAD(p.linea, 4, 0)"
                 'updatet, tabla, idcampo
                 '###    c) Cargamos lista de hashtable a updatar
                 nueva_linea_rev.Add("id_cert_linea", id_cert_linea_rev)
-                nueva_linea_rev.Add("cantidad", avance_next)
+                nueva_linea_rev.Add("cantidad", avance_rev_no_gt + avance_next)
                 nueva_linea_rev.Add("e_crear", _auth_id)
                 nueva_linea_rev.Add("f_crear", Now)
                 lista_update_nueva_rev.Add(nueva_linea_rev)
