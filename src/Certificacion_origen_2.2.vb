@@ -204,12 +204,12 @@ WHERE id_asunto = " & id_asunto_ & ") ORDER BY numero DESC;")
         max(r.numero) as revision, e.cod_cert_tipo_estado as estado, a.asunto, d.f_certificacion, d.periodo, d.f_cierre, d.observaciones
 		FROM DodoM_certificacion_revisiones as r 		
 		LEFT JOIN DodoM_certificacion_a_origen o on o.id_certificacion=r.id_certificacion AND o.f_eliminar IS NULL
-		LEFT JOIN DodoM_certificacion_datos d on d.id_certificacion=o.id_certificacion AND d.f_eliminar IS NULL
+		JOIN DodoM_certificacion_datos d on d.id_certificacion=o.id_certificacion AND d.f_eliminar IS NULL
 		LEFT JOIN DodoM_certificacion_estados t on t.id_cert_revision=r.id_cert_revision and t.f_eliminar IS NULL
 		LEFT JOIN DodoM_certificacion_tipos_estados e on e.id_cert_tipo_estado=t.id_cert_tipo_estado
 		LEFT JOIN DodoM_contrato_cliente c on c.id_contrato_cliente=o.id_contrato_cliente
 		LEFT JOIN asuntos a on a.id_asunto=c.id_asunto
-		WHERE o.id_certificacion = " & id_certificacion & " AND r.f_eliminar IS NULL LIMIT 1")
+		WHERE o.id_certificacion = " & id_certificacion & " AND r.f_eliminar IS NULL GROUP BY o.id_certificacion LIMIT 1")
         Dim nombre_proyecto As String = ""
         Dim nummero_certificacion As String = ""
         Dim nummero_revison As String = ""
@@ -223,12 +223,12 @@ WHERE id_asunto = " & id_asunto_ & ") ORDER BY numero DESC;")
             Exit Sub
         End If
         For Each dato_certificacion In cert_datos.Rows
-            ' Only observaciones, periodo and cod_cliente are checked for DBNull. The other
+            ' Only estado, observaciones, periodo and cod_cliente are checked for DBNull. The other
             ' columns are assigned directly and must not be NULL.
             nombre_proyecto = dato_certificacion("asunto")
             nummero_revison = dato_certificacion("revision")
             nummero_certificacion = dato_certificacion("certificacion")
-            Dim estado As String = dato_certificacion("estado")
+            Dim estado As String = IIf(IsDBNull(dato_certificacion("estado")), "", dato_certificacion("estado"))
             f_certificacion = dato_certificacion("f_certificacion")
             f_cierre = dato_certificacion("f_cierre")
             observaciones = IIf(IsDBNull(dato_certificacion("observaciones")), "", dato_certificacion("observaciones"))
@@ -253,7 +253,7 @@ WHERE id_asunto = " & id_asunto_ & ") ORDER BY numero DESC;")
         Dim texto_cert_menos1 As String = fc.Consulta_string("SELECT CONCAT('(', r.id_cert_revision, ') ','" & nombre_proyecto.Replace("\", "\\").Replace("'", "''") & "',' CERT ',c.numero, ' REV. ', r.numero) as cert_menos1 FROM DodoM_certificacion_revisiones as r 
 JOIN DodoM_certificacion_a_origen as c on c.id_certificacion = r.id_certificacion AND c.f_eliminar IS NULL 
 JOIN DodoM_certificacion_estados as e on e.id_cert_revision = r.id_cert_revision AND e.f_eliminar IS NULL 
-AND e.id_cert_tipo_estado IN (2,3) WHERE r.f_eliminar IS NULL AND c.numero = " & nummero_certificacion - 1 & ";", "cert_menos1")
+AND e.id_cert_tipo_estado IN (2,3) WHERE r.f_eliminar IS NULL AND c.numero = " & nummero_certificacion - 1 & " AND c.id_contrato_cliente = (SELECT id_contrato_cliente FROM DodoM_certificacion_a_origen WHERE id_certificacion = " & id_certificacion & ");", "cert_menos1")
         If nummero_certificacion <> 1 Then
             lb_cert_menos1.Text = texto_cert_menos1
         Else
@@ -271,6 +271,7 @@ AND e.id_cert_tipo_estado IN (2,3) WHERE r.f_eliminar IS NULL AND c.numero = " &
         For Each tlp_actual In fc.ObtenerControles(Of TableLayoutPanel)(gb_botones)
             tlp_seccion = tlp_actual
             gb_botones.Controls.Remove(tlp_seccion)
+            tlp_seccion.Dispose()
             Exit For
         Next
         'generar botones con las revisiones existentes
