@@ -36,7 +36,7 @@ Partial Public Class Certificacion_origen_2
             ' LIMIT 1 means at most one row; obs maps a database NULL to an empty string.
             For Each fila_rev As Object In dt_rev.Rows
                 num = fila_rev("numero")
-                estado_id = fila_rev("estado")
+                estado_id = IIf(IsDBNull(fila_rev("estado")) = True, "", fila_rev("estado"))
                 f_rev = fila_rev("f_rev")
                 obs = IIf(IsDBNull(fila_rev("observaciones")) = True, "", fila_rev("observaciones"))
             Next
@@ -380,8 +380,10 @@ WHERE e.id_asunto=@id_asunto " & id_cont_uni_c & " GROUP BY e.id_preciario, e.id
 
             End If
             ' Runs after the inner branch, so here the outer GROUP BY gets e.id_contrato_unidad
-            ' whenever id_preciario is given, whatever the inner branch assigned.
-            add_unit_conr_3_ = sql_ejecuado_cert_lineas_add
+            ' whenever id_preciario is given and the executed-work join e is present.
+            If left_unidades_cert <> "" Then
+                add_unit_conr_3_ = sql_ejecuado_cert_lineas_add
+            End If
         Else
             ' Not the latest certification and no saved lines: show_php_cert stays empty, so the
             ' query returns only price-list columns and blank certified ones.
@@ -410,6 +412,10 @@ WHERE e.id_asunto=@id_asunto " & id_cont_uni_c & " GROUP BY e.id_preciario, e.id
                 End If
             End If
         End If
+        If show_php_cert = "" Then
+            cert_pref_origen = ""
+            add_unit_conr_ = ""
+        End If
         ' The SET runs first in the same command because the executed-work join and the outer
         ' WHERE read @id_asunto. MySqlConnector treats @name in command text as a parameter unless
         ' AllowUserVariables is on for the connection. In subquery l, porcentaje is a plain mean
@@ -437,8 +443,8 @@ l.id_cert_linea
 , l.id_preciario
 , SUM(l.cantidad) as cantidad
 , SUM(l.cantidad_m) as cantidad_m
-, avg(l.porcentaje) over (PARTITION BY l.id_preciario) as porcentaje
-, avg(l.porcentaje_m) over (PARTITION BY l.id_preciario) as porcentaje_m
+, avg(l.porcentaje) as porcentaje
+, avg(l.porcentaje_m) as porcentaje_m
 FROM DodoM_certificacion_lineas as l WHERE l.f_eliminar IS NULL AND l.id_cert_revision = " & id_cert_revision & " " & id_cont_uni_c.Replace("e.", "l.") & "
 GROUP BY l.id_preciario " & add_unit_conr_2_ & ") as l on l.id_preciario=p.id_preciario 
 " & left_unidades_cert & " 
