@@ -60,13 +60,15 @@ Partial Public Class Certificacion_origen_2
             Return result
         End If
         For Each row As DataGridViewRow In dt_.Rows
-            row.Cells("Porc_Manual").Value = DBNull.Value
-            If row.Index Mod 2 = 0 Then
-                row.Cells("Porc_Manual").Style.BackColor = Color.LightGray
-            Else
-                row.Cells("Porc_Manual").Style.BackColor = Color.WhiteSmoke
+            If row.IsNewRow = False Then
+                row.Cells("Porc_Manual").Value = DBNull.Value
+                If row.Index Mod 2 = 0 Then
+                    row.Cells("Porc_Manual").Style.BackColor = Color.LightGray
+                Else
+                    row.Cells("Porc_Manual").Style.BackColor = Color.WhiteSmoke
+                End If
+                objetos_.formulacion_manual_certificacion(dt_, row.Index, dt_.Columns("Porc_Manual").Index)
             End If
-            objetos_.formulacion_manual_certificacion(dt_, row.Index, dt_.Columns("Porc_Manual").Index)
         Next
         RemoveHandler objetos_.TotalesActualizados, AddressOf calculo_totales
         Return result
@@ -193,6 +195,8 @@ Partial Public Class Certificacion_origen_2
             ' result.
             If (ud_c > ud_estimado AndAlso ud_c > ud_manual) Or (ud_c > ud_manual) Then
                 dt_.Rows(fila.Index).Cells("UD_c").Style.BackColor = Color.IndianRed
+            Else
+                dt_.Rows(fila.Index).Cells("UD_c").Style.BackColor = Color.Empty
             End If
         Next
 
@@ -231,8 +235,8 @@ Partial Public Class Certificacion_origen_2
         Dim dtg As New DataGridView
         dtg = sender
 
-        ' Header clicks arrive with RowIndex -1.
-        If e.RowIndex < 0 Then Exit Sub
+        ' Header clicks arrive with RowIndex or ColumnIndex -1.
+        If e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Exit Sub
         If dtg.Columns(e.ColumnIndex).Name <> "Expand" Then Exit Sub
 
         ' The grid is expected to be bound to a BindingSource over a DataTable. Any other data
@@ -327,7 +331,9 @@ Partial Public Class Certificacion_origen_2
             ' Only detail rows are restyled. Main rows keep the grid's own style.
             If drv("TipoFila").ToString() = "child" Then
                 grid.Rows(e.RowIndex).DefaultCellStyle.BackColor = Color.LightCyan
-                grid.Rows(e.RowIndex).DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Italic)
+                If grid.Rows(e.RowIndex).DefaultCellStyle.Font Is Nothing Then
+                    grid.Rows(e.RowIndex).DefaultCellStyle.Font = New Font(grid.Font, FontStyle.Italic)
+                End If
             End If
         End If
     End Sub
