@@ -33,7 +33,7 @@ Partial Public Class Certificacion_origen_2
             Exit Sub
         End If
 
-        Dim id_cert_revision As String = FUNC1.Consulta_string("SELECT id_cert_revision FROM DodoM_certificacion_revisiones WHERE f_eliminar IS NULL AND id_certificacion = " & id_cert & ";", "id_cert_revision")
+        Dim id_cert_revision As String = FUNC1.Consulta_string("SELECT id_cert_revision FROM DodoM_certificacion_revisiones WHERE f_eliminar IS NULL AND id_certificacion = " & id_cert & " ORDER BY numero DESC, id_cert_revision DESC LIMIT 1;", "id_cert_revision")
         ' The next number is one more than the highest number among the certificate's revisions
         ' that are not deleted.
         Dim numero_revision As String = FUNC1.Consulta_string("SELECT max(numero) as numero FROM DodoM_certificacion_revisiones WHERE f_eliminar IS NULL AND id_certificacion = " & id_cert & ";", "numero")
