@@ -113,8 +113,7 @@ Partial Public Class Certificacion_origen_2
             End If
         Next
 
-        ' Saving needs a selected contract unit. The revision id below is not checked and may
-        ' remain -1.
+        ' Saving needs a selected contract unit. The revision id below is checked in the same way.
         If id_contrato_unidad_ = -1 Then
             MsgBox("Seleccione una unidad para certificar. Proceso cancelado")
             Exit Sub
@@ -135,6 +134,10 @@ Partial Public Class Certificacion_origen_2
                 Exit For
             End If
         Next
+        If id_cert_revision_ = -1 Then
+            MsgBox("Seleccione una revisión para certificar. Proceso cancelado")
+            Exit Sub
+        End If
 
         ' These values are reassigned for every saved row, so nothing carries over from a skipped
         ' row.
