@@ -612,7 +612,7 @@ Partial Public Class Check_list_bridas
         tb_notas = funciones.crear_cuadro_herramienta(2, "tb_notas", "", 1, 1)
         tb_notas.Multiline = True
         tb_notas.Dock = DockStyle.Fill
-        tlp_notas.Controls.Add(tb_notas, 1, 0)
+        tlp_notas.Controls.Add(tb_notas, 0, 1)
 
         tlp.Controls.Add(tlp_notas, 1, 0)
         tlp.SetRowSpan(tlp_notas, 2)
@@ -1069,6 +1069,7 @@ Partial Public Class Check_list_bridas
         For Each ctrl As Control In funciones.ObtenerControles(Of TextBox)(tlp_seleccionar_check_list)
             If ctrl.Name = "id_check_list_bridas" Then
                 tb_check_list_bridas = ctrl
+                If Not tb_check_list_bridas.Text.Contains(")") Then Exit Sub
                 id_check_list_bridas = funciones.id_dato(tb_check_list_bridas.Text)
 
                 Dim parts = tb_check_list_bridas.Text.Split(")"c)
@@ -1245,8 +1246,8 @@ Partial Public Class Check_list_bridas
                 gb_check_list.Controls.Add(dtg_check_list_bridas)
                 _cargandoGridCheckList = False
             End If
-            ResumeLayout()
         End If
+        ResumeLayout()
     End Sub
 
     ''' <summary>

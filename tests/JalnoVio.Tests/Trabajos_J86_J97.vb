@@ -286,6 +286,9 @@ Public Class Trabajos_J86_J97
                 Dim botones = Todos(Of Button)(tlpUniones).Where(Function(b) b.Text.StartsWith("(")).ToList()
                 Assert.Equal(2, botones.Count)
 
+                ' Excel sin checklist elegido: no hace nada.
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list_excel"))
+
                 ' Nuevo checklist con el nombre que se pide.
                 Pulsar(Buscar(Of Button)(frm, "bt_check_list"))
                 Assert.True(dlg.Contiene("Proceso realizado"))
