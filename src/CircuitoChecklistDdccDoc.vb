@@ -115,7 +115,7 @@ Public Class CircuitoChecklistDdccDoc
         ' branches and the outer WHERE. With MySqlConnector this needs AllowUserVariables in the
         ' connection, or it is read as an undefined parameter. UNION drops (circuit, joint) pairs
         ' found by both the flanged-joint branch and the DDCC branch. A DDCC with no data rows
-        ' contributes a NULL id_union. GROUP BY u1.id_union collapses rows multiplied by the DDCC
+        ' contributes no row. GROUP BY u1.id_union collapses rows multiplied by the DDCC
         ' and date joins into one per joint; other columns come from any one grouped row. Joints
         ' in a DDCC show "cod_circ_ddcc - cod_isometrico". Diameters get a leading quote ('2).
         ' Isometrics containing "disco" sort first, then all sort case-insensitively.
@@ -164,7 +164,7 @@ Public Class CircuitoChecklistDdccDoc
 "      SELECT DISTINCT d.id_circuito, dd.id_union" & vbCrLf &
 "      FROM DodoM_circuitos_ddcc AS d" & vbCrLf &
 "      LEFT JOIN DodoM_circuitos_ddcc_datos AS dd ON dd.id_circ_ddcc = d.id_circ_ddcc AND dd.f_eliminar IS NULL" & vbCrLf &
-"      WHERE d.f_eliminar IS NULL AND d.id_circuito = @id_circuito) AS u1" & vbCrLf &
+"      WHERE d.f_eliminar IS NULL AND d.id_circuito = @id_circuito AND dd.id_union IS NOT NULL) AS u1" & vbCrLf &
 "  LEFT JOIN gstpr_wm_uniones AS u ON u.id_union = u1.id_union AND u.f_eliminar IS NULL" & vbCrLf &
 "  LEFT JOIN gstpr_wm_isometricos AS i ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL" & vbCrLf &
 "  LEFT JOIN gstpr_wm_circuitos AS c ON c.id_circuito = u1.id_circuito AND c.f_eliminar IS NULL" & vbCrLf &
