@@ -40,7 +40,7 @@ Public Module CircuitoDetalleConsultas
     Public Const ColumnasClave As String = "u.id_union AS id_union, u.id_isometrico AS id_isometrico, IFNULL(u.id_tramo, 0) AS id_tramo"
 
     ''' <summary>Nombres de las columnas clave que identifican cada fila.</summary>
-    Public ReadOnly NombresClave() As String = {"id_union", "id_isometrico", "id_tramo", "id_material"}
+    Public ReadOnly NombresClave() As String = {"id_union", "id_isometrico", "id_tramo"}
 
     ''' <summary>
     ''' Grupos propios del circuito de producción, en el orden en que aparece
