@@ -370,7 +370,7 @@ Public NotInheritable Class CircuitoDlgFalta
                         Dim r = MsgBox("Ese isométrico no cuelga de este test pack en el welding map." & vbCrLf & vbCrLf &
                                        "Suele ser un error al teclear el circuito o el isométrico." & vbCrLf &
                                        "¿Guardar la falta así de todos modos?",
-                                       MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question)
+                                       MsgBoxStyle.YesNo Or MsgBoxStyle.Critical)
                         ' Any answer other than Yes cancels the save and leaves the dialog open.
                         If r <> MsgBoxResult.Yes Then Exit Sub
                     End If
