@@ -82,7 +82,7 @@ Public Module CircuitoFechasCatalogo
             ' Fallback para bases sin las columnas nuevas (despliegue antiguo).
             dt = funciones.Consulta_datatable_sin_aviso(
                 "SELECT id_circ_fechas, cod_circ_fechas, orden_tabla FROM DodoM_circuitos_fechas" &
-                " WHERE f_eliminar IS NULL", 30)
+                " WHERE f_eliminar IS NULL" & FiltroAsunto(idAsunto), 30)
             If dt Is Nothing Then Return New List(Of Etapa)()
             Return dt.Rows.Cast(Of DataRow)().
                 Select(Function(r) New Etapa(Entero(r, "id_circ_fechas"),
