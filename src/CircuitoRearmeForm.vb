@@ -260,7 +260,7 @@ Public Class CircuitoRearmeForm
             "SELECT COUNT(*) AS n FROM DodoM_circuitos_ciegas
               WHERE f_eliminar IS NULL AND id_circuito = " & idCircuito.ToString(CultureInfo.InvariantCulture) & "
                 AND f_insertada IS NOT NULL
-                AND IFNULL(titularidad,'PROPIO') = 'PROPIO'
+                AND UPPER(IFNULL(titularidad,'PROPIO')) <> 'COMPARTIDO'
                 AND f_rearmado IS NULL", "n")
         Dim n As Integer = 0
         ' If the result is empty or not a number, n stays 0.

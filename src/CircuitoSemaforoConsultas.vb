@@ -154,9 +154,9 @@ Public Module CircuitoSemaforoConsultas
             '' Ciegas insertadas y no rearmadas: las propias bloquean, las de terceros solo aviso
             sql.AppendLine("LEFT JOIN (")
             sql.AppendLine("  SELECT id_circuito,")
-            ' Only PROPIO blinds feed the BLOQUEADO rule. Other titularidad values outside
-            ' PROPIO/COMPARTIDO are counted in neither column.
-            sql.AppendLine("         SUM(titularidad = 'PROPIO'     AND f_rearmado IS NULL) AS propios_sin_rearmar,")
+            ' Only own blinds feed the BLOQUEADO rule. Any titularidad other than COMPARTIDO,
+            ' empty included, counts as own, as in CircuitoRearmeForm.PropiosSinRearmar.
+            sql.AppendLine("         SUM(UPPER(IFNULL(titularidad,'PROPIO')) <> 'COMPARTIDO' AND f_rearmado IS NULL) AS propios_sin_rearmar,")
             sql.AppendLine("         SUM(titularidad = 'COMPARTIDO' AND f_rearmado IS NULL) AS compartidos_sin_rearmar")
             sql.AppendLine("  FROM DodoM_circuitos_ciegas")
             sql.AppendLine("  WHERE f_eliminar IS NULL AND f_insertada IS NOT NULL")

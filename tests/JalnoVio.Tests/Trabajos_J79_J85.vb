@@ -169,6 +169,13 @@ Public Class Trabajos_J79_J85
         End Using
         Assert.Equal(u1, Circ.Entero("SELECT dd.id_union FROM DodoM_circuitos_ddcc d JOIN DodoM_circuitos_ddcc_datos dd ON dd.id_circ_ddcc = d.id_circ_ddcc WHERE d.id_circuito = @p0 AND d.cod_circ_ddcc = 'TB1'", c1))
         Assert.Equal(iso, Circ.Entero("SELECT id_isometrico FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB1' AND f_insertada = '2026-05-07'", c1))
+        ' Un disco insertado sin rearmar y con la titularidad en blanco es propio: lo cuentan el rearme y el semáforo.
+        Dim pendientes = CircuitoRearmeForm.PropiosSinRearmar(asunto, Auth, c1)
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, f_insertada) VALUES ('TB2', @p0, '', NOW())", c1)
+        Assert.Equal(pendientes + 1, CircuitoRearmeForm.PropiosSinRearmar(asunto, Auth, c1))
+        Dim sem = CircuitoSemaforoConsultas.CargarSemaforo(asunto).Rows.Cast(Of DataRow)().Single(Function(r) CInt(r("id_circuito")) = c1)
+        Assert.Equal(pendientes + 1, Convert.ToInt32(sem("Ciegas_pend")))
+        Assert.Equal("BLOQUEADO", CStr(sem("Veredicto")))
     End Sub
 
     <Fact>
