@@ -71,7 +71,7 @@ Public Module CircuitoSemaforoConsultas
             '' Origen de datos para los documentos subidos (uno por sección UPLOAD
             '' del dossier, con la tabla de upload de su tipo de fichero)
             Dim secciones = CargarSeccionesUpload(cnx).Where(Function(s) TablaValida(s.TablaUpload)).ToList
-            Dim totalDocs As Integer = secciones.Count
+            Dim totalDocs As Integer = secciones.Select(Function(s) s.CodSeccion).Distinct.Count
             Dim fuenteDocs As String
             If secciones.Count = 0 Then
                 ' With no valid upload section this source returns no rows, and the expected total
