@@ -365,23 +365,30 @@ ORDER BY fa.f_falta, fa.id_circ_faltas")
     Private Sub ExportarPdfConExcel(ByVal rutaXlsx As String, ByVal rutaPdf As String)
         Dim app As Excel.Application = Nothing
         Dim libro As Excel.Workbook = Nothing
+        Dim libros As Excel.Workbooks = Nothing
         Try
             app = New Excel.Application()
             app.DisplayAlerts = False
             app.Visible = False
             ' Excel opens the workbook read-only, with links not updated and the read-only
             ' recommendation ignored, so no prompt can stop the hidden instance.
-            ComRetry(Sub() libro = app.Workbooks.Open(rutaXlsx, 0, True, , , , True))
+            ComRetry(Sub() libros = app.Workbooks)
+            ComRetry(Sub() libro = libros.Open(rutaXlsx, 0, True, , , , True))
             ComRetry(Sub() libro.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, rutaPdf))
             ComRetry(Sub() libro.Close(False))
             ' Clearing the reference after a successful close keeps Finally from closing the same
             ' workbook a second time.
+            Runtime.InteropServices.Marshal.ReleaseComObject(libro)
             libro = Nothing
         Finally
-            ' If Open failed, libro is still Nothing, and only the Excel instance is quit and
-            ' released.
+            ' If Open failed, libro is still Nothing, and only the Workbooks collection and the
+            ' Excel instance are released.
             If libro IsNot Nothing Then
                 Try : libro.Close(False) : Catch : End Try
+                Runtime.InteropServices.Marshal.ReleaseComObject(libro)
+            End If
+            If libros IsNot Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(libros)
             End If
             If app IsNot Nothing Then
                 Try : app.Quit() : Catch : End Try

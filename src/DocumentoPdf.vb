@@ -35,6 +35,7 @@ Public NotInheritable Class DocumentoPdf
                                             nombreHoja As String) As Boolean
         Dim aplicacion As Excel.Application = Nothing
         Dim libro As Excel.Workbook = Nothing
+        Dim libros As Excel.Workbooks = Nothing
         Try
             aplicacion = New Excel.Application()
             ' Without alerts, Close(False) and Quit never wait on a dialog nobody can see.
@@ -43,7 +44,8 @@ Public NotInheritable Class DocumentoPdf
 
             ' Opened read-only, with link updates off and the read-only recommendation ignored, so
             ' no prompt blocks the hidden instance.
-            Reintentar(Sub() libro = aplicacion.Workbooks.Open(rutaXlsx, 0, True, , , , True))
+            Reintentar(Sub() libros = aplicacion.Workbooks)
+            Reintentar(Sub() libro = libros.Open(rutaXlsx, 0, True, , , , True))
             If nombreHoja Is Nothing Then
                 Reintentar(Sub() libro.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, rutaPdf))
             Else
@@ -63,6 +65,7 @@ Public NotInheritable Class DocumentoPdf
             End If
             Reintentar(Sub() libro.Close(False))
             ' Cleared so the Finally block does not close the workbook a second time.
+            If Marshal.IsComObject(libro) Then Marshal.ReleaseComObject(libro)
             libro = Nothing
             Return True
         Catch
@@ -73,6 +76,10 @@ Public NotInheritable Class DocumentoPdf
                     libro.Close(False)
                 Catch
                 End Try
+                If Marshal.IsComObject(libro) Then Marshal.ReleaseComObject(libro)
+            End If
+            If libros IsNot Nothing AndAlso Marshal.IsComObject(libros) Then
+                Marshal.ReleaseComObject(libros)
             End If
             If aplicacion IsNot Nothing Then
                 Try
