@@ -66,8 +66,7 @@ Public Class Conexion
             Case "PREPRODUCCION", "PRE", "PREPROD", "PRE-PROD"
                 ' Preproducción: puerto MySQL 41306, SSL Preferred.
                 Me.ModoEntornoResuelto = "Preproduccion"
-                ' db is shown as the logical environment in error dialogs and used as TABLE_SCHEMA
-                ' by UltimoID.
+                ' db is shown as the logical environment in error dialogs.
                 db = "Preproduccion"
                 port = 41306
                 conexion.ConnectionString = ConstruirCadenaMysql("203.0.113.10", 41306, "intranet", "usuario.app", "<PASSWORD_APP>", False, True, True, MySqlSslMode.Preferred)
@@ -284,9 +283,15 @@ Public Class Conexion
         AbrirConexion()
         Dim cmd As MySqlCommand = MontarComando(sql)
         Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
-        ' With CloseConnection, disposing the reader also closes the shared connection, so the
-        ' next call reopens it. The caller must dispose the reader.
-        Dim dr As MySqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+        ' Outside a transaction, CloseConnection makes disposing the reader also close the shared
+        ' connection, so the next call reopens it. The caller must dispose the reader.
+        Dim dr As MySqlDataReader
+        SuspenderAutoCierreConexion()
+        Try
+            dr = cmd.ExecuteReader(If(myTrans Is Nothing, CommandBehavior.CloseConnection, CommandBehavior.Default))
+        Finally
+            ReanudarAutoCierreConexion()
+        End Try
         sw.Stop()
         RegistrarTiempoSql(sql, sw.ElapsedMilliseconds, Nothing)
         Return dr
@@ -298,7 +303,13 @@ Public Class Conexion
         Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
         ' The connection stays open after the reader closes. The reader must be closed before any
         ' other command runs on this connection.
-        Dim dr As MySqlDataReader = cmd.ExecuteReader()
+        Dim dr As MySqlDataReader
+        SuspenderAutoCierreConexion()
+        Try
+            dr = cmd.ExecuteReader()
+        Finally
+            ReanudarAutoCierreConexion()
+        End Try
         sw.Stop()
         RegistrarTiempoSql(sql, sw.ElapsedMilliseconds, Nothing)
         Return dr
@@ -313,7 +324,12 @@ Public Class Conexion
             AbrirConexion()
             Using cmd As MySqlCommand = MontarComando(sql)
                 Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
-                filasAfectadas = cmd.ExecuteNonQuery()
+                SuspenderAutoCierreConexion()
+                Try
+                    filasAfectadas = cmd.ExecuteNonQuery()
+                Finally
+                    ReanudarAutoCierreConexion()
+                End Try
                 sw.Stop()
                 RegistrarTiempoSql(sql, sw.ElapsedMilliseconds, filasAfectadas)
             End Using
@@ -353,6 +369,7 @@ Public Class Conexion
     Public Function EjecutarLote(queries As List(Of String)) As Boolean
         ' A null or empty list returns False without opening the connection.
         If queries Is Nothing OrElse queries.Count = 0 Then Return False
+        SuspenderAutoCierreConexion()
         Try
             AbrirConexion()
             ' This uses its own transaction and builds commands directly, so myTrans is not
@@ -383,6 +400,8 @@ Public Class Conexion
         Catch ex As Exception
             MessageBox.Show("❌ Error general: " & ex.Message, "Error de conexión", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
+        Finally
+            ReanudarAutoCierreConexion()
         End Try
     End Function
 
@@ -509,8 +528,8 @@ Public Class Conexion
 
     Public Function UltimoID(tabla As String) As Long
         Dim idvacio As Long = 0
-        Dim sqlID As String = String.Format("SELECT AUTO_INCREMENT FROM information_schema.tables WHERE TABLE_SCHEMA='{0}' AND TABLE_NAME='{1}'", EscaparLiteralSql(db), EscaparLiteralSql(tabla))
-        ' Consulta closes the shared connection when this reader is disposed.
+        Dim sqlID As String = String.Format("SELECT AUTO_INCREMENT FROM information_schema.tables WHERE TABLE_SCHEMA=DATABASE() AND TABLE_NAME='{0}'", EscaparLiteralSql(tabla))
+        ' Outside a transaction, Consulta closes the shared connection when this reader is disposed.
         Using resultadoID As MySqlDataReader = Consulta(sqlID)
             If resultadoID.Read Then
                 ' AUTO_INCREMENT is the next value to assign, so 101 gives 100. It reflects the
@@ -546,6 +565,8 @@ Public Class Conexion
         SyncLock _syncAutoCierre
             ' Returns without restarting the timer, and ReanudarAutoCierreConexion starts a new
             ' one at depth zero.
+            ' A callback from a timer that was already stopped or replaced is ignored.
+            If sender IsNot cierreTimer Then Return
             If _profundidadSuspensionAutoCierre > 0 Then Return
             Try
                 If Not conexion Is Nothing AndAlso conexion.State = ConnectionState.Open Then
