@@ -207,7 +207,7 @@ Public Class Configurador_dia_sch_mat
 
         Dim cod_grupo_unidad_medida = ""
         Dim tlp_rango_medida As New TableLayoutPanel
-        For Each c As Control In f.ObtenerControles(Of TableLayoutPanel)(gb_tipo_equipo)
+        For Each c As Control In f.ObtenerControles(Of TableLayoutPanel)(gb_unidad_medida)
             If c.Name = "tlp_rango_medida" Then
                 tlp_rango_medida = c
                 Exit For
@@ -218,13 +218,13 @@ Public Class Configurador_dia_sch_mat
         For Each c As Control In f.ObtenerControles(Of TextBox)(tlp_rango_medida)
             Dim tb_ini As New TextBox
             If c.Name = "tb_de" Then
-                inicio = Decimal.Parse(CType(c, TextBox).Text.Replace(",", "."))
+                Decimal.TryParse(CType(c, TextBox).Text.Replace(",", "."), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, inicio)
             End If
         Next
         For Each c As Control In f.ObtenerControles(Of TextBox)(tlp_rango_medida)
             Dim tb_ini As New TextBox
             If c.Name = "tb_a" Then
-                fin = Decimal.Parse(CType(c, TextBox).Text.Replace(",", "."))
+                Decimal.TryParse(CType(c, TextBox).Text.Replace(",", "."), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, fin)
             End If
         Next
         Dim lista_unidad_medida As New List(Of String)
@@ -276,7 +276,7 @@ Public Class Configurador_dia_sch_mat
 
         If lista_tablas.Count > 0 Then
             Dim dt_respuesta As New DataTable
-            id_grupo_unidad_medida = f.insert_multiple_tabla(lista_tablas, "DodoM_mediciones_grupo_tipo_equipo")
+            id_grupo_unidad_medida = f.insert_multiple_tabla(lista_tablas, "DodoM_mediciones_grupo_unidad_medida")
 
         End If
         Dim lista_tablas_valores As New List(Of Hashtable)
@@ -581,7 +581,7 @@ Public Class Configurador_dia_sch_mat
         tlp = bt.Parent.Parent.Parent
         If e.Button = MouseButtons.Left Then
             For Each c As Control In f.ObtenerControles(Of Button)(tlp)
-                If Not bt.Name = "bt_buscar" Then
+                If Not c.Name = "bt_buscar" Then
                     c.BackColor = SystemColors.Control
                     c.AccessibleDescription = 0
                 End If
@@ -635,6 +635,7 @@ Public Class Configurador_dia_sch_mat
             Dim id_preciario_texto = f.id_dato(tb_preciario.Text)
             Dim id_preciario As Integer
             If Not Integer.TryParse(id_preciario_texto, id_preciario) Then
+                ResumeLayout()
                 Exit Sub
             End If
             Dim query = "SELECT id_preciario, descripcion, descripcion_larga FROM gstpr_prod_preciario WHERE id_preciario = " & id_preciario
@@ -696,8 +697,8 @@ Public Class Configurador_dia_sch_mat
             gb_datos_preciario.Controls.Add(dtg_datos_preciario)
 
 
-            ResumeLayout()
         End If
+        ResumeLayout()
 
 
     End Sub
@@ -920,7 +921,7 @@ Public Class Configurador_dia_sch_mat
         Next
 
         If Not id_grupo_unidad_medida = -1 Then
-            ht.Add("id_grupo_unidad_medida", id_grupo_unidad_medida)
+            ht.Add("id_grupo_unidad_medida_datos", id_grupo_unidad_medida)
         Else
             If MsgBox("No ha seleccionado Grupo de Medida. Desea continuar?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                 MsgBox("Proceso cancelado")
