@@ -15,7 +15,8 @@ Partial Public Class Configurador_uniones
         'QUITAR TLP DE ELEMENTOS SI EXISTE
         For Each tabla As TableLayoutPanel In fun.ObtenerControles(Of TableLayoutPanel)(gb_rating)
             tlp_elementos_propiedades = tabla
-            gb_elementos.Controls.Remove(tlp_elementos_propiedades)
+            gb_rating.Controls.Remove(tlp_elementos_propiedades)
+            tlp_elementos_propiedades.Dispose()
             Exit For
         Next
         Dim lista_elementos As New List(Of String)
@@ -55,9 +56,10 @@ Partial Public Class Configurador_uniones
 
             Dim tip As New ToolTip
             tip.SetToolTip(bt, elemento)
+            AddHandler bt.Disposed, AddressOf tip.Dispose
 
             tlp_elementos_propiedades.Controls.Add(bt, c, f)
-            If c > tlp_elementos_propiedades.ColumnCount Then
+            If c >= tlp_elementos_propiedades.ColumnCount - 1 Then
                 c = 0
                 f = f + 1
             Else
@@ -99,7 +101,8 @@ Partial Public Class Configurador_uniones
         'QUITAR TLP DE ELEMENTOS SI EXISTE
         For Each tabla As TableLayoutPanel In fun.ObtenerControles(Of TableLayoutPanel)(gb_schedule)
             tlp_elementos_propiedades = tabla
-            gb_elementos.Controls.Remove(tlp_elementos_propiedades)
+            gb_schedule.Controls.Remove(tlp_elementos_propiedades)
+            tlp_elementos_propiedades.Dispose()
             Exit For
         Next
         Dim lista_elementos As New List(Of String)
@@ -133,9 +136,10 @@ Partial Public Class Configurador_uniones
 
             Dim tip As New ToolTip
             tip.SetToolTip(bt, elemento)
+            AddHandler bt.Disposed, AddressOf tip.Dispose
 
             tlp_elementos_propiedades.Controls.Add(bt, c, f)
-            If c > tlp_elementos_propiedades.ColumnCount Then
+            If c >= tlp_elementos_propiedades.ColumnCount - 1 Then
                 c = 0
                 f = f + 1
             Else
@@ -171,7 +175,8 @@ Partial Public Class Configurador_uniones
         'QUITAR TLP DE ELEMENTOS SI EXISTE
         For Each tabla As TableLayoutPanel In fun.ObtenerControles(Of TableLayoutPanel)(gb_material)
             tlp_elementos_propiedades = tabla
-            gb_elementos.Controls.Remove(tlp_elementos_propiedades)
+            gb_material.Controls.Remove(tlp_elementos_propiedades)
+            tlp_elementos_propiedades.Dispose()
             Exit For
         Next
         Dim lista_elementos As New List(Of String)
@@ -205,9 +210,10 @@ Partial Public Class Configurador_uniones
 
             Dim tip As New ToolTip
             tip.SetToolTip(bt, elemento)
+            AddHandler bt.Disposed, AddressOf tip.Dispose
 
             tlp_elementos_propiedades.Controls.Add(bt, c, f)
-            If c > tlp_elementos_propiedades.ColumnCount Then
+            If c >= tlp_elementos_propiedades.ColumnCount - 1 Then
                 c = 0
                 f = f + 1
             Else
