@@ -67,6 +67,7 @@ Partial Public Class Configurador_uniones
             tlp = tlb
             If tlp.Name = "tlp_buscar_coladas_filtro_coladas" Then
                 gb_coladas.Controls.Remove(tlp)
+                tlp.Dispose()
             End If
         Next
         Dim tlp_buscar_coladas_filtro_coladas As New TableLayoutPanel
@@ -293,9 +294,8 @@ Partial Public Class Configurador_uniones
                 list_sql_insertar.Add(hashtable_insertar)
             End If
         Next
-        ' Counts the branches that returned rows. Updates returning rows but inserts returning
-        ' none gives 1 and still reports success; an empty union list gives 0 and the failure
-        ' message.
+        ' Counts the branches that returned rows. Success is reported only when every branch that
+        ' ran returned rows; an empty union list gives 0 and the failure message.
         Dim proceso_insertar As Integer = 0
         Dim ds_retorno = New DataSet
         If list_sql_actualizar.Count > 0 Then
@@ -320,7 +320,7 @@ Partial Public Class Configurador_uniones
             End If
         End If
         Select Case proceso_insertar
-            Case 1, 2
+            Case Math.Max(1, If(list_sql_actualizar.Count > 0, 1, 0) + If(list_sql_insertar.Count > 0, 1, 0))
                 MsgBox("Proceso realizado")
             Case Else
                 MsgBox("No se ha podido concluir el proceso.")
