@@ -83,13 +83,13 @@ WHERE cc.f_eliminar IS NULL AND cc.id_union = " & id_union & " AND cc.id_union I
 
             ' With no row, every field stays empty. With several rows, the last one wins.
             For Each row As Object In dt_uniones.Rows
-                elemento1 = row("elemento1")
-                elemento2 = row("elemento2")
-                diametro1 = row("diametro1")
-                diametro2 = row("diametro2")
-                rating1 = row("rating1")
-                rating2 = row("rating2")
-                id_material_aporte = row("id_material_base")
+                elemento1 = Convert.ToString(row("elemento1"))
+                elemento2 = Convert.ToString(row("elemento2"))
+                diametro1 = Convert.ToString(row("diametro1"))
+                diametro2 = Convert.ToString(row("diametro2"))
+                rating1 = Convert.ToString(row("rating1"))
+                rating2 = Convert.ToString(row("rating2"))
+                If Not IsDBNull(row("id_material_base")) Then id_material_aporte = row("id_material_base")
             Next
 
             Dim tlp_elemento1 As New TableLayoutPanel
@@ -145,9 +145,9 @@ WHERE cc.f_eliminar IS NULL AND cc.id_union = " & id_union & " AND cc.id_union I
             Next
 
             Dim cb_material_aporte As New ComboBox
-            For Each cb_c As Control In f_.ObtenerControles(Of TableLayoutPanel)(Me.gb_material_aporte)
+            For Each cb_c As Control In f_.ObtenerControles(Of ComboBox)(Me.gb_material_aporte)
                 If cb_c.Name = "cb_material_aporte" Then
-                    CType(CObj(cb_c), ComboBox).SelectedItem = id_material_aporte
+                    CType(CObj(cb_c), ComboBox).SelectedValue = id_material_aporte
                     Exit For
                 End If
             Next

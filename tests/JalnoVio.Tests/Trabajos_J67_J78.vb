@@ -672,6 +672,8 @@ Public Class Trabajos_J67_J78
         Dim o = NuevaObra(1)
         Dim pieza = Nuevo("gstpr_prod_list_tipos_piezas", "tipo_pieza", "CODO J23")
         Dim diametro = Nuevo("gstpr_iso_diametros", "diametro_pulgadas, cod, diametro_centesimal", "2", "2 J23", 2)
+        Nuevo("gstpr_calidad_material_base", "material_base, materialbase_aporte", "E7018 J76", "material_aporte")
+        Dim aporte = Nuevo("gstpr_calidad_material_base", "material_base, materialbase_aporte", "ER70S J76", "material_aporte")
         Using dlg As New Dialogos()
             Dim frm As New Configurador_uniones(o.Asunto.ToString(), Usuario, "1") With {.id_isometrico = o.Iso}
             frm.Show()
@@ -685,6 +687,10 @@ Public Class Trabajos_J67_J78
                 Esperar(Function() dlg.Contiene("Proceso realizado") OrElse dlg.Contiene("No se ha podido"))
                 Assert.Equal(pieza, Id("SELECT id_elemento1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
                 Assert.Equal(diametro, Id("SELECT id_diametro1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union=@p0", o.Uniones(0)))
+                ' Al volver a abrir la unión (solo tiene el elemento 1), el combo muestra su material de aporte.
+                Bd.Ejecutar("UPDATE gstpr_wm_datos_caracteristicas_union_configuracion SET id_material_base=@p0 WHERE f_eliminar IS NULL AND id_union=@p1", aporte, o.Uniones(0))
+                Pulsar(BotonId(Grupo(frm, "gb_uniones"), o.Uniones(0)))
+                Assert.Equal(aporte, Convert.ToInt32(Buscar(Of ComboBox)(frm, "cb_material_aporte").SelectedValue))
                 ' Certificado nuevo con su botón (el código se pide con InputBox): queda elegido en su buscador.
                 dlg.Entradas.Enqueue("CERT-" & o.Asunto)
                 Pulsar(Buscar(Of Button)(frm, "bt_añadir_certificado"))
