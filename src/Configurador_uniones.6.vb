@@ -230,8 +230,10 @@ Partial Public Class Configurador_uniones
             If groupbox.Name = "gb_botones_coladas" Then
                 gb_botones_coladas = groupbox
 
-                For Each ctrl In gb_botones_coladas.Controls
+                For i As Integer = gb_botones_coladas.Controls.Count - 1 To 0 Step -1
+                    Dim ctrl As Control = gb_botones_coladas.Controls(i)
                     gb_botones_coladas.Controls.Remove(ctrl)
+                    ctrl.Dispose()
                 Next
 
                 Exit For
@@ -298,6 +300,7 @@ Partial Public Class Configurador_uniones
             AddHandler boton_dato.Click, AddressOf llamar_a_escojer_dato_elemento
             Dim toolTip1 As New ToolTip()
             toolTip1.SetToolTip(boton_dato, dato)
+            AddHandler boton_dato.Disposed, Sub(s As Object, ev As EventArgs) toolTip1.Dispose()
             TLP_DATOS_DIN_COLADAS.Controls.Add(boton_dato, columna_cont, fila_cont)
             ' Buttons fill left to right and wrap to the next row after the last column.
             If columna_cont >= TLP_DATOS_DIN_COLADAS.ColumnCount - 1 Then
