@@ -579,6 +579,7 @@ Partial Public Class Configurar_Porcentaje_End
                     .Text = c.Etiqueta,
                     .AutoSize = True,
                     .Checked = c.Activo,
+                    .Enabled = _puedeEditar,
                     .Tag = c.IdCriterio,
                     .Margin = New Padding(8, 4, 8, 4)
                 }
@@ -1296,7 +1297,7 @@ Partial Public Class Configurar_Porcentaje_End
                     chkBatchSoldador.Checked = False
                     chkBatchWps.Checked = False
             End Select
-            chkBatchWps.Enabled = chkBatchSoldador.Checked
+            chkBatchWps.Enabled = chkBatchSoldador.Checked AndAlso _puedeEditar
             If cmbAmbitoLiberacion IsNot Nothing Then
                 Dim cfgLib = PorcentajeEndAsuntoConsultas.CargarConfigLiberacionEnd(_asunto)
                 Dim ix As Integer = cmbAmbitoLiberacion.Items.IndexOf(cfgLib.Ambito)
@@ -2496,6 +2497,7 @@ Partial Public Class Configurar_Porcentaje_End
             Dim tecnica As String = PorcentajeEndTecnicaRx.NormalizarTecnica(regla.Resultado)
             cboTecnica.SelectedItem = tecnica
             Dim tip As New ToolTip()
+            AddHandler dlg.Disposed, Sub(s, ev) tip.Dispose()
             tip.SetToolTip(cboTecnica, "Técnica de ejecución de la radiografía (no es un tipo END). UT sigue siendo END por %.")
             Dim chkAct As New CheckBox() With {.Text = "Activa", .Checked = regla.Activo, .AutoSize = True}
 
