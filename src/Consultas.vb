@@ -336,12 +336,12 @@ WHERE d.f_eliminar IS NULL AND d.cod_empleado = " & cod_empleado & " AND p.fecha
     ''' <returns>String</returns>
     Public Function consulta_subasuntos(id_parte As Integer) As String
         ' sql is assigned only inside the If, so the method returns Nothing when no undeleted
-        ' parte has this id. It builds a pivot with one column per subasunto, each fed by its own
+        ' parte with live lines has this id. It builds a pivot with one column per subasunto, each fed by its own
         ' tabla_N CTE.
         Dim sql As String
         Dim f As New JalnoVio.Funciones(_asunto, _auth_id, _id_cliente)
         Dim dt_subasuntos As DataTable = f.Consulta_datatable("SELECT DISTINCT d.id_subasunto, s.id_asunto, s.subasunto, a.asunto, REPLACE(CONCAT_WS('-',a.asunto, s.siglas_prev, s.subasunto), '--', '-') as num_asunto 
-FROM DodoM_partes_horas as p LEFT JOIN DodoM_partes_horas_datos as d on d.id_parte=p.id_parte AND d.f_eliminar IS NULL LEFT JOIN subasuntos as s on s.id_subasunto=d.id_subasunto LEFT JOIN asuntos as a on a.id_asunto=s.id_asunto 
+FROM DodoM_partes_horas as p INNER JOIN DodoM_partes_horas_datos as d on d.id_parte=p.id_parte AND d.f_eliminar IS NULL LEFT JOIN subasuntos as s on s.id_subasunto=d.id_subasunto LEFT JOIN asuntos as a on a.id_asunto=s.id_asunto 
 WHERE p.f_eliminar IS NULL AND p.id_parte = " & id_parte & " ORDER BY id_asunto, id_subasunto")
         Dim arl_subasuntos As New ArrayList
 
@@ -659,6 +659,7 @@ ORDER BY p.fecha, cod_responsable, d.cod_empleado;"
         Dim id_proceso_seleccion As String = f.Consulta_string("SELECT id_proceso_seleccion FROM DodoM_contrato_cliente WHERE id_asunto = " & _asunto, "id_proceso_seleccion")
         fecha = "2000-01-01"
         Dim sql As String = "SET @proceso_seleccion=" & id_proceso_seleccion & ", 
+	@asunto=" & _asunto & ", 
 	@fecha='" & fecha & "';
 SELECT 
 	d.cod_empleado,
@@ -683,6 +684,7 @@ WHERE
 	d.id_ot = (SELECT id_ot FROM DodoM_ots WHERE cod_ot LIKE '%ot%' AND id_asunto = @asunto) AND 
     d.cod_empleado IN (SELECT cod_empleado FROM DodoM_partes_personal_relleno WHERE f_eliminar IS NULL) AND
 	p.fecha=@fecha
+GROUP BY d.cod_empleado
 HAVING hcl_S>0;"
 
         Return sql
@@ -784,6 +786,7 @@ SET @f_inicio='" & EscaparSql(f_inicial) & "';
 SET @f_fin='" & EscaparSql(f_final) & "';
 SET @id_proceso_seleccion=" & id_proceso_seleccion & ";
 SET @id_asunto=" & id_asunto & ";
+SET SESSION group_concat_max_len = @@max_allowed_packet;
 -- creamos las columnas
 SELECT GROUP_CONCAT(
     DISTINCT CONCAT(
@@ -863,6 +866,7 @@ SET @f_inicio='" & EscaparSql(f_inicial) & "';
 SET @f_fin='" & EscaparSql(f_final) & "';
 SET @id_proceso_seleccion=" & id_proceso_seleccion & ";
 SET @id_asunto=" & id_asunto & ";
+SET SESSION group_concat_max_len = @@max_allowed_packet;
 SELECT GROUP_CONCAT(
 										DISTINCT CONCAT(
     'SUM(CASE WHEN DATE_FORMAT(b.fecha,''%Y-%m-%d'') = ''',
