@@ -308,7 +308,7 @@ Public Module ControlMaterialesConsultas
         sb.AppendLine("  GROUP BY k.id_isometrico")
         ' A group passes only when none of its rows has another state. Closed lines count as
         ' complete.
-        sb.AppendLine("  HAVING SUM(" & SqlEstado & " <> " & SqlLit(EstadoCompleto) & ") = 0")
+        sb.AppendLine("  HAVING k.id_isometrico <> 0 AND SUM(" & SqlEstado & " <> " & SqlLit(EstadoCompleto) & ") = 0")
         sb.AppendLine(") t")
 
         Dim dt As DataTable = Ejecutar(sb.ToString)
