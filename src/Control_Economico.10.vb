@@ -190,9 +190,9 @@ Partial Public Class Control_Economico
 
         For Each dr_ejecutado In dts_lineas_ejecutado.Rows
             If IsDBNull(dr_ejecutado.Item("id_preciario")) Then
-                ' Collection stops at the first null id_preciario, so rows after it in this result
-                ' are not collected.
-                Exit For
+                ' Rows with a null id_preciario are skipped; the rest of this result is still
+                ' collected.
+                Continue For
             End If
             If aId_preciarios_totales.Contains(dr_ejecutado.Item("id_preciario")) = False Then
                 aId_preciarios_totales.Add((dr_ejecutado.Item("id_preciario")))
@@ -201,7 +201,7 @@ Partial Public Class Control_Economico
 
         For Each dr_comprometido In dts_lineas_comprometido.Rows
             If IsDBNull(dr_comprometido.Item("id_preciario")) Then
-                Exit For
+                Continue For
             End If
             If aId_preciarios_totales.Contains(dr_comprometido.Item("id_preciario")) = False Then
                 aId_preciarios_totales.Add((dr_comprometido.Item("id_preciario")))
@@ -243,10 +243,8 @@ Partial Public Class Control_Economico
                 If c_ejecutado > c_comprometido Then
                     hash_lineas_a_actualizar_comprometido.Add("id_norravex_ce_comprometido", id_f_comprometido)
 
-                    ' The value is written back through a text round-trip: dots become commas
-                    ' before parsing, so this assumes a culture whose decimal separator is a comma
-                    ' (12.5 becomes "12,5" and parses back as 12.5 there).
-                    hash_lineas_a_actualizar_comprometido.Add("c_comprometido", IIf(IsNumeric(c_ejecutado.ToString.Replace(".", ",")), Decimal.Parse(c_ejecutado.ToString.Replace(".", ",")), 0))
+                    ' The executed Decimal value is written back as is, independent of the culture.
+                    hash_lineas_a_actualizar_comprometido.Add("c_comprometido", c_ejecutado)
                     hash_lineas_a_actualizar_comprometido.Add("e_crear", _auth_id)
                     hash_lineas_a_actualizar_comprometido.Add("f_crear", Now)
                     aHasTables_addorupdate_comprometido.Add(hash_lineas_a_actualizar_comprometido)
@@ -261,7 +259,7 @@ Partial Public Class Control_Economico
 
                 hash_lineas_a_actualizar_comprometido.Add("id_ot", id_ot)
                 hash_lineas_a_actualizar_comprometido.Add("id_preciario", id_preciario)
-                hash_lineas_a_actualizar_comprometido.Add("c_comprometido", IIf(IsNumeric(c_ejecutado.ToString.Replace(".", ",")), Decimal.Parse(c_ejecutado.ToString.Replace(".", ",")), 0))
+                hash_lineas_a_actualizar_comprometido.Add("c_comprometido", c_ejecutado)
                 hash_lineas_a_actualizar_comprometido.Add("e_crear", _auth_id)
                 hash_lineas_a_actualizar_comprometido.Add("f_crear", Now)
                 aHasTables_update_comprometido.Add(hash_lineas_a_actualizar_comprometido)
@@ -335,43 +333,11 @@ Partial Public Class Control_Economico
 
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
 
-        Dim boton As New Button
-        boton = CType(sender, Button)
-        Dim gb_padre As New GroupBox
-        gb_padre = funciones.gb_padre(boton)
-
-        Dim tb_ot As New TextBox
-
-        For Each c1 As Control In funciones.ObtenerControles(Of TextBox)(gb_padre)
-            If tb_ot.Name = "tb_ot" Then
-                tb_ot = CType(c1, TextBox)
-                gb_padre.Controls.Remove(tb_ot)
-
-            End If
-        Next
-
-
-        Dim lbx_ot As New ListBox
-
-        For Each c3 As Control In funciones.ObtenerControles(Of ListBox)(gb_padre)
-            If lbx_ot.Name = "lbx_ot" Then
-                lbx_ot = CType(c3, ListBox)
-                gb_padre.Controls.Remove(lbx_ot)
-            End If
-        Next
-
         Dim consulta As String = "SELECT id_ot as id, cod_ot as cod FROM DodoM_ots WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & ";"
 
-        Dim lista As List(Of String) = funciones.consulta_lista_string(consulta)
-
-        ' The autocomplete list holds this matter's orders as id and code pairs.
-        Dim actualizar_ot As New Empleado(_auth_id, lista, Now)
-        AddHandler tb_ot.TextChanged, AddressOf actualizar_ot.tb_TextChanged
-        AddHandler tb_ot.Click, AddressOf actualizar_ot.input_Click
-        AddHandler lbx_ot.KeyUp, AddressOf actualizar_ot.lista_autocomplete_KeyUp
-        ' TextChanged runs the autocomplete handler first and bt_orden_ot second, in the order
-        ' they were attached.
-        AddHandler tb_ot.TextChanged, AddressOf bt_orden_ot
+        ' The autocomplete of tb_ot reads its list again, so orders added since the form opened
+        ' are offered.
+        autocomplete_ot.todosEmpleados = funciones.consulta_lista_string(consulta)
 
     End Sub
     Private Sub chekedchanged_ver_indices(sender As Object, e As EventArgs)

@@ -4,6 +4,7 @@ Partial Public Class Control_Economico
     Inherits System.Windows.Forms.Form
 
 #Region "Funciones formulario"
+    Private autocomplete_ot As JalnoVio.Empleado
     Private Sub Control_Economico_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' _asunto, _auth_id and _id_cliente must be assigned before the form loads, since every
         ' helper and query built here reads them.
@@ -180,7 +181,7 @@ Partial Public Class Control_Economico
         consulta = "SELECT id_ot as id, cod_ot as cod FROM DodoM_ots WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & ";"
         'rellenar funcion autocompletar con los datos
         datos = mis_funciones.consulta_lista_string(consulta)
-        Dim autocomplete_ot As New JalnoVio.Empleado(_auth_id, datos, Now)
+        autocomplete_ot = New JalnoVio.Empleado(_auth_id, datos, Now)
         ' Two TextChanged handlers are attached to tb_ot. They run in subscription order, so the
         ' autocomplete handler runs before bt_orden_ot.
         AddHandler tb_ot.TextChanged, AddressOf autocomplete_ot.tb_TextChanged
