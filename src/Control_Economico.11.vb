@@ -191,6 +191,10 @@ WHERE c.f_eliminar IS NULL AND c.id_ot = @id_ot AND p.id_asunto = " & contrato_c
             End If
         Next
         Dim ids_ot_certificadas As String = String.Join(",", lista_ot_certificadas)
+        If lista_ot_certificadas.Count = 0 Then
+            MsgBox("No se ha certificado ninguna ot. Proceso cancelado")
+            Exit Function
+        End If
         'Creo fechas certificacion
         Dim lista_update_fecha As New List(Of Hashtable)
         Dim lista_insert_fecha As New List(Of Hashtable)
