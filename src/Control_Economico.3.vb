@@ -149,8 +149,11 @@ WHERE o.f_eliminar IS NULL AND o.id_ot IN (" & str_lista_ots & ") GROUP BY o.id_
         Dim gb_control_economico As New GroupBox
 
         gb_control_economico = rellenar_gb_control_economico(lista_controleshash)
-        ' The panel always goes in cell (0,5), spanning 20 columns and 15 rows. This path adds it
-        ' without removing whatever is already there.
+        ' The panel always goes in cell (0,5), spanning 20 columns and 15 rows. This path first
+        ' removes whatever is already there.
+        If tlp_control_economico.GetControlFromPosition(0, 5) IsNot Nothing Then
+            tlp_control_economico.Controls.Remove(tlp_control_economico.GetControlFromPosition(0, 5))
+        End If
         tlp_control_economico.Controls.Add(gb_control_economico, 0, 5)
         tlp_control_economico.SetColumnSpan(gb_control_economico, 20)
         tlp_control_economico.SetRowSpan(gb_control_economico, 15)
@@ -187,13 +190,16 @@ WHERE e.f_eliminar IS NULL AND e.id_equipo = " & id_equipo_numero.ToString(Syste
             End If
             str_lista_ots = id_ot_numero.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & str_lista_ots
         Next
+        If str_lista_ots.Length = 0 Then
+            Exit Sub
+        End If
         str_lista_ots = str_lista_ots.Substring(0, str_lista_ots.Length - 1)
 
         'Consultamos el datatable que vamos a introducir en el gb control_economico
         Dim dt As New DataTable
-        ' Unlike the single-order query, this one has no GROUP BY, no f_eliminar filter on o and
-        ' no contrato_certificacion column. An order with several tnp or carga rows gives several
-        ' rows here.
+        ' Like the single-order query, this one groups by o.id_ot and filters deleted orders on o,
+        ' but it has no contrato_certificacion column. An order with several tnp or carga rows
+        ' gives one row here.
         dt = fu.Consulta_datatable("SELECT o.id_ot, o.cod_ot, o.ot_tnp, o.indice, t.numero_tnp, e.cod_ot_tnp_t_estado, c.descripcion, c.tag, 
 s.supervisor, s.cod_supervisor, c.id_tipo_not, n.tipo_not, rc.tipo_subwin as subwin
 FROM DodoM_ots as o
@@ -203,7 +209,7 @@ LEFT JOIN gstpr_prod_tipo_not as n on n.id_tipo_not=c.id_tipo_not
 LEFT JOIN DodoM_ots_tnps as t on t.id_ot=o.id_ot and t.f_eliminar IS NULL
 LEFT JOIN DodoM_ots_tnps_tipos_estados as e on e.id_ot_tnp_t_estado=t.id_ot_tnp_t_estado
 LEFT JOIN DodoM_norravex_carga as rc on rc.id_ot=o.id_ot
-WHERE o.id_ot IN (" & str_lista_ots & ")")
+WHERE o.f_eliminar IS NULL AND o.id_ot IN (" & str_lista_ots & ") GROUP BY o.id_ot")
 
         Dim lista_controleshash As New List(Of Hashtable)
         For Each fila In dt.Rows
