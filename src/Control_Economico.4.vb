@@ -26,7 +26,11 @@ Partial Public Class Control_Economico
         ' is built.
         If IsDBNull(tlp_control_economico.GetControlFromPosition(0, 5)) Then
         Else
-            tlp_control_economico.Controls.Remove(tlp_control_economico.GetControlFromPosition(0, 5))
+            Dim ct_anterior As Control = tlp_control_economico.GetControlFromPosition(0, 5)
+            tlp_control_economico.Controls.Remove(ct_anterior)
+            If ct_anterior IsNot Nothing Then
+                ct_anterior.Dispose()
+            End If
 
         End If
 
@@ -266,6 +270,8 @@ Partial Public Class Control_Economico
         Next
         Dim conta_filas_preciario As Integer = 0
         Dim limite_filas_lista As New List(Of String)
+        Dim toolt As New ToolTip
+        AddHandler tlp_lineas_preciario.Disposed, Sub(sender, e) toolt.Dispose()
         For row As Integer = 0 To lista_lineas_preciario.Count - 1
             Dim val_id_preciario As String = ""
             Dim val_linea As String = ""
@@ -275,7 +281,6 @@ Partial Public Class Control_Economico
 
             Dim lb_linea As New Label
 
-            Dim toolt As New ToolTip
             Dim hash_cl = New Hashtable
             For Each entry_hsh As DictionaryEntry In lista_lineas_preciario(row)
                 If entry_hsh.Key = "id_preciario" Then
@@ -527,6 +532,11 @@ Partial Public Class Control_Economico
                     Exit For
                 End If
             Next
+            If val_id_ot <> ot_id_ot Then
+                total_ot_e = 0
+                total_ot_c = 0
+                total_ot_j = 0
+            End If
 
             Dim bt_cod_t As New Button
             Dim bt_cod_c As New Button
