@@ -4,6 +4,8 @@ Imports Renci.SshNet.Messages
 Partial Public Class Control_Economico
     Inherits System.Windows.Forms.Form
 
+    Private bt_equipos_con_rueda As New System.Collections.Generic.HashSet(Of Button)
+
     Private Sub activar_button_equipo(ByVal sender As Object, ByVal e As EventArgs)
 
         Dim fn As New Funciones(_asunto, _auth_id, _id_cliente)
@@ -84,7 +86,9 @@ Partial Public Class Control_Economico
                          "LEFT JOIN DodoM_norravex_equipos as re on re.id_equipo= e.id_equipo AND re.f_eliminar IS NULL " & vbCrLf &
                          "WHERE e.f_eliminar IS NULL AND e.id_contrato_unidad = " & fn.id_dato(bt_unidad.Text) & " AND re.id_tipo_equipo = " & fn.id_dato(bt_tipo_equipo.Text) & " " &
                          "ORDER BY e.id_equipo;"
-            AddHandler bt_equipos.MouseWheel, AddressOf fn.Button1_MouseWheel
+            If bt_equipos_con_rueda.Add(bt_equipos) Then
+                AddHandler bt_equipos.MouseWheel, AddressOf fn.Button1_MouseWheel
+            End If
         Else
             '/*/*Sino, deshabilitamos el botón de equipos y su tag*/*/
             bt_equipos.Enabled = False
@@ -246,6 +250,10 @@ Partial Public Class Control_Economico
                 ' "solvirel" are left out.
                 If control.Name.Contains("gb_horas_y_columnas_ot_") And Not control.Name.Contains("solvirel") Then
                     gb_horas_y_columnas_ot = CType(control, GroupBox)
+                    total_ot_est = 0
+                    total_ot_com = 0
+                    hora_est = 0
+                    hora_com = 0
                     'Obtenemos el total OT
                     For Each lb As Control In fn.ObtenerControles(Of Label)(gb_horas_y_columnas_ot)
                         If lb.Name = "lb_precio_hora_est" Then
@@ -282,11 +290,15 @@ Partial Public Class Control_Economico
 
                 End If
                 ' When checked, each label shows hours: the total divided by the fixed hourly
-                ' price, e.g. 1500 / 30 = 50.00 hcl. A price of 0 passes IsNumeric, and this
-                ' Decimal division then throws.
+                ' price, e.g. 1500 / 30 = 50.00 hcl. A price of 0 shows only the unit.
                 If ck_pulsado.Checked Then
-                    lb_precio_hora_est.Text = Format(total_ot_est / pr_hora, "##,##0.00") & " hcl"
-                    lb_precio_hora_com.Text = Format(total_ot_com / pr_hora, "##,##0.00") & " hcl"
+                    If pr_hora <> 0 Then
+                        lb_precio_hora_est.Text = Format(total_ot_est / pr_hora, "##,##0.00") & " hcl"
+                        lb_precio_hora_com.Text = Format(total_ot_com / pr_hora, "##,##0.00") & " hcl"
+                    Else
+                        lb_precio_hora_est.Text = "hcl"
+                        lb_precio_hora_com.Text = "hcl"
+                    End If
                 Else
                     ' When unchecked, the cost per hour comes from the group's own hours, e.g.
                     ' 1500 / 60 = 25.00 €/hcl. With no hours above 0 only the unit is shown, so
@@ -371,11 +383,11 @@ Partial Public Class Control_Economico
 
             Dim cuenta_ot_total As String
             ' This counts every row of _asunto with ot_tnp 'Ot', and the next query counts 'Tnp'.
-            ' Unlike dt_ots, f_eliminar is not checked here.
-            cuenta_ot_total = Integer.Parse(fn.Consulta_string("SELECT COUNT(o.id_ot) as id_ot FROM DodoM_ots as o WHERE o.ot_tnp = 'Ot' AND o.id_asunto = " & _asunto, "id_ot"))
+            ' As in dt_ots, deleted OTs (f_eliminar set) are excluded.
+            cuenta_ot_total = Integer.Parse(fn.Consulta_string("SELECT COUNT(o.id_ot) as id_ot FROM DodoM_ots as o WHERE o.f_eliminar IS NULL AND o.ot_tnp = 'Ot' AND o.id_asunto = " & _asunto, "id_ot"))
 
             Dim cunta_tnp_total As String
-            cunta_tnp_total = Integer.Parse(fn.Consulta_string("SELECT COUNT(o.id_ot) as id_ot FROM DodoM_ots as o WHERE o.ot_tnp = 'Tnp' AND o.id_asunto = " & _asunto, "id_ot"))
+            cunta_tnp_total = Integer.Parse(fn.Consulta_string("SELECT COUNT(o.id_ot) as id_ot FROM DodoM_ots as o WHERE o.f_eliminar IS NULL AND o.ot_tnp = 'Tnp' AND o.id_asunto = " & _asunto, "id_ot"))
 
             Dim dt_asunto As New DataTable
             dt_asunto = fn.Consulta_datatable("SELECT p.id_preciario, p.linea, p.descripcion, p.unidad, p.cantidad, p.precio_unitario, (p.cantidad * p.precio_unitario) as importe" & vbCrLf &
