@@ -135,11 +135,15 @@ ORDER BY cod_ot ASC;")
                 ' must be the integer price-list id.
                 Dim cod_preciario As Integer = tb_estimado.Name.Split("_")(3)
                 ' Dots become commas, so the text is parsed with a comma as the decimal mark.
-                Dim c_estimado_nuevo As Decimal = IIf(IsNumeric(tb_estimado.Text.Replace(".", ",")), Decimal.Parse(tb_estimado.Text.Replace(".", ",")), 0)
-                ' Only positive quantities count as present in the view.
+                Dim c_estimado_nuevo As Decimal = If(IsNumeric(tb_estimado.Text.Replace(".", ",")), Decimal.Parse(tb_estimado.Text.Replace(".", ",")), 0D)
+                ' Only positive quantities count as present in the view. A shown line left blank
+                ' or at zero is visited too, so its stored estimate is deleted; text that does not
+                ' parse leaves the stored line as it is.
                 If c_estimado_nuevo > 0 Then
                     ' Hashtable.Add throws if two rows carry the same price-list id.
                     hs_c_estimado_nuevo.Add(cod_preciario, c_estimado_nuevo)
+                End If
+                If tb_estimado.Text.Trim = "" OrElse IsNumeric(tb_estimado.Text.Replace(".", ",")) Then
                     lista_lineas_visibles.Add(cod_preciario)
                 End If
             End If
@@ -150,13 +154,6 @@ ORDER BY cod_ot ASC;")
         Dim lista_insert As New List(Of Hashtable)
         Dim lista_update As New List(Of Hashtable)
         Dim lista_delete As New List(Of Hashtable)
-        ' Stored lines are added to the visible ones, so a stored line left blank in the view is
-        ' still visited.
-        For Each row In dt_estimado_existente.Rows
-            If Not lista_lineas_visibles.Contains(row("id_preciario")) Then
-                lista_lineas_visibles.Add(row("id_preciario"))
-            End If
-        Next
         For Each cod_preciario_linea In lista_lineas_visibles
             Dim hs_detalle_lote_individual As New Hashtable
             Dim preciario_en_tabla As Boolean = False
@@ -181,8 +178,8 @@ ORDER BY cod_ot ASC;")
                 End If
             Next
             'condiciones
-            If preciario_en_tabla And preciario_en_vista Then 'existe en los dos sitios
-                If c_estimado_vista <> 0 Then
+            If preciario_en_tabla Then 'existe en la tabla
+                If preciario_en_vista AndAlso c_estimado_vista <> 0 Then
                     'update
                     hs_detalle_lote_individual.Add("id_norravex_ce_estimado", id_estimado_tabla)
                     hs_detalle_lote_individual.Add("c_estimado", c_estimado_vista)
@@ -281,12 +278,12 @@ ORDER BY cod_ot ASC;")
                 ' after the dot, goes through VB's implicit String to Decimal conversion.
                 If tb_comprometido.Text.Contains(".") Then
                     If tb_comprometido.Text.Split(".")(1).Length <= 2 Then
-                        c_comprometido_nuevo = IIf(IsNumeric(tb_comprometido.Text.Replace(".", ",")), Decimal.Parse(tb_comprometido.Text.Replace(".", ",")), 0)
+                        c_comprometido_nuevo = If(IsNumeric(tb_comprometido.Text.Replace(".", ",")), Decimal.Parse(tb_comprometido.Text.Replace(".", ",")), 0D)
                     Else
-                        c_comprometido_nuevo = tb_comprometido.Text
+                        c_comprometido_nuevo = If(IsNumeric(tb_comprometido.Text), CDec(tb_comprometido.Text), 0D)
                     End If
                 Else
-                    c_comprometido_nuevo = tb_comprometido.Text
+                    c_comprometido_nuevo = If(IsNumeric(tb_comprometido.Text), CDec(tb_comprometido.Text), 0D)
                 End If
                 If c_comprometido_nuevo > 0 Then
                     hs_c_comprometido_nuevo.Add(cod_preciario, c_comprometido_nuevo)
@@ -331,8 +328,9 @@ ORDER BY cod_ot ASC;")
             Next
             'condiciones
             If e.Button = Windows.Forms.MouseButtons.Right Then
+                If Not preciario_en_tabla Then Continue For
                 Dim mensaje As MsgBoxResult
-                mensaje = MsgBox("Quiere eliminar la linea visible", MsgBoxStyle.YesNoCancel)
+                mensaje = MsgBox("Quiere eliminar la linea visible " & cod_preciario, MsgBoxStyle.YesNoCancel)
                 If mensaje = MsgBoxResult.Yes Then
                     'delete
                     hs_detalle_lote_individual.Add("id_norravex_ce_comprometido", id_comprometido_tabla)
