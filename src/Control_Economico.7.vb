@@ -96,14 +96,13 @@ Partial Public Class Control_Economico
                 'Comprobamos si se ha introducido algo valido en el textbox
                 If _textbox_cantidad_ejec.Text.Contains(".") Then
                     If _textbox_cantidad_ejec.Text.Split(".")(1).Length <= 2 Then
-                        _cantidad = IIf(IsNumeric(_textbox_cantidad_ejec.Text.Replace(".", ",")), Decimal.Parse(_textbox_cantidad_ejec.Text.Replace(".", ",")), 0)
+                        _cantidad = If(IsNumeric(_textbox_cantidad_ejec.Text.Replace(".", ",")), Decimal.Parse(_textbox_cantidad_ejec.Text.Replace(".", ",")), 0D)
                     Else
-                        _cantidad = _textbox_cantidad_ejec.Text
+                        Decimal.TryParse(_textbox_cantidad_ejec.Text, _cantidad)
                     End If
                 Else
-                    ' This is an implicit String to Decimal conversion, so empty or non-numeric
-                    ' text throws InvalidCastException and stops the whole save.
-                    _cantidad = _textbox_cantidad_ejec.Text
+                    ' Empty or non-numeric text is taken as zero.
+                    Decimal.TryParse(_textbox_cantidad_ejec.Text, _cantidad)
                 End If
 
                 'Solo se añadiran al arraylist si la cantidad es mayor q cero
@@ -140,6 +139,10 @@ Partial Public Class Control_Economico
         Next
 
         '-----CREO EL HASHTABLE DE isert o update Y EL DE DELETE------
+        Dim _borrar_confirmado As Boolean = False
+        If e.Button = MouseButtons.Right Then
+            _borrar_confirmado = MsgBox("Quiere eliminar la linea visible", vbYesNoCancel) = MsgBoxResult.Yes
+        End If
         For Each row_preciarios In _lista_precirios_id
             'Creo el tabla hash donde se guardan los datos insert o delete que se mandarian a la base de datos
             Dim _datos_modificados As New Hashtable
@@ -183,7 +186,7 @@ Partial Public Class Control_Economico
 
             '-----PRIMER CASO: Se quiere borrar la fila en concreto-----
             If e.Button = MouseButtons.Right Then
-                If MsgBox("Quiere eliminar la linea visible", vbYesNoCancel) = MsgBoxResult.Yes Then
+                If _borrar_confirmado And existe_datos Then
                     'Condiciones si se actualiza o no
                     _datos_modificados.Add("id_norravex_ce_ejecutado", _id_norravex_ce_ejecutado)
 
@@ -193,7 +196,6 @@ Partial Public Class Control_Economico
 
                     'Lo añado al hashtable de la lista
                     _lista_delete.Add(_datos_modificados)
-                    Exit For
                 End If
 
                 '==========SEGUNDO CASO: Se quiere modfificar datos o añadir datos.================
@@ -205,6 +207,7 @@ Partial Public Class Control_Economico
 
                     '----Condicion de QUE SE QUIERA ACTULIZAR UN DATO------------
                     'Condiciones si se actualiza o no
+                    _datos_modificados.Add("id_norravex_ce_ejecutado", _id_norravex_ce_ejecutado)
                     _datos_modificados.Add("f_ejecutar", _fecha_guarda)
                     _datos_modificados.Add("id_ot", _numero_orden)
                     _datos_modificados.Add("id_preciario", row_preciarios)
@@ -217,7 +220,7 @@ Partial Public Class Control_Economico
                     _datos_modificados.Add("f_crear", Now)
 
                     'Lo añado al hashtable de la lista
-                    _lita_insert.Add(_datos_modificados)
+                    _lita_update.Add(_datos_modificados)
 
 
                     '-----Condicion de QUE SE QUIERA Crear UN DATO------------
@@ -395,6 +398,7 @@ Partial Public Class Control_Economico
             _label_importe_ejec.Text = Format(0D, "##,##0.00")
         Next
         '----------------------------------------------------------------------------------------
+        _textbox_comentarios.ResetText()
         For Each row In consulta_cs.Rows
             For i = 0 To _tlp_lineas_ejecutado.RowCount - 3
                 Dim _textbox_cantidad_ejec As New TextBox
@@ -411,8 +415,7 @@ Partial Public Class Control_Economico
             Next
 
             'Escribo el comentario encontrado
-            _textbox_comentarios.ResetText()
-            ' A line without a comment leaves the box empty after the reset.
+            ' A line without a comment leaves the box as it is.
             If IsDBNull(row("comentario")) Then
 
             Else
