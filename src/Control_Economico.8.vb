@@ -173,18 +173,18 @@ FROM (SELECT te.id_ot_tnp_t_estado FROM DodoM_ots_tnps_tipos_estados as te) as a
 LEFT JOIN DodoM_norravex_ce_estimado as e on o.id_ot=e.id_ot AND e.f_eliminar IS NULL
 LEFT JOIN gstpr_prod_preciario as p_e on p_e.id_preciario=e.id_preciario 
 LEFT JOIN DodoM_ots_tnps as tnp on tnp.id_ot=o.id_ot AND tnp.f_eliminar IS NULL
-WHERE o.id_asunto=@asunto GROUP BY o.ot_tnp, o.id_ot) as e on e.id_ot=o.id_ot 
+WHERE o.id_asunto=@asunto AND o.f_eliminar IS NULL GROUP BY o.ot_tnp, o.id_ot) as e on e.id_ot=o.id_ot 
 		LEFT JOIN (SELECT o.ot_tnp, o.id_ot, tnp.id_ot_tnp_t_estado, sum((c.c_comprometido*p_e.precio_unitario)) as comprometido FROM DodoM_ots as o 
 LEFT JOIN DodoM_norravex_ce_comprometido as c on o.id_ot=c.id_ot AND c.f_eliminar IS NULL
 LEFT JOIN gstpr_prod_preciario as p_e on p_e.id_preciario=c.id_preciario 
 LEFT JOIN DodoM_ots_tnps as tnp on tnp.id_ot=o.id_ot AND tnp.f_eliminar IS NULL
-WHERE o.id_asunto=@asunto GROUP BY o.ot_tnp, o.id_ot) as c on c.id_ot=o.id_ot
+WHERE o.id_asunto=@asunto AND o.f_eliminar IS NULL GROUP BY o.ot_tnp, o.id_ot) as c on c.id_ot=o.id_ot
 		LEFT JOIN (SELECT o.ot_tnp, o.id_ot, tnp.id_ot_tnp_t_estado, sum((j.c_ejecutado*p_e.precio_unitario)) as ejecutado FROM DodoM_ots as o 
 LEFT JOIN DodoM_norravex_ce_ejecutado as j on o.id_ot=j.id_ot AND j.f_eliminar IS NULL
 LEFT JOIN gstpr_prod_preciario as p_e on p_e.id_preciario=j.id_preciario 
 LEFT JOIN DodoM_ots_tnps as tnp on tnp.id_ot=o.id_ot AND tnp.f_eliminar IS NULL
-WHERE o.id_asunto=@asunto GROUP BY o.ot_tnp, o.id_ot) as j on j.id_ot=o.id_ot
-				WHERE o.id_asunto=@asunto GROUP BY o.ot_tnp, tnp.id_ot_tnp_t_estado
+WHERE o.id_asunto=@asunto AND o.f_eliminar IS NULL GROUP BY o.ot_tnp, o.id_ot) as j on j.id_ot=o.id_ot
+				WHERE o.id_asunto=@asunto AND o.f_eliminar IS NULL GROUP BY o.ot_tnp, tnp.id_ot_tnp_t_estado
 		) as b GROUP BY b.ot_tnp ');	
 PREPARE stmt FROM @sql;
 EXECUTE stmt;
@@ -311,7 +311,7 @@ FROM
 	DodoM_ots as n
 	LEFT JOIN gstpr_prod_preciario as p ON p.id_asunto=n.id_asunto 
 	LEFT JOIN DodoM_norravex_ce_ejecutado as j ON j.id_ot=n.id_ot AND p.id_preciario=j.id_preciario  AND j.f_eliminar IS NULL
-	WHERE n.f_eliminar IS NULL AND n.id_ot = " & id_ot & " GROUP BY p.linea, n.id_ot AND j.f_ejecutar = '" & fecha & "' HAVING id_norravex_ce_ejecutado > 0  
+	WHERE n.f_eliminar IS NULL AND n.id_ot = " & id_ot & " AND j.f_ejecutar = '" & fecha & "' GROUP BY p.linea, n.id_ot HAVING id_norravex_ce_ejecutado > 0  
   window w as (PARTITION BY n.id_ot)
   ORDER BY p.id_preciario ASC")
         For Each fila In dt_src.Rows
@@ -331,8 +331,8 @@ FROM
                     Dim tbo_src As New TextBox
                     Dim lbl_src As New Label
 
-                    tbo_src = fila("c_ejecutado")
-                    lbl_src = fila("c_ejecutado")
+                    tbo_src.Text = fila("Cant_j").ToString
+                    lbl_src.Text = fila("Cant_j").ToString
 
 
                 Else
