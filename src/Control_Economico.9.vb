@@ -31,6 +31,9 @@ Partial Public Class Control_Economico
         Next
         ' Comprobar si hay una semana seleccionada.
         Dim semana_seleccionada = tlp.Controls.OfType(Of RadioButton)().FirstOrDefault(Function(r) r.Checked)
+        If semana_seleccionada Is Nothing Then
+            Exit Sub
+        End If
         ' The checked radio's Tag holds the week id; 0 selects the contract-wide filter below.
         id_semana = semana_seleccionada.Tag()
 
