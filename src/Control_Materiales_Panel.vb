@@ -77,6 +77,9 @@ Partial Public Class Control_Materiales_Panel
 
     Private _cargando As Boolean
 
+    ' Fuente en negrita de las celdas «completo», creada una sola vez.
+    Private _fuenteCompleto As Font
+
     Private Const AnchoBotonesFiltro As Integer = 86
 
     ' Título de la cabecera de cada columna. Las que no están aquí conservan el nombre del enlace.
@@ -291,7 +294,7 @@ Partial Public Class Control_Materiales_Panel
         If _dtMateriales Is Nothing Then Return
         ' Single quotes are doubled because the text goes inside a quoted literal of the DataView
         ' RowFilter expression.
-        Dim txt As String = txtMaterial.Text.Trim().Replace("'", "''")
+        Dim txt As String = EscaparLike(txtMaterial.Text.Trim()).Replace("'", "''")
         Dim v As New DataView(_dtMateriales)
         If txt <> "" Then
             v.RowFilter = "material LIKE '%" & txt & "%' OR descripcion LIKE '%" & txt & "%'"
@@ -304,6 +307,19 @@ Partial Public Class Control_Materiales_Panel
     Private Sub OnCambioSeleccionMaterial(sender As Object, e As EventArgs)
         ActualizarEtiquetaMaterial()
     End Sub
+
+    ' Encierra entre corchetes los comodines de LIKE para que se busquen como texto.
+    Private Shared Function EscaparLike(s As String) As String
+        Dim sb As New System.Text.StringBuilder
+        For Each c As Char In s
+            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
+                sb.Append("["c).Append(c).Append("]"c)
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 
     Private Shared Function CodsMarcados(clb As CheckedListBox) As List(Of String)
         Dim r As New List(Of String)
@@ -385,7 +401,8 @@ Partial Public Class Control_Materiales_Panel
             Select Case Convert.ToString(e.Value, CultureInfo.InvariantCulture)
                 Case "completo"
                     e.CellStyle.ForeColor = Color.FromArgb(20, 90, 40)
-                    e.CellStyle.Font = New Font(dgv.Font, FontStyle.Bold)
+                    If _fuenteCompleto Is Nothing Then _fuenteCompleto = New Font(dgv.Font, FontStyle.Bold)
+                    e.CellStyle.Font = _fuenteCompleto
                 Case "parcial"
                     e.CellStyle.ForeColor = Color.FromArgb(130, 75, 10)
                 Case Else
@@ -517,7 +534,13 @@ Partial Public Class Control_Materiales_Panel
             Return
         End If
         ' The isometric list is fetched off the UI thread before the dialog opens.
-        Dim isos As List(Of ControlMaterialesConsultas.ItemFiltro) = Await Task.Run(Function() ControlMaterialesConsultas.CargarIsometricosAsunto(_asunto))
+        Dim isos As List(Of ControlMaterialesConsultas.ItemFiltro) = Nothing
+        Try
+            isos = Await Task.Run(Function() ControlMaterialesConsultas.CargarIsometricosAsunto(_asunto))
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron cargar los isométricos: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         Dim spools As List(Of Integer) = SpoolsMarcados()
         Using dlg As New ControlMaterialesAsignarDestino(tags, FilasSeleccionadas(dgvExcepciones), isos,
                                                          If(buscIsometrico.Seleccion Is Nothing, 0, buscIsometrico.Seleccion.Id),
@@ -585,7 +608,12 @@ Partial Public Class Control_Materiales_Panel
         ' With no isometric (id 0) there is no query and the selector is loaded with an empty
         ' list.
         If idIso > 0 Then
-            spools = Await Task.Run(Function() ControlMaterialesConsultas.CargarSpools(idIso))
+            Try
+                spools = Await Task.Run(Function() ControlMaterialesConsultas.CargarSpools(idIso))
+            Catch ex As Exception
+                _isoSpoolsCargados = -1
+                MessageBox.Show("No se pudieron cargar los spools: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End If
         selSpool.Cargar(If(spools, New List(Of ControlMaterialesConsultas.ItemFiltro)).Select(Function(x) New SelectorLista.Item(x.Id, x.Cod)).ToList())
         MedirAnchosBuscadores()
@@ -814,6 +842,7 @@ Partial Public Class Control_Materiales_Panel
             Case 2 : Return dgvSoportes
             Case 3 : Return dgvImportaciones
             Case 4 : Return dgvExcepciones
+            Case 5 : Return dgvAsignaciones
             Case Else : Return dgvLineas
         End Select
     End Function
@@ -1213,7 +1242,11 @@ Partial Public Class Control_Materiales_Panel
     Private Shared Sub PintarBarraProgreso(contenedor As Panel, pct As Integer, color As Color)
         If contenedor Is Nothing Then Return
         ' The previous bar is removed, so the panel only ever holds one child.
+        Dim previos As Control() = contenedor.Controls.Cast(Of Control)().ToArray()
         contenedor.Controls.Clear()
+        For Each c As Control In previos
+            c.Dispose()
+        Next
         pct = Math.Max(0, Math.Min(100, pct))
         Dim barra As New Panel With {.Height = Math.Max(1, contenedor.ClientSize.Height - 2),
                                      .Width = Math.Max(1, CInt((contenedor.ClientSize.Width - 2) * pct / 100.0)),
