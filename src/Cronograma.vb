@@ -279,12 +279,12 @@ WHERE dataset_principal = 'cronograma';"
         Select Case tipo
             Case "D" : Return fecha.ToString("yyyy-MM-dd")
             Case "S"
-                ' Weeks start on Monday and the first week has at least four days. Early January
-                ' dates can get week 52 or 53 while keeping the new year, so their column sorts
-                ' after that year's later weeks.
+                ' Weeks start on Monday and the first week has at least four days. Each date is
+                ' labelled by the Thursday of its week, so the year is the one that week belongs to.
+                Dim jueves As Date = fecha.AddDays(3 - ((CInt(fecha.DayOfWeek) + 6) Mod 7))
                 Dim semana As Integer = System.Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(
-                fecha, System.Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)
-                Return fecha.Year & "-" & semana.ToString("00")
+                jueves, System.Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)
+                Return jueves.Year & "-" & semana.ToString("00")
             Case "M" : Return fecha.ToString("yyyy-MM")
             Case Else : Return fecha.ToShortDateString()
         End Select
