@@ -47,6 +47,8 @@ Public Module DataGridViewMenuCopiar
         Public Property HandlersPropios As Boolean
         ''' <summary>Menú cuyo evento Opening seguimos (para no enganchar de más).</summary>
         Public Property MenuOpeningEnganchado As ContextMenuStrip
+        ''' <summary>Modo de copia que tenía el grid antes de deshabilitarlo este módulo.</summary>
+        Public Property ModoCopiaOriginal As DataGridViewClipboardCopyMode?
     End Class
 
     ''' <summary>
@@ -81,9 +83,22 @@ Public Module DataGridViewMenuCopiar
         If Not Excluidos.TryGetValue(dgv, marca) Then
             Excluidos.Add(dgv, MarcadorExcluido)
         End If
-        ' Si antes ya se le había asignado nuestro menú, se retira.
+        Dim estado As EstadoAdjunto = Nothing
+        Dim registrado As Boolean = Adjuntos.TryGetValue(dgv, estado)
+        If registrado AndAlso estado.ModoCopiaOriginal.HasValue Then
+            dgv.ClipboardCopyMode = estado.ModoCopiaOriginal.Value
+            estado.ModoCopiaOriginal = Nothing
+        End If
+        ' Si antes ya se le había asignado nuestro menú, se retira; si el menú
+        ' es del propio form, sólo se quitan los ítems de copia agregados.
         If MenuEsNuestro(dgv.ContextMenuStrip) Then
-            dgv.ContextMenuStrip = Nothing
+            If registrado AndAlso Not estado.MenuPropio Then
+                For Each clave As String In {NombreCelda, NombreFila, NombreTodo, NombreSep}
+                    dgv.ContextMenuStrip.Items.RemoveByKey(clave)
+                Next
+            Else
+                dgv.ContextMenuStrip = Nothing
+            End If
         End If
     End Sub
 
@@ -130,7 +145,7 @@ Public Module DataGridViewMenuCopiar
         ' Application.Idle fires after every burst of messages, so the full scan of open forms
         ' runs at most once per 750 ms; the first scan also waits until TickCount is 750 or more
         ' away from the initial value of 0.
-        If Math.Abs(ahora - _ultimoScanTick) < 750 Then Exit Sub
+        If Math.Abs(CLng(ahora) - _ultimoScanTick) < 750 Then Exit Sub
         _ultimoScanTick = ahora
 
         Try
@@ -199,6 +214,7 @@ Public Module DataGridViewMenuCopiar
 
         ' La copia la manejamos nosotros; la nativa del grid interfiere (Ctrl+C)
         If dgv.ClipboardCopyMode <> DataGridViewClipboardCopyMode.Disable Then
+            estado.ModoCopiaOriginal = dgv.ClipboardCopyMode
             dgv.ClipboardCopyMode = DataGridViewClipboardCopyMode.Disable
         End If
 
@@ -433,6 +449,15 @@ Public Module DataGridViewMenuCopiar
     End Sub
 
     Private Sub OnKeyDown(dgv As DataGridView, estado As EstadoAdjunto, e As KeyEventArgs)
+        If EstaExcluido(dgv) Then Exit Sub
+        ' Any other non-modifier key (moving with the keyboard, opening the menu by key) drops
+        ' the right-click context, so CurrentCell is used from then on.
+        If Not e.Control OrElse e.KeyCode <> Keys.C Then
+            If e.KeyCode <> Keys.ControlKey AndAlso e.KeyCode <> Keys.ShiftKey AndAlso e.KeyCode <> Keys.Menu Then
+                estado.CtxRow = -1
+                estado.CtxCol = -1
+            End If
+        End If
         ' Ctrl+C sobre el grid: si hay filas seleccionadas, exportamos filas; si
         ' no (o no se pudo), copiamos la celda. Marcamos Handled sólo si alguna
         ' acción copió.
