@@ -44,7 +44,7 @@ Public Class DatosEmpleados
             bt.Dock = DockStyle.Fill
             AddHandler bt.MouseClick, AddressOf guardar_categoria_cliente
             tlp.Controls.Add(bt, col, row)
-            If col > 2 Then
+            If col >= tlp.ColumnCount - 1 Then
                 col = 0
                 row += 1
             Else
