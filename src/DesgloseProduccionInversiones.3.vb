@@ -719,11 +719,11 @@ FROM gstpr_wm_datos_produccion_union as p WHERE p.f_eliminar IS NULL AND p.id_un
             End If
         Next
 
-        If act_conctesa <> "" Then
+        If act_conctesa <> "" AndAlso updateCorrecto Then
             funciones.ejecutar_update(act_conctesa)
         End If
 
-        If lista_unica_unioncortada.Count > 0 Then
+        If lista_unica_unioncortada.Count > 0 AndAlso updateCorrecto Then
             funciones.insert_multiple_tabla(lista_unica_unioncortada, "gstpr_wm_datos_uniones_cortadas")
         End If
 
