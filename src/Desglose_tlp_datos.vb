@@ -12,10 +12,13 @@ Partial Public Class Desglose_tlp_datos
     Public id_cliente_ As Integer
 
     ''' <summary>
-    ''' CInt throws if id_cliente is not numeric. Unlike the parameterless constructor, this one
-    ''' does not call InitializeComponent.
+    ''' CInt throws if id_cliente is not numeric. Like the parameterless constructor, this one
+    ''' calls InitializeComponent.
     ''' </summary>
     Sub New(asunto As String, _auth_id As String, id_cliente As String, permisos_cptcn As ArrayList)
+
+        ' Llamada necesaria para el diseñador.
+        InitializeComponent()
 
         asunto_ = asunto
         Me._auth_id = _auth_id
