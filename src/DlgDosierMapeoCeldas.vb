@@ -289,9 +289,11 @@ Public Class DlgDosierMapeoCeldas
     Private Sub Mover(delta As Integer)
         Dim dt = Tabla()
         If dt Is Nothing OrElse _dgv.CurrentRow Is Nothing Then Return
-        ' The grid row index is used as a DataTable index. This relies on the grid showing rows in
-        ' table order.
-        Dim idx = _dgv.CurrentRow.Index
+        ' Any header sort is cleared so the grid shows rows in table order again, and the table
+        ' index is taken from the bound row itself.
+        Dim filaActual As DataRow = CType(_dgv.CurrentRow.DataBoundItem, DataRowView).Row
+        dt.DefaultView.Sort = ""
+        Dim idx = dt.Rows.IndexOf(filaActual)
         Dim nuevo = idx + delta
         If nuevo < 0 OrElse nuevo >= dt.Rows.Count Then Return
         ' Whole ItemArrays are swapped, so id_celda travels with its data. The swapped orden
