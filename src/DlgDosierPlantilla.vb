@@ -224,9 +224,11 @@ Partial Public Class DlgDosierPlantilla
         If dt Is Nothing OrElse _dgv.CurrentRow Is Nothing Then
             Return
         End If
-        ' The grid row index is also used as the DataTable row index, so the grid must show
-        ' rows in table order.
-        Dim iOrigen As Integer = _dgv.CurrentRow.Index
+        ' The grid row index is also used as the DataTable row index, so any column sort is
+        ' cleared first and the grid shows rows in table order.
+        Dim fila As DataRow = CType(_dgv.CurrentRow.DataBoundItem, DataRowView).Row
+        dt.DefaultView.Sort = String.Empty
+        Dim iOrigen As Integer = dt.Rows.IndexOf(fila)
         Dim iDestino As Integer = iOrigen + delta
         If iDestino < 0 OrElse iDestino >= dt.Rows.Count Then
             Return
