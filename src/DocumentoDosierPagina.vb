@@ -6,7 +6,7 @@ Imports System.Globalization
 ''' </summary>
 Public Class DocumentoDosierPagina
     ''' <summary>
-    ''' 0 means no stored row, and Guardar then inserts instead of updating.
+    ''' 0 means no stored row is known; Guardar then looks one up and inserts only if none exists.
     ''' </summary>
     Public Property Id As Integer
     Public Property IdDosierSeccion As Integer
@@ -35,8 +35,8 @@ Public Class DocumentoDosierPagina
                 "                        CONVERT(formato_pie USING latin1) AS formato_pie," & vbCrLf &
                 "                        numeracion" & vbCrLf &
                 "                 FROM DodoM_doc_seccion_pagina" & vbCrLf &
-                "                 WHERE f_eliminar IS NULL AND id_dosier_seccion = " & idDosierSeccion.ToString(CultureInfo.InvariantCulture) & " LIMIT 1")
-            ' Only the first non-deleted row for the section is used.
+                "                 WHERE f_eliminar IS NULL AND id_dosier_seccion = " & idDosierSeccion.ToString(CultureInfo.InvariantCulture) & " ORDER BY id_doc_seccion_pagina DESC LIMIT 1")
+            ' Only the newest non-deleted row for the section is used.
             If dt Is Nothing OrElse dt.Rows.Count = 0 Then Return PorDefecto(idDosierSeccion)
             Dim r As DataRow = dt.Rows(0)
             Return New DocumentoDosierPagina() With {
@@ -44,15 +44,15 @@ Public Class DocumentoDosierPagina
                 .IdDosierSeccion = idDosierSeccion,
                 .FormatoPagina = Convert.ToString(r("formato_pagina")),
                 .Orientacion = Convert.ToString(r("orientacion")),
-                .MostrarEncabezado = Convert.ToInt32(r("mostrar_encabezado"), CultureInfo.InvariantCulture) = 1,
+                .MostrarEncabezado = IsDBNull(r("mostrar_encabezado")) OrElse Convert.ToInt32(r("mostrar_encabezado"), CultureInfo.InvariantCulture) = 1,
                 .TextoEncabezado = Convert.ToString(r("texto_encabezado")),
-                .MostrarPie = Convert.ToInt32(r("mostrar_pie"), CultureInfo.InvariantCulture) = 1,
+                .MostrarPie = IsDBNull(r("mostrar_pie")) OrElse Convert.ToInt32(r("mostrar_pie"), CultureInfo.InvariantCulture) = 1,
                 .FormatoPie = Convert.ToString(r("formato_pie")),
                 .Numeracion = Convert.ToString(r("numeracion"))
             }
         Catch
-            ' Any failure falls back to defaults, including a missing table or a NULL flag that
-            ' Convert.ToInt32 rejects. The caller cannot tell stored values from defaults.
+            ' Any failure falls back to defaults, including a missing table. The caller cannot tell
+            ' stored values from defaults; Guardar looks up the stored row before inserting.
             Return PorDefecto(idDosierSeccion)
         End Try
     End Function
@@ -71,6 +71,7 @@ Public Class DocumentoDosierPagina
         Dim num As String = If(String.Equals(Numeracion, "DOCUMENTO", StringComparison.OrdinalIgnoreCase), "DOCUMENTO", "DOSIER")
         Dim attenc As Integer = If(MostrarEncabezado, 1, 0)
         Dim attp As Integer = If(MostrarPie, 1, 0)
+        If Id <= 0 Then Id = IdExistente(fn)
         ' The update does not touch e_crear or f_crear.
         If Id > 0 Then
             fn.ejecutar_update(
@@ -84,8 +85,17 @@ Public Class DocumentoDosierPagina
                 "mostrar_encabezado, texto_encabezado, mostrar_pie, formato_pie, numeracion, e_crear, f_crear) VALUES (" &
                 IdDosierSeccion.ToString(CultureInfo.InvariantCulture) & ",'" & fmt & "','" & ori &
                 "'," & attenc & ",'" & fEnc & "'," & attp & ",'" & fPie & "','" & num & "'," & sAuth & ", NOW())")
+            Id = IdExistente(fn)
         End If
     End Sub
+
+    Private Function IdExistente(ByVal fn As Funciones) As Integer
+        Dim dt As DataTable = fn.Consulta_datatable(
+            "SELECT id_doc_seccion_pagina FROM DodoM_doc_seccion_pagina WHERE f_eliminar IS NULL AND id_dosier_seccion = " &
+            IdDosierSeccion.ToString(CultureInfo.InvariantCulture) & " ORDER BY id_doc_seccion_pagina DESC LIMIT 1")
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then Return 0
+        Return Convert.ToInt32(dt.Rows(0)(0), CultureInfo.InvariantCulture)
+    End Function
 
     ''' <summary>
     ''' Doubles backslashes and single quotes for a single-quoted MySQL literal: a'b\c becomes
