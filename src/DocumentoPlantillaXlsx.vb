@@ -312,16 +312,18 @@ Public Class DocumentoPlantillaXlsx
         Dim idUpSql As String = If(baseP.IdUpload.HasValue AndAlso baseP.IdUpload.Value > 0,
             baseP.IdUpload.Value.ToString(CultureInfo.InvariantCulture), "NULL")
 
-        ' Only the header fields are copied. hoja_datos, the band rows, modo_desborde and the
-        ' columns of the base are not carried into the new override row.
+        ' The header fields are copied together with hoja_datos, the band rows and
+        ' modo_desborde; the columns of the base are copied after the insert.
         Dim nuevoId As Integer =
             fn.ejecutar_insert("INSERT INTO DodoM_doc_plantilla_xlsx" &
                    "        (cod_plantilla, id_asunto, id_cliente, nombre, ruta_relativa," &
-                   "         id_upload, hoja_pdf, e_crear, f_crear)" &
+                   "         id_upload, hoja_pdf, hoja_datos, fila_datos_inicio, fila_datos_fin, modo_desborde, e_crear, f_crear)" &
                    "        VALUES ('" & Esc(codPlantilla) & "'," & idAsunto & "," & idCliente & "," &
                    "                '" & Esc(nombre) & "', '" & Esc(baseP.RutaRelativa.Replace("\"c, "/"c)) & "'," &
                    "                " & idUpSql & "," &
-                   "                " & SqlStrONull(baseP.HojaPdf) & "," & authId & ", NOW())")
+                   "                " & SqlStrONull(baseP.HojaPdf) & "," & SqlStrONull(baseP.HojaDatos) & "," &
+                   "                " & baseP.FilaDatosInicio & "," & baseP.FilaDatosFin & "," &
+                   "                '" & Esc(baseP.ModoDesborde) & "'," & authId & ", NOW())")
         ' Nothing has been copied yet if the insert returned no id, so no cells are left without a
         ' header.
         If nuevoId <= 0 Then
@@ -331,6 +333,16 @@ Public Class DocumentoPlantillaXlsx
         ' Copia cada celda de la base al nuevo override.
         For Each cb As Celda In baseP.Celdas
             InsertarCeldaSql(fn, nuevoId, cb, authId)
+        Next
+
+        ' Copia cada columna de la banda de la base al nuevo override.
+        For Each col As Columna In baseP.Columnas
+            fn.ejecutar_insert(
+                "INSERT INTO DodoM_doc_plantilla_columna" &
+                "        (id_doc_plantilla, orden, columna, cod_dato, valor_fijo)" &
+                "        VALUES (" & nuevoId & ", " & col.Orden & "," &
+                "                '" & Esc(col.Letra) & "', '" & Esc(col.CodDato) & "'," &
+                "                " & SqlStrONull(col.ValorFijo) & ")")
         Next
 
         ' The override is reloaded so the returned object carries the database ids of the newly

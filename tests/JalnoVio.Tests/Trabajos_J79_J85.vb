@@ -275,6 +275,14 @@ Public Class Trabajos_J79_J85
         Using unido = PdfSharp.Pdf.IO.PdfReader.Open(ruta, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
             Assert.True(unido.PageCount >= 4)
         End Using
+        ' Override de obra de una plantilla global con banda de datos: se copian la hoja, las filas y las columnas de la banda.
+        Bd.Ejecutar("UPDATE DodoM_doc_plantilla_xlsx SET f_eliminar = NOW() WHERE cod_plantilla = 'BANDA_J84'")
+        Dim idBanda = Circ.Entero("INSERT INTO DodoM_doc_plantilla_xlsx (cod_plantilla, nombre, ruta_relativa, hoja_pdf, hoja_datos, fila_datos_inicio, fila_datos_fin, modo_desborde, f_crear) VALUES ('BANDA_J84','Banda','banda_j84.xlsx','Hoja1','Datos',5,20,'PAGINAR',NOW()) RETURNING id_doc_plantilla")
+        Bd.Ejecutar("INSERT INTO DodoM_doc_plantilla_columna (id_doc_plantilla, orden, columna, cod_dato) VALUES (@p0, 1, 'B', 'NUM_CIEGA')", idBanda)
+        Dim obra = DocumentoPlantillaXlsx.CrearOverrideAsunto(fn, "BANDA_J84", asunto, 0, 92401)
+        Assert.NotEqual(idBanda, obra.Id)
+        Assert.Equal("Datos|5|20", obra.HojaDatos & "|" & obra.FilaDatosInicio & "|" & obra.FilaDatosFin)
+        Assert.Equal("B:NUM_CIEGA", String.Join(",", obra.Columnas.Select(Function(c) c.Letra & ":" & c.CodDato)))
     End Sub
 
     <Fact>
