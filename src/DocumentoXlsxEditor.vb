@@ -33,31 +33,36 @@ Public Class DocumentoXlsxEditor
     Public Sub New(ruta As String)
         ' Update mode keeps the archive open and writable until Dispose.
         _zip = ZipFile.Open(ruta, ZipArchiveMode.Update)
+        Try
+            ' mapeo hoja -> ruta de su XML: workbook.xml (nombre) + workbook.xml.rels (ruta)
+            Dim wb As XDocument = CargarParte("xl/workbook.xml")
+            Dim rels As XDocument = CargarParte("xl/_rels/workbook.xml.rels")
 
-        ' mapeo hoja -> ruta de su XML: workbook.xml (nombre) + workbook.xml.rels (ruta)
-        Dim wb As XDocument = CargarParte("xl/workbook.xml")
-        Dim rels As XDocument = CargarParte("xl/_rels/workbook.xml.rels")
+            Dim rutasPorId As New Dictionary(Of String, String)
+            For Each rel In rels.Root.Elements(nsRelPkg + "Relationship")
+                rutasPorId(rel.Attribute("Id").Value) = rel.Attribute("Target").Value
+            Next
 
-        Dim rutasPorId As New Dictionary(Of String, String)
-        For Each rel In rels.Root.Elements(nsRelPkg + "Relationship")
-            rutasPorId(rel.Attribute("Id").Value) = rel.Attribute("Target").Value
-        Next
-
-        For Each sh In wb.Root.Element(nsMain + "sheets").Elements(nsMain + "sheet")
-            Dim rid As String = sh.Attribute(nsRelDoc + "id").Value
-            If rutasPorId.ContainsKey(rid) Then
-                ' Relationship targets may be absolute ("/xl/worksheets/sheet1.xml") or relative
-                ' to xl/ ("worksheets/sheet1.xml"); both become "xl/worksheets/sheet1.xml".
-                Dim r As String = rutasPorId(rid).Replace("\", "/")
-                If r.StartsWith("/") Then
-                    r = r.TrimStart("/"c)
-                ElseIf Not r.StartsWith("xl/") Then
-                    r = "xl/" & r
+            For Each sh In wb.Root.Element(nsMain + "sheets").Elements(nsMain + "sheet")
+                Dim rid As String = sh.Attribute(nsRelDoc + "id").Value
+                If rutasPorId.ContainsKey(rid) Then
+                    ' Relationship targets may be absolute ("/xl/worksheets/sheet1.xml") or
+                    ' relative to xl/ ("worksheets/sheet1.xml"); both become
+                    ' "xl/worksheets/sheet1.xml".
+                    Dim r As String = rutasPorId(rid).Replace("\", "/")
+                    If r.StartsWith("/") Then
+                        r = r.TrimStart("/"c)
+                    ElseIf Not r.StartsWith("xl/") Then
+                        r = "xl/" & r
+                    End If
+                    ' Sheet names are stored trimmed, and the dictionary ignores case.
+                    _rutaHojas(sh.Attribute("name").Value.Trim()) = r
                 End If
-                ' Sheet names are stored trimmed, and the dictionary ignores case.
-                _rutaHojas(sh.Attribute("name").Value.Trim()) = r
-            End If
-        Next
+            Next
+        Catch
+            _zip.Dispose()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>Escribe un valor en una celda conservando su estilo. No-op si la hoja no existe.</summary>
