@@ -220,9 +220,9 @@ Partial Public NotInheritable Class EmpleadoAltaTecnicoDlg
     Dim cod As Integer =
       PorcentajeEndAsuntoConsultas.CrearEmpleadoTecnicoEnd(nombre, apellidos, nacio, docSf, tipoId, notasES,
                                                           _authId, err)
-    ' A code of zero or less means failure; the fallback text applies only when err is Nothing.
+    ' A code of zero or less means failure; the fallback text applies when err is Nothing or empty.
     If cod <= 0 Then
-      MessageBox.Show(Me, If(err, "No se pudo crear el empleado."), Me.Text,
+      MessageBox.Show(Me, If(String.IsNullOrEmpty(err), "No se pudo crear el empleado.", err), Me.Text,
                       MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
       Exit Sub
     End If
