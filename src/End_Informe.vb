@@ -497,7 +497,7 @@ Public Class End_Informe
                         If d.Key = "Laboratorio" Then
                             laboratorio = d.Value
                         ElseIf d.Key = "Fecha_informe" Then
-                            f_informe = Format(CDate(d.Value), "dd-MM-yyyy")
+                            f_informe = CDate(d.Value).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
                         End If
                     End While
 
@@ -513,7 +513,7 @@ Public Class End_Informe
                             Dim dtp As New DateTimePicker
                             dtp = c
                             dtp.ResetText()
-                            dtp.Value = DateTime.Parse(f_informe)
+                            dtp.Value = DateTime.ParseExact(f_informe, "yyyy-MM-dd", CultureInfo.InvariantCulture)
                         End If
                     Next
 
@@ -547,6 +547,7 @@ Public Class End_Informe
                         If c.Name = "dtg_desglose_informe" Then
                             dtg_desglose_informe = c
                             tlp_informes.Controls.Remove(dtg_desglose_informe)
+                            dtg_desglose_informe.Dispose()
                         End If
                     Next
 
@@ -617,7 +618,7 @@ Public Class End_Informe
                 AddHandler bt_remesa.MouseClick, AddressOf listar_remesa
 
                 tlp_remesas_vinculados.Controls.Add(bt_remesa, columna, fila)
-                If columna > 3 Then
+                If columna >= 2 Then
                     columna = 0
                     fila += 1
                 Else
@@ -740,6 +741,7 @@ Public Class End_Informe
         ' With nothing selected, SelectedValue is Nothing, which converts to 0 and fails the check
         ' below.
         id_laboratorio_final = cb_laboratorio.SelectedValue
+        laboratorio = cb_laboratorio.Text
 
         informe = InputBox("Introduce el nombre de la nueva informe", "CREAR informe", "")
         If id_laboratorio_final <= 0 Or f_informe.Trim = "" Or informe.Trim = "" Then
@@ -918,10 +920,9 @@ DEALLOCATE PREPARE stmt;"
 
                 Else
                     d += 1
-
+                    ids_para_bloque.Add(CStr(id_r_i))
                 End If
             End If
-            ids_para_bloque.Add(CStr(id_r_i))
         Next
 
         ' d counts only successful removals. States are changed and the grid reloaded only when at
@@ -1247,7 +1248,7 @@ DEALLOCATE PREPARE stmt;"
         ' 2- tratamiento de las filas
         ' seleccionadas del dtg
         For Each row In dtg.Rows
-            If Not IsDBNull(dtg.Rows.Item(row.index).Cells("new_informe").Value) Then
+            If Not IsDBNull(dtg.Rows.Item(row.index).Cells("new_informe").Value) AndAlso CStr(dtg.Rows.Item(row.index).Cells("new_informe").Value) <> "False" Then
                 ' Rows whose code or date is empty, meaning a name
                 ' ExtraerCodigoYFechaInformeDesdeNombre couldn't read, are left out.
                 If Not (dtg.Rows.Item(row.index).Cells("cod_end_informe").Value = "" Or dtg.Rows.Item(row.index).Cells("f_informe").Value = "") Then

@@ -304,6 +304,7 @@ Public Class Trabajos_J43_J50
         End Using
         Dim idInforme = CInt(Bd.Escalar("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_end_informe=@p1", o.Asunto, cod))
         Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_informe WHERE f_eliminar IS NULL AND id_caracteristica=90 AND id_end_informe=@p0", idInforme))
+        Assert.Equal("LAB" & o.Nombre, CStr(Bd.Escalar("SELECT valor FROM gstpr_wm_datos_caracteristicas_end_informe WHERE f_eliminar IS NULL AND id_caracteristica=90 AND id_end_informe=@p0", idInforme)))
         ' PDF del informe al servidor SFTP y de vuelta al verlo. El diálogo de fichero queda fuera: se sube el
         ' PDF elegido con el tipo que el botón pasa al gestor documental, como hace subir_documento tras el diálogo.
         Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), cod & ".pdf")
@@ -322,19 +323,27 @@ Public Class Trabajos_J43_J50
         ' Trasmital: un PDF llegado por correo (cuenta del asunto) se vincula a un informe nuevo con el código y la fecha de su nombre.
         Dim cuenta = Nuevo("INSERT INTO DodoM_mail_configuracion_descarga (id_asunto, cuenta_mail_solvirel, id_tipo_fichero) VALUES (@p0, @p1, 70)", o.Asunto, "lab" & o.Asunto & "@jalnovio.local")
         Dim uid = Nuevo("INSERT INTO DodoM_mail_uids_email_descargados (id_cuenta_mail_solvirel, cod_list_uid, is_completo) VALUES (@p0, @p1, 1)", cuenta, "UID" & o.Asunto)
+        ' Otro PDF llegado antes, cuya casilla desmarca el usuario: no se crea su informe.
+        Dim upOtro = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "OTRO" & o.Asunto & "-20261202")
+        Dim hashOtro = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "OTRO" & o.Asunto & "-20261202.pdf", uid, upOtro)
         Dim upMail = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "MAIL" & o.Asunto & "-20261201")
         Dim hashFile = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "MAIL" & o.Asunto & "-20261201.pdf", uid, upMail)
         Using d As New Dialogos()
             Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
             Elegir(frm, "LAB" & o.Nombre)
             Clic(Buscar(Of Button)(frm, "bt_descargar_mail"))
-            Assert.Equal(1, Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows.Count)
+            Dim ficheros = Buscar(Of DataGridView)(frm, "dtg_ficheros")
+            Assert.Equal(2, ficheros.Rows.Count)
+            Dim filaOtro = ficheros.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("nombre_file").Value).StartsWith("OTRO")).Index
+            GetType(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(ficheros, New Object() {New DataGridViewCellEventArgs(ficheros.Columns("new_informe").Index, filaOtro)})
             Clic(Buscar(Of Button)(frm, "bt_gestionar"))
             Esperar(Function() CLng(Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail)) = 1, 10)
             frm.Close()
         End Using
         Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail))
         Assert.Equal("1", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto=@p0 AND cod_end_informe=@p1", o.Asunto, "OTRO" & o.Asunto))
+        Assert.Equal("0", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashOtro)))
     End Sub
 
     <Fact>
