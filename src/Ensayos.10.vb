@@ -90,10 +90,9 @@ Partial Public Class Ensayos
                 End If
             Next
 
-            ' Starts at -1, so the final check needs at least two counted steps to succeed before
-            ' it reports success and relabels. A single successful write still ends as "Proceso
-            ' cancelado".
-            Dim total_cambios = -1
+            ' Starts at 0, so the final check needs at least one counted step to succeed before
+            ' it reports success and relabels.
+            Dim total_cambios = 0
 
             Dim ds_auxiliar As New DataSet
             Dim dt_auxiliar_1 As New DataTable
@@ -363,6 +362,7 @@ WHERE f_eliminar IS NULL AND id_union IN (" & String.Join(",", caps) & ")")
                 ' the value left current.
                 id_estado = 3
                 caps.Clear()
+                lg_editar_union_rx.Clear()
 
                 For Each fill_end As Hashtable In rx_completos
                     caps.Add(fill_end("union"))
@@ -389,7 +389,7 @@ WHERE f_eliminar IS NULL AND id_union IN (" & String.Join(",", caps) & ")")
             End If
 
             If total_cambios > 0 Then
-                ' Relabels the records only when at least two steps reported rows; see the -1
+                ' Relabels the records only when at least one step reported rows; see the 0
                 ' start of total_cambios.
                 fn.ejecutar_insert("CALL asignar_etiquetas_batch();")
                 MsgBox("Proceso realizado correctamente")
@@ -398,6 +398,7 @@ WHERE f_eliminar IS NULL AND id_union IN (" & String.Join(",", caps) & ")")
             End If
 
         Catch ex As Exception
+            MsgBox("Se ha producido un error. Proceso cancelado" & vbCrLf & ex.Message)
         Finally
             bt_sender.Enabled = True
         End Try
