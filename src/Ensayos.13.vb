@@ -269,6 +269,7 @@ Partial Public Class Ensayos
                         excel.excel_welding_book_completo(nombre_excel, ds_enviar)
                     Else
                         Dim resultado_welding_book As Integer = -1
+                        Dim hubo_error_welding_book As Boolean = False
 
                         Dim dt_isometricos As New DataTable
                         ' Isometrics with f_eliminar set are skipped.
@@ -285,12 +286,13 @@ Partial Public Class Ensayos
                             ' An isometric with no joints produces no file.
                             If ds_Iso.Tables(0).Rows.Count > 0 Then
                                 resultado_welding_book = excel.excel_welding_book_reducido(nombre_excel, ds_Iso, 0)
+                                If resultado_welding_book <> 1 Then hubo_error_welding_book = True
                             End If
 
                         Next
                         ' If no isometric had rows, resultado_welding_book stays -1 and the error
                         ' message is shown.
-                        If resultado_welding_book = 1 Then
+                        If resultado_welding_book = 1 AndAlso Not hubo_error_welding_book Then
                             MsgBox("Excel generado correctamente")
                         Else
                             MsgBox("Se ha producido un error.")
