@@ -223,7 +223,7 @@ Or ControlStyles.UserPaint, True)
         Dim tlpunidad As New TableLayoutPanel
 
         textos_consulta = modulo.texto_consulta_unidad(Me.asunto_, 0)
-        textos_dato = modulo.texto_consulta_unidad(Me.asunto_, 0)
+        textos_dato = modulo.texto_consulta_unidad(Me.asunto_, 1)
 
         Dim dic_tb_click_gb_unidad As New Dictionary(Of String, [Delegate])
 
@@ -258,7 +258,7 @@ Or ControlStyles.UserPaint, True)
 
         tb5 = modulo.buscar_tb_en_tlp(tlp_circuitos)
         tb5.AccessibleName = textos_dato
-        tb5.Tag = dic_tb_click
+        tb5.Tag = dic_tb_click_gb_circuitos
         RegistrarTextBox(tb5, AddressOf modulo_tlp.filtrar_botones2)
         AddHandler tb5.KeyDown, AddressOf TextBox_EnterPressed
 
@@ -299,7 +299,7 @@ Or ControlStyles.UserPaint, True)
 
         tb5 = modulo.buscar_tb_en_tlp(tlp_t_union)
         tb5.AccessibleName = textos_dato
-        tb5.Tag = dic_tb_click
+        tb5.Tag = dic_tb_click_gb_t_union
         'agregar el über evento que también sirve para filtar
         RegistrarTextBox(tb5, AddressOf modulo_tlp.filtrar_botones2)
         AddHandler tb5.KeyDown, AddressOf TextBox_EnterPressed
@@ -327,7 +327,7 @@ Or ControlStyles.UserPaint, True)
 
         tb5 = modulo.buscar_tb_en_tlp(tlp_taller_campo)
         tb5.AccessibleName = textos_dato
-        tb5.Tag = dic_tb_click
+        tb5.Tag = dic_tb_click_gb_taller_campo
         'agregar el über evento que también sirve para filtar
         RegistrarTextBox(tb5, AddressOf modulo_tlp.filtrar_botones2)
         AddHandler tb5.KeyDown, AddressOf TextBox_EnterPressed
@@ -562,10 +562,11 @@ Or ControlStyles.UserPaint, True)
 
         ' Picking a new contract unit clears the dependent groups (drawings, spans, joints,
         ' progress) so nothing from the previous unit stays on screen. Only the first panel in
-        ' each group is removed, and Remove does not dispose it.
+        ' each group is removed, and it is disposed after removal.
         For Each ctl In fun_form.ObtenerControles(Of TableLayoutPanel)(Me.gb_isometricos)
             tlp_isometricos = ctl
             Me.gb_isometricos.Controls.Remove(tlp_isometricos)
+            tlp_isometricos.Dispose()
             Exit For
         Next
 
@@ -578,6 +579,7 @@ Or ControlStyles.UserPaint, True)
             ' earlier selection.
             Me.gb_tramos.ResetText()
             Me.gb_tramos.Controls.Remove(tlp_tramos)
+            tlp_tramos.Dispose()
             Exit For
 
         Next
@@ -589,6 +591,7 @@ Or ControlStyles.UserPaint, True)
             tlp_uniones = ctl
             Me.gb_uniones.ResetText()
             Me.gb_uniones.Controls.Remove(tlp_uniones)
+            tlp_uniones.Dispose()
             Exit For
 
         Next
@@ -607,6 +610,7 @@ Or ControlStyles.UserPaint, True)
             tlp_marcados = ctl
 
             Me.gb_avances_union.Controls.Remove(tlp_marcados)
+            tlp_marcados.Dispose()
             Exit For
 
         Next
