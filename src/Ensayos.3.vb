@@ -18,6 +18,7 @@ Partial Public Class Ensayos
         ' stacked under the new one.
         For Each tlp_mas_tramos In f.ObtenerControles(Of TableLayoutPanel)(Me.gb_tramos)
             gb_tramos.Controls.Remove(tlp_mas_tramos)
+            tlp_mas_tramos.Dispose()
             Exit For
         Next
 
@@ -89,6 +90,7 @@ Partial Public Class Ensayos
 
         For Each tlp_mas_uniones In f.ObtenerControles(Of TableLayoutPanel)(Me.gb_uniones)
             gb_uniones.Controls.Remove(tlp_mas_uniones)
+            tlp_mas_uniones.Dispose()
             Exit For
         Next
 
@@ -262,6 +264,7 @@ Partial Public Class Ensayos
             Dim tlp_b As TableLayoutPanel = New TableLayoutPanel()
             tlp_b = tlp
             gb_union_seleccionada.Controls.Remove(tlp_b)
+            tlp_b.Dispose()
             Exit For
         Next
 
