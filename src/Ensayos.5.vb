@@ -130,8 +130,8 @@ DEALLOCATE PREPARE stmt;")
         For Each rwval In dt_pt_totales.Rows
             If IsDBNull(rwval("A/C")) = False Then
                 diez = rwval("A/C")
-                cien = rwval("INOX")
-                tres_porcientos = rwval("ALEADO")
+                If IsDBNull(rwval("INOX")) = False Then cien = rwval("INOX")
+                If IsDBNull(rwval("ALEADO")) = False Then tres_porcientos = rwval("ALEADO")
                 es_igual_porcentaje_initial = False
             End If
 
@@ -159,10 +159,10 @@ EXECUTE stmt;
 DEALLOCATE PREPARE stmt;")
 
             For Each rwval In dt_pt_totales_genericos.Rows
-                If diez = -1 Then
+                If IsDBNull(rwval("A/C")) = False Then
                     diez = rwval("A/C")
-                    cien = rwval("INOX")
-                    tres_porcientos = rwval("ALEADO")
+                    If IsDBNull(rwval("INOX")) = False Then cien = rwval("INOX")
+                    If IsDBNull(rwval("ALEADO")) = False Then tres_porcientos = rwval("ALEADO")
                 End If
             Next
 
@@ -269,7 +269,7 @@ SELECT
 FROM
 	( SELECT DISTINCT id_materiales_porcentaje_end as id, material FROM gstpr_iso_materiales_end ORDER BY id_materiales_porcentaje_end) AS a;
 
-	SET @sql = CONCAT( 'SELECT b.id_isometrico, ',@sql, ' FROM (SELECT DISTINCT u.id_isometrico, COUNT(u.id_union) as cuenta, e1.material, CONCAT(LPAD(e.orden, 2, \'0\'), \'_\', e.cod_end) as cod_end, IF(r.liberado=1, \'liberado\', IF(ISNULL(ri.id_end_remesa), \'marcado\', IF(ISNULL(ri.id_end_informe), \'remesa\', \'rechazado\'))) as estado 
+	SET @sql = CONCAT( 'SELECT b.id_isometrico, ',@sql, ' FROM (SELECT s.id_isometrico, COUNT(s.id_union) as cuenta, s.material FROM (SELECT DISTINCT u.id_isometrico, u.id_union, r.id_end_requerido, e1.material, CONCAT(LPAD(e.orden, 2, \'0\'), \'_\', e.cod_end) as cod_end, IF(r.liberado=1, \'liberado\', IF(ISNULL(ri.id_end_remesa), \'marcado\', IF(ISNULL(ri.id_end_informe), \'remesa\', \'rechazado\'))) as estado 
 FROM  gstpr_wm_uniones as u
 INNER JOIN gstpr_wm_end_requeridos as r on r.id_union=u.id_union 
 LEFT JOIN gstpr_wm_end as e on e.id_end=r.id_end
@@ -278,8 +278,7 @@ LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales as g on g.id_union=u.id
 LEFT JOIN gstpr_iso_material as m on m.id_material=g.material
 LEFT JOIN gstpr_iso_materiales_end as e1 on e1.id_materiales_porcentaje_end=m.id_material_end
 WHERE r.f_eliminar IS NULL AND u.f_eliminar IS NULL AND ri.f_eliminar IS NULL AND u.id_isometrico = @id_isometrico " & condicion_filtro_tipo_end & condicion_filtro & " 
-GROUP BY e1.material
-HAVING estado IN (\'marcado\', \'remesa\', \'liberado\')) as b ');	
+HAVING estado IN (\'marcado\', \'remesa\', \'liberado\')) as s GROUP BY s.material) as b ');	
 -- ejecutamos la consulta
 PREPARE stmt FROM @sql;
 EXECUTE stmt;

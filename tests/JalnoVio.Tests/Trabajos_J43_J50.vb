@@ -18,6 +18,10 @@ Public Class Trabajos_J43_J50
             Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
             Esperar(Function() d.Textos.Count > 0)
             Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
+            ' Porcentajes genéricos del asunto: A/C 5, aleado 20, inox 50.
+            For Each m In {"1:5", "2:20", "3:50"}
+                Bd.Ejecutar("INSERT INTO gstpr_wm_porcentajes_end_generico_asunto (id_asunto, id_material_porcentaje_end, porcentaje) VALUES (@p0, @p1, @p2)", o.Asunto, CInt(m.Split(":"c)(0)), CInt(m.Split(":"c)(1)))
+            Next
             ' % requerido por material: tipo de unión y END elegidos, el isométrico recalcula el cuadro.
             Clic(Buscar(Of Button)(G(frm, "gb_tipos_union"), "(" & o.TipoUnion & ")"))
             Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
@@ -26,6 +30,8 @@ Public Class Trabajos_J43_J50
             Assert.Equal("2", Buscar(Of TextBox)(cuadro, "tb_total_ac").Text)
             Assert.Equal("1", Buscar(Of TextBox)(cuadro, "tb_marcado_ac").Text)
             Assert.Equal("50", Buscar(Of TextBox)(cuadro, "tb_p_marcado_ac").Text)
+            ' Sin porcentajes propios de ese tipo de unión y END, el cuadro propone los genéricos del asunto.
+            Assert.Equal("5|20|50", String.Join("|", {"tb_p_req_ac", "tb_p_req_aleado", "tb_p_req_inox"}.Select(Function(n) Buscar(Of TextBox)(cuadro, n).Text)))
             Buscar(Of TextBox)(cuadro, "tb_p_req_ac").Text = "10"
             Buscar(Of TextBox)(cuadro, "tb_p_req_aleado").Text = "25"
             Buscar(Of TextBox)(cuadro, "tb_p_req_inox").Text = "100"
