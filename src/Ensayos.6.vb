@@ -29,9 +29,9 @@ Partial Public Class Ensayos
         Dim txtbox_auxiliar As New TextBox
         For Each c As Control In clase_funciones.ObtenerControles(Of TextBox)(tlp_modificar_porcentaje)
             If c.Name = "tb_p_req_ac" Then
-                ' Integer.Parse throws on empty or non-numeric text, so an empty box raises an
-                ' exception before the missing-data check runs.
-                ac_value = Integer.Parse(CType(c, TextBox).Text)
+                ' Empty or non-numeric text leaves the value at 0, so the missing-data check below
+                ' cancels the save.
+                Integer.TryParse(CType(c, TextBox).Text, ac_value)
                 Exit For
             End If
         Next
@@ -39,7 +39,7 @@ Partial Public Class Ensayos
         Dim txtbox_auxiliar2 As New TextBox
         For Each c As Control In clase_funciones.ObtenerControles(Of TextBox)(tlp_modificar_porcentaje)
             If c.Name = "tb_p_req_inox" Then
-                inox_value = Integer.Parse(CType(c, TextBox).Text)
+                Integer.TryParse(CType(c, TextBox).Text, inox_value)
                 Exit For
             End If
         Next
@@ -47,7 +47,7 @@ Partial Public Class Ensayos
         Dim txtbox_auxiliar3 As New TextBox
         For Each c As Control In clase_funciones.ObtenerControles(Of TextBox)(tlp_modificar_porcentaje)
             If c.Name = "tb_p_req_aleado" Then
-                aleado_value = Integer.Parse(CType(c, TextBox).Text)
+                Integer.TryParse(CType(c, TextBox).Text, aleado_value)
                 Exit For
             End If
         Next
@@ -336,6 +336,8 @@ WHERE p.id_asunto=@id_asunto AND p.id_tipo_union=@id_tipo_union AND p.id_tipoens
         Next
         tlp_abuelo.Controls.Remove(tb_remesa)
         tlp_abuelo.Controls.Remove(lista)
+        tb_remesa.Dispose()
+        lista.Dispose()
 
 
         Dim tb_remesa2 As New TextBox
