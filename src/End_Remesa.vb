@@ -2306,7 +2306,12 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
             End If
         Next
 
+        Dim viejos(gb_resultado.Controls.Count - 1) As Control
+        gb_resultado.Controls.CopyTo(viejos, 0)
         gb_resultado.Controls.Clear()
+        For Each viejo As Control In viejos
+            viejo.Dispose()
+        Next
         gb_resultado.Controls.Add(tlp_resultado)
 
     End Sub
@@ -2343,6 +2348,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
         AddHandler bt_ceptado.Click, AddressOf informe_end
 
         Dim mostrar_end As New ToolTip
+        AddHandler tlp_resultado.Disposed, Sub(s, ev) mostrar_end.Dispose()
         mostrar_end.SetToolTip(bt_ceptado, "Informe favorable para todas las uniones marcadas y Ends seleccionados")
 
 

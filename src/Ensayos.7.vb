@@ -144,6 +144,8 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		' refresh leave with the old controls, so only one set stays attached.
 		tlp_informes.Controls.Remove(tb_id_end_informe)
 		tlp_informes.Controls.Remove(listabox_informes)
+		tb_id_end_informe.Dispose()
+		listabox_informes.Dispose()
 
 		Dim tb_id_end_informe_ As New TextBox
 		tb_id_end_informe_ = funciones_.crear_cuadro_herramienta(2, "id_end_informe", "", 0, 1)
@@ -243,6 +245,7 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		bt_1_btaceptado.Dock = DockStyle.Fill
 		AddHandler bt_1_btaceptado.Click, AddressOf informe_end
 		Dim gtp As New ToolTip
+		AddHandler tlp_informes.Disposed, Sub(s, ev) gtp.Dispose()
 		gtp.SetToolTip(bt_1_btaceptado, "Informe favorable para todas las uniones marcadas y Ends seleccionados")
 		tlp_informes.Controls.Add(bt_1_btaceptado, 0, 0)
 		tlp_informes.SetColumnSpan(bt_1_btaceptado, 3)
@@ -334,7 +337,12 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		Dim tlp_resultado As New TableLayoutPanel
 		tlp_resultado = crear_tlp_resultado()
 		' Clearing the group also drops any sector grid from an earlier RECHAZADO click.
+		Dim viejos(gb_resultado.Controls.Count - 1) As Control
+		gb_resultado.Controls.CopyTo(viejos, 0)
 		gb_resultado.Controls.Clear()
+		For Each viejo As Control In viejos
+			viejo.Dispose()
+		Next
 		gb_resultado.Controls.Add(tlp_resultado)
 	End Sub
 	Sub mostrar_resultados_sectores(sender As Button, e As EventArgs)
