@@ -50,6 +50,7 @@ Partial Public Class Ensayos
                         res = FUNCION.ejecutar_update(consulta)
                     Else
                         MsgBox("la union se encuentra dentro de una remesa, no se puede desmarcar, quítela primero de la remesa")
+                        id_unions_marcadas.Remove(CStr(id_union))
                     End If
                 ElseIf bt.Name = "bt_marcar" Then 'insert
                     ' Existing required tests are skipped, so marking twice does not duplicate
@@ -177,6 +178,8 @@ Partial Public Class Ensayos
                         FUNCION.insert_sectores(id_end_requerido, sector)
                     Next
 
+                Else
+                    id_unions_marcadas.Remove(CStr(id_union))
                 End If
 
             Next
@@ -333,7 +336,10 @@ Partial Public Class Ensayos
         End If
     End Sub
     Private Sub BackgroundWorker_uniones_dowork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker_uniones.DoWork
-
+        If Me.InvokeRequired Then
+            Me.Invoke(New Action(Sub() BackgroundWorker_uniones_dowork(sender, e)))
+            Exit Sub
+        End If
 
         ' A non-numeric argument falls back to test type 3.
         Dim tipo As Integer = IIf(Not IsNumeric(e.Argument), 3, e.Argument)
@@ -413,6 +419,7 @@ Partial Public Class Ensayos
 
         ' RunWorkerAsync throws InvalidOperationException if the worker is still busy from a
         ' previous click.
+        If Me.BackgroundWorker_uniones.IsBusy Then Exit Sub
         Me.BackgroundWorker_uniones.RunWorkerAsync(id_end)
 
     End Sub
