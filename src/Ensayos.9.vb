@@ -1,6 +1,8 @@
 Partial Public Class Ensayos
     Inherits System.Windows.Forms.Form
 
+    Private autocompletados_remesa As New Hashtable
+
     ''' <summary>
     ''' Fills the report date and laboratory in gb_informes from the report whose id is taken from
     ''' the sender's text. If that id is not numeric, nothing on screen changes.
@@ -92,8 +94,16 @@ Partial Public Class Ensayos
             End If
         Next
         autocompletado = New Empleado(CStr(asunto_), todos_datos, CStr(Now))
-        ' Each call attaches a new Empleado instance. Handlers attached by earlier calls remain on
-        ' the same controls.
+        ' Each call attaches a new Empleado instance. Handlers attached by the previous call on
+        ' the same box are removed first.
+        Dim anterior As Empleado = CType(autocompletados_remesa(caja_id), Empleado)
+        If anterior IsNot Nothing Then
+            RemoveHandler caja_id.TextChanged, AddressOf anterior.tb_TextChanged
+            RemoveHandler caja_id.Click, AddressOf anterior.input_Click
+            RemoveHandler lista.KeyUp, AddressOf anterior.lista_autocomplete_KeyUp
+        End If
+        RemoveHandler caja_id.TextChanged, AddressOf actualizar_datos_remesa
+        autocompletados_remesa(caja_id) = autocompletado
         AddHandler caja_id.TextChanged, AddressOf autocompletado.tb_TextChanged
         AddHandler caja_id.TextChanged, AddressOf actualizar_datos_remesa
         AddHandler caja_id.Click, AddressOf autocompletado.input_Click
@@ -288,9 +298,9 @@ Partial Public Class Ensayos
             End If
         Next
         For Each ctrl As Control In func.ObtenerControles(Of Button)(tabla_iso)
-            ' In this group the selection is read from Tag rather than AccessibleDescription. If
-            ' no button has Tag 1, id_iso stays -1.
-            If ctrl.Tag = 1 Then
+            ' The selection is read from AccessibleDescription. If no button has it set to 1,
+            ' id_iso stays -1.
+            If CDbl(ctrl.AccessibleDescription) = 1 Then
                 Dim boton As New Button
                 boton = CType(ctrl, Button)
                 id_iso = Integer.Parse(func.id_dato(boton.Text))
@@ -319,6 +329,13 @@ Partial Public Class Ensayos
         Dim func As New Funciones(CStr(asunto_), _auth_id, CStr(id_cliente_))
         Dim gestion As New Gestion_Circuitos
         Dim abierto As Boolean = False
+        For Each formulario As Form In Application.OpenForms
+            If formulario.Name = "Gestion_Circuitos" Then
+                abierto = True
+                gestion = CType(formulario, Gestion_Circuitos)
+                Exit For
+            End If
+        Next
         Dim form_ensayos As New Form
         For Each formulario As Form In Application.OpenForms
             If formulario.Name = "Ensayos" Then
