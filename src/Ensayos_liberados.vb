@@ -100,6 +100,7 @@ Public Class Ensayos_liberados
             If c.Name = "dtg_listado_isometricos" Then
                 dtg_listado_inicometricos = c
                 Me.gb_listado_isometricos.Controls.Remove(dtg_listado_inicometricos)
+                dtg_listado_inicometricos.Dispose()
                 Exit For
             End If
         Next
@@ -107,6 +108,7 @@ Public Class Ensayos_liberados
             If c.Name = "dtg_datos_isometrico" Then
                 dtg_listado_inicometricos = c
                 Me.gb_desglose_isométrico.Controls.Remove(dtg_listado_inicometricos)
+                dtg_listado_inicometricos.Dispose()
                 Exit For
             End If
         Next
@@ -114,6 +116,7 @@ Public Class Ensayos_liberados
             If c.Name = "dtg_datos_especificacion" Then
                 dtg_listado_inicometricos = c
                 Me.gb_datos_especificacion.Controls.Remove(dtg_listado_inicometricos)
+                dtg_listado_inicometricos.Dispose()
                 Exit For
             End If
         Next
@@ -280,18 +283,19 @@ WHERE i.f_eliminar IS NULL " & where_consulta)
         ' Removes the first panel found, the previous selection, before building the new one.
         For Each c As Control In this_funciones.ObtenerControles(Of TableLayoutPanel)(gb_isometrico)
             gb_isometrico.Controls.Remove(c)
+            c.Dispose()
             Exit For
         Next
         ' One row per three result rows plus one; for example, 7 rows give CEIL(7/3) + 1 = 4.
         tlp_seleccion = this_tlp.crear_tlp(3, CInt(Math.Ceiling(dt.Rows.Count / 3)) + 1, "tlp_isometrico_seleccionado", 0)
-        Dim columna As Integer = 1
-        Dim fila As Integer = 0
+        Dim columna As Integer = 0
+        Dim fila As Integer = 1
         Dim cuenta_especificacion As Integer = 0
+        Dim especificaciones_colocadas As New HashSet(Of Integer)
         For Each dataRow In dt.Rows
             If Not IsDBNull(dataRow("id_especificacion")) Then
-                ' Skips a spec id equal to the one just placed, so only a repeat that follows
-                ' directly is caught.
-                If cuenta_especificacion = dataRow("id_especificacion") Then
+                ' Skips a spec id that has already been placed.
+                If especificaciones_colocadas.Contains(CInt(dataRow("id_especificacion"))) Then
                     Continue For
                 End If
                 Dim bt As New Button
@@ -320,16 +324,17 @@ WHERE i.f_eliminar IS NULL " & where_consulta)
                 Else
                     tlp_seleccion.Controls.Add(bt, columna, fila)
                 End If
-                ' Specs fill downward three to a column, starting at column 1, then move one
-                ' column right.
-                If fila = 2 Then
-                    fila = 0
-                    columna += 1
-                Else
+                ' Specs fill rightward three to a row, starting on the row below the header,
+                ' then move one row down.
+                If columna = 2 Then
+                    columna = 0
                     fila += 1
+                Else
+                    columna += 1
                 End If
 
                 cuenta_especificacion = dataRow("id_especificacion")
+                especificaciones_colocadas.Add(id_especificacion)
             End If
         Next
 
@@ -387,7 +392,7 @@ WHERE i.f_eliminar IS NULL and i.id_contrato_unidad = " & id_contrato_unidad & "
         Dim left_join_consulta = " LEFT JOIN u on u.id_isometrico=l.id_isometrico AND u.comb_sin_end = l.comb_sin_end
 LEFT JOIN i on i.id_isometrico=l.id_isometrico
 " & where_contrato_unidad & "
-GROUP BY l.id_isometrico, l.combinacion_agrupada"
+GROUP BY l.id_isometrico, l.combinacion_agrupada, l.comb_definida"
         Dim cod_iso_u As String = " l.cod_isometrico "
         Dim id_iso_u = " l.id_isometrico "
         Dim campo_id_iso_u As String = " b.id_isometrico, b.cod_unidad, b.cod_isometrico, "
@@ -397,7 +402,7 @@ GROUP BY l.id_isometrico, l.combinacion_agrupada"
             left_join_consulta = " LEFT JOIN u on u.id_linea=l.id_linea AND u.comb_sin_end = l.comb_sin_end
 LEFT JOIN i on i.id_linea=l.id_linea
 " & where_contrato_unidad & "
-GROUP BY l.id_linea, l.combinacion_agrupada"
+GROUP BY l.id_linea, l.combinacion_agrupada, l.comb_definida"
             cod_iso_u = " l.linea "
             id_iso_u = " l.id_linea "
             campo_id_iso_u = " b.id_linea, b.cod_unidad, b.linea, "
