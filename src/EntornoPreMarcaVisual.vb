@@ -91,12 +91,17 @@ Public Module EntornoPreMarcaVisual
         If frm.Padding <> paddingObjetivo Then frm.Padding = paddingObjetivo
 
         AsegurarMarcadorTitulo(frm)
+        st.HandleDecorado = frm.Handle
         AplicarColoresDwm(frm.Handle)
     End Sub
 
     Private Sub OnFormularioDisposed(sender As Object, e As EventArgs)
         Dim frm As Form = TryCast(sender, Form)
-        If frm IsNot Nothing Then _estados.Remove(frm)
+        Dim st As EstadoFormulario = Nothing
+        If frm IsNot Nothing AndAlso _estados.TryGetValue(frm, st) Then
+            _handlesDecorados.Remove(st.HandleDecorado)
+            _estados.Remove(frm)
+        End If
     End Sub
 
     Private Sub Restaurar()
@@ -183,6 +188,7 @@ Public Module EntornoPreMarcaVisual
     Private Class EstadoFormulario
         Public FondoOriginal As Color
         Public PaddingOriginal As Padding
+        Public HandleDecorado As IntPtr
     End Class
 
 End Module
