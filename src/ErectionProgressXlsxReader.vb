@@ -88,7 +88,9 @@ Public Module ErectionProgressXlsxReader
             Next
 
             Dim colIso = ObtenerColumna(resultado.MapaColumnas, "ISO NUMBER")
+            If colIso <= 0 Then colIso = ObtenerColumna(resultado.MapaColumnas, "ISO NO")
             Dim colSpool = ObtenerColumna(resultado.MapaColumnas, "SPOOL NO")
+            If colSpool <= 0 Then colSpool = ObtenerColumna(resultado.MapaColumnas, "SPOOL NUMBER")
             ' Without both key columns the result keeps the header row and the column map but has
             ' no data rows.
             If colIso <= 0 OrElse colSpool <= 0 Then Return resultado

@@ -170,6 +170,12 @@ Public Class Trabajos_J60_J66
             Dim det = Llamar(frm, "CargarDetalleLoteSpools", idLote)
             Dim analisis = Llamar(frm, "AnalizarPlantillaErectionProgress", rutaPlantilla, fechas, det, idLote)
             Assert.Equal(0, CInt(Valor(analisis, "TotalNoDevueltos")))
+            ' Con los otros títulos admitidos de las columnas clave («ISO No.», «Spool Number») el spool también se encuentra.
+            Dim rutaAlt = Path.Combine(Path.GetTempPath(), "j63_ep_alt_" & Guid.NewGuid().ToString("N") & ".xlsx")
+            EscribirXlsx(rutaAlt, {"ISO No.", "Spool Number", "FABRICATED", "ERECTED", "WELDED BOLT"}, {"J63-ISO-1", "SP01", "", "", ""})
+            Dim analisisAlt = Llamar(frm, "AnalizarPlantillaErectionProgress", rutaAlt, fechas, det, idLote)
+            Assert.Equal(1, CInt(Valor(analisisAlt, "TotalEnPlantilla")))
+            Assert.Equal(0, CInt(Valor(analisisAlt, "TotalNoDevueltos")))
             Dim res = Llamar(frm, "RellenarPlantillaErection", rutaPlantilla, idLote, analisis, fechas)
             Assert.Equal(1, CInt(Valor(res, "FilasRellenadas")))
             Dim leida = ErectionProgressXlsxReader.LeerPlantilla(CStr(Valor(res, "RutaSalida")))
