@@ -247,9 +247,13 @@ Public Module FechaTrabajoSesion
             Else
                 _aplicando = True
                 Try
-                    ' The time of day is kept. A picker at 14:30 moves to the new day at 14:30.
+                    ' The time of day is kept. A picker at 14:30 moves to the new day at 14:30,
+                    ' unless that falls outside MinDate/MaxDate, where the limit itself is used.
                     Dim hora As TimeSpan = dtp.Value.TimeOfDay
-                    dtp.Value = objetivo.Add(hora)
+                    Dim valor As Date = objetivo.Add(hora)
+                    If valor > dtp.MaxDate Then valor = dtp.MaxDate
+                    If valor < dtp.MinDate Then valor = dtp.MinDate
+                    dtp.Value = valor
                 Finally
                     _aplicando = False
                 End Try
