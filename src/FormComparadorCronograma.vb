@@ -34,17 +34,6 @@ Public Class FormComparadorCronograma
         End Select
     End Function
 
-    ' Construye una clave para identificar un tramo dentro de cod_unidad, cod_zona_solvirel y cod_elevacion_solvirel.
-    Private Function ClaveAgrupacionBase(row As DataRow, tabla As DataTable) As String
-        Dim codUnidad As String = ""
-        Dim codZona As String = ""
-        Dim codElev As String = ""
-        If tabla.Columns.Contains("cod_unidad") AndAlso Not row.IsNull("cod_unidad") Then codUnidad = row("cod_unidad").ToString()
-        If tabla.Columns.Contains("cod_zona_solvirel") AndAlso Not row.IsNull("cod_zona_solvirel") Then codZona = row("cod_zona_solvirel").ToString()
-        If tabla.Columns.Contains("cod_elevacion_solvirel") AndAlso Not row.IsNull("cod_elevacion_solvirel") Then codElev = row("cod_elevacion_solvirel").ToString()
-        Return $"{codUnidad}||{codZona}||{codElev}"
-    End Function
-
     ''' <summary>
     ''' The list must hold at least one run, since the load handler reads its first entry.
     ''' </summary>
@@ -297,13 +286,10 @@ Public Class FormComparadorCronograma
                                 If row.IsNull(colM) Then Continue For
                                 If tabla.Columns.Contains("id_tramo") AndAlso Not row.IsNull("id_tramo") Then
                                     Dim idTram As String = CStr(row("id_tramo").ToString()) ' Recupera el valor del ID del tramo
-                                    ' This max-per-tramo map is keyed by unit, zone and elevation
-                                    ' only, while the row belongs to claveCompuesta, which may
-                                    ' also include codi_isometrico. The value written for
-                                    ' claveCompuesta is therefore the running total of the whole
-                                    ' base group at this row. That total includes tramos seen
-                                    ' under other isometric keys.
-                                    Dim idGrupoAct As String = ClaveAgrupacionBase(row, tabla)
+                                    ' This max-per-tramo map is keyed by claveCompuesta, the row's
+                                    ' own grouping key, so the value written for claveCompuesta is
+                                    ' the running total of the tramos seen under that key only.
+                                    Dim idGrupoAct As String = claveCompuesta
                                     If Not pulgPorTramos.ContainsKey(idGrupoAct) Then
                                         pulgPorTramos(idGrupoAct) = New Dictionary(Of String, Decimal)(StringComparer.OrdinalIgnoreCase)
                                     End If
@@ -330,8 +316,8 @@ Public Class FormComparadorCronograma
                                 If tabla.Columns.Contains("id_tramo") AndAlso Not row.IsNull("id_tramo") Then
                                     'buscamos el valor de los distintos tramos que existen y el valor para coger el máximo dentro de ese id tramo
                                     Dim idTram As String = CStr(row("id_tramo").ToString()) ' Recupera el valor del ID del tramo
-                                    'buscamos el grupo al que pertenece a través de la función de la clave de grupo
-                                    Dim idGrupoAct As String = ClaveAgrupacionBase(row, tabla)
+                                    'el grupo al que pertenece es la clave compuesta de la fila
+                                    Dim idGrupoAct As String = claveCompuesta
                                     'luego creamos un objeto que va a ir con la tabla del dataSet por ejecución de los tramos
                                     ' y con el total de KGS que tenga, el tipo para poder hacer operaciones numéricas en .Net
                                     ' es decimal  

@@ -1024,6 +1024,25 @@ Public Class Trabajos_J86_J97
                 Assert.Contains("kg (suma)", columnas())
                 Assert.False(comp.IsDisposed)
                 comp.Close()
+                ' Tabla agrupada por isométrico: dos isométricos de la misma unidad, con un tramo cada uno
+                ' (10" y 4 kg; 5" y 2 kg). Cada fila suma sólo los tramos de su isométrico.
+                Dim tIsos As New DataTable("dt_isos_j97")
+                tIsos.Columns.Add("cod_unidad") : tIsos.Columns.Add("codi_isometrico") : tIsos.Columns.Add("id_tramo")
+                tIsos.Columns.Add("total_pulg", GetType(Decimal)) : tIsos.Columns.Add("kg", GetType(Decimal))
+                tIsos.Rows.Add("U1", "ISO-A", "1", 10D, 4D)
+                tIsos.Rows.Add("U1", "ISO-B", "2", 5D, 2D)
+                Dim dsA As New DataSet(), dsB As New DataSet()
+                dsA.Tables.Add(tIsos.Copy()) : dsB.Tables.Add(tIsos.Copy())
+                Dim compIsos As New FormComparadorCronograma(New List(Of KeyValuePair(Of String, DataSet)) From {
+                    New KeyValuePair(Of String, DataSet)("A", dsA), New KeyValuePair(Of String, DataSet)("B", dsB)})
+                compIsos.Show()
+                Esperar()
+                Ctl(Of ComboBox)(compIsos, "cb_tablas").SelectedItem = "dt_isos_j97"
+                Esperar()
+                Dim filaIsoB = Filas(Ctl(Of DataGridView)(compIsos, "dtg_comparador")).Single(Function(r) CStr(r.Cells("codi_isometrico").Value) = "ISO-B")
+                Assert.Equal(5D, Convert.ToDecimal(filaIsoB.Cells("A | pulgadas (suma)").Value))
+                Assert.Equal(2D, Convert.ToDecimal(filaIsoB.Cells("A | kg (suma)").Value))
+                compIsos.Close()
 
                 ' Eliminar las opciones elegidas.
                 Ctl(Of Button)(frm, "bt_eliminar").PerformClick()
