@@ -228,8 +228,8 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
             chkSoloFechaSoldado.Text = "Solo fecha soldado"
             chkSoloFechaSoldado.AutoSize = True
             chkSoloFechaSoldado.Margin = New Padding(8, 10, 8, 0)
-            ' This box starts checked when the caller reports that a period was already loaded.
-            chkSoloFechaSoldado.Checked = periodoInicialCargado
+            ' The loaded state starts as the caller reports it.
+            periodoConsultaCargado = periodoInicialCargado
 
             Dim btnConsultar As New Button()
             btnConsultar.Text = "Ejecutar"
@@ -258,6 +258,7 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
 
             Dim bsPreview As New BindingSource()
             Dim actualizandoEstadoPeriodo As Boolean = False
+            Dim etiquetaPeriodoCargado As String = Nothing
             Dim dgvPreview As New DataGridView()
             dgvPreview.Name = "dgv_preview_consulta_produccion"
             dgvPreview.Dock = DockStyle.Fill
@@ -363,7 +364,8 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
                         End If
 
                         ' The label shows "Completo" until a period query has been run.
-                        lblEstadoPeriodo.Text = If(periodoConsultaCargado, "Periodo: " & periodoEtiqueta, "Periodo: Completo")
+                        If periodoConsultaCargado AndAlso etiquetaPeriodoCargado Is Nothing Then etiquetaPeriodoCargado = periodoEtiqueta
+                        lblEstadoPeriodo.Text = If(periodoConsultaCargado, "Periodo: " & etiquetaPeriodoCargado, "Periodo: Completo")
 
                     Finally
                         actualizandoEstadoPeriodo = False
@@ -418,6 +420,7 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
                     ' queried.
                     datosConfirmadosPreview = datosFiltradosPorRango
                     periodoConsultaCargado = True
+                    etiquetaPeriodoCargado = Nothing
                     actualizarEstadoPeriodo()
                     actualizarVistaFiltrada()
                 End Sub
