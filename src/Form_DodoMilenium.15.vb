@@ -68,7 +68,7 @@ Partial Public Class Form_DodoMilenium
     ''' missing dump value finds no map row and leaves id_resuelto NULL.
     ''' </summary>
     Private Shared Function SqlConsulta7MapCatalogoDesdeCsv(tablaCsv As String, colCsv As String, resolverExpr As String, aliasMap As String) As String
-        Return "LEFT JOIN (SELECT DISTINCT NULLIF(TRIM(dc.`" & colCsv & "`), '') AS csv_val, " & resolverExpr & " AS id_resuelto FROM `" & tablaCsv & "` dc WHERE dc.id_fichero = @id_fichero_ultimo AND NULLIF(TRIM(dc.`" & colCsv & "`), '') IS NOT NULL) " & aliasMap & " ON " & aliasMap & ".csv_val = NULLIF(TRIM(o.`" & colCsv & "`), '')"
+        Return "LEFT JOIN (SELECT " & aliasMap & "_src.csv_val, MIN(" & aliasMap & "_src.id_resuelto) AS id_resuelto FROM (SELECT DISTINCT NULLIF(TRIM(dc.`" & colCsv & "`), '') AS csv_val, " & resolverExpr & " AS id_resuelto FROM `" & tablaCsv & "` dc WHERE dc.id_fichero = @id_fichero_ultimo AND NULLIF(TRIM(dc.`" & colCsv & "`), '') IS NOT NULL) " & aliasMap & "_src GROUP BY " & aliasMap & "_src.csv_val) " & aliasMap & " ON " & aliasMap & ".csv_val = NULLIF(TRIM(o.`" & colCsv & "`), '')"
     End Function
 
     ''' <summary>
