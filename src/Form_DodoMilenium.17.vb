@@ -210,9 +210,9 @@ Partial Public Class Form_DodoMilenium
                                      "guh.material, " &
                                      "guh.`schedule`, " &
                                      "guh.zona_trabajo AS id_ubicacion, " &
-                                     sqlCampoCsv("c2.`WPS_No`") & " AS wps_ep_hist, " &
-                                     sqlCampoCsv("c2.Welder") & " AS welder_ep_hist, " &
-                                     sqlCampoCsv("c2.WELDING_PROCESS") & " AS proceso_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.`WPS_No`") & ") AS wps_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.Welder") & ") AS welder_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.WELDING_PROCESS") & ") AS proceso_ep_hist, " &
                                      "COUNT(DISTINCT d2.id_union) AS n_uniones_ep_hist " &
                                      "FROM `" & tDodoMIdsW & "` d2 " &
                                      "INNER JOIN `" & tDodoMCsvW & "` c2 ON c2.id_desglose_csv = d2.id_desglose_csv AND c2.id_fichero = @id_fichero_ultimo " &
@@ -237,9 +237,9 @@ Partial Public Class Form_DodoMilenium
                                      "guh.material, " &
                                      "guh.`schedule`, " &
                                      "guh.zona_trabajo AS id_ubicacion, " &
-                                     sqlCampoCsv("c2.`WPS_No`") & " AS wps_ep_dia, " &
-                                     sqlCampoCsv("c2.Welder") & " AS welder_ep_dia, " &
-                                     sqlCampoCsv("c2.WELDING_PROCESS") & " AS proceso_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.`WPS_No`") & ") AS wps_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.Welder") & ") AS welder_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.WELDING_PROCESS") & ") AS proceso_ep_dia, " &
                                      "COUNT(DISTINCT d2.id_union) AS n_union_dia " &
                                      "FROM `" & tDodoMIdsW & "` d2 " &
                                      "INNER JOIN `" & tDodoMCsvW & "` c2 ON c2.id_desglose_csv = d2.id_desglose_csv AND c2.id_fichero = @id_fichero_ultimo " &
