@@ -370,6 +370,7 @@ ORDER BY area, i.cod_isometrico, cod_tramo, u.cod_union;"
                         Return
                     End If
 
+                    formularioPrevio.DialogResult = DialogResult.OK
                     formularioPrevio.Close()
                 End Sub
 

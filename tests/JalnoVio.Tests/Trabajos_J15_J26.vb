@@ -107,6 +107,15 @@ Public Class Trabajos_J15_J26
             Assert.Equal({w1}, lote)
             Assert.Contains("W1", celdas)
             Assert.DoesNotContain("W2", celdas)
+            ' «Generar» también cierra la vista con lo marcado y escribe el Excel.
+            ui.EnVentana("Mando consulta 3", Sub(f)
+                                                  Dim dgv = Ui.Todos(f).OfType(Of DataGridView)().First()
+                                                  dgv.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("cod_union").Value) = "W2").Cells("seleccionar").Value = True
+                                              End Sub)
+            ui.Pulsar("Generar")
+            celdas = Xlsx.Celdas(ui.Consulta(3, "datos_genericos_pendientes_soldar_"))("Pendientes_soldar")
+            Assert.Contains("W2", celdas)
+            Assert.DoesNotContain("W1", celdas)
         End Using
     End Sub
 
