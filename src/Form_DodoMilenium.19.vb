@@ -292,9 +292,11 @@ Partial Public Class Form_DodoMilenium
         ' the panel.
         For Each tb As Control In c_funciones.ObtenerControles(Of TextBox)(tlp_subasuntos)
             tlp_subasuntos.Controls.Remove(tb)
+            tb.Dispose()
         Next
         For Each lbx As Control In c_funciones.ObtenerControles(Of ListBox)(tlp_subasuntos)
             tlp_subasuntos.Controls.Remove(lbx)
+            lbx.Dispose()
         Next
         tb_sa = c_funciones.crear_cuadro_herramienta(2, "tb_subasunto", "", "", 1)
         tlp_subasuntos.Controls.Add(tb_sa, 1, 0)
