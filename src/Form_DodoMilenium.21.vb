@@ -319,6 +319,8 @@ Partial Public Class Form_DodoMilenium
         ' The combo is removed whether or not a type was picked. To try again, the button must be
         ' clicked again.
         Tlp_encabezado.Controls.Remove(cb_sendO)
+        RemoveHandler cb_sendO.LostFocus, AddressOf Me.seleccionar_tipo_fichero_subir
+        Me.BeginInvoke(New MethodInvoker(AddressOf cb_sendO.Dispose))
 
         If n_seleccionado <> 0 Then
             array_datos_fichero = f.RegistrarFichero(n_seleccionado, texto_seleccionado) 'devuelve un array con los datos del fichero, cod_tipo_fichero, ruta del fichero, primera fila y las cabeceras.
