@@ -242,6 +242,7 @@ LEFT JOIN (
     SELECT h.id_especificacion, h.id_tipo_union,
         CAST(SUBSTRING_INDEX(GROUP_CONCAT(h.id_wps ORDER BY h.id_wps SEPARATOR ','), ',', 1) AS UNSIGNED) AS id_wps_pref
     FROM DodoM_combinaciones_wps_hash h
+    INNER JOIN gstpr_calidad_wps wx ON wx.id_wps = h.id_wps AND wx.f_eliminar IS NULL
     WHERE h.f_eliminar IS NULL
     GROUP BY h.id_especificacion, h.id_tipo_union
 ) w_pref ON w_pref.id_especificacion <=> gu.cod_especificacion AND w_pref.id_tipo_union <=> gu.tipo_union

@@ -160,8 +160,9 @@ LEFT JOIN (
             ',', 1
         ) AS UNSIGNED) AS id_wps_pref
     FROM DodoM_combinaciones_wps_hash h
-    LEFT JOIN gstpr_calidad_wps wx
+    INNER JOIN gstpr_calidad_wps wx
            ON wx.id_wps = h.id_wps
+          AND wx.f_eliminar IS NULL
     WHERE h.f_eliminar IS NULL
     GROUP BY h.id_especificacion, h.id_tipo_union
 ) w_pref

@@ -165,8 +165,9 @@ LEFT JOIN (
           ON gu_k.id_union = u_k.id_union AND gu_k.f_eliminar IS NULL
         WHERE u_k.f_eliminar IS NULL
     ) keys_as ON keys_as.cod_especificacion <=> h.id_especificacion AND keys_as.tipo_union <=> h.id_tipo_union
-    LEFT JOIN gstpr_calidad_wps wx
+    INNER JOIN gstpr_calidad_wps wx
            ON wx.id_wps = h.id_wps
+          AND wx.f_eliminar IS NULL
     WHERE h.f_eliminar IS NULL
     GROUP BY h.id_especificacion, h.id_tipo_union
 ) w_pref

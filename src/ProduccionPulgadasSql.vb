@@ -106,8 +106,9 @@ Public Module ProduccionPulgadasSql
             ',', 1
         ) AS UNSIGNED) AS id_wps_pref
     FROM DodoM_combinaciones_wps_hash h
-    LEFT JOIN gstpr_calidad_wps wx
+    INNER JOIN gstpr_calidad_wps wx
            ON wx.id_wps = h.id_wps
+          AND wx.f_eliminar IS NULL
     WHERE h.f_eliminar IS NULL
       AND EXISTS (
           SELECT 1

@@ -29,9 +29,17 @@ Public Class Trabajos_J15_J26
         For Each corte In {1, 2}                      ' W3 cortada dos veces y marcada nueva en ambas: una fila
             Obra.Insertar("gstpr_wm_datos_uniones_cortadas", "id_union", w3, "f_corte", Date.Today, "is_nueva", 1)
         Next
+        ' WPS calculado: el GTAW de la combinación está dado de baja, así que vale el SMAW vigente.
+        Dim espec = Obra.Insertar("gstpr_wm_uniones_especificacion", "cod_especificacion", "J15-ESP-" & o.Id)
+        Dim tu = Obra.Insertar("gstpr_iso_tipo_union", "tipo_union", "BW", "cuenta_soldadas", "1", "cuenta_soportes", "0")
+        o.Generales(w3, "cod_especificacion", espec, "tipo_union", tu)
+        For Each w In {Obra.Insertar("gstpr_calidad_wps", "procedimiento", "GTAW J15-" & o.Id, "f_eliminar", Now), Obra.Insertar("gstpr_calidad_wps", "procedimiento", "SMAW J15-" & o.Id)}
+            Obra.Insertar("DodoM_combinaciones_wps_hash", "id_especificacion", espec, "id_tipo_union", tu, "id_wps", w)
+        Next
         Using ui As New Ui(o)
             ui.Pulsar("Exportar Excel")
             Dim celdas = Xlsx.Celdas(ui.Consulta(1, "datos_genericos_no_importables_"))("Hoja1")
+            Assert.Contains("SMAW J15-" & o.Id, celdas)
             Assert.Single(celdas.Where(Function(c) c = "W3"))
             Assert.DoesNotContain("W1", celdas)
             Assert.DoesNotContain("W2", celdas)
