@@ -150,24 +150,32 @@ Partial Public Class Form_DodoMilenium
         ProgressBar1.Style = ProgressBarStyle.Marquee
         ProgressBar1.MarqueeAnimationSpeed = 30
         ProgressBar1.Visible = True
-        Dim resumen_proyecto As System.Data.DataTable = Await EjecutarConsulta()
-        ' The text must contain ")" or indexing [1] throws. This keeps the part after the first
-        ' ")" up to the next one, with "/" replaced so it is valid in a file name. For example,
-        ' "(12) ABC/01" becomes " ABC-01", leading space included.
-        Dim asunto As String = tb_asunto.Text.Split(")"c)(1).Replace("/", "-")
-        ' The name uses the date only, so a second run on the same day targets the same path.
-        Dim archivoSalida As String = "C:\Solvirel_dodom\Proyecto_completo\" & asunto & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+        Try
+            Dim resumen_proyecto As System.Data.DataTable = Await Task.Run(Function() EjecutarConsulta())
+            ' The text must contain ")" or indexing [1] throws. This keeps the part after the first
+            ' ")" up to the next one, with "/" replaced so it is valid in a file name. For example,
+            ' "(12) ABC/01" becomes " ABC-01", leading space included.
+            Dim asunto As String = tb_asunto.Text.Split(")"c)(1).Replace("/", "-")
+            ' The name uses the date only, so a second run on the same day targets the same path.
+            Dim archivoSalida As String = "C:\Solvirel_dodom\Proyecto_completo\" & asunto & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
 
-        Dim formatos_excel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-        Dim resultadoOperacion As Boolean = formatos_excel.ExportarDataTableAExcel(resumen_proyecto, archivoSalida, "Hoja1", "Resumen_proyecto")
-        ProgressBar1.Visible = False
-        Application.DoEvents()
-        UiWait.PrepareForDialog()
-        If resultadoOperacion Then
-            MsgBox("Proceso terminado")
-        Else
-            MsgBox("Se ha producido un error.proceso cancelado")
-        End If
+            Dim formatos_excel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
+            Dim resultadoOperacion As Boolean = formatos_excel.ExportarDataTableAExcel(resumen_proyecto, archivoSalida, "Hoja1", "Resumen_proyecto")
+            ProgressBar1.Visible = False
+            Application.DoEvents()
+            UiWait.PrepareForDialog()
+            If resultadoOperacion Then
+                MsgBox("Proceso terminado")
+            Else
+                MsgBox("Se ha producido un error.proceso cancelado")
+            End If
+        Catch ex As Exception
+            ProgressBar1.Visible = False
+            UiWait.PrepareForDialog()
+            MsgBox("Error ejecutando informe de proyecto: " & ex.Message)
+        Finally
+            ProgressBar1.Visible = False
+        End Try
 
     End Sub
     ''' <summary>
