@@ -13,21 +13,29 @@ Partial Public Class Form_DodoMilenium
         ProgressBar1.Style = ProgressBarStyle.Marquee
         ProgressBar1.MarqueeAnimationSpeed = 30
         ProgressBar1.Visible = True
-        Dim dt As DataTable = Await EjecutarConsulta_uniones_nuevas()
-        ' The name carries only the day, so two runs on the same day target the same path.
-        Dim rutaDestino = "C:\Solvirel_dodom\Proyecto_completo\Uniones_nuevas_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+        Try
+            Dim dt As DataTable = Await EjecutarConsulta_uniones_nuevas()
+            ' The name carries only the day, so two runs on the same day target the same path.
+            Dim rutaDestino = "C:\Solvirel_dodom\Proyecto_completo\Uniones_nuevas_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
 
-        Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-        Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
-        ProgressBar1.Visible = False
-        ' Lets the hidden progress bar repaint before the modal message box blocks the form.
-        Application.DoEvents()
-        Call UiWait.PrepareForDialog()
-        If result = True Then
-            MsgBox("Proceso terminado")
-        Else
-            MsgBox("Se ha producido un error.proceso cancelado")
-        End If
+            Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
+            Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
+            ProgressBar1.Visible = False
+            ' Lets the hidden progress bar repaint before the modal message box blocks the form.
+            Application.DoEvents()
+            Call UiWait.PrepareForDialog()
+            If result = True Then
+                MsgBox("Proceso terminado")
+            Else
+                MsgBox("Se ha producido un error.proceso cancelado")
+            End If
+        Catch ex As Exception
+            ProgressBar1.Visible = False
+            UiWait.PrepareForDialog()
+            MsgBox("Error ejecutando informe de uniones nuevas: " & ex.Message)
+        Finally
+            ProgressBar1.Visible = False
+        End Try
 
     End Sub
     ''' <summary>
@@ -41,7 +49,7 @@ Partial Public Class Form_DodoMilenium
         Dim connstring1 As String = New Conexion().ConnectionStringCompleta
         Using conn As New MySqlConnection(connstring1)
 
-            conn.Open()
+            Await conn.OpenAsync()
             ' The conditions on i and c in the WHERE clause drop every joint without an isometric
             ' in this project or without a new-joint record, so those LEFT JOINs act as inner
             ' joins.
@@ -62,7 +70,7 @@ ORDER BY area, cod_isometrico, cod_union, f_crear"
             ' The value is in seconds, so the query may run for up to 25 minutes.
             cmd.CommandTimeout = 1500
             cmd.Parameters.AddWithValue("@id_asunto", _asunto)
-            Using dr As MySqlDataReader = cmd.ExecuteReader()
+            Using dr As MySqlDataReader = Await cmd.ExecuteReaderAsync()
                 dt_resumen_carpetas.Load(dr)
             End Using
         End Using
@@ -78,31 +86,39 @@ ORDER BY area, cod_isometrico, cod_union, f_crear"
         ProgressBar1.Style = ProgressBarStyle.Marquee
         ProgressBar1.MarqueeAnimationSpeed = 30
         ProgressBar1.Visible = True
-        Dim btn As New Button
-        ' The sender is cast to Button, so this handler only works when a button raises it.
-        btn = sender
-        Dim departamento As String = ""
-        ' Any other button name leaves the department empty, and the query then filters on an
-        ' empty department.
-        If btn.Name = "bt_cambios_calidad" Then
-            departamento = "calidad"
-        ElseIf btn.Name = "bt_cambios_produccion" Then
-            departamento = "produccion"
+        Try
+            Dim btn As New Button
+            ' The sender is cast to Button, so this handler only works when a button raises it.
+            btn = sender
+            Dim departamento As String = ""
+            ' Any other button name leaves the department empty, and the query then filters on an
+            ' empty department.
+            If btn.Name = "bt_cambios_calidad" Then
+                departamento = "calidad"
+            ElseIf btn.Name = "bt_cambios_produccion" Then
+                departamento = "produccion"
 
-        End If
-        Dim dt As DataTable = Await EjecutarConsulta_cambios_calidad_produccion(departamento)
-        Dim rutaDestino = "C:\Solvirel_dodom\Datos_uniones_cambiados_" & departamento & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+            End If
+            Dim dt As DataTable = Await EjecutarConsulta_cambios_calidad_produccion(departamento)
+            Dim rutaDestino = "C:\Solvirel_dodom\Datos_uniones_cambiados_" & departamento & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
 
-        Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-        Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
-        ProgressBar1.Visible = False
-        Application.DoEvents()
-        Call UiWait.PrepareForDialog()
-        If result = True Then
-            MsgBox("Proceso terminado")
-        Else
-            MsgBox("Se ha producido un error.proceso cancelado")
-        End If
+            Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
+            Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
+            ProgressBar1.Visible = False
+            Application.DoEvents()
+            Call UiWait.PrepareForDialog()
+            If result = True Then
+                MsgBox("Proceso terminado")
+            Else
+                MsgBox("Se ha producido un error.proceso cancelado")
+            End If
+        Catch ex As Exception
+            ProgressBar1.Visible = False
+            UiWait.PrepareForDialog()
+            MsgBox("Error ejecutando informe de cambios: " & ex.Message)
+        Finally
+            ProgressBar1.Visible = False
+        End Try
 
     End Sub
     ''' <summary>
@@ -116,7 +132,7 @@ ORDER BY area, cod_isometrico, cod_union, f_crear"
         Dim connstring1 As String = New Conexion().ConnectionStringCompleta
         Using conn As New MySqlConnection(connstring1)
 
-            conn.Open()
+            Await conn.OpenAsync()
             Dim fecha As String = "2025-01-01"
             Dim hora As String = "00:00:01"
             ' Each joint has three rows here. n is the changed row. v is the row it replaced,
@@ -242,7 +258,7 @@ ORDER BY n.id_union
 "
             Dim cmd As MySqlCommand = New MySqlCommand(query, conn)
             cmd.CommandTimeout = 1500
-            Using dr As MySqlDataReader = cmd.ExecuteReader()
+            Using dr As MySqlDataReader = Await cmd.ExecuteReaderAsync()
                 dt_resumen_carpetas.Load(dr)
             End Using
         End Using
