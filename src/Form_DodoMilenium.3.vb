@@ -228,7 +228,7 @@ Partial Public Class Form_DodoMilenium
         ' Layout is suspended while the old content is cleared and the new tree is built, so the
         ' host is not re-laid out for each added control.
         _hostSubmenu.SuspendLayout()
-        _hostSubmenu.Controls.Clear()
+        LimpiarYLiberarControles(_hostSubmenu)
 
         Dim root As New TableLayoutPanel() With {
             .Dock = DockStyle.Fill,
