@@ -205,6 +205,8 @@ Partial Public Class Form_DodoMilenium
         _lblTareasResumen.Text = txt
     End Sub
 
+    Private _fuenteTareasNegrita As Font
+
     ''' <summary>Colorea las tareas vencidas/hechas/urgentes.</summary>
     Private Sub OnTareasCellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
         ' The index is checked against the row count before the row is read.
@@ -218,7 +220,8 @@ Partial Public Class Form_DodoMilenium
         ElseIf item.Vencida Then
             e.CellStyle.ForeColor = SolvirelUi.Rojo
         ElseIf item.Prioridad = 1 Then
-            e.CellStyle.Font = New Font(_dgvTareas.Font, FontStyle.Bold)
+            If _fuenteTareasNegrita Is Nothing Then _fuenteTareasNegrita = New Font(_dgvTareas.Font, FontStyle.Bold)
+            e.CellStyle.Font = _fuenteTareasNegrita
         End If
     End Sub
 
@@ -297,7 +300,7 @@ Partial Public Class Form_DodoMilenium
         ' Layout is suspended while the controls are replaced, so the host lays out once at
         ' ResumeLayout.
         _hostSubmenu.SuspendLayout()
-        _hostSubmenu.Controls.Clear()
+        LimpiarYLiberarControles(_hostSubmenu)
         Dim tlp As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 4,
                                               .BackColor = SolvirelUi.FondoClaro, .Padding = New Padding(8, 6, 8, 6)}
         ' Fixed heights hold the day bar, the group buttons and the path bar; the grid takes the
