@@ -26,7 +26,7 @@ Partial Public Class Form_DodoMilenium
 
     Private Sub OnActividadCellMouseUp(sender As Object, e As DataGridViewCellMouseEventArgs)
         ' Con pocos datos el clic puede no llegar a la columna de la cifra; se reenvía desde MouseUp.
-        If e.Button = MouseButtons.Left AndAlso e.RowIndex >= 0 AndAlso _nivelActividad = 0 AndAlso _dgvActividad.Columns(e.ColumnIndex).Name = "n" Then OnActividadCellClick(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
+        If e.Button = MouseButtons.Left AndAlso e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso _nivelActividad = 0 AndAlso _dgvActividad.Columns(e.ColumnIndex).Name = "n" Then OnActividadCellClick(sender, New DataGridViewCellEventArgs(e.ColumnIndex, e.RowIndex))
     End Sub
 
     Private Sub MostrarDetalleActividad(clave As String, titulo As String)
@@ -121,12 +121,15 @@ Partial Public Class Form_DodoMilenium
         End Select
     End Function
 
+    Private _fuenteNegritaActividad As Font
+
     Private Sub OnActividadCellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
         If _nivelActividad <> 0 OrElse e.RowIndex < 0 Then Return
         Dim row As DataGridViewRow = _dgvActividad.Rows(e.RowIndex)
         If ValorEnteroCelda(row, "n") > 0 Then
             e.CellStyle.ForeColor = Azul
-            e.CellStyle.Font = New Font(_dgvActividad.Font, FontStyle.Bold)
+            If _fuenteNegritaActividad Is Nothing Then _fuenteNegritaActividad = New Font(_dgvActividad.Font, FontStyle.Bold)
+            e.CellStyle.Font = _fuenteNegritaActividad
         Else
             e.CellStyle.ForeColor = TextoMuted
         End If
@@ -174,7 +177,7 @@ Partial Public Class Form_DodoMilenium
         _ultimoMensajePintado = 0
 
         _hostSubmenu.SuspendLayout()
-        _hostSubmenu.Controls.Clear()
+        LimpiarYLiberarControles(_hostSubmenu)
         Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .Orientation = Orientation.Vertical, .FixedPanel = FixedPanel.Panel1, .BackColor = FondoClaro}
         split.Panel1.Controls.Add(ConstruirListaConversaciones())
         split.Panel2.Controls.Add(ConstruirZonaMensajes())

@@ -177,6 +177,9 @@ Public Class Trabajos_J01_J14
             Assert.Equal(1, CInt(fila("Alcances creados").Cells("n").Value))
             Assert.Equal(2, CInt(fila("Uniones incluidas en ellos").Cells("n").Value))
             Assert.Equal(0, CInt(fila("Remesas creadas").Cells("n").Value))
+            ' Un clic en la cabecera de fila no abre nada y deja el resumen como estaba.
+            ui.Llamar(shell, "OnActividadCellMouseUp", dgv, New DataGridViewCellMouseEventArgs(-1, fila("Alcances creados").Index, 0, 0, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
+            Assert.Equal(1, CInt(fila("Alcances creados").Cells("n").Value))
             ' Doble clic en la cifra: los alcances del día; otro en el alcance: sus uniones.
             ui.Llamar(shell, "OnActividadCellClick", dgv, New DataGridViewCellEventArgs(dgv.Columns("n").Index, fila("Alcances creados").Index))
             Assert.Equal(1, dgv.Rows.Count)
