@@ -94,13 +94,16 @@ Partial Public Class Form_DodoMilenium
         Dim sHora = If(m.FCrear.HasValue, m.FCrear.Value.ToString("HH:mm", Globalization.CultureInfo.InvariantCulture), "")
         Dim texto = If(m.Propio, "Tú", m.NombreEmisor) & If(sHora <> "", "  ·  " & sHora, "")
         If m.Referencia <> "" Then texto &= "  ·  " & m.Referencia
-        Return New Label With {
+        Dim fuente = New Font(Me.Font.FontFamily, Me.Font.Size - 1.0F)
+        Dim lbl = New Label With {
             .Text = texto,
             .AutoSize = True,
             .ForeColor = SolvirelUi.TextoMuted,
-            .Font = New Font(Me.Font.FontFamily, Me.Font.Size - 1.0F),
+            .Font = fuente,
             .Margin = New Padding(If(m.Propio, SangriaPropio(ancho), 2), 6, 2, 0)
         }
+        AddHandler lbl.Disposed, Sub(s, ev) fuente.Dispose()
+        Return lbl
     End Function
 
     Private Function CrearBurbujaMensajeChat(m As MiActividadChatConsultas.MensajeItem, ancho As Integer) As Control
@@ -160,7 +163,12 @@ Partial Public Class Form_DodoMilenium
         End If
         _idConversacionActiva = 0
         _ultimoMensajePintado = 0
-        If _pnlMensajes IsNot Nothing Then _pnlMensajes.Controls.Clear()
+        If _pnlMensajes IsNot Nothing Then
+            For Each ctl As Control In _pnlMensajes.Controls.Cast(Of Control)().ToList()
+                ctl.Dispose()
+            Next
+            _pnlMensajes.Controls.Clear()
+        End If
         If _lblChatTitulo IsNot Nothing Then _lblChatTitulo.Text = "Elija una conversación"
         If _txtMensaje IsNot Nothing Then _txtMensaje.Enabled = False
         RecargarConversacionesChat(False, False)
