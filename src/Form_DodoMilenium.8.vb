@@ -388,8 +388,8 @@ Partial Public Class Form_DodoMilenium
         tlp_WTotal_horas.Controls.Add(lb_hr_hcl, 2, 0)
 
         tlp_WTotal_horas.Controls.Add(txtb_mod_contr, 1, 1)
-        tlp_WTotal_horas.Controls.Add(txtb_moi_contr, 2, 1)
-        tlp_WTotal_horas.Controls.Add(txtb_mod_real, 1, 2)
+        tlp_WTotal_horas.Controls.Add(txtb_moi_contr, 1, 2)
+        tlp_WTotal_horas.Controls.Add(txtb_mod_real, 2, 1)
         tlp_WTotal_horas.Controls.Add(txtb_moi_real, 2, 2)
 
         gb_WTotal_horas.Controls.Add(tlp_WTotal_horas)
