@@ -108,7 +108,7 @@ Partial Public Class Form_DodoMilenium
         Dim tlp_montaje_botones_del_servicio As New TableLayoutPanel
 
 
-        tlp_montaje_botones_del_servicio = cl.crear_tlp_botones_elemento_genereal(2, _asunto, gb_fabricacion, 0)
+        tlp_montaje_botones_del_servicio = cl.crear_tlp_botones_elemento_genereal(2, _asunto, gb_montaje, 0)
 
 
         gb_montaje.Controls.Add(tlp_montaje_botones_del_servicio)
