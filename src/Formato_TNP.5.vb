@@ -11,6 +11,7 @@ Imports System.Text.RegularExpressions
 Imports System.Drawing.Printing
 Partial Public Class Formato_tnp
     Inherits System.Windows.Forms.Form
+    Private _ttBotones As ToolTip
 
     ''' <summary>
     ''' Checking "new" swaps in a plain text box and allows saving. Unchecking rebuilds the box with
@@ -150,19 +151,24 @@ Partial Public Class Formato_tnp
             ' first.
             btOrden.Tag = consulta
             lista = fn.consulta_lista_string("SELECT indice as cod, id_ot as id FROM DodoM_ots " & vbCrLf & "WHERE f_eliminar IS NULL AND id_asunto = " & CStr(_asunto) & " AND id_ot = '" & MySqlHelper.EscapeString(idOt) & "';")
-            ' This expects the id to match a row. An empty list throws here.
+            ' Without a matching row the button is left as it is.
+            If lista.Count = 0 Then Return
             btOrden.Text = lista(0)
             ' The entry must contain ")". Only the part after the first one is drawn as the image.
             textoOrden = btOrden.Text.Split(New Char() {")"c})(1)
             imagen = fn.convertir_texto_imagen(textoOrden, 0, 12)
+            Dim imagenAnterior As System.Drawing.Image = btOrden.BackgroundImage
             btOrden.BackgroundImage = imagen
+            If imagenAnterior IsNot Nothing AndAlso imagenAnterior IsNot imagen Then imagenAnterior.Dispose()
             btOrden.BackgroundImageLayout = ImageLayout.Center
             btOrden.TextImageRelation = TextImageRelation.ImageAboveText
             ' The text stays in btOrden.Text but is hidden with a transparent color and a 3-point
             ' font, so only the image shows.
             btOrden.ForeColor = System.Drawing.Color.Transparent
             btOrden.TextAlign = ContentAlignment.BottomLeft
-            btOrden.Font = New System.Drawing.Font("arial", 3.0F, FontStyle.Regular)
+            If btOrden.Font.Size <> 3.0F Then
+                btOrden.Font = New System.Drawing.Font("arial", 3.0F, FontStyle.Regular)
+            End If
         End If
     End Sub
 
@@ -202,12 +208,16 @@ Partial Public Class Formato_tnp
             End If
         Next
         rbTipo = New RadioButton()
-        ' This is Nothing when no radio button is checked, and reading its Tag below then throws.
+        ' This is Nothing when no radio button is checked, and saving is then cancelled below.
         ' One type must be selected before saving.
         rbTipo = tlpOt.Controls.OfType(Of RadioButton)().FirstOrDefault(Function(r) r.Checked)
         ' Empty text cancels before any query runs.
         If tbOt.Text.Length = 0 Then
             MsgBox("Introduzca un número de ot. Proceso cancelado", MsgBoxStyle.OkOnly)
+            Return
+        End If
+        If rbTipo Is Nothing Then
+            MsgBox("Seleccione un tipo. Proceso cancelado", MsgBoxStyle.OkOnly)
             Return
         End If
         codOt = tbOt.Text
@@ -255,7 +265,7 @@ Partial Public Class Formato_tnp
             If tipo = "Tnp" Then
                 ' The record number continues from this matter's highest live number. For example,
                 ' a highest of 7 gives 8.
-                Dim numeroTnp As String = fn.Consulta_string("SELECT max(t.numero_tnp) + 1 as tnp FROM DodoM_ots as o LEFT JOIN DodoM_ots_tnps as t on t.id_ot=o.id_ot and t.f_eliminar IS NULL WHERE o.id_asunto = " & CStr(_asunto), "tnp")
+                Dim numeroTnp As String = fn.Consulta_string("SELECT IFNULL(max(t.numero_tnp), 0) + 1 as tnp FROM DodoM_ots as o LEFT JOIN DodoM_ots_tnps as t on t.id_ot=o.id_ot and t.f_eliminar IS NULL WHERE o.id_asunto = " & CStr(_asunto), "tnp")
                 Dim idEstadoTnp As Integer = 1
                 Dim dtTnp As New DataTable()
                 dtTnp.Columns.Add("id_ot")
@@ -320,10 +330,9 @@ Partial Public Class Formato_tnp
         If PermissionGuard.ValidarPermisoFormulario(_permisos, "acceso_form_resultado_ot_por_contrato", Me) Then
             Dim frm As New Resultado_ot_por_contrato() With {._asunto = _asunto, .dt = dt, ._auth_id = _auth_id, ._id_cliente = _id_cliente, ._permisos = _permisos, ._permisos_cptcn = _permisos_cptcn, .formllamador = Me}
             frm.Show()
-            ' Activation goes to the first open form with this name, which can be an earlier
-            ' instance rather than the one just shown.
+            ' Activation goes to the instance just shown.
             For Each frmAbierto As Form In Application.OpenForms
-                If frmAbierto.Name = "Resultado_ot_por_contrato" Then
+                If frmAbierto Is frm Then
                     frmAbierto.Activate()
                     Return
                 End If
@@ -350,7 +359,9 @@ Partial Public Class Formato_tnp
                 Text = "Formato_tnp " & asunto
                 ' The group box at column 2, row 0 is discarded and rebuilt, so it drops any
                 ' controls and handlers added to the old one.
-                tlp_formato_tnp.Controls.Remove(tlp_formato_tnp.GetControlFromPosition(2, 0))
+                Dim gbAnterior As Control = tlp_formato_tnp.GetControlFromPosition(2, 0)
+                tlp_formato_tnp.Controls.Remove(gbAnterior)
+                If gbAnterior IsNot Nothing Then gbAnterior.Dispose()
                 gb = New GroupBox()
                 gb = CType(crear_gb_ot_tnp(), GroupBox)
                 tlp_formato_tnp.Controls.Add(gb, 2, 0)
@@ -359,7 +370,9 @@ Partial Public Class Formato_tnp
                 Dim btPreciario As New Button()
                 AddHandler btPreciario.Click, AddressOf cargar_preciario
                 btPreciario.PerformClick()
+                If _ttBotones IsNot Nothing Then _ttBotones.Dispose()
                 tt = New ToolTip()
+                _ttBotones = tt
                 For Each bt As Button In fn.ObtenerControles(Of Button)(tlp_formato_tnp)
                     Dim btn As New Button()
                     btn = bt

@@ -187,7 +187,9 @@ Partial Public Class Formato_tnp
     Private Sub cargar_preciario(sender As Object, e As EventArgs) 'funcion para crear el formulario que carga los datos del producto en si
         Dim bt_mas As New Button
         bt_mas = sender
-        tlp_formato_tnp.Controls.Remove(tlp_formato_tnp.GetControlFromPosition(0, 5))
+        Dim gb_anterior As Control = tlp_formato_tnp.GetControlFromPosition(0, 5)
+        tlp_formato_tnp.Controls.Remove(gb_anterior)
+        If gb_anterior IsNot Nothing Then gb_anterior.Dispose()
         'creamos el groupbox para añadir a la tabla grande
         Dim gb_preciario As New GroupBox
         gb_preciario = crear_gb_preciario(_asunto)
@@ -263,6 +265,7 @@ Partial Public Class Formato_tnp
             bt = control
             tooltip.SetToolTip(bt, bt.Tag)
         Next
+        AddHandler gb_preciario.Disposed, Sub() tooltip.Dispose()
         Return gb_preciario
     End Function
     'funcion para filtrar datos del tlp_preciario con el textbox de búsqueda
