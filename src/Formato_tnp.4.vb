@@ -176,7 +176,10 @@ Partial Public Class Formato_tnp
         lb_precio_unitario = _Funciones.crear_cuadro_herramienta(4, "lb_precio_unitario", "", "", 1)
         lb_importe = _Funciones.crear_cuadro_herramienta(4, "lb_importe", "", clasificacion, 1)
         Dim fila_actual As Integer = 0
-        'añadimos los controles a la fila 0
+        While tlp_lineas.GetControlFromPosition(0, fila_actual) IsNot Nothing
+            fila_actual += 1
+        End While
+        'añadimos los controles a la primera fila libre
         tlp_lineas.Controls.Add(tb_linea, 0, fila_actual)
         tlp_lineas.Controls.Add(tb_cantidad, 3, fila_actual)
         tlp_lineas.Controls.Add(lb_descripcion, 1, fila_actual)
@@ -298,7 +301,9 @@ Partial Public Class Formato_tnp
             End If
         Next
         'eliminamos el dtg_lineas_contrato del tlp_preciario
-        tlp_preciario.Controls.Remove(tlp_preciario.GetControlFromPosition(0, 1))
+        Dim dtg_anterior As Control = tlp_preciario.GetControlFromPosition(0, 1)
+        tlp_preciario.Controls.Remove(dtg_anterior)
+        If dtg_anterior IsNot Nothing Then dtg_anterior.Dispose()
         'Obtenemos los datos
         Dim dtg_lineas_contrato As New DataGridView
         Dim dt As New DataTable
@@ -330,7 +335,9 @@ Partial Public Class Formato_tnp
             End If
         Next
         'eliminamos el dtg_lineas_contrato del tlp_preciario
-        tlp_preciario.Controls.Remove(tlp_preciario.GetControlFromPosition(0, 1))
+        Dim dtg_anterior As Control = tlp_preciario.GetControlFromPosition(0, 1)
+        tlp_preciario.Controls.Remove(dtg_anterior)
+        If dtg_anterior IsNot Nothing Then dtg_anterior.Dispose()
         'Obtenemos los datos
         Dim dtg_lineas_contrato As New DataGridView
         Dim dt As New DataTable
