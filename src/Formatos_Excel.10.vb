@@ -157,6 +157,7 @@ Partial Public Class Formatos_Excel
             borderColor = rangeRef.Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight).Color
             xlHoja.Range("H" & f1 & ":I" & fEnc).Copy()
             xlHoja.Range(fechaHdr & f1.ToString()).PasteSpecial(Microsoft.Office.Interop.Excel.XlPasteType.xlPasteAll, Microsoft.Office.Interop.Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone)
+            xlHoja.Range("H" & f1 & ":" & HvoColLetter(Math.Min(idxI, HvoColIndex(fechaHdr) - 1) - 1) & fEnc).ClearContents()
             xlHoja.Range("F13").Copy(xlHoja.Range(otxHdr & "13"))
             xlHoja.Range("G15").Copy(xlHoja.Range(clkHdr & "15"))
             xlHoja.Application.CutCopyMode = 0
@@ -171,7 +172,6 @@ Partial Public Class Formatos_Excel
                 xlHoja.Range(colDest & f1.ToString()).PasteSpecial(Microsoft.Office.Interop.Excel.XlPasteType.xlPasteFormats, Microsoft.Office.Interop.Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone)
             Next
             xlHoja.Application.CutCopyMode = 0
-            xlHoja.Range("H" & f1 & ":I" & fEnc).ClearContents()
             xlHoja.Range("F13").ClearContents()
             xlHoja.Range("G15").ClearContents()
             Dim bordeExt = xlHoja.Range(obsHdr & f1 & ":" & obsHdr & fEnc).Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight)

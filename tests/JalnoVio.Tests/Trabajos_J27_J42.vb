@@ -482,6 +482,19 @@ Public Class Trabajos_J27_J42
                 Assert.Equal(2.0, hoja.GetRow(5).GetCell(7).NumericCellValue)
                 Assert.Equal(1.5, hoja.GetRow(6).GetCell(7).NumericCellValue)
             End Using
+            ' Plantilla HVO PT: el encabezado se desplaza a la derecha y conserva las etiquetas OT y CLOCK.
+            Bd.Ejecutar("INSERT INTO DodoM_end_remesa_plantilla_asunto (cod_plantilla, id_asunto) VALUES ('HVO_PT_TUV', @p0)", o.IdAsunto)
+            Try
+                If IO.File.Exists(ruta) Then IO.File.Delete(ruta)
+                PulsarMarcaje(frm, av, "OnExcelRemesaSeleccionada", 1)
+                Using fs = IO.File.OpenRead(ruta)
+                    Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("Hoja1")
+                    Assert.Equal("OT", hoja.GetRow(12).GetCell(7).StringCellValue)
+                    Assert.Equal("CLOCK", hoja.GetRow(14).GetCell(8).StringCellValue)
+                End Using
+            Finally
+                Bd.Ejecutar("DELETE FROM DodoM_end_remesa_plantilla_asunto WHERE id_asunto = @p0", o.IdAsunto)
+            End Try
             frm.Close()
         End Using
     End Sub
