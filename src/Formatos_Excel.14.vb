@@ -109,9 +109,9 @@ Partial Public Class Formatos_Excel
             ' and the function returns 0.
             For jj As Integer = 0 To 0
 
-                iso_control = DT1.Rows(jj)("ISOMETRICO")
-                revision = DT1.Rows(jj)("revision")
-                zona = DT1.Rows(jj)("UNIDAD")
+                iso_control = DT1.Rows(jj)("ISOMETRICO").ToString()
+                revision = DT1.Rows(jj)("revision").ToString()
+                zona = DT1.Rows(jj)("UNIDAD").ToString()
             Next
 
             oSheet_Spool_book.Rows.RowHeight = 15

@@ -159,6 +159,13 @@ Public Class Trabajos_J43_J50
             Dim resumen = TextoXlsx("C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx")
             Assert.Contains("REM" & o.Nombre, resumen)
             Assert.Contains("INF" & o.Nombre, resumen)
+            ' Reducido de un isométrico aún sin revisión: se genera igual.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_revision_isometrico WHERE id_isometrico = @p0", o.Iso)
+            IO.File.Delete(reducido)
+            d.Textos.Clear()
+            Clic(Buscar(Of Button)(G(frm, "gb_wb"), "bt_wb_reducido"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("generado(s) correctamente") OrElse t.Contains("Error")), 120)
+            Assert.True(IO.File.Exists(reducido), String.Join(" / ", d.Textos))
             frm.Close()
         End Using
     End Sub
