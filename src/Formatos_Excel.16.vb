@@ -34,7 +34,7 @@ Partial Public Class Formatos_Excel
 
             hoja_resumen.Activate()
 
-            Dim fecha As String = Now.ToString("dd-MM-yyyyy")
+            Dim fecha As String = Now.ToString("dd-MM-yyyy")
 
             hoja_resumen.Cells(1, "A").value = fecha
 
@@ -190,61 +190,70 @@ Partial Public Class Formatos_Excel
     End Sub
     Public Sub excel_informe_general(consulta As DataTable)
         Dim app As New Microsoft.Office.Interop.Excel.Application()
-        Dim libro As Microsoft.Office.Interop.Excel.Workbook = app.Workbooks.Add
-        Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Sheets(1)
-        Dim LRow As Integer
-        Dim LCol As Integer
+        Try
+            app.DisplayAlerts = False
+            Dim libro As Microsoft.Office.Interop.Excel.Workbook = app.Workbooks.Add
+            Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Sheets(1)
+            Dim LRow As Integer
+            Dim LCol As Integer
 
-        Dim byte_digitaliza As Byte() = My.Resources.LibroVacio
-        Dim path_circuitos_previo As String = "C:\Solvirel_dodom\Proyecto_completo\LibroVacio.xlsx"
-        File.WriteAllBytes(path_circuitos_previo, byte_digitaliza)
+            Dim byte_digitaliza As Byte() = My.Resources.LibroVacio
+            Dim path_circuitos_previo As String = "C:\Solvirel_dodom\Proyecto_completo\LibroVacio.xlsx"
+            File.WriteAllBytes(path_circuitos_previo, byte_digitaliza)
 
-        libro = app.Workbooks.Open("C:\Solvirel_dodom\Proyecto_completo\LibroVacio.xlsx")
+            libro = app.Workbooks.Open("C:\Solvirel_dodom\Proyecto_completo\LibroVacio.xlsx")
 
-        hoja.Name = "Hoja1"
+            hoja = libro.Sheets(1)
+            hoja.Name = "Hoja1"
 
-        'copiamos los datos 
-        Dim data(consulta.Rows.Count, consulta.Columns.Count) As Object
+            'copiamos los datos 
+            Dim data(consulta.Rows.Count, consulta.Columns.Count) As Object
 
-        For LCol = 0 To consulta.Columns.Count - 1
-            For LRow = 0 To consulta.Rows.Count - 1
-                data(LRow, LCol) = ObtenerValorCeldaExcel(consulta.Rows(LRow), consulta.Columns(LCol))
+            For LCol = 0 To consulta.Columns.Count - 1
+                For LRow = 0 To consulta.Rows.Count - 1
+                    data(LRow, LCol) = ObtenerValorCeldaExcel(consulta.Rows(LRow), consulta.Columns(LCol))
+                Next
+            Next LCol
+
+            Dim lastLetterColumn As String = String.Empty
+
+            lastLetterColumn = ExcelColName(consulta.Columns.Count)
+
+            ' Crear un objeto de rango
+            Dim rango As String = String.Format("A2:{0}{1}", lastLetterColumn, consulta.Rows.Count + 1)
+
+            '-- Copiamos los datos a la tabla
+            hoja = libro.Sheets("Hoja1")
+
+            Dim encabezados As Integer = 1
+            ' Recorrer todas las columnas y escribir sus nombres en la hoja de cálculo
+            For Each columna As DataColumn In consulta.Columns
+                ' Cells uses 1-based column indexes, hence the counter starting at 1.
+                hoja.Cells(1, encabezados).Value = columna.ColumnName
+                encabezados = encabezados + 1
             Next
-        Next LCol
 
-        Dim lastLetterColumn As String = String.Empty
+            hoja.Range(rango).Value2 = data
 
-        lastLetterColumn = ExcelColName(consulta.Columns.Count)
+            '-- Guardamos
+            If Not libro Is Nothing Then
+                'Fecha hoy en formato dd-MM-yyyy
+                Dim fecha As String = Now.ToString("dd-MM-yyyy")
+                libro.SaveAs("C:\Solvirel_dodom\Proyecto_completo\Control_obra_P70_" & fecha, XlFileFormat.xlOpenXMLWorkbook)
+                libro.Close()
+                libro = Nothing
+            End If
 
-        ' Crear un objeto de rango
-        Dim rango As String = String.Format("A2:{0}{1}", lastLetterColumn, consulta.Rows.Count + 1)
-
-        '-- Copiamos los datos a la tabla
-        hoja = libro.Sheets("Hoja1")
-
-        Dim encabezados As Integer = 1
-        ' Recorrer todas las columnas y escribir sus nombres en la hoja de cálculo
-        For Each columna As DataColumn In consulta.Columns
-            ' Cells uses 1-based column indexes, hence the counter starting at 1.
-            hoja.Cells(1, encabezados).Value = columna.ColumnName
-            encabezados = encabezados + 1
-        Next
-
-        hoja.Range(rango).Value2 = data
-
-        '-- Guardamos
-        If Not libro Is Nothing Then
-            'Fecha hoy en formato dd-MM-yyyy
-            Dim fecha As String = Now.ToString("dd-MM-yyyy")
-            libro.SaveAs("C:\Solvirel_dodom\Proyecto_completo\Control_obra_P70_" & fecha, XlFileFormat.xlOpenXMLWorkbook)
-            libro.Close()
+            hoja = Nothing
             libro = Nothing
-            app.Quit()
-        End If
-
-        hoja = Nothing
-        libro = Nothing
-        app = Nothing
+        Finally
+            If Not app Is Nothing Then
+                app.DisplayAlerts = True
+                app.Quit()
+                If Marshal.IsComObject(app) Then Marshal.ReleaseComObject(app)
+                app = Nothing
+            End If
+        End Try
 
     End Sub
 
