@@ -325,7 +325,7 @@ Partial Public Class Formatos_Excel
         Finally
             ' Release order is sheets, then workbook, then application, so no object outlives its
             ' parent.
-            If xlLibro IsNot Nothing Then xlLibro.Close(True)
+            If xlLibro IsNot Nothing Then xlLibro.Close(False)
             If xlHojaFiltros IsNot Nothing Then If Marshal.IsComObject(xlHojaFiltros) Then Marshal.ReleaseComObject(xlHojaFiltros)
             If xlHojaDetalle IsNot Nothing Then If Marshal.IsComObject(xlHojaDetalle) Then Marshal.ReleaseComObject(xlHojaDetalle)
             If xlHojaResumen IsNot Nothing Then If Marshal.IsComObject(xlHojaResumen) Then Marshal.ReleaseComObject(xlHojaResumen)
