@@ -61,7 +61,7 @@ Partial Public Class Formatos_Excel
                 fila = fila + 1
             Next
 
-            worksheet.Cells(1, 8).value = Now.ToString("yyyy-MM-dd HH:mm")
+            worksheet.Cells(1, 6).value = worksheet.Cells(1, 6).value & " " & Now.ToString("yyyy-MM-dd HH:mm")
             Dim titleRange As Excel.Range = worksheet.Range("F1:L1")
             titleRange.Font.Bold = True
             titleRange.Merge(True)
