@@ -332,12 +332,16 @@ Partial Public Class Formatos_Excel
             MsgBox("Excepcion: " & ex.Message)
 
         Finally
+            If Not (worksheet Is Nothing) Then
+                If System.Runtime.InteropServices.Marshal.IsComObject(worksheet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(worksheet)
+            End If
             worksheet = Nothing
 
             If Not (workbook Is Nothing) Then
                 ' On success the workbook was already saved. On failure, closing with alerts off
                 ' discards the partial changes.
                 workbook.Close()
+                If System.Runtime.InteropServices.Marshal.IsComObject(workbook) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(workbook)
                 workbook = Nothing
             End If
 
