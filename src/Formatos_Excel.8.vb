@@ -117,17 +117,17 @@ Partial Public Class Formatos_Excel
                     End If
                 Next
 
-                Dim cod_ot As String = ""
-                Dim linea As String = ""
-                Dim cantidad As String = ""
-                Dim precio_u As String = ""
-                Dim importe As String = ""
-                Dim descripcion As String = ""
-                Dim horas As String = ""
-
                 ' Work-order lines start at row 15 and take one row per Hashtable.
                 Dim fila_ = 15
                 For Each h As Hashtable In l
+
+                    Dim cod_ot As String = ""
+                    Dim linea As String = ""
+                    Dim cantidad As String = ""
+                    Dim precio_u As String = ""
+                    Dim importe As String = ""
+                    Dim descripcion As String = ""
+                    Dim horas As String = ""
 
                     For Each item_h As DictionaryEntry In h
                         If item_h.Key = "cod_ot" Then
@@ -175,8 +175,10 @@ Partial Public Class Formatos_Excel
                     If precio_u.Length > 0 Then
                         Hoja.Cells(fila_, "E").Value = Math.Round(Decimal.Parse(precio_u), 2)
                     End If
-                    If importe.Length > 0 Then
+                    If importe.Length > 0 AndAlso cantidad.Length > 0 AndAlso precio_u.Length > 0 Then
                         Hoja.Cells(fila_, "F").Value = Math.Round(Decimal.Parse(cantidad) * Decimal.Parse(precio_u), 2)
+                    ElseIf importe.Length > 0 Then
+                        Hoja.Cells(fila_, "F").Value = Math.Round(Decimal.Parse(importe), 2)
                     End If
                     If descripcion.Length > 0 Then
                         Hoja.Cells(fila_, "G").Value = descripcion
