@@ -50,7 +50,7 @@ Partial Public Class Funciones
                 End Select
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -66,7 +66,7 @@ Partial Public Class Funciones
                 ' A row is flagged when cod_ot contains the lowercase text "ot" or cod_supervisor
                 ' is DBNull. The cell lookup needs columns named cod_ot and cod_supervisor, or it
                 ' throws.
-                If fila.Cells("cod_ot").Value.ToString.Contains("ot") Or IsDBNull(fila.Cells("cod_supervisor").Value) = True Then
+                If Not fila.IsNewRow AndAlso (fila.Cells("cod_ot").Value.ToString.Contains("ot") Or IsDBNull(fila.Cells("cod_supervisor").Value) = True) Then
                     fila.DefaultCellStyle.BackColor = Color.IndianRed
                 End If
             Next
@@ -81,7 +81,7 @@ Partial Public Class Funciones
                 End If
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -99,7 +99,7 @@ Partial Public Class Funciones
                 End If
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -182,7 +182,7 @@ Partial Public Class Funciones
                 End Select
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -208,7 +208,7 @@ Partial Public Class Funciones
                 End If
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -254,7 +254,7 @@ Partial Public Class Funciones
             Next
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
     ''' <summary>
@@ -296,7 +296,7 @@ Partial Public Class Funciones
 
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
 
@@ -341,7 +341,7 @@ Partial Public Class Funciones
             Next
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, (Err.Description))
+            MsgBox("Error numero: " & Err.Number & " " & Err.Description)
         End Try
     End Sub
 End Class
