@@ -93,7 +93,7 @@ Partial Public Class Funciones
             Next
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number,
+            MsgBox("Error numero: " & Err.Number & " " &
                            Err.Description)
         End Try
 
@@ -303,7 +303,7 @@ Partial Public Class Funciones
 
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number,
+            MsgBox("Error numero: " & Err.Number & " " &
                            Err.Description)
         End Try
 
@@ -423,7 +423,7 @@ Partial Public Class Funciones
             Next
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number,
+            MsgBox("Error numero: " & Err.Number & " " &
                            Err.Description)
         End Try
 
