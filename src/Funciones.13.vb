@@ -265,8 +265,8 @@ Partial Public Class Funciones
                             End If
 
                         Case "Entrega_cliente_Dosier"
-                            If dgv.Columns.Contains("Fin mecanico") Then
-                                .DisplayIndex = dgv.Columns("Fin mecanico").DisplayIndex + 1
+                            If dgv.Columns.Contains("Fin_mecanico") Then
+                                .DisplayIndex = dgv.Columns("Fin_mecanico").DisplayIndex + 1
                             End If
 
 
