@@ -49,7 +49,7 @@ Partial Public Class Funciones
         Catch ex As Exception
             ' Any error stops the pass partway through. Rows and columns already handled keep
             ' their new settings.
-            MsgBox("Error numero: ", Err.Number, Err.Description)
+            MsgBox("Error numero: " & Err.Number & " - " & Err.Description)
         End Try
     End Sub
 
@@ -76,8 +76,10 @@ Partial Public Class Funciones
                 column.FillWeight = 100
                 column.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
                 Select Case column.HeaderText
-                    Case "precio_unitario", "importe", "cantidad"
+                    Case "precio_unitario", "importe"
                         column.DefaultCellStyle.Format = "c2"
+                        column.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
+                    Case "cantidad"
                         column.DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
                     Case "descripcion"
                         column.FillWeight = 800
@@ -86,7 +88,7 @@ Partial Public Class Funciones
                 If column.HeaderText.ToString = "id_preciario" Or column.HeaderText.ToString = "id_linea" Or column.HeaderText.ToString = "clasificacion_linea" Then column.Visible = False
             Next
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, Err.Description)
+            MsgBox("Error numero: " & Err.Number & " - " & Err.Description)
         End Try
     End Sub
 
@@ -119,7 +121,7 @@ Partial Public Class Funciones
 
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, Err.Description)
+            MsgBox("Error numero: " & Err.Number & " - " & Err.Description)
         End Try
     End Sub
 
@@ -224,7 +226,7 @@ Partial Public Class Funciones
 
 
         Catch ex As Exception
-            MsgBox("Error numero: ", Err.Number, Err.Description)
+            MsgBox("Error numero: " & Err.Number & " - " & Err.Description)
         End Try
     End Sub
 
