@@ -202,6 +202,7 @@ Partial Public Class Funciones
                             Next
                         End If
                     Next
+                    If id_isometrico = -1 Then GoTo fin
                     campo_cod = "cod_union"
                     dt.Columns.Add(campo_cod)
                     dt.Columns.Add("id_isometrico")
@@ -228,12 +229,12 @@ Partial Public Class Funciones
                             Next
                         End If
                     Next
+                    If id_isometrico = 0 Then GoTo fin
                     campo_cod = "cod_tramo"
                     dt.Columns.Add(campo_cod)
                     dt.Columns.Add("id_isometrico")
                     tabla = "gstpr_wm_tramos"
                     dt.Rows.Add(_auth_id, Now, nombre, id_isometrico)
-                    texto_add = "Se va a crear el tramo " & nombre & ". ¿Continuar?"
 
                     existe = existe_valor_en_tabla("SELECT " & campo_cod & " FROM " & tabla & " WHERE f_eliminar IS NULL AND " & campo_cod & " = '" & MySqlHelper.EscapeString(nombre) & "' AND id_isometrico = " & id_isometrico & ";")
             End Select
