@@ -163,6 +163,7 @@ Partial Public Class Funciones
                 Catch ex As Exception
 
                     MsgBox("Error numero: " & Err.Number & Err.Description)
+                    GoTo salir
                 End Try
 
 
@@ -344,6 +345,8 @@ WHERE p.f_eliminar IS NULL AND p.id_orden_fabricacion = " & id_orden_fabricacion
 
         If lista_opciones.Count = 0 Then
         Else
+            Dim img_anterior As Image = bt_orden.BackgroundImage
+            Dim font_anterior As Font = bt_orden.Font
             If e.Delta > 0 Then
                 orden -= 1
                 orden = IIf(orden < 0, lista_opciones.Count - 1, orden)
@@ -401,6 +404,8 @@ WHERE p.f_eliminar IS NULL AND p.id_orden_fabricacion = " & id_orden_fabricacion
 
                 End If
             End If
+            If img_anterior IsNot Nothing AndAlso img_anterior IsNot bt_orden.BackgroundImage Then img_anterior.Dispose()
+            If font_anterior IsNot bt_orden.Font AndAlso font_anterior.Size = 3 AndAlso font_anterior.Name = "Arial" Then font_anterior.Dispose()
         End If
 
 
