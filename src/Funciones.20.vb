@@ -49,8 +49,12 @@ Partial Public Class Funciones
         t_estados.Columns.Add("e_crear")
         t_estados.Columns.Add("f_crear")
         t_estados.Rows.Add(id_ot, t_estado, _auth_id, Now)
-        Dim id_ot_t_estado As Integer = Consulta_string("SELECT id_ot_estado FROM DodoM_ots_estados WHERE f_eliminar IS NULL AND id_ot = " & id_ot & ";", "id_ot_estado")
-        id_ot_t_estado = update_insert_select_tabla(t_estados, "DodoM_ots_estados", "id_ot_estado", id_ot_t_estado)
+        Dim id_ot_t_estado As String = Consulta_string("SELECT id_ot_estado FROM DodoM_ots_estados WHERE f_eliminar IS NULL AND id_ot = " & id_ot & ";", "id_ot_estado")
+        If id_ot_t_estado = "" Then
+            id_ot_t_estado = insert_tabla(t_estados, "DodoM_ots_estados")
+        Else
+            id_ot_t_estado = update_insert_select_tabla(t_estados, "DodoM_ots_estados", "id_ot_estado", id_ot_t_estado)
+        End If
         id_ot = ejecutar_update("UPDATE DodoM_ots SET id_ot_t_estado= " & t_estado & " WHERE id_ot = " & id_ot)
 
         Return id_ot_fecha

@@ -644,6 +644,12 @@ Public Class Trabajos_J86_J97
                 ' La primera Tnp del asunto lleva el número 1.
                 Buscar(Of RadioButton)(frm, "rb_tnp").Checked = True
                 Assert.Equal("1", Txt("SELECT IFNULL(numero_tnp,'') FROM DodoM_ots_tnps WHERE id_ot=@p0", CrearOt(frm, "TNP-" & asunto, dlg)))
+                ' Una orden sin fila de estado: guardar su fecha de inicio deja también su estado.
+                Dim tnp = Id("SELECT id_ot FROM DodoM_ots WHERE cod_ot=@p0 AND f_eliminar IS NULL", "TNP-" & asunto)
+                Bd.Ejecutar("DELETE FROM DodoM_ots_estados WHERE id_ot=@p0", tnp)
+                Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 5, 5)
+                Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
+                Assert.Equal("2|2", Txt("SELECT CONCAT(o.id_ot_t_estado,'|',e.id_ot_t_estado) FROM DodoM_ots o JOIN DodoM_ots_estados e ON e.id_ot=o.id_ot AND e.f_eliminar IS NULL WHERE o.id_ot=@p0", tnp))
             Finally
                 frm.Close()
             End Try
