@@ -126,6 +126,7 @@ Public Class Desglose_ejecutado
         ' shares one column.
         table = f.Consulta_datatable("SET @sql =NULL;
 SET @id_ot =" & Val(id_ot) & ";
+SET SESSION group_concat_max_len = @@max_allowed_packet;
 SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN b.fecha = ""', a.fecha, '"" THEN b.cantidad ELSE NULL END) AS ""', a.fecha, '""' )) INTO @sql 
 FROM (SELECT DISTINCT CONCAT(LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0), '-', LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0)) AS fecha
 FROM DodoM_norravex_ce_ejecutado as j WHERE j.f_eliminar IS NULL AND j.id_ot = @id_ot ORDER BY LPAD(EXTRACT(MONTH FROM j.f_ejecutar), 2, 0) ASC, LPAD(EXTRACT(DAY FROM j.f_ejecutar), 2, 0) ASC) as a;

@@ -40,9 +40,10 @@ Partial Public Class Funciones
                 End If
             Next
         Next
+        If epicId.Length = 0 Then Return 0
         epicId = epicId.Substring(0, epicId.Length - 1)
         Dim l_campos As String
-        Dim sql_duplicado As String
+        Dim sql_duplicado As String = ""
         Try
             l_campos = string_campos_schema(tabla, campo_id)
             Dim fecha As String = "'" & Strings.Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
@@ -79,6 +80,7 @@ Partial Public Class Funciones
                 End If
             Next
         Next
+        If cod_ids_originales.Length = 0 Then Return lista_hsh_tiene_cambios
         cod_ids_originales = cod_ids_originales.Substring(0, cod_ids_originales.Length - 1)
 
         Dim l_campos As String = string_campos_schema(tabla, campo_id)
@@ -91,7 +93,7 @@ Partial Public Class Funciones
 
             For Each row In dt_hijas_id_old.Rows
                 hsh_final_temp.Clear()
-                If hsh_item_temp.ContainsValue(row(campo_id)) Then
+                If Convert.ToString(hsh_item_temp(campo_id)) = Convert.ToString(row(campo_id)) Then
                     For i3 = 0 To dt_hijas_id_old.Columns.Count - 1
                         hsh_final_temp.Add(dt_hijas_id_old.Columns.Item(i3).ColumnName, row(i3))
                     Next
@@ -120,7 +122,7 @@ Partial Public Class Funciones
     End Function
 
     Public Function insert_select_multiple_tabla(lista_hsh As List(Of Hashtable), tabla As String, campo_id As String, id As Integer) As Integer
-        Dim sql_duplicado As String
+        Dim sql_duplicado As String = ""
         Try
             Dim l_campos As String = string_campos_schema(tabla, campo_id)
             Dim values As String = ""
@@ -156,6 +158,7 @@ Partial Public Class Funciones
 SET @inicio ='" & escapar_literal(f_inicio) & "';
 SET @fin ='" & escapar_literal(f_fin) & "';
 SET @id_ot = " & id_ot & ";
+SET SESSION group_concat_max_len = @@max_allowed_packet;
 SELECT GROUP_CONCAT(DISTINCT CONCAT('sum(CASE WHEN b.fecha = ""', a.fecha, '"" THEN b.horas ELSE 0 END) AS ""', a.fecha, '""')) INTO @sql 
 FROM (SELECT DISTINCT CONCAT(LPAD(EXTRACT(YEAR FROM p.fecha), 4, 0), '-', LPAD(EXTRACT(MONTH FROM p.fecha), 2, 0), '-', LPAD(EXTRACT(DAY FROM p.fecha), 2, 0)) AS fecha
 FROM DodoM_partes_horas as p WHERE fecha BETWEEN @inicio AND @fin ORDER BY LPAD(EXTRACT(YEAR FROM p.fecha), 4, 0) ASC, LPAD(EXTRACT(MONTH FROM p.fecha), 2, 0) ASC, LPAD(EXTRACT(DAY FROM p.fecha), 2, 0) ASC) as a;
@@ -217,6 +220,7 @@ DEALLOCATE PREPARE stmt;"
 SET @inicio ='" & escapar_literal(f_inicio) & "';
 SET @fin ='" & escapar_literal(f_fin) & "';
 SET @id_ot = " & id_ot & ";
+SET SESSION group_concat_max_len = @@max_allowed_packet;
 SELECT GROUP_CONCAT(DISTINCT CONCAT('sum(CASE WHEN b.fecha = ""', a.fecha, '"" THEN b.c_ejecutado ELSE 0 END) AS ""', a.fecha, '""')) INTO @sql 
 FROM (SELECT DISTINCT CONCAT(LPAD(EXTRACT(YEAR FROM p.f_ejecutar), 4, 0), '-', LPAD(EXTRACT(MONTH FROM p.f_ejecutar), 2, 0), '-', LPAD(EXTRACT(DAY FROM p.f_ejecutar), 2, 0)) AS fecha
 FROM DodoM_norravex_ce_ejecutado as p WHERE p.f_ejecutar BETWEEN @inicio AND @fin ORDER BY LPAD(EXTRACT(YEAR FROM p.f_ejecutar), 4, 0) ASC, LPAD(EXTRACT(MONTH FROM p.f_ejecutar), 2, 0) ASC, LPAD(EXTRACT(DAY FROM p.f_ejecutar), 2, 0) ASC) as a;
@@ -254,7 +258,7 @@ DEALLOCATE PREPARE stmt;"
             cont_forms = cont_forms + 1
         Next
 
-        If forms_abiertos = cont_forms Then resultado = True
+        If cont_forms_con_ot > 0 Then resultado = True
 
         Return resultado
     End Function
