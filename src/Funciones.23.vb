@@ -121,11 +121,11 @@ WHERE ue.f_eliminar IS NULL AND l.id_asunto = " & _asunto & ";"
                 Dim key1 As Object = HashTable1_keys.Current
                 Dim key2 As Object = HashTable2_keys.Current
 
-                If key1 IsNot key2 Then CompareHashtables = False : Exit For
+                If Not HashTable2.ContainsKey(key1) Then CompareHashtables = False : Exit For
 
                 'compare the values instead.
 
-                If HashTable1.Item(key1).ToString <> HashTable2.Item(key2).ToString Then
+                If HashTable1.Item(key1).ToString <> HashTable2.Item(key1).ToString Then
                     CompareHashtables = False : Exit For
                 End If
 
@@ -171,7 +171,10 @@ LEFT JOIN DodoM_certificacion_revisiones as r on r.id_cert_revision=l.id_cert_re
 LEFT JOIN DodoM_certificacion_a_origen as c on c.id_certificacion=r.id_certificacion 
 LEFT JOIN gstpr_prod_preciario as p on p.id_preciario=l.id_preciario 
 LEFT JOIN DodoM_ots as o on o.id_ot=l.id_ot AND o.f_eliminar IS NULL
-WHERE l.f_eliminar IS NULL AND l.id_cert_revision IN (" & refIds & ")) as b GROUP BY b.id_ot, b.id_preciario');")
+WHERE l.f_eliminar IS NULL AND l.id_cert_revision IN (" & refIds & ")) as b GROUP BY b.id_ot, b.id_preciario');
+PREPARE stmt FROM @sql;
+EXECUTE stmt;
+DEALLOCATE PREPARE stmt;")
 
         Return tabla_comparar
     End Function
@@ -186,7 +189,7 @@ WHERE l.f_eliminar IS NULL AND l.id_cert_revision IN (" & refIds & ")) as b GROU
         End If
 
         For Each row In dt.Rows
-            If Not row(li) = row(col) Then
+            If Not Object.Equals(row(li), row(col)) Then
                 real_income = False
                 Exit For
             End If
@@ -299,7 +302,7 @@ GROUP BY o.id_ot;"
 		INNER JOIN (SELECT o.id_ot, o.cod_ot, count(o.cod_ot) as cuenta 
         FROM DodoM_ots as o WHERE  o.f_eliminar IS NULL AND o.id_asunto IN (SELECT id_asunto FROM DodoM_contrato_cliente WHERE id_proceso_seleccion=@id_proceso_seleccion) 
         GROUP BY o.cod_ot HAVING cuenta=1 ) AS o ON o.cod_ot=d.`NOT`
-		SET d.`id_ot`=o.id_ot WHERE d.`id_ot` NOT IN (SELECT DISTINCT d.`id_ot` FROM DodoM_norravex_descarga_certificaciones as d WHERE d.`id_ot` IS NOT NULL AND d.f_eliminar IS NULL);"
+		SET d.`id_ot`=o.id_ot WHERE (d.`id_ot` IS NULL OR d.`id_ot` NOT IN (SELECT x.`id_ot` FROM (SELECT DISTINCT d2.`id_ot` FROM DodoM_norravex_descarga_certificaciones as d2 WHERE d2.`id_ot` IS NOT NULL AND d2.f_eliminar IS NULL) AS x));"
         Return actualizar_ot_str
     End Function
     Function consulta_actualizar_descarga_cliente_con_ot_por_numero_certificacion(id_proceso_seleccion As String) As String
