@@ -75,7 +75,7 @@ Partial Public Class Funciones
                                         "LEFT JOIN rc on rc.id_asunto=cc.id_asunto" & vbCrLf &
                                         "LEFT JOIN ct on ct.id_asunto=cc.id_asunto" & vbCrLf &
                                         "WHERE cc.f_eliminar IS NULL AND cc.imprimir = 1 AND cc.id_proceso_seleccion = @id_proceso_seleccion" & vbCrLf &
-                                        "GROUP BY p.id_asunto"
+                                        "GROUP BY cc.id_asunto"
         Return consulta
     End Function
     Public Function consulta_resumen_econominco(ByVal listado As Integer) As String
@@ -120,7 +120,7 @@ Partial Public Class Funciones
                             "LEFT JOIN asuntos as a on a.id_asunto=cc.id_asunto" & vbCrLf &
                             "LEFT JOIN rc on rc.id_asunto=cc.id_asunto" & vbCrLf &
                             "WHERE cc.f_eliminar IS NULL AND cc.imprimir = 1 AND cc.id_proceso_seleccion = " & listado & vbCrLf &
-                            "GROUP BY p.id_asunto"
+                            "GROUP BY cc.id_asunto"
         Return consulta
     End Function
 
@@ -263,7 +263,7 @@ Partial Public Class Funciones
                                 "WHERE rqri.f_eliminar IS NULL GROUP BY rqri.id_end_requerido) as rqri on rqri.id_end_requerido=rq.id_end_requerido" & vbCrLf &
                                 "LEFT JOIN (SELECT sc.id_end_requerido, COUNT(sc.id_sector_rx) as sectores_por_union_end, sum(IF(sc.resultado=1, 1, 0)) as sectores_ok_por_union_end, sum(IF(sc.resultado<>1 AND NOT ISNULL(sc.id_end_requerido_r_i), 1, 0)) as sectores_rechazados, IF(sum(IF(sc.resultado<>1 AND NOT ISNULL(sc.id_end_requerido_r_i),1,0))>0, 1, 0) as end_rechazado FROM gstpr_wm_end_sectores as sc WHERE sc.f_eliminar IS NULL GROUP BY sc.id_end_requerido ) as sc on sc.id_end_requerido=rq.id_end_requerido" & vbCrLf &
                                 "LEFT JOIN gstpr_wm_isometricos as i on i.id_isometrico=u.id_isometrico AND i.f_eliminar IS NULL" & vbCrLf &
-                                "WHERE u.f_eliminar IS NULL  AND i.id_asunto = " & _asunto & vbCrLf &
+                                "WHERE u.f_eliminar IS NULL  AND i.id_asunto = " & _asunto & " AND u.id_isometrico IN (SELECT ti.id_isometrico FROM (" & Me.consulta_isometricos_por_tarea(id_tipificado_tarea) & ") as ti)" & vbCrLf &
                                 "window w as (PARTITION BY u.id_union)) as a" & vbCrLf &
                                 "LEFT JOIN gstpr_wm_datos_caracteristicas_union AS c ON c.id_union = a.id_union AND c.f_eliminar IS NULL AND c.id_caracteristica = 18 " & vbCrLf &
                                 "LEFT JOIN (SELECT c.id_union, if(tu.cuenta_soldadas=1, 'Soldada', if(tu.cuenta_roscadas=1, 'Roscada', if(tu.cuenta_soportes=1, 'Soporte', ''))) as cuenta_suma FROM gstpr_wm_datos_caracteristicas_union AS c LEFT JOIN gstpr_iso_tipo_union as tu on tu.id_tipo_union=c.id_valor WHERE c.id_caracteristica=18) as tu on tu.id_union=a.id_union" & vbCrLf &
@@ -296,6 +296,7 @@ Partial Public Class Funciones
             Dim tlp As New TableLayoutPanel
             tlp = CType(ctrl, TableLayoutPanel)
             gb.Controls.Remove(tlp)
+            tlp.Dispose()
             ' Stops after the first removal, so only one earlier panel is taken out per call.
             Exit For
         Next
