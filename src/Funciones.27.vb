@@ -166,7 +166,7 @@ f_eliminar IS NULL AND id_union IN (" & ruta & ");")
 			Case 3
 				Dim lista_uniones = New List(Of String)
 				lista_uniones = consulta_lista_string_campo_definido("SELECT id_union FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_circuito = " & circuito & ";", "id_union")
-				sql_case = " HAVING n.id_union IN (" & String.Join(",", lista_uniones) & ") "
+				sql_case = " HAVING id_union IN (" & If(lista_uniones.Count = 0, "NULL", String.Join(",", lista_uniones)) & ") "
 		End Select
 
 		Dim sql_switch_iso As String = ""
