@@ -247,13 +247,13 @@ FROM DodoM_mediciones_combinaciones as c
 LEFT JOIN DodoM_mediciones_grupo_diametro_datos as dd on dd.id_grupo_diametro=c.id_grupo_diametro and dd.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_grupo_tipo_union_datos as dt on dt.id_grupo_tipo_union=c.id_grupo_tipo_union and dt.f_eliminar IS NULL
 LEFT JOIN gstpr_wm_ubicacion as du on du.id_ubicacion=c.id_ubicacion 
-LEFT JOIN DodoM_mediciones_grupo_schedule_datos as ds on ds.id_grupo_schedule=c.id_grupo_schedule and dd.f_eliminar IS NULL
+LEFT JOIN DodoM_mediciones_grupo_schedule_datos as ds on ds.id_grupo_schedule=c.id_grupo_schedule and ds.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_grupo_rating_datos as dr on dr.id_grupo_rating=c.id_grupo_rating and dr.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_grupo_materiales_datos as dm on dm.id_grupo_materiales=c.id_grupo_materiales and dm.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_grupo_tipo_equipo_datos as de on de.id_grupo_tipo_equipo=c.id_grupo_tipo_equipo and de.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_grupo_unidad_medida_datos as dg on dg.id_grupo_unidad_medida=c.id_grupo_unidad_medida and dg.f_eliminar IS NULL
 LEFT JOIN DodoM_mediciones_combinaciones_preciario as dp on dp.id_combinaciones=c.id_combinaciones and dp.f_eliminar IS NULL
-WHERE " & changeNombre & ";")
+WHERE " & changeNombre & " GROUP BY c.id_combinaciones;")
 
 
         Dim ListTablecombinaciones As New List(Of Hashtable)
@@ -261,8 +261,8 @@ WHERE " & changeNombre & ";")
 
         For Each _combi In data_combinaciones.Rows
 
-            ' When nothing matches, the aggregate row still comes back with a NULL id, and the
-            ' method leaves before any query or insert.
+            ' A row with a NULL id means no combination matched, and the method leaves before
+            ' any query or insert.
             If IsDBNull(_combi("id_combinaciones")) Then
                 Return returnvalue
             End If
@@ -285,6 +285,10 @@ WHERE " & changeNombre & ";")
 
 
         Next
+
+        If ListTablecombinaciones.Count = 0 Then
+            Return returnvalue
+        End If
 
         Dim strGR As String = ""
         Dim listGR As New List(Of Hashtable)
@@ -338,7 +342,9 @@ WHERE " & changeNombre & ";")
 
         Dim table_2 As New DataTable
 
-        table_2 = lfunca.Consulta_datatable(queqry_2)
+        If list_id_combinaciones.Count > 0 Then
+            table_2 = lfunca.Consulta_datatable(queqry_2)
+        End If
 
         For Each _datahash In table_2.Rows
             Dim ht_temp As New Hashtable
