@@ -555,8 +555,8 @@ Partial Public Class Funciones
         Dim c1 As Integer = 0
 
         For Each p As DictionaryEntry In htb
-            Dim key As String = htb.Keys(c1)
-            Dim value As String = CStr(htb.Values(c1)).ToString()
+            Dim key As String = CStr(p.Key)
+            Dim value As String = CStr(p.Value).ToString()
 
             If value <> "-1" Then
                 If dt_result.Rows.Count = 0 Then
@@ -681,7 +681,7 @@ Partial Public Class Funciones
     ''' </summary>
     Public Function existe_categoria_empleado_asunto(cod_empleado As Integer, id_asunto As Integer) As Boolean
         Dim existe As Boolean = False
-        Dim id As String = Consulta_string("SELECT id_categoria_cliente_asunto FROM DodoM_categoria_cliente_asunto WHERE f_eliminar IS NULL AND cod_empleado = " & cod_empleado & " AND id_asunto = " & _asunto, "id_categoria_cliente_asunto")
+        Dim id As String = Consulta_string("SELECT id_categoria_cliente_asunto FROM DodoM_categoria_cliente_asunto WHERE f_eliminar IS NULL AND cod_empleado = " & cod_empleado & " AND id_asunto = " & id_asunto, "id_categoria_cliente_asunto")
         If id <> "" AndAlso IsNumeric(Integer.Parse(id)) Then
             existe = True
         End If
