@@ -315,7 +315,7 @@ ORDER BY linea_completa, i.id_isometrico;"
 
         ' The subquery must return at most one row, so an employee in several active groups makes
         ' the query fail.
-        Dim str_sql = "SELECT cod_empleado FROM DodoM_grupos_empleados WHERE agrup_ver_partes = (SELECT agrup_ver_partes FROM DodoM_grupos_empleados WHERE f_eliminar IS NULL AND cod_empleado = " & id_empleado & ");"
+        Dim str_sql = "SELECT cod_empleado FROM DodoM_grupos_empleados WHERE f_eliminar IS NULL AND agrup_ver_partes = (SELECT agrup_ver_partes FROM DodoM_grupos_empleados WHERE f_eliminar IS NULL AND cod_empleado = " & id_empleado & ");"
         Dim dt As New DataTable
         dt = Consulta_datatable(str_sql)
 

@@ -866,18 +866,26 @@ Public Class Trabajos_J86_J97
                 Using dlg As New Dialogos()
                     Dim horas = AbrirHoras(p)
                     Dim parte As Integer
+                    Dim grupo As Integer = 0
                     Try
                         parte = GuardarParte(horas, p, New Date(2025, 6, 12))
                         ' Un parte cuya única línea se quitó no queda pendiente de aprobar.
                         Dim vacio = Nuevo("DodoM_partes_horas", "fecha, responsable, e_crear", New Date(2025, 6, 13), p.Jefe, Usuario)
                         Nuevo("DodoM_estados_parte", "id_parte, id_tipo_estado", vacio, 1)
                         Nuevo("DodoM_partes_horas_datos", "id_parte, cod_empleado, id_ot, id_subasunto, id_tipo_hora, hr, hcl, f_eliminar", vacio, p.Operario, p.Ot, p.Subasunto, 1, 8, 8, Now)
+                        ' El parte de un compañero que ya salió del grupo del usuario no se le muestra.
+                        grupo = Nuevo("DodoM_grupos_empleados", "cod_empleado, agrup_ver_partes", Usuario, "J95-" & p.Asunto)
+                        Nuevo("DodoM_grupos_empleados", "cod_empleado, agrup_ver_partes, f_eliminar", p.Operario, "J95-" & p.Asunto, Now)
+                        Dim ajeno = Nuevo("DodoM_partes_horas", "fecha, responsable, e_crear", New Date(2025, 6, 14), p.Operario, p.Operario)
+                        Nuevo("DodoM_estados_parte", "id_parte, id_tipo_estado", ajeno, 1)
+                        Nuevo("DodoM_partes_horas_datos", "id_parte, cod_empleado, id_ot, id_subasunto, id_tipo_hora, hr, hcl", ajeno, p.Operario, p.Ot, p.Subasunto, 1, 8, 8)
                         ' «Aprobar / Cerrar» abre la aprobación de partes.
                         Ctl(Of Button)(horas, "bt_aprobar_cerrar").PerformClick()
                         Dim ap = Application.OpenForms.OfType(Of AprobarPartes)().Single()
                         Esperar()
                         Dim pendientes = Ctl(Of GroupBox)(ap, "gb_partes_ptes")
                         Assert.DoesNotContain(Todos(Of Button)(pendientes), Function(b) b.Name = vacio.ToString())
+                        Assert.DoesNotContain(Todos(Of Button)(pendientes), Function(b) b.Name = ajeno.ToString())
                         ' Cerrar sin aprobar se rechaza.
                         ClicRaton(Todos(Of Button)(pendientes).Single(Function(b) b.Name = parte.ToString()))
                         Ctl(Of Button)(ap, "bt_cerrar").PerformClick()
@@ -900,6 +908,7 @@ Public Class Trabajos_J86_J97
                         Ctl(Of Button)(horas, "bt_eliminar_parte").PerformClick()
                         Assert.True(dlg.Contiene("no puede eliminarlo"))
                     Finally
+                        Bd.Ejecutar("UPDATE DodoM_grupos_empleados SET f_eliminar = NOW() WHERE id_grupo_empleado = @p0", grupo)
                         horas.Close()
                     End Try
                 End Using
