@@ -196,6 +196,9 @@ WHERE i.f_eliminar IS NULL AND i.id_end_informe IN (" & String.Join(",", cod_end
 
         If list_upd_end_informes_uploads.Count <> 0 Then
             respinsert = update_insert_select_multiple_tabla(list_upd_end_informes_uploads, "wm_uploads_informes_laboratorio", "id_upload_informe")
+            If respinsert > 0 Then
+                estado_informe = True
+            End If
         End If
 
         If hash_file = True Then
@@ -222,7 +225,7 @@ WHERE i.f_eliminar IS NULL AND i.id_end_informe IN (" & String.Join(",", cod_end
     End Function
 
     Async Function insert_multiple_tabla_prueba_returning(lista_hsh As List(Of Hashtable), tabla As String) As Task(Of DataTable)
-        Dim dt_result As DataTable
+        Dim dt_result As New DataTable
         Dim sqlInsert As String = Nothing
         Dim hashTabla As New Hashtable()
         Dim m_hash_relacion As New Hashtable
