@@ -47,6 +47,7 @@ Partial Public Class Funciones
             Dim dt_antes = Consulta_datatable(sql2)
 
             Dim dt_update = Await returning_update_multiple(lista_hsh, tabla, campo_id, dt_antes, procedimiento)
+            If dt_update Is Nothing Then Return Nothing
             dt_update.TableName = "Actualizados"
             ds.Tables.Add(dt_update.Copy)
 
