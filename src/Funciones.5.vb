@@ -107,6 +107,7 @@ LEFT JOIN gstpr_wm_end_informes as i on i.id_end_informe=ri.id_end_informe and i
                                 Else
                                     requerido.Add("id_end_remesa", Nothing)
                                 End If
+                                Exit For
                             End If
                         Next
                     Else
