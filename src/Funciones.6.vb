@@ -316,9 +316,8 @@ Partial Public Class Funciones
     End Function
 
     ''' <summary>
-    ''' Only unions with both a welding date and an assembly date count, since the WHERE tests
-    ''' columns of both joins. COUNT(u.id_union) counts joined rows, while the DISTINCT counts count
-    ''' each union once.
+    ''' Every union of the drawings counts in the total; a union counts as assembled or welded only
+    ''' when the matching date is set. Each count counts each union once.
     ''' </summary>
     Public Function consulta_avances_produccion_fabricacion_soldadura(ByVal id_isometrico As String, ByVal total As Integer) As String
         Dim consulta As String = ""
@@ -326,13 +325,13 @@ Partial Public Class Funciones
         Dim filtro_end As String = ""
 
         consulta = "SELECT
-COUNT(u.id_union) as Total_uniones
+COUNT(DISTINCT u.id_union) as Total_uniones
 , COUNT(DISTINCT m.id_union) as Total_fabricadas
 , COUNT(DISTINCT s.id_union) as Total_soldadas
 FROM gstpr_wm_uniones as u
-LEFT JOIN gstpr_wm_datos_produccion_union_1soldadores as s on s.id_union=u.id_union AND s.f_eliminar IS NULL
-LEFT JOIN gstpr_wm_datos_produccion_union_2montadores as m on m.id_union=u.id_union AND m.f_eliminar IS NULL
-WHERE u.f_eliminar IS NULL AND s.fecha_soldado IS NOT NULL AND m.fecha_armado IS NOT NULL AND u.id_union 
+LEFT JOIN gstpr_wm_datos_produccion_union_1soldadores as s on s.id_union=u.id_union AND s.f_eliminar IS NULL AND s.fecha_soldado IS NOT NULL
+LEFT JOIN gstpr_wm_datos_produccion_union_2montadores as m on m.id_union=u.id_union AND m.f_eliminar IS NULL AND m.fecha_armado IS NOT NULL
+WHERE u.f_eliminar IS NULL AND u.id_union 
 IN (SELECT id_union FROM gstpr_wm_uniones WHERE id_isometrico IN (" + id_isometrico + "));"
 
         Return consulta
