@@ -256,7 +256,7 @@ Partial Public Class Funciones
                 ' This needs an f_anular column. If the grid has none, the lookup throws and the
                 ' catch shows the error box instead. A hidden f_anular column still holds its
                 ' values, so hiding it in another handler does not stop this check.
-                If IsDBNull(row.Cells("f_anular").Value) = False Then
+                If row.IsNewRow = False AndAlso IsDBNull(row.Cells("f_anular").Value) = False Then
                     ' Cell styles set in the loop above take precedence over the row's default
                     ' style, so cells at 100,00 or 0,00 keep their own colour inside a red row.
                     row.DefaultCellStyle.BackColor = Color.Red
