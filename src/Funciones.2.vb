@@ -18,6 +18,7 @@ Partial Public Class Funciones
         End SyncLock
         Dim dt_campos As New DataTable
         dt_campos = Consulta_datatable("SELECT COLUMN_NAME, DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA='intranet' and IS_GENERATED = 'NEVER' AND TABLE_NAME = '" & tabla & "'")
+        If dt_campos Is Nothing Then Return ""
         text_campos = ""
         For Each row As DataRow In dt_campos.Rows
             If Not row.Item("COLUMN_NAME") = campo_id Then
@@ -35,6 +36,7 @@ Partial Public Class Funciones
     Public Function string_campos_schema2(tabla As String, campo_id As String) As String
         Dim dt_campos As New DataTable
         dt_campos = Consulta_datatable("SELECT COLUMN_NAME, DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA='intranet' and IS_GENERATED = 'NEVER' AND TABLE_NAME = '" & tabla & "'")
+        If dt_campos Is Nothing Then Return ""
         Dim text_campos As String
         text_campos = ""
         For Each row As DataRow In dt_campos.Rows

@@ -179,26 +179,29 @@ Partial Public Class Funciones
     Public Function Consulta_string(ByVal sql As String, ByVal campo As String) As String
         Dim resultado As String = ""
         Dim objConexion As New Conexion
-        Dim data2 As MySqlDataReader
-        If Not objConexion.IsOpen Then
-            objConexion.AbrirConexion(True)
-        End If
-
-        Dim myData As New MySqlDataAdapter(sql, objConexion.conexion)
-        data2 = objConexion.Consulta(sql)
-        If Not data2.HasRows Then
-            data2.Close()
-            objConexion.CerrarConexion()
-            Return ""
-        End If
-
-        While data2.Read
-            If Not IsDBNull(data2(campo)) Then
-                resultado = data2(campo)
+        Dim data2 As MySqlDataReader = Nothing
+        Dim myData As MySqlDataAdapter = Nothing
+        Try
+            If Not objConexion.IsOpen Then
+                objConexion.AbrirConexion(True)
             End If
-        End While
-        data2.Close()
-        objConexion.CerrarConexion()
+
+            myData = New MySqlDataAdapter(sql, objConexion.conexion)
+            data2 = objConexion.Consulta(sql)
+            If Not data2.HasRows Then
+                Return ""
+            End If
+
+            While data2.Read
+                If Not IsDBNull(data2(campo)) Then
+                    resultado = data2(campo)
+                End If
+            End While
+        Finally
+            If data2 IsNot Nothing Then data2.Close()
+            If myData IsNot Nothing Then myData.Dispose()
+            objConexion.CerrarConexion()
+        End Try
 
         Return resultado
     End Function
@@ -285,21 +288,24 @@ Partial Public Class Funciones
         End If
 
         Dim objConexion As New Conexion
-        Dim data2 As MySqlDataReader
-        If Not objConexion.IsOpen Then
-            objConexion.AbrirConexion(True)
-        End If
+        Dim data2 As MySqlDataReader = Nothing
+        Dim myData As MySqlDataAdapter = Nothing
+        Try
+            If Not objConexion.IsOpen Then
+                objConexion.AbrirConexion(True)
+            End If
 
-        Dim sql As String = "SELECT id_asunto FROM asuntos WHERE " & condicion
-        Dim myData As New MySqlDataAdapter(sql, objConexion.conexion)
-        data2 = objConexion.Consulta(sql)
-        If Not data2.HasRows Then
-            data2.Close()
-        Else
-            res = True
-            data2.Close()
-        End If
-        objConexion.CerrarConexion()
+            Dim sql As String = "SELECT id_asunto FROM asuntos WHERE " & condicion
+            myData = New MySqlDataAdapter(sql, objConexion.conexion)
+            data2 = objConexion.Consulta(sql)
+            If data2.HasRows Then
+                res = True
+            End If
+        Finally
+            If data2 IsNot Nothing Then data2.Close()
+            If myData IsNot Nothing Then myData.Dispose()
+            objConexion.CerrarConexion()
+        End Try
 
         Return res
     End Function
@@ -309,31 +315,35 @@ Partial Public Class Funciones
         Dim res As Integer = -1
 
         Dim objConexion As New Conexion
-        Dim data2 As MySqlDataReader
-        If Not objConexion.IsOpen Then
-            objConexion.AbrirConexion(True)
-        End If
+        Dim data2 As MySqlDataReader = Nothing
+        Dim myData As MySqlDataAdapter = Nothing
+        Try
+            If Not objConexion.IsOpen Then
+                objConexion.AbrirConexion(True)
+            End If
 
-        If sql.Substring(sql.Length - 1, 1) = ";" Then
-            sql &= " SELECT LAST_INSERT_ID()"
-        Else
-            sql &= "; SELECT LAST_INSERT_ID()"
-        End If
+            If sql.Substring(sql.Length - 1, 1) = ";" Then
+                sql &= " SELECT LAST_INSERT_ID()"
+            Else
+                sql &= "; SELECT LAST_INSERT_ID()"
+            End If
 
-        Dim myData As New MySqlDataAdapter(sql, objConexion.conexion)
-        data2 = objConexion.Consulta(sql)
-        If Not data2.HasRows Then
-            data2.Close()
-            res = -1
-        Else
-            While data2.Read
-                If Not IsDBNull(data2("LAST_INSERT_ID()")) Then
-                    res = data2("LAST_INSERT_ID()")
-                End If
-            End While
-            data2.Close()
-        End If
-        objConexion.CerrarConexion()
+            myData = New MySqlDataAdapter(sql, objConexion.conexion)
+            data2 = objConexion.Consulta(sql)
+            If Not data2.HasRows Then
+                res = -1
+            Else
+                While data2.Read
+                    If Not IsDBNull(data2("LAST_INSERT_ID()")) Then
+                        res = data2("LAST_INSERT_ID()")
+                    End If
+                End While
+            End If
+        Finally
+            If data2 IsNot Nothing Then data2.Close()
+            If myData IsNot Nothing Then myData.Dispose()
+            objConexion.CerrarConexion()
+        End Try
         Return res
     End Function
 
@@ -341,27 +351,31 @@ Partial Public Class Funciones
         Dim res As Integer = -1
 
         Dim objConexion As New Conexion
-        Dim data2 As MySqlDataReader
-        If Not objConexion.IsOpen Then
-            objConexion.AbrirConexion(True)
-        End If
+        Dim data2 As MySqlDataReader = Nothing
+        Dim myData As MySqlDataAdapter = Nothing
+        Try
+            If Not objConexion.IsOpen Then
+                objConexion.AbrirConexion(True)
+            End If
 
-        sql = sql.TrimEnd().TrimEnd(";"c) & "; SELECT LAST_INSERT_ID()"
+            sql = sql.TrimEnd().TrimEnd(";"c) & "; SELECT LAST_INSERT_ID()"
 
-        Dim myData As New MySqlDataAdapter(sql, objConexion.conexion)
-        data2 = objConexion.Consulta(sql)
-        If Not data2.HasRows Then
-            data2.Close()
-            res = -1
-        Else
-            While data2.Read
-                If Not IsDBNull(data2("LAST_INSERT_ID()")) Then
-                    res = data2("LAST_INSERT_ID()")
-                End If
-            End While
-            data2.Close()
-        End If
-        objConexion.CerrarConexion()
+            myData = New MySqlDataAdapter(sql, objConexion.conexion)
+            data2 = objConexion.Consulta(sql)
+            If Not data2.HasRows Then
+                res = -1
+            Else
+                While data2.Read
+                    If Not IsDBNull(data2("LAST_INSERT_ID()")) Then
+                        res = data2("LAST_INSERT_ID()")
+                    End If
+                End While
+            End If
+        Finally
+            If data2 IsNot Nothing Then data2.Close()
+            If myData IsNot Nothing Then myData.Dispose()
+            objConexion.CerrarConexion()
+        End Try
         Return res
     End Function
 
@@ -649,6 +663,9 @@ Partial Public Class Funciones
 
         Dim dt As New DataTable
         dt = Me.Consulta_datatable("SELECT COLUMN_NAME, DATA_TYPE FROM information_schema.COLUMNS WHERE TABLE_SCHEMA='intranet' and TABLE_NAME = '" & MySqlHelper.EscapeString(If(tabla, "")) & "'")
+        If dt Is Nothing Then
+            Return New Hashtable
+        End If
 
         Dim ht As New Hashtable
         For Each dr As DataRow In dt.Rows
