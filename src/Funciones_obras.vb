@@ -386,16 +386,18 @@ c.cod_repeticion_siguiente FROM gstpr_iso_repeticion_ensayos as r LEFT JOIN gstp
 
 
         'añadimos los valores a la lista
-        While dt_con.Read
-            valor = ""
-            valor = dt_con.Item(campo)
-            If Not lista_.Contains(valor) Then
-                lista_.Add(valor)
-            End If
-        End While
-
-        dt_con.Close()
-        o_sql.CerrarConexion()
+        Try
+            While dt_con.Read
+                valor = ""
+                valor = dt_con.Item(campo)
+                If Not lista_.Contains(valor) Then
+                    lista_.Add(valor)
+                End If
+            End While
+        Finally
+            dt_con.Close()
+            o_sql.CerrarConexion()
+        End Try
 
         Return lista_
 
