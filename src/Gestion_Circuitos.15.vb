@@ -66,18 +66,22 @@ Partial Public Class Gestion_Circuitos
         Cursor = Cursors.WaitCursor
         Try
             For Each id In ids
-                ' Circuits are generated one at a time off the UI thread, in the order they were
-                ' marked.
-                Dim res = Await Task.Run(Function() generador.Generar(id, soloVisibles))
-                If res.RutaPdf <> "" Then
-                    generados.Add(Path.GetFileName(res.RutaPdf) & " (" & res.SeccionesOk & " secciones)")
-                    ' Overwritten on each success, so the folder opened is the one of the last PDF
-                    ' generated.
-                    dirSalida = Path.GetDirectoryName(res.RutaPdf)
-                End If
-                If res.Avisos IsNot Nothing AndAlso res.Avisos.Count > 0 Then
-                    avisos.AddRange(res.Avisos.Select(Function(a) "Circ " & id & ": " & a))
-                End If
+                Try
+                    ' Circuits are generated one at a time off the UI thread, in the order they were
+                    ' marked.
+                    Dim res = Await Task.Run(Function() generador.Generar(id, soloVisibles))
+                    If res.RutaPdf <> "" Then
+                        generados.Add(Path.GetFileName(res.RutaPdf) & " (" & res.SeccionesOk & " secciones)")
+                        ' Overwritten on each success, so the folder opened is the one of the last PDF
+                        ' generated.
+                        dirSalida = Path.GetDirectoryName(res.RutaPdf)
+                    End If
+                    If res.Avisos IsNot Nothing AndAlso res.Avisos.Count > 0 Then
+                        avisos.AddRange(res.Avisos.Select(Function(a) "Circ " & id & ": " & a))
+                    End If
+                Catch ex As Exception
+                    avisos.Add("Circ " & id & ": " & ex.Message)
+                End Try
             Next
         Finally
             ' Restores the cursor even when a generation throws.
@@ -152,6 +156,7 @@ Partial Public Class Gestion_Circuitos
                 cms.Items.Add(crear_documento_menu)
                 cms.Show(bt, 0, bt.Height)
                 AddHandler crear_documento_menu.Click, AddressOf opciones_documentos_protocolo
+                AddHandler cms.Closed, Sub() Me.BeginInvoke(New MethodInvoker(AddressOf cms.Dispose))
             End If
         End If
     End Sub
