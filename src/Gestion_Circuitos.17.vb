@@ -278,6 +278,13 @@ Partial Public Class Gestion_Circuitos
             Dim reg_requerido_r_i_a_update As Hashtable
             Dim id_remesa As String = fila("id_end_remesa")
             Dim id_informe As String = fila("id_end_informe")
+            ' A line that kept its single existing report uses that report's id.
+            Dim id_informe_linea As String
+            If dic_cod_final_y_id_end_informe.ContainsKey(ling_comp) Then
+                id_informe_linea = dic_cod_final_y_id_end_informe(ling_comp)
+            Else
+                id_informe_linea = soldaduras(ling_comp).First(Function(s) Not String.IsNullOrWhiteSpace(s))
+            End If
             ' Both branches point the row at today's batch (id_end_remesa, not the row's own
             ' remesa) and at the line's report, and close it. Existing rows go through
             ' update_manteniendo_historico. Missing rows are inserted.
@@ -285,7 +292,7 @@ Partial Public Class Gestion_Circuitos
                 reg_requerido_r_i_a_insert = New Hashtable From {
                             {"id_end_requerido", end_requerido_union},
                             {"id_end_remesa", id_end_remesa},
-                            {"id_end_informe", dic_cod_final_y_id_end_informe(ling_comp)},
+                            {"id_end_informe", id_informe_linea},
                             {"cerrado", "1"},
                             {"e_crear", _auth_id},
                             {"f_crear", Now}
@@ -295,7 +302,7 @@ Partial Public Class Gestion_Circuitos
                 reg_requerido_r_i_a_update = New Hashtable From {
                             {"id_end_requerido_r_i", end_requerido_r_i},
                             {"id_end_remesa", id_end_remesa},
-                            {"id_end_informe", dic_cod_final_y_id_end_informe(ling_comp)},
+                            {"id_end_informe", id_informe_linea},
                             {"cerrado", "1"},
                             {"e_crear", _auth_id},
                             {"f_crear", Now}
