@@ -269,7 +269,7 @@ Partial Public Class Gestion_Circuitos
         _proporcionAjustada = True
         Try
             Dim maximo As Integer = split_medio.Height - split_medio.Panel2MinSize - split_medio.SplitterWidth
-            If maximo < split_medio.Panel1MinSize Then Return
+            If maximo < split_medio.Panel1MinSize Then Exit Try
             ' CInt rounds half to even: a height of 601 gives 300.
             Dim objetivo As Integer = CInt(split_medio.Height * 0.5)
             split_medio.SplitterDistance = Math.Max(split_medio.Panel1MinSize,
