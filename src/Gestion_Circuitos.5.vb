@@ -56,7 +56,7 @@ Partial Public Class Gestion_Circuitos
         If aActualizar.Count > 0 Then
             resultado = oFn.update_insert_select_multiple_tabla(aActualizar, "DodoM_circuitos_datos_pruebas", "id_circ_datos_prueba") > 0
         End If
-        If aInsertar.Count > 0 Then resultado = resultado AndAlso oFn.insert_multiple_tabla(aInsertar, "DodoM_circuitos_datos_pruebas") > 0
+        If aInsertar.Count > 0 Then resultado = (oFn.insert_multiple_tabla(aInsertar, "DodoM_circuitos_datos_pruebas") > 0) AndAlso resultado
         GuardarManometros(oFn, listaCircuitos)
         CircuitoAccionLog.Registrar(oFn, _auth_id, _asunto, circuitos.Select(Function(x) CInt(x)), "FICHA_PRUEBA", "GESTION", "DodoM_circuitos_datos_pruebas", DetalleFicha(presion))
         MsgBox(If(resultado, "Proceso concluido correctamente", "Se ha producido un error. Revisar proceso"))
