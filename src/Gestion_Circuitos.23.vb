@@ -333,6 +333,7 @@ Partial Public Class Gestion_Circuitos
                                                 For Each c In {"pulgadas", "pulgadas_sold"}
                                                     If dgv.Columns.Contains(c) Then dgv.Columns(c).DefaultCellStyle.Format = "N0"
                                                 Next
+                                                OcultarColumnasClave(dgv)
                                             End Sub
         ' Doble clic sobre una tarjeta elige ese circuito.
         AddHandler dgv.CellDoubleClick, Sub(s As Object, ev As DataGridViewCellEventArgs)
@@ -340,7 +341,6 @@ Partial Public Class Gestion_Circuitos
                                             Dim idC = EnteroCelda(dgv.Rows(ev.RowIndex), "id_circuito")
                                             If idC > 0 AndAlso _selCircuitos IsNot Nothing Then _selCircuitos.SeleccionarPorId(idC)
                                         End Sub
-        OcultarColumnasClave(dgv)
         InstalarMenuTareaRejilla(dgv)
         PorcentajeEndGridEstilo.AplicarPielGrid(dgv)
         tlp.Controls.Add(dgv, 0, 0)

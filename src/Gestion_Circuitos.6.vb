@@ -88,23 +88,30 @@ Partial Public Class Gestion_Circuitos
         ' it.
         dgc.DataSource = p.Consulta_datatable_sin_aviso(sql, 120)
 
+        Dim preparar As Action
         If conUniones Then
-            ' Column setup runs after DataSource is set, because the columns it looks up only
-            ' exist once the grid has generated them from the table.
-            PrepararColumnasUniones(dgc, ends)
+            preparar = Sub() PrepararColumnasUniones(dgc, ends)
             tlp.Controls.Add(CrearBarraUniones(), 0, 0)
             tlp.Controls.Add(dgc, 0, 1)
         ElseIf _modoGrid = ModoGrid.Materiales Then
-            PrepararColumnasMateriales(dgc)
+            preparar = Sub() PrepararColumnasMateriales(dgc)
             tlp.Controls.Add(dgc, 0, 0)
         Else
             ' Isométricos y spools se muestran como resumen.
-            PrepararColumnasResumen(dgc)
+            preparar = Sub() PrepararColumnasResumen(dgc)
             tlp.Controls.Add(dgc, 0, 0)
         End If
-        ' El identificador de cada fila (id_tramo, id_union…) va leído en
-        ' la consulta pero no se enseña.
-        OcultarColumnasClave(dgc)
+        ' The grid only generates its columns once it is bound inside the form, so the column
+        ' setup waits for the first bind that brings them, and runs once.
+        Dim preparada As Boolean = False
+        AddHandler dgc.DataBindingComplete, Sub()
+                                                If preparada OrElse dgc.Columns.Count = 0 Then Exit Sub
+                                                preparada = True
+                                                preparar()
+                                                ' El identificador de cada fila (id_tramo, id_union…) va leído en
+                                                ' la consulta pero no se enseña.
+                                                OcultarColumnasClave(dgc)
+                                            End Sub
         ' Menú contextual de tareas y faltas sobre la fila pulsada.
         InstalarMenuTareaRejilla(dgc)
         PorcentajeEndGridEstilo.AplicarPielGrid(dgc)

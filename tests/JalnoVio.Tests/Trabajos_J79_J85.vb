@@ -79,6 +79,11 @@ Public Class Trabajos_J79_J85
             Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlAnadirAlcance", Nothing, EventArgs.Empty))
             ' El isométrico pasa a la lista de isométricos del circuito.
             Assert.Equal(1, Circ.Campo(Of SelectorLista)(frm, "_selIsoCircuito").Total)
+            ' La tarjeta «Isométricos» lleva la rejilla al resumen por isométrico: títulos puestos y el id oculto.
+            Circ.Llamar(frm, "TarjetaPulsada", Circ.Campo(Of Dictionary(Of String, Panel))(frm, "_tarjetas")("c_isometricos"), EventArgs.Empty)
+            Dim dgvIsos = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
+            Assert.Equal("Isométrico", dgvIsos.Columns("isometrico").HeaderText)
+            Assert.False(dgvIsos.Columns("id_isometrico").Visible)
         End Using
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0 AND id_union IN (@p1,@p2)", c1, u1, u2)))
         Assert.IsType(Of DBNull)(Bd.Escalar("SELECT id_circuito FROM gstpr_wm_uniones WHERE id_union = @p0", u3))
@@ -327,6 +332,9 @@ Public Class Trabajos_J79_J85
             Dim dgv = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
             Dim filaC1 = dgv.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id_circuito").Value) = c1)
             Assert.Equal("33,3 %", CStr(filaC1.Cells("avance").Value))
+            ' Las tarjetas llevan sus títulos y no enseñan el id del circuito.
+            Assert.Equal("Circuito", dgv.Columns("cod_circuito").HeaderText)
+            Assert.False(dgv.Columns("id_circuito").Visible)
             ' Tarjeta END del circuito: los dos END de sus uniones vivas.
             Circ.Elegir(frm, c1)
             Assert.Equal("2", kpis("c_end_req").Text)
