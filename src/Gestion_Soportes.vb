@@ -384,6 +384,9 @@ Public Class Gestion_Soportes
                 End If
             End If
             Actualizar_resumen()
+        ElseIf id_iso > 0 AndAlso Not String.IsNullOrWhiteSpace(nombre_soporte_navegacion) Then
+            ' The line already shown was picked while a support navigation is pending.
+            Aplicar_navegacion_por_soporte_pendiente()
         End If
     End Sub
 
@@ -449,9 +452,9 @@ Public Class Gestion_Soportes
     End Function
 
     Private Function SqlIsometricosBuscador(Optional filtroNombreSoporte As String = Nothing) As String
-        ' Single quotes are doubled for the SQL literal. An empty or null filter lists every live
-        ' line of the asunto.
-        Dim nombre As String = (If(filtroNombreSoporte, "")).Trim().Replace("'", "''")
+        ' Backslashes and single quotes are doubled for the SQL literal. An empty or null filter
+        ' lists every live line of the asunto.
+        Dim nombre As String = (If(filtroNombreSoporte, "")).Trim().Replace("\", "\\").Replace("'", "''")
         If nombre.Length = 0 Then
             Return "SELECT id_isometrico AS id, cod_isometrico AS cod " &
                     "FROM gstpr_wm_isometricos " &
@@ -505,19 +508,12 @@ Public Class Gestion_Soportes
         id_tramo_navegacion = -1
         Limpiar_detalle_soporte()
 
-        ' With a single candidate line the line is chosen directly. On_isometrico_cambiado applies
-        ' pending navigation only when the line id changes, so the case where that line was
-        ' already shown is handled here.
+        ' With a single candidate line the line is chosen directly, and On_isometrico_cambiado
+        ' applies the pending navigation, also when that line was already shown.
         If isos_candidatas.Count = 1 Then
             Dim iso As IsoBuscador = isos_candidatas(0)
             id_tramo_navegacion = ResolverTramoUnicoSoporte(iso.idIso, nombre_soporte)
-            ' Must be read before Seleccionar_isometrico_en_buscador, which changes
-            ' id_isometrico_filtro.
-            Dim ya_era_ese_iso As Boolean = (id_isometrico_filtro = iso.idIso)
             Seleccionar_isometrico_en_buscador(iso.idIso, iso.codIso)
-            If ya_era_ese_iso Then
-                Aplicar_navegacion_por_soporte_pendiente()
-            End If
         Else
             ' With several candidate lines, the line search is limited to them and the navigation
             ' stays pending until the user picks one; On_isometrico_cambiado then applies it.
@@ -528,7 +524,7 @@ Public Class Gestion_Soportes
 
     Private Function IsometricosConSoporte(nombre As String) As List(Of IsoBuscador)
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim nSqlEsc As String = nombre.Replace("'", "''")
+        Dim nSqlEsc As String = nombre.Replace("\", "\\").Replace("'", "''")
         Dim dt As DataTable = funciones.Consulta_datatable("SELECT DISTINCT i.id_isometrico, i.cod_isometrico " &
             "FROM gstpr_wm_isometricos i INNER JOIN DodoM_soportes s ON s.id_isometrico = i.id_isometrico AND s.f_eliminar IS NULL " &
             "WHERE i.f_eliminar IS NULL AND i.id_asunto = " & _asunto.ToString(Globalization.CultureInfo.InvariantCulture) & " " &
@@ -549,7 +545,7 @@ Public Class Gestion_Soportes
     ''' </summary>
     Private Function ResolverTramoUnicoSoporte(idIso As Integer, nombre As String) As Integer
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim nSqlEsc As String = nombre.Replace("'", "''")
+        Dim nSqlEsc As String = nombre.Replace("\", "\\").Replace("'", "''")
         Dim dt As DataTable = funciones.Consulta_datatable("SELECT DISTINCT IFNULL(s.id_tramo, 0) AS id_tramo " &
             "FROM DodoM_soportes s WHERE s.f_eliminar IS NULL AND s.id_isometrico = " & idIso.ToString(Globalization.CultureInfo.InvariantCulture) & " " &
             "AND TRIM(s.nombre) = '" & nSqlEsc & "' AND IFNULL(s.id_tramo, 0) > 0")
@@ -719,6 +715,8 @@ Public Class Gestion_Soportes
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         For Each tlp In funciones.ObtenerControles(Of TableLayoutPanel)(gb)
             gb.Controls.Remove(tlp)
+            ' Disposed once the current event ends, because the clicked button may be inside it.
+            BeginInvoke(New Action(AddressOf tlp.Dispose))
         Next
     End Sub
 
@@ -1177,7 +1175,7 @@ Public Class Gestion_Soportes
         End If
 
         ' Names must be unique among live supports of the same line.
-        If funciones.existe_valor_en_tabla("SELECT id_soporte FROM DodoM_soportes WHERE f_eliminar IS NULL AND nombre = '" & nombre_soporte.Replace("'", "''") & "' AND id_isometrico = " & id_isometrico_filtro) Then
+        If funciones.existe_valor_en_tabla("SELECT id_soporte FROM DodoM_soportes WHERE f_eliminar IS NULL AND nombre = '" & nombre_soporte.Replace("\", "\\").Replace("'", "''") & "' AND id_isometrico = " & id_isometrico_filtro) Then
             MsgBox("Ya existe un soporte con ese nombre en el isométrico.")
             Exit Sub
         End If
