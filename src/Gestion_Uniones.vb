@@ -192,22 +192,24 @@ Public Class Gestion_Uniones
 
         'empezamos el proceso
         If codigo_boton <> "" Then
-            ' The new ids are taken as a consecutive range between two readings of the table's
-            ' AUTO_INCREMENT. If it reads 120 before the insert and 125 after, the ids are 120 to
-            ' 124. This holds only if the rows just inserted are the only ones that take ids
-            ' between the two reads.
-            Dim ultimo_ai As Integer = func.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='" & tabla & "'", "auto_increment")
+            ' The new ids are read back by the codes just inserted in this isometric, which the
+            ' checks above keep unique among the non-deleted unions.
             func.insert_multiple_tabla(lista_hash_uniones, tabla)
-            Dim siguiente_ai As Integer = func.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='" & tabla & "'", "auto_increment")
-            ' An unchanged AUTO_INCREMENT means no row was inserted. In that case no state, lock,
+            Dim lista_codigos As New List(Of String)
+            Dim parametros As New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id_isometrico", id_isometrico)}
+            For Each h As Hashtable In lista_hash_uniones
+                lista_codigos.Add("@cod" & lista_codigos.Count)
+                parametros.Add(New MySqlConnector.MySqlParameter(lista_codigos.Last, h("cod_union").ToString))
+            Next
+            Dim lista_id_union As New List(Of String)
+            For Each row As DataRow In func.Consulta_datatable_p("SELECT id_union FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico = @id_isometrico AND cod_union IN (" & String.Join(",", lista_codigos) & ");", parametros).Rows
+                lista_id_union.Add(row.Item("id_union").ToString)
+            Next
+            ' No id found means no row was inserted. In that case no state, lock,
             ' queue or refresh step runs, but the checkbox and motivo below are still reset.
-            If siguiente_ai = ultimo_ai Then
+            If lista_id_union.Count = 0 Then
                 MsgBox("Se ha producido un error durante el proceso, revise los datos.")
             Else
-                Dim lista_id_union As New List(Of String)
-                For i = ultimo_ai To siguiente_ai - 1
-                    lista_id_union.Add(i.ToString)
-                Next
                 'Insertamos en la tabla de estado 
                 func.añadir_estado_uniones("insert", lista_id_union, 1, "", DateTime.Now.ToString("yyyy-MM-dd"))
                 'Añadimos dado de descripcion en caso de ser nueva
@@ -381,6 +383,8 @@ Public Class Gestion_Uniones
         For Each ctr In func.ObtenerControles(Of TableLayoutPanel)(gb_uniones_uni)
             tlp = ctr
             gb_uniones_uni.Controls.Remove(tlp)
+            Dim tlp_viejo As TableLayoutPanel = tlp
+            Me.BeginInvoke(New Action(AddressOf tlp_viejo.Dispose))
             Exit For
         Next
         Dim txt_desplegable As String = ""
@@ -1015,15 +1019,16 @@ f_eliminar IS NULL AND id_union IN (" & text_uniones & ");")
                 Exit For
             End If
         Next
+        If e.RowIndex < 0 Then Exit Sub
         Dim id_uniones As String = dgw.Rows(e.RowIndex).Cells("id_union").Value
         For Each ctr In func.ObtenerControles(Of Button)(tlp_buttones_uniones)
             Dim btt As New Button
             btt = ctr
-            ' The grid row is matched against the id taken from the button Name, and the mark is
-            ' stored in Tag.
-            If func.id_dato(btt.Name) = id_uniones Then
+            ' The grid row is matched against the id taken from the button Text, and the mark is
+            ' stored in AccessibleDescription.
+            If func.id_dato(btt.Text) = id_uniones Then
                 btt.BackColor = Color.PaleGreen
-                btt.Tag = 1
+                btt.AccessibleDescription = "1"
             End If
         Next
     End Sub
@@ -1644,7 +1649,7 @@ f_eliminar IS NULL AND id_union IN (" & string_uniones & ");")
         Next
         Dim tlp_onfigurar As New TableLayoutPanel
         txt_desplegable_c = "SELECT id_caracteristica as id, cod_caracteristica as cod FROM gstpr_wm_caracteristicas WHERE id_elemento_general = 3 AND id_tipo_caracteristica IN (1,3,4) ORDER BY orden;"
-        txt_buscador_c = "SELECT id_caracteristica as id, cod_caracteristica as cod FROM gstpr_wm_caracteristicas WHERE id_elemento_general = 3 AND id_tipo_caracteristica IN (1,3,4) AND cod LIKE '%XXX%' ORDER BY orden;"
+        txt_buscador_c = "SELECT id_caracteristica as id, cod_caracteristica as cod FROM gstpr_wm_caracteristicas WHERE id_elemento_general = 3 AND id_tipo_caracteristica IN (1,3,4) AND cod_caracteristica LIKE '%XXX%' ORDER BY orden;"
         ' This variant takes no delegate list, so the click handlers are attached to each button
         ' by hand below. Selection is added before the values refresh so it runs first.
         tlp_onfigurar = func_crear.generar_tlp_completo_sin_acciones("", 5, 11, 1, txt_desplegable_c, 6, "tlp_configurar", 30, 12, txt_buscador_c)

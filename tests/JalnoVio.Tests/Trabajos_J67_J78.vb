@@ -658,6 +658,13 @@ Public Class Trabajos_J67_J78
                 dlg.Entradas.Enqueue("U2-N")
                 Pulsar(Buscar(Of Button)(frm, "bt_cambiar_nombre"))
                 Assert.Equal("U2-N", Txt("SELECT cod_union FROM gstpr_wm_uniones WHERE id_union=@p0", o.Uniones(1)))
+                ' Doble clic en la tabla de datos: en la cabecera no hace nada; en la fila de la primera unión la marca en la lista.
+                BotonId(gbU, o.Uniones(0)).AccessibleDescription = "0"
+                Dim dgvU = Todos(Of DataGridView)(frm).First(Function(g) g.Name = "dtg_datos_union")
+                Dim filaU = dgvU.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToInt32(r.Cells("id_union").Value) = o.Uniones(0)).Index
+                Invocar(frm, "marcar_uniones_desde_dgw", dgvU, New DataGridViewCellEventArgs(0, -1))
+                Invocar(frm, "marcar_uniones_desde_dgw", dgvU, New DataGridViewCellEventArgs(0, filaU))
+                Assert.Equal("1", BotonId(gbU, o.Uniones(0)).AccessibleDescription)
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error") OrElse t.StartsWith("Excepcion") OrElse t.StartsWith("Se ha producido"))
             Finally
                 frm.Close()
