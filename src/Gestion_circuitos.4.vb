@@ -141,7 +141,7 @@ Partial Public Class Gestion_Circuitos
             "WHERE f_eliminar IS NULL AND id_circuito = " & _idCircuitoFechas.ToString(Globalization.CultureInfo.InvariantCulture) &
             " AND id_circ_fechas = " & id.ToString(Globalization.CultureInfo.InvariantCulture) & " " &
             "ORDER BY f_etapa DESC, id_circ_fechas_datos DESC LIMIT 1", 30)
-        If tDato Is Nothing OrElse tDato.Rows.Count = 0 Then Exit Sub
+        If tDato Is Nothing OrElse tDato.Rows.Count = 0 OrElse IsDBNull(tDato.Rows(0)("f_etapa")) Then Exit Sub
 
         Dim idDato As Integer = Convert.ToInt32(tDato.Rows(0)("id_circ_fechas_datos"), Globalization.CultureInfo.InvariantCulture)
         Dim fecha As Date = Convert.ToDateTime(tDato.Rows(0)("f_etapa"))
