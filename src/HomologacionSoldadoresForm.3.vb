@@ -446,12 +446,11 @@ Partial Public Class HomologacionSoldadoresForm
                                "Sin respuesta al guardar.")
         If mostrarMessageBox Then
             MessageBox.Show(msg, Me.Text, MessageBoxButtons.OK, If(ok, MessageBoxIcon.Information, MessageBoxIcon.Warning))
-        ElseIf lblPieWpsCat IsNot Nothing Then
-            lblPieWpsCat.Text = msg
         End If
         ' The refresh runs on failure too, so the fields show what the database holds.
         RefrescarCatalogoWps()
         ActualizarEstadoWpsHomolog()
+        If Not mostrarMessageBox AndAlso lblPieWpsCat IsNot Nothing Then lblPieWpsCat.Text = msg
         Return ok
     End Function
 
@@ -481,11 +480,6 @@ Partial Public Class HomologacionSoldadoresForm
         Dim okPlantilla As Boolean = dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso
                                      Convert.ToInt32(dt.Rows(0)("ok")) = 1
         Dim msgPlantilla As String = If(dt IsNot Nothing AndAlso dt.Rows.Count > 0, Convert.ToString(dt.Rows(0)("mensaje")), "")
-        If lblPieWpsCat IsNot Nothing Then
-            lblPieWpsCat.Text = If(okPlantilla,
-                "Plantilla generada. Este WPS ya se puede usar para homologar — «Volver a Homologar».",
-                If(String.IsNullOrWhiteSpace(msgPlantilla), "Guardado OK; revise la generación de plantilla.", msgPlantilla))
-        End If
         ' The warning box appears only when a failed generation returned text. With no text, only
         ' the footer reports it.
         If Not okPlantilla AndAlso msgPlantilla.Length > 0 Then
@@ -504,6 +498,11 @@ Partial Public Class HomologacionSoldadoresForm
         End If
         RefrescarCatalogoWps()
         ActualizarEstadoWpsHomolog()
+        If lblPieWpsCat IsNot Nothing Then
+            lblPieWpsCat.Text = If(okPlantilla,
+                "Plantilla generada. Este WPS ya se puede usar para homologar — «Volver a Homologar».",
+                If(String.IsNullOrWhiteSpace(msgPlantilla), "Guardado OK; revise la generación de plantilla.", msgPlantilla))
+        End If
     End Sub
 
     Private Sub RegenerarPlantillaWps()
