@@ -22,6 +22,7 @@ Partial Public Class HomologacionSoldadoresForm
         Dim idTipo As String = If(selHashTipo.Seleccion Is Nothing, "NULL", selHashTipo.Seleccion.Id.ToString())
         Dim idMat As String = If(selHashMaterial.Seleccion Is Nothing, "NULL", selHashMaterial.Seleccion.Id.ToString())
         Dim qSp As String
+        Dim bajaOrig As Boolean = False
         ' With no original process loaded, the selectors describe a new combination, so it is
         ' always inserted.
         If _hashProcesoOrig Is Nothing Then
@@ -32,9 +33,9 @@ Partial Public Class HomologacionSoldadoresForm
                 qSp = "CALL sp_homolog_wps_hash_upsert(" & idWps & ", " & idEspec & ", " & idTipo & ", " & idMat & ", '" & proc.Replace("'", "''") & "', NULL, " & _authId & ", 'UPDATE')"
             Else
                 ' A changed key means a different combination. The old one is dropped first and
-                ' the new one inserted, rather than the key being rewritten. The drop runs before
-                ' the insert and its result is not checked.
-                BajaHashActualSilencioso(idWps)
+                ' the new one inserted, rather than the key being rewritten. The drop runs only
+                ' after the insert succeeds and its result is not checked.
+                bajaOrig = True
                 qSp = "CALL sp_homolog_wps_hash_upsert(" & idWps & ", " & idEspec & ", " & idTipo & ", " & idMat & ", '" & proc.Replace("'", "''") & "', NULL, " & _authId & ", 'INSERT')"
             End If
         End If
@@ -42,6 +43,7 @@ Partial Public Class HomologacionSoldadoresForm
         ' The procedure answers with one row. ok = 1 means success; otherwise mensaje holds the
         ' reason shown to the user.
         If dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso Convert.ToInt32(dt.Rows(0)("ok")) = 1 Then
+            If bajaOrig Then BajaHashActualSilencioso(idWps)
             RefrescarCatalogoWps()
             If lblPieWpsCat IsNot Nothing Then lblPieWpsCat.Text = "Combinación guardada."
         Else
