@@ -427,6 +427,11 @@ Partial Public Class HomologacionSoldadoresForm
             If mostrarMessageBox Then MessageBox.Show("Seleccione un WPS.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return False
         End If
+        If EspesorNoValidoCap(txtEsp1Cat.Text) OrElse EspesorNoValidoCap(txtEsp2Cat.Text) Then
+            If lblPieWpsCat IsNot Nothing Then lblPieWpsCat.Text = "Espesor no valido: introduzca un numero decimal."
+            If mostrarMessageBox Then MessageBox.Show("Espesor no valido: introduzca un numero decimal.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return False
+        End If
         Dim wp = txtWpsCat.Text.Trim().Replace("'", "''")
         Dim wpp = txtWpsPortugalCat.Text.Trim().Replace("'", "''")
         Dim sql = "CALL sp_homolog_wps_guardar(" & idWps.ToString() & ", " &

@@ -94,6 +94,10 @@ Partial Public Class HomologacionSoldadoresForm
             MessageBox.Show("Complete los catalogos obligatorios.", Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
+        If EspesorNoValidoCap(txtCapEspMin.Text) OrElse EspesorNoValidoCap(txtCapEspMax.Text) OrElse EspesorNoValidoCap(txtCapEspExacto.Text) Then
+            MessageBox.Show("Espesor no valido: introduzca un numero decimal.", Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Exit Sub
+        End If
         Dim idCap As String = If(_capIdEditando > 0, _capIdEditando.ToString(CultureInfo.InvariantCulture), "NULL")
         Dim idWps As Integer? = ObtenerIdWpsCabecera()
         Dim idWpsSql As String = If(idWps.HasValue AndAlso idWps.Value > 0,
@@ -124,6 +128,10 @@ Partial Public Class HomologacionSoldadoresForm
         Dim t = (If(s, "")).Trim()
         If t.Length = 0 Then Return "NULL"
         Return "'" & t.Replace("\", "\\").Replace("'", "''") & "'"
+    End Function
+
+    Private Function EspesorNoValidoCap(texto As String) As Boolean
+        Return Not String.IsNullOrWhiteSpace(texto) AndAlso SqlDecCap(texto) = "NULL"
     End Function
 
     Private Function SqlDecCap(texto As String) As String
