@@ -71,7 +71,7 @@ Public Module CircuitoSemaforoConsultas
             '' Origen de datos para los documentos subidos (uno por sección UPLOAD
             '' del dossier, con la tabla de upload de su tipo de fichero)
             Dim secciones = CargarSeccionesUpload(cnx).Where(Function(s) TablaValida(s.TablaUpload)).ToList
-            Dim totalDocs As Integer = secciones.Count
+            Dim totalDocs As Integer = secciones.Select(Function(s) s.CodSeccion).Distinct.Count
             Dim fuenteDocs As String
             If secciones.Count = 0 Then
                 ' With no valid upload section this source returns no rows, and the expected total
@@ -154,9 +154,9 @@ Public Module CircuitoSemaforoConsultas
             '' Ciegas insertadas y no rearmadas: las propias bloquean, las de terceros solo aviso
             sql.AppendLine("LEFT JOIN (")
             sql.AppendLine("  SELECT id_circuito,")
-            ' Only PROPIO blinds feed the BLOQUEADO rule. Other titularidad values outside
-            ' PROPIO/COMPARTIDO are counted in neither column.
-            sql.AppendLine("         SUM(titularidad = 'PROPIO'     AND f_rearmado IS NULL) AS propios_sin_rearmar,")
+            ' Only own blinds feed the BLOQUEADO rule. Any titularidad other than COMPARTIDO,
+            ' empty included, counts as own, as in CircuitoRearmeForm.PropiosSinRearmar.
+            sql.AppendLine("         SUM(UPPER(IFNULL(titularidad,'PROPIO')) <> 'COMPARTIDO' AND f_rearmado IS NULL) AS propios_sin_rearmar,")
             sql.AppendLine("         SUM(titularidad = 'COMPARTIDO' AND f_rearmado IS NULL) AS compartidos_sin_rearmar")
             sql.AppendLine("  FROM DodoM_circuitos_ciegas")
             sql.AppendLine("  WHERE f_eliminar IS NULL AND f_insertada IS NOT NULL")

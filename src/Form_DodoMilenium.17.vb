@@ -191,6 +191,7 @@ Partial Public Class Form_DodoMilenium
                                      "SELECT h.id_especificacion, h.id_tipo_union, " &
                                      "CAST(SUBSTRING_INDEX(GROUP_CONCAT(h.id_wps ORDER BY h.id_wps SEPARATOR ','), ',', 1) AS UNSIGNED) AS id_wps_pref " &
                                      "FROM DodoM_combinaciones_wps_hash h " &
+                                     "INNER JOIN gstpr_calidad_wps wx ON wx.id_wps = h.id_wps AND wx.f_eliminar IS NULL " &
                                      "WHERE h.f_eliminar IS NULL " &
                                      "GROUP BY h.id_especificacion, h.id_tipo_union" &
                                      ") w_pref ON w_pref.id_especificacion <=> gu.cod_especificacion AND w_pref.id_tipo_union <=> gu.tipo_union " &
@@ -210,9 +211,9 @@ Partial Public Class Form_DodoMilenium
                                      "guh.material, " &
                                      "guh.`schedule`, " &
                                      "guh.zona_trabajo AS id_ubicacion, " &
-                                     sqlCampoCsv("c2.`WPS_No`") & " AS wps_ep_hist, " &
-                                     sqlCampoCsv("c2.Welder") & " AS welder_ep_hist, " &
-                                     sqlCampoCsv("c2.WELDING_PROCESS") & " AS proceso_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.`WPS_No`") & ") AS wps_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.Welder") & ") AS welder_ep_hist, " &
+                                     "MAX(" & sqlCampoCsv("c2.WELDING_PROCESS") & ") AS proceso_ep_hist, " &
                                      "COUNT(DISTINCT d2.id_union) AS n_uniones_ep_hist " &
                                      "FROM `" & tDodoMIdsW & "` d2 " &
                                      "INNER JOIN `" & tDodoMCsvW & "` c2 ON c2.id_desglose_csv = d2.id_desglose_csv AND c2.id_fichero = @id_fichero_ultimo " &
@@ -237,9 +238,9 @@ Partial Public Class Form_DodoMilenium
                                      "guh.material, " &
                                      "guh.`schedule`, " &
                                      "guh.zona_trabajo AS id_ubicacion, " &
-                                     sqlCampoCsv("c2.`WPS_No`") & " AS wps_ep_dia, " &
-                                     sqlCampoCsv("c2.Welder") & " AS welder_ep_dia, " &
-                                     sqlCampoCsv("c2.WELDING_PROCESS") & " AS proceso_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.`WPS_No`") & ") AS wps_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.Welder") & ") AS welder_ep_dia, " &
+                                     "MAX(" & sqlCampoCsv("c2.WELDING_PROCESS") & ") AS proceso_ep_dia, " &
                                      "COUNT(DISTINCT d2.id_union) AS n_union_dia " &
                                      "FROM `" & tDodoMIdsW & "` d2 " &
                                      "INNER JOIN `" & tDodoMCsvW & "` c2 ON c2.id_desglose_csv = d2.id_desglose_csv AND c2.id_fichero = @id_fichero_ultimo " &

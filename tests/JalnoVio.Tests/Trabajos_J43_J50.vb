@@ -18,6 +18,10 @@ Public Class Trabajos_J43_J50
             Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
             Esperar(Function() d.Textos.Count > 0)
             Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
+            ' Porcentajes genéricos del asunto: A/C 5, aleado 20, inox 50.
+            For Each m In {"1:5", "2:20", "3:50"}
+                Bd.Ejecutar("INSERT INTO gstpr_wm_porcentajes_end_generico_asunto (id_asunto, id_material_porcentaje_end, porcentaje) VALUES (@p0, @p1, @p2)", o.Asunto, CInt(m.Split(":"c)(0)), CInt(m.Split(":"c)(1)))
+            Next
             ' % requerido por material: tipo de unión y END elegidos, el isométrico recalcula el cuadro.
             Clic(Buscar(Of Button)(G(frm, "gb_tipos_union"), "(" & o.TipoUnion & ")"))
             Clic(Buscar(Of Button)(G(frm, "gb_unidad_contrato"), "(" & o.ContratoUnidad & ")"))
@@ -26,6 +30,8 @@ Public Class Trabajos_J43_J50
             Assert.Equal("2", Buscar(Of TextBox)(cuadro, "tb_total_ac").Text)
             Assert.Equal("1", Buscar(Of TextBox)(cuadro, "tb_marcado_ac").Text)
             Assert.Equal("50", Buscar(Of TextBox)(cuadro, "tb_p_marcado_ac").Text)
+            ' Sin porcentajes propios de ese tipo de unión y END, el cuadro propone los genéricos del asunto.
+            Assert.Equal("5|20|50", String.Join("|", {"tb_p_req_ac", "tb_p_req_aleado", "tb_p_req_inox"}.Select(Function(n) Buscar(Of TextBox)(cuadro, n).Text)))
             Buscar(Of TextBox)(cuadro, "tb_p_req_ac").Text = "10"
             Buscar(Of TextBox)(cuadro, "tb_p_req_aleado").Text = "25"
             Buscar(Of TextBox)(cuadro, "tb_p_req_inox").Text = "100"
@@ -153,6 +159,13 @@ Public Class Trabajos_J43_J50
             Dim resumen = TextoXlsx("C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx")
             Assert.Contains("REM" & o.Nombre, resumen)
             Assert.Contains("INF" & o.Nombre, resumen)
+            ' Reducido de un isométrico aún sin revisión: se genera igual.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_revision_isometrico WHERE id_isometrico = @p0", o.Iso)
+            IO.File.Delete(reducido)
+            d.Textos.Clear()
+            Clic(Buscar(Of Button)(G(frm, "gb_wb"), "bt_wb_reducido"))
+            Esperar(Function() d.Textos.Any(Function(t) t.Contains("generado(s) correctamente") OrElse t.Contains("Error")), 120)
+            Assert.True(IO.File.Exists(reducido), String.Join(" / ", d.Textos))
             frm.Close()
         End Using
     End Sub
@@ -304,6 +317,7 @@ Public Class Trabajos_J43_J50
         End Using
         Dim idInforme = CInt(Bd.Escalar("SELECT id_end_informe FROM gstpr_wm_end_informes WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_end_informe=@p1", o.Asunto, cod))
         Assert.Equal(CLng(lab), Bd.Escalar("SELECT id_valor FROM gstpr_wm_datos_caracteristicas_end_informe WHERE f_eliminar IS NULL AND id_caracteristica=90 AND id_end_informe=@p0", idInforme))
+        Assert.Equal("LAB" & o.Nombre, CStr(Bd.Escalar("SELECT valor FROM gstpr_wm_datos_caracteristicas_end_informe WHERE f_eliminar IS NULL AND id_caracteristica=90 AND id_end_informe=@p0", idInforme)))
         ' PDF del informe al servidor SFTP y de vuelta al verlo. El diálogo de fichero queda fuera: se sube el
         ' PDF elegido con el tipo que el botón pasa al gestor documental, como hace subir_documento tras el diálogo.
         Dim pdf = IO.Path.Combine(IO.Path.GetTempPath(), cod & ".pdf")
@@ -322,19 +336,27 @@ Public Class Trabajos_J43_J50
         ' Trasmital: un PDF llegado por correo (cuenta del asunto) se vincula a un informe nuevo con el código y la fecha de su nombre.
         Dim cuenta = Nuevo("INSERT INTO DodoM_mail_configuracion_descarga (id_asunto, cuenta_mail_solvirel, id_tipo_fichero) VALUES (@p0, @p1, 70)", o.Asunto, "lab" & o.Asunto & "@jalnovio.local")
         Dim uid = Nuevo("INSERT INTO DodoM_mail_uids_email_descargados (id_cuenta_mail_solvirel, cod_list_uid, is_completo) VALUES (@p0, @p1, 1)", cuenta, "UID" & o.Asunto)
+        ' Otro PDF llegado antes, cuya casilla desmarca el usuario: no se crea su informe.
+        Dim upOtro = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "OTRO" & o.Asunto & "-20261202")
+        Dim hashOtro = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "OTRO" & o.Asunto & "-20261202.pdf", uid, upOtro)
         Dim upMail = Nuevo("INSERT INTO uploads (nombre_fichero, extension, id_tipo_fichero) VALUES (@p0, 'pdf', 70)", "MAIL" & o.Asunto & "-20261201")
         Dim hashFile = Nuevo("INSERT INTO DodoM_mail_uids_email_hash_files (nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload, extension) VALUES (@p0, @p1, 70, 0, @p2, 'pdf')", "MAIL" & o.Asunto & "-20261201.pdf", uid, upMail)
         Using d As New Dialogos()
             Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = ""})
             Elegir(frm, "LAB" & o.Nombre)
             Clic(Buscar(Of Button)(frm, "bt_descargar_mail"))
-            Assert.Equal(1, Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows.Count)
+            Dim ficheros = Buscar(Of DataGridView)(frm, "dtg_ficheros")
+            Assert.Equal(2, ficheros.Rows.Count)
+            Dim filaOtro = ficheros.Rows.Cast(Of DataGridViewRow)().First(Function(r) CStr(r.Cells("nombre_file").Value).StartsWith("OTRO")).Index
+            GetType(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(ficheros, New Object() {New DataGridViewCellEventArgs(ficheros.Columns("new_informe").Index, filaOtro)})
             Clic(Buscar(Of Button)(frm, "bt_gestionar"))
             Esperar(Function() CLng(Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail)) = 1, 10)
             frm.Close()
         End Using
         Assert.Equal(1L, Bd.Escalar("SELECT COUNT(*) FROM wm_uploads_informes_laboratorio l JOIN gstpr_wm_end_informes i USING (id_end_informe) WHERE i.id_asunto=@p0 AND i.cod_end_informe=@p1 AND l.id_upload=@p2", o.Asunto, "MAIL" & o.Asunto, upMail))
         Assert.Equal("1", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashFile)))
+        Assert.Equal(0L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto=@p0 AND cod_end_informe=@p1", o.Asunto, "OTRO" & o.Asunto))
+        Assert.Equal("0", CStr(Bd.Escalar("SELECT is_gestionado FROM DodoM_mail_uids_email_hash_files WHERE id_hash_file=@p0", hashOtro)))
     End Sub
 
     <Fact>

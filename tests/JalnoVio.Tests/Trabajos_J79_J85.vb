@@ -79,6 +79,11 @@ Public Class Trabajos_J79_J85
             Circ.ConDialogos(Sub() Circ.Llamar(frm, "AlAnadirAlcance", Nothing, EventArgs.Empty))
             ' El isométrico pasa a la lista de isométricos del circuito.
             Assert.Equal(1, Circ.Campo(Of SelectorLista)(frm, "_selIsoCircuito").Total)
+            ' La tarjeta «Isométricos» lleva la rejilla al resumen por isométrico: títulos puestos y el id oculto.
+            Circ.Llamar(frm, "TarjetaPulsada", Circ.Campo(Of Dictionary(Of String, Panel))(frm, "_tarjetas")("c_isometricos"), EventArgs.Empty)
+            Dim dgvIsos = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
+            Assert.Equal("Isométrico", dgvIsos.Columns("isometrico").HeaderText)
+            Assert.False(dgvIsos.Columns("id_isometrico").Visible)
         End Using
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE id_circuito = @p0 AND id_union IN (@p1,@p2)", c1, u1, u2)))
         Assert.IsType(Of DBNull)(Bd.Escalar("SELECT id_circuito FROM gstpr_wm_uniones WHERE id_union = @p0", u3))
@@ -169,6 +174,13 @@ Public Class Trabajos_J79_J85
         End Using
         Assert.Equal(u1, Circ.Entero("SELECT dd.id_union FROM DodoM_circuitos_ddcc d JOIN DodoM_circuitos_ddcc_datos dd ON dd.id_circ_ddcc = d.id_circ_ddcc WHERE d.id_circuito = @p0 AND d.cod_circ_ddcc = 'TB1'", c1))
         Assert.Equal(iso, Circ.Entero("SELECT id_isometrico FROM DodoM_circuitos_ciegas WHERE id_circuito = @p0 AND num_ciega = 'TB1' AND f_insertada = '2026-05-07'", c1))
+        ' Un disco insertado sin rearmar y con la titularidad en blanco es propio: lo cuentan el rearme y el semáforo.
+        Dim pendientes = CircuitoRearmeForm.PropiosSinRearmar(asunto, Auth, c1)
+        Bd.Ejecutar("INSERT INTO DodoM_circuitos_ciegas (num_ciega, id_circuito, titularidad, f_insertada) VALUES ('TB2', @p0, '', NOW())", c1)
+        Assert.Equal(pendientes + 1, CircuitoRearmeForm.PropiosSinRearmar(asunto, Auth, c1))
+        Dim sem = CircuitoSemaforoConsultas.CargarSemaforo(asunto).Rows.Cast(Of DataRow)().Single(Function(r) CInt(r("id_circuito")) = c1)
+        Assert.Equal(pendientes + 1, Convert.ToInt32(sem("Ciegas_pend")))
+        Assert.Equal("BLOQUEADO", CStr(sem("Veredicto")))
     End Sub
 
     <Fact>
@@ -268,6 +280,14 @@ Public Class Trabajos_J79_J85
         Using unido = PdfSharp.Pdf.IO.PdfReader.Open(ruta, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
             Assert.True(unido.PageCount >= 4)
         End Using
+        ' Override de obra de una plantilla global con banda de datos: se copian la hoja, las filas y las columnas de la banda.
+        Bd.Ejecutar("UPDATE DodoM_doc_plantilla_xlsx SET f_eliminar = NOW() WHERE cod_plantilla = 'BANDA_J84'")
+        Dim idBanda = Circ.Entero("INSERT INTO DodoM_doc_plantilla_xlsx (cod_plantilla, nombre, ruta_relativa, hoja_pdf, hoja_datos, fila_datos_inicio, fila_datos_fin, modo_desborde, f_crear) VALUES ('BANDA_J84','Banda','banda_j84.xlsx','Hoja1','Datos',5,20,'PAGINAR',NOW()) RETURNING id_doc_plantilla")
+        Bd.Ejecutar("INSERT INTO DodoM_doc_plantilla_columna (id_doc_plantilla, orden, columna, cod_dato) VALUES (@p0, 1, 'B', 'NUM_CIEGA')", idBanda)
+        Dim obra = DocumentoPlantillaXlsx.CrearOverrideAsunto(fn, "BANDA_J84", asunto, 0, 92401)
+        Assert.NotEqual(idBanda, obra.Id)
+        Assert.Equal("Datos|5|20", obra.HojaDatos & "|" & obra.FilaDatosInicio & "|" & obra.FilaDatosFin)
+        Assert.Equal("B:NUM_CIEGA", String.Join(",", obra.Columnas.Select(Function(c) c.Letra & ":" & c.CodDato)))
     End Sub
 
     <Fact>
@@ -312,6 +332,9 @@ Public Class Trabajos_J79_J85
             Dim dgv = CType(Circ.Campo(Of GroupBox)(frm, "gb_datos_circuitos").Controls.Find("dtg_datos_circuito", True).Single(), DataGridView)
             Dim filaC1 = dgv.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CInt(r.Cells("id_circuito").Value) = c1)
             Assert.Equal("33,3 %", CStr(filaC1.Cells("avance").Value))
+            ' Las tarjetas llevan sus títulos y no enseñan el id del circuito.
+            Assert.Equal("Circuito", dgv.Columns("cod_circuito").HeaderText)
+            Assert.False(dgv.Columns("id_circuito").Visible)
             ' Tarjeta END del circuito: los dos END de sus uniones vivas.
             Circ.Elegir(frm, c1)
             Assert.Equal("2", kpis("c_end_req").Text)

@@ -286,6 +286,9 @@ Public Class Trabajos_J86_J97
                 Dim botones = Todos(Of Button)(tlpUniones).Where(Function(b) b.Text.StartsWith("(")).ToList()
                 Assert.Equal(2, botones.Count)
 
+                ' Excel sin checklist elegido: no hace nada.
+                Pulsar(Buscar(Of Button)(frm, "bt_check_list_excel"))
+
                 ' Nuevo checklist con el nombre que se pide.
                 Pulsar(Buscar(Of Button)(frm, "bt_check_list"))
                 Assert.True(dlg.Contiene("Proceso realizado"))
@@ -641,6 +644,12 @@ Public Class Trabajos_J86_J97
                 ' La primera Tnp del asunto lleva el número 1.
                 Buscar(Of RadioButton)(frm, "rb_tnp").Checked = True
                 Assert.Equal("1", Txt("SELECT IFNULL(numero_tnp,'') FROM DodoM_ots_tnps WHERE id_ot=@p0", CrearOt(frm, "TNP-" & asunto, dlg)))
+                ' Una orden sin fila de estado: guardar su fecha de inicio deja también su estado.
+                Dim tnp = Id("SELECT id_ot FROM DodoM_ots WHERE cod_ot=@p0 AND f_eliminar IS NULL", "TNP-" & asunto)
+                Bd.Ejecutar("DELETE FROM DodoM_ots_estados WHERE id_ot=@p0", tnp)
+                Buscar(Of DateTimePicker)(frm, "dtp_fechas").Value = New Date(2025, 5, 5)
+                Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
+                Assert.Equal("2|2", Txt("SELECT CONCAT(o.id_ot_t_estado,'|',e.id_ot_t_estado) FROM DodoM_ots o JOIN DodoM_ots_estados e ON e.id_ot=o.id_ot AND e.f_eliminar IS NULL WHERE o.id_ot=@p0", tnp))
             Finally
                 frm.Close()
             End Try
@@ -857,18 +866,26 @@ Public Class Trabajos_J86_J97
                 Using dlg As New Dialogos()
                     Dim horas = AbrirHoras(p)
                     Dim parte As Integer
+                    Dim grupo As Integer = 0
                     Try
                         parte = GuardarParte(horas, p, New Date(2025, 6, 12))
                         ' Un parte cuya única línea se quitó no queda pendiente de aprobar.
                         Dim vacio = Nuevo("DodoM_partes_horas", "fecha, responsable, e_crear", New Date(2025, 6, 13), p.Jefe, Usuario)
                         Nuevo("DodoM_estados_parte", "id_parte, id_tipo_estado", vacio, 1)
                         Nuevo("DodoM_partes_horas_datos", "id_parte, cod_empleado, id_ot, id_subasunto, id_tipo_hora, hr, hcl, f_eliminar", vacio, p.Operario, p.Ot, p.Subasunto, 1, 8, 8, Now)
+                        ' El parte de un compañero que ya salió del grupo del usuario no se le muestra.
+                        grupo = Nuevo("DodoM_grupos_empleados", "cod_empleado, agrup_ver_partes", Usuario, "J95-" & p.Asunto)
+                        Nuevo("DodoM_grupos_empleados", "cod_empleado, agrup_ver_partes, f_eliminar", p.Operario, "J95-" & p.Asunto, Now)
+                        Dim ajeno = Nuevo("DodoM_partes_horas", "fecha, responsable, e_crear", New Date(2025, 6, 14), p.Operario, p.Operario)
+                        Nuevo("DodoM_estados_parte", "id_parte, id_tipo_estado", ajeno, 1)
+                        Nuevo("DodoM_partes_horas_datos", "id_parte, cod_empleado, id_ot, id_subasunto, id_tipo_hora, hr, hcl", ajeno, p.Operario, p.Ot, p.Subasunto, 1, 8, 8)
                         ' «Aprobar / Cerrar» abre la aprobación de partes.
                         Ctl(Of Button)(horas, "bt_aprobar_cerrar").PerformClick()
                         Dim ap = Application.OpenForms.OfType(Of AprobarPartes)().Single()
                         Esperar()
                         Dim pendientes = Ctl(Of GroupBox)(ap, "gb_partes_ptes")
                         Assert.DoesNotContain(Todos(Of Button)(pendientes), Function(b) b.Name = vacio.ToString())
+                        Assert.DoesNotContain(Todos(Of Button)(pendientes), Function(b) b.Name = ajeno.ToString())
                         ' Cerrar sin aprobar se rechaza.
                         ClicRaton(Todos(Of Button)(pendientes).Single(Function(b) b.Name = parte.ToString()))
                         Ctl(Of Button)(ap, "bt_cerrar").PerformClick()
@@ -891,6 +908,7 @@ Public Class Trabajos_J86_J97
                         Ctl(Of Button)(horas, "bt_eliminar_parte").PerformClick()
                         Assert.True(dlg.Contiene("no puede eliminarlo"))
                     Finally
+                        Bd.Ejecutar("UPDATE DodoM_grupos_empleados SET f_eliminar = NOW() WHERE id_grupo_empleado = @p0", grupo)
                         horas.Close()
                     End Try
                 End Using
@@ -1021,6 +1039,25 @@ Public Class Trabajos_J86_J97
                 Assert.Contains("kg (suma)", columnas())
                 Assert.False(comp.IsDisposed)
                 comp.Close()
+                ' Tabla agrupada por isométrico: dos isométricos de la misma unidad, con un tramo cada uno
+                ' (10" y 4 kg; 5" y 2 kg). Cada fila suma sólo los tramos de su isométrico.
+                Dim tIsos As New DataTable("dt_isos_j97")
+                tIsos.Columns.Add("cod_unidad") : tIsos.Columns.Add("codi_isometrico") : tIsos.Columns.Add("id_tramo")
+                tIsos.Columns.Add("total_pulg", GetType(Decimal)) : tIsos.Columns.Add("kg", GetType(Decimal))
+                tIsos.Rows.Add("U1", "ISO-A", "1", 10D, 4D)
+                tIsos.Rows.Add("U1", "ISO-B", "2", 5D, 2D)
+                Dim dsA As New DataSet(), dsB As New DataSet()
+                dsA.Tables.Add(tIsos.Copy()) : dsB.Tables.Add(tIsos.Copy())
+                Dim compIsos As New FormComparadorCronograma(New List(Of KeyValuePair(Of String, DataSet)) From {
+                    New KeyValuePair(Of String, DataSet)("A", dsA), New KeyValuePair(Of String, DataSet)("B", dsB)})
+                compIsos.Show()
+                Esperar()
+                Ctl(Of ComboBox)(compIsos, "cb_tablas").SelectedItem = "dt_isos_j97"
+                Esperar()
+                Dim filaIsoB = Filas(Ctl(Of DataGridView)(compIsos, "dtg_comparador")).Single(Function(r) CStr(r.Cells("codi_isometrico").Value) = "ISO-B")
+                Assert.Equal(5D, Convert.ToDecimal(filaIsoB.Cells("A | pulgadas (suma)").Value))
+                Assert.Equal(2D, Convert.ToDecimal(filaIsoB.Cells("A | kg (suma)").Value))
+                compIsos.Close()
 
                 ' Eliminar las opciones elegidas.
                 Ctl(Of Button)(frm, "bt_eliminar").PerformClick()
