@@ -348,35 +348,9 @@ Partial Public Class Funciones
     End Function
 
     Public Function ejecutar_insert_para_multiples(ByVal sql As String) As Integer
-        Dim res As Integer = -1
-
-        Dim objConexion As New Conexion
-        Dim data2 As MySqlDataReader = Nothing
-        Dim myData As MySqlDataAdapter = Nothing
-        Try
-            If Not objConexion.IsOpen Then
-                objConexion.AbrirConexion(True)
-            End If
-
-            sql = sql.TrimEnd().TrimEnd(";"c) & "; SELECT LAST_INSERT_ID()"
-
-            myData = New MySqlDataAdapter(sql, objConexion.conexion)
-            data2 = objConexion.Consulta(sql)
-            If Not data2.HasRows Then
-                res = -1
-            Else
-                While data2.Read
-                    If Not IsDBNull(data2("LAST_INSERT_ID()")) Then
-                        res = data2("LAST_INSERT_ID()")
-                    End If
-                End While
-            End If
-        Finally
-            If data2 IsNot Nothing Then data2.Close()
-            If myData IsNot Nothing Then myData.Dispose()
-            objConexion.CerrarConexion()
-        End Try
-        Return res
+        ' Trailing blanks and semicolons are dropped, so ejecutar_insert appends
+        ' "; SELECT LAST_INSERT_ID()" to the bare statement.
+        Return ejecutar_insert(sql.TrimEnd().TrimEnd(";"c))
     End Function
 
     Public Function ejecutar_update(ByVal sql As String) As Integer
