@@ -230,11 +230,7 @@ Partial Public Class Configurador_uniones
             If groupbox.Name = "gb_botones_coladas" Then
                 gb_botones_coladas = groupbox
 
-                For i As Integer = gb_botones_coladas.Controls.Count - 1 To 0 Step -1
-                    Dim ctrl As Control = gb_botones_coladas.Controls(i)
-                    gb_botones_coladas.Controls.Remove(ctrl)
-                    ctrl.Dispose()
-                Next
+                Funciones.LimpiarYLiberarControles(gb_botones_coladas)
 
                 Exit For
             End If

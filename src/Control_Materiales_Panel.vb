@@ -1242,11 +1242,7 @@ Partial Public Class Control_Materiales_Panel
     Private Shared Sub PintarBarraProgreso(contenedor As Panel, pct As Integer, color As Color)
         If contenedor Is Nothing Then Return
         ' The previous bar is removed, so the panel only ever holds one child.
-        Dim previos As Control() = contenedor.Controls.Cast(Of Control)().ToArray()
-        contenedor.Controls.Clear()
-        For Each c As Control In previos
-            c.Dispose()
-        Next
+        Funciones.LimpiarYLiberarControles(contenedor)
         pct = Math.Max(0, Math.Min(100, pct))
         Dim barra As New Panel With {.Height = Math.Max(1, contenedor.ClientSize.Height - 2),
                                      .Width = Math.Max(1, CInt((contenedor.ClientSize.Width - 2) * pct / 100.0)),

@@ -2306,12 +2306,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
             End If
         Next
 
-        Dim viejos(gb_resultado.Controls.Count - 1) As Control
-        gb_resultado.Controls.CopyTo(viejos, 0)
-        gb_resultado.Controls.Clear()
-        For Each viejo As Control In viejos
-            viejo.Dispose()
-        Next
+        Funciones.LimpiarYLiberarControles(gb_resultado)
         gb_resultado.Controls.Add(tlp_resultado)
 
     End Sub

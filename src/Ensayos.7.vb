@@ -337,12 +337,7 @@ Partial Public Class Ensayos 'Creacion de los controles de la ventana
 		Dim tlp_resultado As New TableLayoutPanel
 		tlp_resultado = crear_tlp_resultado()
 		' Clearing the group also drops any sector grid from an earlier RECHAZADO click.
-		Dim viejos(gb_resultado.Controls.Count - 1) As Control
-		gb_resultado.Controls.CopyTo(viejos, 0)
-		gb_resultado.Controls.Clear()
-		For Each viejo As Control In viejos
-			viejo.Dispose()
-		Next
+		Funciones.LimpiarYLiberarControles(gb_resultado)
 		gb_resultado.Controls.Add(tlp_resultado)
 	End Sub
 	Sub mostrar_resultados_sectores(sender As Button, e As EventArgs)

@@ -144,7 +144,7 @@ Partial Public Class Form_DodoMilenium
         ' Layout is suspended while the old submenu is cleared and the buttons are added, then
         ' laid out once on ResumeLayout.
         _hostSubmenu.SuspendLayout()
-        LimpiarYLiberarControles(_hostSubmenu)
+        Funciones.LimpiarYLiberarControles(_hostSubmenu)
         Dim flp As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoScroll = True, .WrapContents = True, .Padding = New Padding(8), .BackColor = SolvirelUi.FondoClaro, .Name = "flpConsultasMandos"}
         ' Item2 is the query id stored in each button's Tag and passed to DispararMandoConsulta.
         ' There is no id 12. A new entry also needs a matching Case there, or its click does
@@ -317,7 +317,7 @@ Partial Public Class Form_DodoMilenium
     End Sub
 
     Private Sub ConstruirItemsRail(contenedor As Panel)
-        LimpiarYLiberarControles(contenedor)
+        Funciones.LimpiarYLiberarControles(contenedor)
         ' yy is the running vertical offset in the rail. Each section starts at the y returned by
         ' the previous one, beginning at 4.
         Dim yy As Integer = 4
@@ -351,14 +351,5 @@ Partial Public Class Form_DodoMilenium
     Private Function TuplaRail(texto As String, clave As String) As Tuple(Of String, String)
         Return Tuple.Create(texto, clave)
     End Function
-
-    Private Shared Sub LimpiarYLiberarControles(host As Control)
-        Dim anteriores(host.Controls.Count - 1) As Control
-        host.Controls.CopyTo(anteriores, 0)
-        host.Controls.Clear()
-        For Each c As Control In anteriores
-            c.Dispose()
-        Next
-    End Sub
 
 End Class

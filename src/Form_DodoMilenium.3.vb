@@ -228,7 +228,7 @@ Partial Public Class Form_DodoMilenium
         ' Layout is suspended while the old content is cleared and the new tree is built, so the
         ' host is not re-laid out for each added control.
         _hostSubmenu.SuspendLayout()
-        LimpiarYLiberarControles(_hostSubmenu)
+        Funciones.LimpiarYLiberarControles(_hostSubmenu)
 
         Dim root As New TableLayoutPanel() With {
             .Dock = DockStyle.Fill,

@@ -300,7 +300,7 @@ Partial Public Class Form_DodoMilenium
         ' Layout is suspended while the controls are replaced, so the host lays out once at
         ' ResumeLayout.
         _hostSubmenu.SuspendLayout()
-        LimpiarYLiberarControles(_hostSubmenu)
+        Funciones.LimpiarYLiberarControles(_hostSubmenu)
         Dim tlp As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 4,
                                               .BackColor = SolvirelUi.FondoClaro, .Padding = New Padding(8, 6, 8, 6)}
         ' Fixed heights hold the day bar, the group buttons and the path bar; the grid takes the

@@ -177,7 +177,7 @@ Partial Public Class Form_DodoMilenium
         _ultimoMensajePintado = 0
 
         _hostSubmenu.SuspendLayout()
-        LimpiarYLiberarControles(_hostSubmenu)
+        Funciones.LimpiarYLiberarControles(_hostSubmenu)
         Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .Orientation = Orientation.Vertical, .FixedPanel = FixedPanel.Panel1, .BackColor = FondoClaro}
         split.Panel1.Controls.Add(ConstruirListaConversaciones())
         split.Panel2.Controls.Add(ConstruirZonaMensajes())

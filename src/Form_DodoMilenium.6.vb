@@ -46,13 +46,8 @@ Partial Public Class Form_DodoMilenium
 
     Private Sub PintarMensajesChat(mensajes As List(Of MiActividadChatConsultas.MensajeItem))
         _pnlMensajes.SuspendLayout()
-        ' Controls.Clear does not dispose the removed labels, so they are disposed first. The list
-        ' is copied with ToList because disposing a control removes it from the collection being
-        ' walked.
-        For Each ctl As Control In _pnlMensajes.Controls.Cast(Of Control)().ToList()
-            ctl.Dispose()
-        Next
-        _pnlMensajes.Controls.Clear()
+        ' Controls.Clear does not dispose the removed labels, so the helper disposes them too.
+        Funciones.LimpiarYLiberarControles(_pnlMensajes)
         Dim ancho = AnchoBurbujaDisponible()
         Dim diaPintado As Date? = Nothing
         For Each m In mensajes
@@ -163,12 +158,7 @@ Partial Public Class Form_DodoMilenium
         End If
         _idConversacionActiva = 0
         _ultimoMensajePintado = 0
-        If _pnlMensajes IsNot Nothing Then
-            For Each ctl As Control In _pnlMensajes.Controls.Cast(Of Control)().ToList()
-                ctl.Dispose()
-            Next
-            _pnlMensajes.Controls.Clear()
-        End If
+        If _pnlMensajes IsNot Nothing Then Funciones.LimpiarYLiberarControles(_pnlMensajes)
         If _lblChatTitulo IsNot Nothing Then _lblChatTitulo.Text = "Elija una conversación"
         If _txtMensaje IsNot Nothing Then _txtMensaje.Enabled = False
         RecargarConversacionesChat(False, False)

@@ -398,7 +398,7 @@ Partial Public Class Form_DodoMilenium
     Private Sub LimpiarPanelSubmenu()
         If Me._hostSubmenu Is Nothing Then Return
         Me._hostSubmenu.SuspendLayout()
-        LimpiarYLiberarControles(Me._hostSubmenu)
+        Funciones.LimpiarYLiberarControles(Me._hostSubmenu)
         ' The placeholder is always the only control left in the submenu host after clearing.
         Dim placeholder = New Label() With {.Text = "Seleccione un apartado del menú para ver sus opciones.", .ForeColor = SolvirelUi.TextoMuted, .Font = SolvirelUi.FuenteUi(9.5F, False), .Dock = DockStyle.Top, .Height = 40, .Padding = New Padding(8, 12, 8, 0), .AutoSize = False}
         Me._hostSubmenu.Controls.Add(placeholder)
@@ -408,7 +408,7 @@ Partial Public Class Form_DodoMilenium
     Private Sub MostrarAtajosHome()
         If Me._hostAtajos Is Nothing Then Return
         Me._hostAtajos.SuspendLayout()
-        LimpiarYLiberarControles(Me._hostAtajos)
+        Funciones.LimpiarYLiberarControles(Me._hostAtajos)
         ' The field is cleared before the rebuild so it never points at the removed panel while
         ' the new one is being filled.
         Me._homeTarjetasWrap = Nothing

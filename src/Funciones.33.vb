@@ -89,6 +89,18 @@ Partial Public Class Funciones
     End Sub
 
     ''' <summary>
+    ''' Quita todos los controles del contenedor y los libera; Controls.Clear solo los quita.
+    ''' </summary>
+    Public Shared Sub LimpiarYLiberarControles(host As Control)
+        Dim anteriores(host.Controls.Count - 1) As Control
+        host.Controls.CopyTo(anteriores, 0)
+        host.Controls.Clear()
+        For Each c As Control In anteriores
+            c.Dispose()
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Marca el botón como único seleccionado de su contenedor (Tag 1 y PaleGreen); los demás
     ''' botones del mismo contenedor quedan a Tag 0.
     ''' </summary>

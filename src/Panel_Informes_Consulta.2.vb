@@ -352,11 +352,7 @@ Partial Public Class Panel_Informes_Consulta
     ''' - 2) * 50 / 100 = 100.
     ''' </summary>
     Private Shared Sub PintarBarraProgreso(contenedor As Panel, pct As Integer, color As Color)
-        Dim previos As Control() = contenedor.Controls.Cast(Of Control)().ToArray()
-        contenedor.Controls.Clear()
-        For Each c As Control In previos
-            c.Dispose()
-        Next
+        Funciones.LimpiarYLiberarControles(contenedor)
         pct = Math.Max(0, Math.Min(100, pct))
         Dim barra As New Panel With {
             .Height = Math.Max(1, contenedor.ClientSize.Height - 2),
