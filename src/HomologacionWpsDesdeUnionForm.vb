@@ -23,6 +23,7 @@ Public Class HomologacionWpsDesdeUnionForm
     Private _listaUnion As List(Of String)
     Private _helperIso As Empleado
     Private _helperUnion As Empleado
+    Private _idIsoCargado As Integer
     Public Property GuardadoOk As Boolean
 
     Public Sub New(funciones As Funciones, authId As String, idAsunto As Integer, idWps As Integer,
@@ -236,6 +237,7 @@ Public Class HomologacionWpsDesdeUnionForm
         ' "W", then sort 2, 10, 11, rather than W10, W11, W2 in plain text order.
         Dim sql = "SELECT u.id_union AS id, u.cod_union AS cod FROM gstpr_wm_uniones u WHERE u.f_eliminar IS NULL AND u.id_isometrico = " & idIsometrico.ToString() & " ORDER BY REGEXP_REPLACE(u.cod_union, '[0-9]', ''), CAST(REGEXP_REPLACE(u.cod_union, '[^0-9]', '') AS UNSIGNED)"
         _listaUnion = _funciones.consulta_lista_string(sql)
+        _idIsoCargado = idIsometrico
         EnlazarAutocomplete(tbUnion, lbxUnion, _listaUnion, _helperUnion)
         ' A joint fixed by the constructor is kept.
         If Not tbUnion.ReadOnly Then tbUnion.Clear()
@@ -243,8 +245,9 @@ Public Class HomologacionWpsDesdeUnionForm
 
     Private Sub IsoSeleccionado(sender As Object, e As EventArgs)
         Dim idIso As Integer = 0
-        ' Joints reload only for a positive drawing id and only when the joint box is not locked.
-        If Integer.TryParse(_funciones.id_dato(tbIso.Text), idIso) AndAlso idIso > 0 AndAlso Not tbUnion.ReadOnly Then
+        ' Joints reload only for a positive drawing id other than the one already loaded, and only
+        ' when the joint box is not locked.
+        If Integer.TryParse(_funciones.id_dato(tbIso.Text), idIso) AndAlso idIso > 0 AndAlso idIso <> _idIsoCargado AndAlso Not tbUnion.ReadOnly Then
             tbUnion.Clear()
             CargarUniones(idIso)
             ActualizarPreview()
