@@ -226,9 +226,13 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         For Each control As GroupBox In funciones.ObtenerControles(Of GroupBox)(tlp_nombre_empleados)
             tlp_nombre_empleados.Controls.Remove(control)
+            Me.BeginInvoke(New Action(Of GroupBox)(AddressOf liberar_groupbox), control)
         Next
         ' Puts the list back to five rows after every employee GroupBox is removed.
         tlp_nombre_empleados.RowCount = 5
+        While tlp_nombre_empleados.RowStyles.Count > tlp_nombre_empleados.RowCount
+            tlp_nombre_empleados.RowStyles.RemoveAt(tlp_nombre_empleados.RowStyles.Count - 1)
+        End While
         contar_empleados()
     End Sub
 
@@ -299,6 +303,7 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
             AddHandler bt_subasunto.MouseClick, AddressOf asignar_plus
             Dim toolTip As New ToolTip()
             toolTip.SetToolTip(bt_subasunto, subasunto_id)
+            AddHandler bt_subasunto.Disposed, Sub(s As Object, ev As EventArgs) toolTip.Dispose()
 
             tlp_subasuntos.Controls.Add(bt_subasunto, contador_columnas, contador_filas)
             ' Fills left to right and moves to the next row after column 2.
@@ -309,7 +314,12 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
                 contador_columnas = contador_columnas + 1
             End If
         Next
+        Dim anteriores(gb_subasuntos.Controls.Count - 1) As Control
+        gb_subasuntos.Controls.CopyTo(anteriores, 0)
         gb_subasuntos.Controls.Clear()
+        For Each anterior As Control In anteriores
+            anterior.Dispose()
+        Next
 
         ' The first sub-matter, at row 0 column 0, starts selected with Tag 1 and PaleGreen.
         For Each control As Button In funciones.ObtenerControles(Of Button)(tlp_subasuntos)
@@ -359,6 +369,7 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
             If boton.Parent.Parent.Name = groupbox.Name Then
                 tlp_nombre_empleados.GetRow(groupbox)
                 tlp_nombre_empleados.Controls.Remove(groupbox)
+                Me.BeginInvoke(New Action(Of GroupBox)(AddressOf liberar_groupbox), groupbox)
                 contar_empleados()
                 ' Collapses rows that are now empty to height 0 and keeps occupied rows at 50.
                 ' This leaves free rows for anadir_empleado_parte to reuse.
@@ -373,6 +384,20 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
                 ' Stops after the first match because the collection was changed by the Remove.
                 Exit For
             End If
+        Next
+    End Sub
+
+    Private Sub liberar_groupbox(groupbox As GroupBox)
+        Dim fuentes As New List(Of Font)
+        fuentes.Add(groupbox.Font)
+        For Each control As Control In groupbox.Controls
+            For Each hijo As Control In control.Controls
+                fuentes.Add(hijo.Font)
+            Next
+        Next
+        groupbox.Dispose()
+        For Each fuente As Font In fuentes
+            fuente.Dispose()
         Next
     End Sub
 

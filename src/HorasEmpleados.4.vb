@@ -68,6 +68,7 @@ Partial Public Class HorasEmpleados
             AddHandler bt.MouseClick, AddressOf fc.clic_boton
             Dim tp As New ToolTip()
             tp.SetToolTip(bt, subasunto)
+            AddHandler bt.Disposed, Sub(s As Object, ev As EventArgs) tp.Dispose()
             tbl.Controls.Add(bt, column, row)
             If column > 2 Then
                 column = 0
@@ -78,7 +79,12 @@ Partial Public Class HorasEmpleados
         Next
         ' The old subtask table is removed before the new one is added, so only one set of subtask
         ' buttons is read.
+        Dim anteriores(gb_subasuntos.Controls.Count - 1) As Control
+        gb_subasuntos.Controls.CopyTo(anteriores, 0)
         gb_subasuntos.Controls.Clear()
+        For Each anterior As Control In anteriores
+            anterior.Dispose()
+        Next
         'Pongo como default el primer subasunto, pero en caso de no tener funcionará
         For Each ctrl As Button In fc.ObtenerControles(Of Button)(tbl)
             ' The first button in row 0 is made active, so a subtask is chosen even if the user
