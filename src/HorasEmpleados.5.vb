@@ -331,8 +331,9 @@ Partial Public Class HorasEmpleados
     Private Sub horas_especiales_click(sender As Object, e As MouseEventArgs)
         Dim bt As New Button
         bt = sender
-        Dim contextmenu As New ContextMenuStrip
         If e.Button = MouseButtons.Right Then
+            Dim contextmenu As New ContextMenuStrip
+            AddHandler contextmenu.Closed, Sub() bt.BeginInvoke(New MethodInvoker(AddressOf contextmenu.Dispose))
             Dim añadir As New ToolStripMenuItem
             añadir.Text = "Añadir " & bt.Text
             añadir.Tag = LCase(bt.Text)
@@ -439,20 +440,20 @@ Partial Public Class HorasEmpleados
                     tb_nuevo.Text = horas_e & "/" & horas_e_cli
                 ElseIf tb_nuevo.Name = "tb_hn_c" Then
                     ' Remaining normal hours against hora_max. With hora_max 8, hr 2 and horas_n 3
-                    ' the text is 9, because the expression evaluates as (8 - 2) + 3.
+                    ' the text is 3, because the expression evaluates as 8 - 2 - 3.
                     If hr + horas_n = hora_max Then
                         texto_hn = hora_max
                     ElseIf hr + horas_n < hora_max Then
-                        texto_hn = hora_max - hr + horas_n
+                        texto_hn = hora_max - hr - horas_n
                     ElseIf hr + horas_n > hora_max Then
                         texto_hn = horas_n
                     End If
-                    ' The client half compares against a fixed 8 and uses he, the overtime spinner
-                    ' value.
+                    ' The client half compares against a fixed 8 and uses he, the client-hours (HCL)
+                    ' spinner value, which is saved as Th_cl.
                     If he + horas_n_cli = 8 Then
                         texto_hcl_n = 8
                     ElseIf he + horas_n_cli < 8 Then
-                        texto_hcl_n = 8 - he + horas_n_cli
+                        texto_hcl_n = 8 - he - horas_n_cli
                     ElseIf he + horas_n_cli > 8 Then
                         texto_hcl_n = horas_n_cli
                     End If
