@@ -51,14 +51,14 @@ Partial Public Class HorasEmpleados
                     If hn + hr_n = hm Then
                         hncs = hm
                     ElseIf hn + hr_n < hm Then
-                        hncs = hm - hn + hr_n
+                        hncs = hm - (hn + hr_n)
                     ElseIf hn + hr_n > hm Then
                         hncs = hr_n
                     End If
                     If he + hcl_n = 8 Then
                         hncd = 8
                     ElseIf he + hcl_n < 8 Then
-                        hncd = 8 - he + hcl_n
+                        hncd = 8 - he - hcl_n
                     ElseIf he + hcl_n > 8 Then
                         hncd = hcl_n
                     End If
@@ -98,7 +98,7 @@ Partial Public Class HorasEmpleados
             gb_empleado = CType(c_empleado, GroupBox)
             Dim hmax_empleado As Decimal = 0
             For Each c_label As Control In f.ObtenerControles(Of Label)(gb_empleado)
-                If c_label.Name = "" Then
+                If c_label.Name = "lb_hn" Then
                     Dim l_hm As New Label
                     hmax_empleado = Decimal.Parse(CType(c_label, Label).Text)
                 End If
@@ -196,7 +196,14 @@ WHERE p.f_eliminar IS NULL AND p.responsable = '" & responsable.Replace("\", "\\
         Dim convocatorias As New List(Of String)
         convocatorias = f.consulta_lista_string(strconsulta_lista)
         For i As Integer = 0 To tlp_orden_trabajo.RowCount - 1
-            tlp_orden_trabajo.Controls.Remove(tlp_orden_trabajo.GetControlFromPosition(0, i))
+            Dim ctrl_ot As Control = tlp_orden_trabajo.GetControlFromPosition(0, i)
+            If ctrl_ot IsNot Nothing Then
+                Dim fuente_ot As Font = ctrl_ot.Font
+                Dim fuente_propia As Boolean = fuente_ot IsNot tlp_orden_trabajo.Font AndAlso ctrl_ot.Name = "tb_orden_trabajo"
+                tlp_orden_trabajo.Controls.Remove(ctrl_ot)
+                ctrl_ot.Dispose()
+                If fuente_propia Then fuente_ot.Dispose()
+            End If
         Next
         Dim tb_cod_ot As New TextBox
         tb_cod_ot = f.crear_cuadro_herramienta(2, "tb_orden_trabajo", "", 0, 1)
