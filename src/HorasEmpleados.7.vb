@@ -162,12 +162,12 @@ Partial Public Class HorasEmpleados
             Dim dt_temp As New DataTable
 
             ' Locals declared in a loop without an initializer keep their value between
-            ' iterations. If this query returns no rows, hora_max, hr_n and hcl_n carry over from
-            ' the previous employee. With several rows, the last row wins.
+            ' iterations. If this query returns no rows, hora_max, hr_n and hcl_n stay 0 for this
+            ' employee. With several rows, the last row wins.
             dt_temp = fu.Consulta_datatable(co.datosyhoras_empleado(cod_empleado, fecha))
-            Dim hora_max As Decimal
-            Dim hr_n As Decimal
-            Dim hcl_n As Decimal
+            Dim hora_max As Decimal = 0
+            Dim hr_n As Decimal = 0
+            Dim hcl_n As Decimal = 0
 
             For Each z In dt_temp.Rows
                 hora_max = z("hora_max")

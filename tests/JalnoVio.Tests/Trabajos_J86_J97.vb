@@ -759,6 +759,9 @@ Public Class Trabajos_J86_J97
         EnEspanol(
             Sub()
                 Dim p = NuevosPartes()
+                ' Una operaria cuyo contrato empieza en julio: el día 12 no tiene contrato.
+                Dim eva = Nuevo("empleados", "nombre, apellidos, nombre_completo", "EVA", "JULIO " & p.Asunto, "JULIO " & p.Asunto & ", EVA")
+                Nuevo("historico_contratos", "cod_empleado, d_i, f_alta, id_centro_cotizacion", eva, "D", New Date(2025, 7, 1), Id("SELECT id_centro_cotizacion FROM historico_contratos WHERE cod_empleado=@p0", p.Operario))
                 Using dlg As New Dialogos()
                     Dim frm = AbrirHoras(p)
                     Try
@@ -806,6 +809,13 @@ Public Class Trabajos_J86_J97
                         ' Horas con decimales: 7,5 se guardan y se suman como 7,5.
                         Dim medio = GuardarParte(frm, p, New Date(2025, 6, 12), 7.5D)
                         Assert.Equal(7.5D, Convert.ToDecimal(Escalar("SELECT SUM(hr) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", medio, p.Operario)))
+
+                        ' Sin contrato ese día no hereda el máximo ni las horas del operario anterior: sus 4 h son extra.
+                        Ctl(Of TextBox)(frm, "tb_empleado").Text = "(" & eva & ") JULIO " & p.Asunto & ", EVA"
+                        Ctl(Of Button)(frm, "bt_sel_empleado").PerformClick()
+                        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 4
+                        Ctl(Of Button)(frm, "bt_guardar").PerformClick()
+                        Assert.Equal("2|4", Txt("SELECT GROUP_CONCAT(CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0)))) FROM DodoM_partes_horas_datos WHERE cod_empleado=@p0 AND f_eliminar IS NULL", eva))
                     Finally
                         frm.Close()
                     End Try
