@@ -483,7 +483,7 @@ Partial Public Class importacion_datos_cliente
         If authIdTxt.Length > 0 AndAlso Integer.TryParse(authIdTxt, NumberStyles.Integer, CultureInfo.InvariantCulture, idExt) AndAlso idExt > 0 Then
             Return idExt
         End If
-        Return EsperaMsReintentoBloqueoControlIdsSql
+        Return 0
     End Function
 
 #Region "Control de Bloqueo por otro importador o por el usuario sin delegación/gestión sobre el cliente"
