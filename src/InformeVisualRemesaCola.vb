@@ -159,7 +159,7 @@ Public NotInheritable Class InformeVisualRemesaCola
         ' batch id of 0 or less is stored as NULL.
         dt.Rows.Add(idAsunto, idUnion, idInforme, idEnd, If(idRemesa > 0, CObj(idRemesa), DBNull.Value),
                     codUnion, codIso, codEnd, codInforme, fechaInforme.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture),
-                    "ACEPTADO", "PENDIENTE", If(eCrear > 0, CObj(eCrear), DBNull.Value), Now)
+                    "ACEPTADO", "PENDIENTE", If(eCrear > 0, CObj(eCrear), DBNull.Value), Now.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
         ' Any insert error yields 0, so the joint is neither counted nor authorized.
         Try
             Return funciones.insert_tabla(dt, "DodoM_lornerel_cola_weld")
