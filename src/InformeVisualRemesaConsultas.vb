@@ -284,9 +284,10 @@ Public Module InformeVisualRemesaConsultas
             "OR (cod_end_informe LIKE '" & p & "%'            AND cod_end_informe NOT LIKE '" & pTaller & "%'))"
         Dim mx As Integer = 0
         Try
-            ' If the query fails or finds no rows, mx stays 0 and the series starts at 1.
+            ' If the query finds no rows, mx stays 0 and the series starts at 1. A failed query is rethrown.
             Integer.TryParse((funciones.Consulta_string(sql, "mx") & "").Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, mx)
         Catch
+            Throw
         End Try
         Return mx + 1
     End Function
