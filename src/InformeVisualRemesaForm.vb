@@ -503,7 +503,7 @@ Public Class InformeVisualRemesaForm
     ''' second click from starting an overlapping batch.
     ''' </summary>
     Private Async Sub OnGenerarClick(sender As Object, e As EventArgs)
-        If _generando Then Exit Sub
+        If _generando OrElse _lanzandoRobot Then Exit Sub
         Dim sel = FilasSeleccionadas()
         If sel.Count = 0 Then
             MessageBox.Show(Me, "Marque al menos una remesa Pendiente o Generico.", Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
