@@ -55,9 +55,8 @@ Public NotInheritable Class InformeVisualRemesaGeneracion
         Dim errDetalle As String = ""
         Dim dt As DataTable = InformeVisualRemesaConsultas.CargarDetalleUnionesRemesa(funciones, idAsunto, fila.IdRemesa, errDetalle)
         If dt Is Nothing OrElse dt.Rows.Count = 0 Then
-            ' The fallback text is used only when the detail query leaves the error as Nothing; an
-            ' empty string is returned as is.
-            r.Err = If(errDetalle, "Sin uniones en la remesa.")
+            ' The fallback text is used when the detail query leaves the error empty or as Nothing.
+            r.Err = If(String.IsNullOrWhiteSpace(errDetalle), "Sin uniones en la remesa.", errDetalle)
             Return r
         End If
         ' Convert.ToInt32 throws on a null cell, so these columns must be filled. Only positive
