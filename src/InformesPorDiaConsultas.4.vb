@@ -265,15 +265,17 @@ FROM (
         ' Marked, tested and batch columns are fixed at 0, so these rows carry produced figures
         ' only. The caller must supply @fecha_desde and @fecha_hasta.
         Return "
-  SELECT DATE(p.fecha_soldado) AS fe,
-         COUNT(DISTINCT u.id_union) AS n_producidas,
+  SELECT x.fe,
+         COUNT(*) AS n_producidas,
          0 AS n_marcadas,
          0 AS n_ensayadas,
          0 AS n_remesa_sin,
-         COALESCE(SUM(DISTINCT IFNULL(pulg.pulgadas, 0)), 0) AS p_producidas,
+         COALESCE(SUM(x.pulgadas), 0) AS p_producidas,
          0 AS p_marcadas,
          0 AS p_ensayadas,
          0 AS p_remesa_sin
+  FROM (
+  SELECT DATE(p.fecha_soldado) AS fe, u.id_union, MAX(IFNULL(pulg.pulgadas, 0)) AS pulgadas
   FROM gstpr_wm_uniones u
   INNER JOIN gstpr_wm_isometricos i
     ON i.id_isometrico = u.id_isometrico AND i.f_eliminar IS NULL AND i.id_asunto = " & a & "
@@ -288,7 +290,9 @@ FROM (
   " & SqlJoinPulgadasPorUnion("u", "pulg") & "
   WHERE u.f_eliminar IS NULL AND IFNULL(u.f_anular, 0) = 0" & condCt & "
     AND DATE(p.fecha_soldado) BETWEEN @fecha_desde AND @fecha_hasta
-  GROUP BY DATE(p.fecha_soldado)"
+  GROUP BY DATE(p.fecha_soldado), u.id_union
+  ) x
+  GROUP BY x.fe"
     End Function
 
     Private Sub AplicarPulgadasViva(dash As InformesPorDiaConsultas.DashboardCascadaEnd, f As InformesPorDiaConsultas.FiltroInformesConsulta)
