@@ -32,9 +32,8 @@ FROM DodoM_cache_backlog_union c
 WHERE c.id_asunto = @a AND c.id_end = 0 AND c.es_producida = 1" & condCtYTec
 
         Dim wProd As String = Nothing
-        ' The silent variant reports failures through wProd rather than throwing. Only a missing
-        ' cache table aborts; any other error leaves dtProd empty and the produced totals at 0
-        ' while the breakdown still runs.
+        ' The silent variant reports failures through wProd rather than throwing. Any error
+        ' aborts; a missing cache table also marks the cache tables as absent.
         Dim dtProd = EjecutarConParamsSilent(qProd,
             Sub(cmd)
                 cmd.Parameters.AddWithValue("@a", f.IdAsunto)
@@ -44,6 +43,7 @@ WHERE c.id_asunto = @a AND c.id_end = 0 AND c.es_producida = 1" & condCtYTec
             _cacheUnionTablasAusentes = True
             Return Nothing
         End If
+        If Not String.IsNullOrEmpty(wProd) Then Return Nothing
 
         If dtProd IsNot Nothing AndAlso dtProd.Rows.Count > 0 Then
             producidas = LeerInt(dtProd.Rows(0), "n_producidas")
