@@ -133,6 +133,7 @@ Public Class InsertarNobita
         Dim cn As New Conexion(Nothing)
         If cn.IsOpen() = False Then cn.AbrirConexion(True)
         Dim lector As MySqlDataReader
+        Try
 
         ' The INNER JOIN keeps only a contract whose f_alta <= @fecha and whose f_baja is on or
         ' after @fecha or null. With no such contract, no row comes back and id_contrato stays
@@ -211,7 +212,10 @@ Public Class InsertarNobita
             End Using
         End If
 
-        cn.CerrarConexion()
+        Finally
+            If lector IsNot Nothing AndAlso Not lector.IsClosed Then lector.Close()
+            cn.CerrarConexion()
+        End Try
     End Sub
 
     ''' <summary>
