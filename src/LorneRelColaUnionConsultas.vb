@@ -41,7 +41,7 @@ Public Module LorneRelColaUnionConsultas
         ' Numeric weld numbers are left-padded to three digits so export and PM codes line up: "7"
         ' and "007" both become "007", while "12A" is only trimmed and uppercased. Both sides of
         ' every weld join must go through this same function.
-        Return "UPPER(CASE WHEN " & s & " REGEXP '^[0-9]+$' THEN LPAD(" & s & ", 3, '0') ELSE " & s & " END)"
+        Return "UPPER(CASE WHEN " & s & " REGEXP '^[0-9]+$' THEN LPAD(" & s & ", GREATEST(3, CHAR_LENGTH(" & s & ")), '0') ELSE " & s & " END)"
     End Function
 
     Private Function SqlDecimalCorto(ByVal expr As String) As String

@@ -269,7 +269,7 @@ Partial Public Class importacion_datos_cliente
         Dim textoLimpio As String = "TRIM(CONVERT((" & valor & ") USING latin1))"
         ' Only values made entirely of digits are padded. For example, "7" becomes "007" and "07"
         ' becomes "007", while "A7" stays "A7".
-        Return "UPPER(CASE WHEN " & textoLimpio & " REGEXP '^[0-9]+$' THEN LPAD(" & textoLimpio & ", 3, '0') ELSE " & textoLimpio & " END)"
+        Return "UPPER(CASE WHEN " & textoLimpio & " REGEXP '^[0-9]+$' THEN LPAD(" & textoLimpio & ", GREATEST(3, CHAR_LENGTH(" & textoLimpio & ")), '0') ELSE " & textoLimpio & " END)"
     End Function
 
     Public Shared Function SqlExprComparacionIsoImportacion(exprSql As String) As String
@@ -402,7 +402,7 @@ Partial Public Class importacion_datos_cliente
         ' Unlike the latin1 variant, this casts to CHAR in the connection charset. Numeric values
         ' are still padded, so "5" becomes "005".
         Dim valorTexto = "TRIM(CAST(" & expr & " AS CHAR))"
-        Return "CASE WHEN " & valorTexto & " REGEXP '^[0-9]+$' THEN LPAD(" & valorTexto & ", 3, '0') ELSE " & valorTexto & " END"
+        Return "CASE WHEN " & valorTexto & " REGEXP '^[0-9]+$' THEN LPAD(" & valorTexto & ", GREATEST(3, CHAR_LENGTH(" & valorTexto & ")), '0') ELSE " & valorTexto & " END"
     End Function
 
     Private Shared Function ExpresionSqlComparacionFlexible(exprIzq As String, exprDer As String) As String

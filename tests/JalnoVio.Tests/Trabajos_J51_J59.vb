@@ -160,6 +160,15 @@ Public Class Trabajos_J51_J59
         Assert.Contains("portal LorneRel no es accesible", CStr(Bd.Escalar("SELECT resultado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2)))
         Assert.Equal("DESCARTADO", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u3))
         Assert.Equal("DESCARTADO|RW-A|" & d.Uniones(0).IdUnion, Bd.Escalar("SELECT CONCAT_WS('|', estado, rework_code, id_union_original) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1r1))
+        ' Uniones de cuatro cifras: la 1000 está en el WDUMP nuevo y la 1001 no, así que la 1001 se encola.
+        Dim u1000 = Datos.UnionSoldada(d, "1000", emp), u1001 = Datos.UnionSoldada(d, "1001", emp)
+        Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "Rework_Code", "RW-A"), (u1000, "Rework_Code", ""))
+        Using f As New LorneRel_ColaUnionForm(asunto, emp.ToString(), permisos),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+        End Using
+        Assert.Equal("Encoladas 1 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1001)))
     End Sub
 
     <Fact>
