@@ -1,5 +1,6 @@
 Imports System.Globalization
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 Public Module LorneRelConversionValores
@@ -29,10 +30,10 @@ Public Module LorneRelConversionValores
         Dim cff As String = (If(campoFichero, "")).Trim()
         If String.Equals(cff, "Weld No.", StringComparison.OrdinalIgnoreCase) Then Return True
         If String.Equals(cff, "Weld_No", StringComparison.OrdinalIgnoreCase) Then Return True
-        ' This is a substring match in any position, so any header containing both "weld" and "no"
-        ' counts as the weld number.
-        If cff.IndexOf("weld", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
-           cff.IndexOf("no", StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+        ' A header containing both "weld" and "no" as whole words, in any position, counts as the
+        ' weld number.
+        If Regex.IsMatch(cff, "(?<![a-z])weld(?![a-z])", RegexOptions.IgnoreCase) AndAlso
+           Regex.IsMatch(cff, "(?<![a-z])no(?![a-z])", RegexOptions.IgnoreCase) Then Return True
         Dim cl As String = (If(colLectura, "")).Trim()
         Dim cid As String = (If(colId, "")).Trim()
         If String.Equals(cl, "cod_union", StringComparison.OrdinalIgnoreCase) Then Return True
@@ -313,7 +314,7 @@ Public Module LorneRelConversionValores
         End If
         ' Exact formats are tried in this order and the first match wins. Day-first slash dates
         ' are tried before the free parse, so "01/02/2024" is 1 February, not 2 January.
-        Dim isos As String() = {"yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm", FormatoFechaDdMmmYyyyIngles, "d-MMM-yyyy", "dd-MMMM-yyyy", "d-MMMM-yyyy", "yyyy-MM-dd", "yyyyMMdd", "dd/MM/yyyy", "d/MM/yyyy"}
+        Dim isos As String() = {"yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm", FormatoFechaDdMmmYyyyIngles, "d-MMM-yyyy", "dd-MMMM-yyyy", "d-MMMM-yyyy", "yyyy-MM-dd", "yyyyMMdd", "dd/MM/yyyy", "d/MM/yyyy", "d/M/yyyy"}
         For Each f In isos
             If Date.TryParseExact(s, f, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, dtOut) Then Return dtOut
             If Date.TryParseExact(s, f, CultureInfo.GetCultureInfo("es-ES"), DateTimeStyles.AllowWhiteSpaces, dtOut) Then Return dtOut

@@ -406,6 +406,8 @@ Public Class Trabajos_J60_J66
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
             AplicarFase2(frm, imp, idFichero)
+            ' Unión soldada el 5 de marzo, con día y mes de una cifra (día antes que mes).
+            AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-2;SP01;W4;BW;2;5/3/2025"))
             ' «1b. (Opcional) Excel WDUMP»: la hoja WDUMP del libro pasa por la misma fase 1.
             Dim xlsx = Path.Combine(Path.GetTempPath(), "j60_" & Guid.NewGuid().ToString("N") & ".xlsx")
             EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W3", "BW", "2", "02-Mar-2025"}})
@@ -420,6 +422,7 @@ Public Class Trabajos_J60_J66
         Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_tramos t ON t.id_tramo = u.id_tramo " &
                                          "JOIN gstpr_wm_isometricos i ON i.id_isometrico = u.id_isometrico WHERE i.id_asunto = @p0 AND i.cod_isometrico = 'J60-ISO-1' AND t.cod_tramo = 'SP01'", AsuntoPrueba)))
         Assert.Equal("2025-03-01", FechaSoldado(AsuntoPrueba, "W1"))
+        Assert.Equal("2025-03-05", FechaSoldado(AsuntoPrueba, "W4"))
         Assert.Equal("2025-03-10", CStr(Bd.Escalar("SELECT DATE_FORMAT(f.f_etapa, '%Y-%m-%d') FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
             "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 15 AND f.f_eliminar IS NULL", AsuntoPrueba)))
     End Sub
