@@ -35,9 +35,10 @@ Public Module LorneRelWdumpUnionBloqueo
         Dim raw As String = If(exprSql, "").Trim()
         If raw.Length = 0 Then Return "''"
         Dim sTrim As String = "TRIM(CONVERT((" & raw & ") USING " & CharsetComparacionImportacion & "))"
-        ' The trimmed value is padded to 3 only when it is all digits, so "7" becomes "007". Text
-        ' such as "w7" is only uppercased to "W7".
-        Return "UPPER(CASE WHEN " & sTrim & " REGEXP '^[0-9]+$' THEN LPAD(" & sTrim & ", 3, '0') ELSE " & sTrim & " END)"
+        Dim sNum As String = "TRIM(LEADING '0' FROM " & sTrim & ")"
+        ' Only when the trimmed value is all digits are its leading zeros dropped and the rest padded
+        ' to at least 3, so "7" becomes "007". Text such as "w7" is only uppercased to "W7".
+        Return "UPPER(CASE WHEN " & sTrim & " REGEXP '^[0-9]+$' THEN LPAD(" & sNum & ", GREATEST(3, CHAR_LENGTH(" & sNum & ")), '0') ELSE " & sTrim & " END)"
     End Function
 
     ''' <summary>Variantes sobre columnas <c>alias.`col`</c>.</summary>
