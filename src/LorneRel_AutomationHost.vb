@@ -150,6 +150,7 @@ Public NotInheritable Class LorneRel_AutomationHost
             _mfaMostradaPorPending = False
             _avisoTimeoutMostrado = False
         End If
+        If Not esFail Then _avisoTimeoutMostrado = False
     End Sub
 
     Private Sub CerrarUiMfaTrasExito(snap As LorneRel_MfaEstado.Snapshot)
@@ -237,6 +238,12 @@ Public NotInheritable Class LorneRel_AutomationHost
             End Try
         Catch ex As Exception
             ActualizarTrayTexto("LorneRel · error", "error")
+            Try
+                If _tray IsNot Nothing Then
+                    _tray.ShowBalloonTip(8000, "LorneRel · error", If(String.IsNullOrWhiteSpace(ex.Message), "Error al lanzar el robot.", ex.Message), ToolTipIcon.Warning)
+                End If
+            Catch
+            End Try
         Finally
             ' This is cleared before the tray is refreshed below. Otherwise ActualizarTray would
             ' pick the "subiendo" branch again.
