@@ -1099,9 +1099,9 @@ Partial Public Class LorneRel_CompaneroConflictosForm
             btnRevisarSql.Enabled = hayDml
             btnExportar.Enabled = hayDml
             ActualizarBotonesSegunConflictos()
-            ' In pre-DML and control-IDs modes Confirm is always enabled. In the other modes it
-            ' depends on hayDml.
-            btnConfirmar.Enabled = _modoPreDml OrElse _modoAntesControlIds OrElse hayDml OrElse (_modoTrasStaging AndAlso hayDml)
+            ' In pre-DML, control-IDs and after-staging modes Confirm is always enabled. In the
+            ' other modes it depends on hayDml.
+            btnConfirmar.Enabled = _modoPreDml OrElse _modoAntesControlIds OrElse hayDml OrElse _modoTrasStaging
         Finally
             Me.UseWaitCursor = False
         End Try

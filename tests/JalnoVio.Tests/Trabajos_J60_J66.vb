@@ -481,6 +481,15 @@ Public Class Trabajos_J60_J66
                 Llamar(frm, "btnCompaneroConflictos_Click", frm, EventArgs.Empty)
             End Using
             Assert.StartsWith("DML a ejecutar: 0 INSERT, 0 UPDATE", revision)
+            ' Revisión tras la fase 1 de un fichero sin diferencias guardadas: se puede confirmar y seguir.
+            Dim id4 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;09-Mar-2025")
+            Using New Dialogos(New List(Of String), DialogResult.OK, Function(f)
+                                                                         CType(Valor(f, "btnConfirmar"), Button).PerformClick()
+                                                                         If f.Visible Then f.DialogResult = DialogResult.Cancel
+                                                                         Return True
+                                                                     End Function)
+                Assert.True(LorneRel_CompaneroConflictosForm.MostrarTrasStagingFase1(imp, id4, frm))
+            End Using
         End Using
     End Sub
 
