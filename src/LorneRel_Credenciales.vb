@@ -96,7 +96,7 @@ Public Module LorneRel_Credenciales
             If existeFila Then
                 ' COALESCE keeps the original creator and creation time, filling them only when
                 ' they are NULL.
-                Using cmd As New MySqlCommand("UPDATE DodoM_lornerel_credenciales_usuario SET ep_username=@u, ep_password_enc=@p, auto_autorizar_15min=@a, activo=@act, f_actualizado=NOW(3), e_crear=COALESCE(e_crear,@c), f_crear=COALESCE(f_crear,NOW(3)) WHERE cod_empleado=@c AND f_eliminar IS NULL", cnx.conexion)
+                Using cmd As New MySqlCommand("UPDATE DodoM_lornerel_credenciales_usuario SET ep_username=@u, ep_password_enc=@p, auto_autorizar_15min=@a, activo=@act, f_actualizado=NOW(3), e_crear=COALESCE(e_crear,@c), f_crear=COALESCE(f_crear,NOW(3)), f_eliminar=NULL WHERE cod_empleado=@c", cnx.conexion)
                     cmd.Parameters.AddWithValue("@c", codEmpleado)
                     cmd.Parameters.AddWithValue("@u", username.Trim())
                     cmd.Parameters.AddWithValue("@p", enc)
@@ -321,7 +321,7 @@ Public Module LorneRel_Preferencias
             If File.Exists(ruta) Then
                 Dim json0 As String = File.ReadAllText(ruta, Encoding.UTF8)
                 ' Only "digits": bool-or-0/1 pairs survive the rewrite. Any other content in the
-                ' file is dropped, and a read error starts from an empty set.
+                ' file is dropped, and a read error aborts the save.
                 For Each mm As Match In Regex.Matches(json0, """(\d+)""\s*:\s*(true|false|1|0)", RegexOptions.IgnoreCase)
                     Dim k As Integer
                     ' Keys of zero or below are discarded, matching the authId <= 0 guard.
@@ -332,6 +332,7 @@ Public Module LorneRel_Preferencias
                 Next
             End If
         Catch
+            Throw
         End Try
 
         If valor Then

@@ -35,6 +35,10 @@ Public Class Trabajos_J51_J59
             Assert.True(Campo(Of CheckBox)(f, "chkAuto15").Checked)
             Assert.EndsWith("password OK", Campo(Of Label)(f, "lblEstado").Text)
         End Using
+        ' Con la fila dada de baja, guardar otra vez la vuelve a dejar en uso con lo escrito.
+        Bd.Ejecutar("UPDATE DodoM_lornerel_credenciales_usuario SET f_eliminar = NOW() WHERE cod_empleado = @p0", emp)
+        LorneRel_Credenciales.Guardar(emp, "nuevo@cliente.example", "Clave 951b", False, True)
+        Assert.Equal("nuevo@cliente.example", LorneRel_Credenciales.Cargar(emp)?.Username)
     End Sub
 
     <Fact>
