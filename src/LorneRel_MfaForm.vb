@@ -180,7 +180,8 @@ Public Class LorneRel_MfaForm
 
     Private Shared Sub TryFocusChromiumLorneRel()
         Try
-            For Each proc In Process.GetProcesses()
+            Dim procs = Process.GetProcesses()
+            For Each proc In procs
                 Try
                     ' Each process has its own try because one can exit or deny access while being
                     ' inspected; that process is skipped.
@@ -203,6 +204,9 @@ Public Class LorneRel_MfaForm
                     Exit For
                 Catch
                 End Try
+            Next
+            For Each p In procs
+                p.Dispose()
             Next
         Catch
         End Try
