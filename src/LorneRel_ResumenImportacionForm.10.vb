@@ -150,11 +150,13 @@ Partial Public Class LorneRel_ResumenImportacionForm
             }
             Dim dgv As New DataGridView() With {
                 .Dock = DockStyle.Fill,
+                .AllowUserToAddRows = False,
                 .AutoGenerateColumns = True,
                 .DataSource = dtNoDevueltos
             }
 
             AddHandler frm.Load, Sub(s, e)
+                                     If dgv.Columns.Contains("id_envio_det_spool") Then dgv.Columns("id_envio_det_spool").ReadOnly = True
                                  End Sub
 
             Dim pnlBtn As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 44, .FlowDirection = FlowDirection.RightToLeft, .Padding = New Padding(8)}
