@@ -477,7 +477,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                     Dim fechaTexto = ""
                     Dim fechaFichero As DateTime
                     ' Dates that fail to parse are left out of the item text.
-                    If Not dr.IsNull("fecha") AndAlso DateTime.TryParse(Convert.ToString(dr("fecha"), Globalization.CultureInfo.InvariantCulture), fechaFichero) Then
+                    If Not dr.IsNull("fecha") AndAlso DateTime.TryParse(Convert.ToString(dr("fecha"), Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, fechaFichero) Then
                         fechaTexto = fechaFichero.ToString("yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture)
                     End If
 
