@@ -203,7 +203,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
                 Dim fechaValor As DateTime
                 ' A null or unparseable date leaves only the file name in the label.
-                If Not fila.IsNull("fecha") AndAlso DateTime.TryParse(Convert.ToString(fila("fecha"), Globalization.CultureInfo.InvariantCulture), fechaValor) Then
+                If Not fila.IsNull("fecha") AndAlso DateTime.TryParse(Convert.ToString(fila("fecha"), Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, fechaValor) Then
                     fecha = fechaValor.ToString("yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture)
                 End If
 
