@@ -71,7 +71,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                                                       ' Single quotes are doubled because the text is
                                                       ' placed inside a quoted literal of the filter
                                                       ' expression.
-                                                      Dim filtroEsc = filtroNombre.Trim().Replace("'", "''")
+                                                      Dim filtroEsc = System.Text.RegularExpressions.Regex.Replace(filtroNombre.Trim().Replace("'", "''"), "[\[\]\*%]", "[$0]")
                                                       ' The Convert lets LIKE apply to the file column
                                                       ' even if it is not typed as a string.
                                                       condiciones.Add($"Convert(fichero, 'System.String') LIKE '%{filtroEsc}%'")
@@ -80,13 +80,13 @@ Partial Public Class LorneRel_ResumenImportacionForm
                                                       ' DataView expressions read #...# date literals
                                                       ' month-first, so the format is fixed here rather
                                                       ' than taken from the user's culture.
-                                                      condiciones.Add($"fecha >= #{dtpDesde.Value.Date:MM/dd/yyyy}#")
+                                                      condiciones.Add("fecha >= #" & dtpDesde.Value.Date.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & "#")
                                                   End If
                                                   If dtpHasta.Checked Then
                                                       ' Moves the "to" day to its last tick so the whole
                                                       ' chosen day is included. For a chosen day D, this
                                                       ' filters fecha <= D 23:59:59.
-                                                      condiciones.Add($"fecha <= #{dtpHasta.Value.Date.AddDays(1).AddTicks(-1):MM/dd/yyyy HH:mm:ss}#")
+                                                      condiciones.Add("fecha <= #" & dtpHasta.Value.Date.AddDays(1).AddTicks(-1).ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#")
                                                   End If
                                                   ' With no active conditions the join yields an empty
                                                   ' filter, which shows every row.
