@@ -224,6 +224,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         AddHandler btnCopiar.Click, Sub()
             ' Only the consolidated tab is copied, even when the detailed tab is selected.
+            If String.IsNullOrEmpty(txtConsolidado.Text) Then Return
             Clipboard.SetText(txtConsolidado.Text)
             MostrarMensajePrimerPlano("SQL consolidado copiado al portapapeles.", "LorneRel", MessageBoxButtons.OK, MessageBoxIcon.Information, dlg)
         End Sub
@@ -251,6 +252,9 @@ Partial Public Class LorneRel_ResumenImportacionForm
         dlg.CancelButton = btnCerrar
 
         dlg.ShowDialog(Me)
+        dlg.Dispose()
+        txtConsolidado.Font.Dispose()
+        txtDetallado.Font.Dispose()
     End Sub
 
     ''' <param name="bloque">Una de las constantes LorneRelPreflightImportacionResultado.Bloque*.</param>
@@ -445,6 +449,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
         }
+        dgv.BindingContext = New BindingContext()
         dgv.DataSource = dt
         ' The key column fills the spare width, with at least 250 pixels, so long composite keys
         ' stay readable.
@@ -501,6 +506,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
         dlg.CancelButton = btnCerrar
 
         dlg.ShowDialog(Me)
+        dlg.Dispose()
     End Sub
 
     ''' <summary>
