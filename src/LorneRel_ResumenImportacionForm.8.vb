@@ -52,8 +52,8 @@ Partial Public Class LorneRel_ResumenImportacionForm
             dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "num_linea_fichero", .HeaderText = "Línea", .Width = 60, .ReadOnly = True})
             dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "tabla_destino", .HeaderText = "Tabla", .Width = 180, .ReadOnly = True})
             dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "columna_destino", .HeaderText = "Campo", .Width = 140, .ReadOnly = True})
-            dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "valor_fichero", .HeaderText = "Valor fichero", .Width = 260, .ReadOnly = True})
-            dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "valor_bbdd", .HeaderText = "Valor BBDD", .Width = 260, .ReadOnly = True})
+            dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "valor_fichero", .DataPropertyName = "valor_fichero", .HeaderText = "Valor fichero", .Width = 260, .ReadOnly = True})
+            dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.Name = "valor_bbdd", .DataPropertyName = "valor_bbdd", .HeaderText = "Valor BBDD", .Width = 260, .ReadOnly = True})
             dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "fecha_fichero", .HeaderText = "Fecha fichero", .Width = 120, .ReadOnly = True})
             dgvConf.Columns.Add(New DataGridViewTextBoxColumn() With {.DataPropertyName = "fecha_mod_bbdd", .HeaderText = "Fecha mod. BBDD", .Width = 130, .ReadOnly = True})
 
