@@ -243,7 +243,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                 .Font = New Font("Tahoma", 9, FontStyle.Bold),
                 .Margin = New Padding(8, 6, 8, 6),
                 .Text = "Total spools: " & totalSpools.ToString(CultureInfo.InvariantCulture) &
-                        "  |  Criterio: pendientes vs último SDUMP  |  Lote: " & fechaRef.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) &
+                        "  |  Criterio: pendientes vs último SDUMP  |  Lote: " & idLote.ToString(CultureInfo.InvariantCulture) &
                         "  |  WELD NO / FLANGE NO: vacíos"
             }
 
