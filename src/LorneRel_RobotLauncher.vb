@@ -139,7 +139,7 @@ LanzarProceso:
         End If
 
         Try
-            Dim p As Process = Process.Start(psi)
+            Using p As Process = Process.Start(psi)
             If p Is Nothing Then Return "Process.Start devolvió Nothing."
 
             Dim pidRobot As Integer = p.Id
@@ -222,6 +222,7 @@ LanzarProceso:
                 "El robot terminó (exit 0).",
                 "⚠ El robot terminó al instante (exit " & exitCode.ToString(CultureInfo.InvariantCulture) & ").")
             Return cabeceraLanzada & vbCrLf & vbCrLf & txtProceso & vbCrLf & resumenArranque & extraOk & vbCrLf & vbCrLf & causa
+            End Using
         Catch ex As Exception
             Dim hint As String = ""
             Dim low As String = If(ex.Message, "")
