@@ -178,15 +178,14 @@ Public Module LorneRel_RobotUpdater
     End Function
 
     Private Sub DescargarFichero(ByVal url As String, ByVal dest As String)
-        Dim tarea = Task.Run(Sub()
-                                 Using wc As New WebClient()
-                                     wc.DownloadFile(url, dest)
-                                 End Using
-                             End Sub)
-        If Not tarea.Wait(TimeoutZipMs) Then
-            Throw New TimeoutException("Timeout " & (TimeoutZipMs \ 1000).ToString(Globalization.CultureInfo.InvariantCulture) & "s al descargar " & url)
-        End If
-        tarea.GetAwaiter().GetResult()
+        Using wc As New WebClient()
+            Dim tarea = Task.Run(Function() wc.DownloadFileTaskAsync(url, dest))
+            If Not tarea.Wait(TimeoutZipMs) Then
+                wc.CancelAsync()
+                Throw New TimeoutException("Timeout " & (TimeoutZipMs \ 1000).ToString(Globalization.CultureInfo.InvariantCulture) & "s al descargar " & url)
+            End If
+            tarea.GetAwaiter().GetResult()
+        End Using
     End Sub
 
     Private Function ExtraerJsonString(ByVal json As String, ByVal camel As String, ByVal pascal As String) As String
