@@ -159,12 +159,14 @@ Partial Public Class MaterialAporteColadaVigenciaForm
                 "Entorno conexión: " & cnx.ModoEntornoResuelto & vbCrLf &
                 "Si el error indica que el procedimiento no existe, ejecute en PRE el script db/material_aporte_colada_vigencia_pre.sql y vuelva a abrir el formulario.",
                 "Coladas aporte", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            If cnx.IsOpen() Then cnx.CerrarConexion()
         End Try
     End Sub
 
     Private Sub BuscarMaterial(sender As Object, e As EventArgs)
+        Dim cnx As New Conexion(Nothing)
         Try
-            Dim cnx As New Conexion(Nothing)
             If Not cnx.IsOpen() Then cnx.AbrirConexion(True)
             Using cmd As New MySqlCommand("sp_homolog_material_base_buscar", cnx.conexion)
                 cmd.CommandType = CommandType.StoredProcedure
@@ -219,6 +221,8 @@ Partial Public Class MaterialAporteColadaVigenciaForm
             cnx.CerrarConexion()
         Catch ex As Exception
             MessageBox.Show("Error buscando material: " & ex.Message, "Coladas aporte", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Finally
+            If cnx.IsOpen() Then cnx.CerrarConexion()
         End Try
     End Sub
 
@@ -247,8 +251,8 @@ Partial Public Class MaterialAporteColadaVigenciaForm
             MessageBox.Show("Indique la colada.", "Coladas aporte", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
+        Dim cnx As New Conexion(Nothing)
         Try
-            Dim cnx As New Conexion(Nothing)
             If Not cnx.IsOpen() Then cnx.AbrirConexion(True)
             Using cmd As New MySqlCommand("sp_colada_vigencia_guardar", cnx.conexion)
                 cmd.CommandType = CommandType.StoredProcedure
@@ -268,6 +272,8 @@ Partial Public Class MaterialAporteColadaVigenciaForm
             RefrescarLista(sender, e)
         Catch ex As Exception
             MessageBox.Show("No se pudo guardar: " & ex.Message, "Coladas aporte", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If cnx.IsOpen() Then cnx.CerrarConexion()
         End Try
     End Sub
 
@@ -278,8 +284,8 @@ Partial Public Class MaterialAporteColadaVigenciaForm
             "Coladas aporte", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         ' Any answer other than Yes, including closing the box, cancels the import.
         If r <> DialogResult.Yes Then Exit Sub
+        Dim cnx As New Conexion(Nothing)
         Try
-            Dim cnx As New Conexion(Nothing)
             If Not cnx.IsOpen() Then cnx.AbrirConexion(True)
             Dim filas As Integer = 0
             Using cmd As New MySqlCommand("sp_colada_vigencia_migrar_legacy", cnx.conexion)
@@ -301,6 +307,8 @@ Partial Public Class MaterialAporteColadaVigenciaForm
             RefrescarLista(sender, e)
         Catch ex As Exception
             MessageBox.Show("Error en migración: " & ex.Message, "Coladas aporte", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            If cnx.IsOpen() Then cnx.CerrarConexion()
         End Try
     End Sub
 End Class
