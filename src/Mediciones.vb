@@ -246,6 +246,9 @@ Public Class Mediciones
                 Tipo_equipo = Contrato_unidad
                 Unidad_equipo = Contrato_unidad
                 Tipificado_tarea = Contrato_unidad
+                id_tipo_equipo_anterior = ""
+                id_unidad_equipo_anterior = ""
+                id_tipificado_tarea_anterior = ""
             End If
 
             trw.SelectedNode = Contrato_unidad
@@ -273,6 +276,7 @@ Public Class Mediciones
                 id_unidad_equipo_anterior = nodo_equipo.Name
                 crear_nodo(trw, trw.SelectedNode, nodo_equipo)
                 Unidad_equipo = nodo_equipo
+                id_tipificado_tarea_anterior = ""
             End If
 
 
@@ -526,7 +530,7 @@ Public Class Mediciones
                     ' the count is 1.
                     count = dtOriginal_filtrado.Count(Function(r) Not String.IsNullOrEmpty(r(valor).ToString()) AndAlso Double.TryParse(r(valor).ToString(), 0))
                 End If
-                newRow(col) = count
+                newRow(uniqueColumnas.IndexOf(col) + 1) = count
             Next
             dtPivot.Rows.Add(newRow)
         Next
