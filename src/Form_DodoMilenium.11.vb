@@ -389,7 +389,7 @@ Partial Public Class Form_DodoMilenium
     ''' A hole can be filled only when a resolved id exists to fill it with.
     ''' </summary>
     Private Shared Function CampoConsulta7FaltanteVolcable(r As DataRow, columnaBd As String, columnaResuelto As String) As Boolean
-        If Not LeerEnteroOpcionalCelda(r, columnaResuelto).HasValue Then
+        If LeerEnteroOpcionalCelda(r, columnaResuelto).GetValueOrDefault() <= 0 Then
             Return False
         End If
         Return EnteroCaracteristicaBdHueco(r, columnaBd)

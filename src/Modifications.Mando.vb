@@ -248,10 +248,10 @@ Partial Public Class Form_DodoMilenium
         If LeerFechaCelda(r, "beveling_fic").HasValue AndAlso FechaProduccionBdHueca(r, "beveling_bd") Then Return True
         If LeerFechaCelda(r, "fitup_fic").HasValue AndAlso FechaProduccionBdHueca(r, "fitup_bd") Then Return True
         If LeerFechaCelda(r, "weld_fic").HasValue AndAlso FechaProduccionBdHueca(r, "weld_bd") Then Return True
-        If LeerEnteroOpcionalCelda(r, "id_soldador_resuelto").HasValue AndAlso EnteroProduccionBdHueco(r, "soldador_bd") Then
+        If LeerEnteroOpcionalCelda(r, "id_soldador_resuelto").GetValueOrDefault() > 0 AndAlso EnteroProduccionBdHueco(r, "soldador_bd") Then
             Return True
         End If
-        If LeerEnteroOpcionalCelda(r, "id_wps_resuelto").HasValue AndAlso EnteroProduccionBdHueco(r, "wps_bd") Then
+        If LeerEnteroOpcionalCelda(r, "id_wps_resuelto").GetValueOrDefault() > 0 AndAlso EnteroProduccionBdHueco(r, "wps_bd") Then
             Return True
         End If
         Return False
