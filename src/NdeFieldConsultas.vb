@@ -179,6 +179,9 @@ Public Module NdeFieldConsultas
                 Exit Function
             End If
 
+            ' Header and rows are written in one transaction, so a failed row leaves no header behind.
+            EjecutarEn(cnx, "START TRANSACTION", Nothing)
+            Try
             Using ins As New MySqlCommand(
                 "INSERT INTO DodoM_nde_field_fichero (id_asunto, fecha_datos, nombre_fichero, hash_fichero, tamano, " &
                 "proyecto, sub_con_code, ambito, contenido, e_crear, f_crear) " &
@@ -234,6 +237,11 @@ Public Module NdeFieldConsultas
 
             ' (A) Cabeceras del mismo día con otro hash pero mismo ámbito
             sustituyoOtro = DejarUnicoFicheroDelDia(cnx, fich, idFich, authId)
+            EjecutarEn(cnx, "COMMIT", Nothing)
+            Catch
+                EjecutarEn(cnx, "ROLLBACK", Nothing)
+                Throw
+            End Try
 
             GuardarFichero = idFich
 

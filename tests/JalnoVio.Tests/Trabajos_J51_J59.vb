@@ -301,6 +301,12 @@ Public Class Trabajos_J51_J59
             Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "T", NdeField.Emp, aviso))
             Assert.Equal(0, NdeFieldConsultas.CargarDesglose(nde.IdAsunto, Date.Today, "T", "MT", "").Rows.Count)
             Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "*", NdeField.Emp, aviso))
+            ' Un fichero con una fila que no se puede guardar (observación de más de 255 caracteres) no deja cabecera:
+            ' una reimportación no reutiliza una cabecera con las filas a medias.
+            Dim largo As New NdeFieldConsultas.FicheroNde With {.IdAsunto = nde.IdAsunto, .FechaDatos = Date.Today.AddDays(-1), .HashFichero = "J56-largo-" & Guid.NewGuid().ToString("N")}
+            largo.Filas.Add(New NdeFieldConsultas.FilaEp With {.CodNde = "MT", .Orden = 1, .Remarks = New String("x"c, 300)})
+            Assert.ThrowsAny(Of Exception)(Sub() NdeFieldConsultas.GuardarFichero(largo, Nothing, NdeField.Emp, ya, sustituye))
+            Assert.Equal(0L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_nde_field_fichero WHERE hash_fichero = @p0", largo.HashFichero)))
         End Using
     End Sub
 
