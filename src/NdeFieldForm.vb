@@ -706,8 +706,12 @@ Public Class NdeFieldForm
                 sb.AppendLine(String.Join(";", row.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.CurrentCulture).Replace(";", ","))))
             Next
             ' Encoding.UTF8 writes a byte-order mark at the start of the file.
-            IO.File.WriteAllText(sfd.FileName, sb.ToString(), System.Text.Encoding.UTF8)
-            MessageBox.Show(propietario, "Exportado a " & sfd.FileName, titulo, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Try
+                IO.File.WriteAllText(sfd.FileName, sb.ToString(), System.Text.Encoding.UTF8)
+                MessageBox.Show(propietario, "Exportado a " & sfd.FileName, titulo, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Catch ex As Exception
+                MessageBox.Show(propietario, "Error exportando el CSV: " & ex.Message, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End Try
         End Using
     End Sub
 
