@@ -19,11 +19,29 @@ Public Class NdeFieldLaboratoriosForm
 
     Private _cargando As Boolean
 
+    ' negritas ya creadas, una por fuente base: se reutilizan en cada formateo de celda
+    Private ReadOnly _negritas As New Dictionary(Of Font, Font)
+
     Public Sub New(ByVal idAsunto As Integer)
         _idAsunto = idAsunto
 
         ConstruirUi()
+        AddHandler Me.Disposed, Sub()
+                                    For Each f As Font In _negritas.Values
+                                        f.Dispose()
+                                    Next
+                                    _negritas.Clear()
+                                End Sub
     End Sub
+
+    Private Function FuenteNegrita(ByVal base As Font) As Font
+        Dim negrita As Font = Nothing
+        If Not _negritas.TryGetValue(base, negrita) Then
+            negrita = New Font(base, FontStyle.Bold)
+            _negritas(base) = negrita
+        End If
+        Return negrita
+    End Function
 
     ' ----------------------------------------------------------------------------------------
     ' Construcción de la ventana: las tablas de los laboratorios a la izquierda y, a la derecha,
@@ -539,8 +557,8 @@ Public Class NdeFieldLaboratoriosForm
         End If
         ' la última fila son los totales: en negrita, y con fondo en las columnas que no son de técnica
         If EsFilaTotales(grid, e.RowIndex) Then
-            ' A new bold Font is created on every formatting call of a totals cell.
-            e.CellStyle.Font = New Font(grid.Font, FontStyle.Bold)
+            ' The bold Font is created once per base font and reused on every formatting call.
+            e.CellStyle.Font = FuenteNegrita(grid.Font)
             If Not colResumen Then e.CellStyle.BackColor = Color.FromArgb(224, 231, 242)
         End If
     End Sub
@@ -568,7 +586,7 @@ Public Class NdeFieldLaboratoriosForm
            Not String.Equals(gridRemesas.Columns(e.ColumnIndex).Name, "Tecnica", StringComparison.Ordinal) Then Return
         Dim tecnica As String = TecnicaDeFilaRemesa(e.RowIndex)
         If tecnica = "" Then Return
-        e.CellStyle.Font = New Font(gridRemesas.Font, FontStyle.Bold)
+        e.CellStyle.Font = FuenteNegrita(gridRemesas.Font)
         e.CellStyle.BackColor = ColorTecnica(tecnica)
     End Sub
 
@@ -732,8 +750,15 @@ Public Class NdeFieldLaboratoriosForm
         End If
         Dim nombreLab As String = NombreLabSeleccionado()
         ' tantas hojas como remesas
-        Dim remesas As DataTable = NdeFieldLaboratoriosConsultas.CargarRemesasPendientes(
-            _idAsunto, idLab, idEnd, If(soloTecnicaSeleccionada, TecnicaSeleccionada(), ""), "", Nothing)
+        Dim remesas As DataTable
+        Try
+            remesas = NdeFieldLaboratoriosConsultas.CargarRemesasPendientes(
+                _idAsunto, idLab, idEnd, If(soloTecnicaSeleccionada, TecnicaSeleccionada(), ""), "", Nothing)
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error cargando las remesas: " + ex.Message, Text,
+                MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End Try
         ' Stops before the save dialog when there is nothing to write.
         If remesas.Rows.Count = 0 Then
             MessageBox.Show(Me, "Ahí no hay ninguna remesa con informes pendientes.",
