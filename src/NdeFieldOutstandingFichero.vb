@@ -140,6 +140,7 @@ Public Module NdeFieldOutstandingFichero
     Private Function MapearCabecera(ByVal fila As IRow) As Dictionary(Of Integer, String)
         If fila Is Nothing Then Return Nothing
         Dim mapa As New Dictionary(Of Integer, String)
+        If fila.FirstCellNum < 0 Then Return mapa
         ' LastCellNum is one past the last cell index, hence the -1.
         For col As Integer = fila.FirstCellNum To Math.Max(fila.LastCellNum - 1, fila.FirstCellNum)
             Dim clave As String = ClaveTitulo(TextoCelda(fila, col))

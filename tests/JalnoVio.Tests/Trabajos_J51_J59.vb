@@ -401,6 +401,12 @@ Public Class Trabajos_J51_J59
                          String.Join("|", dt.AsEnumerable().Select(Function(r) r("Weld No.") & ":" & r("ND Estado") & ":" & r("ND Motivo") & ":" & r("Coincide"))))
             Assert.Empty(vistos)
         End Using
+        ' Una fila de título en blanco, con formato pero sin celdas, encima de la cabecera no impide leer el fichero.
+        Dim libroOut As NPOI.HSSF.UserModel.HSSFWorkbook
+        Using fs = File.OpenRead(rutaOut) : libroOut = New NPOI.HSSF.UserModel.HSSFWorkbook(fs) : End Using
+        libroOut.GetSheetAt(0).CreateRow(1).Height = 600
+        Using fs = File.Create(rutaOut) : libroOut.Write(fs) : End Using
+        Assert.Equal(4, NdeFieldOutstandingFichero.Leer(rutaOut).Filas.Count)
     End Sub
 
     <Fact>
