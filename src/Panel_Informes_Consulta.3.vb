@@ -43,7 +43,7 @@ Partial Public Class Panel_Informes_Consulta
             ' today.
             Dim finSem = If(rango.Item2.HasValue, rango.Item2.Value, Date.Today.AddDays(1))
             hasta = finSem.Date.AddDays(-1) ' fin inclusivo de la semana
-            desde = hasta.AddDays(-7 * (semanas - 1))
+            desde = hasta.AddDays(-(7 * semanas - 1))
             gran = InformesPorDiaConsultas.GranularidadPeriodo.Semana
             Return Tuple.Create(desde, hasta, gran)
         End If

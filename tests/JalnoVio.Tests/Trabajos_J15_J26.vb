@@ -551,6 +551,11 @@ Public Class Trabajos_J15_J26
             Dim valores = detalle.Cells.Cast(Of DataGridViewCell)().ToDictionary(Function(c) c.OwningColumn.DataPropertyName, Function(c) Convert.ToString(c.Value))
             Assert.Equal({"3", "1", "2"}, {valores("requeridas"), valores("ensayadas"), valores("pendientes")})
             Assert.Equal("3", valores("total_uniones"))
+            ' El panel abre en modo «Semana»: el rango cubre semanas enteras, 7 días por semana pedida.
+            Dim rango = DirectCast(GetType(Panel_Informes_Consulta).GetMethod("ResolverRangoFechas", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, Nothing), Tuple(Of Date, Date, InformesPorDiaConsultas.GranularidadPeriodo))
+            Dim semanas = CInt(GetType(Panel_Informes_Consulta).GetMethod("ResolverNumSemanasLookback", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(panel, Nothing))
+            Assert.Equal(InformesPorDiaConsultas.GranularidadPeriodo.Semana, rango.Item3)
+            Assert.Equal(7 * semanas, (rango.Item2 - rango.Item1).Days + 1)
             panel.Close()
         End Using
     End Sub
