@@ -85,8 +85,18 @@ Partial Public Class Panel_Informes_Consulta
 
         For Each ser In ch.Series
             If ser.Points.Count = 0 Then Continue For
-            ' Stacked series, including the 100% kinds, are measured by their summed height per
-            ' category, not by single points.
+            ' Stacked series are measured by their summed height per category, not by single
+            ' points. The 100% kinds are drawn as percentages, so they need a 0..100 range.
+            If ser.ChartType = SeriesChartType.StackedColumn100 OrElse ser.ChartType = SeriesChartType.StackedBar100 Then
+                If ser.YAxisType = AxisType.Secondary Then
+                    tiene2 = True
+                    max2 = Math.Max(max2, 100.0)
+                Else
+                    tiene1 = True
+                    max1 = Math.Max(max1, 100.0)
+                End If
+                Continue For
+            End If
             If ser.ChartType = SeriesChartType.StackedColumn OrElse ser.ChartType = SeriesChartType.StackedColumn100 OrElse _
                ser.ChartType = SeriesChartType.StackedBar OrElse ser.ChartType = SeriesChartType.StackedBar100 Then
                 If ser.YAxisType = AxisType.Secondary Then
@@ -350,6 +360,8 @@ Partial Public Class Panel_Informes_Consulta
 
 #Region "Cascada"
 
+    Private Shared ReadOnly FuenteCascadaNegrita As New Font("Tahoma", 8.25!, FontStyle.Bold)
+
     Private Sub DgvCascada_CellFormatting(sender As Object, e As DataGridViewCellFormattingEventArgs)
 
         Dim dgv = TryCast(sender, DataGridView)
@@ -362,7 +374,7 @@ Partial Public Class Panel_Informes_Consulta
 
         If colName = "cod_end" OrElse colName = "dimension" Then
             e.CellStyle.ForeColor = Color.FromArgb(25, 60, 120)
-            e.CellStyle.Font = New Font("Tahoma", 8.25!, FontStyle.Bold)
+            e.CellStyle.Font = FuenteCascadaNegrita
             Return
         End If
 
@@ -370,13 +382,13 @@ Partial Public Class Panel_Informes_Consulta
         ' 0, so they keep the default style.
         If colName = "liberadas" AndAlso ToIntSafe(e.Value) > 0 Then
             e.CellStyle.ForeColor = PorcentajeEndGridEstilo.ColorEstadoMarcaje("liberado")
-            e.CellStyle.Font = New Font("Tahoma", 8.25!, FontStyle.Bold)
+            e.CellStyle.Font = FuenteCascadaNegrita
             Return
         End If
 
         If colName = "remesa_sin_ensayo" AndAlso ToIntSafe(e.Value) > 0 Then
             e.CellStyle.ForeColor = PorcentajeEndGridEstilo.ColorEstadoMarcaje("remesa")
-            e.CellStyle.Font = New Font("Tahoma", 8.25!, FontStyle.Bold)
+            e.CellStyle.Font = FuenteCascadaNegrita
             Return
         End If
 
