@@ -734,7 +734,9 @@ WHERE p.f_eliminar IS NULL AND p.acceso = '1' AND p.cod_empleado = " & cod_emple
             UseWaitCursor = True
 
             ' Autenticación (incl. OAuth + navegador) sin bloquear el hilo de UI.
-            Dim loginResult As AuthAttemptResult = Await System.Threading.Tasks.Task.Run(Function() authService.Login(email.Text.Trim(), password.Text))
+            Dim emailLoginUi As String = email.Text.Trim()
+            Dim passwordLoginUi As String = password.Text
+            Dim loginResult As AuthAttemptResult = Await System.Threading.Tasks.Task.Run(Function() authService.Login(emailLoginUi, passwordLoginUi))
             If loginResult Is Nothing OrElse Not loginResult.IsSuccess Then
                 ' Only a Microsoft sign-in that asks for external registration goes to the
                 ' registration flow. Every other failure shows the error.
