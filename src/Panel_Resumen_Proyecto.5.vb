@@ -271,7 +271,7 @@ Partial Public Class Panel_Resumen_Proyecto
 
     ''' <summary>
     ''' Pinta manualmente las 2 filas de cabecera del grid de producción:
-    '''  · Fila superior: escribe el texto del grupo solo en la celda más a la izquierda del grupo.
+    '''  · Fila superior: cada celda del grupo pinta su parte del texto del grupo.
     '''  · Fila inferior: pinta el texto de cada columna.
     ''' Las columnas singulares (0, 1, 9 y 10) se pintan con la cabecera a toda la altura.
     ''' </summary>
@@ -325,29 +325,38 @@ Partial Public Class Panel_Resumen_Proyecto
         TextRenderer.DrawText(g, titulo, fuSub, rSub,
             clrTextoCab, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
 
-        ' Fila superior: solo la celda izquierda lleva el título del grupo, con el ancho
-        ' de todas las columnas del grupo.
+        ' Fila superior: cada celda del grupo pinta su parte del título del grupo, que ocupa
+        ' el ancho de todas las columnas del grupo.
         Dim textoGrupo As String = Nothing
         Dim rangoIni As Integer = col
         Dim rangoFin As Integer = col
         Dim sufZona As String = If(dgv Is dgvProdProyecto, "acumulado", "en periodo")
 
-        ' The group title is drawn only from its leftmost column, using the combined width of the
-        ' group. For example, column 2 spans columns 2–3, column 4 spans 4–6 and column 7 spans
-        ' 7–8.
-        If col = 2 Then
-            textoGrupo = "Totales proyecto" : rangoFin = 3
-        ElseIf col = 4 Then
-            textoGrupo = "Zona campo (" & _zonasPulgadas.CodZona1 & ") · " & sufZona : rangoFin = 6
-        ElseIf col = 7 Then
-            textoGrupo = "Zona taller (" & _zonasPulgadas.CodZona2 & ") · " & sufZona : rangoFin = 8
+        ' The group title is laid out over the combined width of the group and each column draws
+        ' the part inside its own cell. For example, columns 2–3, 4–6 and 7–8 form the groups.
+        If col = 2 OrElse col = 3 Then
+            textoGrupo = "Totales proyecto" : rangoIni = 2 : rangoFin = 3
+        ElseIf col >= 4 AndAlso col <= 6 Then
+            textoGrupo = "Zona campo (" & _zonasPulgadas.CodZona1 & ") · " & sufZona : rangoIni = 4 : rangoFin = 6
+        ElseIf col = 7 OrElse col = 8 Then
+            textoGrupo = "Zona taller (" & _zonasPulgadas.CodZona2 & ") · " & sufZona : rangoIni = 7 : rangoFin = 8
         End If
 
         If textoGrupo IsNot Nothing Then
-            Dim anchoGrupo As Integer = AnchoColumnasDisplay(dgv, rangoIni, rangoFin)
-            Dim rArriba As Rectangle = New Rectangle(r.X, r.Y, anchoGrupo, hr)
+            Dim xGrupo As Integer = r.X
+            Dim anchoGrupo As Integer = 0
+            For i As Integer = rangoIni To rangoFin
+                If Not dgv.Columns(i).Visible Then Continue For
+                If i < col Then xGrupo -= dgv.Columns(i).Width
+                anchoGrupo += dgv.Columns(i).Width
+            Next
+            Dim rArriba As Rectangle = New Rectangle(xGrupo, r.Y, Math.Max(anchoGrupo, 1), hr)
+            Dim clipPrevio As Region = g.Clip
+            g.SetClip(r, CombineMode.Intersect)
             TextRenderer.DrawText(g, textoGrupo, fuCab, rArriba,
-                clrTextoCab, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                clrTextoCab, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak Or TextFormatFlags.PreserveGraphicsClipping)
+            g.Clip = clipPrevio
+            clipPrevio.Dispose()
         End If
     End Sub
 
