@@ -275,7 +275,7 @@ Partial Public Class Panel_Resumen_Proyecto
         Dim dt As DataTable = TryCast(dgv.DataSource, DataTable)
         PintarTablaEnChart(chartProd, dt, nombresColumnas, etiquetas)
 
-        If _opcionesGrafico.TipoGrafico = DataVisualization.Charting.SeriesChartType.Pie Then
+        If TipoGraficoEfectivo() = DataVisualization.Charting.SeriesChartType.Pie Then
             RellenarComboMedidaCircular()
         End If
 
