@@ -129,8 +129,8 @@ Public Class Panel_descargas
         'Seleccionar el índice inicial 
         cb_cuenta_mail.SelectedValue = 1
         ' The SelectedIndexChanged handler attached above may already have run when SelectedValue
-        ' was set. The loop below overwrites its values, and here ruta_destino_ficheros keeps any
-        ' "yyyy" as written.
+        ' was set. The loop below overwrites its values, and here "yyyy" in ruta_destino_ficheros
+        ' is replaced with the current year as well.
         id_cuenta_mail_solvirel = cb_cuenta_mail.SelectedValue
 
         'seleccionar los datos iniciales de la cuenta de correo
@@ -146,7 +146,7 @@ Public Class Panel_descargas
 
             ' Files are written as this folder followed directly by the file name, so the stored
             ' path must end with a backslash.
-            ruta_destino_ficheros = row("ruta_destino_ficheros")
+            ruta_destino_ficheros = row("ruta_destino_ficheros").Replace("yyyy", Int(DateAndTime.Year(Now)))
             ruta_previsualizar = row("ruta_previsualizar")
 
             id_tipo_fichero = row("id_tipo_fichero")
@@ -171,7 +171,12 @@ Public Class Panel_descargas
         Dim id_cuenta_mail As Integer = 1
         ' The mailbox and folders used are the ones in cuenta_mail, pass and the path fields,
         ' filled from cb_cuenta_mail.
-        descargar_adjuntos(id_cuenta_mail)
+        gb_correo.Enabled = False
+        Try
+            descargar_adjuntos(id_cuenta_mail)
+        Finally
+            gb_correo.Enabled = True
+        End Try
 
         ' The button stays disabled until a later Previsualizar finds messages on the server
         ' again.
@@ -263,6 +268,7 @@ Public Class Panel_descargas
         '---------------------------------------------------------------------------
 
         Dim pop_mail As New OpenPop.Pop3.Pop3Client
+        Try
 
         ' Port 995 with the SSL flag set is POP3 over TLS. The host is fixed; only the account
         ' changes with the combo.
@@ -289,10 +295,13 @@ Public Class Panel_descargas
         ' The whole table is read on every run and searched with Contains for each server message.
         lista_uids_email_descargados = cons.consulta_lista_string_campo_definido("SELECT cod_list_uid FROM DodoM_mail_uids_email_descargados", "cod_list_uid")
 
+        Dim lista_uids_no_descargados As New List(Of String)
+        lista_uids_no_descargados = cons.consulta_lista_string_campo_definido("SELECT cod_list_uid FROM DodoM_mail_uids_email_no_descargados", "cod_list_uid")
+
         '--------------------------------------------------------------------------------------------
         '3.- OBTENER LOS ADJUNTOS DE LOS MENSAJES Y EN FUNCIÓN DE LA CUENTA DE CORREO DESCARGAR LOS FICHEROS
         '--------------------------------------------------------------------------------------------
-        pg.Maximum = lista_uids.Count - 1
+        pg.Maximum = Math.Max(lista_uids.Count - 1, 0)
         tlp_correo.Controls.Add(pg, 3, 2)
         tlp_correo.SetColumnSpan(pg, 2)
         pg.BringToFront()
@@ -303,10 +312,10 @@ Public Class Panel_descargas
         For i = 0 To lista_uids.Count - 1 'numerocorreos - 1
 
 
-            ' The grid selection is not read here. Every server message whose UID is not in
-            ' DodoM_mail_uids_email_descargados is fetched, and
-            ' DodoM_mail_uids_email_no_descargados is not consulted in this loop.
-            If Not lista_uids_email_descargados.Contains(lista_uids.Item(i)) Then
+            ' The grid selection is not read here. Every server message whose UID is neither in
+            ' DodoM_mail_uids_email_descargados nor in DodoM_mail_uids_email_no_descargados is
+            ' fetched.
+            If Not (lista_uids_email_descargados.Contains(lista_uids.Item(i)) Or lista_uids_no_descargados.Contains(lista_uids.Item(i))) Then
 
                 ' POP3 message numbers start at 1 while lista_uids is 0-based, so the UID at index
                 ' i belongs to message i + 1 of the same session.
@@ -516,15 +525,18 @@ Public Class Panel_descargas
             If cuenta_pg <= pg.Maximum Then
                 pg.Value = cuenta_pg
             End If
-            Me.Controls.Remove(pg)
 
         Next
+        tlp_correo.Controls.Remove(pg)
 
 
         pop_mail.Disconnect()
 
         ' Returns the server message count, not the number of messages or files stored.
         Return numerocorreos
+        Finally
+            pop_mail.Dispose()
+        End Try
 
     End Function
     Public Function listar_correos_sin_descargar()
@@ -550,6 +562,7 @@ Public Class Panel_descargas
 
 
         Dim pop_mail As New OpenPop.Pop3.Pop3Client
+        Try
 
         pop_mail.Connect("mail.empresa.example", 995, True) ' Server name, Port, Usar SSL - Verdadero o falso
 
@@ -654,14 +667,10 @@ Public Class Panel_descargas
                         nombre_Fichero_original = (System.IO.Path.GetFileNameWithoutExtension(nombre_Fichero_original).Substring(0, longitud_maxima_restante_para_el_fichero - 4)) & extension
                     End If
 
-                    ' This check is case-sensitive and its list differs from the count above. It
-                    ' also accepts ".dat" and ".PDF" but not, for example, ".XLS", so
-                    ' ficheros_importables for an email need not match its number of file rows.
-                    If nombre_Fichero_original.EndsWith(".pdf") Or
-                       nombre_Fichero_original.EndsWith(".dat") Or
-                       nombre_Fichero_original.EndsWith(".PDF") Or
-                       nombre_Fichero_original.EndsWith(".xls") Or
-                       nombre_Fichero_original.EndsWith(".xlsx") Then
+                    ' This check uses the same extensions as the count above, in any case.
+                    If nombre_Fichero_original.ToLower.EndsWith(".pdf") Or
+                       nombre_Fichero_original.ToLower.EndsWith(".xls") Or
+                       nombre_Fichero_original.ToLower.EndsWith(".xlsx") Then
 
                         '-------Escribe el fichero en la localización original
                         File.WriteAllBytes(ruta_previsualizar & nombre_Fichero_original, fichero_adjunto.Body)
@@ -843,6 +852,9 @@ Public Class Panel_descargas
         ' Returns the server message count, which bt_previsualizar_Click uses to decide whether to
         ' enable the buttons.
         Return numerocorreos
+        Finally
+            pop_mail.Dispose()
+        End Try
     End Function
 
 
@@ -872,7 +884,7 @@ Public Class Panel_descargas
             pass = IIf(IsDBNull(row("password")), "", row("password"))
 
             ' The "yyyy" placeholder in the stored path is replaced with the current four-digit
-            ' year. Load reads the same column without this replacement.
+            ' year. Load reads the same column with this replacement.
             ruta_destino_ficheros = row("ruta_destino_ficheros").Replace("yyyy", Int(DateAndTime.Year(Now)))
 
             ruta_previsualizar = row("ruta_previsualizar")

@@ -7,6 +7,7 @@ Imports MimeKit
 Namespace OpenPop.Pop3
 
     Public Class Pop3Client
+        Implements IDisposable
         Private ReadOnly _cliente As New MailKit.Net.Pop3.Pop3Client()
 
         Public Sub Connect(hostname As String, port As Integer, useSsl As Boolean)
@@ -32,6 +33,10 @@ Namespace OpenPop.Pop3
 
         Public Sub Disconnect()
             If _cliente.IsConnected Then _cliente.Disconnect(True)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _cliente.Dispose()
         End Sub
     End Class
 
