@@ -176,6 +176,9 @@ Public NotInheritable Class PermissionSimulacionDlg
         _txtCodEmpleado.Enabled = esEmpleado
         _chkAsuntos.Enabled = esEmpleado
         _cboRol.Enabled = Not esEmpleado
+        ' A preview loaded in the other mode cannot be applied after switching.
+        _permisosCargados = Nothing
+        _btAplicar.Enabled = False
         ' Role mode forces the asunto checkbox off, so a check made in employee mode cannot carry
         ' into a role simulation.
         If Not esEmpleado Then _chkAsuntos.Checked = False
