@@ -278,7 +278,10 @@ Public Module PorcentajeEndAnalisisAgregado
         End If
 
         RecalcularGeneralesResumen(contadores, codLista, pcts)
-        ' total_uniones is not among the metrics summed by RecalcularGeneralesResumen. When an
+        ' General pending is the sum of the stored per-column pending counts shown below.
+        contadores("general|pendientes") = codLista.Sum(Function(ce) PorcentajesEndOrdenados(ce, pcts).Sum(
+            Function(p) ContadorMetrica(contadores, PorcentajeEndMarcajeResumen.ColResumenEndPct(ce, p), "pendientes")))
+        ' RecalcularGeneralesResumen sums total_uniones over the columns. When an
         ' area map is present, its sum replaces the general value, so each union counts once
         ' however many (cod_end, pct) columns it appears in.
         contadores("general|total_uniones") = If(unionesPorArea IsNot Nothing AndAlso unionesPorArea.Count > 0,
@@ -702,7 +705,7 @@ Public Module PorcentajeEndAnalisisAgregado
     Private Sub RecalcularGeneralesResumen(contadores As Dictionary(Of String, Integer),
                                            codLista As List(Of String),
                                            pcts As Dictionary(Of String, List(Of Decimal)))
-        Dim metricasNum As String() = {"req", "marcadas", "remesa", "ok_sin_informe", "informe_liberadas", "pendientes"}
+        Dim metricasNum As String() = {"total_uniones", "req", "marcadas", "remesa", "ok_sin_informe", "informe_liberadas", "pendientes"}
         For Each cod In metricasNum
             Dim total As Integer = 0
             For Each ce In codLista
