@@ -218,6 +218,7 @@ Public Module PorcentajeEndConfigUnionesConsultas
         Dim s As New StringBuilder()
         s.AppendLine("SET @id_u := " & idUnion.ToString(CultureInfo.InvariantCulture) & ";")
         s.AppendLine("SET @delta := " & sDelta & ";")
+        s.AppendLine("SET @id_v := NULL, @ord_v := NULL;")
         s.AppendLine("SELECT id_isometrico, id_cadena, orden INTO @iso, @cad, @ord")
         s.AppendLine("FROM DodoM_wm_union_cadena WHERE id_union = @id_u;")
         ' Each update is gated on @id_v, the union found at @ord + @delta. The final SELECT
