@@ -31,9 +31,9 @@ Public Module PorcentajeEndConfigUnionesConsultasP3
 
     Private Function SqlNombreEmpleado(aliasEmp As String) As String
         Return "IFNULL(NULLIF(" & SqlTrimLat(aliasEmp & ".nombre_completo") & ", CONVERT('' USING latin1)), " &
-               "TRIM(CONCAT(IFNULL(" & SqlLat(aliasEmp & ".apellidos") & ", CONVERT('' USING latin1)), " &
-               SqlLit(", ") & ", " &
-               "IFNULL(" & SqlLat(aliasEmp & ".nombre") & ", CONVERT('' USING latin1)))))"
+               "CONCAT_WS(" & SqlLit(", ") & ", " &
+               "NULLIF(" & SqlTrimLat(aliasEmp & ".apellidos") & ", CONVERT('' USING latin1)), " &
+               "NULLIF(" & SqlTrimLat(aliasEmp & ".nombre") & ", CONVERT('' USING latin1))))"
     End Function
 
     ''' <summary>
