@@ -387,7 +387,8 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                 End Function
             Dim asegurarInformeParaPdf As Func(Of (Ok As Boolean, Mensaje As String)) =
                 Function() As (Ok As Boolean, Mensaje As String)
-                    If idInformeDialog > 0 Then Return (True, "")
+                    If idInformeDialog > 0 AndAlso rbUsarExistente.Checked = False Then Return (True, "")
+                    If rbUsarExistente.Checked Then idInformeDialog = 0
                     Return asegurarInformeFuncion.Invoke()
                 End Function
             Dim subirPdfConfirmadoAction As Func(Of PorcentajeEndDlgConfirmarPdf.ResultadoConfirmacion, String) =
@@ -530,8 +531,9 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                                                           MessageBox.Show(dlg, "Seleccione el laboratorio del informe.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                                                           Return
                                                       End If
-                                                      ' Does not replace the code of a report that already
-                                                      ' has an id.
+                                                      ' Drops an id taken from an existing report, but does
+                                                      ' not replace the code of a report created here.
+                                                      If idInformeDialog > 0 AndAlso idInformeDialog <> r.IdInforme Then idInformeDialog = 0
                                                       If idInformeDialog <= 0 Then
                                                           codInformeDialog = txtNombreInf.Text.Trim()
                                                       End If
@@ -589,6 +591,19 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                         If ultimoModo = ModoSinResultado Then
                             MessageBox.Show(dlg, "Seleccione ACEPTADO o RECHAZADO antes de cerrar.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Return False
+                        End If
+
+                        If ultimoModo = ModoRechazado Then
+                            If sectoresDialog.Count = 0 Then
+                                MessageBox.Show(dlg, "Marque al menos un sector (A / RF / NA) antes de cerrar.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                Return False
+                            End If
+                            Dim idMotPrevio As Integer = 0
+                            If Integer.TryParse(funciones.id_dato(Convert.ToString(cmbMotivoRechazo.SelectedItem, System.Globalization.CultureInfo.InvariantCulture)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, idMotPrevio) = False _
+                               OrElse idMotPrevio <= 0 Then
+                                MessageBox.Show(dlg, "Seleccione el motivo de rechazo.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                                Return False
+                            End If
                         End If
 
                         Dim pregunta As String = ""
@@ -673,10 +688,9 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                                 r.ResultadosAplicados = resAplAcep.Aplicados
                             End If
                         Else
-                            ' These rejection checks (a marked sector and a motive) run after the
-                            ' tests are already linked to the report. When one fails, the report
-                            ' and the links already written stay in the database and the dialog
-                            ' stays open for another try.
+                            ' These rejection checks (a marked sector and a motive) repeat the
+                            ' ones made before anything is written, and read the motive id used
+                            ' below.
                             If sectoresDialog.Count = 0 Then
                                 MessageBox.Show(dlg, "Marque al menos un sector (A / RF / NA) antes de cerrar.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Return False

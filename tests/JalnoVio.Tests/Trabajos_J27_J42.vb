@@ -544,6 +544,21 @@ Public Class Trabajos_J27_J42
             Assert.Equal("1", Escalar(SqlW3, o.Uniones(2), cr.ok))
             PulsarMarcaje(frm, av, "OnDeshacer", 2)
             Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            ' RECHAZADO sin sector: el aviso sale antes de vincular W3 y el diálogo se cancela sin vínculo.
+            Dim dlgInf As Form = Nothing
+            av.Acciones("Informe END - resultados") = Sub(d)
+                                                          If Controles(Of Button)(d).Any(Function(b) b.Text = "Continuar") Then
+                                                              dlgInf = d : Pulsar(d, "Continuar") : Pulsar(d, "RECHAZADO")
+                                                              d.BeginInvoke(New Action(Sub() Pulsar(d, "Cerrar")))
+                                                              Return
+                                                          End If
+                                                          d.DialogResult = DialogResult.Yes : d.Close()
+                                                          If av.Textos.Last().Contains("Marque al menos un sector") Then dlgInf.DialogResult = DialogResult.Cancel
+                                                      End Sub
+            Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(2)))
+            PulsarMarcaje(frm, av, "OnAnadirSeleccionInforme", 2)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Marque al menos un sector"))
+            Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
             frm.Close()
         End Using
     End Sub
