@@ -43,6 +43,7 @@ Public NotInheritable Class PorcentajeEndDlgInformeInterno
         Dim pdfPath As String = ""
         Dim analisis As PorcentajeEndInformePdfScan.Resultado = Nothing
         Dim registrado As Boolean = False
+        Dim enCurso As Boolean = False
 
         Using dlg As New Form()
             dlg.Text = "Registro QA interno — informe rechazado"
@@ -200,6 +201,7 @@ Public NotInheritable Class PorcentajeEndDlgInformeInterno
                     btnOk.Enabled = False
                     btnCancelar.Enabled = False
                     btnPdf.Enabled = False
+                    enCurso = True
                     Dim prevCursor As Cursor = dlg.Cursor
                     dlg.Cursor = Cursors.WaitCursor
                     Try
@@ -231,11 +233,18 @@ Public NotInheritable Class PorcentajeEndDlgInformeInterno
                         dlg.DialogResult = DialogResult.OK
                         dlg.Close()
                     Finally
+                        enCurso = False
                         dlg.Cursor = prevCursor
                         btnOk.Enabled = True
                         btnCancelar.Enabled = True
                         btnPdf.Enabled = True
                     End Try
+                End Sub
+
+            ' The dialog stays open while a registration is still running.
+            AddHandler dlg.FormClosing,
+                Sub(s2, e2)
+                    If enCurso AndAlso Not registrado Then e2.Cancel = True
                 End Sub
 
             dlg.Controls.Add(tabla)
