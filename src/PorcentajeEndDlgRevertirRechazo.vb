@@ -155,8 +155,9 @@ Public NotInheritable Class PorcentajeEndDlgRevertirRechazo
                                        ' Values go in column order (tick, iso, union, end,
                                        ' sectores, motivo, reensayo) and must match the columns
                                        ' added below. Every row starts ticked.
-                                       grid.Rows.Add(True, rch.CodIsometrico, rch.CodUnion, rch.CodEnd,
+                                       Dim idxFila As Integer = grid.Rows.Add(True, rch.CodIsometrico, rch.CodUnion, rch.CodEnd,
                                                      rch.Sectores, rch.Motivo, rch.RemesaReensayo)
+                                       grid.Rows(idxFila).Tag = rch
                                    Next
                                    actualizarEstado()
                                End Sub
@@ -204,18 +205,23 @@ Public NotInheritable Class PorcentajeEndDlgRevertirRechazo
                                                actualizarEstado()
                                            End Sub
 
+            Dim revirtiendo As Boolean = False
+            AddHandler dlg.FormClosing, Sub(s3, e3)
+                                            If revirtiendo AndAlso e3.CloseReason = CloseReason.UserClosing Then e3.Cancel = True
+                                        End Sub
+
             ' Async so the revert call can run without freezing the dialog. Both buttons stay
             ' disabled meanwhile, so the user cannot start a second revert or cancel halfway.
             AddHandler btnRevertir.Click, Async Sub()
                                               ' Marcados por índice de fila sobre la lista de trabajo.
                                               Dim marcados As New List(Of PorcentajeEndMarcajeAcciones.EnsayoRechazadoInforme)
                                               For i As Integer = 0 To grid.Rows.Count - 1
-                                                  ' Grid rows are added in the same order as the
-                                                  ' working list, so row i is item i. The guard stops
+                                                  ' Each grid row carries its item in Tag, so the
+                                                  ' mapping survives sorting. The guard stops
                                                   ' if the grid ever holds more rows than the list.
                                                   If i >= rechazos.Count Then Exit For
                                                   If CBool(If(grid.Rows(i).Cells(ColMarca).Value, False)) Then
-                                                      marcados.Add(rechazos(i))
+                                                      marcados.Add(DirectCast(grid.Rows(i).Tag, PorcentajeEndMarcajeAcciones.EnsayoRechazadoInforme))
                                                   End If
                                               Next
                                               If marcados.Count = 0 Then Return
@@ -237,6 +243,7 @@ Public NotInheritable Class PorcentajeEndDlgRevertirRechazo
 
                                               btnRevertir.Enabled = False
                                               btnCancelar.Enabled = False
+                                              revirtiendo = True
                                               Dim prev As Cursor = dlg.Cursor
                                               dlg.Cursor = Cursors.WaitCursor
                                               ' The Finally also runs on the early Return above,
@@ -270,9 +277,11 @@ Public NotInheritable Class PorcentajeEndDlgRevertirRechazo
                                                   ' returns it once ShowDialog comes back. If the
                                                   ' dialog is cancelled, it returns with zero counts
                                                   ' and empty lists.
+                                                  revirtiendo = False
                                                   dlg.DialogResult = DialogResult.OK
                                                   dlg.Close()
                                               Finally
+                                                  revirtiendo = False
                                                   dlg.Cursor = prev
                                                   btnRevertir.Enabled = True
                                                   btnCancelar.Enabled = True

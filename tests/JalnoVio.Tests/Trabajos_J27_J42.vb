@@ -559,6 +559,26 @@ Public Class Trabajos_J27_J42
             PulsarMarcaje(frm, av, "OnAnadirSeleccionInforme", 2)
             Assert.Contains(av.Textos, Function(t) t.Contains("Marque al menos un sector"))
             Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            ' «Revertir rechazo» con la lista ordenada por unión (W2 arriba): solo se revierte la fila marcada.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_end_sectores WHERE e_crear = 'J31'")
+            For Each u In o.Uniones.Take(2)
+                Dim idReq = Id("SELECT id_end_requerido FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_end = 1 AND id_union = @p0", u)
+                Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos SET liberado = '0' WHERE id_end_requerido = @p0", idReq)
+                Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido_r_i, id_end_requerido, resultado, e_crear, f_crear) " &
+                            "SELECT id_end_requerido_r_i, @p0, '2', 'J31', NOW() FROM gstpr_wm_end_requeridos_r_i WHERE f_eliminar IS NULL AND id_end_requerido = @p0 AND id_end_informe = @p1", idReq, cr.ok)
+            Next
+            av.Acciones("Revertir rechazo") = Sub(d)
+                                                  Dim grids = Controles(Of DataGridView)(d)
+                                                  If grids.Count = 0 Then d.DialogResult = DialogResult.Yes : d.Close() : Return
+                                                  Dim g = grids.Single()
+                                                  g.Sort(g.Columns("union"), System.ComponentModel.ListSortDirection.Descending)
+                                                  Pulsar(d, "Desmarcar")
+                                                  g.Rows(0).Cells("sel").Value = True
+                                                  d.BeginInvoke(New Action(Sub() Pulsar(d, "Revertir a aceptado")))
+                                              End Sub
+            PorcentajeEndDlgRevertirRechazo.Mostrar(frm, fn, Usuario, cr.ok, "INF-919310")
+            Assert.Equal(CStr(o.Uniones(0)), Escalar("SELECT GROUP_CONCAT(DISTINCT rq.id_union) FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos rq ON rq.id_end_requerido = s.id_end_requerido " &
+                                                     "WHERE s.f_eliminar IS NULL AND s.resultado = 2 AND rq.f_eliminar IS NULL AND rq.id_end = 1 AND rq.id_union IN (@p0, @p1)", o.Uniones(0), o.Uniones(1)))
             frm.Close()
         End Using
     End Sub
