@@ -126,11 +126,13 @@ Public NotInheritable Class PorcentajeEndDlgVerId
             ' ends up selected.
             _dgv.ClearSelection()
             If idxDest >= 0 Then
+                _dgv.CurrentCell = _dgv.Rows(idxDest).Cells(0)
                 _dgv.Rows(idxDest).Selected = True
                 ' Leaves up to two rows of context above the highlighted row. For example, row 10
                 ' scrolls to row 8, and row 1 scrolls to row 0.
                 _dgv.FirstDisplayedScrollingRowIndex = Math.Max(0, idxDest - 2)
             ElseIf _dgv.Rows.Count > 0 Then
+                _dgv.CurrentCell = _dgv.Rows(0).Cells(0)
                 _dgv.Rows(0).Selected = True
             End If
         End Sub
