@@ -72,6 +72,8 @@ Public Module PorcentajeEndEndUnionReglas
             If EsquemaEndUnion.HasValue Then Return EsquemaEndUnion.Value
         End SyncLock
 
+        Dim ok = False
+
         Dim cnx As New Conexion(Nothing)
         Try
             If Not cnx.IsOpen() Then cnx.AbrirConexion(True)
@@ -81,7 +83,8 @@ Public Module PorcentajeEndEndUnionReglas
                 cnx.conexion)
                 Dim existe = Convert.ToInt32(cmd.ExecuteScalar(), CultureInfo.InvariantCulture)
                 SyncLock SyncEsquema
-                    EsquemaEndUnion = existe > 0
+                    ok = existe > 0
+                    EsquemaEndUnion = ok
                 End SyncLock
             End Using
         Catch
@@ -91,7 +94,7 @@ Public Module PorcentajeEndEndUnionReglas
         Finally
             cnx.CerrarConexion()
         End Try
-        Return EsquemaEndUnion.Value
+        Return ok
     End Function
 
     Public Sub InvalidarCache(idAsunto As Integer)
@@ -245,9 +248,9 @@ Public Module PorcentajeEndEndUnionReglas
         Dim tp = If(tipoPieza, "")
         For Each regla In lista
             If Not regla.Activo Then Continue For
-            ' When AplicaPorEnd is Nothing (a cache built by ObtenerCache), the list is the whole
-            ' project list, so rules for other ends are skipped here.
-            If cache?.AplicaPorEnd Is Nothing AndAlso Not String.Equals(regla.CodEnd, ce, StringComparison.OrdinalIgnoreCase) Then Continue For
+            ' When the list is the whole project list (always so for a cache built by ObtenerCache),
+            ' rules for other ends are skipped here.
+            If lista Is cache?.Aplica AndAlso Not String.Equals(regla.CodEnd, ce, StringComparison.OrdinalIgnoreCase) Then Continue For
             If ReglaAplicaCoincide(regla, utRxEfectivo, isTT, tp, radActivaEnUnion) Then
                 Return True
             End If
@@ -506,7 +509,7 @@ Public Module PorcentajeEndEndUnionReglas
 
         For Each regla In lista
             If Not regla.Activo Then Continue For
-            If cache?.AplicaPorEnd Is Nothing AndAlso Not String.Equals(regla.CodEnd, ce, StringComparison.OrdinalIgnoreCase) Then Continue For
+            If lista Is cache?.Aplica AndAlso Not String.Equals(regla.CodEnd, ce, StringComparison.OrdinalIgnoreCase) Then Continue For
             If ReglaAplicaCoincide(regla, utRxEfectivo, isTT, tp, radActivaEnUnion) Then
                 Return True
             End If
