@@ -18,7 +18,7 @@ Public Module PorcentajeEndFiltrosRapidosConsultas
     Public Function CargarUnionesEstado(funciones As Funciones, idAsunto As Integer, f As PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd, codEnd As String, estadoEnd As String) As DataTable
         ' Returns a table with no columns here. This differs from DataTableParaGridUniones,
         ' which keeps its schema.
-        If funciones Is Nothing OrElse idAsunto <= 0 Then Return New DataTable()
+        If funciones Is Nothing OrElse idAsunto <= 0 OrElse codEnd Is Nothing Then Return New DataTable()
         Return PorcentajeEndLiberacionConsultas.CargarFiltroRapidoMarcajeEnd(idAsunto, f, codEnd.Trim(), estadoEnd)
     End Function
 
@@ -117,11 +117,16 @@ Public Module PorcentajeEndFiltrosRapidosConsultas
         If String.IsNullOrWhiteSpace(rutaDestino) Then Return "Ruta de destino no válida."
 
         Dim xlApp As Excel.Application = Nothing
+        Dim xlBooks As Excel.Workbooks = Nothing
         Dim xlBook As Excel.Workbook = Nothing
+        Dim xlSheets As Excel.Sheets = Nothing
+        Dim hoja As Excel.Worksheet = Nothing
         Try
             xlApp = New Excel.Application() With {.DisplayAlerts = False, .Visible = False}
-            xlBook = xlApp.Workbooks.Add(Reflection.Missing.Value)
-            Dim hoja As Excel.Worksheet = CType(xlBook.Worksheets(1), Excel.Worksheet)
+            xlBooks = xlApp.Workbooks
+            xlBook = xlBooks.Add(Reflection.Missing.Value)
+            xlSheets = xlBook.Worksheets
+            hoja = CType(xlSheets(1), Excel.Worksheet)
             Dim nombre As String = If(String.IsNullOrWhiteSpace(tituloHoja), "Lista", tituloHoja)
             ' Excel rejects worksheet names longer than 31 characters.
             If nombre.Length > 31 Then nombre = nombre.Substring(0, 31)
@@ -166,14 +171,21 @@ Public Module PorcentajeEndFiltrosRapidosConsultas
         Finally
             ' The workbook is closed without saving and Excel is quit on every path. The COM
             ' objects are released so a hidden Excel instance does not outlive the call.
+            If hoja IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(hoja)
+            If xlSheets IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(xlSheets)
             If xlBook IsNot Nothing Then
                 xlBook.Close(False)
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(xlBook)
             End If
+            If xlBooks IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(xlBooks)
             If xlApp IsNot Nothing Then
                 xlApp.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(xlApp)
             End If
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
         End Try
     End Function
 
