@@ -56,7 +56,7 @@ Partial Public Module PorcentajeEndGridEstilo
 
         ' Otherwise the position is estimated from column widths in display order, starting after
         ' the row headers.
-        Dim xLeft = dgv.RowHeadersWidth
+        Dim xLeft = dgv.RowHeadersWidth - dgv.HorizontalScrollingOffset
         For Each c As DataGridViewColumn In dgv.Columns.Cast(Of DataGridViewColumn)().OrderBy(Function(x) x.DisplayIndex)
             If Not c.Visible Then Continue For
             If c.Index = colIni Then
