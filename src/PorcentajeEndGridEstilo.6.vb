@@ -182,21 +182,24 @@ Partial Public Module PorcentajeEndGridEstilo
                 e.CellStyle.Alignment = DataGridViewContentAlignment.MiddleCenter
 
                 ' Color de fila END (grupo)
+                Dim txtReqGris As String = Convert.ToString(e.Value, CultureInfo.InvariantCulture)
+                Dim esReqUtRxGris As Boolean = colName.EndsWith("_req", StringComparison.Ordinal) AndAlso
+                                               (txtReqGris = "U" OrElse txtReqGris = "R")
                 If esConsolidadoCubiertoMutuoEx AndAlso Not muestreoCeldaCumpleSem Then
                     If PorcentajeEndLiberacionConsultas.EndNoAplicaConservaColorBloque(prfx) Then
                         e.CellStyle.BackColor = ColorFondoEndGrupoIndiceFila(idxGrp, par)
-                        e.CellStyle.ForeColor = Color.FromArgb(150, 150, 150)
+                        e.CellStyle.ForeColor = If(esReqUtRxGris, Color.FromArgb(90, 90, 90), Color.FromArgb(150, 150, 150))
                         e.CellStyle.SelectionBackColor = ColorSeleccionEndIndice(idxGrp)
                         e.CellStyle.SelectionForeColor = Color.FromArgb(110, 110, 110)
                     Else
                         e.CellStyle.BackColor = Color.FromArgb(228, 228, 228)
-                        e.CellStyle.ForeColor = Color.FromArgb(150, 150, 150)
+                        e.CellStyle.ForeColor = If(esReqUtRxGris, Color.FromArgb(90, 90, 90), Color.FromArgb(150, 150, 150))
                         e.CellStyle.SelectionBackColor = Color.FromArgb(200, 200, 200)
                         e.CellStyle.SelectionForeColor = Color.FromArgb(100, 100, 100)
                     End If
                 Else
                     e.CellStyle.BackColor = ColorFondoEndGrupoIndiceFila(idxGrp, par)
-                    e.CellStyle.ForeColor = Color.Black
+                    If Not colName.EndsWith("_req", StringComparison.Ordinal) Then e.CellStyle.ForeColor = Color.Black
                     e.CellStyle.SelectionBackColor = ColorSeleccionEndIndice(idxGrp)
                     e.CellStyle.SelectionForeColor = Color.Black
                 End If
