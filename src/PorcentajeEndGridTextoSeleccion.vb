@@ -128,6 +128,7 @@ Friend NotInheritable Class PorcentajeEndGridTextoSeleccion
 
         _arrastrando = True
         _huboArrastre = False
+        InvalidarCeldaActiva()
         _row = e.RowIndex
         _col = e.ColumnIndex
 
@@ -383,7 +384,7 @@ Friend NotInheritable Class PorcentajeEndGridTextoSeleccion
         If texto = "" Then Return 0
 
         Dim estilo = _dgv.Rows(rowIndex).Cells(columnIndex).InheritedStyle
-        Dim area = AreaTexto(_dgv.GetCellDisplayRectangle(columnIndex, rowIndex, False), estilo)
+        Dim area = AreaTexto(New Rectangle(Point.Empty, _dgv.GetCellDisplayRectangle(columnIndex, rowIndex, False).Size), estilo)
         Dim flags As TextFormatFlags = FlagsTexto(estilo.Alignment)
 
         Dim xInicio As Integer = XInicioTexto(g, texto, estilo.Font, area, flags)
