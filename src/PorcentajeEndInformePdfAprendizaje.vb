@@ -336,7 +336,7 @@ Public NotInheritable Class PorcentajeEndInformePdfAprendizaje
             If p.Clave = "" Then
                 Continue For
             End If
-            Dim matched As Boolean = (res.CodInforme <> "" AndAlso res.CodInforme.ToUpperInvariant().Contains(p.Clave)) OrElse Not String.IsNullOrWhiteSpace(res.NombreLaboratorio)
+            Dim matched As Boolean = (res.CodInforme <> "" AndAlso res.CodInforme.ToUpperInvariant().Contains(p.Clave))
             If Not matched AndAlso idEndContexto > 0 AndAlso p.ValorInt = idEndContexto Then
                 matched = True
             End If
