@@ -362,8 +362,8 @@ Public NotInheritable Class PorcentajeEndInformePdfScan
         Dim patrones As String() = {
             "\b(SELRIRA-[A-Z]{2}-[A-Z0-9]+-\d{2})\b",
             "\b([A-Z]{2,8}-[A-Z]{2,6}-[A-Z0-9]{3,15}-\d{2,4})\b",
-            "(?:INFORME|REPORT|CERTIFICADO|CERTIFICATE|N[ºO°]\s*INFORME)[\s\w]{0,12}?[:#\.\-]?\s*([A-Z0-9][A-Z0-9\-\./]{4,45})",
-            "(?:REPORT\s+NO|REPORT\s+NUMBER|N[ºO°]\s*)(?:\s*[:#\.\-])?\s*([A-Z0-9][A-Z0-9\-\./]{4,45})"
+            "(?:INFORME|REPORT|CERTIFICADO|CERTIFICATE|N[ºO°]\s*INFORME)[\s\w]{0,12}?[:#\.\-]?\s*(?=[A-Z0-9\-\./]*\d)([A-Z0-9][A-Z0-9\-\./]{4,45})",
+            "(?:REPORT\s+NO|REPORT\s+NUMBER|N[ºO°]\s*)(?![A-Z])(?:\s*[:#\.\-])?\s*([A-Z0-9][A-Z0-9\-\./]{4,45})"
         }
 
         For Each pat In patrones

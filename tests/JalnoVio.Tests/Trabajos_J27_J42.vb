@@ -599,6 +599,9 @@ Public Class Trabajos_J27_J42
             Assert.Equal("INF-919320", analisis.CodInforme)
             Assert.Equal(New Date(2025, 4, 2), CDate(analisis.FechaInforme))
             Assert.Contains("LAB-919320", PorcentajeEndInformePdfScan.LeerTextoPdf(ruta, 2))
+            ' Un título en palabras tras «Informe» no sustituye al código del nombre del fichero.
+            EscribirPdf(ruta, "Informe de ensayo INF-919320 Laboratorio LAB-919320 " & o.Codigo & "-ISO-1 W1")
+            Assert.Equal("INF-919320", PorcentajeEndInformePdfScan.Analizar(ruta, fn, o.IdAsunto, 1).CodInforme)
             ' Subida al servidor documental (SFTP local) y registro del upload.
             Dim subida = PorcentajeEndMarcajeAcciones.SubirPdfInformeEndDesdeRuta(o.IdAsunto, Usuario, 1, idInforme, ruta)
             Assert.Equal("", subida.mensaje)
