@@ -76,6 +76,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     Private _cacheOrdenGlobalLista As List(Of String) = Nothing
     ''' <summary>Mapeo cod_end → índice; clave cod_end y safe_cod_end para búsqueda directa.</summary>
     Private _cacheOrdenGlobalIndice As Dictionary(Of String, Integer) = Nothing
+    Private _cacheOrdenGlobalCargado As Boolean = False
     ''' <summary>
     ''' Caché de cod_end del LONG-BASE por batch individual (id_asunto → HashSet OrdinalIgnoreCase).
     ''' Evita re-ejecutar subqueries estructuralmente idénticas entre batches durante el batch-progress.
@@ -235,9 +236,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
     Private Sub AsegurarCacheOrdenGlobalCodEnds()
         SyncLock _cacheOrdenGlobalCodEndsLock
-            ' Loaded once per process and never cleared here. A null or empty result still counts
-            ' as loaded, so later calls do not query again.
-            If _cacheOrdenGlobalLista IsNot Nothing Then Return
+            ' Loaded once per process and never cleared here. An empty result still counts as
+            ' loaded, so later calls do not query again; a null result is retried on the next call.
+            If _cacheOrdenGlobalCargado Then Return
             _cacheOrdenGlobalLista = New List(Of String)()
             _cacheOrdenGlobalIndice = New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
             ' The CAST gives numeric order, so orden 2 sorts before 10. This must stay in step
@@ -246,6 +247,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             Dim dt As DataTable = EjecutarConsulta(sql, Sub(cmd As MySqlCommand)
                                                         End Sub, 0)
             If dt IsNot Nothing Then
+                _cacheOrdenGlobalCargado = True
                 For i As Integer = 0 To dt.Rows.Count - 1
                     Dim cod As String = Convert.ToString(dt.Rows(i)("cod_end"), CultureInfo.InvariantCulture).Trim()
                     If cod <> "" Then
