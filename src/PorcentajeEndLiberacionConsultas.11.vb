@@ -190,6 +190,8 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             Dim idU = Convert.ToInt32(dr("id_union"), CultureInfo.InvariantCulture)
             Dim idE = Convert.ToInt32(dr("id_end"), CultureInfo.InvariantCulture)
             If Not idsUnion.Contains(idU) Then Continue For
+            If Not UsaBatchMuestreo(dr) Then Continue For
+            If dt.Columns.Contains("batch_no_ep") AndAlso Not dr.IsNull("batch_no_ep") AndAlso Convert.ToString(dr("batch_no_ep"), CultureInfo.InvariantCulture).Trim() <> "" Then Continue For
             Dim clave = ClaveUnionEnd(idU, idE)
             Dim rnAux As Integer = 0
             If map.TryGetValue(clave, rnAux) Then
