@@ -19,6 +19,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             ' them. Zero and negative ids are dropped.
             If idU > 0 Then resultado.Add(idU)
         Next
+        If resultado.Count = 0 Then Return resultado.ToList()
 
         ' Traer todas las uniones isométricas con sus pctEND configurados + datos de batch opcional
         Dim dtUniones = EjecutarConsulta(
