@@ -330,9 +330,11 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         SyncLock _cachePortadorBdLock
             Dim listaBd As List(Of PortadorBdMuestreoRow) = Nothing
             If _cachePortadorBdAsunto.TryGetValue(idAsunto, listaBd) AndAlso listaBd IsNot Nothing Then
-                ' Prunes the cached list in place instead of dropping the whole project, so other
-                ' batches stay cached.
-                listaBd.RemoveAll(Function(x) batches.Contains(x.BatchNoEp))
+                ' Prunes a copy of the cached list instead of dropping the whole project, so other
+                ' batches stay cached and a list already handed out never changes.
+                Dim podada As New List(Of PortadorBdMuestreoRow)(listaBd)
+                podada.RemoveAll(Function(x) batches.Contains(x.BatchNoEp))
+                _cachePortadorBdAsunto(idAsunto) = podada
             End If
         End SyncLock
 
@@ -340,9 +342,11 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             Dim mapaPortador As Dictionary(Of String, PortadorBatchAsuntoInfo) = Nothing
             If _cachePortadorBatchAsunto.TryGetValue(idAsunto, mapaPortador) AndAlso mapaPortador IsNot Nothing Then
                 Dim aQuitar = mapaPortador.Keys.Where(Function(k) batches.Contains(k)).ToList()
+                Dim podado As New Dictionary(Of String, PortadorBatchAsuntoInfo)(mapaPortador, mapaPortador.Comparer)
                 For Each clave In aQuitar
-                    mapaPortador.Remove(clave)
+                    podado.Remove(clave)
                 Next
+                _cachePortadorBatchAsunto(idAsunto) = podado
             End If
         End SyncLock
     End Sub

@@ -181,7 +181,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             SyncLock _cachePortadorBdLock
                 Dim cached As List(Of PortadorBdMuestreoRow) = Nothing
                 If _cachePortadorBdAsunto.TryGetValue(idAsunto, cached) AndAlso cached IsNot Nothing Then
-                    cached.AddRange(nuevos)
+                    Dim ampliada As New List(Of PortadorBdMuestreoRow)(cached)
+                    ampliada.AddRange(nuevos)
+                    _cachePortadorBdAsunto(idAsunto) = ampliada
                 End If
             End SyncLock
         End If
@@ -290,7 +292,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
     Private Sub FusionarMapaPortadoresBatchAsuntoBatches(idAsunto As Integer, batches As HashSet(Of String))
         If idAsunto <= 0 OrElse batches Is Nothing OrElse batches.Count = 0 Then : Return : End If
-        ' Carga a demanda (filtrada) y fusiona en el mapa cacheado: sin tirar el mapa ni releer el asunto entero.
+        ' Carga a demanda (filtrada) y fusiona sobre una copia del mapa cacheado: sin releer el asunto entero.
         Dim nuevos As Dictionary(Of String, PortadorBatchAsuntoInfo)
         SyncLock _cachePortadorBatchAsuntoLock
             Dim hay As Boolean = False
@@ -307,9 +309,11 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             ' The entry is looked up again under the lock instead of reusing the reference from
             ' the first check, because the query ran outside the lock.
             If Not _cachePortadorBatchAsunto.TryGetValue(idAsunto, cached) OrElse cached Is Nothing Then : Return : End If
+            Dim ampliado As New Dictionary(Of String, PortadorBatchAsuntoInfo)(cached, cached.Comparer)
             For Each kv In nuevos
-                RegistrarPortadorBatchAsuntoEnMapa(cached, kv.Key, kv.Value)
+                RegistrarPortadorBatchAsuntoEnMapa(ampliado, kv.Key, kv.Value)
             Next
+            _cachePortadorBatchAsunto(idAsunto) = ampliado
         End SyncLock
     End Sub
 
