@@ -279,8 +279,8 @@ scoped_uniones AS (
         SyncLock _cacheCodEndsLock
             _cacheTienePct100(idAsunto) = tiene
             ' When the flag is false, an empty END set is stored too, so later lookups skip the
-            ' query. When it is true, the set is left as it is.
-            If Not tiene Then _cacheCodEndsPct100(idAsunto) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            ' query. When it is true, the cached set is dropped so it is read again.
+            If Not tiene Then _cacheCodEndsPct100(idAsunto) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) Else _cacheCodEndsPct100.Remove(idAsunto)
         End SyncLock
     End Sub
 
