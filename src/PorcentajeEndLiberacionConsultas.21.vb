@@ -237,12 +237,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                             "% · cupo " & requeridos.ToString(CultureInfo.InvariantCulture)
             End If
         Else
-            Dim bloqueN As Integer = 1
-            If lista(0).Table.Columns.Contains("rn_muestreo_unidad") AndAlso Not lista(0).IsNull("rn_muestreo_unidad") Then
-                ' Block number comes from the first row's rn. rn 23 with bloque 10 gives 3. It
-                ' stays 1 when the column is missing or null.
-                bloqueN = ((Convert.ToInt32(lista(0)("rn_muestreo_unidad"), CultureInfo.InvariantCulture) - 1) \ bloque) + 1
-            End If
+            ' Block number comes from the lowest positive rn in the group. rn 23 with bloque 10
+            ' gives 3.
+            Dim bloqueN As Integer = rnPrimerGrupoCompleto
             textoBase = "Bloque " & bloqueN.ToString(CultureInfo.InvariantCulture) &
                         " · " & pct.ToString("0.##", CultureInfo.InvariantCulture) & "% · cupo " & requeridos.ToString(CultureInfo.InvariantCulture)
         End If
