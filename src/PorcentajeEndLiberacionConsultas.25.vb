@@ -38,9 +38,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                     effUn = "Rx"
                 End If
             Else
-                ' Without infoPorUnion, a key present in isTTPorUnion marks the union as TT
-                ' whatever its Boolean value is.
-                isTT = isTTPorUnion IsNot Nothing AndAlso isTTPorUnion.ContainsKey(idUnion)
+                ' Without infoPorUnion, the union is TT only when isTTPorUnion holds True
+                ' for it.
+                isTT = isTTPorUnion IsNot Nothing AndAlso isTTPorUnion.ContainsKey(idUnion) AndAlso isTTPorUnion(idUnion)
                 effUn = If(effPorUnion IsNot Nothing AndAlso effPorUnion.ContainsKey(idUnion),
                            effPorUnion(idUnion),
                            "Rx")
