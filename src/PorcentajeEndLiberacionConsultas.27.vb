@@ -140,7 +140,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                 Dim rolTxt As String = ""
                 If dtLong.Columns.Contains("rol_muestreo") AndAlso Not d.IsNull("rol_muestreo") Then
                     rolTxt = Convert.ToString(d("rol_muestreo"), CultureInfo.InvariantCulture).Trim()
-                    If rolTxt = RolMuestreoActivo Then
+                    If String.Equals(rolTxt, RolMuestreoActivo, StringComparison.OrdinalIgnoreCase) Then
                         fila("sugerida_fila") = 1
                     End If
                 End If
@@ -182,6 +182,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
                     If pivot.Columns.Contains(codEnd & "_id_end_requerido") Then fila(codEnd & "_id_end_requerido") = DBNull.Value
                     If pivot.Columns.Contains(codEnd & "_remesa") Then fila(codEnd & "_remesa") = DBNull.Value
                     If pivot.Columns.Contains(codEnd & "_informe") Then fila(codEnd & "_informe") = DBNull.Value
+                    If pivot.Columns.Contains(codEnd & "_qa_interno") Then fila(codEnd & "_qa_interno") = DBNull.Value
                     If pivot.Columns.Contains(codEnd & "_v_b_ok") Then fila(codEnd & "_v_b_ok") = DBNull.Value
                     If pivot.Columns.Contains(codEnd & "_n_a") Then fila(codEnd & "_n_a") = DBNull.Value
                     If pivot.Columns.Contains(codEnd & "_estado_cod") Then fila(codEnd & "_estado_cod") = DBNull.Value
