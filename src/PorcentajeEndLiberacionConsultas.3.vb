@@ -149,8 +149,6 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         Dim batchNoU As String = batchNo
         If String.IsNullOrWhiteSpace(batchNoU) Then Return New DataTable()
 
-        idBatch = 0
-
         Dim dt As DataTable = EjecutarConsulta(SqlDetalleBatchUnionesBase(idAsunto, batchNoU.Trim(), codEnd, "", New FiltroMarcajeEnd() With {.IdAsunto = idAsunto}, soloSugeridas:=False, soloBatchPend:=False, soloPanel:=True, idBatch:=idBatch),
             Sub(c) c.Parameters.AddWithValue("@a", idAsunto), 0)
 
