@@ -299,10 +299,10 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         ' The LEFT joins keep joints without a batch. bh must belong to the same test as the rule,
         ' so a joint's batch for another test is not counted. Extra rows from several batches are
         ' absorbed by COUNT DISTINCT.
-        Return vbCrLf & "LEFT JOIN DodoM_porcentaje_end_batch_union bu ON bu.id_union = u.id_union" & vbCrLf &
-               "LEFT JOIN DodoM_porcentaje_end_batch bh" & vbCrLf &
-               "  ON bh.id_batch = bu.id_batch AND bh.f_eliminar IS NULL AND bh.id_asunto = " & idAsuStr & vbCrLf &
-               " AND bh.id_end = r.id_end"
+        Return vbCrLf & "LEFT JOIN (DodoM_porcentaje_end_batch_union bu" & vbCrLf &
+               "  INNER JOIN DodoM_porcentaje_end_batch bh" & vbCrLf &
+               "    ON bh.id_batch = bu.id_batch AND bh.f_eliminar IS NULL AND bh.id_asunto = " & idAsuStr & ")" & vbCrLf &
+               "  ON bu.id_union = u.id_union AND bh.id_end = r.id_end"
     End Function
 
     Private Function MarcajeIncluyeReglasPct100(ByVal batchNo As String, ByVal idAsunto As Integer) As Boolean

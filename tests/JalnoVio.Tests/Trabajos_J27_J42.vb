@@ -343,6 +343,12 @@ Public Class Trabajos_J27_J42
             Esperar(Function() False, 500)
             Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
             Assert.Equal(o.Uniones(0), CInt(Assert.Single(GridDetalle(frm).Rows.Cast(Of DataGridViewRow)()).Cells("id_union").Value))
+            ' Rx realizado del ámbito: W1 liberada en B60 y, además, en un batch de Visual, cuenta una vez (su batch).
+            Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos SET liberado = '1' WHERE f_eliminar IS NULL AND id_end = 3 AND id_union = @p0", o.Uniones(0))
+            Dim idBVis = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B62', @p0, @p1, 10, 1, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Bd.Ejecutar("INSERT INTO DodoM_porcentaje_end_batch_union (id_union, id_batch, posicion_en_batch) VALUES (@p0, @p1, 1)", o.Uniones(0), idBVis)
+            Dim porIso = PorcentajeEndLiberacionConsultas.CargarResumenAmbito(o.IdAsunto, fm:=New PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd With {.IdAsunto = o.IdAsunto, .VerIsometricos = True})
+            Assert.Equal(1, CInt(Assert.Single(porIso.AsEnumerable())("Rx_ok")))
             frm.Close()
         End Using
     End Sub
