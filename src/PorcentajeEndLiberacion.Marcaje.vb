@@ -309,9 +309,9 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     End Function
 
     Private Function SqlCondLikeCodIsometricoMarcaje(columnaIso As String, codIsometrico As String) As String
-        ' Quotes are doubled, and spaces become underscores on both sides. Since "_" in LIKE
+        ' Spaces become underscores on both sides (SqlLit doubles the quotes). Since "_" in LIKE
         ' matches any single character, "A B" and "A_B" find each other.
-        Dim patron As String = If(codIsometrico, "").Trim().Replace("'", "''").Replace(" "c, "_"c)
+        Dim patron As String = If(codIsometrico, "").Trim().Replace(" "c, "_"c)
         ' Blank input adds no condition.
         If patron = "" Then Return ""
         Return " AND REPLACE(" & columnaIso & ", ' ', '_') LIKE " & SqlLit("%" & patron & "%")

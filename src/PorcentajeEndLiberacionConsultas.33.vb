@@ -480,7 +480,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             condiciones.Add(" AND EXISTS (" &
                 "SELECT 1 FROM gstpr_wm_circuitos ct_f " &
                 "WHERE ct_f.id_circuito = u.id_circuito AND ct_f.f_eliminar IS NULL " &
-                "AND ct_f.cod_circuito LIKE " & SqlLit("%" & f.CodCircuito.Trim().Replace("'", "''") & "%") & ")")
+                "AND ct_f.cod_circuito LIKE " & SqlLit("%" & f.CodCircuito.Trim() & "%") & ")")
         End If
 
         If f IsNot Nothing AndAlso f.VerCircuitos Then
