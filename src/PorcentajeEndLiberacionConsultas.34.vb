@@ -35,7 +35,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             ' Circuit match is a substring LIKE over the isometric's non-deleted, non-annulled
             ' joints; one matching joint keeps the whole isometric.
             filtros.Add(" AND EXISTS (SELECT 1 FROM gstpr_wm_uniones ux INNER JOIN gstpr_wm_circuitos ct_f ON ct_f.id_circuito = ux.id_circuito AND ct_f.f_eliminar IS NULL WHERE ux.id_isometrico = i.id_isometrico AND ux.f_eliminar IS NULL AND IFNULL(ux.f_anular, 0) = 0 AND ct_f.cod_circuito LIKE " & _
-                SqlLit("%" & f.CodCircuito.Trim().Replace("'", "''") & "%") & ")")
+                SqlLit("%" & f.CodCircuito.Trim() & "%") & ")")
         End If
         If Not String.IsNullOrWhiteSpace(f.CodLinea) Then
             filtros.Add(" AND EXISTS (SELECT 1 FROM gstpr_wm_datos_caracteristicas_isometrico_generales gi_f INNER JOIN gstpr_iso_linea l_f ON l_f.id_linea = gi_f.linea AND l_f.f_eliminar IS NULL WHERE gi_f.id_isometrico = i.id_isometrico AND gi_f.f_eliminar IS NULL AND l_f.linea = " &
@@ -82,7 +82,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
     Private Function FiltroAmbitoSql(aliasIso As String, aliasEnd As String, idContratoUnidad As Integer, codIsometrico As String, codEnd As String) As String
         Dim sb As New List(Of String)
         If idContratoUnidad > 0 Then sb.Add(" AND " & aliasIso & ".id_contrato_unidad = " & idContratoUnidad.ToString(CultureInfo.InvariantCulture))
-        If Not String.IsNullOrWhiteSpace(codIsometrico) Then sb.Add(" AND " & aliasIso & ".cod_isometrico LIKE " & SqlLit("%" & codIsometrico.Trim().Replace("'", "''") & "%"))
+        If Not String.IsNullOrWhiteSpace(codIsometrico) Then sb.Add(" AND " & aliasIso & ".cod_isometrico LIKE " & SqlLit("%" & codIsometrico.Trim() & "%"))
         If Not String.IsNullOrWhiteSpace(codEnd) Then sb.Add(" AND " & aliasEnd & ".cod_end = " & SqlLit(codEnd.Trim()))
         FiltroAmbitoSql = String.Concat(sb)
     End Function
