@@ -574,7 +574,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         result.ResumenEnd = PorcentajeEndLiberacionPivot _
             .ConstruirResumenPorEndDesdeInforme(pivotAmbSource, result.CodEnds)
         result.SinRegla = If(tSinRegla, New DataTable())
-        result.Resumen = PorcentajeEndLiberacionPivot.CalcularKpisDesdeInforme(pivotAmbSource, 0, unionesSinRegla)
+        result.Resumen = PorcentajeEndLiberacionPivot.CalcularKpisDesdeInforme(pivotAmbSource, uniones, unionesSinRegla)
         ' When the KPIs give no covered-joint count, the fallback counts distinct joints in
         ' Detalle. Detalle is empty unless cargarDetalle was set on the live path.
         If result.Resumen.UnionesConRegla <= 0 Then
