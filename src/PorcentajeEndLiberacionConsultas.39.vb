@@ -445,7 +445,7 @@ ORDER BY fr.cod_isometrico, fr.cod_linea, fr.cod_union"
             If dt Is Nothing OrElse dt.Rows.Count = 0 Then Return 0
             Return Convert.ToInt32(dt.Rows(0)("n"), CultureInfo.InvariantCulture)
         Catch
-            Return 0
+            Throw
         End Try
     End Function
 
