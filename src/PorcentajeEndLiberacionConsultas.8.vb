@@ -202,7 +202,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         s = s.Replace("""", "").Replace("''", "").Trim()
         Dim dec As Decimal
         ' Invariant culture is tried first; the current culture is used only if that fails.
-        If Decimal.TryParse(s, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, dec) Then
+        If Decimal.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dec) Then
             Return dec
         End If
         If Decimal.TryParse(s, Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture, dec) Then
