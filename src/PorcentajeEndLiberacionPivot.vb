@@ -685,9 +685,12 @@ Public Module PorcentajeEndLiberacionPivot
             ' ENDs whose prefix has no column are skipped.
             If pref = "" Then Continue For
 
-            ambRow(pref & "_req") = Convert.ToInt32(ValorCelda(row, "end_requeridos", 0), System.Globalization.CultureInfo.InvariantCulture)
-            ambRow(pref & "_ok") = Convert.ToInt32(ValorCelda(row, "end_realizados", 0), System.Globalization.CultureInfo.InvariantCulture)
-            ambRow(pref & "_pte") = Convert.ToInt32(ValorCelda(row, "end_pendientes", 0), System.Globalization.CultureInfo.InvariantCulture)
+            ambRow(pref & "_req") = Convert.ToInt32(ambRow(pref & "_req"), System.Globalization.CultureInfo.InvariantCulture) +
+                Convert.ToInt32(ValorCelda(row, "end_requeridos", 0), System.Globalization.CultureInfo.InvariantCulture)
+            ambRow(pref & "_ok") = Convert.ToInt32(ambRow(pref & "_ok"), System.Globalization.CultureInfo.InvariantCulture) +
+                Convert.ToInt32(ValorCelda(row, "end_realizados", 0), System.Globalization.CultureInfo.InvariantCulture)
+            ambRow(pref & "_pte") = Convert.ToInt32(ambRow(pref & "_pte"), System.Globalization.CultureInfo.InvariantCulture) +
+                Convert.ToInt32(ValorCelda(row, "end_pendientes", 0), System.Globalization.CultureInfo.InvariantCulture)
         Next
 
         Return dt
