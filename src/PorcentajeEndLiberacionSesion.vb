@@ -239,16 +239,18 @@ Public NotInheritable Class PorcentajeEndLiberacionSesion
     End Function
 
     ''' <summary>
-    ''' Works on the shared active session and returns it, not Me. An existing session is reused
+    ''' Works on the shared active session and returns the session it loaded, not Me. An existing session is reused
     ''' only for the same IdAsunto, when ready and at VersionSnapshot; otherwise it is replaced at
     ''' once by an empty one, which stays not ready while the load runs outside the lock.
     ''' </summary>
     Public Function CargarProyecto(idAsunto As Integer, Optional reportar As Action(Of String) = Nothing) As PorcentajeEndLiberacionSesion
+        Dim sesion As PorcentajeEndLiberacionSesion
         SyncLock _lock
             If _activa IsNot Nothing AndAlso _activa.IdAsunto = idAsunto AndAlso _activa.EstaListo AndAlso _activa.Version = VersionSnapshot Then
                 Return _activa
             End If
-            _activa = New PorcentajeEndLiberacionSesion() With {.IdAsunto = idAsunto, .Version = VersionSnapshot}
+            sesion = New PorcentajeEndLiberacionSesion() With {.IdAsunto = idAsunto, .Version = VersionSnapshot}
+            _activa = sesion
         End SyncLock
 
         ' MsCargaSql spans the detail query, the technician index, code resolution and
@@ -268,31 +270,31 @@ Public NotInheritable Class PorcentajeEndLiberacionSesion
             ' All fields are set together under the lock; EstaListo turns true once
             ' DetalleProyecto is assigned, because ErrorCarga is already empty.
             SyncLock _lock
-                _activa.DetalleProyecto = dtFila
-                _activa.UnidadesPorTecnico = unidadesPorTec
-                _activa.CodEnds = codEndsProyecto
-                _activa.PorcentajesEnd = porcentajesProyecto
-                _activa.AnalisisUnionEjecucion = Nothing
-                _activa.AnalisisUnionPrevision = Nothing
-                _activa.CargadoUtc = DateTime.UtcNow
-                _activa.MsCargaSql = sw.ElapsedMilliseconds
-                _activa.MsCargaAnalisisSql = 0
-                _activa.ErrorCarga = ""
+                sesion.DetalleProyecto = dtFila
+                sesion.UnidadesPorTecnico = unidadesPorTec
+                sesion.CodEnds = codEndsProyecto
+                sesion.PorcentajesEnd = porcentajesProyecto
+                sesion.AnalisisUnionEjecucion = Nothing
+                sesion.AnalisisUnionPrevision = Nothing
+                sesion.CargadoUtc = DateTime.UtcNow
+                sesion.MsCargaSql = sw.ElapsedMilliseconds
+                sesion.MsCargaAnalisisSql = 0
+                sesion.ErrorCarga = ""
             End SyncLock
 
             If reportar IsNot Nothing Then reportar($"Snapshot listo ({dtFila.Rows.Count.ToString(Globalization.CultureInfo.InvariantCulture)} uniones). Analisis END al abrir esa pestaña.")
         Catch ex As Exception
             SyncLock _lock
-                _activa.ErrorCarga = ex.Message
+                sesion.ErrorCarga = ex.Message
                 ' Clearing the detail keeps EstaListo false, so the next CargarProyecto tries
                 ' again instead of reusing a broken session.
-                _activa.DetalleProyecto = Nothing
-                _activa.AnalisisUnionEjecucion = Nothing
-                _activa.AnalisisUnionPrevision = Nothing
+                sesion.DetalleProyecto = Nothing
+                sesion.AnalisisUnionEjecucion = Nothing
+                sesion.AnalisisUnionPrevision = Nothing
             End SyncLock
         End Try
 
-        Return _activa
+        Return sesion
     End Function
 
     Public Function ConstruirCuadro(f As PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas,
