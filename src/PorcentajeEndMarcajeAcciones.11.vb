@@ -49,6 +49,8 @@ Partial Public Module PorcentajeEndMarcajeAcciones
 
             For Each row As DataRow In dt.Rows
                 Dim idEndRequerido As Integer = Convert.ToInt32(row("id_end_requerido"), CultureInfo.InvariantCulture)
+                ' A requirement with no active report-link row cannot be linked here and is skipped.
+                If IsDBNull(row("id_end_requerido_r_i")) Then Continue For
                 Dim idEndRI As Integer = Convert.ToInt32(row("id_end_requerido_r_i"), CultureInfo.InvariantCulture)
 
                 endRequeridosIn.Add(idEndRequerido.ToString(CultureInfo.InvariantCulture))

@@ -101,6 +101,14 @@ Public Class Trabajos_J43_J50
             Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
             Assert.Equal(6, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
         Next
+        ' LP final en dos uniones, solo la segunda en la remesa: el resultado del informe se guarda para ella.
+        Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 2, '0')", o.Uniones(0))
+        Dim req5 = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 2, '0')", o.Uniones(1))
+        Nuevo("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, cerrado) VALUES (@p0, @p1, '0')", req5, remesa)
+        Dim gs = PorcentajeEndMarcajeAcciones.GuardarResultadoInformeEndRemesaAsync(New Funciones(o.Asunto.ToString(), Auth, "0"), Auth, informe, 2, {o.Uniones(0).ToString(), o.Uniones(1).ToString()}, 1, -1)
+        Esperar(Function() gs.IsCompleted)
+        Assert.Equal("", gs.Result.mensaje)
+        Assert.Equal(informe, CInt(Bd.Escalar("SELECT id_end_informe FROM gstpr_wm_end_requeridos_r_i WHERE f_eliminar IS NULL AND id_end_requerido=@p0", req5)))
     End Sub
 
     <Fact>
