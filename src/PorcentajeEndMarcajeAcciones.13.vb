@@ -155,12 +155,12 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             Await ActualizarEstadoEnsayoUnionesAsync(funciones, authId, idUnionesInsertados, 2, origen)
 
             ' Los errores de sincronización no interrumpen el marcado.
-            Try
-                For Each par In paresValidos
+            For Each par In paresValidos
+                Try
                     SyncTecnicaRxTrasMarcar(funciones, par.idUnion, par.idEnd, authId)
-                Next
-            Catch ex As Exception
-            End Try
+                Catch ex As Exception
+                End Try
+            Next
 
             Return (dtEndInsertados, yaExistian, "")
         Catch ex As Exception
