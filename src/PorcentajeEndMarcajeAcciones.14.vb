@@ -67,8 +67,11 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                         ' The first column of the returned table holds the new requirement ids.
                         idsRequeridos.Add(Convert.ToInt32(row(0), CultureInfo.InvariantCulture))
                     Next
-                    For Each fila In requeridas
-                        idsUnion.Add(fila.id_union.ToString(CultureInfo.InvariantCulture))
+                    Dim dtEstadoRequeridas = CargarRequeridosEstadoRemesa(funciones, requeridas)
+                    For Each rowEstado As DataRow In dtEstadoRequeridas.Rows
+                        If idsRequeridos.Contains(Convert.ToInt32(rowEstado("id_end_requerido"), CultureInfo.InvariantCulture)) Then
+                            idsUnion.Add(Convert.ToInt32(rowEstado("id_union"), CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture))
+                        End If
                     Next
 
                     Dim creadosRemesa = Await InsertarRequeridosRemesaBulkAsync(
@@ -112,7 +115,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                         Await ActualizarEstadoEnsayoUnionesAsync(funciones, authId, idsUnionYaRevisada, 3, "marcar_end_pe")
                         creados += creadosYaRevisados
                     End If
-                ElseIf requeridasConRemesa.Count > 0 AndAlso creados = 0 AndAlso String.IsNullOrWhiteSpace(primerError) Then
+                ElseIf dtEstado.Rows.Count = 0 AndAlso requeridasConRemesa.Count > 0 AndAlso creados = 0 AndAlso String.IsNullOrWhiteSpace(primerError) Then
                     noRequeridas += requeridasConRemesa.Count
                 End If
             End If
