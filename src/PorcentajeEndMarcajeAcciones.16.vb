@@ -127,25 +127,29 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                     inserts, TablaUtRxOverride, "id_ut_rx_override", dtIns, "ut_rx_override_pe")
             End If
 
-            ' Errors while aligning the technique and the cache are swallowed. The overrides are
-            ' already saved, so the call still returns "".
-            Try
-                ' Alinea la técnica de cada unión y de sus requeridos con el override.
-                For Each idUnion As Integer In uniones
+            ' Each union is aligned on its own. A failure skips only that union and keeps it out
+            ' of the cache patch. The overrides are already saved, and the first error is returned.
+            Dim unionesAlineadas As New List(Of Integer)()
+            Dim errAlineado As String = ""
+            ' Alinea la técnica de cada unión y de sus requeridos con el override.
+            For Each idUnion As Integer In uniones
+                Try
                     ' valorNorm is never empty here, so each union and its requeridos get the
                     ' forced value directly.
                     PorcentajeEndTecnicaRx.GuardarTecnicaUnion(funciones, idUnion, Nothing,
                         If(valorNorm = "", Nothing, valorNorm), authId)
                     Dim valS As String = If(valorNorm <> "", valorNorm, LeerTecnicaEfectivaUnion(funciones, idUnion))
                     PorcentajeEndTecnicaRx.SyncTecnicaRequeridosUnion(funciones, idUnion, valS)
-                Next
+                    unionesAlineadas.Add(idUnion)
+                Catch exAl As Exception
+                    If errAlineado = "" Then errAlineado = exAl.Message
+                End Try
+            Next
 
-                ' Refresca el cache de la técnica.
-                PorcentajeEndTecnicaRx.PatchCacheTecnicaUniones(funciones, uniones, valorNorm)
-            Catch
-            End Try
+            ' Refresca el cache de la técnica.
+            PorcentajeEndTecnicaRx.PatchCacheTecnicaUniones(funciones, unionesAlineadas, valorNorm)
 
-            Return ""
+            Return errAlineado
         Catch ex As Exception
             ' An empty string means success. Any other text is the error shown to the user.
             Return ex.Message
