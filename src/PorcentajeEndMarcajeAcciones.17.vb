@@ -137,11 +137,13 @@ Partial Public Module PorcentajeEndMarcajeAcciones
         Dim errM As String = Await AsegurarMarcadoUnionEndParaRemesaAsync(funciones, authId, idUnionNueva, idEnd)
         If Not String.IsNullOrWhiteSpace(errM) Then Return (False, errM, idUnionDestino)
 
-        ' Each follow-up step has its own Try, so a failure in one still lets the later ones run.
-        ' The method then still reports success.
+        ' A failure moving the group to the new carrier is returned as an error. The later steps
+        ' each have their own Try, so a failure in one still lets the rest run and the method
+        ' still reports success.
         Try
             ActualizarIdUnionEnsayoBatch(funciones, authId, idAsunto, idEnd, idUnionDestino, idUnionNueva)
-        Catch
+        Catch ex As Exception
+            Return (False, ex.Message, idUnionDestino)
         End Try
         Try
             funciones.ejecutar_insert("CALL asignar_etiquetas_batch();")
