@@ -80,7 +80,7 @@ Partial Public Module PorcentajeEndMarcajeAcciones
                         ' Passing Nothing resets the stored technique. The effective one is then
                         ' read back and pushed to the requeridos.
                         PorcentajeEndTecnicaRx.GuardarTecnicaUnion(funciones, idUnion, Nothing, Nothing, authId)
-                        Dim valS As String = LeerTecnicaEfectivaUnion(funciones, idUnion)
+                        Dim valS As String = ConsultarTecnicaEfectivaUnion(funciones, idUnion)
                         PorcentajeEndTecnicaRx.SyncTecnicaRequeridosUnion(funciones, idUnion, valS)
                         unionesQuitadas.Add(idUnion)
                     Catch

@@ -39,21 +39,33 @@ Partial Public Module PorcentajeEndMarcajeAcciones
         If funciones Is Nothing OrElse idUnion <= 0 OrElse idEnd <= 0 Then Return
         Dim codEnd As String = CodEndPorIdMarcaje(funciones, idEnd)
         If Not PorcentajeEndLiberacionConsultas.EsEndFamiliaRxPublico(codEnd) Then Return
-        Dim tecEfectiva As String = LeerTecnicaEfectivaUnion(funciones, idUnion)
+        Dim tecEfectiva As String
+        Try
+            tecEfectiva = ConsultarTecnicaEfectivaUnion(funciones, idUnion)
+        Catch
+            ' Without a reliable read the stored technique is left as it is.
+            Return
+        End Try
         If tecEfectiva = "" Then tecEfectiva = "Rx"
         PorcentajeEndTecnicaRx.SyncTecnicaRequeridosUnion(funciones, idUnion, tecEfectiva)
         PorcentajeEndTecnicaRx.PatchCacheTecnicaUnion(funciones, idUnion, tecEfectiva)
     End Sub
+
+    Private Function ConsultarTecnicaEfectivaUnion(funciones As Funciones, idUnion As Integer) As String
+        ' Query errors propagate to the caller.
+        Dim tec As String = funciones.Consulta_string(
+            "SELECT tecnica_efectiva FROM DodoM_wm_union_tecnica_rx WHERE id_union = " & idUnion.ToString(
+                System.Globalization.CultureInfo.InvariantCulture), "tecnica_efectiva")
+        If Not String.IsNullOrWhiteSpace(tec) Then Return PorcentajeEndTecnicaRx.NormalizarTecnica(tec)
+        Return "Rx"
+    End Function
 
     Friend Function LeerTecnicaEfectivaUnion(funciones As Funciones, idUnion As Integer) As String
         If funciones Is Nothing OrElse idUnion <= 0 Then Return "Rx"
         ' Any query error is swallowed. The caller then gets "Rx", the same as when there is no
         ' row or the value is blank.
         Try
-            Dim tec As String = funciones.Consulta_string(
-                "SELECT tecnica_efectiva FROM DodoM_wm_union_tecnica_rx WHERE id_union = " & idUnion.ToString(
-                    System.Globalization.CultureInfo.InvariantCulture), "tecnica_efectiva")
-            If Not String.IsNullOrWhiteSpace(tec) Then Return PorcentajeEndTecnicaRx.NormalizarTecnica(tec)
+            Return ConsultarTecnicaEfectivaUnion(funciones, idUnion)
         Catch
         End Try
         Return "Rx"
