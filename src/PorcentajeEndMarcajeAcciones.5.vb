@@ -35,7 +35,10 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             dataSet.Tables.Add(dataPlantilla)
             ' Clone copies only the columns, so a missing summary becomes an empty table. The
             ' DataSet then always holds two tables, template first.
-            If dataResumen Is Nothing Then dataResumen = dataPlantilla.Clone()
+            If dataResumen Is Nothing Then
+                dataResumen = dataPlantilla.Clone()
+                dataResumen.TableName = ""
+            End If
             dataSet.Tables.Add(dataResumen)
 
 
