@@ -107,17 +107,17 @@ Partial Public Module PorcentajeEndMarcajeAcciones
         Dim idUnionTxt = idUnion.ToString(Globalization.CultureInfo.InvariantCulture)
         Dim idEndTxt = idEnd.ToString(Globalization.CultureInfo.InvariantCulture)
         Dim sql As String
-        ' The remesa and informe subqueries take the newest link row even when that row lacks a
-        ' remesa or informe. In that case the column is NULL, even if an older link has one.
+        ' The remesa and informe subqueries each take the newest link row that holds a remesa
+        ' or informe, so they can come from different link rows.
         sql = "SELECT " & ConsultarEstadoCodEndUnionSqlExpr(idUnionTxt, idEndTxt) & " AS estado_cod, " &
               "(SELECT rem.cod_end_remesa FROM gstpr_wm_end_requeridos rq_r" &
               " INNER JOIN gstpr_wm_end_requeridos_r_i ri_r ON ri_r.id_end_requerido = rq_r.id_end_requerido AND ri_r.f_eliminar IS NULL" &
               " LEFT JOIN gstpr_wm_end_remesas rem ON rem.id_end_remesa = ri_r.id_end_remesa AND rem.f_eliminar IS NULL" &
-              " WHERE rq_r.id_union = " & idUnionTxt & " AND rq_r.id_end = " & idEndTxt & " AND rq_r.f_eliminar IS NULL ORDER BY ri_r.id_end_requerido_r_i DESC LIMIT 1) AS remesa, " &
+              " WHERE rq_r.id_union = " & idUnionTxt & " AND rq_r.id_end = " & idEndTxt & " AND rq_r.f_eliminar IS NULL AND ri_r.id_end_remesa IS NOT NULL ORDER BY ri_r.id_end_requerido_r_i DESC LIMIT 1) AS remesa, " &
               "(SELECT inf.cod_end_informe FROM gstpr_wm_end_requeridos rq_i" &
               " INNER JOIN gstpr_wm_end_requeridos_r_i ri_i ON ri_i.id_end_requerido = rq_i.id_end_requerido AND ri_i.f_eliminar IS NULL" &
               " LEFT JOIN gstpr_wm_end_informes inf ON inf.id_end_informe = ri_i.id_end_informe AND inf.f_eliminar IS NULL" &
-              " WHERE rq_i.id_union = " & idUnionTxt & " AND rq_i.id_end = " & idEndTxt & " AND rq_i.f_eliminar IS NULL ORDER BY ri_i.id_end_requerido_r_i DESC LIMIT 1) AS informe, " &
+              " WHERE rq_i.id_union = " & idUnionTxt & " AND rq_i.id_end = " & idEndTxt & " AND rq_i.f_eliminar IS NULL AND ri_i.id_end_informe IS NOT NULL ORDER BY ri_i.id_end_requerido_r_i DESC LIMIT 1) AS informe, " &
               "(SELECT rq_v.v_b_ok FROM gstpr_wm_end_requeridos rq_v WHERE rq_v.id_union = " & idUnionTxt & " AND rq_v.id_end = " & idEndTxt & " AND rq_v.f_eliminar IS NULL LIMIT 1) AS v_b_ok, " &
               "(SELECT rq_n.n_a FROM gstpr_wm_end_requeridos rq_n WHERE rq_n.id_union = " & idUnionTxt & " AND rq_n.id_end = " & idEndTxt & " AND rq_n.f_eliminar IS NULL LIMIT 1) AS n_a"
         Dim dt = funciones.Consulta_datatable(sql)
