@@ -35,8 +35,8 @@ Public NotInheritable Class PorcentajeEndMarcajeDetalleEndsVisibles
         If String.IsNullOrWhiteSpace(codEnd) Then Return True
         If ocultos Is Nothing OrElse ocultos.Count = 0 Then Return True
         For Each h In ocultos
-            ' Neither side is trimmed here. Sets from CargarEndsOcultos are already trimmed.
-            If String.Equals(h, codEnd, StringComparison.OrdinalIgnoreCase) Then Return False
+            ' Only the code is trimmed here. Sets from CargarEndsOcultos are already trimmed.
+            If String.Equals(h, codEnd.Trim(), StringComparison.OrdinalIgnoreCase) Then Return False
         Next
         Return True
     End Function
