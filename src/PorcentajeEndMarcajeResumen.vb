@@ -197,7 +197,7 @@ Public Module PorcentajeEndMarcajeResumen
             Dim row = dt.NewRow()
             row("metrica_cod") = metrica.Cod
             row("metrica") = EtiquetaMetricaResumen(metrica.Cod, esPrevision)
-            row("general") = ValorMetricaResumen(metrica.Cod, "general", contadores)
+            row("general") = ContadorMetrica(contadores, "general", metrica.Cod)
             For Each cod In codLista
                 For Each pct In PorcentajesEndOrdenados(cod, pcts)
                     Dim colName = ColResumenEndPct(cod, pct)
@@ -628,10 +628,9 @@ Public Module PorcentajeEndMarcajeResumen
         If String.Equals(codMetrica, MetricaPendientes, StringComparison.Ordinal) Then
             Dim req = ContadorMetrica(contadores, claveCol, MetricaReq)
             Dim liberadas = ContadorMetrica(contadores, claveCol, MetricaInformeLiberadas)
-            Dim okSinInforme = ContadorMetrica(contadores, claveCol, MetricaOkSinInforme)
-            ' Example: Req 25, 8 in Informe/liberadas and 5 in OK sin informe gives 12. A negative
-            ' result shows as 0.
-            Return Math.Max(req - liberadas - okSinInforme, 0)
+            ' Informe/liberadas already includes OK sin informe. Example: Req 25 and 13 in
+            ' Informe/liberadas (5 of them OK sin informe) gives 12. A negative result shows as 0.
+            Return Math.Max(req - liberadas, 0)
         End If
 
         Return ContadorMetrica(contadores, claveCol, codMetrica)

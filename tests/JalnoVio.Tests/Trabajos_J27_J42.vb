@@ -402,6 +402,15 @@ Public Class Trabajos_J27_J42
             Assert.Equal(o.CodSoldador & "|" & o.IdWps, propuesto)
             Assert.Contains(av.Textos, Function(t) t.Contains("Producción actualizada: " & o.Codigo & "-ISO-1 / W5"))
             Assert.Equal(o.CodSoldador & "|" & idWps2, Escalar("SELECT CONCAT(soldador1, '|', wps) FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union = @p0", u(4)))
+            ' Resumen del detalle: la OK sin informe ya cuenta en Informe/liberadas (con la N/A) y resta de Pendientes una sola vez.
+            Llamar(frm, "OnCargarDetalle", Nothing, EventArgs.Empty)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            Dim resumen = PorcentajeEndMarcajeResumen.ConstruirResumenDesdeDetallePivot(CType(CType(GridDetalle(frm).DataSource, BindingSource).DataSource, DataTable),
+                PorcentajeEndLiberacionConsultas.CargarCodEndsMarcajeAsunto(o.IdAsunto), PorcentajeEndLiberacionConsultas.CargarPorcentajesEndPorCodEndAsunto(o.IdAsunto))
+            Dim visual = Function(m As String) CInt(resumen.AsEnumerable().Single(Function(r) CStr(r("metrica_cod")) = m)(PorcentajeEndMarcajeResumen.ColResumenEndPct("Visual", 100D)))
+            Assert.Equal(2, visual("informe_liberadas"))
+            Assert.Equal(visual("req") - 2, visual("pendientes"))
             frm.Close()
         End Using
     End Sub
