@@ -267,7 +267,9 @@ Friend NotInheritable Class PorcentajeEndSpoolTooltipPopup
                                         hechas As Func(Of PorcentajeEndSpoolLiberacion.MetricaEndSpool, Integer),
                                         total As Func(Of PorcentajeEndSpoolLiberacion.MetricaEndSpool, Integer),
                                         filaOk As Boolean, colorOk As Color)
-        g.DrawString(etiqueta, FuenteNormal, New SolidBrush(ColorEtiqueta), xBase, y)
+        Using brocha As New SolidBrush(ColorEtiqueta)
+            g.DrawString(etiqueta, FuenteNormal, brocha, xBase, y)
+        End Using
         For i As Integer = 0 To activas.Count - 1
             Dim m = activas(i)
             Dim done = hechas(m)
@@ -281,13 +283,17 @@ Friend NotInheritable Class PorcentajeEndSpoolTooltipPopup
             ' Centered in the column with integer division. Text wider than the column starts at
             ' its left edge.
             Dim padCol As Integer = Math.Max(0, (anchos(i) - CInt(Math.Round(sz.Width))) \ 2)
-            g.DrawString(txt, f, New SolidBrush(c), xCols(i) + padCol, y)
+            Using brocha As New SolidBrush(c)
+                g.DrawString(txt, f, brocha, xCols(i) + padCol, y)
+            End Using
         Next
         If filaOk Then
             ' Last() needs at least one column. That holds because rows are drawn only when
             ' MostrarTabla is set.
             Dim xOk As Integer = xCols.Last() + anchos.Last() + 6
-            g.DrawString("OK", FuenteRatioOk, New SolidBrush(colorOk), xOk, y)
+            Using brocha As New SolidBrush(colorOk)
+                g.DrawString("OK", FuenteRatioOk, brocha, xOk, y)
+            End Using
         End If
     End Sub
 
@@ -311,24 +317,32 @@ Friend NotInheritable Class PorcentajeEndSpoolTooltipPopup
         Dim lineH = L.LineH
 
         Dim tituloSpool = "Spool " & res.CodSpool & " · " & res.CampoTaller
-        g.DrawString(tituloSpool, FuenteCabecera, New SolidBrush(ColorCabecera), xBase, y)
+        Using brocha As New SolidBrush(ColorCabecera)
+            g.DrawString(tituloSpool, FuenteCabecera, brocha, xBase, y)
+        End Using
         y += lineH + EspacioTrasTitulo
 
         If res.UnionesSinProduccion > 0 Then
             Dim txtAviso = "Pendiente: uniones sin producción (" & res.UnionesSinProduccion.ToString(CultureInfo.InvariantCulture) & ")."
-            g.DrawString(txtAviso, FuenteNormal, New SolidBrush(ColorAviso), xBase, y)
+            Using brocha As New SolidBrush(ColorAviso)
+                g.DrawString(txtAviso, FuenteNormal, brocha, xBase, y)
+            End Using
             y += lineH + EspacioTrasAviso
         End If
 
         If L.MostrarSinOblig Then
-            g.DrawString("Sin obligaciones END (liberado).", FuenteNormal, New SolidBrush(ColorEtiqueta), xBase, y)
+            Using brocha As New SolidBrush(ColorEtiqueta)
+                g.DrawString("Sin obligaciones END (liberado).", FuenteNormal, brocha, xBase, y)
+            End Using
             Return
         End If
 
         If Not L.MostrarTabla Then Return
 
         For i As Integer = 0 To L.Activas.Count - 1
-            g.DrawString(L.Activas(i).CodEnd, FuenteCabecera, New SolidBrush(ColorCabecera), L.XCols(i), y)
+            Using brocha As New SolidBrush(ColorCabecera)
+                g.DrawString(L.Activas(i).CodEnd, FuenteCabecera, brocha, L.XCols(i), y)
+            End Using
         Next
         y += lineH + EspacioTrasCabecera
 
