@@ -134,7 +134,7 @@ Public Module PorcentajeEndUnionCwr
 
     Public Function SqlExprOrdinalCwrCodUnion(Optional aliasU As String = "u") As String
         ' SUBSTRING_INDEX with -1 takes the text after the last CWR, matching the greedy regex.
-        Return "CASE WHEN TRIM(" & aliasU & ".cod_union) REGEXP 'CWR[0-9]+$' THEN CAST(SUBSTRING_INDEX(TRIM(" & aliasU & ".cod_union), 'CWR', -1) AS UNSIGNED) ELSE 0 END"
+        Return "CASE WHEN TRIM(" & aliasU & ".cod_union) REGEXP 'CWR[0-9]+$' THEN CAST(SUBSTRING_INDEX(UPPER(TRIM(" & aliasU & ".cod_union)), 'CWR', -1) AS UNSIGNED) ELSE 0 END"
     End Function
 
     Public Function SqlExprUnionEsContableCwr(Optional aliasU As String = "u") As String
