@@ -94,6 +94,7 @@ Public Module PorcentajeEndUtRxReglas
         End SyncLock
         Dim cnx As Conexion = Nothing
         Dim sinConxExterna = False
+        Dim valor = False
         Try
             If cnxExistente IsNot Nothing AndAlso cnxExistente.IsOpen() Then
                 cnx = cnxExistente
@@ -108,7 +109,8 @@ Public Module PorcentajeEndUtRxReglas
                 "AND COLUMN_NAME = 'tipo_pieza_union'", cnx.conexion)
                 Dim n = Convert.ToInt32(cmd.ExecuteScalar(), System.Globalization.CultureInfo.InvariantCulture)
                 SyncLock SyncEsquema
-                    EsquemaUtRxExtendido = (n > 0)
+                    valor = (n > 0)
+                    EsquemaUtRxExtendido = valor
                 End SyncLock
             End Using
         Catch
@@ -121,7 +123,7 @@ Public Module PorcentajeEndUtRxReglas
                 cnx.CerrarConexion()
             End If
         End Try
-        Return EsquemaUtRxExtendido.Value
+        Return valor
     End Function
 
     Public Sub InvalidarCacheEsquemaUtRx()
@@ -144,6 +146,7 @@ Public Module PorcentajeEndUtRxReglas
         End SyncLock
         Dim cnx As Conexion = Nothing
         Dim sinConxExterna = False
+        Dim valor = False
         Try
             If cnxExistente IsNot Nothing AndAlso cnxExistente.IsOpen() Then
                 cnx = cnxExistente
@@ -158,7 +161,8 @@ Public Module PorcentajeEndUtRxReglas
                 "AND COLUMN_NAME = 'cod_end_accesorio'", cnx.conexion)
                 Dim n = Convert.ToInt32(cmd.ExecuteScalar(), System.Globalization.CultureInfo.InvariantCulture)
                 SyncLock SyncEsquema
-                    EsquemaUtRxAccesorio = (n > 0)
+                    valor = (n > 0)
+                    EsquemaUtRxAccesorio = valor
                 End SyncLock
             End Using
         Catch
@@ -170,7 +174,7 @@ Public Module PorcentajeEndUtRxReglas
                 cnx.CerrarConexion()
             End If
         End Try
-        Return EsquemaUtRxAccesorio.Value
+        Return valor
     End Function
 
     Public Sub InvalidarCacheReglasUtRx(idAsunto As Integer)
