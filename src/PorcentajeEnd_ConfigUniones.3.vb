@@ -303,10 +303,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If ancho < 90 Then
             ancho = 90
         End If
-        ' Also capped at EsperaSeleccionMs, the same constant used as the selection timer
-        ' interval.
-        If ancho > EsperaSeleccionMs Then
-            ancho = EsperaSeleccionMs
+        ' Also capped at the width of the screen working area, in pixels.
+        If ancho > SystemInformation.WorkingArea.Width Then
+            ancho = SystemInformation.WorkingArea.Width
         End If
         Return ancho
     End Function
