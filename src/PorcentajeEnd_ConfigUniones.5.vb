@@ -510,9 +510,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
             Return
         End If
         Try
-            ' The current screen values are saved first. If saving throws, propagation is skipped,
-            ' and both failures end in the same error message.
-            GuardarElementosFila(idUnion)
+            ' The current screen values are saved first when the union is the one in the editor.
+            ' If saving throws, propagation is skipped, and both failures end in the same error message.
+            If idUnion = _idUnionEditor Then GuardarElementosFila(idUnion)
             Dim idNext As Integer = PorcentajeEndConfigUnionesPersistencia.PropagarExtremoSiguiente(_funcionesUi, _auth_id, idUnion)
             ' A value of 0 or less means there is no next union in the chain.
             If idNext <= 0 Then

@@ -833,6 +833,7 @@ Public Class Trabajos_J27_J42
     Public Sub J38_Editar_caracteristicas_de_uniones()
         Dim o = PrepararObra(919380, 3)
         Dim idDiam4 = Id("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('4', 4) RETURNING id_diametro")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_configuracion (id_union, id_material1) VALUES (@p0, @p1)", o.Uniones(0), o.IdMat)
         Using av As New Avisos()
             Dim f = AbrirConfigUniones(o, av)
             Dim dgv = CType(Valor(f, "dgv"), DataGridView)
@@ -850,6 +851,11 @@ Public Class Trabajos_J27_J42
             Llamar(f, "OnDeshacerUltimo", Nothing, EventArgs.Empty)
             Assert.Equal(String.Join(",", Enumerable.Repeat(o.IdDiam, 3)), Escalar(SqlDiam & "(" & EnLista(o.Uniones) & ")"))
             f.Close()
+            ' «Propagar» con W1 seleccionada y el editor aún vacío no pisa los elementos guardados de W1.
+            Dim f2 = AbrirConfigUniones(o, av)
+            Llamar(f2, "OnPropagarElementos", Nothing, EventArgs.Empty)
+            Assert.Equal(CStr(o.IdMat), Escalar("SELECT id_material1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union = @p0", o.Uniones(0)))
+            f2.Close()
         End Using
     End Sub
 
