@@ -71,6 +71,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
 
     Private Sub PintarProduccionRo()
         If tlpProdBloques Is Nothing Then Return
+        LiberarControlesProd()
         tlpProdBloques.Controls.Clear()
         tlpProdBloques.RowStyles.Clear()
         tlpProdBloques.RowCount = 0
@@ -287,7 +288,11 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If r Is Nothing OrElse Not r.Table.Columns.Contains(col) Then Return False
         If r(col) Is Nothing OrElse IsDBNull(r(col)) Then Return False
         Dim d As Date
-        If Not Date.TryParse(Convert.ToString(r(col), CultureInfo.InvariantCulture), d) Then Return False
+        If TypeOf r(col) Is Date Then
+            d = DirectCast(r(col), Date)
+        ElseIf Not Date.TryParse(Convert.ToString(r(col), CultureInfo.InvariantCulture), d) Then
+            Return False
+        End If
         ' A date parsed as year 1, such as DateTime.MinValue, counts as "no date", the same as a
         ' missing column or DBNull.
         Return d.Year > 1
@@ -300,6 +305,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
 
     Private Sub LimpiarLabelsProd()
         If tlpProdBloques IsNot Nothing Then
+            LiberarControlesProd()
             tlpProdBloques.Controls.Clear()
             tlpProdBloques.RowStyles.Clear()
             tlpProdBloques.RowCount = 0
@@ -307,6 +313,12 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If lblProdMeta IsNot Nothing Then
             lblProdMeta.Text = "Producción · RO · LorneRel al lado (desactivado)"
         End If
+    End Sub
+
+    Private Sub LiberarControlesProd()
+        For i As Integer = tlpProdBloques.Controls.Count - 1 To 0 Step -1
+            tlpProdBloques.Controls(i).Dispose()
+        Next
     End Sub
 #End Region
 
@@ -422,7 +434,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
             Dim dt As DataTable = _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasP3.SqlNotasUnion(_asunto, idUnion))
             dgvNotas.DataSource = dt
             OcultarIdsGrid(dgvNotas)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show(Me, "Error notas: " & ex.Message,
+                Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
