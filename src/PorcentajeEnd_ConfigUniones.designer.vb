@@ -378,8 +378,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If _asunto <= 0 OrElse _funcionesUi Is Nothing Then Return
         Try
             BuscadorListaColumna.AnadirFilasTabla(_funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultas.SqlCatalogoIsometricos(_asunto)), _catalogoIso)
-        Catch
+        Catch ex As Exception
             _catalogoIso.Clear()
+            If lblEstado IsNot Nothing Then lblEstado.Text = "Error al cargar isométricos: " & ex.Message
         End Try
     End Sub
 
@@ -388,8 +389,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If idIsometrico <= 0 OrElse _funcionesUi Is Nothing Then Return
         Try
             BuscadorListaColumna.AnadirFilasTabla(_funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultas.SqlCatalogoUnionesIso(idIsometrico)), _catalogoUnion)
-        Catch
+        Catch ex As Exception
             _catalogoUnion.Clear()
+            If lblEstado IsNot Nothing Then lblEstado.Text = "Error al cargar uniones del isométrico: " & ex.Message
         End Try
     End Sub
 
