@@ -142,7 +142,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
             ReconstruirAnalisisNavegacion()
             If Not silencioso Then
                 lblEstado.ForeColor = Color.DimGray
-                Dim modo = If(_modoAnalisis = PorcentajeEndLiberacionAnalisis.ModoAnalisisEnd.PrevisionObra, "Prevision obra", "Ejecucion")
+                Dim modo = If(modoAnalisis = PorcentajeEndLiberacionAnalisis.ModoAnalisisEnd.PrevisionObra, "Prevision obra", "Ejecucion")
                 Dim origen = If(String.IsNullOrWhiteSpace(_analisisActual.OrigenDatos), "memoria", _analisisActual.OrigenDatos)
                 lblEstado.Text = "Analisis END (" & modo & ", " & origen & " " & swDatos.ElapsedMilliseconds.ToString(Globalization.CultureInfo.InvariantCulture) & " ms): " &
                     _analisisActual.UnionesPivot.ToString(Globalization.CultureInfo.InvariantCulture) & " uniones en foco" &
