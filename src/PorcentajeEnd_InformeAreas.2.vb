@@ -521,6 +521,9 @@ Partial Class PorcentajeEnd_InformeAreas
         Try
             ' Boxes and the lookup list from the previous load are removed first, so stale totals
             ' never remain beside new ones.
+            For iTot As Integer = Me.pnlSpoolTotales.Controls.Count - 1 To 0 Step -1
+                Me.pnlSpoolTotales.Controls(iTot).Dispose()
+            Next iTot
             Me.pnlSpoolTotales.Controls.Clear()
             Me._txtTotalesSpool.Clear()
 
