@@ -83,7 +83,7 @@ Partial Public Class PorcentajeEnd_InformeAreas
             ' Columns that start under the frozen zone lose the hidden part, so the box begins at
             ' the frozen edge. Example: frozen edge 120, column x = 80, width 100 gives w = 99 -
             ' 40 = 59 at x = 120.
-            If x < frontera Then
+            If x < frontera AndAlso Not dgvAnalisisSpool.Columns(par.Key).Frozen Then
                 w -= frontera - x
                 x = frontera
             End If
