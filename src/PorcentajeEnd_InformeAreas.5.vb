@@ -279,14 +279,24 @@ Partial Public Class PorcentajeEnd_InformeAreas
         PorcentajeEndGridEstilo.AjustarColumnasATexto(dgvActividad, AnchoMinTablaActividad, False)
     End Sub
 
+    ' Fuentes creadas aquí para los botones de grupo (las únicas que se liberan al cambiarlas).
+    Private ReadOnly _fuentesGrupoAct As New HashSet(Of Font)()
+    ' Fuente en negrita de la columna "total", creada una sola vez.
+    Private _fuenteTotalAct As Font
+
     ' Resalta en negrita el botón del grupo activo.
     Private Sub ResaltarGruposActividad()
         If botonesGrupoAct Is Nothing Then Return
         For Each b In botonesGrupoAct
             Dim activo = String.Equals(Convert.ToString(b.Tag, Globalization.CultureInfo.InvariantCulture), _actGrupo, StringComparison.OrdinalIgnoreCase)
-            ' A new Font is built from the current one on every repaint, and only the style
-            ' changes.
-            b.Font = New Font(b.Font, If(activo, FontStyle.Bold, FontStyle.Regular))
+            ' A new Font is built from the current one only when the style changes.
+            Dim estilo = If(activo, FontStyle.Bold, FontStyle.Regular)
+            If b.Font.Style <> estilo Then
+                Dim anterior = b.Font
+                b.Font = New Font(anterior, estilo)
+                _fuentesGrupoAct.Add(b.Font)
+                If _fuentesGrupoAct.Remove(anterior) Then anterior.Dispose()
+            End If
         Next
     End Sub
 
@@ -305,7 +315,10 @@ Partial Public Class PorcentajeEnd_InformeAreas
         Integer.TryParse(Convert.ToString(e.Value, Globalization.CultureInfo.CurrentCulture), v)
         If v > 0 Then
             e.CellStyle.ForeColor = Color.FromArgb(40, 70, 120)
-            If nombre = "total" Then e.CellStyle.Font = New Font(dgvActividad.Font, FontStyle.Bold)
+            If nombre = "total" Then
+                If _fuenteTotalAct Is Nothing Then _fuenteTotalAct = New Font(dgvActividad.Font, FontStyle.Bold)
+                e.CellStyle.Font = _fuenteTotalAct
+            End If
         Else
             e.CellStyle.ForeColor = Color.Silver
         End If
