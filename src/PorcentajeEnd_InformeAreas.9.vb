@@ -213,9 +213,16 @@ Partial Public Class PorcentajeEnd_InformeAreas
 
         Try
             Dim filtro = _filtroActual
-            Await Task.Run(Sub() PorcentajeEndInformeConsultas.EnriquecerFilasReglaConMetricas(filtro, filas))
+            Dim copia = filas.Copy()
+            Await Task.Run(Sub() PorcentajeEndInformeConsultas.EnriquecerFilasReglaConMetricas(filtro, copia))
+            ' A reload during the calculation bound a newer rule list; these counts are not for it.
+            If dgvCombinaciones.DataSource IsNot filas Then Return
 
-            ' The grid keeps its binding to this table, so it is refreshed rather than rebound.
+            ' The counts are computed on a copy, so the grid is rebound to it here and its columns set up again.
+            dgvCombinaciones.DataSource = copia
+            PorcentajeEndGridEstilo.ConfigurarGridInformeAreas(dgvCombinaciones)
+            PorcentajeEndInformeConsultas.AplicarColumnasCriteriosActivos(dgvCombinaciones, _criteriosActivos)
+            OcultarColumnasReglasInternas(dgvCombinaciones)
             dgvCombinaciones.Refresh()
             _combinacionesMetricasCargadas = True
             lblEstado.Text = filas.Rows.Count.ToString(CultureInfo.InvariantCulture) & " reglas con conteos actualizados"
