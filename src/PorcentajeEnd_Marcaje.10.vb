@@ -376,6 +376,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' Without a selected END, a connection or a positive asunto there is nothing to count. The
         ' buttons go back to their default captions and stay disabled.
         If String.IsNullOrWhiteSpace(codSel) OrElse _funciones Is Nothing OrElse _asunto <= 0 Then
+            System.Threading.Interlocked.Increment(_contadoresFiltrosRapidosGen)
             AplicarContadoresFiltrosRapidosEnUi(0, 0, False)
             Return
         End If
