@@ -202,8 +202,13 @@ Partial Public Class PorcentajeEnd_Marcaje
                     prefEnd = prefReferencia
                     idEnd = EnteroCelda(fila, prefEnd & "_id_end")
                 ElseIf idEndReferencia > 0 Then
-                    prefEnd = PrefEndDesdeCodEndSeleccionado()
-                    idEnd = EnteroCelda(fila, prefEnd & "_id_end")
+                    For Each col As DataGridViewColumn In dgvDetalle.Columns
+                        If col.Name.EndsWith("_id_end", StringComparison.OrdinalIgnoreCase) AndAlso EnteroCelda(fila, col.Name) = idEndReferencia Then
+                            prefEnd = col.Name.Substring(0, col.Name.Length - "_id_end".Length)
+                            idEnd = idEndReferencia
+                            Exit For
+                        End If
+                    Next
                 End If
 
                 If idUnion <= 0 AndAlso prefEnd <> "" Then
@@ -399,6 +404,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' background.
         If dtDetalle.Rows.Count <= umbralFilas Then
             ' Rápido, síncrono
+            Interlocked.Increment(_spoolVisibleToken)
             Dim indice = PorcentajeEndSpoolLiberacion.ConstruirIndiceDesdePivot(dtDetalle, codEnds, False, _asunto)
             ' This is taken straight after the build it belongs to. Keep the two calls adjacent in
             ' both the synchronous and the background path.
