@@ -152,6 +152,8 @@ Partial Public Class PorcentajeEnd_Marcaje
 
             EjecutarEnUi(AddressOf MostrarResumenBatchExpandir)
             Try
+                _resumenBatchVista = "listado"
+                _resumenBatchGrupoActivo = grupo
                 Dim dt As DataTable = Await Task.Run(Function() CargarResumenBatchListadoInterno(grupo, nombreServicio))
                 EjecutarEnUi(
                     Sub()
