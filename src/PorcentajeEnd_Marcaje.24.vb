@@ -68,6 +68,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         Next
     End Function
 
+    Private _bloqueDetalleFallido As Boolean
+
     Private Async Function ActualizarDetalleUnionesAsync(snap As PorcentajeEndMarcajeRefresh.EstadoRecargaSnap,
                                                          idsUniones As List(Of Integer),
                                                          idsSeleccion As List(Of Integer),
@@ -86,9 +88,16 @@ Partial Public Class PorcentajeEnd_Marcaje
                 Dim n = System.Math.Min(MaxUnionesRefreshParcialDetalle, idsUniones.Count - i)
                 bloques.Add(idsUniones.GetRange(i, n))
             Next
+            Dim falloBloque = False
             For Each bloque In bloques
+                _bloqueDetalleFallido = False
                 Await ActualizarDetalleUnionesAsync(snap, bloque, idsSeleccion, True, False)
+                If _bloqueDetalleFallido Then falloBloque = True
             Next
+            If falloBloque AndAlso Not evitarRecargaCompleta Then
+                Await RecargarDetalleConSnapAsync(snapRecarga, idsSeleccion, True, False)
+            End If
+            _bloqueDetalleFallido = falloBloque
             Return
         End If
 
@@ -116,6 +125,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             usoRecargaCompleta = True
         End Try
         sw.Stop()
+        _bloqueDetalleFallido = usoRecargaCompleta
         If Not usoRecargaCompleta Then
             RegistrarTelemetriaDetalle("marcaje_end.refresh_parcial", sw.ElapsedMilliseconds, snapRecarga, "parcial")
         End If
