@@ -628,6 +628,7 @@ Partial Public Class PorcentajeEnd_Marcaje
     Private Sub OnNuevaNota(sender As Object, e As EventArgs)
         ' An id of 0 marks the capture as a new note rather than an edit.
         _notaEditandoId = 0
+        _paresNotaGuardados.Clear()
         _notasCapturaAbierta = True
         ' The scope combo is re-enabled for new notes and on cancel.
         cboNotaAmbito.Enabled = True

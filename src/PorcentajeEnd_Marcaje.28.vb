@@ -7,6 +7,9 @@ Imports JalnoVio.UnionesAutoPreparationService
 Partial Public Class PorcentajeEnd_Marcaje
     Inherits System.Windows.Forms.Form
 
+    ' Union/END pairs already saved for the note being captured, so a repeated save does not store them twice.
+    Private ReadOnly _paresNotaGuardados As New HashSet(Of String)(StringComparer.Ordinal)
+
 
     Private Async Sub OnFiltroNotasRapido(sender As Object, e As EventArgs)
         Dim endCodigo = CodEndPct100SeleccionadoTexto()
@@ -131,6 +134,11 @@ Partial Public Class PorcentajeEnd_Marcaje
                     ' notes already saved for earlier pairs stay saved and the capture panel stays
                     ' open.
                     For Each par In paresUnion
+                        Dim clavePar = Convert.ToString(par.Item1, System.Globalization.CultureInfo.InvariantCulture) & "|" &
+                            Convert.ToString(par.Item2, System.Globalization.CultureInfo.InvariantCulture) & "|" &
+                            prioridadBd.ToString(System.Globalization.CultureInfo.InvariantCulture) & "|" &
+                            If(fechaLimite.HasValue, fechaLimite.Value.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture), "") & "|" & texto
+                        If _paresNotaGuardados.Contains(clavePar) Then Continue For
                         Dim codigosAmbitoUnion = ResolverCodigosAmbitoNotaUnion(par.Item1)
                         Dim resUnion = Await PorcentajeEndNotaOperativaConsultas.GuardarNuevaAsync(
                             _funciones, _auth_id, _asunto, ambito, texto, prioridadBd, fechaLimite,
@@ -139,6 +147,7 @@ Partial Public Class PorcentajeEnd_Marcaje
                             MessageBox.Show(resUnion.Item2, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                             Return
                         End If
+                        _paresNotaGuardados.Add(clavePar)
                     Next
                 Else
                     Dim resNota = Await PorcentajeEndNotaOperativaConsultas.GuardarNuevaAsync(
@@ -156,6 +165,7 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' retry.
             _notasCapturaAbierta = False
             _notaEditandoId = 0
+            _paresNotaGuardados.Clear()
             pnlNotasCaptura.Visible = False
             Await CargarNotasOperativasAsync()
         Finally
