@@ -73,8 +73,8 @@ Partial Public Class PorcentajeEnd_Marcaje
     End Function
 
     Private Shared Sub PintarBarraProgreso(contenedor As Panel, pct As Integer, color As Color)
-        ' Clearing first keeps exactly one bar per container on repeated repaints.
-        contenedor.Controls.Clear()
+        ' Clearing and disposing first keeps exactly one bar per container on repeated repaints.
+        Funciones.LimpiarYLiberarControles(contenedor)
         ' The percentage is clamped to 0..100. Width example: client width 102 and pct 50 give
         ' (102-2)*50/100 = 50 px. The 1 px minimum keeps a sliver visible at 0%.
         pct = Math.Max(0, Math.Min(100, pct))
