@@ -157,9 +157,9 @@ Partial Public Class PorcentajeEnd_Marcaje
     ''' Needs a selected row with a positive id_union before any query is run.
     ''' </summary>
     Private Sub OnVerIdDetalleContextual(sender As Object, e As EventArgs)
-        If dgvDetalle.SelectedRows.Count = 0 Then Return
-        Dim row As DataGridViewRow = dgvDetalle.SelectedRows(0)
-        Dim idUnion As Integer = EnteroCelda(row, "id_union")
+        Dim row As DataGridViewRow = FilaDetalleDelMenuContextual()
+        If row Is Nothing Then Return
+        Dim idUnion As Integer = IdUnionFilaDetalle(row)
         If idUnion <= 0 Then
             MessageBox.Show("La fila no tiene unión asociada.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
