@@ -217,7 +217,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         Dim idEnd As Integer = IdEndPct100Seleccionado()
         If idEnd <= 0 AndAlso row IsNot Nothing Then
             If EsDetallePivotGrid() Then
-                Dim pref = PrefEndDesdeCodEndSeleccionado()
+                Dim ctxFila = ResolverContextoFilaMarcajeDetalle(row)
+                Dim pref As String = If(ctxFila.HasValue, ctxFila.Value.Pref, "")
                 If Not String.IsNullOrWhiteSpace(pref) Then
                     idEnd = EnteroCelda(row, pref & "_id_end")
                     ctx.CodEnd = CodEndDesdePref(pref)
