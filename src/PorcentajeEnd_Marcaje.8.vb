@@ -522,7 +522,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         Dim margen As Integer = 4
         Dim anchoLimpiar As Integer = btLimpiarFiltrosDetalle.Width
         Dim anchoColumnas As Integer = If(btColumnasEndDetalle IsNot Nothing AndAlso btColumnasEndDetalle.Visible, btColumnasEndDetalle.Width, 0)
-        Dim anchoSeleccion As Integer = If(btSeleccionDetalle IsNot Nothing AndAlso btSeleccionDetalle.Visible, btSeleccionDetalle.Width, 0)
+        Dim anchoSeleccion As Integer = If(btSeleccionDetalle IsNot Nothing, btSeleccionDetalle.Width, 0)
         Dim altoBoton As Integer = Math.Min(22, alto)
         Dim xInicio As Integer = Math.Max(0, pnlFiltrosDetalle.ClientSize.Width - AnchoReservadoBarraFiltrosDetalle) + margen
         ' The label gets the reserved width minus the visible buttons and six margins, with a
@@ -531,7 +531,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         lblConteoDetalle.SetBounds(xInicio, 1, anchoEtiqueta, altoBoton)
         ' From left to right the order is label, selection, END columns, then clear filters.
         Dim x As Integer = xInicio + anchoEtiqueta + margen
-        If btSeleccionDetalle IsNot Nothing AndAlso btSeleccionDetalle.Visible Then
+        If btSeleccionDetalle IsNot Nothing Then
             btSeleccionDetalle.SetBounds(x, 1, anchoSeleccion, altoBoton)
             x += anchoSeleccion + margen
         End If
