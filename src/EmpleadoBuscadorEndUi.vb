@@ -48,6 +48,8 @@ Public NotInheritable Class EmpleadoBuscadorEndUi
       lbx.Height = Math.Min(lbx.ItemHeight * (lbx.Items.Count + 1), 140)
       ' The first row is preselected so Enter confirms without moving through the list.
       If lbx.SelectedIndex < 0 Then lbx.SelectedIndex = 0
+    Else
+      lbx.Visible = False
     End If
   End Sub
 

@@ -335,7 +335,10 @@ Partial Public Class PorcentajeEnd_Marcaje
             Dim p = parte
             coincidencias = coincidencias.Where(Function(item) item.ToLowerInvariant().Contains(p)).ToArray()
         Next
-        If coincidencias.Length = 0 Then Return
+        If coincidencias.Length = 0 Then
+            lbx.Visible = False
+            Return
+        End If
         lbx.Items.AddRange(coincidencias)
         lbx.Visible = True
         lbx.BringToFront()
