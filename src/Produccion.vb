@@ -15,6 +15,7 @@ Public Class Produccion
     Public repetir_produccion As Int32
     Public todosEmpleados As List(Of String)
     Public todos_datos As List(Of String)
+    Private resumen_pendiente As Boolean = False
 
     Private Sub Ensayos_Load(sender As Object, e As EventArgs) Handles Me.Load
         repetir_produccion = -1
@@ -451,7 +452,25 @@ Public Class Produccion
 
         'Primero creamos la primera tlp que va incluir el selector de todos, la leyenda de colores y la tlp con los botones de las uniones
         Dim tlp_primer_divisor As New TableLayoutPanel
+        Dim imagenes_viejas As New List(Of Image)
+        For Each tlp_vieja As Control In funcs.ObtenerControles(Of TableLayoutPanel)(gb_uniones)
+            If tlp_vieja.Name = "tlp_uniones" Then
+                For Each bt_viejo As Control In funcs.ObtenerControles(Of Button)(tlp_vieja)
+                    If bt_viejo.BackgroundImage IsNot Nothing Then imagenes_viejas.Add(bt_viejo.BackgroundImage)
+                Next
+            End If
+        Next
+        Dim controles_viejos As New List(Of Control)
+        For Each ctl_viejo As Control In gb_uniones.Controls
+            controles_viejos.Add(ctl_viejo)
+        Next
         gb_uniones.Controls.Clear()
+        For Each ctl_viejo As Control In controles_viejos
+            ctl_viejo.Dispose()
+        Next
+        For Each img As Image In imagenes_viejas
+            img.Dispose()
+        Next
         tlp_primer_divisor = crear_tlp_divisor(50)
 
         'Segundo crearemos también una tlp con los botones
@@ -825,10 +844,10 @@ Public Class Produccion
     Public Sub listar_procedimientos(sender As Button, e As MouseEventArgs)
         'Creamos un cpontrol para recoger los elementos que tengamos con la funciones
         Dim funcs As New Funciones(id_asunto_, _auth_id, id_cliente_)
-        'recuperamos el id y el texto de los datos registrados en la tlp de montador
+        'recuperamos el id y el texto de los datos registrados en la tlp de procedimientos
         Dim datos As New TextBox
 
-        For Each ctl As Control In funcs.ObtenerControles(Of TextBox)(gb_montador)
+        For Each ctl As Control In funcs.ObtenerControles(Of TextBox)(gb_procedimientos)
             datos = ctl
         Next
 
@@ -1874,10 +1893,10 @@ Public Class Produccion
     Public Sub listar_coladas(sender As Button, e As MouseEventArgs)
         'Creamos un cpontrol para recoger los elementos que tengamos con la funciones
         Dim funcs As New Funciones(id_asunto_, _auth_id, id_cliente_)
-        'recuperamos el id y el texto de los datos registrados en la tlp de material de aporte
+        'recuperamos el id y el texto de los datos registrados en la tlp de coladas
         Dim datos As New TextBox
 
-        For Each ctl As Control In funcs.ObtenerControles(Of TextBox)(gb_material_aporte)
+        For Each ctl As Control In funcs.ObtenerControles(Of TextBox)(gb_coladas)
             datos = ctl
         Next
 
@@ -1892,7 +1911,7 @@ Public Class Produccion
 
         'definimos un identificador para saber si esta abierto el formulario
         For Each formulario As System.Windows.Forms.Form In Application.OpenForms
-            If formulario.Name = "End_" Then
+            If formulario.Name = "End_Remesa" Then
                 'ya está abierto, cambiamos el valor del parámetro y recuperamos el formulario
                 abierta = True
                 form_end_remesas = formulario
@@ -2285,7 +2304,7 @@ Public Class Produccion
     ''' Starts the colour worker with the value 3. It has no parameters, so it can be called
     ''' directly and also wired to Click through Visual Basic's relaxed delegate conversion.
     ''' RunWorkerAsync raises InvalidOperationException if the worker is still busy with an earlier
-    ''' run.
+    ''' run, so a call made while it is busy starts one more run when that run completes.
     ''' </summary>
     Public Sub actualizar_resumen()
         'Esta función lo que hace es recuperar todos los botones de color
@@ -2304,7 +2323,11 @@ Public Class Produccion
         Next
         tablero.SuspendLayout()
         Dim v_buscado As Int32 = 3
-        BackgroundWorker_uniones.RunWorkerAsync(v_buscado)
+        If BackgroundWorker_uniones.IsBusy Then
+            resumen_pendiente = True
+        Else
+            BackgroundWorker_uniones.RunWorkerAsync(v_buscado)
+        End If
         tablero.ResumeLayout()
 
     End Sub
@@ -2326,6 +2349,8 @@ Public Class Produccion
         'buscamos la tlp de las uniones
         Dim tlp_uniones As New TableLayoutPanel
         Dim funcs As New Funciones(id_asunto_, _auth_id, id_cliente_)
+        Dim id_isometrico_sel As Int32 = id_isometrico
+        Me.Invoke(New MethodInvoker(Sub()
         For Each ctl As Control In funcs.ObtenerControles(Of TableLayoutPanel)(gb_uniones)
             'definimos la tlp de las uniones
             If ctl.Name = "tlp_uniones" Then
@@ -2341,23 +2366,25 @@ Public Class Produccion
                 tlp_isometrico_botones = CType(ctl, TableLayoutPanel)
                 For Each boton_is As Control In funcs.ObtenerControles(Of Button)(tlp_isometrico_botones)
                     If boton_is.Tag = 1 Then
-                        Dim id_isometrico As Int32 = funcs.id_dato(boton_is.Text)
+                        id_isometrico_sel = funcs.id_dato(boton_is.Text)
                         Exit For
                     End If
                 Next
             End If
 
         Next
+        End Sub))
 
         'ahora debemos consultar cual es la tabla restringida para el isometrico seleccionado, estado de soldadura es en datos_prod_union
         'y guardamos los id que encontramos en un listado
 
         Dim consulta_lista As New List(Of String)
         'Antes consultamos que campos se han modificado para montar la consulta en función a esto
-        consulta_lista = funcs.consulta_lista_string(funcs.consulta_color_codigo_union_produccion(629, int_valor_buscado))
+        consulta_lista = funcs.consulta_lista_string(funcs.consulta_color_codigo_union_produccion(id_isometrico_sel, int_valor_buscado))
 
 
         'consultamos las uniones a través de la lista recorriendo en cada case los diferentes valores
+        Me.Invoke(New MethodInvoker(Sub()
         For Each elemento As String In consulta_lista
 
             'buscamos el id de la union
@@ -2370,8 +2397,7 @@ Public Class Produccion
             For Each boton_union As Control In funcs.ObtenerControles(Of Button)(tlp_uniones)
                 ' The joint id comes from id_dato and the colour code is the second
                 ' space-separated word of the row, converted to Int32. A conversion error here is
-                ' raised inside the worker and is captured by the BackgroundWorker, not thrown on
-                ' the UI thread.
+                ' passed back to the worker and is captured by the BackgroundWorker.
                 Dim bt As New Button
                 bt = CType(boton_union, Button)
                 'buscamos el id de la union
@@ -2392,8 +2418,16 @@ Public Class Produccion
                 End If
             Next
         Next
+        End Sub))
 
 
+    End Sub
+
+    Private Sub BackgroundWorker_uniones_completado(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker_uniones.RunWorkerCompleted
+        If resumen_pendiente Then
+            resumen_pendiente = False
+            actualizar_resumen()
+        End If
     End Sub
 
     ''' <summary>
@@ -2524,8 +2558,7 @@ Public Class Produccion
 
     ''' <summary>
     ''' Loads the order's data only once the text contains both "(" and ")", so partly typed text
-    ''' does not reach CInt. An id between them that is not numeric still makes CInt throw
-    ''' InvalidCastException.
+    ''' does not reach CInt. An id between them that is not numeric is ignored.
     ''' </summary>
     Private Sub datos_orden_fabricacion(sender As TextBox, e As EventArgs)
         'buscamos la ordn de fabricaciónq ue cumple los datos
@@ -2537,7 +2570,7 @@ Public Class Produccion
         If txt.Text.Contains("(") And txt.Text.Contains(")") Then
 
             Dim cod_dato As String = funcs.id_dato(txt.Text)
-            funcs.datos_orden_fabricacion(CInt(cod_dato))
+            If IsNumeric(cod_dato) Then funcs.datos_orden_fabricacion(CInt(cod_dato))
 
         End If
 
