@@ -276,7 +276,7 @@ id_unidad_equipo IN (" & String.Join(",", lista_id_unidad_equipo) & ") AND id_fa
                 End While
 
             Next
-            dt_fases_aplicadas_ya_insertadas = Funciones.Consulta_datatable("SELECT id_fase_tarea, id_fase_aplicada, id_tipificado_tarea FROM DodoM_tipificado_fase_tarea WHERE id_fase_aplicada IN (" & String.Join(",", lista_id_fases_aplicadas) & ")")
+            dt_fases_aplicadas_ya_insertadas = Funciones.Consulta_datatable("SELECT id_fase_tarea, id_fase_aplicada, id_tipificado_tarea FROM DodoM_tipificado_fase_tarea WHERE f_eliminar IS NULL AND id_fase_aplicada IN (" & String.Join(",", lista_id_fases_aplicadas) & ")")
         End If
         ' This also catches rows whose id_fase_aplicada did not parse as a number, not only an
         ' empty result.
@@ -293,7 +293,8 @@ id_unidad_equipo IN (" & String.Join(",", lista_id_unidad_equipo) & ") AND id_fa
             ' The rows checked here are the existing links in DodoM_tipificado_fase_tarea, loaded
             ' above for the same applied phase ids.
             For Each Fila_insertada In dt_fases_aplicadas_ya_insertadas.Rows
-                If dicc_insertar("id_fase_aplicada") = Fila_insertada("id_fase_aplicada") Then
+                If Convert.ToString(Fase_creada_equipo("id_fase_aplicada")) = Convert.ToString(Fila_insertada("id_fase_aplicada")) AndAlso
+                    Convert.ToString(Fase_creada_equipo("id_tipificado_tarea")) = Convert.ToString(Fila_insertada("id_tipificado_tarea")) Then
                     fase_ya_insertada = True
                 End If
             Next
