@@ -148,8 +148,13 @@ id_unidad_equipo IN (" & String.Join(",", lista_id_unidad_equipo) & ") AND id_fa
 
         Next
 
+        If lista_id_fase_aplicada.Count = 0 Then
+            MsgBox("No hay datos que procesar")
+            Exit Sub
+        End If
+
         Dim dt_tareas_fases As New DataTable
-        dt_tareas_fases = funcion.Consulta_datatable("SELECT id_fase_tarea, id_fase_aplicada, id_tipificado_tarea FROM DodoM_tipificado_fase_tarea WHERE id_fase_aplicada IN (" & String.Join(",", lista_id_fase_aplicada) & ")")
+        dt_tareas_fases = funcion.Consulta_datatable("SELECT id_fase_tarea, id_fase_aplicada, id_tipificado_tarea FROM DodoM_tipificado_fase_tarea WHERE f_eliminar IS NULL AND id_tipificado_tarea = " & id_tarea_seleccionada & " AND id_fase_aplicada IN (" & String.Join(",", lista_id_fase_aplicada) & ")")
         Dim lista_id_fase_tarea_eliminar As New List(Of Hashtable)
 
 
@@ -177,7 +182,7 @@ id_unidad_equipo IN (" & String.Join(",", lista_id_unidad_equipo) & ") AND id_fa
 
             Dim dt As New DataTable
 
-            funcion.update_multiple_tabla(lista_id_fase_tarea_eliminar, "DodoM_tipificado_fase_tarea", "if_fase_aplicada", dt)
+            funcion.update_multiple_tabla(lista_id_fase_tarea_eliminar, "DodoM_tipificado_fase_tarea", "id_fase_tarea", dt)
             MsgBox("Proceso realizado")
         End If
 
@@ -210,7 +215,7 @@ id_unidad_equipo IN (" & String.Join(",", lista_id_unidad_equipo) & ") AND id_fa
 
         Next
 
-        If id_contrato_unidad = -1 Or id_contrato_unidad = -1 Then
+        If id_contrato_unidad = -1 Or id_tipo_equipo = -1 Then
             MsgBox("No hay datos que procesar")
             Exit Sub
 
@@ -428,7 +433,7 @@ window w1 as (PARTITION BY a.id_unidad_equipo) "
 
         lista_ficheros = Nothing
 
-        For Each subcarpeta As String In System.IO.Directory.GetDirectories(ruta)
+        For Each subcarpeta As String In If(System.IO.Directory.Exists(ruta), System.IO.Directory.GetDirectories(ruta), New String() {})
 
             ' Rows from a subfolder carry that subfolder's path in Ruta.
             lista_ficheros = RecorrerCarpeta(subcarpeta)
