@@ -303,7 +303,7 @@ Partial Public Class Produccion_equipos
         For Each aux In btn_list_avance
             Dim btn As New Button
             btn = aux
-            t.SetToolTip(btn, btn.Text)
+            t.SetToolTip(btn, btn.Tag)
         Next
 
         'configuracion
@@ -498,8 +498,8 @@ Partial Public Class Produccion_equipos
         tlp_buscador.SetColumnSpan(lb_total_equipos, 2)
         tlp_buscador.Controls.Add(lb_equipos_seleccionados, 7, 1)
         tlp_buscador.SetColumnSpan(lb_equipos_seleccionados, 2)
-        tlp_buscador.Controls.Add(lb_total_equipos_valor, 8, 0)
-        tlp_buscador.Controls.Add(lb_equipos_seleccionados_valor, 8, 1)
+        tlp_buscador.Controls.Add(lb_total_equipos_valor, 9, 0)
+        tlp_buscador.Controls.Add(lb_equipos_seleccionados_valor, 9, 1)
 
         gb_buscador.Controls.Add(tlp_buscador)
         Dim btn_list_buscador = fun.ObtenerControles(Of Button)(gb_buscador)
