@@ -24,6 +24,7 @@ Partial Public Class Produccion_equipos
             Dim tlp As New TableLayoutPanel()
             tlp = CType(control, TableLayoutPanel)
             gb_fases.Controls.Remove(tlp)
+            tlp.Dispose()
         Next
 
         Dim seleccionados As New List(Of String)
@@ -108,6 +109,7 @@ WHERE fe.f_eliminar IS NULL AND fe.id_asunto = " & _asunto & " AND fe.id_tipo_eq
             Dim tlp As New TableLayoutPanel()
             tlp = CType(control, TableLayoutPanel)
             gb_equipos.Controls.Remove(tlp)
+            tlp.Dispose()
         Next
 
         Dim seleccionados_ct As New List(Of String)
@@ -194,6 +196,7 @@ WHERE e.f_eliminar IS NULL AND e.id_contrato_unidad IN (" & sql_ids_contraro_uni
             Dim dtg As New DataGridView()
             dtg = CType(control, DataGridView)
             gb_estado_avances.Controls.Remove(dtg)
+            dtg.Dispose()
         Next
 
         Dim seleccionados_ct As New List(Of String)
@@ -263,7 +266,8 @@ WHERE e.f_eliminar IS NULL AND e.id_contrato_unidad IN (" & sql_ids_contraro_uni
             ' phase columns come back all NULL. For example, orden 3 gives "[03]" on the first
             ' line. The doubled quotes are VB escapes and reach MySQL as single double-quote
             ' characters.
-            sql_fases = "SET @sql =NULL;
+            sql_fases = "SET SESSION group_concat_max_len = @@max_allowed_packet;
+SET @sql =NULL;
 SELECT GROUP_CONCAT(DISTINCT CONCAT('SUM(CASE WHEN e.cod_fase = ""', a.cod_fase , '"" THEN e.avance ELSE NULL END) AS ""', a.cod_fase, '""')) INTO @sql 
 FROM (
 			SELECT CONCAT('[', LPAD(fe.orden, 2, '0'), ']', char(10), f.cod_fase) as cod_fase FROM DodoM_norravex_fases_tipo_equipo as fe
