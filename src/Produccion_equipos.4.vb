@@ -174,7 +174,7 @@ Partial Public Class Produccion_equipos
         Else
             ' Backslashes are doubled before quotes so the quotes added next are not escaped
             ' again, so a\'b becomes a\\''b.
-            id_equipo = Integer.Parse(Funciones.Consulta_string("SELECT id_equipo FROM DodoM_norravex_equipos WHERE f_eliminar IS NULL AND cod_equipo = '" & nombre_equipo.Replace("\", "\\").Replace("'", "''") & "';", "id_equipo"))
+            id_equipo = Integer.Parse(Funciones.Consulta_string("SELECT id_equipo FROM DodoM_norravex_equipos WHERE f_eliminar IS NULL AND id_tipo_equipo = " & id_tipo_equipo & " AND cod_equipo = '" & nombre_equipo.Replace("\", "\\").Replace("'", "''") & "';", "id_equipo"))
         End If
 
         'Miramos si esta la unidad equipo existe
@@ -274,10 +274,10 @@ Partial Public Class Produccion_equipos
 
         ' The list is never empty here because an empty selection returns earlier, so every IN
         ' clause has at least one id.
-        Dim update_final As String = update_unidad_equipo & update_fases_aplicadas & update_avance
+        Dim update_final As String = update_unidad_equipo & update_avance & update_fases_aplicadas
 
         ' The three statements go to ejecutar_update as one string, in the order unit equipment,
-        ' applied phases, progress.
+        ' progress, applied phases.
         Funciones.ejecutar_update(update_final)
 
         'Liberamos la unidad en la que estaba incluida

@@ -284,6 +284,14 @@ Public Class Trabajos_J67_J78
                 Assert.True(dlg.Contiene("se ha creado correctamente"), String.Join(" | ", dlg.Textos))
                 Dim unidadEquipo = Id("SELECT ue.id_unidad_equipo FROM DodoM_norravex_unidad_equipo ue JOIN DodoM_norravex_equipos e ON e.id_equipo = ue.id_equipo " &
                                       "WHERE e.cod_equipo = @p0 AND e.id_tipo_equipo = @p1 AND ue.id_contrato_unidad = @p2", "EQN" & o.Asunto, o.TipoEquipo, o.ContratoUnidad)
+                ' Un nombre que ya tienen un equipo de este tipo y otro de otro tipo: la unidad se vincula al de este tipo.
+                Dim mismoTipo = Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "EQR" & o.Asunto, o.TipoEquipo, 1)
+                Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "EQR" & o.Asunto, -o.TipoEquipo, 1)
+                Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
+                Buscar(Of RadioButton)(frm, "rb_configurar").Checked = True
+                Buscar(Of TextBox)(frm, "tb_nuevo_equipo").Text = "EQR" & o.Asunto
+                Pulsar(Buscar(Of Button)(frm, "bt_guardar_nuevo_equipo"))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_norravex_unidad_equipo WHERE f_eliminar IS NULL AND id_contrato_unidad=@p0 AND id_equipo=@p1", o.ContratoUnidad, mismoTipo))
                 ' Fases: la fase del tipo queda aplicada al equipo con avance 0.
                 Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), o.TipoEquipo))
                 Buscar(Of RadioButton)(frm, "rb_configurar").Checked = True
@@ -314,6 +322,8 @@ Public Class Trabajos_J67_J78
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
             Finally
                 frm.Close()
+                Bd.Ejecutar("DELETE ue FROM DodoM_norravex_unidad_equipo ue JOIN DodoM_norravex_equipos e ON e.id_equipo = ue.id_equipo WHERE e.cod_equipo = @p0", "EQR" & o.Asunto)
+                Bd.Ejecutar("DELETE FROM DodoM_norravex_equipos WHERE cod_equipo = @p0", "EQR" & o.Asunto)
             End Try
         End Using
     End Sub
