@@ -86,11 +86,11 @@ Partial Public Class Produccion_equipos
         'Creo fases aplicadas
         Dim tabla_existentes As New DataTable
         Dim lista_fases_aplicadas_insert As New List(Of Hashtable)
-        ' The INNER JOIN means only applied phases that already have a non-deleted progress row
-        ' come back here. Those rows are the ones updated below; every other unit/phase pair is
-        ' queued as a new applied phase.
+        ' The LEFT JOIN returns every live applied phase, with id_avance_equipo empty when it has
+        ' no non-deleted progress row. Rows with a progress row are updated below; every other
+        ' unit/phase pair is queued as a new applied phase.
         tabla_existentes = objFunciones.Consulta_datatable($"SELECT f.id_fase_aplicada, f.id_unidad_equipo, f.id_fase_tipo_equipo, a.id_avance_equipo FROM DodoM_norravex_fases_aplicadas as f 
-INNER JOIN DodoM_norravex_avances_equipos AS a ON a.id_fase_aplicada=f.id_fase_aplicada AND a.f_eliminar IS NULL WHERE f.f_eliminar IS NULL 
+LEFT JOIN DodoM_norravex_avances_equipos AS a ON a.id_fase_aplicada=f.id_fase_aplicada AND a.f_eliminar IS NULL WHERE f.f_eliminar IS NULL 
 AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AND f.id_fase_tipo_equipo IN ({fases_tipo_equipo_inlist})")
         For Each row_btns In lista_btns
             Dim id_unidad_equipo = -1
@@ -138,9 +138,10 @@ WHERE f.f_eliminar IS NULL AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AN
         Dim lista_btns_update As New List(Of Hashtable)
 
         For Each row As DataRow In tabla_existentes.Rows
+            If IsDBNull(row.Item("id_avance_equipo")) Then Continue For
             Dim tabla_btns As New Hashtable
             ' Each entry is keyed by id_avance_equipo and holds its id_fase_aplicada. There is one
-            ' single-entry Hashtable per existing row.
+            ' single-entry Hashtable per existing row that has a progress row.
             tabla_btns.Add(row.Item("id_avance_equipo"), row.Item("id_fase_aplicada"))
             lista_btns_update.Add(tabla_btns)
         Next
@@ -270,7 +271,6 @@ WHERE f.f_eliminar IS NULL AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AN
 
         Dim f_avance As String = Now
         Dim avance As Decimal = 0
-        Dim avance_pulgada = objFunciones.Consulta_string($"SELECT {tipo_pulgada} FROM DodoM_temporal_datos_sdt WHERE id_equipo = {String.Join("", lista_unidad_equipo)}", tipo_pulgada)
         Dim nud_avance As New NumericUpDown
         For Each itm In objFunciones.ObtenerControles(Of NumericUpDown)(btn_avance_pulgadas.Parent)
             If itm.Name = "nud_avance" Then
@@ -298,15 +298,16 @@ WHERE f.f_eliminar IS NULL AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AN
             MsgBox("Proceso cancelado")
             Exit Sub
         End If
+        Dim avance_pulgada = objFunciones.Consulta_string($"SELECT {tipo_pulgada} FROM DodoM_temporal_datos_sdt WHERE id_equipo = {String.Join("", lista_unidad_equipo)}", tipo_pulgada)
         Dim unidad_equipo_inlist As String = String.Join(",", lista_unidad_equipo)
         Dim fases_tipo_equipo_inlist As String = String.Join(",", lista_fases_tipo_equipo)
         'Creo fases aplicadas
         Dim tabla_existentes As New DataTable
         Dim lista_fases_aplicadas_insert As New List(Of Hashtable)
-        ' As in guardar_avances_equipo, only applied phases that already have a live progress row
-        ' appear in this result and are updated; the rest are inserted.
+        ' As in guardar_avances_equipo, every live applied phase appears in this result; those with
+        ' a live progress row are updated and the rest get a new progress row.
         tabla_existentes = objFunciones.Consulta_datatable($"SELECT f.id_fase_aplicada, f.id_unidad_equipo, f.id_fase_tipo_equipo, a.id_avance_equipo FROM DodoM_norravex_fases_aplicadas as f 
-INNER JOIN DodoM_norravex_avances_equipos AS a ON a.id_fase_aplicada=f.id_fase_aplicada AND a.f_eliminar IS NULL WHERE f.f_eliminar IS NULL 
+LEFT JOIN DodoM_norravex_avances_equipos AS a ON a.id_fase_aplicada=f.id_fase_aplicada AND a.f_eliminar IS NULL WHERE f.f_eliminar IS NULL 
 AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AND f.id_fase_tipo_equipo IN ({fases_tipo_equipo_inlist})")
         For Each row_btns In lista_btns
             Dim id_unidad_equipo = -1
@@ -351,6 +352,7 @@ WHERE f.f_eliminar IS NULL AND f.id_unidad_equipo IN ({unidad_equipo_inlist}) AN
         Dim lista_btns_update As New List(Of Hashtable)
 
         For Each row As DataRow In tabla_existentes.Rows
+            If IsDBNull(row.Item("id_avance_equipo")) Then Continue For
             Dim tabla_btns As New Hashtable
             tabla_btns.Add(row.Item("id_avance_equipo"), row.Item("id_fase_aplicada"))
             lista_btns_update.Add(tabla_btns)
