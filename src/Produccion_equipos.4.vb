@@ -78,6 +78,7 @@ Partial Public Class Produccion_equipos
             If control.Name = "gb_multifuncional" Then
                 tlp_multifuncional = CType(control, GroupBox)
                 tlp_produccion_equipos.Controls.Remove(tlp_multifuncional)
+                tlp_multifuncional.Dispose()
                 Exit For
             End If
         Next

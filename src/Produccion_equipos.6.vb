@@ -37,6 +37,7 @@ Partial Public Class Produccion_equipos
                      If tlp.Name = "gb_multifuncional" Then
                             gb_multifuncional = tlp
                             Me.tlp_produccion_equipos.Controls.Remove(gb_multifuncional)
+                            gb_multifuncional.Dispose()
                             Exit For
                      End If
               Next
