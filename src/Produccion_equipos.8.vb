@@ -164,6 +164,7 @@ Partial Public Class Produccion_equipos
             If gb.Name = "gb_preciario_v" Then
                 gb_preciario_v = DirectCast(gb, GroupBox)
                 tlp_vincular_equipo_ot_linea_contrato.Controls.Remove(gb_preciario_v)
+                gb_preciario_v.Dispose()
                 Exit For
             End If
         Next
@@ -308,6 +309,7 @@ WHERE r.f_eliminar IS NULL AND r.id_ot IN (" & id_ot & ");")
             If gb.Name = "gb_preciario_v" Then
                 gb_preciario_v = DirectCast(gb, GroupBox)
                 tlp_vincular_equipo_ot_linea_contrato.Controls.Remove(gb_preciario_v)
+                gb_preciario_v.Dispose()
                 Exit For
             End If
         Next
@@ -317,6 +319,7 @@ WHERE r.f_eliminar IS NULL AND r.id_ot IN (" & id_ot & ");")
             If gb.Name = "gb_ot_v" Then
                 gb_ot_v = DirectCast(gb, GroupBox)
                 tlp_vincular_equipo_ot_linea_contrato.Controls.Remove(gb_ot_v)
+                gb_ot_v.Dispose()
                 Exit For
             End If
         Next
