@@ -60,12 +60,13 @@ Partial Public Class Produccion_equipos
             ' The current user and time are recorded as the creator of the task.
             tarea_tipo.Rows.Add(id_equipo, textbox_vacio, id_tipo_tarea, _auth_id, Now())
 
-            funciones.insert_tabla(tarea_tipo, "DodoM_tipificado_tareas")
+            If funciones.insert_tabla(tarea_tipo, "DodoM_tipificado_tareas") > 0 Then
 
-            MsgBox("Se ha creado la tarea para el equipo seleccionado")
-            ' The task list is refreshed so the new task shows.
-            boton_ver_tareas_equipo()
-            Exit Sub
+                MsgBox("Se ha creado la tarea para el equipo seleccionado")
+                ' The task list is refreshed so the new task shows.
+                boton_ver_tareas_equipo()
+                Exit Sub
+            End If
         End If
 
         MsgBox("No se ha creado el vinculo ot-linea_preciario, revise los datos introducidos")
@@ -117,6 +118,7 @@ Partial Public Class Produccion_equipos
                 ' The old list is removed before it is rebuilt, so repeated calls do not stack
                 ' lists. If the query below returns no rows, the list stays removed.
                 tlp_tareas_equipos.Controls.Remove(gb_listado_tareas)
+                gb_listado_tareas.Dispose()
                 Exit For
             End If
         Next
@@ -410,6 +412,7 @@ f_eliminar = Now() WHERE id_tipificado_tarea = " & tipificado_tarea_id & " AND i
                 ' The previous isometric list is removed first, so it is replaced rather than
                 ' stacked. With no isometrics for the task, it is left removed.
                 tlp_tareas_equipos.Controls.Remove(gb_listado_isos)
+                gb_listado_isos.Dispose()
                 Exit For
             End If
         Next
@@ -494,7 +497,7 @@ f_eliminar = Now() WHERE id_tipificado_tarea = " & tipificado_tarea_id & " AND i
         tlp_botones = funciones_botones_todos_ninguno.crear_tlp_botones_todos_ninguno()
         tlp_botones.Dock = DockStyle.Fill
         tlp_divisor.Controls.Add(tlp_botones, 0, 0)
-        tlp_divisor.Controls.Add(tlp_isos, 1, 0)
+        tlp_divisor.Controls.Add(tlp_isos, 0, 1)
 
 
         gb_listado_isos = funciones.crear_groupbox_generico("gb_listado_isos", "Isométricos Tarea", 1)
