@@ -177,7 +177,7 @@ Public Class Produccion_wm
         lista_empleado.Dock = DockStyle.Fill
         lista_empleado.Visible = False
         AddHandler lista_empleado.KeyUp, AddressOf Empleado.lista_autocomplete_KeyUp
-        tlp_orden_fabricacion.Controls.Add(lista_empleado, 5, 0)
+        tlp_orden_fabricacion.Controls.Add(lista_empleado, 4, 0)
         tlp_orden_fabricacion.SetRowSpan(lista_empleado, 2)
 
         'boton crear orden fabricación
@@ -559,12 +559,12 @@ Public Class Produccion_wm
         For Each dr In dt_datos_elemento.Rows
             Dim bt_energia As New Button
             bt_energia = Funciones.crear_cuadro_herramienta(5, dr("codigo"), dr("nombre"), 0, 1)
-            AddHandler bt_energia.Click, AddressOf seleccionar_boton
+            AddHandler bt_energia.Click, AddressOf seleccionar_boton_click
             Select Case id_elemento_general
                 Case 7
-                    AddHandler bt_energia.Click, AddressOf seleccionar_orden_fabricacion
+                    AddHandler bt_energia.Click, Sub(s, ev) seleccionar_orden_fabricacion(CType(s, Button), If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
                 Case 9
-                    AddHandler bt_energia.Click, AddressOf seleccionar_desglose_tramo
+                    AddHandler bt_energia.Click, Sub(s, ev) seleccionar_desglose_tramo(CType(s, Button), If(TryCast(ev, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
                 Case 3
 
 
@@ -617,8 +617,12 @@ Public Class Produccion_wm
         Else
             Dim inicio As Integer = txt.IndexOf(apertura) + 1
             Dim final As Integer = txt.IndexOf(cierre) - 1
+            Dim codigo As Integer
 
-            Return CInt(txt.Substring(inicio, final - inicio + 1))
+            If final - inicio + 1 < 0 OrElse Not Integer.TryParse(txt.Substring(inicio, final - inicio + 1), codigo) Then
+                Return -1
+            End If
+            Return codigo
         End If
     End Function
 
@@ -631,6 +635,10 @@ Public Class Produccion_wm
         gb.FlatStyle = FlatStyle.System
         Return gb
     End Function
+
+    Private Sub seleccionar_boton_click(sender As Object, e As EventArgs)
+        seleccionar_boton(CType(sender, Button), If(TryCast(e, MouseEventArgs), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)))
+    End Sub
 
     Private Sub seleccionar_boton(sender As Button, e As MouseEventArgs)
 
@@ -797,7 +805,7 @@ Public Class Produccion_wm
                 End If
             Next
             Dim elementos_seleccionados As New List(Of Hashtable)
-            elementos_seleccionados = elementos_seleccionados_hsh(tlp)
+            elementos_seleccionados = elementos_seleccionados_hsh(tlp_produccion)
 
             If elementos_seleccionados.Count = 0 Then
                 MsgBox("No ha seleccionado uniones para añadir a la orden " & sender.Text & ". Proceso cancelado")
