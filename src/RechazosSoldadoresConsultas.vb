@@ -293,7 +293,7 @@ Public Module RechazosSoldadoresConsultas
 
     ''' <summary>
     ''' Detalle hibrido: Wdump (historico previo al corte BD) + BD (gstpr_wm_* desde el corte).
-    ''' Fallo de Wdump sin filas -> aborta. Fallo de BD -> se ignora la parte BD.
+    ''' Fallo de Wdump sin filas -> aborta. Fallo de BD -> se informa en errMsg y se omite la parte BD.
     ''' </summary>
     Public Function CargarDetalle(funciones As Funciones, idAsunto As Integer, ByRef idFicheroWdump As Long, ByRef errMsg As String) As DataTable
         errMsg = ""
@@ -336,8 +336,9 @@ Public Module RechazosSoldadoresConsultas
                 Return New DataTable()
             End If
         End If
-        ' A BD error is not reported. The result then holds Wdump rows only.
+        ' A BD error is reported in errMsg. The result then holds Wdump rows only.
         If errB.Length > 0 OrElse dtB Is Nothing Then
+            errMsg = errB
             dtB = New DataTable()
         End If
 
