@@ -886,6 +886,8 @@ Public Class RechazosSoldadoresForm
             ' Like the detail step, a summary message aborts only when the summary source is
             ' empty. The detail already shown stays on screen.
             If msg.Length > 0 AndAlso (resRes.Item1 Is Nothing OrElse resRes.Item1.Rows.Count = 0) Then
+                _dtSrcResumen = Nothing
+                RegenerarHojasResumen()
                 _lblEstado.Text = msg
                 _lblEstado.ForeColor = Color.Firebrick
                 MessageBox.Show(Me, msg, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
