@@ -222,6 +222,7 @@ GROUP BY o.id_ot ORDER BY o.id_asunto, o.cod_ot, o.indice")
         ' filters from dt_copy, so it must be set here before any filter runs.
         dt_copy = consulta
         dt_filtrar = dt_copy
+        dt_original = consulta.Copy
         Dim dgv_resumen_ot As New DataGridView
         dgv_resumen_ot = funciones.crear_datagridview(consulta, "dgv_resumen_ot", 4, "0")
         dgv_resumen_ot.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
@@ -243,6 +244,7 @@ GROUP BY o.id_ot ORDER BY o.id_asunto, o.cod_ot, o.indice")
             If group.Name = "gb_resumen_ot" Then
                 gb_resumen_ot = group
                 tlp_resumen_ot.Controls.Remove(gb_resumen_ot)
+                gb_resumen_ot.Dispose()
                 Exit For
             End If
         Next
@@ -265,7 +267,9 @@ GROUP BY o.id_ot ORDER BY o.id_asunto, o.cod_ot, o.indice")
                 DirectCast(control, Button).Enabled = True
             End If
         Next
-        tlp_resumen_ot.Controls.Remove(tlp_resumen_ot.GetControlFromPosition(3, 1))
+        Dim tlp_anterior As Control = tlp_resumen_ot.GetControlFromPosition(3, 1)
+        tlp_resumen_ot.Controls.Remove(tlp_anterior)
+        tlp_anterior?.Dispose()
         Dim tlp_resumen_tnp As New TableLayoutPanel
         tlp_resumen_tnp = crear_tlp_resumen_ot_horas()
         tlp_resumen_ot.Controls.Add(tlp_resumen_tnp, 3, 1)
@@ -320,9 +324,8 @@ GROUP BY o.id_ot ORDER BY o.id_asunto, o.cod_ot, o.indice")
         Next
         cadena_seleccionadas = cadena_seleccionadas.Substring(0, cadena_seleccionadas.Length - 1)
         Dim consulta As New DataTable
-        consulta = funciones.Consulta_datatable("SELECT d.id_ot_datos, e.id_tnp, t.id_ot FROM DodoM_ots_tnps_estados as e
-LEFT JOIN DodoM_ots_tnps as t on t.id_tnp=e.id_tnp AND t.f_eliminar IS NULL 
-LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE e.f_eliminar IS NULL and e.id_tnp IN (" & cadena_seleccionadas & ")")
+        consulta = funciones.Consulta_datatable("SELECT d.id_ot_datos, o.id_ot FROM DodoM_ots as o
+LEFT JOIN DodoM_ots_datos as d on d.id_ot=o.id_ot AND d.f_eliminar IS NULL WHERE o.id_ot IN (" & cadena_seleccionadas & ")")
         Dim actualizar As New List(Of Hashtable)
         Dim insertar As New List(Of Hashtable)
         For Each ot In seleccionadas
@@ -339,14 +342,14 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
                                 }
                         actualizar.Add(update)
                     End If
-                End If
-                If IsDBNull(consult("id_ot_datos")) Then
-                    Dim insert As New Hashtable
-                    insert.Add("id_ot", consult("id_ot"))
-                    insert.Add("observaciones", observaciones)
-                    insert.Add("e_crear", _auth_id)
-                    insert.Add("f_crear", Now)
-                    insertar.Add(insert)
+                    If IsDBNull(consult("id_ot_datos")) Then
+                        Dim insert As New Hashtable
+                        insert.Add("id_ot", consult("id_ot"))
+                        insert.Add("observaciones", observaciones)
+                        insert.Add("e_crear", _auth_id)
+                        insert.Add("f_crear", Now)
+                        insertar.Add(insert)
+                    End If
                 End If
             Next
         Next
@@ -520,7 +523,9 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
 
         ' Removes the previous summary panel so cell (3,1) holds only one. Rebuilding it here
         ' keeps the totals in step with the grid after every filter.
-        tlp_resumen_ot.Controls.Remove(tlp_resumen_ot.GetControlFromPosition(3, 1))
+        Dim tlp_anterior As Control = tlp_resumen_ot.GetControlFromPosition(3, 1)
+        tlp_resumen_ot.Controls.Remove(tlp_anterior)
+        tlp_anterior?.Dispose()
         Dim tlp_resumen_tnp As New TableLayoutPanel
         tlp_resumen_tnp = crear_tlp_resumen_ot_horas()
         tlp_resumen_ot.Controls.Add(tlp_resumen_tnp, 3, 1)
@@ -663,7 +668,8 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
             Dim importe As Double = IIf(IsDBNull(dgv_resumen_ot.Item("importe tnp", w).Value), 0, dgv_resumen_ot.Item("importe tnp", w).Value)
             Dim estado_tnp As Object = dgv_resumen_ot.Item("estado_tnp", w).Value
             ' Only "Abierto", "TNP pendiente de firma" and "TNP firmado" add to the overall count
-            ' and amount. Rows with any other value, including DBNull, add nothing.
+            ' and amount. "TNP Anulado" adds only to the Anulados figures; any other value,
+            ' including DBNull, adds nothing.
             Select Case estado_tnp
                 Case "Abierto"
                     cuenta_total = cuenta_total + 1
@@ -681,6 +687,8 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
                     cuenta_firmados = cuenta_firmados + 1
                     total_firmado = total_firmado + importe
                 Case "TNP Anulado"
+                    cuenta_anulados = cuenta_anulados + 1
+                    total_anulados = total_anulados + importe
 
             End Select
         Next
