@@ -205,9 +205,10 @@ LEFT JOIN rc on rc.id_ot=o.id_ot
 LEFT JOIN DodoM_norravex_carga as cg on cg.id_ot=o.id_ot
 WHERE o.ot_tnp='Tnp' AND t.f_eliminar IS NULL AND cc.id_proceso_seleccion = " & listado_ & "
 GROUP BY t.id_tnp ORDER BY o.id_asunto, t.numero_tnp ")
-        ' dt_copy and dt_filtrar end up pointing at this same DataTable object; no copy is made
-        ' here. GetFiltroDatagrid later replaces dt_copy with each filter result, so a reload
-        ' through this function is what clears the filters.
+        ' dt_original, dt_copy and dt_filtrar end up pointing at this same DataTable object; no
+        ' copy is made here. GetFiltroDatagrid later replaces dt_copy with each filter result, so a
+        ' reload through this function is what clears the filters.
+        dt_original = dt
         dt_copy = dt
         dt_filtrar = dt_copy
 
@@ -226,6 +227,7 @@ GROUP BY t.id_tnp ORDER BY o.id_asunto, t.numero_tnp ")
                 ' The old list or summary group box is removed before a new one is added in the
                 ' same cell at row 2.
                 tlp_resumen_tnp.Controls.Remove(gb_resumen_tnp)
+                gb_resumen_tnp.Dispose()
                 Exit For
             End If
         Next
@@ -253,7 +255,9 @@ GROUP BY t.id_tnp ORDER BY o.id_asunto, t.numero_tnp ")
             End If
         Next
 
-        tlp_resumen_tnp.Controls.Remove(tlp_resumen_tnp.GetControlFromPosition(3, 1))
+        Dim tlp_anterior As Control = tlp_resumen_tnp.GetControlFromPosition(3, 1)
+        tlp_resumen_tnp.Controls.Remove(tlp_anterior)
+        tlp_anterior?.Dispose()
         Dim tlp_resumen_ot_horas As New TableLayoutPanel
         tlp_resumen_ot_horas = crear_tlp_resumen_ot_horas()
         tlp_resumen_tnp.Controls.Add(tlp_resumen_ot_horas, 3, 1)
@@ -269,6 +273,7 @@ GROUP BY t.id_tnp ORDER BY o.id_asunto, t.numero_tnp ")
             If windows_control.Name = "gb_resumen_tnp" Then
                 gb_resumen_tnp = windows_control
                 tlp_resumen_tnp.Controls.Remove(gb_resumen_tnp)
+                gb_resumen_tnp.Dispose()
                 Exit For
             End If
         Next
@@ -787,7 +792,9 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
 
         ' The totals panel is rebuilt even when the filter failed, so it always reflects the rows
         ' left in the grid.
-        tlp_resumen_tnp.Controls.Remove(tlp_resumen_tnp.GetControlFromPosition(3, 1))
+        Dim tlp_anterior As Control = tlp_resumen_tnp.GetControlFromPosition(3, 1)
+        tlp_resumen_tnp.Controls.Remove(tlp_anterior)
+        tlp_anterior?.Dispose()
         Dim tlp_resumen_ot_horas As New TableLayoutPanel
         tlp_resumen_ot_horas = crear_tlp_resumen_ot_horas()
         tlp_resumen_tnp.Controls.Add(tlp_resumen_ot_horas, 3, 1)
@@ -922,8 +929,8 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
             Dim import_ As Double = IIf(IsDBNull(dgv_tnp("importe tnp", row).Value), 0, dgv_tnp("importe tnp", row).Value)
             Dim estado_tnp As Object = dgv_tnp("estado_tnp", row).Value
             ' The states are matched by their exact text from cod_ot_tnp_t_estado. Anulado rows
-            ' fall into the empty branch, so they add to no total, and the Anulados figures stay
-            ' at zero. Any other text is ignored as well.
+            ' add only to the Anulados figures, not to the overall total. Any other text is
+            ' ignored.
             If estado_tnp = "Abierto" Then
                 total_cuenta += 1
                 total_importe += import_
@@ -940,6 +947,8 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
                 firmados_cuenta += 1
                 total_firmados += import_
             ElseIf estado_tnp = "TNP Anulado" Then
+                anulados_cuenta += 1
+                total_anulados += import_
             End If
 
         Next
@@ -1000,6 +1009,10 @@ LEFT JOIN DodoM_ots_datos as d on d.id_ot=t.id_ot AND d.f_eliminar IS NULL WHERE
             End If
         Next
 
+        If dgv_resumen_tnp.DataSource Is Nothing Then
+            MsgBox("No hay listado de tnp para imprimir")
+            Exit Sub
+        End If
         Dim listado_tnp As New BindingSource
         ' The grid's DataSource has to be a BindingSource over a DataTable, as filtrar_tnp sets
         ' it; any other source fails this assignment.
