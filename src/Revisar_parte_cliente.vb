@@ -577,11 +577,13 @@ WHERE p.id_subasunto IN ( SELECT s.id_subasunto FROM subasuntos as s WHERE id_as
 WHERE pt.fecha = @fecha AND pt.f_eliminar IS NULL ) " & condicion1 & " GROUP BY EMPRESA, d.id_supervisor")
 
         Dim count_tabla As Integer = 0
+        Dim todo_correcto As Boolean = True
 
 
         For Each n In dt_id_parte_datos.Rows
             count_tabla = count_tabla + 1
 
+            If IsDBNull(n.Item("id_supervisor")) Then Continue For
             Dim id_supervisor_cliente As Integer = n.Item("id_supervisor")
             Dim EMPRESA As String = n.Item("EMPRESA")
             Dim SUPERVISOR As String = n.Item("SUPERVISOR")
@@ -817,21 +819,26 @@ HAVING
 
             Dim fe As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
 
-            ' Only this result, together with the last-row check below, decides whether the hours
-            ' are marked delivered.
+            ' The results of all workbooks together decide whether the hours are marked
+            ' delivered.
             Dim resultado As Boolean = fe.generar_parte_norravex_NUEVO(_ruta, ht_cabecera_parte_cliente, list_cabecera_ot, list_parte_cliente_datos, list_recursos, mostrar_improd)
 
-            ' count_tabla only equals the row count on the last supervisor row. So hours are
-            ' marked delivered and the grid is rebuilt once, after the last workbook, and only
-            ' that workbook's result decides it.
-            If count_tabla = dt_id_parte_datos.Rows.Count And resultado = True Then
+            If Not resultado Then
+                todo_correcto = False
+            End If
+        Next
+
+        ' Hours are marked delivered and the grid is rebuilt once, after the last workbook, and
+        ' only when every workbook succeeded.
+        If count_tabla > 0 Then
+            If todo_correcto Then
                 cerrar_horas_pasadas_cliente(list_id_partes_datos_cliente)
                 crear_vista_datos_fecha()
                 MsgBox("El proceso se ha realizdo correctamente")
             Else
                 MsgBox("No se ha completado el proceso. Revisa los partes.")
             End If
-        Next
+        End If
     End Sub
 
     Private Sub igualar_fechas(sender As Object, e As EventArgs)
