@@ -563,6 +563,10 @@ Public NotInheritable Class SelectorLista
             Case Keys.Escape                            ' escape: vacía la búsqueda
                 e.SuppressKeyPress = True
                 Me.LimpiarBusqueda()
+                Me._suprimirTexto = True
+                Me._tb.Text = ""
+                Me._tb.ForeColor = Color.Black
+                Me._suprimirTexto = False
         End Select
     End Sub
 

@@ -375,6 +375,12 @@ Public Class Trabajos_J43_J50
         Using d As New Dialogos()
             Dim frm = AbrirForm(New HomologacionSoldadoresForm(o.Asunto, Auth, "0"))
             Clic(Buscar(Of Button)(frm, "Nueva homologación"))
+            ' Escape vacía la búsqueda: lo que se teclea después, sin salir del cuadro, busca solo eso.
+            Dim selSold = Campo(Of SelectorLista)(frm, "selSoldadorAsist")
+            Dim tbSold = Campo(Of TextBox)(selSold, "_tb")
+            GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(tbSold, {New KeyEventArgs(Keys.Escape)})
+            tbSold.SelectedText = "S" & o.Asunto
+            Assert.NotEqual(0, Campo(Of ListBox)(selSold, "_lbx").Items.Count)
             Campo(Of SelectorLista)(frm, "selSoldadorAsist").SeleccionarPorId(o.Asunto)
             Campo(Of SelectorLista)(frm, "selWpsAsist").SeleccionarPorId(w)
             Clic(Campo(Of Button)(frm, "btnGuardarHomolog"))
