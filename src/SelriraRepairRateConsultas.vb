@@ -565,7 +565,7 @@ Public Module SelriraRepairRateConsultas
         s.AppendLine("      AND c.id_end IN (" & endList & ")")
         ' Rules at 0% are excluded here and in the concept list, so they never get columns.
         s.AppendLine("      AND c.porcentaje_end > 0")
-        s.AppendLine("    GROUP BY welder, nombre_soldador, tipo_union, especificacion, c.cod_end, c.porcentaje_end")
+        s.AppendLine("    GROUP BY 1, 2, 3, 4, 5, 6")
         s.AppendLine(") g;")
         Return s.ToString()
     End Function
