@@ -73,16 +73,23 @@ Module SoporteAsignacion
         ' Relinking the same joint to the same support is allowed: the current link is closed and
         ' an identical active row is inserted.
         If s2 > 0 AndAlso s2 <> idSoporte Then Return "La unión ya está vinculada a otro soporte (id=" & s2.ToString(CultureInfo.InvariantCulture) & ")."
-        ' Cerrar vínculo anterior del soporte
-        QuitarVinculo(idSoporte, authId)
         Dim cn As New Conexion(Nothing)
         Try
             If Not cn.IsOpen() Then cn.AbrirConexion(True)
-            Using com As New MySqlCommand("INSERT INTO DodoM_soportes_union (id_soporte, id_union, e_crear, f_crear) VALUES (@s, @u, @a, NOW())", cn.conexion)
-                com.Parameters.AddWithValue("@s", idSoporte)
-                com.Parameters.AddWithValue("@u", idUnion)
-                com.Parameters.AddWithValue("@a", authId)
-                com.ExecuteNonQuery()
+            Using tr As MySqlTransaction = cn.conexion.BeginTransaction()
+                ' Cerrar vínculo anterior del soporte
+                Using comQ As New MySqlCommand("UPDATE DodoM_soportes_union SET f_eliminar = NOW(), e_eliminar = @a WHERE f_eliminar IS NULL AND id_soporte = @s", cn.conexion, tr)
+                    comQ.Parameters.AddWithValue("@a", authId)
+                    comQ.Parameters.AddWithValue("@s", idSoporte)
+                    comQ.ExecuteNonQuery()
+                End Using
+                Using com As New MySqlCommand("INSERT INTO DodoM_soportes_union (id_soporte, id_union, e_crear, f_crear) VALUES (@s, @u, @a, NOW())", cn.conexion, tr)
+                    com.Parameters.AddWithValue("@s", idSoporte)
+                    com.Parameters.AddWithValue("@u", idUnion)
+                    com.Parameters.AddWithValue("@a", authId)
+                    com.ExecuteNonQuery()
+                End Using
+                tr.Commit()
             End Using
             Return ""
         Catch ex As Exception
