@@ -63,7 +63,7 @@ Public Module SpoolLiberacionRecalc
         ' Ids of 0 or less and duplicates are dropped. If none remain, nothing runs.
         Dim unionesUnicas = idsUnion.Where(Function(x) x > 0).Distinct().ToList()
         If unionesUnicas.Count > 0 Then
-            ' Any failure below abandons the recalculation without reporting it.
+            ' Any failure below abandons the recalculation and is passed on to the caller.
             Try
                 Dim idsTramo As New HashSet(Of Integer)()
                 Dim unionesConTramo As New List(Of Integer)()
@@ -101,8 +101,9 @@ Public Module SpoolLiberacionRecalc
                 ' idsTramo limits writes to the tramos of the given unions, even if the index
                 ' holds other segments.
                 PersistirDesdeIndice(indicePivot, idAsunto, Nothing, idsTramo, Nothing, Nothing, "RECALC_LIB_MARCAJE")
-            Catch
-
+            Catch ex As Exception
+                Debug.WriteLine("[RecalcularTramosDesdeUniones] " & ex.Message)
+                Throw
             End Try
         End If
     End Sub
