@@ -200,6 +200,8 @@ Public Module TelemetriaUi
                         ' The search starts at idx - 1 so it skips the ", " of ", Now())" itself.
                         ' Example: "..., 'PRE', 'page 2', Now())" becomes "..., 'PRE', Now())".
                         Dim coma = sin.LastIndexOf(", ", idx - 1, StringComparison.Ordinal)
+                        ' A quoted contexto may itself contain ", ", so its opening quote is located instead.
+                        If sin(idx - 1) = "'"c Then coma = InicioUltimoLiteral(sin, idx - 1) - 2
                         If coma > 0 Then
                             sin = sin.Substring(0, coma) & ", Now())"
                             Using cmd As New MySqlCommand(sin, conn.conexion)
@@ -220,6 +222,22 @@ Public Module TelemetriaUi
             End Try
         End Try
     End Sub
+
+    ' Returns the position of the opening quote of the literal whose closing quote is at cierre.
+    ' Doubled quotes belong to the literal's content; -1 when no opening quote is found.
+    Private Function InicioUltimoLiteral(s As String, cierre As Integer) As Integer
+        Dim p As Integer = cierre - 1
+        Do While p > 0
+            If s(p) <> "'"c Then
+                p -= 1
+            ElseIf s(p - 1) = "'"c Then
+                p -= 2
+            Else
+                Return p
+            End If
+        Loop
+        Return -1
+    End Function
 
     ' Helpers de formato para el INSERT (evitando depender de otros modulos).
     Private Function VersionClickOnce() As String
