@@ -400,6 +400,8 @@ Public Partial Class Telemetria_Consulta
     Private Async Sub OnResumenDobleClick(sender As Object, e As DataGridViewCellEventArgs)
         ' RowIndex is -1 for a double click on the column header.
         If e.RowIndex < 0 Then Exit Sub
+        ' A load in progress keeps the buttons off; the double click is ignored until it ends.
+        If Not btnActualizar.Enabled Then Exit Sub
         ' The If guards against Nothing, and Convert.ToString turns DBNull into an empty string,
         ' which the next line rejects.
         Dim accion As String = Convert.ToString(If(dgvResumen.Rows(e.RowIndex).Cells("accion").Value, ""))
