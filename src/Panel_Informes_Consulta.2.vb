@@ -402,7 +402,9 @@ Partial Public Class Panel_Informes_Consulta
                 Dim cod = Convert.ToString(r("cod_end"), System.Globalization.CultureInfo.InvariantCulture)
                 cbEnd.Items.Add(New ItemEnd(ide, cod, cod))
             Next
-        Catch
+        Catch ex As Exception
+            If selPrev IsNot Nothing AndAlso selPrev.IdEnd > 0 Then cbEnd.Items.Add(selPrev)
+            MessageBox.Show(Me, "No se pudo cargar el catálogo de END: " & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         Dim idxToSel As Integer = 0
         If Not String.IsNullOrWhiteSpace(codPrev) Then
