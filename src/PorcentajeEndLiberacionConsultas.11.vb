@@ -190,6 +190,8 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             Dim idU = Convert.ToInt32(dr("id_union"), CultureInfo.InvariantCulture)
             Dim idE = Convert.ToInt32(dr("id_end"), CultureInfo.InvariantCulture)
             If Not idsUnion.Contains(idU) Then Continue For
+            If Not UsaBatchMuestreo(dr) Then Continue For
+            If dt.Columns.Contains("batch_no_ep") AndAlso Not dr.IsNull("batch_no_ep") AndAlso Convert.ToString(dr("batch_no_ep"), CultureInfo.InvariantCulture).Trim() <> "" Then Continue For
             Dim clave = ClaveUnionEnd(idU, idE)
             Dim rnAux As Integer = 0
             If map.TryGetValue(clave, rnAux) Then
@@ -328,9 +330,11 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         SyncLock _cachePortadorBdLock
             Dim listaBd As List(Of PortadorBdMuestreoRow) = Nothing
             If _cachePortadorBdAsunto.TryGetValue(idAsunto, listaBd) AndAlso listaBd IsNot Nothing Then
-                ' Prunes the cached list in place instead of dropping the whole project, so other
-                ' batches stay cached.
-                listaBd.RemoveAll(Function(x) batches.Contains(x.BatchNoEp))
+                ' Prunes a copy of the cached list instead of dropping the whole project, so other
+                ' batches stay cached and a list already handed out never changes.
+                Dim podada As New List(Of PortadorBdMuestreoRow)(listaBd)
+                podada.RemoveAll(Function(x) batches.Contains(x.BatchNoEp))
+                _cachePortadorBdAsunto(idAsunto) = podada
             End If
         End SyncLock
 
@@ -338,9 +342,11 @@ Partial Public Module PorcentajeEndLiberacionConsultas
             Dim mapaPortador As Dictionary(Of String, PortadorBatchAsuntoInfo) = Nothing
             If _cachePortadorBatchAsunto.TryGetValue(idAsunto, mapaPortador) AndAlso mapaPortador IsNot Nothing Then
                 Dim aQuitar = mapaPortador.Keys.Where(Function(k) batches.Contains(k)).ToList()
+                Dim podado As New Dictionary(Of String, PortadorBatchAsuntoInfo)(mapaPortador, mapaPortador.Comparer)
                 For Each clave In aQuitar
-                    mapaPortador.Remove(clave)
+                    podado.Remove(clave)
                 Next
+                _cachePortadorBatchAsunto(idAsunto) = podado
             End If
         End SyncLock
     End Sub

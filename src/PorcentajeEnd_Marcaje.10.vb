@@ -376,6 +376,7 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' Without a selected END, a connection or a positive asunto there is nothing to count. The
         ' buttons go back to their default captions and stay disabled.
         If String.IsNullOrWhiteSpace(codSel) OrElse _funciones Is Nothing OrElse _asunto <= 0 Then
+            System.Threading.Interlocked.Increment(_contadoresFiltrosRapidosGen)
             AplicarContadoresFiltrosRapidosEnUi(0, 0, False)
             Return
         End If
@@ -627,6 +628,7 @@ Partial Public Class PorcentajeEnd_Marcaje
     Private Sub OnNuevaNota(sender As Object, e As EventArgs)
         ' An id of 0 marks the capture as a new note rather than an edit.
         _notaEditandoId = 0
+        _paresNotaGuardados.Clear()
         _notasCapturaAbierta = True
         ' The scope combo is re-enabled for new notes and on cancel.
         cboNotaAmbito.Enabled = True

@@ -343,6 +343,12 @@ Public Class Trabajos_J27_J42
             Esperar(Function() False, 500)
             Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
             Assert.Equal(o.Uniones(0), CInt(Assert.Single(GridDetalle(frm).Rows.Cast(Of DataGridViewRow)()).Cells("id_union").Value))
+            ' Rx realizado del ámbito: W1 liberada en B60 y, además, en un batch de Visual, cuenta una vez (su batch).
+            Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos SET liberado = '1' WHERE f_eliminar IS NULL AND id_end = 3 AND id_union = @p0", o.Uniones(0))
+            Dim idBVis = Id("INSERT INTO DodoM_porcentaje_end_batch (batch_no_ep, id_soldador, id_wps, porcentaje, id_end, id_asunto, f_crear) VALUES ('B62', @p0, @p1, 10, 1, @p2, NOW()) RETURNING id_batch", o.CodSoldador, o.IdWps, o.IdAsunto)
+            Bd.Ejecutar("INSERT INTO DodoM_porcentaje_end_batch_union (id_union, id_batch, posicion_en_batch) VALUES (@p0, @p1, 1)", o.Uniones(0), idBVis)
+            Dim porIso = PorcentajeEndLiberacionConsultas.CargarResumenAmbito(o.IdAsunto, fm:=New PorcentajeEndLiberacionConsultas.FiltroMarcajeEnd With {.IdAsunto = o.IdAsunto, .VerIsometricos = True})
+            Assert.Equal(1, CInt(Assert.Single(porIso.AsEnumerable())("Rx_ok")))
             frm.Close()
         End Using
     End Sub
@@ -396,6 +402,15 @@ Public Class Trabajos_J27_J42
             Assert.Equal(o.CodSoldador & "|" & o.IdWps, propuesto)
             Assert.Contains(av.Textos, Function(t) t.Contains("Producción actualizada: " & o.Codigo & "-ISO-1 / W5"))
             Assert.Equal(o.CodSoldador & "|" & idWps2, Escalar("SELECT CONCAT(soldador1, '|', wps) FROM gstpr_wm_datos_produccion_union WHERE f_eliminar IS NULL AND id_union = @p0", u(4)))
+            ' Resumen del detalle: la OK sin informe ya cuenta en Informe/liberadas (con la N/A) y resta de Pendientes una sola vez.
+            Llamar(frm, "OnCargarDetalle", Nothing, EventArgs.Empty)
+            Esperar(Function() False, 500)
+            Esperar(Function() Not CBool(Valor(frm, "_cargando")), 15000)
+            Dim resumen = PorcentajeEndMarcajeResumen.ConstruirResumenDesdeDetallePivot(CType(CType(GridDetalle(frm).DataSource, BindingSource).DataSource, DataTable),
+                PorcentajeEndLiberacionConsultas.CargarCodEndsMarcajeAsunto(o.IdAsunto), PorcentajeEndLiberacionConsultas.CargarPorcentajesEndPorCodEndAsunto(o.IdAsunto))
+            Dim visual = Function(m As String) CInt(resumen.AsEnumerable().Single(Function(r) CStr(r("metrica_cod")) = m)(PorcentajeEndMarcajeResumen.ColResumenEndPct("Visual", 100D)))
+            Assert.Equal(2, visual("informe_liberadas"))
+            Assert.Equal(visual("req") - 2, visual("pendientes"))
             frm.Close()
         End Using
     End Sub
@@ -544,6 +559,41 @@ Public Class Trabajos_J27_J42
             Assert.Equal("1", Escalar(SqlW3, o.Uniones(2), cr.ok))
             PulsarMarcaje(frm, av, "OnDeshacer", 2)
             Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            ' RECHAZADO sin sector: el aviso sale antes de vincular W3 y el diálogo se cancela sin vínculo.
+            Dim dlgInf As Form = Nothing
+            av.Acciones("Informe END - resultados") = Sub(d)
+                                                          If Controles(Of Button)(d).Any(Function(b) b.Text = "Continuar") Then
+                                                              dlgInf = d : Pulsar(d, "Continuar") : Pulsar(d, "RECHAZADO")
+                                                              d.BeginInvoke(New Action(Sub() Pulsar(d, "Cerrar")))
+                                                              Return
+                                                          End If
+                                                          d.DialogResult = DialogResult.Yes : d.Close()
+                                                          If av.Textos.Last().Contains("Marque al menos un sector") Then dlgInf.DialogResult = DialogResult.Cancel
+                                                      End Sub
+            Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(2)))
+            PulsarMarcaje(frm, av, "OnAnadirSeleccionInforme", 2)
+            Assert.Contains(av.Textos, Function(t) t.Contains("Marque al menos un sector"))
+            Assert.Equal("0", Escalar(SqlW3, o.Uniones(2), cr.ok))
+            ' «Revertir rechazo» con la lista ordenada por unión (W2 arriba): solo se revierte la fila marcada.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_end_sectores WHERE e_crear = 'J31'")
+            For Each u In o.Uniones.Take(2)
+                Dim idReq = Id("SELECT id_end_requerido FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_end = 1 AND id_union = @p0", u)
+                Bd.Ejecutar("UPDATE gstpr_wm_end_requeridos SET liberado = '0' WHERE id_end_requerido = @p0", idReq)
+                Bd.Ejecutar("INSERT INTO gstpr_wm_end_sectores (id_end_requerido_r_i, id_end_requerido, resultado, e_crear, f_crear) " &
+                            "SELECT id_end_requerido_r_i, @p0, '2', 'J31', NOW() FROM gstpr_wm_end_requeridos_r_i WHERE f_eliminar IS NULL AND id_end_requerido = @p0 AND id_end_informe = @p1", idReq, cr.ok)
+            Next
+            av.Acciones("Revertir rechazo") = Sub(d)
+                                                  Dim grids = Controles(Of DataGridView)(d)
+                                                  If grids.Count = 0 Then d.DialogResult = DialogResult.Yes : d.Close() : Return
+                                                  Dim g = grids.Single()
+                                                  g.Sort(g.Columns("union"), System.ComponentModel.ListSortDirection.Descending)
+                                                  Pulsar(d, "Desmarcar")
+                                                  g.Rows(0).Cells("sel").Value = True
+                                                  d.BeginInvoke(New Action(Sub() Pulsar(d, "Revertir a aceptado")))
+                                              End Sub
+            PorcentajeEndDlgRevertirRechazo.Mostrar(frm, fn, Usuario, cr.ok, "INF-919310")
+            Assert.Equal(CStr(o.Uniones(0)), Escalar("SELECT GROUP_CONCAT(DISTINCT rq.id_union) FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos rq ON rq.id_end_requerido = s.id_end_requerido " &
+                                                     "WHERE s.f_eliminar IS NULL AND s.resultado = 2 AND rq.f_eliminar IS NULL AND rq.id_end = 1 AND rq.id_union IN (@p0, @p1)", o.Uniones(0), o.Uniones(1)))
             frm.Close()
         End Using
     End Sub
@@ -564,6 +614,9 @@ Public Class Trabajos_J27_J42
             Assert.Equal("INF-919320", analisis.CodInforme)
             Assert.Equal(New Date(2025, 4, 2), CDate(analisis.FechaInforme))
             Assert.Contains("LAB-919320", PorcentajeEndInformePdfScan.LeerTextoPdf(ruta, 2))
+            ' Un título en palabras tras «Informe» no sustituye al código del nombre del fichero.
+            EscribirPdf(ruta, "Informe de ensayo INF-919320 Laboratorio LAB-919320 " & o.Codigo & "-ISO-1 W1")
+            Assert.Equal("INF-919320", PorcentajeEndInformePdfScan.Analizar(ruta, fn, o.IdAsunto, 1).CodInforme)
             ' Subida al servidor documental (SFTP local) y registro del upload.
             Dim subida = PorcentajeEndMarcajeAcciones.SubirPdfInformeEndDesdeRuta(o.IdAsunto, Usuario, 1, idInforme, ruta)
             Assert.Equal("", subida.mensaje)
@@ -780,6 +833,7 @@ Public Class Trabajos_J27_J42
     Public Sub J38_Editar_caracteristicas_de_uniones()
         Dim o = PrepararObra(919380, 3)
         Dim idDiam4 = Id("INSERT INTO gstpr_iso_diametros (diametro_pulgadas, diametro_centesimal) VALUES ('4', 4) RETURNING id_diametro")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_configuracion (id_union, id_material1) VALUES (@p0, @p1)", o.Uniones(0), o.IdMat)
         Using av As New Avisos()
             Dim f = AbrirConfigUniones(o, av)
             Dim dgv = CType(Valor(f, "dgv"), DataGridView)
@@ -797,6 +851,11 @@ Public Class Trabajos_J27_J42
             Llamar(f, "OnDeshacerUltimo", Nothing, EventArgs.Empty)
             Assert.Equal(String.Join(",", Enumerable.Repeat(o.IdDiam, 3)), Escalar(SqlDiam & "(" & EnLista(o.Uniones) & ")"))
             f.Close()
+            ' «Propagar» con W1 seleccionada y el editor aún vacío no pisa los elementos guardados de W1.
+            Dim f2 = AbrirConfigUniones(o, av)
+            Llamar(f2, "OnPropagarElementos", Nothing, EventArgs.Empty)
+            Assert.Equal(CStr(o.IdMat), Escalar("SELECT id_material1 FROM gstpr_wm_datos_caracteristicas_union_configuracion WHERE f_eliminar IS NULL AND id_union = @p0", o.Uniones(0)))
+            f2.Close()
         End Using
     End Sub
 

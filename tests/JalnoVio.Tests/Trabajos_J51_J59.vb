@@ -35,6 +35,10 @@ Public Class Trabajos_J51_J59
             Assert.True(Campo(Of CheckBox)(f, "chkAuto15").Checked)
             Assert.EndsWith("password OK", Campo(Of Label)(f, "lblEstado").Text)
         End Using
+        ' Con la fila dada de baja, guardar otra vez la vuelve a dejar en uso con lo escrito.
+        Bd.Ejecutar("UPDATE DodoM_lornerel_credenciales_usuario SET f_eliminar = NOW() WHERE cod_empleado = @p0", emp)
+        LorneRel_Credenciales.Guardar(emp, "nuevo@cliente.example", "Clave 951b", False, True)
+        Assert.Equal("nuevo@cliente.example", LorneRel_Credenciales.Cargar(emp)?.Username)
     End Sub
 
     <Fact>
@@ -160,6 +164,15 @@ Public Class Trabajos_J51_J59
         Assert.Contains("portal LorneRel no es accesible", CStr(Bd.Escalar("SELECT resultado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u2)))
         Assert.Equal("DESCARTADO", Bd.Escalar("SELECT estado FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u3))
         Assert.Equal("DESCARTADO|RW-A|" & d.Uniones(0).IdUnion, Bd.Escalar("SELECT CONCAT_WS('|', estado, rework_code, id_union_original) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1r1))
+        ' Uniones de cuatro cifras: la 1000 está en el WDUMP nuevo y la 1001 no, así que la 1001 se encola.
+        Dim u1000 = Datos.UnionSoldada(d, "1000", emp), u1001 = Datos.UnionSoldada(d, "1001", emp)
+        Wdump.Importar(asunto, (d.Uniones(0).IdUnion, "Rework_Code", "RW-A"), (u1000, "Rework_Code", ""))
+        Using f As New LorneRel_ColaUnionForm(asunto, emp.ToString(), permisos),
+              dlg As New Dialogos(vistos, DialogResult.OK)
+            Llamar(f, "BuscarPendientesClick", f, EventArgs.Empty)
+        End Using
+        Assert.Equal("Encoladas 1 · ya en LorneRel 0 · ya estaban en cola 0", vistos.Last())
+        Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_lornerel_cola_union WHERE id_union = @p0", u1001)))
     End Sub
 
     <Fact>
@@ -288,6 +301,12 @@ Public Class Trabajos_J51_J59
             Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "T", NdeField.Emp, aviso))
             Assert.Equal(0, NdeFieldConsultas.CargarDesglose(nde.IdAsunto, Date.Today, "T", "MT", "").Rows.Count)
             Assert.True(NdeFieldConsultas.CalcularDia(nde.IdAsunto, Date.Today, nde.IdFichero, "*", NdeField.Emp, aviso))
+            ' Un fichero con una fila que no se puede guardar (observación de más de 255 caracteres) no deja cabecera:
+            ' una reimportación no reutiliza una cabecera con las filas a medias.
+            Dim largo As New NdeFieldConsultas.FicheroNde With {.IdAsunto = nde.IdAsunto, .FechaDatos = Date.Today.AddDays(-1), .HashFichero = "J56-largo-" & Guid.NewGuid().ToString("N")}
+            largo.Filas.Add(New NdeFieldConsultas.FilaEp With {.CodNde = "MT", .Orden = 1, .Remarks = New String("x"c, 300)})
+            Assert.ThrowsAny(Of Exception)(Sub() NdeFieldConsultas.GuardarFichero(largo, Nothing, NdeField.Emp, ya, sustituye))
+            Assert.Equal(0L, Convert.ToInt64(Bd.Escalar("SELECT COUNT(*) FROM DodoM_nde_field_fichero WHERE hash_fichero = @p0", largo.HashFichero)))
         End Using
     End Sub
 
@@ -382,6 +401,12 @@ Public Class Trabajos_J51_J59
                          String.Join("|", dt.AsEnumerable().Select(Function(r) r("Weld No.") & ":" & r("ND Estado") & ":" & r("ND Motivo") & ":" & r("Coincide"))))
             Assert.Empty(vistos)
         End Using
+        ' Una fila de título en blanco, con formato pero sin celdas, encima de la cabecera no impide leer el fichero.
+        Dim libroOut As NPOI.HSSF.UserModel.HSSFWorkbook
+        Using fs = File.OpenRead(rutaOut) : libroOut = New NPOI.HSSF.UserModel.HSSFWorkbook(fs) : End Using
+        libroOut.GetSheetAt(0).CreateRow(1).Height = 600
+        Using fs = File.Create(rutaOut) : libroOut.Write(fs) : End Using
+        Assert.Equal(4, NdeFieldOutstandingFichero.Leer(rutaOut).Filas.Count)
     End Sub
 
     <Fact>
