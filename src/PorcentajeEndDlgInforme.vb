@@ -593,14 +593,16 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                             Return False
                         End If
 
+                        ' A rejection needs a marked sector and a motive before anything is written; the
+                        ' motive id read here is saved with the results below.
+                        Dim idMotRechDlg As Integer = 0
                         If ultimoModo = ModoRechazado Then
                             If sectoresDialog.Count = 0 Then
                                 MessageBox.Show(dlg, "Marque al menos un sector (A / RF / NA) antes de cerrar.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 Return False
                             End If
-                            Dim idMotPrevio As Integer = 0
-                            If Integer.TryParse(funciones.id_dato(Convert.ToString(cmbMotivoRechazo.SelectedItem, System.Globalization.CultureInfo.InvariantCulture)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, idMotPrevio) = False _
-                               OrElse idMotPrevio <= 0 Then
+                            If Integer.TryParse(funciones.id_dato(Convert.ToString(cmbMotivoRechazo.SelectedItem, System.Globalization.CultureInfo.InvariantCulture)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, idMotRechDlg) = False _
+                               OrElse idMotRechDlg <= 0 Then
                                 MessageBox.Show(dlg, "Seleccione el motivo de rechazo.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                                 Return False
                             End If
@@ -688,19 +690,6 @@ Public NotInheritable Class PorcentajeEndDlgInforme
                                 r.ResultadosAplicados = resAplAcep.Aplicados
                             End If
                         Else
-                            ' These rejection checks (a marked sector and a motive) repeat the
-                            ' ones made before anything is written, and read the motive id used
-                            ' below.
-                            If sectoresDialog.Count = 0 Then
-                                MessageBox.Show(dlg, "Marque al menos un sector (A / RF / NA) antes de cerrar.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                                Return False
-                            End If
-                            Dim idMotRechDlg As Integer = 0
-                            If Integer.TryParse(funciones.id_dato(Convert.ToString(cmbMotivoRechazo.SelectedItem, System.Globalization.CultureInfo.InvariantCulture)), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, idMotRechDlg) = False _
-                               OrElse idMotRechDlg <= 0 Then
-                                MessageBox.Show(dlg, "Seleccione el motivo de rechazo.", dlg.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                                Return False
-                            End If
                             Dim resAplRech As (Aplicados As Integer, Mensaje As String) =
                                 PorcentajeEndMarcajeAcciones.GuardarResultadosSectoresInformeMarcaje(
                                     funciones, authId, idInformeDialog, repItem, sectoresDialog)
