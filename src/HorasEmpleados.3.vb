@@ -314,12 +314,7 @@ LEFT JOIN gstpr_prod_categorias_clientes as cc ON cc.id_categoria_cliente=c.id_c
                 contador_columnas = contador_columnas + 1
             End If
         Next
-        Dim anteriores(gb_subasuntos.Controls.Count - 1) As Control
-        gb_subasuntos.Controls.CopyTo(anteriores, 0)
-        gb_subasuntos.Controls.Clear()
-        For Each anterior As Control In anteriores
-            anterior.Dispose()
-        Next
+        Funciones.LimpiarYLiberarControles(gb_subasuntos)
 
         ' The first sub-matter, at row 0 column 0, starts selected with Tag 1 and PaleGreen.
         For Each control As Button In funciones.ObtenerControles(Of Button)(tlp_subasuntos)

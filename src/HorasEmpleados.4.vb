@@ -79,12 +79,7 @@ Partial Public Class HorasEmpleados
         Next
         ' The old subtask table is removed before the new one is added, so only one set of subtask
         ' buttons is read.
-        Dim anteriores(gb_subasuntos.Controls.Count - 1) As Control
-        gb_subasuntos.Controls.CopyTo(anteriores, 0)
-        gb_subasuntos.Controls.Clear()
-        For Each anterior As Control In anteriores
-            anterior.Dispose()
-        Next
+        Funciones.LimpiarYLiberarControles(gb_subasuntos)
         'Pongo como default el primer subasunto, pero en caso de no tener funcionará
         For Each ctrl As Button In fc.ObtenerControles(Of Button)(tbl)
             ' The first button in row 0 is made active, so a subtask is chosen even if the user

@@ -71,8 +71,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
 
     Private Sub PintarProduccionRo()
         If tlpProdBloques Is Nothing Then Return
-        LiberarControlesProd()
-        tlpProdBloques.Controls.Clear()
+        Funciones.LimpiarYLiberarControles(tlpProdBloques)
         tlpProdBloques.RowStyles.Clear()
         tlpProdBloques.RowCount = 0
         ' The table is emptied before the cache check, so a joint without data never shows the
@@ -305,20 +304,13 @@ Partial Public Class PorcentajeEnd_ConfigUniones
 
     Private Sub LimpiarLabelsProd()
         If tlpProdBloques IsNot Nothing Then
-            LiberarControlesProd()
-            tlpProdBloques.Controls.Clear()
+            Funciones.LimpiarYLiberarControles(tlpProdBloques)
             tlpProdBloques.RowStyles.Clear()
             tlpProdBloques.RowCount = 0
         End If
         If lblProdMeta IsNot Nothing Then
             lblProdMeta.Text = "Producción · RO · LorneRel al lado (desactivado)"
         End If
-    End Sub
-
-    Private Sub LiberarControlesProd()
-        For i As Integer = tlpProdBloques.Controls.Count - 1 To 0 Step -1
-            tlpProdBloques.Controls(i).Dispose()
-        Next
     End Sub
 #End Region
 

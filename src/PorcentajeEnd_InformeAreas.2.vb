@@ -521,10 +521,7 @@ Partial Class PorcentajeEnd_InformeAreas
         Try
             ' Boxes and the lookup list from the previous load are removed first, so stale totals
             ' never remain beside new ones.
-            For iTot As Integer = Me.pnlSpoolTotales.Controls.Count - 1 To 0 Step -1
-                Me.pnlSpoolTotales.Controls(iTot).Dispose()
-            Next iTot
-            Me.pnlSpoolTotales.Controls.Clear()
+            Funciones.LimpiarYLiberarControles(Me.pnlSpoolTotales)
             Me._txtTotalesSpool.Clear()
 
             Dim totales As List(Of PorcentajeEndSpoolAnalisisGrid.TotalPendienteEndSpool) =
