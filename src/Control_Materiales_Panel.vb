@@ -294,7 +294,7 @@ Partial Public Class Control_Materiales_Panel
         If _dtMateriales Is Nothing Then Return
         ' Single quotes are doubled because the text goes inside a quoted literal of the DataView
         ' RowFilter expression.
-        Dim txt As String = EscaparLike(txtMaterial.Text.Trim()).Replace("'", "''")
+        Dim txt As String = Funciones.EscaparComodinesLike(txtMaterial.Text.Trim()).Replace("'", "''")
         Dim v As New DataView(_dtMateriales)
         If txt <> "" Then
             v.RowFilter = "material LIKE '%" & txt & "%' OR descripcion LIKE '%" & txt & "%'"
@@ -307,19 +307,6 @@ Partial Public Class Control_Materiales_Panel
     Private Sub OnCambioSeleccionMaterial(sender As Object, e As EventArgs)
         ActualizarEtiquetaMaterial()
     End Sub
-
-    ' Encierra entre corchetes los comodines de LIKE para que se busquen como texto.
-    Private Shared Function EscaparLike(s As String) As String
-        Dim sb As New System.Text.StringBuilder
-        For Each c As Char In s
-            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
-                sb.Append("["c).Append(c).Append("]"c)
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
     Private Shared Function CodsMarcados(clb As CheckedListBox) As List(Of String)
         Dim r As New List(Of String)

@@ -101,6 +101,22 @@ Partial Public Class Funciones
     End Sub
 
     ''' <summary>
+    ''' Encierra entre corchetes los comodines de LIKE de un RowFilter (*, %, [ y ]) para que se
+    ''' busquen como texto; las comillas las dobla quien arma el filtro.
+    ''' </summary>
+    Public Shared Function EscaparComodinesLike(texto As String) As String
+        Dim sb As New System.Text.StringBuilder(texto.Length)
+        For Each c As Char In texto
+            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
+                sb.Append("["c).Append(c).Append("]"c)
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>
     ''' Marca el botón como único seleccionado de su contenedor (Tag 1 y PaleGreen); los demás
     ''' botones del mismo contenedor quedan a Tag 0.
     ''' </summary>

@@ -19,7 +19,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' Single quotes are doubled so the typed text stays inside the quoted literal of the
             ' filter expression.
-            Dim codigoText As String = EscaparComodinesLikeRowFilter(If(lqw.Text, "").Trim().Replace("'", "''"))
+            Dim codigoText As String = Funciones.EscaparComodinesLike(If(lqw.Text, "").Trim().Replace("'", "''"))
 
             If codigoText.Length > 0 Then
 
@@ -152,7 +152,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             Dim filterParts As New List(Of String)()
 
-            Dim codigoText As String = EscaparComodinesLikeRowFilter(If(lrt.Text, "").Trim().Replace("'", "''"))
+            Dim codigoText As String = Funciones.EscaparComodinesLike(If(lrt.Text, "").Trim().Replace("'", "''"))
 
             If codigoText.Length > 0 Then
 

@@ -93,7 +93,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
                                                   Dim f = If(txtFiltro.Text, "").Replace("'", "''").Trim()
                                                   Dim parts As New List(Of String)()
                                                   If Not String.IsNullOrWhiteSpace(f) Then
-                                                      parts.Add("fichero LIKE '%" & EscaparComodinesLikeRowFilter(f) & "%'")
+                                                      parts.Add("fichero LIKE '%" & Funciones.EscaparComodinesLike(f) & "%'")
                                                   End If
                                                   Dim tipoSel = If(cboFiltroTipo.SelectedItem, "").ToString().Trim()
                                                   If Not String.IsNullOrWhiteSpace(tipoSel) AndAlso
@@ -152,18 +152,6 @@ Partial Public Class LorneRel_ResumenImportacionForm
             MostrarMensajePrimerPlano("No se pudo abrir el selector de fichero importado: " & ex.Message, "LorneRel — fichero importación", MessageBoxButtons.OK, MessageBoxIcon.Warning, Me)
         End Try
     End Sub
-
-    Private Shared Function EscaparComodinesLikeRowFilter(valor As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In valor
-            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
-                sb.Append("["c).Append(c).Append("]"c)
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
     ''' <summary>
     ''' These types are allowed only for the pilot matter. WDUMP is the only type never restricted

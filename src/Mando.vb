@@ -110,7 +110,7 @@ Public NotInheritable Class Mando
                    dv.Table Is Nothing OrElse Not dv.Table.Columns.Contains(ColIsometrico) Then
                     dv.RowFilter = ""
                 Else
-                    dv.RowFilter = "[" & ColIsometrico & "] LIKE '%" & EscaparLikeRowFilter(filtro) & "%'"
+                    dv.RowFilter = "[" & ColIsometrico & "] LIKE '%" & Funciones.EscaparComodinesLike(filtro.Replace("'", "''")) & "%'"
                 End If
             Finally
                 actualizandoFiltro = False
@@ -225,18 +225,6 @@ Public NotInheritable Class Mando
             Return 0D
         End Function
 
-        ''' <summary>Escapa comillas y los comodines de RowFilter (*, %, [ y ]) para buscar el texto literal.</summary>
-        Private Shared Function EscaparLikeRowFilter(texto As String) As String
-            Dim sb As New System.Text.StringBuilder()
-            For Each c As Char In texto
-                Select Case c
-                    Case "'"c : sb.Append("''")
-                    Case "*"c, "%"c, "["c, "]"c : sb.Append("["c).Append(c).Append("]"c)
-                    Case Else : sb.Append(c)
-                End Select
-            Next
-            Return sb.ToString()
-        End Function
     End Class
 
 End Class
