@@ -147,36 +147,15 @@ Partial Public Class Form_DodoMilenium
     ''' folder.
     ''' </summary>
     Private Async Sub consulta_informe_proyecto_total(sender As Object, e As EventArgs)
-        ProgressBar1.Style = ProgressBarStyle.Marquee
-        ProgressBar1.MarqueeAnimationSpeed = 30
-        ProgressBar1.Visible = True
-        Try
-            Dim resumen_proyecto As System.Data.DataTable = Await Task.Run(Function() EjecutarConsulta())
-            ' The text must contain ")" or indexing [1] throws. This keeps the part after the first
-            ' ")" up to the next one, with "/" replaced so it is valid in a file name. For example,
-            ' "(12) ABC/01" becomes " ABC-01", leading space included.
-            Dim asunto As String = tb_asunto.Text.Split(")"c)(1).Replace("/", "-")
-            ' The name uses the date only, so a second run on the same day targets the same path.
-            Dim archivoSalida As String = "C:\Solvirel_dodom\Proyecto_completo\" & asunto & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
-
-            Dim formatos_excel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-            Dim resultadoOperacion As Boolean = formatos_excel.ExportarDataTableAExcel(resumen_proyecto, archivoSalida, "Hoja1", "Resumen_proyecto")
-            ProgressBar1.Visible = False
-            Application.DoEvents()
-            UiWait.PrepareForDialog()
-            If resultadoOperacion Then
-                MsgBox("Proceso terminado")
-            Else
-                MsgBox("Se ha producido un error.proceso cancelado")
-            End If
-        Catch ex As Exception
-            ProgressBar1.Visible = False
-            UiWait.PrepareForDialog()
-            MsgBox("Error ejecutando informe de proyecto: " & ex.Message)
-        Finally
-            ProgressBar1.Visible = False
-        End Try
-
+        Await ExportarInformeExcel(Function() Task.Run(Function() EjecutarConsulta()),
+            Function()
+                ' The text must contain ")" or indexing [1] throws. This keeps the part after the first
+                ' ")" up to the next one, with "/" replaced so it is valid in a file name. For example,
+                ' "(12) ABC/01" becomes " ABC-01", leading space included.
+                Dim asunto As String = tb_asunto.Text.Split(")"c)(1).Replace("/", "-")
+                ' The name uses the date only, so a second run on the same day targets the same path.
+                Return "C:\Solvirel_dodom\Proyecto_completo\" & asunto & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+            End Function, "proyecto")
     End Sub
     ''' <summary>
     ''' There is no Await in this function, so the entire query runs synchronously on the calling

@@ -10,16 +10,26 @@ Partial Public Class Form_DodoMilenium
     ''' outcome in a message box.
     ''' </summary>
     Private Async Sub consulta_informe_uniones_nuevas(sender As Object, e As EventArgs)
+        ' The name carries only the day, so two runs on the same day target the same path.
+        Await ExportarInformeExcel(AddressOf EjecutarConsulta_uniones_nuevas,
+            Function() "C:\Solvirel_dodom\Proyecto_completo\Uniones_nuevas_" & Now.ToString("yyyy-MM-dd") & ".xlsx", "uniones nuevas")
+    End Sub
+
+    ''' <summary>
+    ''' The flow the report buttons share: shows the progress bar, gets the table, exports it to the
+    ''' workbook at the path built after the query, and reports the outcome or the error. The bar is
+    ''' hidden on every exit path.
+    ''' </summary>
+    Private Async Function ExportarInformeExcel(obtenerDatos As Func(Of Task(Of DataTable)), rutaDestino As Func(Of String), informe As String) As Task
         ProgressBar1.Style = ProgressBarStyle.Marquee
         ProgressBar1.MarqueeAnimationSpeed = 30
         ProgressBar1.Visible = True
         Try
-            Dim dt As DataTable = Await EjecutarConsulta_uniones_nuevas()
-            ' The name carries only the day, so two runs on the same day target the same path.
-            Dim rutaDestino = "C:\Solvirel_dodom\Proyecto_completo\Uniones_nuevas_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
+            Dim dt As DataTable = Await obtenerDatos()
+            Dim ruta As String = rutaDestino()
 
             Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-            Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
+            Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, ruta, "Hoja1", "Resumen_proyecto")
             ProgressBar1.Visible = False
             ' Lets the hidden progress bar repaint before the modal message box blocks the form.
             Application.DoEvents()
@@ -32,12 +42,11 @@ Partial Public Class Form_DodoMilenium
         Catch ex As Exception
             ProgressBar1.Visible = False
             UiWait.PrepareForDialog()
-            MsgBox("Error ejecutando informe de uniones nuevas: " & ex.Message)
+            MsgBox("Error ejecutando informe de " & informe & ": " & ex.Message)
         Finally
             ProgressBar1.Visible = False
         End Try
-
-    End Sub
+    End Function
     ''' <summary>
     ''' Lists the joints flagged as new in their cut records for the current project, one row per
     ''' record, sorted by area, isometric, joint and creation time.
@@ -83,43 +92,23 @@ ORDER BY area, cod_isometrico, cod_union, f_crear"
     ''' department.
     ''' </summary>
     Private Async Sub consulta_informe_cambios_calidad_produccion(sender As Object, e As EventArgs)
-        ProgressBar1.Style = ProgressBarStyle.Marquee
-        ProgressBar1.MarqueeAnimationSpeed = 30
-        ProgressBar1.Visible = True
-        Try
-            Dim btn As New Button
-            ' The sender is cast to Button, so this handler only works when a button raises it.
-            btn = sender
-            Dim departamento As String = ""
-            ' Any other button name leaves the department empty, and the query then filters on an
-            ' empty department.
-            If btn.Name = "bt_cambios_calidad" Then
-                departamento = "calidad"
-            ElseIf btn.Name = "bt_cambios_produccion" Then
-                departamento = "produccion"
+        Dim departamento As String = ""
+        Await ExportarInformeExcel(
+            Function()
+                Dim btn As New Button
+                ' The sender is cast to Button, so this handler only works when a button raises it.
+                btn = sender
+                ' Any other button name leaves the department empty, and the query then filters on an
+                ' empty department.
+                If btn.Name = "bt_cambios_calidad" Then
+                    departamento = "calidad"
+                ElseIf btn.Name = "bt_cambios_produccion" Then
+                    departamento = "produccion"
 
-            End If
-            Dim dt As DataTable = Await EjecutarConsulta_cambios_calidad_produccion(departamento)
-            Dim rutaDestino = "C:\Solvirel_dodom\Datos_uniones_cambiados_" & departamento & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
-
-            Dim AccesoExcel As New Formatos_Excel(_asunto, _auth_id, _id_cliente)
-            Dim result As Boolean = AccesoExcel.ExportarDataTableAExcel(dt, rutaDestino, "Hoja1", "Resumen_proyecto")
-            ProgressBar1.Visible = False
-            Application.DoEvents()
-            Call UiWait.PrepareForDialog()
-            If result = True Then
-                MsgBox("Proceso terminado")
-            Else
-                MsgBox("Se ha producido un error.proceso cancelado")
-            End If
-        Catch ex As Exception
-            ProgressBar1.Visible = False
-            UiWait.PrepareForDialog()
-            MsgBox("Error ejecutando informe de cambios: " & ex.Message)
-        Finally
-            ProgressBar1.Visible = False
-        End Try
-
+                End If
+                Return EjecutarConsulta_cambios_calidad_produccion(departamento)
+            End Function,
+            Function() "C:\Solvirel_dodom\Datos_uniones_cambiados_" & departamento & "_" & Now.ToString("yyyy-MM-dd") & ".xlsx", "cambios")
     End Sub
     ''' <summary>
     ''' Lists joint data rows written by members of the given department, comparing each row with
