@@ -104,15 +104,16 @@ Public Class TrasmitalLMAT
         Dim obj_funciones As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim obj_tablas As New Funciones_crear_tlp(_asunto, _auth_id, _id_cliente)
         Dim dt_lmat_pendiente_descarga, dt_lmat_historico As New DataTable
-        ' Lists files of type id_tipo_fichero attached to mails whose download setup belongs to
-        ' this asunto. It also lists any file all of whose client rows still have is_gestionado =
-        ' 0. Example: a file with 10 rows, all at 0, qualifies through the second branch; with 3
-        ' of them at 1 it does not. The NULLs the IF returns for the others never match IN.
+        ' Lists files of type id_tipo_fichero not yet managed (is_gestionado = 0) attached to mails
+        ' whose download setup belongs to this asunto. It also lists any file all of whose client
+        ' rows still have is_gestionado = 0. Example: a file with 10 rows, all at 0, qualifies
+        ' through the second branch; with 3 of them at 1 it does not. The NULLs the IF returns for
+        ' the others never match IN.
         dt_lmat_historico = obj_funciones.Consulta_datatable("SELECT DISTINCT h.id_hash_file, h.nombre_file, h.id_upload, m.f_mail " &
                                         "FROM DodoM_mail_uids_email_hash_files AS h " &
                                         "LEFT JOIN DodoM_mail_uids_email_descargados AS m ON m.id_list_uid = h.id_list_uid " &
                                         "LEFT JOIN DodoM_mail_configuracion_descarga AS d ON d.id_cuenta_mail_solvirel = m.id_cuenta_mail_solvirel " &
-                                        "WHERE (h.id_tipo_fichero = " & id_tipo_fichero & " AND d.id_asunto = " & id_asunto & ") " &
+                                        "WHERE (h.id_tipo_fichero = " & id_tipo_fichero & " AND d.id_asunto = " & id_asunto & " AND h.is_gestionado = '0') " &
                                         "   OR h.id_hash_file IN ( " &
                                         "      SELECT IF(a.cuenta_0 = a.cuenta_total, a.id_hash_file, NULL) AS id_hash_file " &
                                         "       FROM ( " &
@@ -1308,7 +1309,7 @@ Public Class TrasmitalLMAT
             Exit Sub
         Else
             For Each fila As Object In dtg_isometricos_lmat.SelectedRows
-                cod_barco_lmat = dtg_isometricos_lmat.Rows(fila.index).Cells("id_isometrico").Value
+                cod_barco_lmat = Convert.ToString(dtg_isometricos_lmat.Rows(fila.index).Cells("id_isometrico").Value)
                 Dim cod_rev_lmat As String = dtg_isometricos_lmat.Rows(fila.index).Cells("revision").Value
             Next
 
@@ -1316,7 +1317,7 @@ Public Class TrasmitalLMAT
 
         ' Stops when the selected row belongs to another isometric, so a revision is never set on
         ' the wrong drawing's rows.
-        If Not id_iso_a_modificar = cod_barco_lmat Then
+        If cod_barco_lmat = "" OrElse Not id_iso_a_modificar = cod_barco_lmat Then
             MsgBox("El isometrico seleccionado no coincide con el indicado en la tabla. Proceso cancelado")
             Exit Sub
         End If
@@ -1449,10 +1450,10 @@ Public Class TrasmitalLMAT
                 Next
                 hash_insert_gestion_movimientos.Add("cantidad", cantidad_gestion)
                 hash_insert_gestion_movimientos.Add("id_revision", id_ref)
-                ' Day count from today to the cut-off date. It is negative once today is past the
-                ' cut-off, and the movement is then marked is_original = 1. Otherwise it is marked
+                ' Day count from today to the cut-off date. Before the cut-off it is positive and the
+                ' movement is marked is_original = 1. From the cut-off on it is marked
                 ' is_nueva_incorporacion = 1.
-                If DateDiff(DateInterval.Day, Now, fecha_corte) < 0 Then
+                If DateDiff(DateInterval.Day, Now, fecha_corte) > 0 Then
                     hash_insert_gestion_movimientos.Add("is_original", "1")
                     hash_insert_gestion_movimientos.Add("is_nueva_incorporacion", "0")
 
@@ -1469,13 +1470,13 @@ Public Class TrasmitalLMAT
         Dim lmat_materiales_gestion_gestion_referenciado As New List(Of Hashtable)
         If Not lmat_control_materiales_L_MAT_gestion_insert.Count = 0 Then
             Dim dt_lmat_control_materiales_L_MAT_gestion_insert_out As New DataTable
-            ' AUTO_INCREMENT is read before and after the bulk insert, and every id in between is
-            ' taken as a row of this insert. With start 120 and end 125 the ids are 120 to 124.
-            ' This holds only while nothing else inserts into the table between the two reads.
-            Dim auto_increment_start As Integer = obj_funciones.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='DodoM_control_materiales_L_MAT_gestion'", "auto_increment")
+            ' The highest id plus one is read before and after the bulk insert, and every id in
+            ' between is taken as a row of this insert. With start 120 and end 125 the ids are 120
+            ' to 124. This holds only while nothing else inserts into the table between the two reads.
+            Dim auto_increment_start As Integer = obj_funciones.Consulta_string("SELECT IFNULL(MAX(id_lmat_gestion), 0) + 1 AS auto_increment FROM DodoM_control_materiales_L_MAT_gestion", "auto_increment")
 
             obj_funciones.insert_multiple_tabla(lmat_control_materiales_L_MAT_gestion_insert, "DodoM_control_materiales_L_MAT_gestion")
-            Dim auto_increment_end As Integer = obj_funciones.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='DodoM_control_materiales_L_MAT_gestion'", "auto_increment")
+            Dim auto_increment_end As Integer = obj_funciones.Consulta_string("SELECT IFNULL(MAX(id_lmat_gestion), 0) + 1 AS auto_increment FROM DodoM_control_materiales_L_MAT_gestion", "auto_increment")
 
 
             Dim id_references As New List(Of String)

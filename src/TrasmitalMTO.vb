@@ -116,7 +116,7 @@ Public Class TrasmitalMTO
             "FROM DodoM_mail_uids_email_hash_files AS h " &
             "LEFT JOIN DodoM_mail_uids_email_descargados AS m ON m.id_list_uid = h.id_list_uid " &
             "LEFT JOIN DodoM_mail_configuracion_descarga AS d ON d.id_cuenta_mail_solvirel = m.id_cuenta_mail_solvirel " &
-            "WHERE (h.id_tipo_fichero = " & id_tipo_fichero & " AND d.id_asunto = " & id_asunto & ")" &
+            "WHERE (h.id_tipo_fichero = " & id_tipo_fichero & " AND d.id_asunto = " & id_asunto & " AND h.is_gestionado = '0')" &
             "    OR h.id_hash_file IN (" &
             "       SELECT IF(a.cuenta_0 = a.cuenta_total, a.id_hash_file, NULL) AS id_hash_file " &
             "       FROM (" &
@@ -854,10 +854,12 @@ Public Class TrasmitalMTO
             Dim ultima_parte As Integer = cod_principal.Split("-").Count - 1
             Dim parte As Integer = 0
 
-            Do While parte <= ultima_parte
-                For Each h_s As Hashtable In list_secundario
-                    Dim cod_secundario As String = IIf(IsDBNull(h_s(key_comparar_secund)), "", h_s(key_comparar_secund))
-                    If cod_secundario <> "" Then
+            For Each h_s As Hashtable In list_secundario
+                Dim cod_secundario As String = IIf(IsDBNull(h_s(key_comparar_secund)), "", h_s(key_comparar_secund))
+                If cod_secundario <> "" Then
+                    coincidencias = 0
+                    parte = 0
+                    Do While parte <= ultima_parte
                         For m = 0 To cod_secundario.Split("-").Count - 1
                             If cod_principal.Split("-")(parte) = cod_secundario.Split("-")(m) Then
                                 coincidencias += 1
@@ -866,18 +868,17 @@ Public Class TrasmitalMTO
                                 For Each campo As String In campos_valor
                                     If Not IsDBNull(h_s(key_comparar_secund)) AndAlso h_s(key_comparar_secund) = cod_secundario Then
                                         h_nuevo(campo) = h_s(campo)
-                                        Exit For
                                     End If
                                 Next
                                 lista_resultado.Add(h_nuevo)
                                 Exit Do
                             End If
                         Next
-                        Exit Do
-                    End If
-                Next
-                Exit Do
-            Loop
+                        parte += 1
+                    Loop
+                    If coincidencias = 2 Then Exit For
+                End If
+            Next
 
             If coincidencias <> 2 Then
                 lista_resultado.Add(h_nuevo)
@@ -1461,11 +1462,11 @@ Public Class TrasmitalMTO
         End If
 
         For Each row In dtg.SelectedRows
-            id_iso_tabla = dtg.Rows(row.index).Cells("id_isometrico").Value
+            id_iso_tabla = Convert.ToString(dtg.Rows(row.index).Cells("id_isometrico").Value)
             Dim iso_rev As String = dtg.Rows(row.index).Cells("iso_rev").Value
         Next
 
-        If id_iso <> id_iso_tabla Then
+        If id_iso_tabla = "" OrElse id_iso <> id_iso_tabla Then
             MsgBox("El isometrico seleccionado no coincide con el indicado en la tabla. Proceso cancelado")
             Exit Sub
         End If
@@ -1618,7 +1619,7 @@ Public Class TrasmitalMTO
                 h_movimientos_aux.Add("id_revision", id_ult_rev)
 
                 'antes de la fecha de corte es original; a partir de ella es nueva incorporación
-                If DateDiff(DateInterval.Day, Now, fecha_par) < 0 Then
+                If DateDiff(DateInterval.Day, Now, fecha_par) > 0 Then
                     h_movimientos_aux.Add("is_original", "1")
                     h_movimientos_aux.Add("is_nueva_incorporacion", "0")
                 Else
@@ -1640,11 +1641,11 @@ Public Class TrasmitalMTO
 
             Dim dt_totalIncorpored As New DataTable
 
-            Dim initTotalIncorpored As Integer = CInt(f.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='DodoM_control_materiales_MTO_gestion'", "auto_increment"))
+            Dim initTotalIncorpored As Integer = CInt(f.Consulta_string("SELECT IFNULL(MAX(id_mto_gestion), 0) + 1 AS auto_increment FROM DodoM_control_materiales_MTO_gestion", "auto_increment"))
 
             f.insert_multiple_tabla(nvos_val_orig_gestion, "DodoM_control_materiales_MTO_gestion")
 
-            Dim fin_totalIncorpored As Integer = CInt(f.Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='DodoM_control_materiales_MTO_gestion'", "auto_increment"))
+            Dim fin_totalIncorpored As Integer = CInt(f.Consulta_string("SELECT IFNULL(MAX(id_mto_gestion), 0) + 1 AS auto_increment FROM DodoM_control_materiales_MTO_gestion", "auto_increment"))
 
             'generamos un vector con los ids de insert en el tramo que nos interesa
             Dim list_aux_ids As New List(Of String)
@@ -1767,10 +1768,10 @@ SET @sql = CONCAT(
   'm.id_material, i.id_isometrico, g.id_mto_gestion, v.id_revision AS id_ult_rev ',
   'FROM tmp_mto_cliente c ',
   ' LEFT JOIN gstpr_wm_isometricos i ON (i.cod_isometrico = c.', @campo_isometrico, ' OR i.cod_ingenieria = c.', @campo_isometrico, ') ',
-  ' LEFT JOIN gstpr_wm_revision_isometrico v ON v.id_isometrico = i.id_isometrico AND v.f_eliminar IS NULL ',
+  ' LEFT JOIN gstpr_wm_revision_isometrico v ON v.id_isometrico = i.id_isometrico AND v.id_revision = (SELECT MAX(x.id_revision) FROM gstpr_wm_revision_isometrico x WHERE x.id_isometrico = i.id_isometrico AND x.f_eliminar IS NULL) ',
   ' LEFT JOIN gstpr_prod_list_material_cliente m ON m.cod_material_cliente = c.', @campo_material,
   ' LEFT JOIN DodoM_control_materiales_MTO_gestion g ON g.id_isometrico = i.id_isometrico AND g.id_material = m.id_material ',
-  ' GROUP BY m.id_material, i.id_isometrico;'
+  ' GROUP BY m.id_material, i.id_isometrico, IF(m.id_material IS NULL OR i.id_isometrico IS NULL, c.id_referencia, NULL);'
 );
 
 PREPARE stmt2 FROM @sql;
@@ -1873,7 +1874,7 @@ DEALLOCATE PREPARE stmt2;"
             Else
                 'Registro ya gestionado: actualizamos y registramos su movimiento
                 lista_val_orig_gestion_update.Add("UPDATE DodoM_control_materiales_MTO_gestion SET id_isometrico=" & idIso & ", id_material=" & idMat & ", hash_iso_material='" & hash & "', cantidad=" & cantidad & ", unidad='" & unidad & "', is_modificado='1' WHERE id_mto_gestion=" & idMto & ";")
-                Dim time_hash As String = If(DateDiff(DateInterval.Day, Now, fechacorte) < 0, "'1'", "'0'")
+                Dim time_hash As String = If(DateDiff(DateInterval.Day, Now, fechacorte) > 0, "'1'", "'0'")
                 Dim time_hash_not As String = If(time_hash = "'1'", "'0'", "'1'")
                 lista_val_orig_gestion_vinculado_md.Add("(" & idMto & ",'" & hash & "'," & idUltRev & "," & cantidad & "," & time_hash & "," & time_hash_not & "," & usuarioStr & ",NOW(),'" & idRef & "')")
             End If
@@ -1921,10 +1922,10 @@ DEALLOCATE PREPARE stmt2;"
 
             Dim pares_ids As String = String.Join(",", list_hash_edit_pares)
             If list_hash_edit_pares.Count > 0 Then
-                dt_pares = f.Consulta_datatable("DROP TEMPORARY TABLE IF EXISTS tmp_pares; CREATE TEMPORARY TABLE tmp_pairs (id_isometrico INT, id_material INT, id_referencia INT); INSERT INTO tmp_pairs VALUES " & pares_ids & "; SELECT g.id_mto_gestion, g.hash_iso_material, r.id_revision, g.cantidad, t.id_isometrico, t.id_material, t.id_referencia FROM DodoM_control_materiales_MTO_gestion g JOIN tmp_pairs t ON t.id_isometrico = g.id_isometrico AND t.id_material = g.id_material JOIN gstpr_wm_revision_isometrico r ON r.id_isometrico = g.id_isometrico AND r.f_eliminar IS NULL;")
+                dt_pares = f.Consulta_datatable("DROP TEMPORARY TABLE IF EXISTS tmp_pairs; CREATE TEMPORARY TABLE tmp_pairs (id_isometrico INT, id_material INT, id_referencia INT); INSERT INTO tmp_pairs VALUES " & pares_ids & "; SELECT g.id_mto_gestion, g.hash_iso_material, r.id_revision, g.cantidad, t.id_isometrico, t.id_material, t.id_referencia FROM DodoM_control_materiales_MTO_gestion g JOIN tmp_pairs t ON t.id_isometrico = g.id_isometrico AND t.id_material = g.id_material AND g.id_mto_gestion = (SELECT MAX(g2.id_mto_gestion) FROM DodoM_control_materiales_MTO_gestion g2 WHERE g2.id_isometrico = t.id_isometrico AND g2.id_material = t.id_material) JOIN gstpr_wm_revision_isometrico r ON r.id_isometrico = g.id_isometrico AND r.id_revision = (SELECT MAX(r2.id_revision) FROM gstpr_wm_revision_isometrico r2 WHERE r2.id_isometrico = g.id_isometrico AND r2.f_eliminar IS NULL);")
             End If
 
-            Dim time_hash_nuevos As String = If(DateDiff(DateInterval.Day, Now, fechacorte) < 0, "'1'", "'0'")
+            Dim time_hash_nuevos As String = If(DateDiff(DateInterval.Day, Now, fechacorte) > 0, "'1'", "'0'")
             Dim time_hash_not_nuevos As String = If(time_hash_nuevos = "'1'", "'0'", "'1'")
 
             For Each r In dt_pares.Rows
