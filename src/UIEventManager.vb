@@ -131,7 +131,7 @@ Public Class UIEventManager
     Private Sub EjecutarAcciones(Of T As Control)(diccionario As Dictionary(Of T, List(Of [Delegate])), control As T, sender As Object, e As EventArgs)
         If diccionario.ContainsKey(control) Then
             ' Actions run in the order they were registered. An exception from one action is
-            ' discarded and the next action still runs.
+            ' logged and discarded, and the next action still runs.
             For Each accion In diccionario(control)
                 Try
                     ' EventHandler is invoked directly. Any other delegate type goes through
@@ -142,6 +142,8 @@ Public Class UIEventManager
                         accion.DynamicInvoke(sender, e)
                     End If
                 Catch ex As Exception
+                    Dim causa As Exception = If(TypeOf ex Is Reflection.TargetInvocationException AndAlso ex.InnerException IsNot Nothing, ex.InnerException, ex)
+                    System.Diagnostics.Trace.TraceError(causa.ToString())
                 End Try
             Next
         End If
