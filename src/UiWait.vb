@@ -277,7 +277,6 @@ Public Module UiWait
         SyncLock _sync
             ' Only one source is tracked. A RunAsync started while another runs takes over the
             ' Cancel button.
-            If _cts IsNot Nothing Then _cts.Dispose()
             _cts = cts
             _userCancelled = False
         End SyncLock
@@ -288,7 +287,7 @@ Public Module UiWait
             ' Work that ignores the token and finishes normally after a cancel still ends as
             ' cancelled here.
             cts.Token.ThrowIfCancellationRequested()
-        Catch ex As OperationCanceledException
+        Catch ex As OperationCanceledException When cts.IsCancellationRequested
             SyncLock _sync
                 _userCancelled = True
             End SyncLock

@@ -502,6 +502,16 @@ Public Class Trabajos_J15_J26
             Assert.Contains("sin soldador", celdas)
             Assert.Contains("REM-J18-" & o.Id, celdas)
             Assert.Contains("INF-J18-" & o.Id, celdas)
+            ' Pulsada otra vez antes de que acabe: la segunda espera empieza con la primera aún en
+            ' marcha, y las dos terminan con su Excel.
+            Dim antes = ui.Mensajes.Count
+            ui.EnVentana("Mando consulta 11", Sub(f) f.Close())
+            ui.EnVentana("Mando consulta 11", Sub(f) f.Close())
+            ui.Llamar("DispararMandoConsulta", 11)
+            ui.Llamar("DispararMandoConsulta", 11)
+            Dim nuevos = Function() ui.Mensajes.Skip(antes).Where(Function(m) m.StartsWith("Excel generado") OrElse m.StartsWith("Error")).ToList()
+            Assert.True(ui.Esperar(Function() nuevos().Count >= 2), String.Join(" | ", ui.Mensajes.Skip(antes)))
+            Assert.DoesNotContain(nuevos(), Function(m) m.StartsWith("Error"))
         End Using
     End Sub
 
