@@ -57,17 +57,17 @@ Public Class Ultimo_dia
 
         Dim enviado As Long = 0
         Try
-            Dim SmtpClient As New SmtpClient("mail.solvirel-e.com", 587)
-            Dim mail As New MailMessage()
+            Using SmtpClient As New SmtpClient("mail.solvirel-e.com", 587), mail As New MailMessage()
             Dim separados() As String
             Dim i As Integer
-            ' Every part of the split must be a valid address; a trailing ";" yields an empty part
-            ' and MailAddress throws.
+            ' Every part of the split is trimmed; empty parts are skipped.
             If para.Contains(";") = True Then
                 separados = para.Split(";")
                 For Each correo As String In separados
-                    Dim mail1 As New MailAddress(correo)
-                    mail.[To].Add(mail1)
+                    If correo.Trim() <> "" Then
+                        Dim mail1 As New MailAddress(correo.Trim())
+                        mail.[To].Add(mail1)
+                    End If
                 Next
             Else
                 Dim mail1 As New MailAddress(para)
@@ -99,14 +99,14 @@ Public Class Ultimo_dia
             If adjuntos.Count <> 0 Then
                 For Each adjunto As String In adjuntos
                     ' Paths longer than 254 characters are copied under their file name to a
-                    ' second folder; File.Copy throws if that file already exists.
+                    ' second folder; File.Copy overwrites that file if it already exists.
                     If adjunto.Length > 254 Then
                         Dim cont_arch As Integer = adjunto.Split("\").Count - 1
                         Dim nuevo_arch As String
                         Dim nombre_arch As String
                         nombre_arch = adjunto.Split("\")(cont_arch)
                         nuevo_arch = "C:\FacturacionFiles\" & nombre_arch
-                        File.Copy(adjunto, nuevo_arch)
+                        File.Copy(adjunto, nuevo_arch, True)
                         adjunto = nuevo_arch
                     End If
                     Dim oAttch As New Attachment(adjunto)
@@ -123,12 +123,12 @@ Public Class Ultimo_dia
             SmtpClient.EnableSsl = True
             SmtpClient.Send(mail)
             enviado = 1
-            For Each adjunto As String In adjuntos
-                Dim oAttch As New Attachment(adjunto)
+            For Each oAttch As Attachment In mail.Attachments
                 oAttch.Dispose()
 
             Next
             mail.Attachments.Clear()
+            End Using
         Catch ex As Exception
             MsgBox("Excepcion: " & ex.Message)
             ' Quotes are doubled in the address and subject so the SQL literal stays closed;
