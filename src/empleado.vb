@@ -64,6 +64,7 @@ Public Class Empleado
                                 HAVING f_baja>DATE_FORMAT(DATE_ADD('" & fecha & "', INTERVAL -30 DAY), '%Y-%m-%d') or f_baja IS NULL ORDER BY e.apellidos ASC, e.nombre ASC"
 
 
+        Try
         dr = conector.Consulta(query)
 
         todosEmpleados = New List(Of String)
@@ -80,9 +81,11 @@ Public Class Empleado
 
         dataRRHH.DataSource = table_oficios
 
-        dr.Close()
+        Finally
+        If dr IsNot Nothing Then dr.Close()
 
         conector.CerrarConexion()
+        End Try
 
         Return todosEmpleados
     End Function
@@ -153,6 +156,7 @@ Public Class Empleado
                              ORDER BY nombre_completo ASC"
 
 
+        Try
         dr = conector.Consulta(query)
 
         todosEmpleados = New List(Of String)
@@ -167,9 +171,11 @@ Public Class Empleado
 
         dataRRHH.DataSource = table_oficios
 
-        dr.Close()
+        Finally
+        If dr IsNot Nothing Then dr.Close()
 
         conector.CerrarConexion()
+        End Try
 
         Return todosEmpleados
     End Function
