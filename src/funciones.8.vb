@@ -43,6 +43,7 @@ Partial Public Class Funciones
         height_ = Math.Max(1, height_)
 
         ' Ajustamos la imagen al nuevo tamaño
+        final.Dispose()
         final = New Bitmap(width_, height_)
         Using g As Graphics = Graphics.FromImage(final)
             ' Establecemos la calidad, preferimos velocidad
@@ -55,19 +56,20 @@ Partial Public Class Funciones
             ' Dibujamos el texto
             Select Case color_texto
                 Case 0
-                    g.DrawString(cad, font_, New SolidBrush(Color.Black), 0, 0)
+                    g.DrawString(cad, font_, Brushes.Black, 0, 0)
                 Case 10
-                    g.DrawString(cad, font_, New SolidBrush(Color.CornflowerBlue), 0, 0)
+                    g.DrawString(cad, font_, Brushes.CornflowerBlue, 0, 0)
                 Case 20
-                    g.DrawString(cad, font_, New SolidBrush(Color.Goldenrod), 0, 0)
+                    g.DrawString(cad, font_, Brushes.Goldenrod, 0, 0)
                 Case 30
-                    g.DrawString(cad, font_, New SolidBrush(Color.DarkGreen), 0, 0)
+                    g.DrawString(cad, font_, Brushes.DarkGreen, 0, 0)
                 Case 40
-                    g.DrawString(cad, font_, New SolidBrush(Color.IndianRed), 0, 0)
+                    g.DrawString(cad, font_, Brushes.IndianRed, 0, 0)
             End Select
             ' Forzamos al buffer a escribir
             g.Flush()
         End Using
+        font_.Dispose()
         Return final
     End Function
 
@@ -249,6 +251,7 @@ FROM datos as d;"
         Dim dtg As New DataGridView
 
         dtg.Name = nombre
+        dtg.Tag = tag
         dtg.AllowUserToAddRows = True
         dtg.AllowUserToDeleteRows = True
         dtg.AllowUserToOrderColumns = False
@@ -326,8 +329,9 @@ FROM datos as d;"
     Public Function crear_datagridview_para_expandir(ByVal dt As DataTable, ByVal nombre As String, ByVal formato As Integer, tag As Integer) As DataGridView
         ' This adds the column to the caller's table itself. Passing the same table twice throws
         ' because the column already exists.
-        dt.Columns.Add("TipoFila", GetType(String))
-        dt.Columns("TipoFila").DefaultValue = "main"
+        Dim col_tipo_fila As New DataColumn("TipoFila", GetType(String))
+        col_tipo_fila.DefaultValue = "main"
+        dt.Columns.Add(col_tipo_fila)
         Dim bindingsource1 As New BindingSource
 
         ' The grid binds to a copy, so rows added to the grid do not reach the caller's table.
