@@ -200,9 +200,8 @@ Partial Public Class importacion_datos_cliente
                     row("valor_fichero") = "val=" & valorFichero
                     row("valor_bbdd") = "val=" & valorBD
                     ' Only a blank database value facing a non-blank file value is offered to
-                    ' the user. Every other difference is excluded without calling
-                    ' RestaurarDecisionRevisionDmlFase2, so an earlier EXCEL choice for that
-                    ' id_revision is not carried over when the review is rebuilt.
+                    ' the user. Every other difference is excluded by default, but an earlier
+                    ' explicit EXCEL choice (DECIDIDO) for that id_revision is restored when the review is rebuilt.
                     If EsValorHuecoImportacion(valorBD) AndAlso Not EsValorHuecoImportacion(valorFichero) Then
                         row("sugerencia") = "GANA_EXCEL"
                         row("motivo_sugerencia") = "Hueco en BD; WDUMP aporta valor (incremental)"
@@ -216,6 +215,13 @@ Partial Public Class importacion_datos_cliente
                             "BD manda: valor en BD distinto de WDUMP (no entra al lote salvo GANA_EXCEL explícito)"
                         row("sql_solucion") =
                             "-- EXCLUIDO (GANA_BD): " & ConstruirSqlPreviewColumnaDml(op, columna)
+                        Dim anterior As DataRow = Nothing
+                        If previasPorRevision.TryGetValue(idRev, anterior) AndAlso String.Equals(Convert.ToString(anterior("estado"), CultureInfo.InvariantCulture),
+                                "DECIDIDO", StringComparison.OrdinalIgnoreCase) Then
+                            RestaurarDecisionRevisionDmlFase2(row, previasPorRevision, idRev)
+                            row("sugerencia") = "GANA_EXCEL"
+                            row("sql_solucion") = ConstruirSqlPreviewColumnaDml(op, columna)
+                        End If
                     End If
                     revisionDml.Rows.Add(row)
                 Next

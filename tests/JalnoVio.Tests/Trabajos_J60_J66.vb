@@ -461,6 +461,18 @@ Public Class Trabajos_J60_J66
             Dim auditoria = imp.AuditarClavesBdVsFichero(id2, Nothing, True, True, 5000)
             Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
             Assert.NotNull(auditoria)
+            ' Fecha en BD distinta de la del fichero (gana BD): el operador elige «Excel» en la revisión de fase 2,
+            ' la revisión se reconstruye con sus decisiones y el UPDATE sigue en el plan.
+            Dim id5 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;07-Mar-2025")
+            Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(id5, False, Nothing, Nothing), imp.UltimoError)
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing)), "Ok")))
+            Dim planes5 = CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion))
+            Dim rev5 = imp.ListarRevisionDmlFase2DesdePlanes(id5, planes5, Nothing)
+            Assert.True(imp.GuardarDecisionRevisionDmlFase2(rev5, CStr(rev5.Select("columna_destino = 'fecha_soldado'")(0)("id_revision")), "EXCEL"))
+            rev5 = imp.ListarRevisionDmlFase2DesdePlanes(id5, planes5, rev5)
+            imp.AplicarDecisionesRevisionDmlFase2EnPlanes(planes5, rev5)
+            Assert.True(imp.EjecutarPlanesImportacionDml(planes5, Nothing, Nothing, Nothing, id5), imp.UltimoError)
+            Assert.Equal("2025-03-07", FechaSoldado(idAsunto, "W1"))
             ' W1 sin fecha en BD y un WDUMP que la trae, decidido «gana BD»: la revisión de fase 2 no lista ese UPDATE.
             Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_soldado = NULL WHERE id_union = @p0", CInt(conf("id_union")))
             Dim id3 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;09-Mar-2025")
