@@ -25,9 +25,12 @@ Partial Public Class importacion_datos_cliente
     End Function
 
 
+    Private _codigoAsuntoNombresFallido As Boolean
+
     ''' <summary>Código legible del asunto (columna asunto) para nombres de tablas de control (sin tocar nombres reales).</summary>
     Private Function ObtenerCodigoAsuntoParaNombres(Optional trans As MySqlTransaction = Nothing) As String
         Dim resultado As String = ""
+        _codigoAsuntoNombresFallido = False
         Try
             _cnx.AbrirConexion(True)
             Dim sql As String = "SELECT `asunto` FROM `asuntos` WHERE `id_asunto` = @a LIMIT 1"
@@ -39,8 +42,9 @@ Partial Public Class importacion_datos_cliente
                 End If
             End Using
         Catch
-            ' Any error gives "", which makes the caller use the numeric id instead.
+            ' Any error gives "" and marks the lookup as failed for the caller.
             resultado = ""
+            _codigoAsuntoNombresFallido = True
         End Try
         Return resultado
     End Function
@@ -308,9 +312,12 @@ Partial Public Class importacion_datos_cliente
         tablaCsv = ""
         tablaIds = ""
         Dim nombreBase As String = SanearNombreTablaControlImportacion(ObtenerCodigoAsuntoParaNombres(trans))
+        If _codigoAsuntoNombresFallido Then
+            UltimoError = "No se pudo leer asuntos.asunto para nombres de tablas de control."
+            Return False
+        End If
         If String.IsNullOrWhiteSpace(nombreBase) Then
-            ' Falls back to the numeric id_asunto when the asunto code is empty, missing or failed
-            ' to load.
+            ' Falls back to the numeric id_asunto when the asunto code is empty or missing.
             nombreBase = SanearNombreTablaControlImportacion(_asunto.ToString(System.Globalization.CultureInfo.InvariantCulture))
             If String.IsNullOrWhiteSpace(nombreBase) Then
                 UltimoError = "No se pudo resolver el nombre base para tablas de control desde asuntos.asunto."
@@ -325,7 +332,7 @@ Partial Public Class importacion_datos_cliente
 
     ''' <summary>
     ''' If the names cannot be resolved, both tables fall back to the legacy LorneRel names. The
-    ''' flag is set either way, so the lookup does not repeat on later calls.
+    ''' flag is set unless reading the asunto code failed, so the lookup does not repeat on later calls.
     ''' </summary>
     Private Sub InicializarCacheTablasControl(Optional trans As MySqlTransaction = Nothing)
         If _tablasControlCacheInicializada Then Return
@@ -340,7 +347,7 @@ Partial Public Class importacion_datos_cliente
             _tablaControlCsvCache = TablaDesgloseLegacy
             _tablaControlIdsCache = TablaDesgloseValoresLegacy
         End If
-        _tablasControlCacheInicializada = True
+        _tablasControlCacheInicializada = Not _codigoAsuntoNombresFallido
     End Sub
 
     ''' <summary>

@@ -448,12 +448,14 @@ Partial Public Class importacion_datos_cliente
     ''' <summary>
     ''' For example, if the sanitized base is "abc" and codTipo is " SDUMP ", the tables are
     ''' DodoM_import_abc_sdump_csv and DodoM_import_abc_sdump_ids. When the case code yields no
-    ''' base, the numeric _asunto is used instead. Returns False only if both fail.
+    ''' base, the numeric _asunto is used instead. Returns False if reading the case code fails or
+    ''' both yield no base.
     ''' </summary>
     Private Function ObtenerNombresTablasControlImportacionPorCodTipo(ByVal codTipo As String, ByRef tablaCsv As String, ByRef tablaIds As String, Optional ByVal trans As MySqlTransaction = Nothing) As Boolean
         tablaCsv = ""
         tablaIds = ""
         Dim tablaBase As String = SanearNombreTablaControlImportacion(ObtenerCodigoAsuntoParaNombres(trans))
+        If _codigoAsuntoNombresFallido Then Return False
         If String.IsNullOrWhiteSpace(tablaBase) Then
             tablaBase = SanearNombreTablaControlImportacion(_asunto.ToString(CultureInfo.InvariantCulture))
             If String.IsNullOrWhiteSpace(tablaBase) Then
