@@ -144,15 +144,25 @@ Partial Public Class importacion_datos_cliente
     ''' </summary>
     Private Function CargarColumnasTablaCsvDesdeDiccionario(trans As MySqlTransaction,
                                                             Optional ByVal tablaCsvObjetivo As String = Nothing) As List(Of String)
+        Return CargarColumnasTablaCsvDesdeDiccionario(trans, tablaCsvObjetivo, True)
+    End Function
+
+    ''' <summary>
+    ''' Como la sobrecarga anterior; con <paramref name="filtrarPorTablaExistente"/> = False
+    ''' devuelve todas las columnas del diccionario aunque la tabla de carga ya exista.
+    ''' </summary>
+    Private Function CargarColumnasTablaCsvDesdeDiccionario(trans As MySqlTransaction,
+                                                            tablaCsvObjetivo As String,
+                                                            filtrarPorTablaExistente As Boolean) As List(Of String)
         Dim lst As New List(Of String)
         Dim vistos As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim esquema = EsquemaActual()
         ' With no target given, the default load table TablaDesglose is used.
         Dim tablaCsv As String = If(String.IsNullOrWhiteSpace(tablaCsvObjetivo), TablaDesglose, tablaCsvObjetivo.Trim())
         Dim columnasFisicas = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        ' If the schema is empty or the load table does not exist yet, columnasFisicas stays
-        ' empty. Then no filter applies and every dictionary column is returned.
-        If Not String.IsNullOrEmpty(esquema) AndAlso ExisteTabla(esquema, tablaCsv, trans) Then
+        ' If filtering is off, the schema is empty or the load table does not exist yet,
+        ' columnasFisicas stays empty. Then no filter applies and every dictionary column is returned.
+        If filtrarPorTablaExistente AndAlso Not String.IsNullOrEmpty(esquema) AndAlso ExisteTabla(esquema, tablaCsv, trans) Then
             Using c = CrearComando("SELECT COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = @s AND TABLE_NAME = @t", trans)
                 c.Parameters.AddWithValue("@s", esquema)
                 c.Parameters.AddWithValue("@t", tablaCsv)
@@ -182,8 +192,8 @@ Partial Public Class importacion_datos_cliente
                     Dim sanitized = SanearNombreColumnaMysql(nom)
                     If sanitized.Length = 0 OrElse Not EsIdentificadorSqlSeguro(sanitized) Then Continue While
                     If vistos.Contains(sanitized) Then Continue While
-                    ' When the load table exists, only names already present in it pass. Callers
-                    ' therefore get the intersection of dictionary and table, never a new column.
+                    ' When filtering applies and the load table exists, only names already present
+                    ' in it pass.
                     If columnasFisicas.Count > 0 AndAlso Not columnasFisicas.Contains(sanitized) Then Continue While
                     vistos.Add(sanitized)
                     lst.Add(sanitized)
@@ -240,9 +250,8 @@ Partial Public Class importacion_datos_cliente
         Try
             Dim plus As New List(Of String)
 
-            ' For a new table this is the full dictionary header list. For an existing one it is
-            ' filtered to columns already present.
-            Dim colsCsv = CargarColumnasTablaCsvDesdeDiccionario(trans, tablaDesg)
+            ' This is the full dictionary header list, for a new table and for an existing one.
+            Dim colsCsv = CargarColumnasTablaCsvDesdeDiccionario(trans, tablaDesg, False)
 
             ' ===========================================================
             ' TABLA DE CARGA PRINCIPAL  (1 por asunto)

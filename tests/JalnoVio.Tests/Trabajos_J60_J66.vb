@@ -406,6 +406,11 @@ Public Class Trabajos_J60_J66
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
             AplicarFase2(frm, imp, idFichero)
+            ' El diccionario gana la fecha «Bolt Date» con la tabla de carga ya creada; el WDUMP siguiente no la trae.
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_fecha, tipo_dato, formato, " &
+                        "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, tabla_destino, col_dt_lectura, col_dt_id_aux1, col_or_id_aux1) " &
+                        "VALUES ('Bolt Date', @p0, 1, 1, 1, 'FECHA', 'dd-MMM-yyyy', 'gstpr_wm_datos_produccion_union', 'fecha_apriete', 'fecha_apriete', " &
+                        "'fecha_apriete', 'gstpr_wm_datos_produccion_union', 'fecha_apriete', 'id_union', 'id_union')", AsuntoPrueba)
             ' Unión soldada el 5 de marzo, con día y mes de una cifra (día antes que mes).
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-2;SP01;W4;BW;2;5/3/2025"))
             ' «1b. (Opcional) Excel WDUMP»: la hoja WDUMP del libro pasa por la misma fase 1.
