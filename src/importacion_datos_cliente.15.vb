@@ -495,7 +495,7 @@ Partial Public Class importacion_datos_cliente
                     sb.Append(", ").Append(asuntoTxt)
                 End If
                 sb.Append(", 1000, NOW() FROM (")
-                sb.Append("SELECT DISTINCT TRIM(CAST(o.`").Append(campo).Append("` AS CHAR)) AS `valor_lectura`, o.`").Append(ColValoresIdDesgloseCsv).Append("` FROM `").Append(tablaCsv).Append("` o ")
+                sb.Append("SELECT DISTINCT TRIM(CAST(o.`").Append(campo).Append("` AS CHAR)) AS `valor_lectura` FROM `").Append(tablaCsv).Append("` o ")
                 sb.Append("WHERE o.`").Append(ColDesgloseIdFichero).Append("` = ").Append(idFichero.ToString(CultureInfo.InvariantCulture))
                 sb.Append(" AND o.`").Append(campo).Append("` IS NOT NULL AND o.`").Append(campo).Append("` <> ''").Append(filtroNumerico).Append(filtroConflictos)
                 sb.Append(") x ")

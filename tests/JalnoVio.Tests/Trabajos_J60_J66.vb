@@ -413,6 +413,12 @@ Public Class Trabajos_J60_J66
                         "'fecha_apriete', 'gstpr_wm_datos_produccion_union', 'fecha_apriete', 'id_union', 'id_union')", AsuntoPrueba)
             ' Unión soldada el 5 de marzo, con día y mes de una cifra (día antes que mes).
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-2;SP01;W4;BW;2;5/3/2025"))
+            ' Informe END (catálogo sin auxiliar, sin clave única en el maestro): dos filas con el mismo informe crean un solo maestro.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'RX-J60'", AsuntoPrueba)
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_principal, orden_resolucion, tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids) " &
+                        "VALUES ('NDT Report', @p0, 1, 1, 0, 4, 'gstpr_wm_end_informes', 'cod_end_informe', 'id_end_informe', 'id_end_informe')", AsuntoPrueba)
+            AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump & ";NDT Report", "J60-ISO-2;SP01;W5;BW;2;;RX-J60", "J60-ISO-2;SP01;W6;BW;2;;RX-J60"))
+            Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'RX-J60'", AsuntoPrueba)))
             ' «1b. (Opcional) Excel WDUMP»: la hoja WDUMP del libro pasa por la misma fase 1.
             Dim xlsx = Path.Combine(Path.GetTempPath(), "j60_" & Guid.NewGuid().ToString("N") & ".xlsx")
             EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W3", "BW", "2", "02-Mar-2025"}})
