@@ -431,8 +431,7 @@ Partial Public Class importacion_datos_cliente
 
         Dim hacerCasamiento As Boolean = Not (segmento = ControlIdsSegmentoEjecucion.SoloInsertMaestros)
         Dim hacerInsert As Boolean = Not (segmento = ControlIdsSegmentoEjecucion.SoloCasamiento)
-        ' The conflict filter is built only when inserting and the caller gave none. Step 1 never
-        ' applies it.
+        ' The conflict filter is built only when inserting and the caller gave none.
         If String.IsNullOrWhiteSpace(filtroConflictos) Then
             If hacerInsert Then
                 filtroConflictos = ConstruirFiltroSqlControlIdsRespetandoConflictos(idFichero, "o")
@@ -474,7 +473,7 @@ Partial Public Class importacion_datos_cliente
         If hacerCasamiento Then
             sb.Append("UPDATE `").Append(tablaIds).Append("` d INNER JOIN `").Append(tablaCsv).Append("` o ON o.`").Append(ColValoresIdDesgloseCsv).Append("` = d.`").Append(ColValoresIdDesgloseCsv).Append("` AND o.`").Append(ColDesgloseIdFichero).Append("` = ").Append(idFichero.ToString(CultureInfo.InvariantCulture)).Append(" AND d.`").Append(idColS).Append("` IS NULL ")
             sb.Append("INNER JOIN `").Append(s.TablaOrigen).Append("` m ON ").Append(filtroAsuntoM).Append(cmpM).Append(filtroEliminarMaestro).Append(" ")
-            sb.Append("SET d.`").Append(idColS).Append("` = m.`").Append(s.ColOrId).Append("` WHERE o.`").Append(campo).Append("` IS NOT NULL AND o.`").Append(campo).Append("` <> ''").Append(filtroNumerico).Append(";")
+            sb.Append("SET d.`").Append(idColS).Append("` = m.`").Append(s.ColOrId).Append("` WHERE o.`").Append(campo).Append("` IS NOT NULL AND o.`").Append(campo).Append("` <> ''").Append(filtroNumerico).Append(filtroConflictos).Append(";")
             sb.AppendLine().AppendLine()
         End If
 

@@ -281,7 +281,7 @@ Partial Public Class importacion_datos_cliente
                     sb.Append("-- Fecha (is_fecha=1) convertir texto plano a DATE en ids").AppendLine()
                     sb.Append("UPDATE `").Append(tablaIds).Append("` d INNER JOIN `").Append(tablaCsv).Append("` o ON o.`").Append(ColValoresIdDesgloseCsv).Append("` = d.`").Append(ColValoresIdDesgloseCsv).Append("` AND o.`").Append(ColDesgloseIdFichero).Append("` = ").Append(idFichero.ToString(Globalization.CultureInfo.InvariantCulture)).Append(" AND d.`").Append(colOrIdTablaIdsActual).Append("` IS NULL ")
                     sb.Append("SET d.`").Append(colOrIdTablaIdsActual).Append("` = ").Append(exprFechaSql).Append(" ")
-                    sb.Append("WHERE o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` IS NOT NULL AND o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` <> '';")
+                    sb.Append("WHERE o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` IS NOT NULL AND o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` <> ''").Append(filtroRevisionCancelada).Append(";")
                     sb.AppendLine().AppendLine()
                 End If
                 Continue For
@@ -317,7 +317,7 @@ Partial Public Class importacion_datos_cliente
                 ' reruns.
                 sb.Append("UPDATE `").Append(tablaIds).Append("` d INNER JOIN `").Append(tablaCsv).Append("` o ON o.`").Append(ColValoresIdDesgloseCsv).Append("` = d.`").Append(ColValoresIdDesgloseCsv).Append("` AND o.`").Append(ColDesgloseIdFichero).Append("` = ").Append(idFichero.ToString(Globalization.CultureInfo.InvariantCulture)).Append(" AND d.`").Append(colOrIdTablaIdsActual).Append("` IS NULL ")
                 sb.Append("INNER JOIN `").Append(fila.TablaOrigen).Append("` m ON m.`").Append(colAuxSecundarioActual).Append("` = ").Append(colOrIdAuxTablaIds).Append(filtroMaestro).Append(" AND ").Append(condMaestro).Append(" ")
-                sb.Append("SET d.`").Append(colOrIdTablaIdsActual).Append("` = m.`").Append(fila.ColOrId).Append("` WHERE o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` IS NOT NULL AND o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` <> ''").Append(filtroExistenciaAux).Append(";").AppendLine().AppendLine()
+                sb.Append("SET d.`").Append(colOrIdTablaIdsActual).Append("` = m.`").Append(fila.ColOrId).Append("` WHERE o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` IS NOT NULL AND o.`").Append(SanearNombreColumnaMysql(fila.Campo)).Append("` <> ''").Append(filtroExistenciaAux).Append(filtroRevisionCancelada).Append(";").AppendLine().AppendLine()
             End If
 
             If incluirCasamiento Then
