@@ -275,9 +275,9 @@ Partial Public Class importacion_datos_cliente
         If tabla.Length = 0 OrElse campoLectura.Length = 0 Then Return ""
         If Not EsIdentificadorSqlSeguro(tabla) OrElse Not EsIdentificadorSqlSeguro(campoLectura) Then Return ""
 
-        ' Single quotes are doubled to build the literal, e.g. 10'X becomes '10''X'. A null value
-        ' becomes ''.
-        Dim valorSql = "'" & If(valorClave, "").Replace("'", "''") & "'"
+        ' Backslashes and single quotes are doubled to build the literal, e.g. 10'X becomes
+        ' '10''X'. A null value becomes ''.
+        Dim valorSql = "'" & If(valorClave, "").Replace("\", "\\").Replace("'", "''") & "'"
         Dim campoFiltro = If(cfg.FiltroCampo1, "").Trim()
         Dim origenFiltro = If(cfg.FiltroRefCampo, "").Trim()
 

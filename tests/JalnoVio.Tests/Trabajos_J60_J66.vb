@@ -484,6 +484,14 @@ Public Class Trabajos_J60_J66
             imp.AplicarDecisionesRevisionDmlFase2EnPlanes(planes5, rev5)
             Assert.True(imp.EjecutarPlanesImportacionDml(planes5, Nothing, Nothing, Nothing, id5), imp.UltimoError)
             Assert.Equal("2025-03-07", FechaSoldado(idAsunto, "W1"))
+            ' Un ISO con barra invertida solo en el fichero: el INSERT sugerido, ejecutado en MariaDB, guarda el código tal cual.
+            Dim idBarra = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO\9;SP01;W1;BW;2;")
+            Dim sugerida = imp.AuditarClavesBdVsFichero(idBarra, Nothing, False, True, 5000).Rows.Cast(Of DataRow)().
+                First(Function(r) CStr(r("valor_clave")) = "J61-ISO\9" AndAlso CStr(r("tabla_destino")) = "gstpr_wm_isometricos")
+            Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")
+            Bd.Ejecutar(CStr(sugerida("sql_insert_valor_nuevo")))
+            Assert.Equal("J61-ISO\9", CStr(Bd.Escalar("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")))
+            Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")
             ' W1 sin fecha en BD y un WDUMP que la trae, decidido «gana BD»: la revisión de fase 2 no lista ese UPDATE.
             Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_soldado = NULL WHERE id_union = @p0", CInt(conf("id_union")))
             Dim id3 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;09-Mar-2025")
