@@ -184,6 +184,11 @@ Partial Public Class importacion_datos_cliente
                         End Using
                     End Using
                 Catch
+                    ' A block that cannot be read would leave existing targets out of the index, so
+                    ' the index is returned empty and lookups report that it cannot answer.
+                    If log IsNot Nothing Then log.Invoke("Fase 2: índice lookup masivo descartado por error de lectura en `" & grupo.TablaDestino & "`.")
+                    indice.Clear()
+                    Return indice
                 End Try
             Next
         Next
