@@ -386,7 +386,7 @@ Partial Public Class importacion_datos_cliente
                 & " | tabla=" & op.TablaDestino _
                 & " | columna_clave=" & op.ColumnaClaveTabla _
                 & " | linea=" & op.NumLineaFichero.ToString(CultureInfo.InvariantCulture)
-            op.Comentario = TruncarTextoDebug(m, EsperaMsReintentoBloqueoSincronizarControlCsv)
+            op.Comentario = TruncarTextoDebug(m, 1800)
             If String.IsNullOrWhiteSpace(UltimoError) Then
                 UltimoError = op.Comentario
             End If
@@ -447,7 +447,7 @@ Partial Public Class importacion_datos_cliente
                 resultado = (res IsNot Nothing AndAlso res IsNot DBNull.Value)
             End Using
         Catch
-            resultado = False
+            Return False
         End Try
         ' Stored even when false, so tables without the column are not queried again either.
         _tablaTieneFeliminarCache(tabla) = resultado

@@ -177,7 +177,6 @@ Partial Public Class importacion_datos_cliente
                 Return tipo
             End Using
         Catch
-            _tipoDatoColumnaDestinoCache(claveCache) = ""
             Return ""
         End Try
     End Function
