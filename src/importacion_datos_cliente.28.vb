@@ -225,12 +225,12 @@ Partial Public Class importacion_datos_cliente
         sql.Append("AND `").Append(ColCatalogoIdEtapaDestino).Append("` IS NOT NULL ")
         ' A NULL orden_resolucion sorts as 999, after explicitly ordered rows up to 998; ties are
         ' broken by campo.
-        sql.Append("ORDER BY IFNULL(`").Append(ColCatalogoOrdenResolucion).Append("`, 999), `campo`")
+        Dim ordenSql As String = "ORDER BY IFNULL(`" & ColCatalogoOrdenResolucion & "`, 999), `campo`"
 
         Using cmd As MySqlCommand = CrearComando(sql.ToString(), trans)
             cmd.Parameters.AddWithValue("@a", _asunto)
             cmd.Parameters.AddWithValue("@modo", ModoDmlFechaEtapa)
-            cmd.CommandText &= SqlFiltroDiccionarioTipoFichero(cmd, trans)
+            cmd.CommandText &= SqlFiltroDiccionarioTipoFichero(cmd, trans) & " " & ordenSql
             Using dr As MySqlDataReader = cmd.ExecuteReader()
                 While dr.Read()
                     Dim fila As New FilaDiccionarioFechaEtapa With {

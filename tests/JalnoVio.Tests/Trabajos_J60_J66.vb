@@ -427,6 +427,10 @@ Public Class Trabajos_J60_J66
             Assert.Equal("W3", CStr(Bd.Escalar("SELECT Weld_No FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
             ' SDUMP (combo en SDUMP): la fecha ERECTED del spool llega a sus fechas de etapa.
             imp.CodTipoFicheroImportacion = "SDUMP"
+            ' Una fila FECHA_ETAPA del diccionario WDUMP con el mismo campo no se aplica al SDUMP.
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, modo_dml, tabla_destino, col_dt_id, " &
+                        "col_dt_id_aux1, col_dt_id_aux2, id_etapa_destino) VALUES ('ERECTED', @p0, 1, 1, 'FECHA_ETAPA', 'DodoM_tramos_fechas_datos', " &
+                        "'f_etapa', 'id_tramo', 'id_etapa_produccion', 16)", AsuntoPrueba)
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, "ISO Number;Spool No.;ERECTED", "J60-ISO-1;SP01;10-Mar-2025"))
         End Using
         ' Isométrica, spool y uniones creados desde el fichero, y la fecha de soldadura escrita por el DML.
@@ -436,6 +440,8 @@ Public Class Trabajos_J60_J66
         Assert.Equal("2025-03-05", FechaSoldado(AsuntoPrueba, "W4"))
         Assert.Equal("2025-03-10", CStr(Bd.Escalar("SELECT DATE_FORMAT(f.f_etapa, '%Y-%m-%d') FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
             "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 15 AND f.f_eliminar IS NULL", AsuntoPrueba)))
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
+            "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 16", AsuntoPrueba)))
     End Sub
 
     <Fact>
