@@ -354,7 +354,7 @@ Partial Public Class importacion_datos_cliente
         End If
 
         Dim omitidas As Integer = 0
-        Dim operacionesDml = ConsolidarOperacionesEjecutablesParaDml(planes, omitidas)
+        Dim operacionesDml = EjecutarReanudandoAutoCierreSiFalla(Function() ConsolidarOperacionesEjecutablesParaDml(planes, omitidas), autoClosePaused)
         Dim totalFilas As Integer = operacionesDml.Count
         Dim filasEjecutadas As Integer = 0
         ' Timestamps are in ticks of 100 ns, so the 2000000L gap below is 0.2 seconds between
@@ -385,30 +385,39 @@ Partial Public Class importacion_datos_cliente
         ' With no operations no transaction is opened. The sync steps and extras reuse the
         ' external transaction only if it still has a connection, otherwise they get Nothing.
         If totalFilas = 0 Then
-            Dim hookInicialTransaccionExternaSinDml As MySqlTransaction = Nothing
-            If externalTrans IsNot Nothing AndAlso externalTrans.Connection IsNot Nothing Then
-                hookInicialTransaccionExternaSinDml = externalTrans
-            End If
             Try
-                AsegurarEstadosInicialesImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
-            Catch ex As Exception
-                If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar estados iniciales al final de fase 2: " & ex.Message)
+                Dim hookInicialTransaccionExternaSinDml As MySqlTransaction = Nothing
+                If externalTrans IsNot Nothing AndAlso externalTrans.Connection IsNot Nothing Then
+                    hookInicialTransaccionExternaSinDml = externalTrans
+                End If
+                Try
+                    AsegurarEstadosInicialesImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
+                Catch ex As Exception
+                    If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar estados iniciales al final de fase 2: " & ex.Message)
+                End Try
+                Try
+                    AsegurarCaracteristicasGeneralesImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
+                Catch ex As Exception
+                    If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar características generales al final de fase 2: " & ex.Message)
+                End Try
+                Try
+                    AsegurarProduccionUnionImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
+                Catch ex As Exception
+                    If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar producción de uniones al final de fase 2: " & ex.Message)
+                End Try
+                If Not EjecutarExtrasFase2PostDml(idFicheroDml, hookInicialTransaccionExternaSinDml, log) Then
+                    Return False
+                End If
+                If log IsNot Nothing Then log.Invoke("Fase 2: ejecución DML finalizada correctamente.")
+                Return True
+            Finally
+                If autoClosePaused Then
+                    Try
+                        _cnx.ReanudarAutoCierreConexion()
+                    Catch
+                    End Try
+                End If
             End Try
-            Try
-                AsegurarCaracteristicasGeneralesImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
-            Catch ex As Exception
-                If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar características generales al final de fase 2: " & ex.Message)
-            End Try
-            Try
-                AsegurarProduccionUnionImportadorPorAsunto(hookInicialTransaccionExternaSinDml, log)
-            Catch ex As Exception
-                If log IsNot Nothing Then log.Invoke("WARNING: no se pudo sincronizar producción de uniones al final de fase 2: " & ex.Message)
-            End Try
-            If Not EjecutarExtrasFase2PostDml(idFicheroDml, hookInicialTransaccionExternaSinDml, log) Then
-                Return False
-            End If
-            If log IsNot Nothing Then log.Invoke("Fase 2: ejecución DML finalizada correctamente.")
-            Return True
         End If
 
         Dim tx As MySqlTransaction = externalTrans
@@ -418,7 +427,7 @@ Partial Public Class importacion_datos_cliente
         Dim externaSinConexion As Boolean = (externalTrans IsNot Nothing AndAlso externalTrans.Connection Is Nothing)
         If externaSinConexion AndAlso log IsNot Nothing Then log.Invoke("WARNING: transacción externa no válida (sin conexión asociada). Se crea una transacción local.")
         If crearTransaccionLocal OrElse externaSinConexion Then
-            tx = IniciarTransaccionServicioLocal()
+            tx = EjecutarReanudandoAutoCierreSiFalla(Function() IniciarTransaccionServicioLocal(), autoClosePaused)
             crearTransaccionLocal = True
         End If
 
@@ -541,6 +550,20 @@ Partial Public Class importacion_datos_cliente
                 Catch
                 End Try
             End If
+        End Try
+    End Function
+
+    Private Function EjecutarReanudandoAutoCierreSiFalla(Of T)(accion As Func(Of T), autoClosePaused As Boolean) As T
+        Try
+            Return accion()
+        Catch
+            If autoClosePaused Then
+                Try
+                    _cnx.ReanudarAutoCierreConexion()
+                Catch
+                End Try
+            End If
+            Throw
         End Try
     End Function
 

@@ -509,6 +509,9 @@ Public Class Trabajos_J60_J66
             Dim lista As DataTable = Nothing
             imp.DetectarActualizarDiferenciasPreInsert(id3, 0, lista, Nothing, "", CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)))
             Assert.Equal(0, imp.ContarRevisionDmlFase2Pendiente(lista))
+            ' «2. Aplicar» sin operaciones DML: la conexión vuelve a cerrarse sola por inactividad.
+            Assert.True(imp.EjecutarPlanesImportacionDml(CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)), Nothing, Nothing, Nothing, id3), imp.UltimoError)
+            Assert.Equal(0, CInt(Valor(Valor(imp, "_cnx"), "_profundidadSuspensionAutoCierre")))
             Dim revision As String = ""
             Using New Dialogos(New List(Of String), DialogResult.OK, Function(f)
                                                                          revision = CType(Valor(f, "lblEstado"), Label).Text
