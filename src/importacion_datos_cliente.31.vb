@@ -37,8 +37,8 @@ Partial Public Class importacion_datos_cliente
                 If op.Tipo <> LorneRelTipoOperacionDml.Insert AndAlso op.Tipo <> LorneRelTipoOperacionDml.Update Then Continue For
                 If String.IsNullOrWhiteSpace(op.TablaDestino) OrElse Not EsIdentificadorSqlSeguro(op.TablaDestino) Then Continue For
                 If EsOperacionFechaEtapaExcluidaDelPlanDml(op) Then Continue For
-                ' Inserts into the master control table are dropped only here. The SQL preview and
-                ' the count methods keep them.
+                ' Inserts into the master control table are dropped here and in
+                ' ObtenerConteosOperacionesPreview. The SQL preview and ContarOperacionesEnPlanes keep them.
                 If (op.Tipo = LorneRelTipoOperacionDml.Insert AndAlso EsTablaMaestroControlIdsImportacion(op.TablaDestino)) Then Continue For
                 crudo.Add(op)
             Next
@@ -293,9 +293,9 @@ Partial Public Class importacion_datos_cliente
 
         Dim txt As String = Convert.ToString(valor, CultureInfo.InvariantCulture)
         If txt Is Nothing Then Return "NULL"
-        ' Single quotes are doubled. Other values go through Convert.ToString with the invariant
-        ' culture.
-        Return "'" & txt.Replace("'", "''") & "'"
+        ' Backslashes and single quotes are doubled. Other values go through Convert.ToString with
+        ' the invariant culture.
+        Return "'" & txt.Replace("\", "\\").Replace("'", "''") & "'"
     End Function
 
     ''' <summary>
@@ -397,10 +397,11 @@ Partial Public Class importacion_datos_cliente
             If plan Is Nothing OrElse plan.Operaciones Is Nothing Then Continue For
             For Each op As LorneRelOperacionDmlPropuesta In plan.Operaciones
                 If op Is Nothing Then Continue For
-                ' Fecha etapa operations are not filtered here, unlike in the preview and the
-                ' consolidation.
+                ' Filtered with the same criteria as the consolidation.
                 If op.Tipo <> LorneRelTipoOperacionDml.Insert AndAlso op.Tipo <> LorneRelTipoOperacionDml.Update Then Continue For
                 If String.IsNullOrWhiteSpace(op.TablaDestino) OrElse Not EsIdentificadorSqlSeguro(op.TablaDestino) Then Continue For
+                If EsOperacionFechaEtapaExcluidaDelPlanDml(op) Then Continue For
+                If (op.Tipo = LorneRelTipoOperacionDml.Insert AndAlso EsTablaMaestroControlIdsImportacion(op.TablaDestino)) Then Continue For
 
                 totalEjecutable += 1
                 ' Only the first operation with each key adds to the consolidated total, which
