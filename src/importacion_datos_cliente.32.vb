@@ -176,8 +176,8 @@ Partial Public Class importacion_datos_cliente
     End Function
 
     ''' <summary>
-    ''' Returns an empty dictionary for no row, invalid input or any query error. Callers cannot
-    ''' tell these cases apart.
+    ''' Returns an empty dictionary for no row, invalid input or any query error. A query error
+    ''' also sets UltimoError.
     ''' </summary>
     Private Function LeerFilaDestinoParaConflicto(op As LorneRelOperacionDmlPropuesta, colFecha As String, trans As MySqlTransaction, Optional omitirValidacionColumnas As Boolean = False, Optional cnExterna As MySqlConnection = Nothing) As Dictionary(Of String, Object)
         Dim fila As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -260,7 +260,8 @@ Partial Public Class importacion_datos_cliente
                 End If
             End Using
         Catch ex As Exception
-            ' Errors are swallowed and reported only as an empty row.
+            ' Errors are reported through UltimoError and return an empty row.
+            UltimoError = "Leer fila destino conflicto: " & ex.Message
             fila.Clear()
         Finally
             If cmd IsNot Nothing Then cmd.Dispose()
