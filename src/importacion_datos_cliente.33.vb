@@ -352,8 +352,8 @@ Partial Public Class importacion_datos_cliente
     ''' El flujo importado se puede continuar si este valor es 0.
     ''' </summary>
     Public Function ContarConflictosBloqueantesImportacion(idFichero As Long) As Integer
-        ' Returns 0 for an invalid id, a missing table name or any query error, the same value as
-        ' "nothing blocking".
+        ' Returns 0 for an invalid id or a missing table name, the same value as
+        ' "nothing blocking". A query error returns 1 and sets UltimoError, so the flow does not continue.
         If idFichero <= 0 Then Return 0
         Dim tabla As String = ObtenerNombreTablaConflictosImportacion(Nothing)
         If String.IsNullOrWhiteSpace(tabla) Then Return 0
@@ -366,8 +366,9 @@ Partial Public Class importacion_datos_cliente
                 cmd.Parameters.AddWithValue("@id", idFichero)
                 Return Convert.ToInt32(cmd.ExecuteScalar(), Globalization.CultureInfo.InvariantCulture)
             End Using
-        Catch
-            Return 0
+        Catch ex As Exception
+            UltimoError = "Contar conflictos bloqueantes: " & ex.Message
+            Return 1
         End Try
     End Function
 
