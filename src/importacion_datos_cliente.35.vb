@@ -525,7 +525,7 @@ Partial Public Class importacion_datos_cliente
             cmdRe.Parameters.AddWithValue("@asunto", _asunto)
             ' The timeout is at least 300 seconds, or TimeoutSegundosSincronizarControlCsv if that
             ' is larger.
-            cmdRe.CommandTimeout = Math.Max(ParametrosInCacheFkPorConsulta, TimeoutSegundosSincronizarControlCsv)
+            cmdRe.CommandTimeout = Math.Max(300, TimeoutSegundosSincronizarControlCsv)
             corregidos += cmdRe.ExecuteNonQuery()
         End Using
 
