@@ -183,8 +183,8 @@ Partial Public Class importacion_datos_cliente
         If idIsometrico Is Nothing OrElse TypeOf idIsometrico Is DBNull Then Return Nothing
         Dim w As String = If(weld, "").Trim()
         If w.Length = 0 Then Return Nothing
-        ' The active filter is added only when the table has an f_eliminar column.
-        Dim extraActivo As String = If(TablaTieneFeliminar(tablaDestino, Nothing), " AND u.`f_eliminar` IS NULL", "")
+        ' The active filter applies to the unions table, which always has an f_eliminar column.
+        Dim extraActivo As String = " AND u.`f_eliminar` IS NULL"
         Dim wNorm As String = "@weld"
         ' The union is looked up in gstpr_wm_uniones whatever the destination table, and both
         ' sides go through the same normalising expression so that differently written weld codes
