@@ -386,7 +386,13 @@ Partial Public Class importacion_datos_cliente
             sw.WriteLine(EscribirLineaCsvSemicolon(cabCanon))
             For i = 1 To lineasExcel.Count - 1
                 If String.IsNullOrWhiteSpace(lineasExcel(i)) Then Continue For
-                Dim celdas = ParsearLineaCsvCompaneroExportado(lineasExcel(i))
+                Dim linea = lineasExcel(i)
+                ' A quoted cell holding a line break spans several physical lines; join them with a space into one row.
+                While linea.Count(Function(ch) ch = """"c) Mod 2 = 1 AndAlso i < lineasExcel.Count - 1
+                    i += 1
+                    linea &= " " & lineasExcel(i)
+                End While
+                Dim celdas = ParsearLineaCsvCompaneroExportado(linea)
                 Dim fila = New String(cabCanon.Length - 1) {}
                 ' Each row is padded with "" or cut to the header count, so every line has exactly
                 ' cabCanon.Length cells.

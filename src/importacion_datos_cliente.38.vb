@@ -300,6 +300,11 @@ Partial Public Class importacion_datos_cliente
         For i As Integer = 1 To lineas.Count - 1
             Dim linea = lineas(i)
             If String.IsNullOrWhiteSpace(linea) Then Continue For
+            ' A quoted cell holding a line break spans several physical lines; join them into one row.
+            While linea.Count(Function(ch) ch = """"c) Mod 2 = 1 AndAlso i < lineas.Count - 1
+                i += 1
+                linea &= vbLf & lineas(i)
+            End While
             ' Counts only non-blank data lines, so num_linea_excel drifts from the sheet row once
             ' blank lines occur.
             numLinea += 1

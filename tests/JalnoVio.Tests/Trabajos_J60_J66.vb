@@ -425,6 +425,10 @@ Public Class Trabajos_J60_J66
             Dim rx = Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing)
             Assert.True(CBool(Valor(rx, "Ok")), "Excel: " & CStr(Valor(rx, "MensajeError")))
             Assert.Equal("W3", CStr(Bd.Escalar("SELECT Weld_No FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
+            ' Una celda con salto de línea (Weld Type «BW» + nota): la fila de la hoja sigue siendo una sola fila de staging.
+            EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W5", "BW" & vbLf & "nota", "2", "03-Mar-2025"}})
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing), "Ok")))
+            Assert.Equal("2025-03-03", CStr(Bd.Escalar("SELECT GROUP_CONCAT(IFNULL(Weld_Date, '-')) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
             ' SDUMP (combo en SDUMP): la fecha ERECTED del spool llega a sus fechas de etapa.
             imp.CodTipoFicheroImportacion = "SDUMP"
             ' Una fila FECHA_ETAPA del diccionario WDUMP con el mismo campo no se aplica al SDUMP.
