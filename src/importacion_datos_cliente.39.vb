@@ -174,8 +174,8 @@ Partial Public Class importacion_datos_cliente
             cmd.ExecuteNonQuery()
         End Using
         ' Only rows whose normalized ISO and weld codes reach exactly one live union get an
-        ' id_union and 'OK'. A row that reaches none, or several, keeps the NULL set by the reset
-        ' above.
+        ' id_union and 'OK'. A row that reaches several gets 'DUPLICADO' with no id_union, and a
+        ' row that reaches none keeps the NULL set by the reset above.
         Dim sqlJoin As String = "UPDATE `" & tablaCompanero & "` c INNER JOIN (" &
             "  SELECT c2.`id_companero_fila` AS id_fila, MIN(u.`id_union`) AS id_union, COUNT(DISTINCT u.`id_union`) AS n_union " &
             "  FROM `" & tablaCompanero & "` c2 " &
@@ -185,8 +185,8 @@ Partial Public Class importacion_datos_cliente
             "    AND " & ExprComparacionCodUnionNormalizado("u.`cod_union`") & "=" & ExprComparacionCodUnionNormalizado("c2.`" & colWeld & "`") &
             "   WHERE c2.`id_companero_carga`=@id " &
             "  GROUP BY c2.`id_companero_fila` " &
-            "  HAVING COUNT(DISTINCT u.`id_union`)=1" &
-            ") x ON x.id_fila=c.`id_companero_fila` SET c.`id_union`=x.id_union, c.`match_estado`='OK' WHERE c.`id_companero_carga`=@id;"
+            "  HAVING COUNT(DISTINCT u.`id_union`)>=1" &
+            ") x ON x.id_fila=c.`id_companero_fila` SET c.`id_union`=IF(x.n_union=1,x.id_union,NULL), c.`match_estado`=IF(x.n_union=1,'OK','DUPLICADO') WHERE c.`id_companero_carga`=@id;"
         Using cmd = CrearComando(sqlJoin, trans)
             cmd.Parameters.AddWithValue("@asunto", _asunto)
             cmd.Parameters.AddWithValue("@id", idCarga)
@@ -194,9 +194,9 @@ Partial Public Class importacion_datos_cliente
             cmd.CommandTimeout = Math.Max(importacion_datos_cliente.ParametrosInCacheFkPorConsulta, TimeoutSegundosSincronizarControlCsv)
             cmd.ExecuteNonQuery()
         End Using
-        ' This must run after the join. Every row of this load still without id_union becomes
-        ' SIN_MATCH, and that includes rows that matched more than one union.
-        Using cmd = CrearComando("UPDATE `" & tablaCompanero & "` SET `match_estado`='SIN_MATCH' WHERE `id_companero_carga`=@id AND `id_union` IS NULL;", trans)
+        ' This must run after the join. Every row of this load still without id_union and without
+        ' a state becomes SIN_MATCH; rows that matched more than one union stay 'DUPLICADO'.
+        Using cmd = CrearComando("UPDATE `" & tablaCompanero & "` SET `match_estado`='SIN_MATCH' WHERE `id_companero_carga`=@id AND `id_union` IS NULL AND `match_estado` IS NULL;", trans)
             cmd.Parameters.AddWithValue("@id", idCarga)
             cmd.ExecuteNonQuery()
         End Using
@@ -223,7 +223,7 @@ Partial Public Class importacion_datos_cliente
             n += cmd.ExecuteNonQuery()
         End Using
         ' This only picks up rows whose match_estado is 'DUPLICADO'. EmparejarFilasCompaneroConBd
-        ' writes only 'OK' or 'SIN_MATCH'.
+        ' writes it for rows that match more than one union.
         Dim sqlDup As String = "INSERT INTO `" & tablaConflictos & "` (`id_companero_carga`,`id_asunto`,`id_companero_fila`,`iso_number`,`spool_no`,`weld_no`,`campo_diccionario`,`tipo_conflicto`,`valor_excel`,`sugerencia`,`motivo_sugerencia`,`estado`)" &
             " SELECT @id,@asunto,c.`id_companero_fila`,c.`" & SanearNombreColumnaMysql("ISO Number") & "`,c.`" & SanearNombreColumnaMysql("Spool No.") & "`,c.`" & SanearNombreColumnaMysql("Weld No.") & "`, '(registro)','CLAVE_DUPLICADA'," &
             "CONCAT(IFNULL(c.`" & SanearNombreColumnaMysql("ISO Number") & "`,''),'|',IFNULL(c.`" & SanearNombreColumnaMysql("Weld No.") & "`,'')),'REVISAR','Varias uniones para ISO+Weld; elija una','PENDIENTE'" &
@@ -356,8 +356,8 @@ Partial Public Class importacion_datos_cliente
         Next
         Dim mapaAliasIdsCompanero = ConstruirMapaAliasColumnaIdsCompanero(ctxOr)
         For Each m In lista
-            Dim tIdsM As String = (If(m.TablaMaestro, m.TablaDestino)).Trim()
-            Dim colIdsM As String = (If(m.ColTablaIds, m.ColMaestroId)).Trim()
+            Dim tIdsM As String = (If(String.IsNullOrWhiteSpace(m.TablaMaestro), m.TablaDestino, m.TablaMaestro)).Trim()
+            Dim colIdsM As String = (If(String.IsNullOrWhiteSpace(m.ColTablaIds), m.ColMaestroId, m.ColTablaIds)).Trim()
             ' The ids column is remapped through the alias map only when both table and column are
             ' non-empty.
             If colIdsM.Length <> 0 AndAlso tIdsM.Length <> 0 Then
