@@ -324,11 +324,11 @@ Partial Public Class importacion_datos_cliente
     End Function
 
     ''' <summary>
-    ''' NULL and blank values are not counted. Zero means every non-blank value of this file matches
+    ''' NULL and blank values are not counted. Zero means every non-blank value of the table matches
     ''' the pattern.
     ''' </summary>
     Private Function ContarFilasDondeNoRegex(tabla As String, nombreColumna As String, idFichero As Long, patronRegex As String, trans As MySqlTransaction) As Long
-        Dim sql = "SELECT COUNT(*) FROM `" & tabla & "` WHERE `id_fichero` = @id AND `" & nombreColumna & "` IS NOT NULL AND TRIM(`" & nombreColumna & "`) <> '' AND TRIM(`" & nombreColumna & "`) NOT REGEXP @rx"
+        Dim sql = "SELECT COUNT(*) FROM `" & tabla & "` WHERE `" & nombreColumna & "` IS NOT NULL AND TRIM(`" & nombreColumna & "`) <> '' AND TRIM(`" & nombreColumna & "`) NOT REGEXP @rx"
         Using cmd = CrearComando(sql, trans)
             cmd.Parameters.AddWithValue("@id", idFichero)
             cmd.Parameters.AddWithValue("@rx", patronRegex)
@@ -337,7 +337,7 @@ Partial Public Class importacion_datos_cliente
     End Function
 
     Private Function MaxCharLengthColumnaEnFichero(tabla As String, nombreColumna As String, idFichero As Long, trans As MySqlTransaction) As Long
-        Dim sql = "SELECT IFNULL(MAX(CHAR_LENGTH(`" & nombreColumna & "`)), 0) FROM `" & tabla & "` WHERE `id_fichero` = @id"
+        Dim sql = "SELECT IFNULL(MAX(CHAR_LENGTH(`" & nombreColumna & "`)), 0) FROM `" & tabla & "`"
         Using cmd = CrearComando(sql, trans)
             cmd.Parameters.AddWithValue("@id", idFichero)
             Return Convert.ToInt64(cmd.ExecuteScalar(), CultureInfo.InvariantCulture)
@@ -405,9 +405,9 @@ Partial Public Class importacion_datos_cliente
                     End If
 
                 Case LorneRelTipoDatoCampo.Booleano
-                    ' The accepted values are 0, 1, true, false, si, no, s, n and sí,
-                    ' case-insensitive after trimming.
-                    Dim sqlBool = "SELECT COUNT(*) FROM `" & TablaDesglose & "` WHERE `id_fichero` = @id AND `" & nombreCol & "` IS NOT NULL AND TRIM(`" & nombreCol & "`) <> '' AND NOT (TRIM(`" & nombreCol & "`) REGEXP '^[01]$' OR LOWER(TRIM(`" & nombreCol & "`)) IN ('true','false','si','no','s','n','sí'))"
+                    ' Only 0 and 1 are accepted after trimming: converting words such as true,
+                    ' si or s to TINYINT would store them as 0, so such a column stays text.
+                    Dim sqlBool = "SELECT COUNT(*) FROM `" & TablaDesglose & "` WHERE `" & nombreCol & "` IS NOT NULL AND TRIM(`" & nombreCol & "`) <> '' AND NOT (TRIM(`" & nombreCol & "`) REGEXP '^[01]$')"
                     Using cmdB = CrearComando(sqlBool, trans)
                         cmdB.Parameters.AddWithValue("@id", idFichero)
                         If Convert.ToInt64(cmdB.ExecuteScalar(), CultureInfo.InvariantCulture) = 0 Then
@@ -418,7 +418,7 @@ Partial Public Class importacion_datos_cliente
                 Case Else
                     Dim maxLen = MaxCharLengthColumnaEnFichero(TablaDesglose, nombreCol, idFichero, trans)
                     If maxLen > 8000 Then Continue For
-                    ' Length is measured over this file's rows only. It adds 32 of headroom, with
+                    ' Length is measured over all rows of the table. It adds 32 of headroom, with
                     ' a floor of 64 and a cap of 8000. Example: 10 gives 64, and 100 gives 132.
                     ' Over 8000 the column is left unchanged.
                     Dim varc = CInt(Math.Min(8000, Math.Max(64, maxLen + 32)))
