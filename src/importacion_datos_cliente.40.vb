@@ -415,11 +415,14 @@ Partial Public Class importacion_datos_cliente
     ''' <summary>
     ''' Builds the UPDATE text per row inside SQL. Example: UPDATE `t` SET `col`='ABC' WHERE
     ''' `id_union`=42 AND f_eliminar IS NULL LIMIT 1;. QUOTE escapes the Excel value, and an empty
-    ''' Excel value writes a literal NULL. The WHERE column is ColAux1 when set, otherwise id_union,
-    ''' always compared to c.id_union.
+    ''' Excel value writes a literal NULL. The WHERE column is the destination table's known key,
+    ''' compared to the same column of c, as in the comparison join; otherwise ColAux1 when set,
+    ''' else id_union, compared to c.id_union.
     ''' </summary>
     Private Function ConstruirSqlSolucionCompanero(f As CampoDmlCompanero, exprExcel As String, exprBd As String) As String
-        Dim colIdUnion = If(String.IsNullOrWhiteSpace(f.ColAux1), ColCompaneroIdUnion, f.ColAux1)
+        Dim colPk = ResolverClavePrimariaTablaDestinoCompanero(f.TablaDestino)
+        Dim colIdUnion = If(colPk.Length > 0, colPk, If(String.IsNullOrWhiteSpace(f.ColAux1), ColCompaneroIdUnion, f.ColAux1))
+        Dim colEnlaceC = If(colPk.Length > 0, colPk, ColCompaneroIdUnion)
         Dim valorSet As String
         If f.TipoDato = LorneRelTipoDatoCampo.Fecha Then
             Dim exprFechaExcel = ExpresionSqlFechaDesdeTexto(exprExcel)
@@ -431,7 +434,7 @@ Partial Public Class importacion_datos_cliente
             Dim exprExcelSinFormato = exprExcel
             valorSet = "IF(" & exprExcelSinFormato & " IS NULL, 'NULL', QUOTE(" & exprExcelSinFormato & "))"
         End If
-        Return "CONCAT('UPDATE `" & f.TablaDestino & "` SET `" & f.ColumnaDestino & "`='," & valorSet & ",' WHERE `" & colIdUnion & "`=', c.`id_union`, ' AND f_eliminar IS NULL LIMIT 1;')"
+        Return "CONCAT('UPDATE `" & f.TablaDestino & "` SET `" & f.ColumnaDestino & "`='," & valorSet & ",' WHERE `" & colIdUnion & "`=', c.`" & colEnlaceC & "`, ' AND f_eliminar IS NULL LIMIT 1;')"
     End Function
 
     ''' <summary>
