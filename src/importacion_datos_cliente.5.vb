@@ -405,6 +405,7 @@ Partial Public Class importacion_datos_cliente
                 Using cmd As MySqlCommand = CrearComando(sql, trans)
                     cmd.ExecuteNonQuery()
                 End Using
+                MarcarColumnaExistenteEnCache(esquema, TablaDesgloseValores, ColValoresIdDesgloseCsv)
             End If
             _columnaIdDesgloseValoresResuelta = Nothing
             ' Legacy columns are dropped after the key column is guaranteed, so the table never
@@ -420,12 +421,14 @@ Partial Public Class importacion_datos_cliente
                 Using cmd As MySqlCommand = CrearComando(sql, trans)
                     cmd.ExecuteNonQuery()
                 End Using
+                InvalidarCacheExisteColumnaEnTabla(esquema, TablaDesgloseValores, ColDesgloseIdFichero)
             End If
             If ExisteColumnaEnTabla(esquema, TablaDesgloseValores, ColDesgloseNumLinea, trans) Then
                 Dim sql2 As String = "ALTER TABLE `" & TablaDesgloseValores & "` DROP COLUMN `num_linea_fichero`"
                 Using cmd2 As MySqlCommand = CrearComando(sql2, trans)
                     cmd2.ExecuteNonQuery()
                 End Using
+                InvalidarCacheExisteColumnaEnTabla(esquema, TablaDesgloseValores, ColDesgloseNumLinea)
             End If
         End If
     End Sub
