@@ -100,6 +100,8 @@ Public NotInheritable Class PorcentajeEndDlgListaFiltrada
             ' Zero means no batch has been created yet. The click handlers capture and update this
             ' local.
             Dim idUltimaRemesa As Integer = 0
+            ' True while the batch-add callback is awaited; the form stays open until it finishes.
+            Dim remesaEnCurso As Boolean = False
 
             If usarNotas Then
                 PoblarGridNotas(dgv, notas)
@@ -152,6 +154,7 @@ Public NotInheritable Class PorcentajeEndDlgListaFiltrada
                     ' The Finally block re-enables the button whether the callback succeeds or
                     ' fails.
                     btnRemesa.Enabled = False
+                    remesaEnCurso = True
                     Try
                         Dim resultado = Await opciones.OnAnadirRemesaAsync(unionesSeleccionables)
                         ' An error message is shown even when Exito is True, so the callback can
@@ -170,6 +173,7 @@ Public NotInheritable Class PorcentajeEndDlgListaFiltrada
                             MessageBox.Show(frm, unionesSeleccionables.Count.ToString(CultureInfo.InvariantCulture) & " unión(es) añadidas a remesa.", frm.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                         End If
                     Finally
+                        remesaEnCurso = False
                         btnRemesa.Enabled = True
                     End Try
                 End Sub
@@ -187,6 +191,11 @@ Public NotInheritable Class PorcentajeEndDlgListaFiltrada
                         ' The button is re-enabled only while a valid batch id exists.
                         btnExcelRemesa.Enabled = idUltimaRemesa > 0
                     End Try
+                End Sub
+
+            AddHandler frm.FormClosing,
+                Sub(s, ev)
+                    If remesaEnCurso Then ev.Cancel = True
                 End Sub
 
             frm.ShowDialog()

@@ -455,6 +455,45 @@ Public Class Trabajos_J27_J42
                                            End Sub
             PorcentajeEndDlgEditarRemesa.Mostrar(frm, CType(Valor(frm, "_funciones"), Funciones), Usuario, idRemesa)
             Assert.Equal("LAB-919290|V1|1", abierto)
+            ' Lista del filtro rápido «OK sin informe (A)» con W3: «Añadir a remesa» y «Cerrar» mientras se añade;
+            ' la lista sigue abierta hasta el aviso y devuelve Recargar para refrescar el marcaje.
+            Seleccionar(GridDetalle(frm), FilaDe(GridDetalle(frm), o.Uniones(2)))
+            PulsarMarcaje(frm, av, "OnOkSinInforme", 1)
+            Dim fn = CType(Valor(frm, "_funciones"), Funciones)
+            Dim opc As New PorcentajeEndDlgListaFiltrada.Opciones With {
+                .Titulo = "OK sin informe (A) · Visual", .EsPendienteLaboratorio = True,
+                .DtUniones = PorcentajeEndLiberacionConsultas.CargarFiltroRapidoMarcajeEnd(o.IdAsunto, Nothing, "Visual", "ok_sin_informe"),
+                .OnAnadirRemesaAsync = Async Function(filas)
+                                           Dim r = Await PorcentajeEndMarcajeAcciones.AnadirUnionesSeleccionRemesaAsync(fn, Usuario, filas.Select(Function(f) (f.IdUnion, f.IdEnd, f.EstadoEnd)), idRemesa, 0)
+                                           Return (r.procesadas > 0, idRemesa, r.ultimoError)
+                                       End Function}
+            Dim lista As Form = Nothing
+            ' Tras el aviso, «Cerrar» cuando la lista ya ha terminado de añadir (botón de nuevo activo).
+            Dim tCerrar As New Timer With {.Interval = 100}
+            AddHandler tCerrar.Tick, Sub()
+                                         If lista.IsDisposed OrElse Controles(Of Button)(lista).First(Function(b) b.Text = "Añadir a remesa").Enabled Then
+                                             tCerrar.Stop()
+                                             If Not lista.IsDisposed Then Pulsar(lista, "Cerrar")
+                                         End If
+                                     End Sub
+            av.Acciones("OK sin informe (A)") = Sub(d)
+                                                    If lista Is Nothing Then
+                                                        lista = d
+                                                        d.BeginInvoke(New Action(Sub()
+                                                                                     Pulsar(d, "Añadir a remesa")
+                                                                                     Pulsar(d, "Cerrar")
+                                                                                 End Sub))
+                                                        Return
+                                                    End If
+                                                    d.Close() ' aviso con el título de la lista
+                                                    tCerrar.Start()
+                                                End Sub
+            Dim resLista = PorcentajeEndDlgListaFiltrada.Mostrar(frm, opc)
+            tCerrar.Dispose()
+            Assert.True(resLista.Recargar)
+            Assert.Equal("1", Escalar("SELECT COUNT(*) FROM gstpr_wm_end_requeridos rq JOIN gstpr_wm_end_requeridos_r_i ri ON ri.id_end_requerido = rq.id_end_requerido AND ri.f_eliminar IS NULL " &
+                                      "WHERE rq.f_eliminar IS NULL AND ri.id_end_remesa = @p0 AND rq.id_union = @p1", idRemesa, o.Uniones(2)))
+            Assert.Contains(av.Textos, Function(t) t.Contains("1 unión(es) añadidas a remesa."))
             frm.Close()
         End Using
     End Sub
