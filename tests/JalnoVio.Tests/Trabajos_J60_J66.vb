@@ -406,16 +406,35 @@ Public Class Trabajos_J60_J66
             Assert.Equal(2L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", idFichero)))
             Assert.True(imp.InsertMaestrosControlIdsPendiente)
             AplicarFase2(frm, imp, idFichero)
+            ' El diccionario gana la fecha «Bolt Date» con la tabla de carga ya creada; el WDUMP siguiente no la trae.
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_fecha, tipo_dato, formato, " &
+                        "tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids, tabla_destino, col_dt_lectura, col_dt_id_aux1, col_or_id_aux1) " &
+                        "VALUES ('Bolt Date', @p0, 1, 1, 1, 'FECHA', 'dd-MMM-yyyy', 'gstpr_wm_datos_produccion_union', 'fecha_apriete', 'fecha_apriete', " &
+                        "'fecha_apriete', 'gstpr_wm_datos_produccion_union', 'fecha_apriete', 'id_union', 'id_union')", AsuntoPrueba)
             ' Unión soldada el 5 de marzo, con día y mes de una cifra (día antes que mes).
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump, "J60-ISO-2;SP01;W4;BW;2;5/3/2025"))
+            ' Informe END (catálogo sin auxiliar, sin clave única en el maestro): dos filas con el mismo informe crean un solo maestro.
+            Bd.Ejecutar("DELETE FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'RX-J60'", AsuntoPrueba)
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, is_principal, orden_resolucion, tabla_origen, col_or_lectura, col_or_id, campo_tabla_ids) " &
+                        "VALUES ('NDT Report', @p0, 1, 1, 0, 4, 'gstpr_wm_end_informes', 'cod_end_informe', 'id_end_informe', 'id_end_informe')", AsuntoPrueba)
+            AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, CabeceraWdump & ";NDT Report", "J60-ISO-2;SP01;W5;BW;2;;RX-J60", "J60-ISO-2;SP01;W6;BW;2;;RX-J60"))
+            Assert.Equal(1L, CLng(Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_informes WHERE id_asunto = @p0 AND cod_end_informe = 'RX-J60'", AsuntoPrueba)))
             ' «1b. (Opcional) Excel WDUMP»: la hoja WDUMP del libro pasa por la misma fase 1.
             Dim xlsx = Path.Combine(Path.GetTempPath(), "j60_" & Guid.NewGuid().ToString("N") & ".xlsx")
             EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W3", "BW", "2", "02-Mar-2025"}})
             Dim rx = Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing)
             Assert.True(CBool(Valor(rx, "Ok")), "Excel: " & CStr(Valor(rx, "MensajeError")))
             Assert.Equal("W3", CStr(Bd.Escalar("SELECT Weld_No FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
+            ' Una celda con salto de línea (Weld Type «BW» + nota): la fila de la hoja sigue siendo una sola fila de staging.
+            EscribirXlsxHoja(xlsx, "WDUMP", New String()() {CabeceraWdump.Split(";"c), New String() {"J60-ISO-1", "SP01", "W5", "BW" & vbLf & "nota", "2", "03-Mar-2025"}})
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarFase1ExcelEnSegundoPlano", xlsx, False, Nothing), "Ok")))
+            Assert.Equal("2025-03-03", CStr(Bd.Escalar("SELECT GROUP_CONCAT(IFNULL(Weld_Date, '-')) FROM DodoM_import_j60test_wdump_csv WHERE id_fichero = @p0", imp.UltimoIdFichero)))
             ' SDUMP (combo en SDUMP): la fecha ERECTED del spool llega a sus fechas de etapa.
             imp.CodTipoFicheroImportacion = "SDUMP"
+            ' Una fila FECHA_ETAPA del diccionario WDUMP con el mismo campo no se aplica al SDUMP.
+            Bd.Ejecutar("INSERT INTO dodoM_import_diccionario (campo, id_asunto, id_tipo_fichero, is_importable, modo_dml, tabla_destino, col_dt_id, " &
+                        "col_dt_id_aux1, col_dt_id_aux2, id_etapa_destino) VALUES ('ERECTED', @p0, 1, 1, 'FECHA_ETAPA', 'DodoM_tramos_fechas_datos', " &
+                        "'f_etapa', 'id_tramo', 'id_etapa_produccion', 16)", AsuntoPrueba)
             AplicarFase2(frm, imp, CargarFase1Wdump(frm, imp, "ISO Number;Spool No.;ERECTED", "J60-ISO-1;SP01;10-Mar-2025"))
         End Using
         ' Isométrica, spool y uniones creados desde el fichero, y la fecha de soldadura escrita por el DML.
@@ -425,6 +444,8 @@ Public Class Trabajos_J60_J66
         Assert.Equal("2025-03-05", FechaSoldado(AsuntoPrueba, "W4"))
         Assert.Equal("2025-03-10", CStr(Bd.Escalar("SELECT DATE_FORMAT(f.f_etapa, '%Y-%m-%d') FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
             "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 15 AND f.f_eliminar IS NULL", AsuntoPrueba)))
+        Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_tramos_fechas_datos f JOIN gstpr_wm_tramos t ON t.id_tramo = f.id_tramo " &
+            "JOIN gstpr_wm_isometricos i ON i.id_isometrico = t.id_isometrico WHERE i.id_asunto = @p0 AND f.id_etapa_produccion = 16", AsuntoPrueba)))
     End Sub
 
     <Fact>
@@ -461,6 +482,26 @@ Public Class Trabajos_J60_J66
             Dim auditoria = imp.AuditarClavesBdVsFichero(id2, Nothing, True, True, 5000)
             Assert.True(String.IsNullOrEmpty(imp.UltimoError), imp.UltimoError)
             Assert.NotNull(auditoria)
+            ' Fecha en BD distinta de la del fichero (gana BD): el operador elige «Excel» en la revisión de fase 2,
+            ' la revisión se reconstruye con sus decisiones y el UPDATE sigue en el plan.
+            Dim id5 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;07-Mar-2025")
+            Assert.True(imp.EjecutarControlIdsInsertMaestrosPorAsunto(id5, False, Nothing, Nothing), imp.UltimoError)
+            Assert.True(CBool(Valor(Llamar(frm, "EjecutarAnalisisFase2EnSegundoPlano", CObj(Nothing)), "Ok")))
+            Dim planes5 = CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion))
+            Dim rev5 = imp.ListarRevisionDmlFase2DesdePlanes(id5, planes5, Nothing)
+            Assert.True(imp.GuardarDecisionRevisionDmlFase2(rev5, CStr(rev5.Select("columna_destino = 'fecha_soldado'")(0)("id_revision")), "EXCEL"))
+            rev5 = imp.ListarRevisionDmlFase2DesdePlanes(id5, planes5, rev5)
+            imp.AplicarDecisionesRevisionDmlFase2EnPlanes(planes5, rev5)
+            Assert.True(imp.EjecutarPlanesImportacionDml(planes5, Nothing, Nothing, Nothing, id5), imp.UltimoError)
+            Assert.Equal("2025-03-07", FechaSoldado(idAsunto, "W1"))
+            ' Un ISO con barra invertida solo en el fichero: el INSERT sugerido, ejecutado en MariaDB, guarda el código tal cual.
+            Dim idBarra = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO\9;SP01;W1;BW;2;")
+            Dim sugerida = imp.AuditarClavesBdVsFichero(idBarra, Nothing, False, True, 5000).Rows.Cast(Of DataRow)().
+                First(Function(r) CStr(r("valor_clave")) = "J61-ISO\9" AndAlso CStr(r("tabla_destino")) = "gstpr_wm_isometricos")
+            Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")
+            Bd.Ejecutar(CStr(sugerida("sql_insert_valor_nuevo")))
+            Assert.Equal("J61-ISO\9", CStr(Bd.Escalar("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")))
+            Bd.Ejecutar("DELETE FROM gstpr_wm_isometricos WHERE id_asunto IS NULL AND cod_isometrico IN (@p0, 'J61-ISO9')", "J61-ISO\9")
             ' W1 sin fecha en BD y un WDUMP que la trae, decidido «gana BD»: la revisión de fase 2 no lista ese UPDATE.
             Bd.Ejecutar("UPDATE gstpr_wm_datos_produccion_union SET fecha_soldado = NULL WHERE id_union = @p0", CInt(conf("id_union")))
             Dim id3 = CargarFase1Wdump(frm, imp, CabeceraWdump, "J61-ISO-1;SP01;W1;BW;2;09-Mar-2025")
@@ -472,6 +513,9 @@ Public Class Trabajos_J60_J66
             Dim lista As DataTable = Nothing
             imp.DetectarActualizarDiferenciasPreInsert(id3, 0, lista, Nothing, "", CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)))
             Assert.Equal(0, imp.ContarRevisionDmlFase2Pendiente(lista))
+            ' «2. Aplicar» sin operaciones DML: la conexión vuelve a cerrarse sola por inactividad.
+            Assert.True(imp.EjecutarPlanesImportacionDml(CType(Valor(frm, "_planes"), List(Of LorneRelPlanFilaImportacion)), Nothing, Nothing, Nothing, id3), imp.UltimoError)
+            Assert.Equal(0, CInt(Valor(Valor(imp, "_cnx"), "_profundidadSuspensionAutoCierre")))
             Dim revision As String = ""
             Using New Dialogos(New List(Of String), DialogResult.OK, Function(f)
                                                                          revision = CType(Valor(f, "lblEstado"), Label).Text
