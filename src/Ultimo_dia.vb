@@ -58,76 +58,76 @@ Public Class Ultimo_dia
         Dim enviado As Long = 0
         Try
             Using SmtpClient As New SmtpClient("mail.solvirel-e.com", 587), mail As New MailMessage()
-            Dim separados() As String
-            Dim i As Integer
-            ' Every part of the split is trimmed; empty parts are skipped.
-            If para.Contains(";") = True Then
-                separados = para.Split(";")
-                For Each correo As String In separados
-                    If correo.Trim() <> "" Then
-                        Dim mail1 As New MailAddress(correo.Trim())
-                        mail.[To].Add(mail1)
+                Dim separados() As String
+                Dim i As Integer
+                ' Every part of the split is trimmed; empty parts are skipped.
+                If para.Contains(";") = True Then
+                    separados = para.Split(";")
+                    For Each correo As String In separados
+                        If correo.Trim() <> "" Then
+                            Dim mail1 As New MailAddress(correo.Trim())
+                            mail.[To].Add(mail1)
+                        End If
+                    Next
+                Else
+                    Dim mail1 As New MailAddress(para)
+                    mail.[To].Add(mail1)
+                End If
+                'variables concopia
+                Dim lista_concopia As String = ""
+                Dim arra_concopia() As String
+                If concopia.Count <> 0 Then
+                    For Each copia As String In concopia
+                        lista_concopia = copia & ";" & lista_concopia
+                    Next
+                    ' The loop prepends each address, so the list ends in ";" and comes out reversed:
+                    ' ["a","b"] gives "b;a;", trimmed to "b;a".
+                    lista_concopia = lista_concopia.Substring(0, lista_concopia.Length - 1)
+                    arra_concopia = lista_concopia.Split(";")
+                    If arra_concopia.Count > 0 Then
+                        For Each copia As String In arra_concopia
+                            Dim cc As New MailAddress(copia)
+                            mail.CC.Add(cc)
+                        Next
                     End If
-                Next
-            Else
-                Dim mail1 As New MailAddress(para)
-                mail.[To].Add(mail1)
-            End If
-            'variables concopia
-            Dim lista_concopia As String = ""
-            Dim arra_concopia() As String
-            If concopia.Count <> 0 Then
-                For Each copia As String In concopia
-                    lista_concopia = copia & ";" & lista_concopia
-                Next
-                ' The loop prepends each address, so the list ends in ";" and comes out reversed:
-                ' ["a","b"] gives "b;a;", trimmed to "b;a".
-                lista_concopia = lista_concopia.Substring(0, lista_concopia.Length - 1)
-                arra_concopia = lista_concopia.Split(";")
-                If arra_concopia.Count > 0 Then
-                    For Each copia As String In arra_concopia
-                        Dim cc As New MailAddress(copia)
-                        mail.CC.Add(cc)
+                End If
+                mail.From = New MailAddress(Panel_Inicio.usuario & "@solvirel-e.com")
+                mail.IsBodyHtml = True
+
+                mail.Subject = asunto
+                mail.IsBodyHtml = True
+                If adjuntos.Count <> 0 Then
+                    For Each adjunto As String In adjuntos
+                        ' Paths longer than 254 characters are copied under their file name to a
+                        ' second folder; File.Copy overwrites that file if it already exists.
+                        If adjunto.Length > 254 Then
+                            Dim cont_arch As Integer = adjunto.Split("\").Count - 1
+                            Dim nuevo_arch As String
+                            Dim nombre_arch As String
+                            nombre_arch = adjunto.Split("\")(cont_arch)
+                            nuevo_arch = "C:\FacturacionFiles\" & nombre_arch
+                            File.Copy(adjunto, nuevo_arch, True)
+                            adjunto = nuevo_arch
+                        End If
+                        Dim oAttch As New Attachment(adjunto)
+
+                        mail.Attachments.Add(oAttch)
                     Next
                 End If
-            End If
-            mail.From = New MailAddress(Panel_Inicio.usuario & "@solvirel-e.com")
-            mail.IsBodyHtml = True
 
-            mail.Subject = asunto
-            mail.IsBodyHtml = True
-            If adjuntos.Count <> 0 Then
-                For Each adjunto As String In adjuntos
-                    ' Paths longer than 254 characters are copied under their file name to a
-                    ' second folder; File.Copy overwrites that file if it already exists.
-                    If adjunto.Length > 254 Then
-                        Dim cont_arch As Integer = adjunto.Split("\").Count - 1
-                        Dim nuevo_arch As String
-                        Dim nombre_arch As String
-                        nombre_arch = adjunto.Split("\")(cont_arch)
-                        nuevo_arch = "C:\FacturacionFiles\" & nombre_arch
-                        File.Copy(adjunto, nuevo_arch, True)
-                        adjunto = nuevo_arch
-                    End If
-                    Dim oAttch As New Attachment(adjunto)
 
-                    mail.Attachments.Add(oAttch)
+                ' The HTML text goes only into this alternate view.
+                Dim vista As AlternateView = AlternateView.CreateAlternateViewFromString(texto, Nothing, "text/html")
+                mail.AlternateViews.Add(vista)
+                SmtpClient.Credentials = New NetworkCredential(Panel_Inicio.usuario & "@solvirel-e.com", Panel_Inicio.contraseña)
+                SmtpClient.EnableSsl = True
+                SmtpClient.Send(mail)
+                enviado = 1
+                For Each oAttch As Attachment In mail.Attachments
+                    oAttch.Dispose()
+
                 Next
-            End If
-
-
-            ' The HTML text goes only into this alternate view.
-            Dim vista As AlternateView = AlternateView.CreateAlternateViewFromString(texto, Nothing, "text/html")
-            mail.AlternateViews.Add(vista)
-            SmtpClient.Credentials = New NetworkCredential(Panel_Inicio.usuario & "@solvirel-e.com", Panel_Inicio.contraseña)
-            SmtpClient.EnableSsl = True
-            SmtpClient.Send(mail)
-            enviado = 1
-            For Each oAttch As Attachment In mail.Attachments
-                oAttch.Dispose()
-
-            Next
-            mail.Attachments.Clear()
+                mail.Attachments.Clear()
             End Using
         Catch ex As Exception
             MsgBox("Excepcion: " & ex.Message)

@@ -65,26 +65,26 @@ Public Class Empleado
 
 
         Try
-        dr = conector.Consulta(query)
+            dr = conector.Consulta(query)
 
-        todosEmpleados = New List(Of String)
-        While dr.Read
-            Dim emp = ""
-            emp = "(" & dr("cod_empleado") & ") " & dr("nombre_completo")
-            ' The query groups by employee and contract, so someone with several contracts returns
-            ' several identical rows. This check keeps one entry each.
-            If Not todosEmpleados.Contains(emp) Then
-                todosEmpleados.Add(emp)
-            End If
-        End While
+            todosEmpleados = New List(Of String)
+            While dr.Read
+                Dim emp = ""
+                emp = "(" & dr("cod_empleado") & ") " & dr("nombre_completo")
+                ' The query groups by employee and contract, so someone with several contracts returns
+                ' several identical rows. This check keeps one entry each.
+                If Not todosEmpleados.Contains(emp) Then
+                    todosEmpleados.Add(emp)
+                End If
+            End While
 
 
-        dataRRHH.DataSource = table_oficios
+            dataRRHH.DataSource = table_oficios
 
         Finally
-        If dr IsNot Nothing Then dr.Close()
+            If dr IsNot Nothing Then dr.Close()
 
-        conector.CerrarConexion()
+            conector.CerrarConexion()
         End Try
 
         Return todosEmpleados
@@ -157,24 +157,24 @@ Public Class Empleado
 
 
         Try
-        dr = conector.Consulta(query)
+            dr = conector.Consulta(query)
 
-        todosEmpleados = New List(Of String)
-        While dr.Read
-            Dim emp = ""
-            emp = "(" & dr("cod_empleado") & ") " & dr("nombre_completo")
-            If Not todosEmpleados.Contains(emp) Then
-                todosEmpleados.Add(emp)
-            End If
-        End While
+            todosEmpleados = New List(Of String)
+            While dr.Read
+                Dim emp = ""
+                emp = "(" & dr("cod_empleado") & ") " & dr("nombre_completo")
+                If Not todosEmpleados.Contains(emp) Then
+                    todosEmpleados.Add(emp)
+                End If
+            End While
 
 
-        dataRRHH.DataSource = table_oficios
+            dataRRHH.DataSource = table_oficios
 
         Finally
-        If dr IsNot Nothing Then dr.Close()
+            If dr IsNot Nothing Then dr.Close()
 
-        conector.CerrarConexion()
+            conector.CerrarConexion()
         End Try
 
         Return todosEmpleados
