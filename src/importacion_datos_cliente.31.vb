@@ -33,13 +33,7 @@ Partial Public Class importacion_datos_cliente
         For Each plan As LorneRelPlanFilaImportacion In planes
             If plan Is Nothing OrElse plan.Operaciones Is Nothing Then Continue For
             For Each op As LorneRelOperacionDmlPropuesta In plan.Operaciones
-                If op Is Nothing Then Continue For
-                If op.Tipo <> LorneRelTipoOperacionDml.Insert AndAlso op.Tipo <> LorneRelTipoOperacionDml.Update Then Continue For
-                If String.IsNullOrWhiteSpace(op.TablaDestino) OrElse Not EsIdentificadorSqlSeguro(op.TablaDestino) Then Continue For
-                If EsOperacionFechaEtapaExcluidaDelPlanDml(op) Then Continue For
-                ' Inserts into the master control table are dropped here and in
-                ' ObtenerConteosOperacionesPreview. The SQL preview and ContarOperacionesEnPlanes keep them.
-                If (op.Tipo = LorneRelTipoOperacionDml.Insert AndAlso EsTablaMaestroControlIdsImportacion(op.TablaDestino)) Then Continue For
+                If Not EsOperacionEjecutableDml(op) Then Continue For
                 crudo.Add(op)
             Next
         Next
@@ -299,6 +293,20 @@ Partial Public Class importacion_datos_cliente
     End Function
 
     ''' <summary>
+    ''' The filter of the real run (ConsolidarOperacionesEjecutablesParaDml), also used by
+    ''' ObtenerConteosOperacionesPreview: an INSERT or UPDATE on a safe table name, not a date-stage
+    ''' operation and not an insert into the master control table. The SQL preview and
+    ''' ContarOperacionesEnPlanes keep those master-table inserts.
+    ''' </summary>
+    Private Shared Function EsOperacionEjecutableDml(op As LorneRelOperacionDmlPropuesta) As Boolean
+        If op Is Nothing Then Return False
+        If op.Tipo <> LorneRelTipoOperacionDml.Insert AndAlso op.Tipo <> LorneRelTipoOperacionDml.Update Then Return False
+        If String.IsNullOrWhiteSpace(op.TablaDestino) OrElse Not EsIdentificadorSqlSeguro(op.TablaDestino) Then Return False
+        If EsOperacionFechaEtapaExcluidaDelPlanDml(op) Then Return False
+        Return Not (op.Tipo = LorneRelTipoOperacionDml.Insert AndAlso EsTablaMaestroControlIdsImportacion(op.TablaDestino))
+    End Function
+
+    ''' <summary>
     ''' PR_31:
     ''' En modo PRESERVAR/FECHA_ETAPA, el DML sobre tabla etapas de fecha se genera y ejecuta
     ''' dentro de Preservar_desglose(...). El plan DML general debe excluir esas filas para no
@@ -396,12 +404,8 @@ Partial Public Class importacion_datos_cliente
         For Each plan As LorneRelPlanFilaImportacion In planes
             If plan Is Nothing OrElse plan.Operaciones Is Nothing Then Continue For
             For Each op As LorneRelOperacionDmlPropuesta In plan.Operaciones
-                If op Is Nothing Then Continue For
                 ' Filtered with the same criteria as the consolidation.
-                If op.Tipo <> LorneRelTipoOperacionDml.Insert AndAlso op.Tipo <> LorneRelTipoOperacionDml.Update Then Continue For
-                If String.IsNullOrWhiteSpace(op.TablaDestino) OrElse Not EsIdentificadorSqlSeguro(op.TablaDestino) Then Continue For
-                If EsOperacionFechaEtapaExcluidaDelPlanDml(op) Then Continue For
-                If (op.Tipo = LorneRelTipoOperacionDml.Insert AndAlso EsTablaMaestroControlIdsImportacion(op.TablaDestino)) Then Continue For
+                If Not EsOperacionEjecutableDml(op) Then Continue For
 
                 totalEjecutable += 1
                 ' Only the first operation with each key adds to the consolidated total, which
