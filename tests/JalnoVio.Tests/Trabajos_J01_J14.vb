@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Trabajos J01–J14 (issue 17): inicio y fin de sesión, entorno PRE/PRO, credenciales recordadas,
+''' Trabajos J01–J14: inicio y fin de sesión, entorno PRE/PRO, credenciales recordadas,
 ''' alta de externo, backfill por consola, asunto de trabajo, Leer Excel, Mi actividad, simulación de
 ''' permisos, telemetría y robot LorneRel. Las pruebas entran por los formularios del programa
 ''' (Panel_Inicio → Form_DodoMilenium) como un usuario; los MessageBox se cierran solos y se anotan.

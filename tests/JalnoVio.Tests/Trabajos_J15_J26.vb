@@ -4,7 +4,7 @@ Imports DocumentFormat.OpenXml.Packaging
 Imports Hc = DocumentFormat.OpenXml.Spreadsheet
 
 ''' <summary>
-''' Trabajos J15–J26 (issue 18): las consultas de mandos del panel Consultas de Form_DodoMilenium.
+''' Trabajos J15–J26: las consultas de mandos del panel Consultas de Form_DodoMilenium.
 ''' Cada prueba crea su asunto (nombre "J18 PRUEBA": tablas WDUMP DodoM_import_j18_prueba_wdump_*,
 ''' filas separadas por el último fichero WDUMP del asunto), pulsa el botón del panel como el usuario
 ''' (DispararMandoConsulta), contesta la vista previa y los MessageBox, y comprueba lo que queda en el

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Issue 20, trabajos J43–J50: ensayos (marcaje y resultados END), remesas, informes, Welding Book,
+''' Trabajos J43–J50: ensayos (marcaje y resultados END), remesas, informes, Welding Book,
 ''' homologaciones de soldadores, catálogo WPS y rechazos de soldadores. Cada prueba crea su obra.
 ''' </summary>
 Public Class Trabajos_J43_J50

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports MySqlConnector
 
 ''' <summary>
-''' Trabajos J67–J78 (issue 23): producción de equipos, desglose de producción por unión,
+''' Trabajos J67–J78: producción de equipos, desglose de producción por unión,
 ''' ejecutado por línea de OT, resumen de producción, isométricos, spools y uniones. Cada prueba
 ''' crea su asunto (9xxxxx) y sus filas, abre los formularios como los abre el programa y pulsa sus
 ''' botones; los avisos (MsgBox) se contestan y se registran con <see cref="Dialogos"/>.

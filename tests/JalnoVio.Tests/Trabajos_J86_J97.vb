@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' Trabajos J86–J97 (issue 25): control de materiales, checklist de bridas, soportes, liberación de
+''' Trabajos J86–J97: control de materiales, checklist de bridas, soportes, liberación de
 ''' spools y los de proyecto (asunto, OT, partes de horas, aprobación, presencia y cronograma). Cada
 ''' prueba crea su asunto (925xxx) y sus filas, abre el formulario como lo abre el programa y pulsa
 ''' sus botones; los avisos modales se contestan y se registran con <see cref="Dialogos"/>.
