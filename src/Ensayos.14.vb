@@ -8,19 +8,19 @@ Imports Renci.SshNet.Sftp
 Partial Public Class Ensayos
     Inherits Form
 
-    Partial Friend NotInheritable Class ady
+    Partial Friend NotInheritable Class EstadoResumenEnd
 
         ''' <summary>
         ''' Builds one summary row per required test of the current asunto and exports it to a dated
         ''' workbook; the outcome is shown in a message box, not returned.
         ''' </summary>
-        Friend Async Function jbk() As Task
+        Friend Async Function GenerarExcelResumenEnd() As Task
             ' The batch first sets @id_asunto, which several subqueries reuse. The outer WHERE on
             ' i.id_asunto drops joints whose drawing is not in this asunto, and cod_end IS NOT
             ' NULL keeps only rows that name a test type. Characteristic rows for each remesa are
             ' pivoted into one column per characteristic id, and GROUP_CONCAT collapses them to
             ' one row per remesa.
-            jbh = Await jbi.Consulta_datatableAsync("SET @id_asunto=" & jbj.asunto_ & ";
+            dt_resumen_end = Await funciones.Consulta_datatableAsync("SET @id_asunto=" & formulario.asunto_ & ";
 SELECT 
 -- r.id_union, d.id_isometrico, r.id_end_requerido, r.id_end_requerido_r_i, 
 i.asunto, i.cod_unidad, i.cod_isometrico, r.cod_union, d.diametro_pulgadas, d.tipo_union, d.cod_ubicacion, p.weld1 as Soldador, 
@@ -100,9 +100,9 @@ WHERE u.f_eliminar IS NULL GROUP BY id_union) as p on p.id_union=r.id_union
 WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
             ' The name carries only the date, so every run on the same day targets the same path.
             Dim tableName As String = "C:\Solvirel_dodom\Control_Calidad\Informes\Resumen_end_" & Now.ToString("yyyy-MM-dd") & ".xlsx"
-            Dim Formatos_Excel_class1 As New Formatos_Excel(jbj.asunto_, jbj._auth_id, jbj.id_cliente_)
+            Dim Formatos_Excel_class1 As New Formatos_Excel(formulario.asunto_, formulario._auth_id, formulario.id_cliente_)
 
-            If Formatos_Excel_class1.ExportarDataTableAExcel(jbh, tableName, "Resumen_END", "End_completo") = True Then
+            If Formatos_Excel_class1.ExportarDataTableAExcel(dt_resumen_end, tableName, "Resumen_END", "End_completo") = True Then
                 MsgBox("Proceso terminado")
             Else
                 MsgBox("Se ha producido un error.proceso cancelado")
@@ -110,56 +110,57 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
         End Function
     End Class
 
-    Friend NotInheritable Class adz
+    Friend NotInheritable Class EstadoGeneracionWeldingBook
 
-        Public jbl As TableLayoutPanel
-        Public jbm As ProgressBar
-        Public jbn As Funciones
-        Public jbo As Integer
-        Public jbp As Integer
-        Public jbq As Integer
-        Public jbr As Integer
-        Public jbs As Boolean
-        Public jbt As ContenedorDeListas
-        Public jbu As Boolean
-        Public jbv As String
-        Public jbw As Boolean
+        Public tlp_weldingbook As TableLayoutPanel
+        Public pb_excel As ProgressBar
+        Public funciones As Funciones
+        Public modo As Integer
+        Public id_unidad As Integer
+        Public id_iso As Integer
+        Public id_circuito As Integer
+        Public solvirel As Boolean
+        Public contenedor As ContenedorDeListas
+        Public solo_campo As Boolean
+        Public sufijo As String
+        Public individuales As Boolean
 
 
-        Public jbx As Ensayos
+        Public formulario As Ensayos
 
         ''' <summary>
-        ''' Copies every field except jbx, which the caller must set afterwards or jbz fails on its
-        ''' first use of it.
+        ''' Copies every field except formulario, which the caller must set afterwards or
+        ''' GenerarExcelWeldingBook fails on its first use of it.
         ''' </summary>
-        Public Sub New(other As adz)
+        Public Sub New(other As EstadoGeneracionWeldingBook)
 
             If other IsNot Nothing Then
 
-                jbl = other.jbl
-                jbm = other.jbm
-                jbn = other.jbn
-                jbo = other.jbo
-                jbp = other.jbp
-                jbq = other.jbq
-                jbr = other.jbr
-                jbs = other.jbs
-                jbt = other.jbt
-                jbu = other.jbu
-                jbv = other.jbv
-                jbw = other.jbw
+                tlp_weldingbook = other.tlp_weldingbook
+                pb_excel = other.pb_excel
+                funciones = other.funciones
+                modo = other.modo
+                id_unidad = other.id_unidad
+                id_iso = other.id_iso
+                id_circuito = other.id_circuito
+                solvirel = other.solvirel
+                contenedor = other.contenedor
+                solo_campo = other.solo_campo
+                sufijo = other.sufijo
+                individuales = other.individuales
 
             End If
         End Sub
 
         ''' <summary>
-        ''' Adds the marquee bar at column 3, row 0 of jbl; jca hides and removes it again.
+        ''' Adds the marquee bar at column 3, row 0 of tlp_weldingbook; QuitarBarraProgreso hides and
+        ''' removes it again.
         ''' </summary>
-        Friend Sub jby()
-            Me.jbl.Controls.Add(Me.jbm, 3, 0)
-            Me.jbm.Style = ProgressBarStyle.Marquee
-            Me.jbm.MarqueeAnimationSpeed = 30
-            Me.jbm.Visible = True
+        Friend Sub MostrarBarraProgreso()
+            Me.tlp_weldingbook.Controls.Add(Me.pb_excel, 3, 0)
+            Me.pb_excel.Style = ProgressBarStyle.Marquee
+            Me.pb_excel.MarqueeAnimationSpeed = 30
+            Me.pb_excel.Visible = True
         End Sub
 
 #Region "Funciones asincronas"
@@ -169,17 +170,17 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
         ''' calling thread until all four queries finish and rethrows any query failure wrapped in
         ''' an AggregateException.
         ''' </summary>
-        Friend Function jbz() As Boolean
+        Friend Function GenerarExcelWeldingBook() As Boolean
 
 
             Dim stopwatch As New Stopwatch()
             stopwatch.Start()
-            ' jbo selects the export mode handled below: 0 whole project, 1 per contract unit jbp,
-            ' 2 drawing jbq, 3 circuit jbr.
-            Dim taskDataTable As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_estructura_mediciones_proyecto(jbx.asunto_, 1, 1, 0, 0, 1, jbo, jbp, jbq, jbr))
-            Dim taskDatosUniones As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_datos_union_welding_book(jbx.asunto_))
-            Dim taskWeldingBook As Task(Of DataTable) = jbn.Consulta_datatableAsync(jbn.consulta_weldingbook(jbx.asunto_, jbs))
-            Dim taskEnds As Task(Of DataTable) = jbn.Consulta_datatableAsync("SELECT id_end FROM gstpr_wm_end ORDER BY orden_wm")
+            ' modo selects the export mode handled below: 0 whole project, 1 per contract unit id_unidad,
+            ' 2 drawing id_iso, 3 circuit id_circuito.
+            Dim taskDataTable As Task(Of DataTable) = funciones.Consulta_datatableAsync(funciones.consulta_estructura_mediciones_proyecto(formulario.asunto_, 1, 1, 0, 0, 1, modo, id_unidad, id_iso, id_circuito))
+            Dim taskDatosUniones As Task(Of DataTable) = funciones.Consulta_datatableAsync(funciones.consulta_datos_union_welding_book(formulario.asunto_))
+            Dim taskWeldingBook As Task(Of DataTable) = funciones.Consulta_datatableAsync(funciones.consulta_weldingbook(formulario.asunto_, solvirel))
+            Dim taskEnds As Task(Of DataTable) = funciones.Consulta_datatableAsync("SELECT id_end FROM gstpr_wm_end ORDER BY orden_wm")
 
             Task.WaitAll(taskDataTable, taskDatosUniones, taskWeldingBook, taskEnds)
 
@@ -189,7 +190,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
             Dim datatable_ends As DataTable = taskEnds.Result
             ' id_union must survive this filter, because every later merge keys rows on it.
             Dim columnas_needed As New List(Of String) From {"id_union", "UNIDAD", "ISOMETRICO", "cod_union", "revision"}
-            Dim datatable_filtrado As DataTable = jbn.FiltrarColumnasDataTable(datatable, columnas_needed)
+            Dim datatable_filtrado As DataTable = funciones.FiltrarColumnasDataTable(datatable, columnas_needed)
             Dim listas_columnas_end As New Dictionary(Of Integer, List(Of Hashtable))() 'reside los hashtables por end para completar las columnasEND del datatabe principal
 
             For Each dr As DataRow In datatable_ends.Rows
@@ -199,14 +200,14 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
 
 
                 For Each row_end As DataRow In rows_end
-                    lista_hashtables.Add(jbx.crear_hashtable_desde_row(row_end))
+                    lista_hashtables.Add(formulario.crear_hashtable_desde_row(row_end))
 
                 Next
 
 
                 ' Keyed by id_end as text; AgregarLista replaces any list already stored under
                 ' that key.
-                jbt.AgregarLista(CStr(id_end), lista_hashtables)
+                contenedor.AgregarLista(CStr(id_end), lista_hashtables)
 
 
                 listas_columnas_end(id_end) = lista_hashtables
@@ -216,7 +217,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
 
             ' Columns must exist before the merges below, since those write only into columns the
             ' table already has.
-            datatable_filtrado = jbx.PrepararColumnasWeldingBook(datatable_filtrado, datatable_ends, datatable_union, datatable_welding_book)
+            datatable_filtrado = formulario.PrepararColumnasWeldingBook(datatable_filtrado, datatable_ends, datatable_union, datatable_welding_book)
 
             Dim dic_elements_union = New Dictionary(Of Long, Hashtable)
 
@@ -226,7 +227,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                 ' one row per joint; a null id_union makes CLng throw.
                 dic_elements_union = datatable_union.AsEnumerable().
     ToDictionary(Function(r) CLng(r("id_union")),
-                 Function(r) jbx.crear_hashtable_desde_row(r))
+                 Function(r) formulario.crear_hashtable_desde_row(r))
             End If
             Dim dic_elements_weldingbook = New Dictionary(Of Long, List(Of Hashtable))
 
@@ -236,7 +237,7 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                 dic_elements_weldingbook = datatable_welding_book.AsEnumerable().
     GroupBy(Function(r) CLng(r("id_union"))).
     ToDictionary(Function(g) g.Key,
-                 Function(g) g.Select(Function(rr) jbx.crear_hashtable_desde_row(rr)).ToList())
+                 Function(g) g.Select(Function(rr) formulario.crear_hashtable_desde_row(rr)).ToList())
             End If
 
             ' Every row needs a non-null id_union, or CLng throws.
@@ -277,14 +278,14 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                 Dim id_end As Integer = kvp.Key
                 Dim listaHashtables As List(Of Hashtable) = kvp.Value
                 ' For each test type, writes its rows into the table by matching id_union.
-                datatable_filtrado = jbn.ActualizarDataTableDesdeLista(datatable_filtrado, listaHashtables, "id_union", id_end)
+                datatable_filtrado = funciones.ActualizarDataTableDesdeLista(datatable_filtrado, listaHashtables, "id_union", id_end)
             Next
 
             Dim dataset As New DataSet
 
-            ' With jbu set, only rows whose trimmed Ubicacion is blank, "FW" or "GW" are kept. If
+            ' With solo_campo set, only rows whose trimmed Ubicacion is blank, "FW" or "GW" are kept. If
             ' the table has no Ubicacion column, nothing is filtered.
-            If jbu = True Then
+            If solo_campo = True Then
 
                 If datatable_filtrado.Columns.Contains("Ubicacion") Then
                     ' Clone copies the schema only; ImportRow then copies the kept rows with their
@@ -315,26 +316,26 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                 dataset.Tables.Add(datatable_filtrado.Copy())
 
             End If
-            jbx.texto_asunto = jbn.Consulta_string("SELECT asunto FROM asuntos WHERE id_asunto = " & jbx.asunto_, "asunto")
+            formulario.texto_asunto = funciones.Consulta_string("SELECT asunto FROM asuntos WHERE id_asunto = " & formulario.asunto_, "asunto")
             ' "/" and ":" are replaced because Windows does not allow them in file names.
-            Dim name_document As String = jbx.texto_asunto.Replace("/", "-") & jbv.Replace(":", "_") & "_Welding_Book_General_Obra_" & Now.ToString("dd-MM-yyyy")
-            Dim Formatos_Excel As New Formatos_Excel(jbx.asunto_, jbx._auth_id, jbx.id_cliente_)
-            Select Case jbo
+            Dim name_document As String = formulario.texto_asunto.Replace("/", "-") & sufijo.Replace(":", "_") & "_Welding_Book_General_Obra_" & Now.ToString("dd-MM-yyyy")
+            Dim Formatos_Excel As New Formatos_Excel(formulario.asunto_, formulario._auth_id, formulario.id_cliente_)
+            Select Case modo
                 Case 0
                     Formatos_Excel.excel_welding_book_completo(name_document, dataset)
                 Case 1 ' SI lo genera por cada isometrico, debe buscar si es plateado o mecanizado
-                    If jbw = False Then
+                    If individuales = False Then
                         Formatos_Excel.excel_welding_book_completo(name_document, dataset)
                     Else
                         Dim datatable_filtrado_contrato_unidad As DataTable
-                        datatable_filtrado_contrato_unidad = jbn.Consulta_datatable("SELECT id_isometrico FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_contrato_unidad = " & jbp & ";")
+                        datatable_filtrado_contrato_unidad = funciones.Consulta_datatable("SELECT id_isometrico FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_contrato_unidad = " & id_unidad & ";")
 
-                        ' Runs one extra query per drawing of contract unit jbp; a drawing with no
+                        ' Runs one extra query per drawing of contract unit id_unidad; a drawing with no
                         ' rows in the dataset gets no workbook.
                         For Each fila_isom As DataRow In datatable_filtrado_contrato_unidad.Rows
-                            Dim cod_isometrico_ = jbn.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & fila_isom("id_isometrico"), "cod_isometrico")
-                            Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_isometrico_ & "_" & Now.ToString("dd-MM-yyyy")
-                            Dim copy_dataSet = jbn.FiltrarDataSetPorCampo(dataset, "ISOMETRICO", cod_isometrico_)
+                            Dim cod_isometrico_ = funciones.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & fila_isom("id_isometrico"), "cod_isometrico")
+                            Dim name_document_ = formulario.texto_asunto.Replace("/", "-") & "_" & cod_isometrico_ & "_" & Now.ToString("dd-MM-yyyy")
+                            Dim copy_dataSet = funciones.FiltrarDataSetPorCampo(dataset, "ISOMETRICO", cod_isometrico_)
                             ' The dataset built above always holds exactly one table, so Tables(0)
                             ' is that table.
                             If copy_dataSet.Tables(0).Rows.Count > 0 Then
@@ -347,21 +348,21 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
                     End If
 
                 Case 2
-                    Dim cod_isometrico = jbn.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & jbq, "cod_isometrico")
-                    Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_isometrico & "_" & Now.ToString("dd-MM-yyyy")
-                    ' The dataset is exported without a further filter; any limit to drawing jbq
+                    Dim cod_isometrico = funciones.Consulta_string("SELECT cod_isometrico FROM gstpr_wm_isometricos WHERE id_isometrico = " & id_iso, "cod_isometrico")
+                    Dim name_document_ = formulario.texto_asunto.Replace("/", "-") & "_" & cod_isometrico & "_" & Now.ToString("dd-MM-yyyy")
+                    ' The dataset is exported without a further filter; any limit to drawing id_iso
                     ' comes from the structure query it was passed to.
                     Formatos_Excel.excel_welding_book_reducido(name_document_, dataset, 1)
 
                 Case 3
-                    If jbw = False Then
+                    If individuales = False Then
                         Formatos_Excel.excel_welding_book_completo(name_document, dataset)
                     Else
-                        Dim cod_circuito = jbn.Consulta_string("SELECT cod_circuito FROM gstpr_wm_circuitos WHERE id_circuito = " & jbr, "cod_circuito")
-                        Dim name_document_ = jbx.texto_asunto.Replace("/", "-") & "_" & cod_circuito & "_" & Now.ToString("dd-MM-yyyy")
+                        Dim cod_circuito = funciones.Consulta_string("SELECT cod_circuito FROM gstpr_wm_circuitos WHERE id_circuito = " & id_circuito, "cod_circuito")
+                        Dim name_document_ = formulario.texto_asunto.Replace("/", "-") & "_" & cod_circuito & "_" & Now.ToString("dd-MM-yyyy")
                         ' Keeps only rows whose CIRCUITO equals the circuit's code; if none match,
                         ' no workbook is written.
-                        Dim copy_dataSet = jbn.FiltrarDataSetPorCampo(dataset, "CIRCUITO", cod_circuito)
+                        Dim copy_dataSet = funciones.FiltrarDataSetPorCampo(dataset, "CIRCUITO", cod_circuito)
                         If copy_dataSet.Tables(0).Rows.Count > 0 Then
 
                             Formatos_Excel.excel_welding_book_reducido(name_document_, copy_dataSet, 1)
@@ -378,21 +379,21 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
 
 
         ''' <summary>
-        ''' Reverses jby.
+        ''' Reverses MostrarBarraProgreso.
         ''' </summary>
-        Friend Sub jca()
-            Me.jbm.Visible = False
-            Me.jbl.Controls.Remove(Me.jbm)
+        Friend Sub QuitarBarraProgreso()
+            Me.pb_excel.Visible = False
+            Me.tlp_weldingbook.Controls.Remove(Me.pb_excel)
         End Sub
     End Class
 
-    Friend NotInheritable Class aea
+    Friend NotInheritable Class EstadoSeleccionBotonUnico1
 
-        Public jcb As Funciones
+        Public funciones As Funciones
 
-        Public Sub New(other As aea)
+        Public Sub New(other As EstadoSeleccionBotonUnico1)
             If other IsNot Nothing Then
-                jcb = other.jcb
+                funciones = other.funciones
             End If
         End Sub
 
@@ -400,50 +401,51 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL;")
         ''' DirectCast throws InvalidCastException unless the event passes MouseEventArgs, so this
         ''' handler may only be attached to events that supply them.
         ''' </summary>
-        Friend Sub jcc(sender As Object, e As EventArgs)
-            jcb.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        Friend Sub SeleccionarBotonUnico(sender As Object, e As EventArgs)
+            funciones.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
         End Sub
     End Class
 
-    Friend NotInheritable Class aeb
+    Friend NotInheritable Class EstadoSeleccionBotonUnico2
 
-        Public jcd As Funciones
+        Public funciones As Funciones
 
-        Public Sub New(other As aeb)
+        Public Sub New(other As EstadoSeleccionBotonUnico2)
             If other IsNot Nothing Then
-                jcd = other.jcd
+                funciones = other.funciones
             End If
         End Sub
 
         ''' <summary>
         ''' Same MouseEventArgs requirement as the handler above.
         ''' </summary>
-        Friend Sub jce(sender As Object, e As EventArgs)
-            jcd.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        Friend Sub SeleccionarBotonUnico(sender As Object, e As EventArgs)
+            funciones.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
         End Sub
     End Class
 
-    Friend NotInheritable Class aec
+    Friend NotInheritable Class EstadoSeleccionBotonUnico3
 
-        Public jcf As Funciones
+        Public funciones As Funciones
 
-        Public Sub New(other As aec)
+        Public Sub New(other As EstadoSeleccionBotonUnico3)
             If other IsNot Nothing Then
-                jcf = other.jcf
+                funciones = other.funciones
             End If
         End Sub
 
         ''' <summary>
         ''' Same MouseEventArgs requirement as the handler above.
         ''' </summary>
-        Friend Sub jcg(sender As Object, e As EventArgs)
-            jcf.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
+        Friend Sub SeleccionarBotonUnico(sender As Object, e As EventArgs)
+            funciones.seleccionar_boton_unico_tlp_gpt(DirectCast(sender, Button), DirectCast(e, MouseEventArgs))
         End Sub
     End Class
 End Class
 
 ''' <summary>
-''' Holds one list of row hashtables per name; jbz fills it with one entry per test type.
+''' Holds one list of row hashtables per name; GenerarExcelWeldingBook fills it with one entry per
+''' test type.
 ''' </summary>
 Public Class ContenedorDeListas
     ' Diccionario que mapea nombres (strings) con listas de Hashtable

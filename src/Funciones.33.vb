@@ -201,14 +201,15 @@ Partial Public Class Funciones
     End Function
 
     ''' <summary>
-    ''' Lanza la generación del welding book (Ensayos.adz.jbz) con los datos dados.
+    ''' Lanza la generación del welding book
+    ''' (Ensayos.EstadoGeneracionWeldingBook.GenerarExcelWeldingBook) con los datos dados.
     ''' </summary>
     Friend Function GenerarWeldingBook(modo As Integer, id_unidad As Integer, id_iso As Integer, id_circuito As Integer, solo_campo As Boolean, solvirel As Boolean, contenedor As ContenedorDeListas, sufijo As String, individuales As Boolean) As Boolean
-        Dim tarea As New Ensayos.adz(Nothing) With {
-            .jbn = Me, .jbo = modo, .jbp = id_unidad, .jbq = id_iso, .jbr = id_circuito,
-            .jbs = solvirel, .jbt = contenedor, .jbu = solo_campo, .jbv = If(sufijo, ""), .jbw = individuales,
-            .jbx = contenedor.formulario}
-        Return tarea.jbz()
+        Dim tarea As New Ensayos.EstadoGeneracionWeldingBook(Nothing) With {
+            .funciones = Me, .modo = modo, .id_unidad = id_unidad, .id_iso = id_iso, .id_circuito = id_circuito,
+            .solvirel = solvirel, .contenedor = contenedor, .solo_campo = solo_campo, .sufijo = If(sufijo, ""), .individuales = individuales,
+            .formulario = contenedor.formulario}
+        Return tarea.GenerarExcelWeldingBook()
     End Function
 
 End Class
