@@ -1,83 +1,83 @@
 Partial Public Class Gestion_Circuitos
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class ahc
-        Public jsz As Integer
-        Public jta As String
-        Public jtb As String
-        Public jte As String
+    Partial Friend NotInheritable Class ConsultaTablaSinAviso
+        Public asunto As Integer
+        Public auth_id As String
+        Public id_cliente As String
+        Public sql As String
 
-        Friend Function jth() As DataTable
-            Dim funcionesConsulta As New Funciones(jsz, jta, jtb)
-            Return funcionesConsulta.Consulta_datatable_sin_aviso(jte, 60)
+        Friend Function LeerTabla() As DataTable
+            Dim funcionesConsulta As New Funciones(asunto, auth_id, id_cliente)
+            Return funcionesConsulta.Consulta_datatable_sin_aviso(sql, 60)
         End Function
 
     End Class
 
-    Friend NotInheritable Class ahd
-        Public jti As Integer
-        Public jtj As String
-        Public jtk As DataTable
-        Public jtl As DataTable
-        Public jtm As Gestion_Circuitos
+    Friend NotInheritable Class CabeceraCircuito
+        Public idCircuito As Integer
+        Public codCircuito As String
+        Public ficha As DataTable
+        Public alcance As DataTable
+        Public formulario As Gestion_Circuitos
 
         Public Sub New()
         End Sub
 
-        Friend Sub jtn()
-            Dim referencia = jtm.LeerReferenciaFichaAlcance(jti)
-            jtj = referencia.Item1
-            jtk = referencia.Item2
-            jtl = referencia.Item3
+        Friend Sub CargarCabecera()
+            Dim referencia = formulario.LeerReferenciaFichaAlcance(idCircuito)
+            codCircuito = referencia.Item1
+            ficha = referencia.Item2
+            alcance = referencia.Item3
             ' An empty or whitespace-only reference shows the placeholder text instead of
             ' "Circuito " with nothing after it.
-            If String.IsNullOrWhiteSpace(jtj) Then
-                jtm.lb_circuito.Text = "Sin circuito seleccionado"
+            If String.IsNullOrWhiteSpace(codCircuito) Then
+                formulario.lb_circuito.Text = "Sin circuito seleccionado"
             Else
-                jtm.lb_circuito.Text = "Circuito " & jtj
+                formulario.lb_circuito.Text = "Circuito " & codCircuito
             End If
-            ' The cache is written before the summary load, which receives the same jtk table.
-            jtm.GuardarCacheFichaUnificada(jti, jtk)
-            jtm.CargarResumenCircuito(jti, jtj, jtk, jtl, True, 250)
+            ' The cache is written before the summary load, which receives the same ficha table.
+            formulario.GuardarCacheFichaUnificada(idCircuito, ficha)
+            formulario.CargarResumenCircuito(idCircuito, codCircuito, ficha, alcance, True, 250)
         End Sub
     End Class
 
-    Friend NotInheritable Class ahe
-        Public jto As Integer
-        Public jtp As Gestion_Circuitos
+    Friend NotInheritable Class CargaPestanasCircuito
+        Public idCircuito As Integer
+        Public formulario As Gestion_Circuitos
 
         Public Sub New()
         End Sub
 
-        Friend Sub jtq()
-            jtp.datos_circuitos_individuales_alias(jto)
+        Friend Sub CargarAlias()
+            formulario.datos_circuitos_individuales_alias(idCircuito)
         End Sub
-        Friend Sub jtr()
-            jtp.datos_circuitos_individuales_fechas(jto)
+        Friend Sub CargarFechas()
+            formulario.datos_circuitos_individuales_fechas(idCircuito)
         End Sub
-        Friend Sub jts()
-            jtp.datos_circuitos_individuales_pruebas(jto)
+        Friend Sub CargarPruebas()
+            formulario.datos_circuitos_individuales_pruebas(idCircuito)
         End Sub
-        Friend Sub jtt()
-            jtp.datos_circuitos_individuales_documentos(jto)
+        Friend Sub CargarDocumentos()
+            formulario.datos_circuitos_individuales_documentos(idCircuito)
         End Sub
-        Friend Sub jtu()
-            jtp.RefrescarIsometricosDelCircuito(jto)
+        Friend Sub CargarIsometricos()
+            formulario.RefrescarIsometricosDelCircuito(idCircuito)
         End Sub
-        Friend Sub jtv()
-            jtp.datos_circuitos_individuales_faltas(jto)
+        Friend Sub CargarFaltas()
+            formulario.datos_circuitos_individuales_faltas(idCircuito)
         End Sub
-        Friend Sub jtw()
-            jtp.RefrescarPestanaDdcc(jto)
+        Friend Sub CargarDdcc()
+            formulario.RefrescarPestanaDdcc(idCircuito)
         End Sub
-        Friend Sub jtx()
-            jtp.CargarPanelDosierConfig(jto)
+        Friend Sub CargarConfigDosier()
+            formulario.CargarPanelDosierConfig(idCircuito)
         End Sub
     End Class
 
-    Friend NotInheritable Class ahf
-        Public jty As Integer
-        Public jtz As Gestion_Circuitos
+    Friend NotInheritable Class CargaAsincronaPestanasCircuito
+        Public idCircuito As Integer
+        Public formulario As Gestion_Circuitos
 
         Public Sub New()
         End Sub
@@ -87,188 +87,188 @@ Partial Public Class Gestion_Circuitos
         ''' these only lets the caller resume after the tab's data is loaded; the work is not moved
         ''' to another thread.
         ''' </summary>
-        Friend Async Function jua() As Task
-            jtz.datos_circuitos_individuales_alias(jty)
+        Friend Async Function CargarAliasAsync() As Task
+            formulario.datos_circuitos_individuales_alias(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function jub() As Task
-            jtz.datos_circuitos_individuales_fechas(jty)
+        Friend Async Function CargarFechasAsync() As Task
+            formulario.datos_circuitos_individuales_fechas(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function juc() As Task
-            jtz.datos_circuitos_individuales_pruebas(jty)
+        Friend Async Function CargarPruebasAsync() As Task
+            formulario.datos_circuitos_individuales_pruebas(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function jud() As Task
-            jtz.datos_circuitos_individuales_documentos(jty)
+        Friend Async Function CargarDocumentosAsync() As Task
+            formulario.datos_circuitos_individuales_documentos(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function jue() As Task
-            jtz.RefrescarIsometricosDelCircuito(jty)
+        Friend Async Function CargarIsometricosAsync() As Task
+            formulario.RefrescarIsometricosDelCircuito(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function juf() As Task
-            jtz.datos_circuitos_individuales_faltas(jty)
+        Friend Async Function CargarFaltasAsync() As Task
+            formulario.datos_circuitos_individuales_faltas(idCircuito)
             Await Task.Yield()
         End Function
-        Friend Async Function jug() As Task
-            jtz.RefrescarPestanaDdcc(jty)
+        Friend Async Function CargarDdccAsync() As Task
+            formulario.RefrescarPestanaDdcc(idCircuito)
             Await Task.Yield()
         End Function
 
-        Friend Async Function juh() As Task
-            jtz.CargarPanelDosierConfig(jty)
+        Friend Async Function CargarConfigDosierAsync() As Task
+            formulario.CargarPanelDosierConfig(idCircuito)
             Await Task.Yield()
         End Function
 
     End Class
 
-    Friend NotInheritable Class ahg
-        Public jui As Boolean
-        Public juj As Boolean
+    Friend NotInheritable Class FicheroExportado
+        Public conXlsx As Boolean
+        Public conPdf As Boolean
 
-        Public Sub New(arg0 As ahg)
-            If arg0 IsNot Nothing Then
-                jui = arg0.jui
-                juj = arg0.juj
+        Public Sub New(other As FicheroExportado)
+            If other IsNot Nothing Then
+                conXlsx = other.conXlsx
+                conPdf = other.conPdf
             End If
         End Sub
 
-        Friend Function juk(g As String) As String
+        Friend Function NombreConExtensiones(ruta As String) As String
             ' Example: "C:\p\iso1.dwg" with both flags True gives "iso1.dwg .xlsx .pdf", each
             ' suffix keeping its leading space.
-            Return IO.Path.GetFileName(g) & If(jui, " .xlsx", "") & If(juj, " .pdf", "")
+            Return IO.Path.GetFileName(ruta) & If(conXlsx, " .xlsx", "") & If(conPdf, " .pdf", "")
         End Function
     End Class
 
-    Friend NotInheritable Class ahh
-        Public jul As CircuitoDosierCompuesto
-        Public jum As Boolean
+    Friend NotInheritable Class GeneracionDosierCompuesto
+        Public generador As CircuitoDosierCompuesto
+        Public soloClienteFaltas As Boolean
 
-        Public Sub New(arg0 As ahh)
-            If arg0 IsNot Nothing Then
-                jul = arg0.jul
-                jum = arg0.jum
+        Public Sub New(other As GeneracionDosierCompuesto)
+            If other IsNot Nothing Then
+                generador = other.generador
+                soloClienteFaltas = other.soloClienteFaltas
             End If
         End Sub
     End Class
 
-    Friend NotInheritable Class ahi
-        Public jun As Integer
-        Public juo As Gestion_Circuitos.ahh
+    Friend NotInheritable Class DosierCompuestoCircuito
+        Public idCircuito As Integer
+        Public generacion As Gestion_Circuitos.GeneracionDosierCompuesto
 
         ''' <summary>
-        ''' Only jun is copied; juo has to be assigned before jup is called.
+        ''' Only idCircuito is copied; generacion has to be assigned before GenerarDosier is called.
         ''' </summary>
-        Public Sub New(arg0 As ahi)
-            If arg0 IsNot Nothing Then
-                jun = arg0.jun
+        Public Sub New(other As DosierCompuestoCircuito)
+            If other IsNot Nothing Then
+                idCircuito = other.idCircuito
             End If
         End Sub
 
         ''' <summary>
-        ''' Needs juo and juo.jul set, or this throws NullReferenceException.
+        ''' Needs generacion and generacion.generador set, or this throws NullReferenceException.
         ''' </summary>
-        Friend Function jup() As CircuitoDosierCompuesto.Resultado
-            Return juo.jul.Generar(jun, juo.jum)
+        Friend Function GenerarDosier() As CircuitoDosierCompuesto.Resultado
+            Return generacion.generador.Generar(idCircuito, generacion.soloClienteFaltas)
         End Function
-        Friend Function juq(a As String) As String
-            ' Example: jun = 12 and a = "sin datos" gives "Circuito 12: sin datos".
-            Return "Circuito " & jun & ": " & a
+        Friend Function FormatearAviso(aviso As String) As String
+            ' Example: idCircuito = 12 and aviso = "sin datos" gives "Circuito 12: sin datos".
+            Return "Circuito " & idCircuito & ": " & aviso
         End Function
     End Class
 
-    Friend NotInheritable Class ahj
-        Public jur As Boolean?
+    Friend NotInheritable Class SeleccionAlcanceFaltas
+        Public resultado As Boolean?
 
         Public Sub New()
         End Sub
     End Class
 
-    Friend NotInheritable Class ahk
-        Public jus As RadioButton
-        Public jut As Gestion_Circuitos.ahl
+    Friend NotInheritable Class AceptacionAlcanceFaltas
+        Public rbCliente As RadioButton
+        Public dialogo As Gestion_Circuitos.DialogoAlcanceFaltas
 
         Public Sub New()
         End Sub
 
-        Friend Sub juu(sender As Object, e As EventArgs)
-            juv()
+        Friend Sub AlPulsarAceptar(sender As Object, e As EventArgs)
+            Aceptar()
         End Sub
-        Friend Sub juv()
+        Friend Sub Aceptar()
             ' The choice is stored before Close so it is already set when the caller's ShowDialog
             ' returns.
-            jut.jux.jur = jus.Checked
-            jut.juw.DialogResult = DialogResult.OK
-            jut.juw.Close()
+            dialogo.seleccion.resultado = rbCliente.Checked
+            dialogo.dlg.DialogResult = DialogResult.OK
+            dialogo.dlg.Close()
         End Sub
 
     End Class
 
-    Friend NotInheritable Class ahl
-        Public juw As Form
-        Public jux As Gestion_Circuitos.ahj
+    Friend NotInheritable Class DialogoAlcanceFaltas
+        Public dlg As Form
+        Public seleccion As Gestion_Circuitos.SeleccionAlcanceFaltas
 
         Public Sub New()
         End Sub
 
-        Friend Sub juy(sender As Object, e As EventArgs)
-            juz()
+        Friend Sub AlPulsarCancelar(sender As Object, e As EventArgs)
+            Cancelar()
         End Sub
-        Friend Sub juz()
+        Friend Sub Cancelar()
             ' Nothing here marks a cancelled dialog, so callers can tell it apart from a False
             ' answer given with OK.
-            jux.jur = Nothing
-            juw.DialogResult = DialogResult.Cancel
-            juw.Close()
+            seleccion.resultado = Nothing
+            dlg.DialogResult = DialogResult.Cancel
+            dlg.Close()
         End Sub
 
     End Class
 
-    Friend NotInheritable Class ahm
-        Public jva As String
+    Friend NotInheritable Class EleccionOpcion
+        Public opcion As String
 
-        Public Sub New(arg0 As ahm)
-            If arg0 IsNot Nothing Then
-                jva = arg0.jva
+        Public Sub New(other As EleccionOpcion)
+            If other IsNot Nothing Then
+                opcion = other.opcion
             End If
         End Sub
     End Class
 
-    Friend NotInheritable Class ahn
-        Public jvb As System.Windows.Forms.Form
-        Public jvc As Gestion_Circuitos.ahm
-        Public jvd As EventHandler
+    Friend NotInheritable Class DialogoOpciones
+        Public dlg As System.Windows.Forms.Form
+        Public eleccion As Gestion_Circuitos.EleccionOpcion
+        Public manejadorOpcion As EventHandler
 
         ''' <summary>
-        ''' Only jvb is copied; jvc and jvd stay unset until assigned.
+        ''' Only dlg is copied; eleccion and manejadorOpcion stay unset until assigned.
         ''' </summary>
-        Public Sub New(arg0 As ahn)
-            If arg0 IsNot Nothing Then
-                jvb = arg0.jvb
+        Public Sub New(other As DialogoOpciones)
+            If other IsNot Nothing Then
+                dlg = other.dlg
             End If
         End Sub
 
-        Friend Sub jve(s As Object, ev As EventArgs)
+        Friend Sub AlPulsarOpcion(sender As Object, e As EventArgs)
             ' The sender must be a Button with a non-null Tag; otherwise the cast or ToString
             ' throws before the dialog result is set.
-            jvc.jva = DirectCast(s, Button).Tag.ToString()
-            jvb.DialogResult = DialogResult.OK
-            jvb.Close()
+            eleccion.opcion = DirectCast(sender, Button).Tag.ToString()
+            dlg.DialogResult = DialogResult.OK
+            dlg.Close()
         End Sub
     End Class
 
-    Partial Friend NotInheritable Class aho
-        Public jvf As Funciones
-        Public jvg As String
-        Public jvh As String
-        Public jvi As Gestion_Circuitos
+    Partial Friend NotInheritable Class GeneracionDosierCalidad
+        Public func As Funciones
+        Public innerJoinUnionesSpool As String
+        Public nombreDocumento As String
+        Public formulario As Gestion_Circuitos
 
-        Public Sub New(arg0 As aho)
-            If arg0 IsNot Nothing Then
-                jvf = arg0.jvf
-                jvg = arg0.jvg
-                jvh = arg0.jvh
+        Public Sub New(other As GeneracionDosierCalidad)
+            If other IsNot Nothing Then
+                func = other.func
+                innerJoinUnionesSpool = other.innerJoinUnionesSpool
+                nombreDocumento = other.nombreDocumento
             End If
         End Sub
     End Class
