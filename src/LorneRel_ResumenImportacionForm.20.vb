@@ -3,23 +3,23 @@ Imports System.Globalization
 Partial Public Class LorneRel_ResumenImportacionForm
     Inherits System.Windows.Forms.Form
 
-    Partial Friend NotInheritable Class aqc
+    Partial Friend NotInheritable Class EstadoFiltroSelectorFicheroImportacion
 
-        Public lqw As TextBox
+        Public txtFiltro As TextBox
 
-        Public lqx As ComboBox
+        Public cboFiltroTipo As ComboBox
 
-        Public lqy As DataView
+        Public vistaFicheros As DataView
 
-        Public lqz As Action
+        Public aplicarFiltro As Action
 
-        Friend Sub lra()
+        Friend Sub FiltrarVista()
 
             Dim filterParts As New List(Of String)()
 
             ' Single quotes are doubled so the typed text stays inside the quoted literal of the
             ' filter expression.
-            Dim codigoText As String = Funciones.EscaparComodinesLike(If(lqw.Text, "").Trim().Replace("'", "''"))
+            Dim codigoText As String = Funciones.EscaparComodinesLike(If(txtFiltro.Text, "").Trim().Replace("'", "''"))
 
             If codigoText.Length > 0 Then
 
@@ -28,7 +28,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             End If
 
-            Dim tipoSel As String = If(lqx.SelectedItem, "(Todos)").ToString()
+            Dim tipoSel As String = If(cboFiltroTipo.SelectedItem, "(Todos)").ToString()
 
             If Not String.Equals(tipoSel, "(Todos)", StringComparison.OrdinalIgnoreCase) Then
 
@@ -37,122 +37,123 @@ Partial Public Class LorneRel_ResumenImportacionForm
             End If
 
             ' With no parts the filter is an empty string, which shows every row.
-            lqy.RowFilter = String.Join(" AND ", filterParts)
+            vistaFicheros.RowFilter = String.Join(" AND ", filterParts)
 
         End Sub
 
-        Friend Sub lrb(senderObj As Object, eArgs As EventArgs)
+        Friend Sub AlCambiarNombre(senderObj As Object, eArgs As EventArgs)
 
-            lqz.Invoke()
+            aplicarFiltro.Invoke()
 
         End Sub
 
-        Friend Sub lrc(senderObj As Object, eArgs As EventArgs)
+        Friend Sub AlCambiarTipo(senderObj As Object, eArgs As EventArgs)
 
-            lqz.Invoke()
+            aplicarFiltro.Invoke()
 
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqd
+    Friend NotInheritable Class EstadoDialogoSelectorFicheroImportacion
 
-        Public lrd As Form
+        Public dlg As Form
 
-        Friend Sub lre(senderObj As Object, eArgs As DataGridViewCellEventArgs)
+        Friend Sub AlHacerDobleClicCelda(senderObj As Object, eArgs As DataGridViewCellEventArgs)
 
             ' DialogResult is set before Close so the caller of ShowDialog sees OK.
-            lrd.DialogResult = DialogResult.OK
+            dlg.DialogResult = DialogResult.OK
 
-            lrd.Close()
+            dlg.Close()
 
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqe
+    Friend NotInheritable Class EstadoReejecutarInsertMaestros
 
-        Public lrf As Long
+        Public idFichero As Long
 
-        Public lrg As LorneRel_ResumenImportacionForm
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Friend Function lrh() As Boolean
+        Friend Function ReejecutarInsertMaestros() As Boolean
 
             ' Messages from this step go to the phase 2 log through AgregarLogFase2.
-            Return lrg._imp.EjecutarControlIdsInsertMaestrosPorAsunto(lrf, False, Nothing, New Action(Of String)(AddressOf lrg.AgregarLogFase2))
+            Return formulario._imp.EjecutarControlIdsInsertMaestrosPorAsunto(idFichero, False, Nothing, New Action(Of String)(AddressOf formulario.AgregarLogFase2))
 
         End Function
 
     End Class
 
-    Friend NotInheritable Class aqf
+    Friend NotInheritable Class EstadoCompararEnvioCliente
 
-        Public lri As Long
+        Public idFichero As Long
 
-        Public lrj As LorneRel_ResumenImportacionForm
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Friend Function lrk() As List(Of DataTable)
+        Friend Function EjecutarComparacion() As List(Of DataTable)
 
-            Return lrj.EjecutarComparacionEnvioCliente(lri)
-
-        End Function
-
-    End Class
-
-    Friend NotInheritable Class aqg
-
-        Public lrl As DateTime
-
-        Public lrm As Boolean
-
-        Public lrn As DateTime
-
-        Public lro As LorneRel_ResumenImportacionForm
-
-        Private Function lrp() As ProduccionClientePorFechaResult
-
-            ' This differs from lrq only in the second argument passed, False here and True there.
-            Return lro.EjecutarDatasetProduccionClientePorFecha(lrl, False, False, lrm, lrn)
-
-        End Function
-
-        Private Function lrq() As ProduccionClientePorFechaResult
-
-            Return lro.EjecutarDatasetProduccionClientePorFecha(lrl, True, False, lrm, lrn)
+            Return formulario.EjecutarComparacionEnvioCliente(idFichero)
 
         End Function
 
     End Class
 
-    Friend NotInheritable Class aqh
+    Friend NotInheritable Class EstadoProduccionClientePorFecha
 
-        Public lrr As String
+        Public fechaProduccion As DateTime
 
-        Friend Function lrs() As List(Of DataTable)
+        Public esAtrasada As Boolean
 
-            Return LorneRel_ResumenImportacionForm.EjecutarSqlMultiplesResultados(lrr)
+        Public fechaCaptura As DateTime
+
+        Public formulario As LorneRel_ResumenImportacionForm
+
+        Private Function EjecutarSinConfirmarDwir() As ProduccionClientePorFechaResult
+
+            ' This differs from EjecutarConfirmandoDwir only in the second argument passed, False
+            ' here and True there.
+            Return formulario.EjecutarDatasetProduccionClientePorFecha(fechaProduccion, False, False, esAtrasada, fechaCaptura)
+
+        End Function
+
+        Private Function EjecutarConfirmandoDwir() As ProduccionClientePorFechaResult
+
+            Return formulario.EjecutarDatasetProduccionClientePorFecha(fechaProduccion, True, False, esAtrasada, fechaCaptura)
 
         End Function
 
     End Class
 
-    Friend NotInheritable Class aqi
+    Friend NotInheritable Class EstadoScriptControlCliente
 
-        Public lrt As TextBox
+        Public sql As String
 
-        Public lru As DateTimePicker
+        Friend Function EjecutarSql() As List(Of DataTable)
 
-        Public lrv As DateTimePicker
+            Return LorneRel_ResumenImportacionForm.EjecutarSqlMultiplesResultados(sql)
 
-        Public lrw As DataView
+        End Function
 
-        Public lrx As Action
+    End Class
 
-        Friend Sub lry()
+    Friend NotInheritable Class EstadoFiltroSelectorFicheroRefCliente
+
+        Public txtFiltroNombre As TextBox
+
+        Public dtpDesde As DateTimePicker
+
+        Public dtpHasta As DateTimePicker
+
+        Public vistaFicheros As DataView
+
+        Public aplicarFiltro As Action
+
+        Friend Sub FiltrarVista()
 
             Dim filterParts As New List(Of String)()
 
-            Dim codigoText As String = Funciones.EscaparComodinesLike(If(lrt.Text, "").Trim().Replace("'", "''"))
+            Dim codigoText As String = Funciones.EscaparComodinesLike(If(txtFiltroNombre.Text, "").Trim().Replace("'", "''"))
 
             If codigoText.Length > 0 Then
 
@@ -162,112 +163,112 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' An unchecked picker adds no bound, so each end of the range can be left open on its
             ' own.
-            If lru.Checked Then
+            If dtpDesde.Checked Then
 
                 ' DataColumn expressions need date literals between # in month/day/year form, so
                 ' the format is fixed with the invariant culture whatever the user's locale.
-                filterParts.Add("fecha >= #" & lru.Value.Date.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#")
+                filterParts.Add("fecha >= #" & dtpDesde.Value.Date.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#")
 
             End If
 
-            If lrv.Checked Then
+            If dtpHasta.Checked Then
 
                 ' The bound is the day after the picked date, compared with <. This keeps every
                 ' time on the last day, so picking the 5th filters on fecha < the 6th.
-                filterParts.Add("fecha < #" & lrv.Value.Date.AddDays(1).ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#")
+                filterParts.Add("fecha < #" & dtpHasta.Value.Date.AddDays(1).ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "#")
 
             End If
 
-            lrw.RowFilter = String.Join(" AND ", filterParts)
+            vistaFicheros.RowFilter = String.Join(" AND ", filterParts)
 
         End Sub
 
-        Friend Sub lrz(senderObj As Object, eArgs As EventArgs)
+        Friend Sub AlCambiarNombre(senderObj As Object, eArgs As EventArgs)
 
-            lrx.Invoke()
-
-        End Sub
-
-        Friend Sub lsa(senderObj As Object, eArgs As EventArgs)
-
-            lrx.Invoke()
+            aplicarFiltro.Invoke()
 
         End Sub
 
-        Friend Sub lsb(senderObj As Object, eArgs As EventArgs)
+        Friend Sub AlCambiarValorDesde(senderObj As Object, eArgs As EventArgs)
 
-            lrx.Invoke()
-
-        End Sub
-
-        Friend Sub lsc(senderObj As Object, eArgs As EventArgs)
-
-            lrx.Invoke()
+            aplicarFiltro.Invoke()
 
         End Sub
 
-        Friend Sub lsd(senderObj As Object, eArgs As EventArgs)
+        Friend Sub AlCambiarTextoDesde(senderObj As Object, eArgs As EventArgs)
 
-            lrx.Invoke()
+            aplicarFiltro.Invoke()
+
+        End Sub
+
+        Friend Sub AlCambiarValorHasta(senderObj As Object, eArgs As EventArgs)
+
+            aplicarFiltro.Invoke()
+
+        End Sub
+
+        Friend Sub AlCambiarTextoHasta(senderObj As Object, eArgs As EventArgs)
+
+            aplicarFiltro.Invoke()
 
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqj
+    Friend NotInheritable Class EstadoDialogoSelectorFicheroRefCliente
 
-        Public lse As Form
+        Public dlg As Form
 
-        Friend Sub lsf(senderObj As Object, eArgs As DataGridViewCellEventArgs)
+        Friend Sub AlHacerDobleClicCelda(senderObj As Object, eArgs As DataGridViewCellEventArgs)
 
             ' DialogResult is set before Close so the caller of ShowDialog sees OK.
-            lse.DialogResult = DialogResult.OK
+            dlg.DialogResult = DialogResult.OK
 
-            lse.Close()
+            dlg.Close()
 
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqk
+    Friend NotInheritable Class EstadoCargaConciliacionControlIds
 
-        Public lsg As DataTable
+        Public dtResumen As DataTable
 
-        Public lsh As Long
+        Public idFichero As Long
 
-        Public lsi As DataTable
+        Public dtDetalle As DataTable
 
-        Public lsj As LorneRel_ResumenImportacionForm
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Public lsk As Func(Of Boolean)
+        Public consultaGuardada As Func(Of Boolean)
 
-        Friend Sub lsl()
+        Friend Sub CargarConciliacion()
 
-            Dim importador As importacion_datos_cliente = lsj._imp
+            Dim importador As importacion_datos_cliente = formulario._imp
 
             Dim consulta As Func(Of Boolean)
 
-            If lsk IsNot Nothing Then
+            If consultaGuardada IsNot Nothing Then
 
-                consulta = lsk
+                consulta = consultaGuardada
 
             Else
 
-                ' The query is built once and kept in lsk, so later calls reuse the same delegate
-                ' and refill lsg and lsi.
-                lsk = Function()
-                          lsg = lsj._imp.ObtenerResumenConciliacionPorIsometrico(lsh, Nothing)
+                ' The query is built once and kept in consultaGuardada, so later calls reuse the same
+                ' delegate and refill dtResumen and dtDetalle.
+                consultaGuardada = Function()
+                          dtResumen = formulario._imp.ObtenerResumenConciliacionPorIsometrico(idFichero, Nothing)
                           ' The detail is loaded only when the summary left no error. Otherwise
-                          ' lsi keeps whatever it held before.
-                          If String.IsNullOrWhiteSpace(lsj._imp.UltimoError) Then
-                              lsi = lsj._imp.ObtenerDetalleConciliacionControlIds(lsh, Nothing)
+                          ' dtDetalle keeps whatever it held before.
+                          If String.IsNullOrWhiteSpace(formulario._imp.UltimoError) Then
+                              dtDetalle = formulario._imp.ObtenerDetalleConciliacionControlIds(idFichero, Nothing)
                           End If
                           ' This always returns True, so success must be judged from UltimoError
                           ' and the filled tables, not from the result.
                           Return True
                       End Function
 
-                consulta = lsk
+                consulta = consultaGuardada
 
             End If
 
@@ -277,29 +278,29 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
     End Class
 
-    Friend NotInheritable Class aql
+    Friend NotInheritable Class EstadoDialogoConciliacionControlIds
 
-        Public lsn As DataGridView
+        Public gridResumen As DataGridView
 
-        Public lso As DataGridView
+        Public gridDetalle As DataGridView
 
-        Public lsp As DataView
+        Public viewDetalle As DataView
 
-        Public Sub New(arg0 As aql)
-            If arg0 IsNot Nothing Then
-                lsn = arg0.lsn
-                lso = arg0.lso
-                lsp = arg0.lsp
+        Public Sub New(origen As EstadoDialogoConciliacionControlIds)
+            If origen IsNot Nothing Then
+                gridResumen = origen.gridResumen
+                gridDetalle = origen.gridDetalle
+                viewDetalle = origen.viewDetalle
             End If
         End Sub
 
-        Friend Sub lsq(senderObj As Object, eArgs As DataGridViewRowPrePaintEventArgs)
+        Friend Sub AlPintarFilaResumen(senderObj As Object, eArgs As DataGridViewRowPrePaintEventArgs)
 
             ' The bounds check skips prepaint calls whose index is outside the grid's current
             ' rows, such as the header row at -1.
-            If eArgs.RowIndex >= 0 AndAlso eArgs.RowIndex < lsn.Rows.Count Then
+            If eArgs.RowIndex >= 0 AndAlso eArgs.RowIndex < gridResumen.Rows.Count Then
 
-                Dim row As DataGridViewRow = lsn.Rows(eArgs.RowIndex)
+                Dim row As DataGridViewRow = gridResumen.Rows(eArgs.RowIndex)
 
                 Dim rowView As DataRowView = TryCast(row.DataBoundItem, DataRowView)
 
@@ -349,11 +350,11 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         End Sub
 
-        Friend Sub lsr(senderObj As Object, eArgs As DataGridViewRowPrePaintEventArgs)
+        Friend Sub AlPintarFilaDetalle(senderObj As Object, eArgs As DataGridViewRowPrePaintEventArgs)
 
-            If eArgs.RowIndex >= 0 AndAlso eArgs.RowIndex < lso.Rows.Count Then
+            If eArgs.RowIndex >= 0 AndAlso eArgs.RowIndex < gridDetalle.Rows.Count Then
 
-                Dim row As DataGridViewRow = lso.Rows(eArgs.RowIndex)
+                Dim row As DataGridViewRow = gridDetalle.Rows(eArgs.RowIndex)
 
                 Dim rowView As DataRowView = TryCast(row.DataBoundItem, DataRowView)
 
@@ -414,28 +415,28 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         End Sub
 
-        Friend Sub lss(a0 As Object, a1 As EventArgs)
+        Friend Sub AlCambiarSeleccionResumen(sender As Object, e As EventArgs)
 
-            Me.lsu()
+            Me.FiltrarDetallePorIsometrico()
 
         End Sub
 
-        Friend Sub lsu()
+        Friend Sub FiltrarDetallePorIsometrico()
 
             ' With nothing selected the detail view drops its filter and shows every row.
-            If lsn.SelectedRows Is Nothing OrElse lsn.SelectedRows.Count = 0 Then
+            If gridResumen.SelectedRows Is Nothing OrElse gridResumen.SelectedRows.Count = 0 Then
 
-                lsp.RowFilter = ""
+                viewDetalle.RowFilter = ""
 
                 Return
 
             End If
 
-            Dim selectedRowView As DataRowView = TryCast(lsn.SelectedRows(0).DataBoundItem, DataRowView)
+            Dim selectedRowView As DataRowView = TryCast(gridResumen.SelectedRows(0).DataBoundItem, DataRowView)
 
             If selectedRowView Is Nothing Then
 
-                lsp.RowFilter = ""
+                viewDetalle.RowFilter = ""
 
                 Return
 
@@ -445,7 +446,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
             ' value" cannot match null.
             If selectedRowView.Row.IsNull("id_isometrico") Then
 
-                lsp.RowFilter = "id_isometrico IS NULL"
+                viewDetalle.RowFilter = "id_isometrico IS NULL"
 
                 Return
 
@@ -455,178 +456,178 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
             ' The invariant culture keeps group separators out of the numeric literal in the
             ' expression.
-            lsp.RowFilter = "id_isometrico = " & idIsometrico.ToString(CultureInfo.InvariantCulture)
+            viewDetalle.RowFilter = "id_isometrico = " & idIsometrico.ToString(CultureInfo.InvariantCulture)
 
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqm
+    Friend NotInheritable Class EstadoCargarFase1
 
-        Public lsv As String
+        Public ruta As String
 
-        Public lsw As LorneRel_ResumenImportacionForm
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Public Sub New(arg0 As aqm)
-            If arg0 IsNot Nothing Then
-                lsv = arg0.lsv
+        Public Sub New(origen As EstadoCargarFase1)
+            If origen IsNot Nothing Then
+                ruta = origen.ruta
             End If
         End Sub
 
     End Class
 
-    Friend NotInheritable Class aqn
+    Friend NotInheritable Class EstadoProgresoCargarFase1
 
-        Public lsx As IProgress(Of LorneRelProgresoFilas)
+        Public progresoFilas As IProgress(Of LorneRelProgresoFilas)
 
-        Public lsy As aqm
+        Public estadoCarga As EstadoCargarFase1
 
-        Public Sub New(arg0 As aqn)
-            If arg0 IsNot Nothing Then
-                lsx = arg0.lsx
+        Public Sub New(origen As EstadoProgresoCargarFase1)
+            If origen IsNot Nothing Then
+                progresoFilas = origen.progresoFilas
             End If
         End Sub
 
-        Private Function lsz() As ResultadoFase1SegundoPlano
+        Private Function EjecutarFase1() As ResultadoFase1SegundoPlano
 
             ' The checkbox is read when the function runs, not when the closure was built.
-            Return Me.lsy.lsw.EjecutarFase1EnSegundoPlano(Me.lsy.lsv, Me.lsy.lsw.chkLimpiarDesglose.Checked, Me.lsx)
+            Return Me.estadoCarga.formulario.EjecutarFase1EnSegundoPlano(Me.estadoCarga.ruta, Me.estadoCarga.formulario.chkLimpiarDesglose.Checked, Me.progresoFilas)
 
         End Function
 
-        Private Function lta() As ResultadoFase2SegundoPlano
+        Private Function EjecutarFase2() As ResultadoFase2SegundoPlano
 
-            Return Me.lsy.lsw.EjecutarAnalisisFase2EnSegundoPlano(Me.lsx)
-
-        End Function
-
-    End Class
-
-    Friend NotInheritable Class aqo
-
-        Public ltb As String
-
-        Public ltc As LorneRel_ResumenImportacionForm
-
-    End Class
-
-    Friend NotInheritable Class aqp
-
-        Public ltd As IProgress(Of LorneRelProgresoFilas)
-
-        Public lte As aqo
-
-        Private Function ltf() As ResultadoFase1SegundoPlano
-
-            Return Me.lte.ltc.EjecutarFase1EnSegundoPlano(Me.lte.ltb, Me.lte.ltc.chkLimpiarDesglose.Checked, Me.ltd)
-
-        End Function
-
-        Private Function ltg() As ResultadoFase1SegundoPlano
-
-            Return Me.lte.ltc.EjecutarFase1ExcelEnSegundoPlano(Me.lte.ltb, Me.lte.ltc.chkLimpiarDesglose.Checked, Me.ltd)
-
-        End Function
-
-        Private Function lth() As ResultadoFase2SegundoPlano
-
-            Return Me.lte.ltc.EjecutarAnalisisFase2EnSegundoPlano(Me.ltd)
+            Return Me.estadoCarga.formulario.EjecutarAnalisisFase2EnSegundoPlano(Me.progresoFilas)
 
         End Function
 
     End Class
 
-    Friend NotInheritable Class aqq
+    Friend NotInheritable Class EstadoCargarFase1Excel
 
-        Public lti As String
+        Public ruta As String
 
-        Public ltj As Boolean
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Public ltk As Progress(Of String)
+    End Class
 
-        Public ltl As IProgress(Of LorneRelProgresoFilas)
+    Friend NotInheritable Class EstadoProgresoCargarFase1Excel
 
-        Public ltm As LorneRel_ResumenImportacionForm
+        Public progresoFilas As IProgress(Of LorneRelProgresoFilas)
 
-        Friend Function ltn() As LorneRelCompaneroCargaResultado
+        Public estadoCarga As EstadoCargarFase1Excel
+
+        Private Function EjecutarFase1Texto() As ResultadoFase1SegundoPlano
+
+            Return Me.estadoCarga.formulario.EjecutarFase1EnSegundoPlano(Me.estadoCarga.ruta, Me.estadoCarga.formulario.chkLimpiarDesglose.Checked, Me.progresoFilas)
+
+        End Function
+
+        Private Function EjecutarFase1Excel() As ResultadoFase1SegundoPlano
+
+            Return Me.estadoCarga.formulario.EjecutarFase1ExcelEnSegundoPlano(Me.estadoCarga.ruta, Me.estadoCarga.formulario.chkLimpiarDesglose.Checked, Me.progresoFilas)
+
+        End Function
+
+        Private Function EjecutarFase2() As ResultadoFase2SegundoPlano
+
+            Return Me.estadoCarga.formulario.EjecutarAnalisisFase2EnSegundoPlano(Me.progresoFilas)
+
+        End Function
+
+    End Class
+
+    Friend NotInheritable Class EstadoProcesarExcelFase1
+
+        Public rutaXlsx As String
+
+        Public limpiarDesglose As Boolean
+
+        Public logFase2 As Progress(Of String)
+
+        Public progresoFilas As IProgress(Of LorneRelProgresoFilas)
+
+        Public formulario As LorneRel_ResumenImportacionForm
+
+        Friend Function ProcesarExcel() As LorneRelCompaneroCargaResultado
 
             ' The file type code is read from the importer at call time, not stored in the
             ' closure.
-            Return Me.ltm._imp.ProcesarExcelComoFicheroImportacion(Me.lti, Me.ltm._imp.CodTipoFicheroImportacion, Me.ltj, Me.ltk, Me.ltl)
+            Return Me.formulario._imp.ProcesarExcelComoFicheroImportacion(Me.rutaXlsx, Me.formulario._imp.CodTipoFicheroImportacion, Me.limpiarDesglose, Me.logFase2, Me.progresoFilas)
 
         End Function
 
     End Class
 
-    Friend NotInheritable Class aqr
+    Friend NotInheritable Class EstadoAnalisisFase2
 
-        Public lto As IProgress(Of LorneRelProgresoFilas)
+        Public progresoFilas As IProgress(Of LorneRelProgresoFilas)
 
-        Public ltp As LorneRel_ResumenImportacionForm
+        Public formulario As LorneRel_ResumenImportacionForm
 
-        Private Function ltq() As ResultadoFase2SegundoPlano
+        Private Function EjecutarAnalisisCore() As ResultadoFase2SegundoPlano
 
-            Return Me.ltp.EjecutarAnalisisFase2EnSegundoPlanoCore(Me.lto)
+            Return Me.formulario.EjecutarAnalisisFase2EnSegundoPlanoCore(Me.progresoFilas)
 
         End Function
 
     End Class
 
-    Partial Friend NotInheritable Class aqs
+    Partial Friend NotInheritable Class EstadoDialogoPreflight
 
-        Public ltr As String
+        Public claveSeleccionada As String
 
-        Public lts As DataGridView
+        Public gridBloque As DataGridView
 
-        Public ltt As Label
+        Public lblBloque As Label
 
-        Public ltu As Action(Of String)
+        Public mostrarBloque As Action(Of String)
 
-        Public ltv As Button
+        Public btnContinuar As Button
 
-        Public ltw As Boolean
+        Public esBloqueante As Boolean
 
-        Public ltx As Button
+        Public btnCancelar As Button
 
-        Public lty As Action
+        Public actualizarBotonContinuar As Action
 
-        Public ltz As aqv
+        Public datos As DatosDialogoPreflight
 
-        Public Sub New(arg0 As aqs)
-            If arg0 IsNot Nothing Then
-                ltr = arg0.ltr
-                lts = arg0.lts
-                ltt = arg0.ltt
-                ltu = arg0.ltu
-                ltv = arg0.ltv
-                ltw = arg0.ltw
-                ltx = arg0.ltx
-                lty = arg0.lty
+        Public Sub New(origen As EstadoDialogoPreflight)
+            If origen IsNot Nothing Then
+                claveSeleccionada = origen.claveSeleccionada
+                gridBloque = origen.gridBloque
+                lblBloque = origen.lblBloque
+                mostrarBloque = origen.mostrarBloque
+                btnContinuar = origen.btnContinuar
+                esBloqueante = origen.esBloqueante
+                btnCancelar = origen.btnCancelar
+                actualizarBotonContinuar = origen.actualizarBotonContinuar
             End If
         End Sub
 
-        Friend Sub lua(clave As String)
+        Friend Sub CargarBloque(clave As String)
 
-            Me.ltr = clave
+            Me.claveSeleccionada = clave
 
-            Dim dt As DataTable = LorneRel_ResumenImportacionForm.ObtenerTablaPreflight(Me.ltz.lum.lue, clave)
+            Dim dt As DataTable = LorneRel_ResumenImportacionForm.ObtenerTablaPreflight(Me.datos.preflightMostrado.resultado, clave)
 
             ' The source is cleared before binding the new table so the columns of the previous
             ' block are dropped.
-            Me.lts.DataSource = Nothing
+            Me.gridBloque.DataSource = Nothing
 
-            Me.lts.DataSource = dt
+            Me.gridBloque.DataSource = dt
 
             ' A null table is reported as 0 rows.
-            Me.ltt.Text = "Bloque seleccionado: " & Me.ltz.lum.luf(clave) & " | filas: " & (If(dt Is Nothing, 0, dt.Rows.Count)).ToString(CultureInfo.InvariantCulture)
+            Me.lblBloque.Text = "Bloque seleccionado: " & Me.datos.preflightMostrado.tituloBloque(clave) & " | filas: " & (If(dt Is Nothing, 0, dt.Rows.Count)).ToString(CultureInfo.InvariantCulture)
 
             If dt IsNot Nothing AndAlso dt.Columns.Count > 0 Then
 
                 ' Sorting is turned off so the rows stay in the order the block's table gives
                 ' them.
-                For i As Integer = 0 To Me.lts.Columns.Count - 1
+                For i As Integer = 0 To Me.gridBloque.Columns.Count - 1
 
-                    Me.lts.Columns(i).SortMode = DataGridViewColumnSortMode.NotSortable
+                    Me.gridBloque.Columns(i).SortMode = DataGridViewColumnSortMode.NotSortable
 
                 Next
 
@@ -634,27 +635,27 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         End Sub
 
-        Friend Sub lub()
+        Friend Sub FijarEstadoBotonContinuar()
 
             ' A critical validation result disables the button, so the process cannot continue
-            ' until ltw is false.
-            Me.ltv.Enabled = Not Me.ltw
+            ' until esBloqueante is false.
+            Me.btnContinuar.Enabled = Not Me.esBloqueante
 
-            If Me.ltw Then
+            If Me.esBloqueante Then
 
-                Me.ltv.Text = "Continuar proceso (bloqueado por validación crítica)"
+                Me.btnContinuar.Text = "Continuar proceso (bloqueado por validación crítica)"
 
             Else
 
-                Me.ltv.Text = "Continuar proceso (Master/Destination)"
+                Me.btnContinuar.Text = "Continuar proceso (Master/Destination)"
 
             End If
 
         End Sub
 
-        Friend Sub luc(a0 As Object, a1 As EventArgs)
+        Friend Sub AlMostrarDialogo(sender As Object, e As EventArgs)
 
-            Me.lud()
+            Me.InicializarDialogo()
 
         End Sub
 

@@ -69,8 +69,8 @@ Partial Public Class LorneRel_ResumenImportacionForm
     ''' ERROR/CRITICO bloquea el botón de continuar.
     ''' </summary>
     Private Function MostrarDialogoPreflightImportacion(preflight As LorneRelPreflightImportacionResultado) As Boolean
-        Dim datos As New aqv() With {.lum = New aqt() With {.lue = preflight}}
-        datos.lum.luf = Function(clave As String) As String
+        Dim datos As New DatosDialogoPreflight() With {.preflightMostrado = New PreflightMostrado() With {.resultado = preflight}}
+        datos.preflightMostrado.tituloBloque = Function(clave As String) As String
                             Dim dt = If(preflight Is Nothing, Nothing, preflight.ObtenerTabla(clave))
                             Return clave & " (" & If(dt Is Nothing, 0, dt.Rows.Count).ToString(CultureInfo.InvariantCulture) & ")"
                         End Function
@@ -81,18 +81,18 @@ Partial Public Class LorneRel_ResumenImportacionForm
             dlg.StartPosition = FormStartPosition.CenterParent
             dlg.Size = New Size(1200, 700)
 
-            Dim estado As New aqs(Nothing) With {
-                .ltz = datos,
-                .lts = New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
+            Dim estado As New EstadoDialogoPreflight(Nothing) With {
+                .datos = datos,
+                .gridBloque = New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
                                                 .AllowUserToDeleteRows = False, .RowHeadersVisible = False,
                                                 .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells},
-                .ltt = New Label() With {.Dock = DockStyle.Top, .Height = 24, .Padding = New Padding(6, 4, 0, 0)},
-                .ltv = New Button() With {.AutoSize = True, .DialogResult = DialogResult.OK},
-                .ltx = New Button() With {.AutoSize = True, .Text = "Cancelar", .DialogResult = DialogResult.Cancel},
-                .ltw = EsPreflightBloqueante(preflight)
+                .lblBloque = New Label() With {.Dock = DockStyle.Top, .Height = 24, .Padding = New Padding(6, 4, 0, 0)},
+                .btnContinuar = New Button() With {.AutoSize = True, .DialogResult = DialogResult.OK},
+                .btnCancelar = New Button() With {.AutoSize = True, .Text = "Cancelar", .DialogResult = DialogResult.Cancel},
+                .esBloqueante = EsPreflightBloqueante(preflight)
             }
-            estado.ltu = AddressOf estado.lua
-            estado.lty = AddressOf estado.lub
+            estado.mostrarBloque = AddressOf estado.CargarBloque
+            estado.actualizarBotonContinuar = AddressOf estado.FijarEstadoBotonContinuar
 
             Dim claves As List(Of String) = If(preflight Is Nothing OrElse preflight.Tablas Is Nothing,
                                                New List(Of String)(), preflight.Tablas.Keys.ToList())
@@ -100,9 +100,9 @@ Partial Public Class LorneRel_ResumenImportacionForm
             For Each clave In claves
                 lista.Items.Add(clave)
             Next
-            estado.ltr = If(claves.Count > 0, claves(0), "")
+            estado.claveSeleccionada = If(claves.Count > 0, claves(0), "")
             AddHandler lista.SelectedIndexChanged, Sub()
-                                                       If lista.SelectedItem IsNot Nothing Then estado.ltu(CStr(lista.SelectedItem))
+                                                       If lista.SelectedItem IsNot Nothing Then estado.mostrarBloque(CStr(lista.SelectedItem))
                                                    End Sub
 
             Dim lblMensaje As New Label() With {
@@ -111,20 +111,20 @@ Partial Public Class LorneRel_ResumenImportacionForm
             }
             Dim pnlBotones As New FlowLayoutPanel() With {.Dock = DockStyle.Bottom, .Height = 44,
                                                           .FlowDirection = FlowDirection.RightToLeft, .Padding = New Padding(8)}
-            pnlBotones.Controls.Add(estado.ltx)
-            pnlBotones.Controls.Add(estado.ltv)
+            pnlBotones.Controls.Add(estado.btnCancelar)
+            pnlBotones.Controls.Add(estado.btnContinuar)
 
             ' Fill primero: WinForms acopla en orden inverso al de inserción.
-            dlg.Controls.Add(estado.lts)
-            dlg.Controls.Add(estado.ltt)
+            dlg.Controls.Add(estado.gridBloque)
+            dlg.Controls.Add(estado.lblBloque)
             dlg.Controls.Add(lista)
             dlg.Controls.Add(lblMensaje)
             dlg.Controls.Add(pnlBotones)
-            dlg.AcceptButton = estado.ltv
-            dlg.CancelButton = estado.ltx
-            AddHandler dlg.Shown, AddressOf estado.luc
+            dlg.AcceptButton = estado.btnContinuar
+            dlg.CancelButton = estado.btnCancelar
+            AddHandler dlg.Shown, AddressOf estado.AlMostrarDialogo
 
-            Return dlg.ShowDialog(Me) = DialogResult.OK AndAlso Not estado.ltw
+            Return dlg.ShowDialog(Me) = DialogResult.OK AndAlso Not estado.esBloqueante
         End Using
     End Function
 
@@ -144,20 +144,20 @@ Partial Public Class LorneRel_ResumenImportacionForm
     End Function
 
     ''' <summary>Datos del preflight mostrado: el resultado y el título de cada bloque.</summary>
-    Friend NotInheritable Class aqt
-        Public lue As LorneRelPreflightImportacionResultado
-        Public luf As Func(Of String, String)
+    Friend NotInheritable Class PreflightMostrado
+        Public resultado As LorneRelPreflightImportacionResultado
+        Public tituloBloque As Func(Of String, String)
     End Class
 
-    Friend NotInheritable Class aqv
-        Public lum As aqt
+    Friend NotInheritable Class DatosDialogoPreflight
+        Public preflightMostrado As PreflightMostrado
     End Class
 
-    Partial Friend NotInheritable Class aqs
+    Partial Friend NotInheritable Class EstadoDialogoPreflight
         ''' <summary>Al mostrarse el diálogo: carga el bloque seleccionado y fija el estado del botón continuar.</summary>
-        Friend Sub lud()
-            Me.ltu(Me.ltr)
-            Me.lty()
+        Friend Sub InicializarDialogo()
+            Me.mostrarBloque(Me.claveSeleccionada)
+            Me.actualizarBotonContinuar()
         End Sub
     End Class
 
