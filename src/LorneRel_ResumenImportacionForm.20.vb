@@ -286,11 +286,11 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         Public viewDetalle As DataView
 
-        Public Sub New(origen As EstadoDialogoConciliacionControlIds)
-            If origen IsNot Nothing Then
-                gridResumen = origen.gridResumen
-                gridDetalle = origen.gridDetalle
-                viewDetalle = origen.viewDetalle
+        Public Sub New(other As EstadoDialogoConciliacionControlIds)
+            If other IsNot Nothing Then
+                gridResumen = other.gridResumen
+                gridDetalle = other.gridDetalle
+                viewDetalle = other.viewDetalle
             End If
         End Sub
 
@@ -468,9 +468,9 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         Public formulario As LorneRel_ResumenImportacionForm
 
-        Public Sub New(origen As EstadoCargarFase1)
-            If origen IsNot Nothing Then
-                ruta = origen.ruta
+        Public Sub New(other As EstadoCargarFase1)
+            If other IsNot Nothing Then
+                ruta = other.ruta
             End If
         End Sub
 
@@ -482,9 +482,9 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         Public estadoCarga As EstadoCargarFase1
 
-        Public Sub New(origen As EstadoProgresoCargarFase1)
-            If origen IsNot Nothing Then
-                progresoFilas = origen.progresoFilas
+        Public Sub New(other As EstadoProgresoCargarFase1)
+            If other IsNot Nothing Then
+                progresoFilas = other.progresoFilas
             End If
         End Sub
 
@@ -593,16 +593,16 @@ Partial Public Class LorneRel_ResumenImportacionForm
 
         Public datos As DatosDialogoPreflight
 
-        Public Sub New(origen As EstadoDialogoPreflight)
-            If origen IsNot Nothing Then
-                claveSeleccionada = origen.claveSeleccionada
-                gridBloque = origen.gridBloque
-                lblBloque = origen.lblBloque
-                mostrarBloque = origen.mostrarBloque
-                btnContinuar = origen.btnContinuar
-                esBloqueante = origen.esBloqueante
-                btnCancelar = origen.btnCancelar
-                actualizarBotonContinuar = origen.actualizarBotonContinuar
+        Public Sub New(other As EstadoDialogoPreflight)
+            If other IsNot Nothing Then
+                claveSeleccionada = other.claveSeleccionada
+                gridBloque = other.gridBloque
+                lblBloque = other.lblBloque
+                mostrarBloque = other.mostrarBloque
+                btnContinuar = other.btnContinuar
+                esBloqueante = other.esBloqueante
+                btnCancelar = other.btnCancelar
+                actualizarBotonContinuar = other.actualizarBotonContinuar
             End If
         End Sub
 
