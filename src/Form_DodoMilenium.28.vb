@@ -19,37 +19,37 @@ Partial Public Class Form_DodoMilenium
         RecargarActividadPersonal()
     End Sub
 
-    Partial Friend NotInheritable Class eh
+    Partial Friend NotInheritable Class VistaPreviaConsulta2
         ''' <summary>Estado compartido de la vista previa de la consulta 2 (producción total).</summary>
-        Friend Class eg
+        Friend Class EstadoVistaPreviaConsulta2
             ''' <summary>Resultado mostrado (periodo o proyecto completo).</summary>
-            Public crd As DataTable
+            Public resultado As DataTable
             ''' <summary>Filas visibles tras los filtros de cabecera.</summary>
-            Public cre As DataTable
-            Public crf As Funciones
+            Public filtradas As DataTable
+            Public fn As Funciones
             ''' <summary>True si lo mostrado es un periodo de día o semana.</summary>
-            Public crg As Boolean
+            Public esPeriodoDiaOSemana As Boolean
             ''' <summary>Resultado sin filtro de fechas (caché del "Reset proyecto").</summary>
-            Public crh As DataTable
-            Public cri As Form_DodoMilenium
+            Public proyectoCompleto As DataTable
+            Public formulario As Form_DodoMilenium
         End Class
     End Class
 
-    Partial Friend NotInheritable Class eo
+    Partial Friend NotInheritable Class VistaPreviaConsulta8
         ''' <summary>Estado compartido de la vista previa de la consulta 8 (resumen por área).</summary>
-        Friend Class ep
-            Public cvu As ResumenProyectoConsultas.FiltrosMandoConsulta8
+        Friend Class EstadoVistaPreviaConsulta8
+            Public filtros As ResumenProyectoConsultas.FiltrosMandoConsulta8
             ''' <summary>Detalle filtrado.</summary>
-            Public cvv As DataTable
+            Public detalleFiltrado As DataTable
             ''' <summary>Detalle completo.</summary>
-            Public cvw As DataTable
-            Public cvx As ResumenProyectoConsultas.ZonasPulgadasAsunto
+            Public detalleCompleto As DataTable
+            Public zonas As ResumenProyectoConsultas.ZonasPulgadasAsunto
             ''' <summary>Resumen por área sin filtrar.</summary>
-            Public cvy As DataTable
+            Public resumenArea As DataTable
             ''' <summary>Resumen por área filtrado mostrado.</summary>
-            Public cvz As DataTable
+            Public resumenAreaFiltrado As DataTable
             ''' <summary>Descripción de los filtros aplicados.</summary>
-            Public cwa As String
+            Public descripcionFiltros As String
         End Class
     End Class
 

@@ -105,17 +105,17 @@ Partial Public Class Form_DodoMilenium
     End Sub
 
     ''' <summary>
-    ''' Vista previa de la consulta 2 sobre el estado compartido eh/eg: filtros de periodo (día, semana,
+    ''' Vista previa de la consulta 2 sobre el estado compartido VistaPreviaConsulta2/EstadoVistaPreviaConsulta2: filtros de periodo (día, semana,
     ''' mes), "Reset proyecto", filtros de cabecera y totales. Devuelve las filas visibles al cerrar y si
     ''' se pidió exportar.
     ''' </summary>
     Private Function MostrarVistaPreviaConsultaProduccionTotal(titulo As String, datosIniciales As DataTable, mesInicial As Date) As Tuple(Of DataTable, Boolean)
-        Dim c As New eh()
-        c.cry = New eh.eg With {
-            .crd = If(datosIniciales, New DataTable()),
-            .crf = New Funciones(CStr(_asunto), _auth_id, _id_cliente),
-            .crg = False,
-            .cri = Me
+        Dim c As New VistaPreviaConsulta2()
+        c.estado = New VistaPreviaConsulta2.EstadoVistaPreviaConsulta2 With {
+            .resultado = If(datosIniciales, New DataTable()),
+            .fn = New Funciones(CStr(_asunto), _auth_id, _id_cliente),
+            .esPeriodoDiaOSemana = False,
+            .formulario = Me
         }
         Dim aceptado As Boolean = False
 
@@ -131,93 +131,93 @@ Partial Public Class Form_DodoMilenium
 
             Dim panel As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .AutoSize = True, .WrapContents = True, .Padding = New Padding(8, 6, 8, 6)}
 
-            c.crj = New Label() With {.AutoSize = True, .Font = New Font("Tahoma", 9.0F, FontStyle.Bold), .Margin = New Padding(0, 8, 12, 0)}
+            c.lblTotal = New Label() With {.AutoSize = True, .Font = New Font("Tahoma", 9.0F, FontStyle.Bold), .Margin = New Padding(0, 8, 12, 0)}
 
-            c.cro = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 90}
-            c.cro.Items.AddRange(New Object() {"Dia", "Semana", "Mes"})
+            c.cmbTipoPeriodo = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 90}
+            c.cmbTipoPeriodo.Items.AddRange(New Object() {"Dia", "Semana", "Mes"})
 
-            c.crp = New DateTimePicker() With {.Format = DateTimePickerFormat.[Short], .Width = 105, .Value = Date.Today}
+            c.dtpDia = New DateTimePicker() With {.Format = DateTimePickerFormat.[Short], .Width = 105, .Value = Date.Today}
 
-            c.crq = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 70}
+            c.cmbSemana = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 70}
             For numeroSemana As Integer = 1 To 53
-                c.crq.Items.Add(numeroSemana.ToString(CultureInfo.InvariantCulture))
+                c.cmbSemana.Items.Add(numeroSemana.ToString(CultureInfo.InvariantCulture))
             Next
-            c.crq.SelectedIndex = 0
+            c.cmbSemana.SelectedIndex = 0
 
-            c.crr = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 115}
-            c.crr.Items.AddRange(New Object() {"Lunes", "Martes", "Miércoles", "Jueves", "Viernes", "Sábado", "Domingo"})
-            c.crr.SelectedIndex = 0
+            c.cmbInicioSemana = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 115}
+            c.cmbInicioSemana.Items.AddRange(New Object() {"Lunes", "Martes", "Miércoles", "Jueves", "Viernes", "Sábado", "Domingo"})
+            c.cmbInicioSemana.SelectedIndex = 0
 
-            c.cru = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 85}
+            c.cmbAnio = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 85}
             Dim rangoAnios As Tuple(Of Integer, Integer) = ObtenerRangoAniosParaConsultaProduccion()
             For anio As Integer = rangoAnios.Item1 To rangoAnios.Item2
-                c.cru.Items.Add(anio.ToString(CultureInfo.InvariantCulture))
+                c.cmbAnio.Items.Add(anio.ToString(CultureInfo.InvariantCulture))
             Next
             Dim anioInicial As String = mesInicial.Year.ToString(CultureInfo.InvariantCulture)
-            If c.cru.Items.Contains(anioInicial) Then
-                c.cru.SelectedItem = anioInicial
-            ElseIf c.cru.Items.Count > 0 Then
-                c.cru.SelectedIndex = 0
+            If c.cmbAnio.Items.Contains(anioInicial) Then
+                c.cmbAnio.SelectedItem = anioInicial
+            ElseIf c.cmbAnio.Items.Count > 0 Then
+                c.cmbAnio.SelectedIndex = 0
             End If
 
-            c.crs = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}
+            c.cmbMes = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 130}
             For mes As Integer = 1 To 12
-                c.crs.Items.Add(New With {.Id = mes, .Texto = New DateTime(2000, mes, 1).ToString("MMMM", CultureInfo.GetCultureInfo("es-ES"))})
+                c.cmbMes.Items.Add(New With {.Id = mes, .Texto = New DateTime(2000, mes, 1).ToString("MMMM", CultureInfo.GetCultureInfo("es-ES"))})
             Next
-            c.crs.DisplayMember = "Texto"
-            c.crs.ValueMember = "Id"
-            c.crs.SelectedIndex = mesInicial.Month - 1
+            c.cmbMes.DisplayMember = "Texto"
+            c.cmbMes.ValueMember = "Id"
+            c.cmbMes.SelectedIndex = mesInicial.Month - 1
 
-            c.crv = New CheckBox() With {.Text = "Solo fecha soldado", .AutoSize = True, .Margin = New Padding(8, 10, 8, 0)}
+            c.chkSoloFechaSoldado = New CheckBox() With {.Text = "Solo fecha soldado", .AutoSize = True, .Margin = New Padding(8, 10, 8, 0)}
 
             Dim btnEjecutar As New Button() With {.Text = "Ejecutar", .AutoSize = True}
             Dim btnResetProyecto As New Button() With {.Text = "Reset proyecto", .AutoSize = True, .Margin = New Padding(8, 6, 0, 0)}
             Dim btnQuitarFiltros As New Button() With {.Text = "Quitar filtros", .AutoSize = True, .Margin = New Padding(8, 6, 0, 0)}
 
-            c.crk = New BindingSource()
-            c.crm = New DataGridView() With {
+            c.bsVista = New BindingSource()
+            c.dgv = New DataGridView() With {
                 .Name = "dgv_preview_consulta_produccion_total",
                 .Dock = DockStyle.Fill,
                 .ReadOnly = True,
                 .AllowUserToAddRows = False,
                 .AllowUserToDeleteRows = False
             }
-            PrepararGridPreviewMando(c.crm)
+            PrepararGridPreviewMando(c.dgv)
 
-            c.crl = AddressOf c.crz
-            c.crt = AddressOf c.csf
-            c.crw = AddressOf c.csc
-            c.crx = AddressOf c.csb
+            c.refrescarTotal = AddressOf c.ActualizarTotal
+            c.actualizarSelectoresPeriodo = AddressOf c.MostrarSelectoresPeriodo
+            c.recargar = AddressOf c.EnlazarResultado
+            c.limpiarFiltros = AddressOf c.QuitarFiltros
 
-            AddHandler c.cro.SelectedIndexChanged, AddressOf c.csg
-            AddHandler btnEjecutar.Click, AddressOf c.csi
-            AddHandler btnResetProyecto.Click, AddressOf c.csk
-            AddHandler btnQuitarFiltros.Click, Sub(s, ev) c.crx.Invoke()
-            AddHandler frm.FormClosing, AddressOf c.csa
-            AddHandler c.crm.DataBindingComplete, AddressOf c.csd
-            AddHandler c.crk.ListChanged, AddressOf c.cse
+            AddHandler c.cmbTipoPeriodo.SelectedIndexChanged, AddressOf c.OnTipoPeriodoCambiado
+            AddHandler btnEjecutar.Click, AddressOf c.OnEjecutarClick
+            AddHandler btnResetProyecto.Click, AddressOf c.OnResetProyectoClick
+            AddHandler btnQuitarFiltros.Click, Sub(s, ev) c.limpiarFiltros.Invoke()
+            AddHandler frm.FormClosing, AddressOf c.OnFormularioCerrando
+            AddHandler c.dgv.DataBindingComplete, AddressOf c.OnEnlaceDatosCompletado
+            AddHandler c.bsVista.ListChanged, AddressOf c.OnListaCambiada
 
             ' The opening data is the month passed in, so the period combo starts on "Mes".
-            c.cro.SelectedIndex = 2
+            c.cmbTipoPeriodo.SelectedIndex = 2
 
             panel.Controls.AddRange(New Control() {
-                c.crj,
+                c.lblTotal,
                 New Label() With {.Text = "Filtro:", .AutoSize = True, .Margin = New Padding(0, 10, 4, 0)},
-                c.cro, c.crp, c.crq, c.crr, c.cru, c.crs, c.crv,
+                c.cmbTipoPeriodo, c.dtpDia, c.cmbSemana, c.cmbInicioSemana, c.cmbAnio, c.cmbMes, c.chkSoloFechaSoldado,
                 btnEjecutar, btnResetProyecto, btnQuitarFiltros
             })
-            AnadirBotonesExportacionPreview(panel, frm, Function() ExportarDatosPreviewMando(c.cry.cre))
+            AnadirBotonesExportacionPreview(panel, frm, Function() ExportarDatosPreviewMando(c.estado.filtradas))
 
             layout.Controls.Add(panel, 0, 0)
-            layout.Controls.Add(c.crm, 0, 1)
+            layout.Controls.Add(c.dgv, 0, 1)
             frm.Controls.Add(layout)
 
-            c.crw.Invoke()
+            c.recargar.Invoke()
             aceptado = (frm.ShowDialog(Me) = DialogResult.OK)
         End Using
 
-        ' cre holds the rows left visible by the header filters, captured again when the form closed.
-        Return Tuple.Create(If(c.cry.cre Is Nothing, New DataTable(), c.cry.cre.Copy()), aceptado)
+        ' filtradas holds the rows left visible by the header filters, captured again when the form closed.
+        Return Tuple.Create(If(c.estado.filtradas Is Nothing, New DataTable(), c.estado.filtradas.Copy()), aceptado)
     End Function
 
 #End Region
