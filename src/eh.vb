@@ -374,31 +374,31 @@ Partial Public Class Form_DodoMilenium
         ''' <summary>
         ''' Every field except estado is copied. A Nothing argument leaves all fields Nothing.
         ''' </summary>
-        Public Sub New(ByVal origen As VistaPreviaConsulta8)
-            If origen Is Nothing Then Exit Sub
-            Me.cmbArea = origen.cmbArea
-            Me.cmbTipoUnion = origen.cmbTipoUnion
-            Me.cmbMaterial = origen.cmbMaterial
-            Me.cmbMetrica = origen.cmbMetrica
-            Me.cmbSoloZona = origen.cmbSoloZona
-            Me.chkSinZona1 = origen.chkSinZona1
-            Me.chkSinZona2 = origen.chkSinZona2
-            Me.chkSinSoldadas = origen.chkSinSoldadas
-            Me.chkSinPunteadas = origen.chkSinPunteadas
-            Me.chkSoloPendientes = origen.chkSoloPendientes
-            Me.chkSinSoporte = origen.chkSinSoporte
-            Me.chkSoloSoporte = origen.chkSoloSoporte
-            Me.cmbPeriodoTipo = origen.cmbPeriodoTipo
-            Me.cmbPeriodoAnio = origen.cmbPeriodoAnio
-            Me.dtpPeriodoDia = origen.dtpPeriodoDia
-            Me.cmbPeriodoSemana = origen.cmbPeriodoSemana
-            Me.cmbPeriodoMes = origen.cmbPeriodoMes
-            Me.actualizarSelectoresPeriodo = origen.actualizarSelectoresPeriodo
-            Me.construirFiltros = origen.construirFiltros
-            Me.lblFiltros = origen.lblFiltros
-            Me.dgvResumen = origen.dgvResumen
-            Me.lblTotales = origen.lblTotales
-            Me.refrescar = origen.refrescar
+        Public Sub New(ByVal other As VistaPreviaConsulta8)
+            If other Is Nothing Then Exit Sub
+            Me.cmbArea = other.cmbArea
+            Me.cmbTipoUnion = other.cmbTipoUnion
+            Me.cmbMaterial = other.cmbMaterial
+            Me.cmbMetrica = other.cmbMetrica
+            Me.cmbSoloZona = other.cmbSoloZona
+            Me.chkSinZona1 = other.chkSinZona1
+            Me.chkSinZona2 = other.chkSinZona2
+            Me.chkSinSoldadas = other.chkSinSoldadas
+            Me.chkSinPunteadas = other.chkSinPunteadas
+            Me.chkSoloPendientes = other.chkSoloPendientes
+            Me.chkSinSoporte = other.chkSinSoporte
+            Me.chkSoloSoporte = other.chkSoloSoporte
+            Me.cmbPeriodoTipo = other.cmbPeriodoTipo
+            Me.cmbPeriodoAnio = other.cmbPeriodoAnio
+            Me.dtpPeriodoDia = other.dtpPeriodoDia
+            Me.cmbPeriodoSemana = other.cmbPeriodoSemana
+            Me.cmbPeriodoMes = other.cmbPeriodoMes
+            Me.actualizarSelectoresPeriodo = other.actualizarSelectoresPeriodo
+            Me.construirFiltros = other.construirFiltros
+            Me.lblFiltros = other.lblFiltros
+            Me.dgvResumen = other.dgvResumen
+            Me.lblTotales = other.lblTotales
+            Me.refrescar = other.refrescar
         End Sub
 
         Friend Function ConstruirFiltrosActuales() As ResumenProyectoConsultas.FiltrosMandoConsulta8
