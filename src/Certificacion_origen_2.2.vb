@@ -53,7 +53,6 @@ Partial Public Class Certificacion_origen_2
     End Sub
     ' Método que se activa al presionar Enter
     Private Sub TextBox_EnterPressed(sender As Object, e As KeyEventArgs)
-        Dim fc As New Funciones(id_asunto_, _auth_id, id_cliente_)
         If e.KeyCode = Keys.Enter Then
             e.SuppressKeyPress = True
             Dim tb As TextBox = DirectCast(sender, TextBox)
@@ -71,7 +70,6 @@ Partial Public Class Certificacion_origen_2
                               End Sub
     End Sub
     Private Sub ListBox_leavePressed(sender As Object, e As EventArgs)
-        Dim fc As New Funciones(id_asunto_, _auth_id, id_cliente_)
         Dim lbx As ListBox = DirectCast(sender, ListBox)
         If ListBoxLeaveActions.ContainsKey(lbx) Then
             ListBoxLeaveActions(lbx).Invoke()

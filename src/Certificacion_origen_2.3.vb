@@ -12,8 +12,7 @@ Partial Public Class Certificacion_origen_2
     Private Sub seleccionar_revision(sender As Object, e As EventArgs)
         Dim f As New Funciones(id_asunto_, _auth_id, id_cliente_)
 
-        Dim boton As New Button
-        boton = sender
+        Dim boton As Button = sender
         'cargar datos generales
         Dim id_cert_revision As Integer = f.id_dato(boton.Text)
         Dim dt_rev As New DataTable

@@ -9,8 +9,7 @@ Partial Public Class Configurador_uniones
     ''' </summary>
     Private Async Sub valores_uniones(ByVal sender As Object, ByVal e As EventArgs)
         Dim f_ As Funciones = New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim bt_i As Button = New Button
-        bt_i = CType(sender, Button)
+        Dim bt_i As Button = CType(sender, Button)
         ' La marca de selección (AccessibleDescription) pasa a Tag, que lee guardar.
         bt_i.Tag = bt_i.AccessibleDescription
         Dim id_union As Integer = Integer.Parse(f_.id_dato(bt_i.Text))

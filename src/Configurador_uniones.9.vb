@@ -16,8 +16,7 @@ Partial Class Configurador_uniones
         ' Both element panels hold text boxes with the same names, so the panel searched here
         ' is what limits the clearing to element 1.
         For Each campo In funciones.ObtenerControles(Of TextBox)(tlp_internaElmto1)
-            Dim txb_limpiar As New TextBox
-            txb_limpiar = campo
+            Dim txb_limpiar As TextBox = campo
             ' Only these five named fields are cleared. Any other text box in the panel keeps
             ' its text.
             Select Case txb_limpiar.Name
@@ -44,8 +43,7 @@ Partial Class Configurador_uniones
             End If
         Next
         For Each campo In funciones.ObtenerControles(Of TextBox)(tlp_internaElmto2)
-            Dim txb_limpiar As New TextBox
-            txb_limpiar = campo
+            Dim txb_limpiar As TextBox = campo
             Select Case txb_limpiar.Name
                 Case "tb_elemento"
                     txb_limpiar.ResetText()

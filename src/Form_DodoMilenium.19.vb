@@ -286,8 +286,8 @@ Partial Public Class Form_DodoMilenium
 
     Public Sub Subasuntos(id_asunto As Integer, subasunto_por_defecto As String)
         Dim c_funciones As New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim tb_sa As New TextBox
-        Dim lbx_sa As New ListBox
+        Dim tb_sa As TextBox
+        Dim lbx_sa As ListBox
         ' Earlier subsubject boxes are removed first, so repeated calls do not stack controls in
         ' the panel.
         For Each tb As Control In c_funciones.ObtenerControles(Of TextBox)(tlp_subasuntos)
@@ -306,8 +306,7 @@ Partial Public Class Form_DodoMilenium
 
         Dim cadena = "SELECT id_subasunto as id, concat(subasunto, '_', nombre_subasunto) as cod FROM " &
             "subasuntos WHERE id_asunto = " & id_asunto
-        Dim lista_empleados_string = New List(Of String)
-        lista_empleados_string = c_funciones.consulta_lista_string(cadena)
+        Dim lista_empleados_string = c_funciones.consulta_lista_string(cadena)
         Dim empleado As New Empleado(_auth_id, lista_empleados_string, Now)
         AddHandler tb_sa.TextChanged, AddressOf empleado.tb_TextChanged
         AddHandler tb_sa.Click, AddressOf empleado.input_Click

@@ -63,8 +63,7 @@ Partial Public Class Form_DodoMilenium
     ''' Shared click handler for two buttons, told apart by their Tag.
     ''' </summary>
     Sub Abrir_form_control_economico(sender As System.Windows.Forms.Button, e As System.Windows.Forms.MouseEventArgs)
-        Dim btn_sender As New System.Windows.Forms.Button
-        btn_sender = sender
+        Dim btn_sender As System.Windows.Forms.Button = sender
         Dim metodos_generales As New Funciones(CStr(Me._asunto), Me._auth_id, Me._id_cliente)
 
         ' A Tag of 1 opens cost control and 2 opens contract certification; any other value does

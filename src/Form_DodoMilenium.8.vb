@@ -91,43 +91,43 @@ Partial Public Class Form_DodoMilenium
 
 
         'textbox
-        Dim lb_inicio As New Label
+        Dim lb_inicio As Label
         lb_inicio = zasuntos.crear_cuadro_herramienta(4, "lb_inicio", "Inicio", 0, 1)
         lb_inicio.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim txtb_inicio As New TextBox
+        Dim txtb_inicio As TextBox
         txtb_inicio = zasuntos.crear_cuadro_herramienta(2, "txtb_inicio", "", 0, 1)
         txtb_inicio.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_inicio.ReadOnly = True
 
-        Dim lb_fin As New Label
+        Dim lb_fin As Label
         lb_fin = zasuntos.crear_cuadro_herramienta(4, "lb_fin", "Fin", 0, 1)
         lb_fin.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim txtb_fin As New TextBox
+        Dim txtb_fin As TextBox
         txtb_fin = zasuntos.crear_cuadro_herramienta(2, "txtb_fin", "", 0, 1)
         txtb_fin.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_fin.ReadOnly = True
 
-        Dim lb_sin_act As New Label
+        Dim lb_sin_act As Label
         lb_sin_act = zasuntos.crear_cuadro_herramienta(4, "lb_sin_act", "Dias Sin Activ.", 0, 1)
         lb_sin_act.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim txtb_sin_act As New TextBox
+        Dim txtb_sin_act As TextBox
         txtb_sin_act = zasuntos.crear_cuadro_herramienta(2, "txtb_sin_act", "", 0, 1)
         txtb_sin_act.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_sin_act.ReadOnly = True
 
-        Dim lb_ult_dia As New Label
+        Dim lb_ult_dia As Label
         lb_ult_dia = zasuntos.crear_cuadro_herramienta(4, "lb_ult_dia", "Ultimo Dia Trab.", 0, 1)
         lb_ult_dia.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim txtb_ult_dia As New TextBox
+        Dim txtb_ult_dia As TextBox
         txtb_ult_dia = zasuntos.crear_cuadro_herramienta(2, "txtb_ult_dia", "", 0, 1)
         txtb_ult_dia.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_ult_dia.ReadOnly = True
 
-        Dim txtb_descr As New TextBox
+        Dim txtb_descr As TextBox
         txtb_descr = zasuntos.crear_cuadro_herramienta(2, "txtb_descr", "", 0, 1)
         txtb_descr.Font = New Font("Tahoma", 10, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente
         txtb_descr.ReadOnly = True
@@ -221,26 +221,26 @@ Partial Public Class Form_DodoMilenium
 
         '(13)GRUPO EMPELADOS/////////////////////////////////////////////////////////////////////////////////////////////////////
         'textbox lighting gris
-        Dim lb_hr_hcl As New Label
+        Dim lb_hr_hcl As Label
         lb_hr_hcl = zasuntos.crear_cuadro_herramienta(4, "lb_hr_hcl", "HR / HCL", 0, 1)
         lb_hr_hcl.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
-        Dim txtb_hr_hcl As New TextBox
+        Dim txtb_hr_hcl As TextBox
         txtb_hr_hcl = zasuntos.crear_cuadro_herramienta(2, "txtb_hr_hcl", "", 0, 1)
         txtb_hr_hcl.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_hr_hcl.ReadOnly = True
 
-        Dim lb_n_e As New Label
+        Dim lb_n_e As Label
         lb_n_e = zasuntos.crear_cuadro_herramienta(4, "lb_n_e", "N / E", 0, 1)
         lb_n_e.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
-        Dim txtb_n_e As New TextBox
+        Dim txtb_n_e As TextBox
         txtb_n_e = zasuntos.crear_cuadro_herramienta(2, "txtb_n_e", "", 0, 1)
         txtb_n_e.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_n_e.ReadOnly = True
 
-        Dim lb_impr As New Label
+        Dim lb_impr As Label
         lb_impr = zasuntos.crear_cuadro_herramienta(4, "lb_impr", "Impr.", 0, 1)
         lb_impr.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
-        Dim txtb_impr As New TextBox
+        Dim txtb_impr As TextBox
         txtb_impr = zasuntos.crear_cuadro_herramienta(2, "txtb_impr", "", 0, 1)
         txtb_impr.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_impr.ReadOnly = True
@@ -282,7 +282,7 @@ Partial Public Class Form_DodoMilenium
         For Each row As Object In buttons.Rows
             Dim toolTip As New ToolTip ' para guardar un valor para cada boton
 
-            Dim newbutton As New Button
+            Dim newbutton As Button
             newbutton = zasuntos.crear_cuadro_herramienta(5, row("cod_campo"), "", row("id_campo"), 1)
             '----imagen
             Dim imageName As String = row("imagen_button")
@@ -342,38 +342,38 @@ Partial Public Class Form_DodoMilenium
         tlp_WTotal_horas.Dock = DockStyle.Fill
 
 
-        Dim lb_MOD As New Label
+        Dim lb_MOD As Label
         lb_MOD = zasuntos.crear_cuadro_herramienta(4, "lb_MOD", "MOD", 0, 1)
         lb_MOD.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim lb_MOI As New Label
+        Dim lb_MOI As Label
         lb_MOI = zasuntos.crear_cuadro_herramienta(4, "lb_MOI", "MOI", 0, 1)
         lb_MOI.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim lb_contrato As New Label
+        Dim lb_contrato As Label
         lb_contrato = zasuntos.crear_cuadro_herramienta(4, "lb_contrato", "Contrato", 0, 1)
         lb_contrato.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim lb_hr_hcl As New Label
+        Dim lb_hr_hcl As Label
         lb_hr_hcl = zasuntos.crear_cuadro_herramienta(4, "lb_hr_hcl", "HR / HCL", 0, 1)
         lb_hr_hcl.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
 
-        Dim txtb_mod_contr As New TextBox
+        Dim txtb_mod_contr As TextBox
         txtb_mod_contr = zasuntos.crear_cuadro_herramienta(2, "txtb_mod_contr", "", 0, 1)
         txtb_mod_contr.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_mod_contr.ReadOnly = True
 
-        Dim txtb_moi_contr As New TextBox
+        Dim txtb_moi_contr As TextBox
         txtb_moi_contr = zasuntos.crear_cuadro_herramienta(2, "txtb_moi_contr", "", 0, 1)
         txtb_moi_contr.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_moi_contr.ReadOnly = True
 
-        Dim txtb_mod_real As New TextBox
+        Dim txtb_mod_real As TextBox
         txtb_mod_real = zasuntos.crear_cuadro_herramienta(2, "txtb_mod_real", "", 0, 1)
         txtb_mod_real.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_mod_real.ReadOnly = True
 
-        Dim txtb_moi_real As New TextBox
+        Dim txtb_moi_real As TextBox
         txtb_moi_real = zasuntos.crear_cuadro_herramienta(2, "txtb_moi_real", "", 0, 1)
         txtb_moi_real.Font = New Font("Tahoma", 12, FontStyle.Bold, GraphicsUnit.Pixel) 'fuente pequeña
         txtb_moi_real.ReadOnly = True

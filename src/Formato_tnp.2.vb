@@ -24,11 +24,11 @@ Partial Public Class Formato_tnp
         ' The case subject is appended to the designer title, separated by a space.
         Text = Text + " " + asunto
 
-        Dim gb_formulario As GroupBox = New GroupBox
+        Dim gb_formulario As GroupBox
         gb_formulario = crear_gb_formulario()
-        Dim gb_asuntos As GroupBox = New GroupBox
+        Dim gb_asuntos As GroupBox
         gb_asuntos = crear_gb_asuntos()
-        Dim gb_ot_tnp As GroupBox = New GroupBox
+        Dim gb_ot_tnp As GroupBox
         gb_ot_tnp = crear_gb_ot_tnp()
         Dim bt_preciario As Button = New Button
         bt_preciario = Funciones.crear_cuadro_herramienta(5, "bt_preciario", "", "Muestra el preciario correspondiente al asunto", 1)
@@ -59,8 +59,7 @@ Partial Public Class Formato_tnp
         Dim ToolTip1 As ToolTip = New ToolTip
         Dim controles = Funciones.ObtenerControles(Of Button)(tlp_formato_tnp)
         For Each control In controles
-            Dim control_tp As New Button
-            control_tp = control
+            Dim control_tp As Button = control
             ToolTip1.SetToolTip(control_tp, CStr(control_tp.Tag))
         Next
 

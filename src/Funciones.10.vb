@@ -114,7 +114,7 @@ Partial Public Class Funciones
             ' Index 0 or 12 gets LightGray, and index 7 or 13 gets WhiteSmoke. The commas in the
             ' list never match a digit.
             For Each fila As DataGridViewRow In dgv.Rows
-                If "0,2,4,6,8".Contains(CStr(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1))) Then
+                If "0,2,4,6,8".Contains(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1)) Then
                     fila.DefaultCellStyle.BackColor = Color.LightGray
                 Else
                     fila.DefaultCellStyle.BackColor = Color.WhiteSmoke
@@ -222,7 +222,7 @@ Partial Public Class Funciones
         dgv.ReadOnly = False
         Try
             For Each fila As DataGridViewRow In dgv.Rows
-                If "0,2,4,6,8".Contains(CStr(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1))) Then
+                If "0,2,4,6,8".Contains(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1)) Then
                     fila.DefaultCellStyle.BackColor = Color.LightBlue
                 Else
                     fila.DefaultCellStyle.BackColor = Color.WhiteSmoke
@@ -267,7 +267,7 @@ Partial Public Class Funciones
         dgv.ReadOnly = False
         Try
             For Each fila As DataGridViewRow In dgv.Rows
-                If "0,2,4,6,8".Contains(CStr(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1))) Then
+                If "0,2,4,6,8".Contains(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1)) Then
                     fila.DefaultCellStyle.BackColor = Color.LightBlue
                 Else
                     fila.DefaultCellStyle.BackColor = Color.WhiteSmoke
@@ -310,7 +310,7 @@ Partial Public Class Funciones
         dgv.ReadOnly = False
         Try
             For Each fila As DataGridViewRow In dgv.Rows
-                If "0,2,4,6,8".Contains(CStr(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1))) Then
+                If "0,2,4,6,8".Contains(fila.Index.ToString.Substring(fila.Index.ToString.Length - 1, 1)) Then
                     fila.DefaultCellStyle.BackColor = Color.LightBlue
                 Else
                     fila.DefaultCellStyle.BackColor = Color.WhiteSmoke

@@ -281,8 +281,7 @@ WHERE c.f_eliminar IS NULL AND c.id_asunto = " & id_asunto & " HAVING cod LIKE '
     End Function
 
     Public Function texto_consulta_tramo(id_isometrico As Integer) As String
-        Dim texto As String = "SELECT id_tramo as id, cod_tramo as cod FROM gstpr_wm_tramos WHERE f_eliminar IS NULL AND  id_isometrico = " & id_isometrico & ";"
-        Return texto
+        Return "SELECT id_tramo as id, cod_tramo as cod FROM gstpr_wm_tramos WHERE f_eliminar IS NULL AND  id_isometrico = " & id_isometrico & ";"
     End Function
 
     Public Function texto_consulta_soporte(id_asunto As Integer, id_isometrico As Integer, filtro As Integer) As String
@@ -373,8 +372,7 @@ WHERE u.f_eliminar IS NULL AND " & campo_filtro & " HAVING cod LIKE '%XXX%' ORDE
     End Function
 
     Public Function texto_consulta_subasunto(id_asunto As Integer) As String
-        Dim texto As String = "SELECT id_subasunto as id, nombre_subasunto as cod FROM subasuntos WHERE id_asunto = " & id_asunto & ";"
-        Return texto
+        Return "SELECT id_subasunto as id, nombre_subasunto as cod FROM subasuntos WHERE id_asunto = " & id_asunto & ";"
     End Function
 
 

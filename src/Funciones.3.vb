@@ -556,7 +556,7 @@ Partial Public Class Funciones
 
         For Each p As DictionaryEntry In htb
             Dim key As String = CStr(p.Key)
-            Dim value As String = CStr(p.Value).ToString()
+            Dim value As String = CStr(p.Value)
 
             If value <> "-1" Then
                 If dt_result.Rows.Count = 0 Then

@@ -222,11 +222,11 @@ Partial Public Class importacion_datos_cliente
         ' order.
         Return (If(tabla, "").Trim()) & Chr(1) & (If(columnaLectura, "").Trim()) & Chr(1) &
                (If(columnaId, "").Trim()) & Chr(1) &
-               CStr(If(conFiltroEliminados, "1", "0")) & Chr(1) & cf
+               If(conFiltroEliminados, "1", "0") & Chr(1) & cf
     End Function
 
     Private Shared Function ClaveVolcadoTablaOrigen(tabla As String, conFiltroEliminados As Boolean) As String
-        Return (If(tabla, "").Trim()) & Chr(1) & CStr(If(conFiltroEliminados, "1", "0"))
+        Return (If(tabla, "").Trim()) & Chr(1) & If(conFiltroEliminados, "1", "0")
     End Function
 
     Private Shared Sub DesglosarClaveCacheResolucionFk(ck As String, ByRef tabla As String, ByRef columnaLectura As String, ByRef columnaId As String, ByRef columnaFiltroFisica As String)
