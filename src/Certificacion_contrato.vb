@@ -733,7 +733,7 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         bt_numero_certificacion = mis_funciones.crear_cuadro_herramienta(5, "bt_numero_certificacion", "", 0, 1)
         ' The MouseWheel handler lives in Funciones and gets this button as sender. The full
         ' ordered list query is left in the button's Tag by bt_orden_certificacion.
-        AddHandler bt_numero_certificacion.MouseWheel, AddressOf mis_funciones.Button1_MouseWheel
+        AddHandler bt_numero_certificacion.MouseWheel, AddressOf mis_funciones.boton_opciones_MouseWheel
         ' Clicking the certification number loads the latest revision of that certification into
         ' bt_numero_revision.
         AddHandler bt_numero_certificacion.Click, AddressOf bt_orden_revision
@@ -744,7 +744,7 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         bt_numero_revision = mis_funciones.crear_cuadro_herramienta(5, "bt_numero_revision", "", 0, 1)
         bt_numero_revision.Margin = New Padding(3)
         bt_numero_revision.Padding = New Padding(3)
-        AddHandler bt_numero_revision.MouseWheel, AddressOf mis_funciones.Button1_MouseWheel
+        AddHandler bt_numero_revision.MouseWheel, AddressOf mis_funciones.boton_opciones_MouseWheel
         ' Clicking the revision number shows that revision's stored lines in
         ' gb_lineas_certificacion.
         AddHandler bt_numero_revision.Click, AddressOf Me.seleccionar_revision

@@ -70,7 +70,7 @@ Public Class Configurar_ot
         bt_orden = funciones.crear_cuadro_herramienta(cuadros.Boton, "bt_orden", "", "", 1)
         bt_orden.Margin = New Padding(3)
         bt_orden.Padding = New Padding(3)
-        AddHandler bt_orden.MouseWheel, AddressOf funciones.Button1_MouseWheel
+        AddHandler bt_orden.MouseWheel, AddressOf funciones.boton_opciones_MouseWheel
         AddHandler bt_orden.Click, AddressOf seleccionar_ot
 
         Dim bt_guardar As New Button

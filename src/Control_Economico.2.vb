@@ -191,7 +191,7 @@ Partial Public Class Control_Economico
 
         Dim bt_orden As New Button
         bt_orden = mis_funciones.crear_cuadro_herramienta(5, "bt_orden", "", "", 1)
-        AddHandler bt_orden.MouseWheel, AddressOf mis_funciones.Button1_MouseWheel
+        AddHandler bt_orden.MouseWheel, AddressOf mis_funciones.boton_opciones_MouseWheel
         AddHandler bt_orden.Click, AddressOf seleccionar_ot
 
         Dim rb_todas As New RadioButton
@@ -277,12 +277,12 @@ Partial Public Class Control_Economico
 LEFT JOIN DodoM_contrato_cliente as cc on cc.id_contrato_cliente=c.id_contrato_cliente 
 LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_eliminar IS NULL AND cc.id_asunto = " & _asunto & ";", 1)
         AddHandler bt_unidades.Click, AddressOf activar_button_equipo
-        AddHandler bt_unidades.MouseWheel, AddressOf mis_funciones.Button1_MouseWheel
+        AddHandler bt_unidades.MouseWheel, AddressOf mis_funciones.boton_opciones_MouseWheel
 
         Dim bt_tipo_equipo As New Button
         bt_tipo_equipo = mis_funciones.crear_cuadro_herramienta(5, "bt_tipo_equipo", "", "SELECT t.id_tipo_equipo as id, t.cod_tipo_equipo as cod FROM DodoM_norravex_tipo_equipo as t WHERE t.f_eliminar IS NULL;", 1)
         AddHandler bt_tipo_equipo.Click, AddressOf activar_button_equipo
-        AddHandler bt_tipo_equipo.MouseWheel, AddressOf mis_funciones.Button1_MouseWheel
+        AddHandler bt_tipo_equipo.MouseWheel, AddressOf mis_funciones.boton_opciones_MouseWheel
 
         Dim bt_equipo As New Button
         bt_equipo = mis_funciones.crear_cuadro_herramienta(5, "bt_equipos", "", "", 0)

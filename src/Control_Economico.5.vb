@@ -87,7 +87,7 @@ Partial Public Class Control_Economico
                          "WHERE e.f_eliminar IS NULL AND e.id_contrato_unidad = " & fn.id_dato(bt_unidad.Text) & " AND re.id_tipo_equipo = " & fn.id_dato(bt_tipo_equipo.Text) & " " &
                          "ORDER BY e.id_equipo;"
             If bt_equipos_con_rueda.Add(bt_equipos) Then
-                AddHandler bt_equipos.MouseWheel, AddressOf fn.Button1_MouseWheel
+                AddHandler bt_equipos.MouseWheel, AddressOf fn.boton_opciones_MouseWheel
             End If
         Else
             '/*/*Sino, deshabilitamos el botón de equipos y su tag*/*/

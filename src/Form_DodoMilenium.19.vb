@@ -306,8 +306,8 @@ Partial Public Class Form_DodoMilenium
 
         Dim cadena = "SELECT id_subasunto as id, concat(subasunto, '_', nombre_subasunto) as cod FROM " &
             "subasuntos WHERE id_asunto = " & id_asunto
-        Dim lista_empleados_string = c_funciones.consulta_lista_string(cadena)
-        Dim empleado As New Empleado(_auth_id, lista_empleados_string, Now)
+        Dim lista_subasuntos = c_funciones.consulta_lista_string(cadena)
+        Dim empleado As New Empleado(_auth_id, lista_subasuntos, Now)
         AddHandler tb_sa.TextChanged, AddressOf empleado.tb_TextChanged
         AddHandler tb_sa.Click, AddressOf empleado.input_Click
         AddHandler lbx_sa.KeyUp, AddressOf empleado.lista_autocomplete_KeyUp

@@ -183,14 +183,14 @@ Partial Public Class Form_DodoMilenium
         If _authEsAdministrador Then
             Dim bSim As New Button() With {.Text = "Simular permisos", .Size = New Size(220, 64), .Margin = New Padding(8), .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = SolvirelUi.Rojo, .Font = SolvirelUi.FuenteUi(9.5F, True), .Cursor = Cursors.Hand}
             bSim.FlatAppearance.BorderColor = SolvirelUi.Rojo
-            AddHandler bSim.Click, Sub(a0, a1) Ejecutar_mando_consulta_49(Nothing, Nothing)
+            AddHandler bSim.Click, Sub(s, ev) Ejecutar_mando_consulta_49(Nothing, Nothing)
             flp.Controls.Add(bSim)
         End If
         If EsUsuarioConsultaTelemetria() Then
             Dim bTel As New Button() With {.Text = "Telemetría UI", .Size = New Size(220, 64), .Margin = New Padding(8), .FlatStyle = FlatStyle.Flat, .BackColor = Color.White, .ForeColor = SolvirelUi.Azul, .Font = SolvirelUi.FuenteUi(9.5F, True), .Cursor = Cursors.Hand}
             bTel.FlatAppearance.BorderColor = SolvirelUi.Azul
             bTel.FlatAppearance.MouseOverBackColor = SolvirelUi.FondoHoverClaro
-            AddHandler bTel.Click, Sub(a0, a1) Ejecutar_mando_consulta_50(Nothing, Nothing)
+            AddHandler bTel.Click, Sub(s, ev) Ejecutar_mando_consulta_50(Nothing, Nothing)
             flp.Controls.Add(bTel)
         End If
         _hostSubmenu.Controls.Add(flp)

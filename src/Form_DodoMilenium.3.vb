@@ -268,7 +268,7 @@ Partial Public Class Form_DodoMilenium
             .Checked = True,
             .ForeColor = SolvirelUi.Azul
         }
-        AddHandler _chkTareasTodas.CheckedChanged, Sub(a0, a1) RecargarTareasMiActividad()
+        AddHandler _chkTareasTodas.CheckedChanged, Sub(s, ev) RecargarTareasMiActividad()
         pnlLeft.Controls.Add(_chkTareasTodas)
         split.Panel1.Controls.Add(pnlLeft)
 

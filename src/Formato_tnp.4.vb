@@ -110,7 +110,7 @@ Partial Public Class Formato_tnp
         bt_orden = _Funciones.crear_cuadro_herramienta(5, "bt_orden", "", "", 1)
         bt_orden.Margin = New System.Windows.Forms.Padding(1)
         bt_orden.Padding = New System.Windows.Forms.Padding(0)
-        AddHandler bt_orden.MouseWheel, AddressOf _Funciones.Button1_MouseWheel
+        AddHandler bt_orden.MouseWheel, AddressOf _Funciones.boton_opciones_MouseWheel
 
         Dim bt_guardar As New Button
         bt_guardar = _Funciones.crear_cuadro_herramienta(5, "bt_guardar", "", "Guardar ot", 0)

@@ -337,7 +337,7 @@ WHERE p.f_eliminar IS NULL AND p.id_orden_fabricacion = " & id_orden_fabricacion
 
     End Function
 
-    Public Sub Button1_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Public Sub boton_opciones_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         Dim bt_orden As Button = sender
         Dim query = bt_orden.Tag
         Dim lista_opciones = consulta_lista_string(query)

@@ -15,7 +15,7 @@ Partial Public Class HorasEmpleados
         InitializeComponent()
     End Sub
 
-    Private Sub HorasEmoleados_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub HorasEmpleados_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim fn As New Funciones(_asunto, _auth_id, _id_cliente)
         Dim nombre_asunto = fn.Consulta_string("SELECT asunto FROM asuntos WHERE id_asunto = " & _asunto, "asunto")
 
@@ -68,7 +68,7 @@ Partial Public Class HorasEmpleados
 
     End Sub
 
-    Private Sub HorasEmoleados_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
+    Private Sub HorasEmpleados_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
 
 
     End Sub
