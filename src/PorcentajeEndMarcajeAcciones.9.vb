@@ -40,19 +40,19 @@ Partial Public Module PorcentajeEndMarcajeAcciones
             Dim idValor = Convert.ToInt32(row("id_valor"), CultureInfo.InvariantCulture)
             Dim valViejo = If(IsDBNull(row("valor")), "", Convert.ToString(row("valor"), CultureInfo.InvariantCulture))
             Select Case carId
-                Case 89
+                Case CarInformeCod
                     ' The comparison is ordinal, so a change in letter case alone counts as a new
                     ' name.
                     If Not String.Equals(cod0, valViejo, StringComparison.Ordinal) Then
                         listaD.Add(New Hashtable() From {{"id_datos_caracteristicas_end_informe", idDatos}, {"id_valor", idInforme}, {"valor", cod0}, {"e_crear", authId}, {"f_crear", Now}})
                     End If
-                Case 90
+                Case CarInformeLaboratorio
                     ' Only the laboratory id is compared. A different text under the same id is
                     ' not written.
                     If idValor <> idLaboratorio Then
                         listaD.Add(New Hashtable() From {{"id_datos_caracteristicas_end_informe", idDatos}, {"id_valor", idLaboratorio}, {"valor", txtLab}, {"e_crear", authId}, {"f_crear", Now}})
                     End If
-                Case 91
+                Case CarInformeFecha
                     If Not String.Equals(fechaStr, valViejo, StringComparison.Ordinal) Then
                         ' For the date, the value is kept in "valor" and id_valor is always 0.
                         listaD.Add(New Hashtable() From {{"id_datos_caracteristicas_end_informe", idDatos}, {"id_valor", 0}, {"valor", fechaStr}, {"e_crear", authId}, {"f_crear", Now}})
