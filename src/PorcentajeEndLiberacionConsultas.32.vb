@@ -6,7 +6,7 @@ Imports MySqlConnector
 
 Partial Public Module PorcentajeEndLiberacionConsultas
 
-#Region "5B. Batches - Resumen"
+#Region "Batches - Resumen"
 
     ''' <summary>
     ''' Pivots per-state, per-END counts into rows Total, Pendientes, Marcados, En remesa and

@@ -233,7 +233,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
 #End Region
 
-#Region "Rollup muestral por ámbito estado + PorcentajeEndMarcajeRapidoService (CA-1A-3)"
+#Region "Rollup muestral por ámbito estado + PorcentajeEndMarcajeRapidoService"
 
     ''' <summary>Ámbito configurado para el asunto. Por defecto ISOMETRICO.</summary>
     Public Function AmbitoEstadoConfigurado(idAsunto As Integer) As String
@@ -271,7 +271,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
         Return dt IsNot Nothing AndAlso dt.Rows.Count > 0
     End Function
 
-    ''' <summary>Aviso breve de frescura en UI (CA-1A-4). Vacío si no procede aviso.</summary>
+    ''' <summary>Aviso breve de frescura en UI. Vacío si no procede aviso.</summary>
     Public Function AvisoRollupMarcaje(idAsunto As Integer) As String
         ' A missing rollup is reported before the pending-recalc check. An empty string means no
         ' warning, and any failure while reading state also yields no warning.
@@ -352,7 +352,7 @@ Partial Public Module PorcentajeEndLiberacionConsultas
 
 #End Region
 
-#Region "Helpers SQL compartidos para marcaje muestral (CA-1A-2)"
+#Region "Helpers SQL compartidos para marcaje muestral"
 
     ''' <summary>JOIN uniones→isométrico cuando no se filtra por circuito (consulta por asunto).</summary>
     Private Function SqlJoinUnionCircuitoIsometrico() As String
