@@ -167,7 +167,7 @@ Partial Public Class Form_DodoMilenium
         For Each row As Object In buttons.Rows
             Dim toolTip As New ToolTip ' para guardar un valor para cada boton
 
-            Dim newbutton As New Button
+            Dim newbutton As Button
             newbutton = zasuntos.crear_cuadro_herramienta(5, row("cod_campo"), "", row("id_campo"), 1)
             '----imagen
             Dim imageName As String = row("imagen_button")

@@ -30,7 +30,7 @@ Partial Public Class Formato_tnp
         gb_asuntos = crear_gb_asuntos()
         Dim gb_ot_tnp As GroupBox
         gb_ot_tnp = crear_gb_ot_tnp()
-        Dim bt_preciario As Button = New Button
+        Dim bt_preciario As Button
         bt_preciario = Funciones.crear_cuadro_herramienta(5, "bt_preciario", "", "Muestra el preciario correspondiente al asunto", 1)
         Dim nombre_imagen As String = "preciario"
         ' The image is looked up by name at run time. ResourceManager.GetObject returns Nothing
