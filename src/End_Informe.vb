@@ -403,10 +403,10 @@ Public Class End_Informe
     ''' past the last entry to the first. orden is a single form-wide counter shared by every button
     ''' using this handler.
     ''' </summary>
-    Sub Button1_MouseWheel(sender As Object, e As MouseEventArgs)
+    Sub boton_opciones_MouseWheel(sender As Object, e As MouseEventArgs)
         Dim funciones As New Funciones(_asunto, _auth_id, _id_cliente)
 
-        Dim bt_check As New Button
+        Dim bt_check As Button
         bt_check = sender
         Dim lista_check As List(Of String)
         lista_check = funciones.consulta_lista_string(bt_check.Tag)

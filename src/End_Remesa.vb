@@ -26,7 +26,7 @@ Public Class End_Remesa
     ''' </summary>
     Public texto_remesa As String
     ''' <summary>
-    ''' Position in the list cycled by Button1_MouseWheel.
+    ''' Position in the list cycled by boton_opciones_MouseWheel.
     ''' </summary>
     Public orden As Integer = 0
     ''' <summary>
@@ -443,9 +443,9 @@ Public Class End_Remesa
     ''' and sets orden to 0. orden is a form field, so every button using this handler shares one
     ''' position.
     ''' </summary>
-    Public Sub Button1_MouseWheel(sender As System.Object, e As System.Windows.Forms.MouseEventArgs)
+    Public Sub boton_opciones_MouseWheel(sender As System.Object, e As System.Windows.Forms.MouseEventArgs)
         Dim func As New Funciones(_asunto, _auth_id, _id_cliente)
-        Dim bt_cambio_laboratorio As New Button
+        Dim bt_cambio_laboratorio As Button
 
         bt_cambio_laboratorio = sender
         Dim lista_lab As List(Of String) = func.consulta_lista_string(bt_cambio_laboratorio.Tag)
