@@ -754,7 +754,7 @@ Partial Public Class Gestion_Circuitos
             Dim dtDdcc As DataTable = fn.Consulta_datatable(
                 "SELECT cod_circ_ddcc FROM DodoM_circuitos_ddcc WHERE f_eliminar IS NULL AND id_circuito = " & c & " ORDER BY cod_circ_ddcc")
             If dtCircuito Is Nothing OrElse dtCircuito.Rows.Count = 0 Then Return "Error: circuito no encontrado."
-            Return New Formatos_Excel(CStr(_asunto), _auth_id, CStr(_id_cliente)).excel_protocolo_entrega_norravex(dtCircuito, dtLineas, dtDdcc, If(nombre, ""))
+            Return New Formatos_Excel(CStr(_asunto), _auth_id, _id_cliente).excel_protocolo_entrega_norravex(dtCircuito, dtLineas, dtDdcc, If(nombre, ""))
         Catch ex As Exception
             Return "Error: " & ex.Message
         End Try
