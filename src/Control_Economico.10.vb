@@ -185,7 +185,7 @@ Partial Public Class Control_Economico
         dts_lineas_comprometido = funciones.Consulta_datatable("SELECT id_norravex_ce_comprometido, id_preciario, c_comprometido FROM DodoM_norravex_ce_comprometido WHERE f_eliminar IS NULL and id_ot = " & id_ot & " GROUP BY id_preciario")
 
         Dim aHasTables_addorupdate_comprometido As New List(Of Hashtable)
-        Dim aHasTables_update_comprometido As New List(Of Hashtable)
+        Dim aHasTables_insert_comprometido As New List(Of Hashtable)
         Dim aHasTables_delete_comprometido As New List(Of Hashtable)
 
         For Each dr_ejecutado In dts_lineas_ejecutado.Rows
@@ -262,7 +262,7 @@ Partial Public Class Control_Economico
                 hash_lineas_a_actualizar_comprometido.Add("c_comprometido", c_ejecutado)
                 hash_lineas_a_actualizar_comprometido.Add("e_crear", _auth_id)
                 hash_lineas_a_actualizar_comprometido.Add("f_crear", Now)
-                aHasTables_update_comprometido.Add(hash_lineas_a_actualizar_comprometido)
+                aHasTables_insert_comprometido.Add(hash_lineas_a_actualizar_comprometido)
             End If
         Next
         ' A sender tagged "solo_ceros" applies only the soft deletes; any other sender applies
@@ -282,10 +282,10 @@ Partial Public Class Control_Economico
             End If
 
 
-            If aHasTables_update_comprometido.Count <> 0 Then
+            If aHasTables_insert_comprometido.Count <> 0 Then
 
-                ' Despite its name, this list holds new rows and is inserted.
-                funciones.insert_multiple_tabla(aHasTables_update_comprometido, "DodoM_norravex_ce_comprometido")
+                ' This list holds new rows and is inserted.
+                funciones.insert_multiple_tabla(aHasTables_insert_comprometido, "DodoM_norravex_ce_comprometido")
             End If
         End If
 

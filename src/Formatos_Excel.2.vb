@@ -26,7 +26,7 @@ Partial Public Class Formatos_Excel
         Dim objHoja As Microsoft.Office.Interop.Excel.Worksheet = Nothing
 
         Dim ultima_fila As Integer
-        Dim initRow As Long, initCol As Long
+        Dim initCol As Long, initRow As Long
         Dim fila As Integer
 
         Dim bytes() As Byte
@@ -48,11 +48,11 @@ Partial Public Class Formatos_Excel
             ObjApp.DisplayAlerts = False
             ultima_fila = tabla_preciario.Rows.Count
 
-            ' Despite the names, initRow is a column index and initCol a row index. initCol walks
-            ' the price-list rows from sheet row 6. initRow is advanced by 4 before each
+            ' initCol is a column index and initRow a row index. initRow walks
+            ' the price-list rows from sheet row 6. initCol is advanced by 4 before each
             ' work-order block, so the first block lands in column 7 (G).
-            initRow = 3
-            initCol = 6
+            initCol = 3
+            initRow = 6
 
 
             bytes = My.Resources.CONTROL_ECONOMICO_EECC
@@ -89,18 +89,18 @@ Partial Public Class Formatos_Excel
             DicFilaPreciarioId = New Hashtable
 
             For Each dato As Object In tabla_preciario.Rows
-                objHoja.Cells(initCol, 1).Value = dato("linea")
-                objHoja.Cells(initCol, 2).Value = dato("descripcion")
-                objHoja.Cells(initCol, 3).Value = dato("unidad")
-                objHoja.Cells(initCol, 4).Value = dato("cantidad")
-                objHoja.Cells(initCol, 5).Value = dato("precio_unitario")
-                objHoja.Cells(initCol, 6).Value = dato("importe")
+                objHoja.Cells(initRow, 1).Value = dato("linea")
+                objHoja.Cells(initRow, 2).Value = dato("descripcion")
+                objHoja.Cells(initRow, 3).Value = dato("unidad")
+                objHoja.Cells(initRow, 4).Value = dato("cantidad")
+                objHoja.Cells(initRow, 5).Value = dato("precio_unitario")
+                objHoja.Cells(initRow, 6).Value = dato("importe")
 
                 ' Maps id_preciario to its sheet row. A duplicate or null id_preciario makes Add
                 ' throw, which ends the run in the Catch block without saving.
-                DicFilaPreciarioId.Add(dato("id_preciario"), initCol)
+                DicFilaPreciarioId.Add(dato("id_preciario"), initRow)
 
-                initCol += 1
+                initRow += 1
 
             Next
 
@@ -235,21 +235,21 @@ Partial Public Class Formatos_Excel
 
                 If cod_ot_tnp = "Ot" Then
 
-                    ' Block layout: estimated at initRow, committed at initRow + 2, header values
+                    ' Block layout: estimated at initCol, committed at initCol + 2, header values
                     ' at +1 and +3 in rows 1 and 2.
                     If Not (ot_ant = dato_detalle("id_ot")) Then
 
                         ot_ant = dato_detalle("id_ot")
 
-                        initRow = initRow + 4
+                        initCol = initCol + 4
 
-                        objHoja.Cells(1, initRow + 1).Value = data_cabecera2
-                        objHoja.Cells(1, initRow + 3).Value = data_cabecera_cod_ot2
+                        objHoja.Cells(1, initCol + 1).Value = data_cabecera2
+                        objHoja.Cells(1, initCol + 3).Value = data_cabecera_cod_ot2
 
-                        objHoja.Cells(2, initRow + 1).Value = tag
-                        objHoja.Cells(2, initRow + 3).Value = cod_ot
+                        objHoja.Cells(2, initCol + 1).Value = tag
+                        objHoja.Cells(2, initCol + 3).Value = cod_ot
 
-                        objHoja.Cells(3, initRow).Value = descripcion
+                        objHoja.Cells(3, initCol).Value = descripcion
                     End If
 
                     ' A null id_preciario leaves id_preciario_temp at -1, which matches no price
@@ -259,8 +259,8 @@ Partial Public Class Formatos_Excel
                         If item.Key = id_preciario_temp Then
 
                             fila = item.Value
-                            objHoja.Cells(fila, initRow).Value = estimado
-                            objHoja.Cells(fila, initRow + 2).Value = comprometido
+                            objHoja.Cells(fila, initCol).Value = estimado
+                            objHoja.Cells(fila, initCol + 2).Value = comprometido
                             Exit For
                         End If
                     Next

@@ -39,7 +39,7 @@ Partial Public Class Gestion_Circuitos
 
         'SE CREA UNA LISTA DE SOLDADURAS A INSPECCIONAR PARA CADA INFORME (SE AGRUPAN SI ESTAN EN EL MISMO ISO Y SI TIENEN IGUAL DESCRIPCION ABREVIADA, CONTROL DE EJECUCION Y CIRCUITO)
         Dim soldaduras_isos As New Dictionary(Of String, Dictionary(Of String, List(Of String)))
-        Dim soldaduras As New Dictionary(Of String, List(Of String))
+        Dim informes_end As New Dictionary(Of String, List(Of String))
         Dim dic_ids_y_end_requeridos_a_marcar As New Dictionary(Of String, Hashtable)
         Dim categorias As New Dictionary(Of String, List(Of String))
         Dim wps As New Dictionary(Of String, List(Of String))
@@ -65,7 +65,7 @@ Partial Public Class Gestion_Circuitos
             ' so later lookups by the same key find an entry.
             If Not soldaduras_isos.ContainsKey(lin_comp) Then
                 soldaduras_isos(lin_comp) = New Dictionary(Of String, List(Of String))
-                soldaduras(lin_comp) = New List(Of String)
+                informes_end(lin_comp) = New List(Of String)
                 categorias(lin_comp) = New List(Of String)
                 wps(lin_comp) = New List(Of String)
                 material(lin_comp) = New List(Of String)
@@ -74,10 +74,10 @@ Partial Public Class Gestion_Circuitos
                 soldaduras_isos(lin_comp)(iso) = New List(Of String)
             End If
             soldaduras_isos(lin_comp)(iso).Add(union)
-            ' Despite the name, this holds the distinct id_end_informe values of the line's welds,
+            ' This holds the distinct id_end_informe values of the line's welds,
             ' not the welds. A blank id is kept as an entry but is not counted below.
-            If Not soldaduras(lin_comp).Contains(id_end_informe) Then
-                soldaduras(lin_comp).Add(id_end_informe)
+            If Not informes_end(lin_comp).Contains(id_end_informe) Then
+                informes_end(lin_comp).Add(id_end_informe)
             End If
             Dim ids_y_end_requeridos As New Hashtable From {
                 {"linea_completa", lin_comp},
@@ -122,11 +122,11 @@ Partial Public Class Gestion_Circuitos
         Dim informes_a_crear As New List(Of Hashtable)
         Dim ids_informes_creados As New Dictionary(Of String, String)
         'A CADA SOLDADURA AÑADIDA POR ISO Y CAMPOS SELECT EN EL HASHTABLE
-        For Each union As String In soldaduras.Keys
+        For Each union As String In informes_end.Keys
 
 
             Dim soldaduras_ As New List(Of String)
-            soldaduras_ = soldaduras(union)
+            soldaduras_ = informes_end(union)
 
             Dim cont_soldaduras As Integer = 0
 
@@ -283,7 +283,7 @@ Partial Public Class Gestion_Circuitos
             If dic_cod_final_y_id_end_informe.ContainsKey(ling_comp) Then
                 id_informe_linea = dic_cod_final_y_id_end_informe(ling_comp)
             Else
-                id_informe_linea = soldaduras(ling_comp).First(Function(s) Not String.IsNullOrWhiteSpace(s))
+                id_informe_linea = informes_end(ling_comp).First(Function(s) Not String.IsNullOrWhiteSpace(s))
             End If
             ' Both branches point the row at today's batch (id_end_remesa, not the row's own
             ' remesa) and at the line's report, and close it. Existing rows go through

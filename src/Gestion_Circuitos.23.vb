@@ -380,13 +380,13 @@ Partial Public Class Gestion_Circuitos
     End Sub
 
     ' "Ver todas": quita el filtro de uniones.
-    Private Sub boo()
+    Private Sub VerTodasUniones()
         _filtroUniones = CircuitoDetalleConsultas.FiltroUniones.Todas()
         llenar_gb_datos_circuitos()
     End Sub
 
     ' "Actualizar" del resumen global.
-    Private Sub bpk()
+    Private Sub ActualizarResumenGlobal()
         CargarResumenGlobal()
     End Sub
 

@@ -172,7 +172,7 @@ Partial Public Class Gestion_Circuitos
            }
             btnVerTodas.FlatAppearance.BorderColor = Color.FromArgb(180, 195, 210)
             _ayudaCircuito.SetToolTip(btnVerTodas, "Quitar el filtro y ver todas las uniones del circuito")
-            AddHandler btnVerTodas.Click, Sub() boo()
+            AddHandler btnVerTodas.Click, Sub() VerTodasUniones()
             FlpBarra.Controls.Add(btnVerTodas)
         End If
 

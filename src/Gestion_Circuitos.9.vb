@@ -169,7 +169,7 @@ Partial Public Class Gestion_Circuitos
         Dim barraBotones As FlowLayoutPanel = New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.LeftToRight, .WrapContents = False, .Margin = New Padding(0, 4, 0, 0)}
         Dim btRefrescar As Button = New Button() With {.Name = "bt_refrescar_resumen", .Text = "Actualizar", .Width = 80, .Height = 24, .Margin = New Padding(0)}
         AddHandler btRefrescar.Click, Sub(s As Object, ev As EventArgs)
-                                          bpk()
+                                          ActualizarResumenGlobal()
                                       End Sub
         barraBotones.Controls.Add(btRefrescar)
         tlp.Controls.Add(barraBotones, 0, 6)
