@@ -857,24 +857,24 @@ WHERE f_eliminar IS NULL AND id_tramo IN (" & tramos & ") AND id_etapa_produccio
             Next
 
 
-            ' Despite the name, True means neither helper returned 0. Either one returning 0
-            ' switches the message to the error text.
-            Dim error_insertar As Boolean = True
+            ' True means neither helper returned 0. Either one returning 0 switches the message
+            ' to the error text.
+            Dim guardado_ok As Boolean = True
 
             If lista_hash_actualizar.Count <> 0 Then
                 If fx.update_insert_select_multiple_tabla(lista_hash_actualizar, "DodoM_tramos_fechas_datos", "id_fecha_datos") = 0 Then
-                    error_insertar = False
+                    guardado_ok = False
                 End If
             End If
 
 
             If lista_hash_insert.Count <> 0 Then
                 If fx.insert_multiple_tabla(lista_hash_insert, "DodoM_tramos_fechas_datos") = 0 Then
-                    error_insertar = False
+                    guardado_ok = False
                 End If
             End If
 
-            If error_insertar = True Then
+            If guardado_ok = True Then
                 MsgBox("Proceso concluido correctamente")
             Else
                 MsgBox("Se ha producido un error. Revisar proceso")

@@ -240,11 +240,11 @@ salida:
                     ' row 1000000; for "B" the start is "B1000000". Data found only in other
                     ' columns below that row is not read.
                     Dim ultima_fila As Long = ExcelSheet.Range(primera_columna & 1000000).End(Excel.XlDirection.xlUp).Row
-                    ' Despite its name, fila_titulo is the column number of ultima_columna, and
-                    ' columna_titulo is the column number of primera_columna. With "B" and "D" the
+                    ' col_ultima is the column number of ultima_columna, and col_primera the
+                    ' column number of primera_columna. With "B" and "D" the
                     ' loops cover columns 2 to 4.
-                    Dim fila_titulo As Integer = ExcelSheet.Range(ultima_columna & fila_titulos).Column
-                    Dim columna_titulo As Integer = ExcelSheet.Range(primera_columna & 1).Column
+                    Dim col_ultima As Integer = ExcelSheet.Range(ultima_columna & fila_titulos).Column
+                    Dim col_primera As Integer = ExcelSheet.Range(primera_columna & 1).Column
 
                     Dim cod_columna_excel As Long = -1
                     Dim id_campo_excel As Integer = -1
@@ -265,7 +265,7 @@ salida:
                         conjunto_primario.Add(dtr.Item("cod_campo_excel"))
                     Next
 
-                    For Col = columna_titulo To fila_titulo
+                    For Col = col_primera To col_ultima
                         conjunto_primario.Contains(ExcelSheet.Cells(fila_titulos, Col).value)
                     Next
 
@@ -280,7 +280,7 @@ salida:
                     ' row number i.
                     For i As Integer = primera_fila To ultima_fila
                         cod_columna_excel = i
-                        For j As Integer = columna_titulo To fila_titulo
+                        For j As Integer = col_primera To col_ultima
                             For Each hsh_columns As Hashtable In arr_columns
                                 ' When no cod_campo_excel matches the title cell, id_campo_excel
                                 ' keeps the value from the previous column, or -1 for the first
