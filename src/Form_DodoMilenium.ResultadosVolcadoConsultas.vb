@@ -73,7 +73,7 @@ Partial Public Class Form_DodoMilenium
 
     ''' <summary>
     ''' Explicit values keep the numbering fixed if members are reordered. FaltantesOrigen is the
-    ''' name the volcado (Form_DodoMilenium.12) uses for the phase-1 "Faltantes" rows.
+    ''' name the volcado (Form_DodoMilenium.Consulta7AplicarVolcado) uses for the phase-1 "Faltantes" rows.
     ''' </summary>
     Private Enum Consulta7Modo
         Faltantes = 0

@@ -1271,7 +1271,7 @@ Public Module ResumenProyectoConsultas
         Dim conn As New Conexion(Nothing)
         Try
             If Not conn.IsOpen() Then conn.AbrirConexion(True)
-            ' The asunto's own WDUMP tables, named as in its sibling queries (Form_DodoMilenium.14):
+            ' The asunto's own WDUMP tables, named as in its sibling queries (Form_DodoMilenium.WdumpSoldadoYResumenAreas):
             ' "AB-12 / X" gives DodoM_import_ab_12_x_wdump_ids and DodoM_import_ab_12_x_wdump_csv.
             Dim sufijo As String
             Using cmdAsunto As New MySqlCommand("SELECT asunto FROM asuntos WHERE id_asunto = @id_asunto LIMIT 1;", conn.conexion)

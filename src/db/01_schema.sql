@@ -3917,7 +3917,7 @@ CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end` (
   `porcentaje` DECIMAL(18,4) NULL,
   PRIMARY KEY (`id_porcentaje_end`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
--- Porcentajes END genéricos del asunto (Ensayos.5: se leen cuando no hay porcentaje por tipo de unión y END).
+-- Porcentajes END genéricos del asunto (Ensayos.ValoresPorcentajeEnd: se leen cuando no hay porcentaje por tipo de unión y END).
 CREATE TABLE IF NOT EXISTS `gstpr_wm_porcentajes_end_generico_asunto` (
   `id_porcentaje_end` INT NOT NULL AUTO_INCREMENT,
   `id_asunto` INT NULL,

@@ -2,7 +2,7 @@
 -- Escritas a partir de lo que seleccionan y esperan sus llamadores.
 
 -- ---------------------------------------------------------------------------
--- Funciones de porcentaje END (PorcentajeEndLiberacionConsultas.8:
+-- Funciones de porcentaje END (PorcentajeEndLiberacionConsultas.ReglasUtRxUnion:
 -- EndRequeridosTeoricos / TamanoBloqueEndPct, .7: UsaBatchMuestreo).
 -- ---------------------------------------------------------------------------
 DROP FUNCTION IF EXISTS fn_pe_usa_batch;
@@ -73,7 +73,7 @@ SELECT u.id_union,
  WHERE u.f_eliminar IS NULL;
 
 -- ---------------------------------------------------------------------------
--- vw_gstpr_wm_desglose (Form_DodoMilenium.25): desglose de cada unión en
+-- vw_gstpr_wm_desglose (Form_DodoMilenium.InformesUnionesNuevasCalidad): desglose de cada unión en
 -- unidad / tipo de equipo / equipo / tarea / isométrico. Las tareas tipificadas
 -- (DodoM_tipificado_tareas) cuelgan de un equipo de unidad y se aplican a
 -- isométricos (DodoM_tipificado_tareas_iso).
@@ -104,7 +104,7 @@ SELECT i.id_asunto,
  WHERE ti.f_eliminar IS NULL;
 
 -- ---------------------------------------------------------------------------
--- vw_gstpr_wm_avance_desglose (Form_DodoMilenium.24, tmp_desglose): una fila por
+-- vw_gstpr_wm_avance_desglose (Form_DodoMilenium.InformeProyectoTotal, tmp_desglose): una fila por
 -- tarea tipificada e isométrico con sus uniones (is_desglose = 1) y sus
 -- materiales de la lista MTO (is_desglose = 1, sin unión); un isométrico de
 -- tarea sin uniones ni materiales da una fila is_desglose = 0.
@@ -179,7 +179,7 @@ SELECT b.id_asunto, b.is_desglose, b.id_contrato_unidad, b.id_isometrico, b.id_u
        ) ae ON ae.id_unidad_equipo = b.id_unidad_equipo;
 
 -- ---------------------------------------------------------------------------
--- vw_gstpr_wm_avance_produccion (Form_DodoMilenium.24, tmp_prod): producción de
+-- vw_gstpr_wm_avance_produccion (Form_DodoMilenium.InformeProyectoTotal, tmp_prod): producción de
 -- cada unión viva por tarea tipificada de su isométrico: características,
 -- estado de fabricación/activo, operaciones hechas (is_*), pulgadas y avances
 -- de la unión, del isométrico y de la unidad (fracción 0..1 de uniones
@@ -226,7 +226,7 @@ SELECT x.*,
        ) x;
 
 -- ---------------------------------------------------------------------------
--- vw_gstpr_wm_ejecutado (Certificacion_origen_2.3, Form_DodoMilenium.24 tmp_ejecutado):
+-- vw_gstpr_wm_ejecutado (Certificacion_origen_2.ConsultaCertificacion, Form_DodoMilenium.InformeProyectoTotal tmp_ejecutado):
 -- importe estimado y ejecutado por línea de preciario de cada unión (preciario
 -- de sus características) y tarea. UD_estimado/cantidad = unidades de la unión
 -- (pulgadas si la unidad es 'Pulgadas', si no peso o 1), cuenta = nº de

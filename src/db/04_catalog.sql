@@ -10,7 +10,7 @@ INSERT INTO auth_dominios (id_dominio, dominio_norm, origen_usuario, id_proveedo
 VALUES (1, 'jalnovio.local', 'INTERNO_ZIMBRA', 1, 1);
 
 -- Permisos (slugs) que el código comprueba: acceso_jalnovio (login), acceso_form_*
--- (formularios y raíl), acceso_form_mando_consulta_N (Form_DodoMilenium.10), acceso_lornerel_*
+-- (formularios y raíl), acceso_form_mando_consulta_N (Form_DodoMilenium.MandosPendienteLorneRel), acceso_lornerel_*
 -- y los de edición/validación/descarga que declaran los formularios.
 INSERT INTO permissions (slug) VALUES
   ('acceso_externo_office365'),
@@ -107,7 +107,7 @@ INSERT INTO roles (slug, name) VALUES
   ('dodo_produccion_elevado', 'Producción elevado'),
   ('jefe_produccion', 'Jefe producción');
 
--- Tipos de END (gstpr_wm_end). Form_DodoMilenium.24 pivota una columna por cod_end y lee
+-- Tipos de END (gstpr_wm_end). Form_DodoMilenium.InformeProyectoTotal pivota una columna por cod_end y lee
 -- por nombre Durezas, Ens_de_Fugas, ..., Visual; las radiografías (placas) son los id 3, 4 y 14;
 -- InformeVisualRemesaConsultas busca 'VISUAL'.
 INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
@@ -128,7 +128,7 @@ INSERT INTO gstpr_wm_end (id_end, cod_end, orden) VALUES
   (15, 'LP_ATT', 15),
   (16, 'LP_DTT', 16),
   (17, 'Ens_de_Fugas', 17);
--- Abreviatura de cada END (la de Formatos_Excel.9 AbrevEndRemesa): NDE Field (NdeFieldConsultas) agrupa
+-- Abreviatura de cada END (la de Formatos_Excel.DescargaMto AbrevEndRemesa): NDE Field (NdeFieldConsultas) agrupa
 -- los requeridos por ella con los tipos del fichero de LorneRel (RT, UT, MT, PT, PMI, FN, PWHT, HT).
 UPDATE gstpr_wm_end SET abreviatura = CASE cod_end
   WHEN 'Visual' THEN 'VT' WHEN 'Rx' THEN 'RT' WHEN 'RxATT' THEN 'RT' WHEN 'RxDTT' THEN 'RT'
@@ -137,7 +137,7 @@ UPDATE gstpr_wm_end SET abreviatura = CASE cod_end
   ELSE 'PT' END
 WHERE id_end BETWEEN 1 AND 17;
 -- Orden de los grupos de columnas END del Welding Book (Ensayos ORDER BY orden_wm): el de la plantilla
--- weldingbook_limpio (AK:CO), que siguen WeldingBookRapido y los grupos que oculta Formatos_Excel.19; RxDTT (14) no lleva columnas.
+-- weldingbook_limpio (AK:CO), que siguen WeldingBookRapido y los grupos que oculta Formatos_Excel.WeldingBookDosier; RxDTT (14) no lleva columnas.
 UPDATE gstpr_wm_end SET orden_wm = FIELD(id_end, 1, 2, 3, 17, 4, 6, 11, 15, 16, 5, 8, 7, 9, 10, 13, 12, 14)
 WHERE id_end BETWEEN 1 AND 17;
 
@@ -187,7 +187,7 @@ INSERT IGNORE INTO gstpr_wm_estados_fabricacion (id_estado_fabricacion, cod_esta
   (1, 'SIN PRODUCCION', 1, 0), (2, 'ARMADO', 2, 0), (3, 'PUNTEADO', 3, 0), (4, 'SOLDADO', 4, 1),
   (5, 'CORTADO', 5, 0), (10, 'EMBRIDADO', 10, 1), (11, 'APRETADO', 11, 1);
 
--- Tipos de equipo con sitio fijo en la plantilla Resumen_parada (Formatos_Excel.7, primera_fila
+-- Tipos de equipo con sitio fijo en la plantilla Resumen_parada (Formatos_Excel.ResumenProduccion, primera_fila
 -- y fila_total; Resumen_Produccion junta 14 y 18).
 INSERT IGNORE INTO DodoM_norravex_tipo_equipo (id_tipo_equipo, cod_tipo_equipo) VALUES
   (1, 'COLAS'), (2, 'CUERPO BAJO'), (3, 'EXTRADOS'), (4, 'RASPADOR'), (5, 'QM'), (6, 'PED'),
@@ -274,7 +274,7 @@ INSERT INTO gestorDocumental_gestion_upload (id_gestordocumental, id_tipo_ficher
 INSERT INTO gestorDocumental_gestion_upload_campos (cod_campo, is_principal, id_gestordocumental, is_visible_campo_requerido) VALUES
   ('id_certificado_colada', 1, 98, 1);
 
--- Materiales del porcentaje END (Ensayos.5/.6): las columnas del pivote se llaman 'A/C', 'INOX' y 'ALEADO'
+-- Materiales del porcentaje END (Ensayos.ValoresPorcentajeEnd y Ensayos.PanelRemesas): las columnas del pivote se llaman 'A/C', 'INOX' y 'ALEADO'
 -- y guardar_porcentaje_de_end fija 1 = A/C, 2 = aleado, 3 = inox.
 INSERT INTO gstpr_iso_materiales_end (id_materiales_porcentaje_end, material) VALUES
   (1, 'A/C'),

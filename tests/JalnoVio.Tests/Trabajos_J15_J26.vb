@@ -658,7 +658,7 @@ Public Class Trabajos_J15_J26
         Public Sub New()
             Id = CInt(Bd.Escalar("SELECT GREATEST(918000, IFNULL(MAX(id_asunto), 0) + 1) FROM asuntos"))
             Bd.Ejecutar("INSERT INTO asuntos (id_asunto, asunto) VALUES (@p0, 'J18 PRUEBA')", Id)
-            ' Tablas de staging como las crea la importación LorneRel (importacion_datos_cliente.13).
+            ' Tablas de staging como las crea la importación LorneRel (importacion_datos_cliente.TablasControlAsunto).
             Bd.Ejecutar("CREATE TABLE IF NOT EXISTS " & Tcsv & " (id_desglose_csv BIGINT NOT NULL AUTO_INCREMENT PRIMARY KEY, id_fichero BIGINT NOT NULL, num_linea_fichero INT, " &
                         String.Join(", ", {"ISO_Number", "Spool_No", "Weld_No", "Weld_Type", "Weld_Cat", "Dia_inch", "Thickness", "Material_Type", "Service_class", "Beveling_Date", "Fitup_Date", "Weld_Date", "Welder", "WPS_No", "WELDING_PROCESS"}.Select(Function(c) c & " TEXT")) &
                         ", KEY (id_fichero)) DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci")
