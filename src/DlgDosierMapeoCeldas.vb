@@ -390,10 +390,10 @@ Public Class DlgDosierMapeoCeldas
         Return New DocumentoPlantillaXlsx.Celda() With {
             .Id = id,
             .Orden = orden,
-            .Hoja = CStr(Convert.ToString(r("hoja"), System.Globalization.CultureInfo.InvariantCulture)).Trim(),
-            .Ref = CStr(Convert.ToString(r("celda"), System.Globalization.CultureInfo.InvariantCulture)).Trim().ToUpperInvariant(),
-            .CodDato = CStr(Convert.ToString(r("cod_dato"), System.Globalization.CultureInfo.InvariantCulture)).Trim(),
-            .ValorFijo = CStr(Convert.ToString(r("valor_fijo"), System.Globalization.CultureInfo.InvariantCulture)).Trim()
+            .Hoja = Convert.ToString(r("hoja"), System.Globalization.CultureInfo.InvariantCulture).Trim(),
+            .Ref = Convert.ToString(r("celda"), System.Globalization.CultureInfo.InvariantCulture).Trim().ToUpperInvariant(),
+            .CodDato = Convert.ToString(r("cod_dato"), System.Globalization.CultureInfo.InvariantCulture).Trim(),
+            .ValorFijo = Convert.ToString(r("valor_fijo"), System.Globalization.CultureInfo.InvariantCulture).Trim()
         }
     End Function
 

@@ -1126,7 +1126,7 @@ DEALLOCATE PREPARE stmt;"
 
         ' Every row is stamped with this laboratory. With nothing selected, the id is 0.
         id_laboraorio = CInt(cb_laboratorio.SelectedValue)
-        lab_txt = CStr(cb_laboratorio.Text)
+        lab_txt = cb_laboratorio.Text
 
         Dim datos_asignacion_informes As New DataTable
 

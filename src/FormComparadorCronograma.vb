@@ -258,13 +258,13 @@ Public Class FormComparadorCronograma
                                 ' innermost loop is the metric loop. The row's other metrics are
                                 ' still accumulated.
                                 If row.IsNull(colM) Then Continue For
-                                idsTramos(claveCompuesta).Add(CStr(row(colM).ToString())) ' cuenta los id_tramos que son distintos
+                                idsTramos(claveCompuesta).Add(row(colM).ToString()) ' cuenta los id_tramos que son distintos
                                 ' The count is reassigned from the set size rather than
                                 ' incremented, so repeated ids count once, compared ignoring case.
                                 diccMetricos(claveCompuesta)(colM) = idsTramos(claveCompuesta).Count
                             Case "id_isometrico"
                                 If row.IsNull(colM) Then Continue For
-                                idsIso(claveCompuesta).Add(CStr(row(colM).ToString())) ' cuenta los isometricos distintos 
+                                idsIso(claveCompuesta).Add(row(colM).ToString()) ' cuenta los isometricos distintos 
                                 diccMetricos(claveCompuesta)(colM) = idsIso(claveCompuesta).Count
                             Case "total_soportes"
                                 If row.IsNull(colM) Then Continue For
@@ -274,7 +274,7 @@ Public Class FormComparadorCronograma
                                 ' 1, and a later row with id_tramo overwrites that count with the
                                 ' set size.
                                 If tabla.Columns.Contains("id_tramo") AndAlso Not row.IsNull("id_tramo") Then
-                                    idsTraSop(claveCompuesta).Add(CStr(row("id_tramo").ToString()))
+                                    idsTraSop(claveCompuesta).Add(row("id_tramo").ToString())
                                     diccMetricos(claveCompuesta)(colM) = idsTraSop(claveCompuesta).Count
                                     ' cuenta los soportes distintos mirando el id_tramo que es unico
                                     ' al ser cada  registro de la tabla un soporte total_soportes en este caso va a ser el total de tramos distintos
@@ -285,7 +285,7 @@ Public Class FormComparadorCronograma
                             Case "total_pulg"
                                 If row.IsNull(colM) Then Continue For
                                 If tabla.Columns.Contains("id_tramo") AndAlso Not row.IsNull("id_tramo") Then
-                                    Dim idTram As String = CStr(row("id_tramo").ToString()) ' Recupera el valor del ID del tramo
+                                    Dim idTram As String = row("id_tramo").ToString() ' Recupera el valor del ID del tramo
                                     ' This max-per-tramo map is keyed by claveCompuesta, the row's
                                     ' own grouping key, so the value written for claveCompuesta is
                                     ' the running total of the tramos seen under that key only.
@@ -315,7 +315,7 @@ Public Class FormComparadorCronograma
                                 'Si tenemos id_tramo facilmente sacamos los totales de kgs para este vínculo
                                 If tabla.Columns.Contains("id_tramo") AndAlso Not row.IsNull("id_tramo") Then
                                     'buscamos el valor de los distintos tramos que existen y el valor para coger el máximo dentro de ese id tramo
-                                    Dim idTram As String = CStr(row("id_tramo").ToString()) ' Recupera el valor del ID del tramo
+                                    Dim idTram As String = row("id_tramo").ToString() ' Recupera el valor del ID del tramo
                                     'el grupo al que pertenece es la clave compuesta de la fila
                                     Dim idGrupoAct As String = claveCompuesta
                                     'luego creamos un objeto que va a ir con la tabla del dataSet por ejecución de los tramos

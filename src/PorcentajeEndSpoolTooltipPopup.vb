@@ -227,8 +227,8 @@ Friend NotInheritable Class PorcentajeEndSpoolTooltipPopup
             For Each m As PorcentajeEndSpoolLiberacion.MetricaEndSpool In activas
                 Dim codEnd = If(m.CodEnd, "")
                 Dim [wEnd] = CInt(Math.Ceiling(g.MeasureString(codEnd, FuenteCabecera).Width)) + 8
-                Dim txtRem = CStr(m.RemesaHechas.ToString(CultureInfo.InvariantCulture) & "/" & m.RemesaTotal.ToString(CultureInfo.InvariantCulture))
-                Dim txtLib = CStr(m.EnsayoHechos.ToString(CultureInfo.InvariantCulture) & "/" & m.EnsayoTotal.ToString(CultureInfo.InvariantCulture))
+                Dim txtRem = m.RemesaHechas.ToString(CultureInfo.InvariantCulture) & "/" & m.RemesaTotal.ToString(CultureInfo.InvariantCulture)
+                Dim txtLib = m.EnsayoHechos.ToString(CultureInfo.InvariantCulture) & "/" & m.EnsayoTotal.ToString(CultureInfo.InvariantCulture)
                 ' Measured in both fonts because completed ratios are drawn bold. The width plus 8
                 ' px margin, with a minimum of 40, covers either case.
                 Dim wRem = CInt(Math.Ceiling(Math.Max(g.MeasureString(txtRem, FuenteNormal).Width, g.MeasureString(txtRem, FuenteRatioOk).Width))) + 8
