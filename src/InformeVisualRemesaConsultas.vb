@@ -101,9 +101,9 @@ Public Module InformeVisualRemesaConsultas
         Dim sIdAsunto As String = idAsunto.ToString(CultureInfo.InvariantCulture)
         Dim sIdEndVisual As String = idEndVisual.ToString(CultureInfo.InvariantCulture)
         ' Characteristic ids used by the three latest-value joins below.
-        Dim sIdCarFecha As String = (87).ToString(CultureInfo.InvariantCulture)
-        Dim sIdCarEnd As String = (93).ToString(CultureInfo.InvariantCulture)
-        Dim sIdCarFs As String = (94).ToString(CultureInfo.InvariantCulture)
+        Dim sIdCarFecha As String = PorcentajeEndMarcajeAcciones.CarRemesaFecha.ToString(CultureInfo.InvariantCulture)
+        Dim sIdCarEnd As String = PorcentajeEndMarcajeAcciones.CarRemesaIdEnd.ToString(CultureInfo.InvariantCulture)
+        Dim sIdCarFs As String = PorcentajeEndMarcajeAcciones.CarRemesaUbicacionFs.ToString(CultureInfo.InvariantCulture)
 
         Dim sb As New StringBuilder()
         sb.AppendLine("SELECT")
