@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Manejadores del editor de uniones: material, altura del selector y tipo de pieza de cada
-''' extremo, reordenado de la cadena y cambio de pestaña del editor P3.
+''' extremo, reordenado de la cadena y cambio de pestaña del editor de la unión.
 ''' </summary>
 Partial Public Class PorcentajeEnd_ConfigUniones
     Inherits Form
@@ -39,9 +39,9 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         MoverOrden(1)
     End Sub
 
-    ''' <summary>Carga la pestaña P3 que se acaba de activar (una vez por unión).</summary>
-    Private Sub AlCambiarTabEditorP3()
-        CargarTabP3Activa()
+    ''' <summary>Carga la pestaña del editor de la unión que se acaba de activar (una vez por unión).</summary>
+    Private Sub AlCambiarTabEditor()
+        CargarTabUnionActiva()
     End Sub
 
 End Class

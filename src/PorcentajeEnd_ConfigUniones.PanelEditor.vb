@@ -136,7 +136,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         tabsEditor.TabPages.Add(tabCaracteristicas)
         tabsEditor.TabPages.Add(tabLocalizacion)
         tabsEditor.TabPages.Add(tabElementos)
-        RegistrarTabsP3()
+        RegistrarTabsUnion()
 
         ' ---- Fila inferior: validación + Guardar + deshacer ----
         Dim tlpBot As New TableLayoutPanel With {
@@ -510,7 +510,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
             ' --- Otras pestañas del editor
             CargarEditorLocalizacion(idUnion)
             CargarEditorElementos(idUnion)
-            CargarEditorP3(idUnion)
+            CargarEditorUnion(idUnion)
         Finally
             _cargandoEditor = False
         End Try

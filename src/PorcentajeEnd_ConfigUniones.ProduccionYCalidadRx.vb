@@ -45,7 +45,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         If idUnion <= 0 OrElse _funcionesUi Is Nothing OrElse tlpProdBloques Is Nothing Then Return
 
         Try
-            Dim dt = _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasP3.SqlProduccionUnion(_asunto, idUnion))
+            Dim dt = _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasUnion.SqlProduccionUnion(_asunto, idUnion))
 
             If dt Is Nothing OrElse dt.Rows.Count = 0 Then
                 lblProdMeta.Text = "Sin fila de unión"
@@ -367,7 +367,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
             End If
             Try
                 Dim dt As DataTable =
-                    _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasP3.SqlTecnicaRx(idUnion))
+                    _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasUnion.SqlTecnicaRx(idUnion))
                 ' No technique row means the effective technique defaults to "Rx", both on screen
                 ' and in the summary cache.
                 If dt Is Nothing OrElse dt.Rows.Count = 0 Then
@@ -423,7 +423,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         ' previous joint.
         If idUnion <= 0 OrElse _funcionesUi Is Nothing Then Return
         Try
-            Dim dt As DataTable = _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasP3.SqlNotasUnion(_asunto, idUnion))
+            Dim dt As DataTable = _funcionesUi.Consulta_datatable(PorcentajeEndConfigUnionesConsultasUnion.SqlNotasUnion(_asunto, idUnion))
             dgvNotas.DataSource = dt
             OcultarIdsGrid(dgvNotas)
         Catch ex As Exception

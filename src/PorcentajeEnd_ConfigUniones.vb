@@ -351,7 +351,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
     Private tabProduccion As TabPage
     Private tabAptitud As TabPage
     Private tabCalidad As TabPage
-    Private ReadOnly _tabsP3Cargadas As New HashSet(Of TabPage)
+    Private ReadOnly _tabsUnionCargadas As New HashSet(Of TabPage)
     Private lblProdMeta As Label
     Private tlpProdBloques As TableLayoutPanel
     Private _cacheEp As DataRow

@@ -185,7 +185,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
     ''' Runs once. The guard on tabProduccion also keeps the SelectedIndexChanged handler from being
     ''' added twice.
     ''' </summary>
-    Private Sub RegistrarTabsP3()
+    Private Sub RegistrarTabsUnion()
         If tabsEditor Is Nothing OrElse tabProduccion IsNot Nothing Then Return
         tabProduccion = New TabPage("Producción")
         tabAptitud = New TabPage("Aptitud")
@@ -196,7 +196,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         tabsEditor.TabPages.Add(tabProduccion)
         tabsEditor.TabPages.Add(tabAptitud)
         tabsEditor.TabPages.Add(tabCalidad)
-        AddHandler tabsEditor.SelectedIndexChanged, Sub(a0, a1) AlCambiarTabEditorP3()
+        AddHandler tabsEditor.SelectedIndexChanged, Sub(s, ev) AlCambiarTabEditor()
     End Sub
 
     ''' <summary>
@@ -204,28 +204,28 @@ Partial Public Class PorcentajeEnd_ConfigUniones
     ''' AplicarEpCaracteristicas reads the cache filled just before it. Only the active tab is then
     ''' loaded.
     ''' </summary>
-    Private Sub CargarEditorP3(idUnion As Integer)
-        RegistrarTabsP3()
-        _tabsP3Cargadas.Clear()
-        VaciarTabsP3()
+    Private Sub CargarEditorUnion(idUnion As Integer)
+        RegistrarTabsUnion()
+        _tabsUnionCargadas.Clear()
+        VaciarTabsUnion()
         CargarCacheEp(idUnion)
         AplicarEpCaracteristicas()
         CargarCacheProduccion(idUnion)
         CargarCalidadRx(idUnion)
         ActualizarResumenInferior()
-        CargarTabP3Activa()
+        CargarTabUnionActiva()
     End Sub
 
     ''' <summary>
     ''' Each of the three tabs loads at most once per joint. Add returns False when the tab is
     ''' already in the set. Other tabs are ignored.
     ''' </summary>
-    Private Sub CargarTabP3Activa()
+    Private Sub CargarTabUnionActiva()
         If tabsEditor Is Nothing OrElse _idUnionEditor <= 0 Then Return
         Dim tab = tabsEditor.SelectedTab
         If tab Is Nothing Then Return
         If Not (tab Is tabProduccion OrElse tab Is tabAptitud OrElse tab Is tabCalidad) Then Return
-        If Not _tabsP3Cargadas.Add(tab) Then Return
+        If Not _tabsUnionCargadas.Add(tab) Then Return
         If tab Is tabProduccion Then
             PintarProduccionRo()
         ElseIf tab Is tabAptitud Then
@@ -238,7 +238,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
     ''' <summary>
     ''' Restores the header's default text along with emptying the grids.
     ''' </summary>
-    Private Sub VaciarTabsP3()
+    Private Sub VaciarTabsUnion()
         If dgvAptitud IsNot Nothing Then dgvAptitud.DataSource = Nothing
         If dgvAptitudProcesos IsNot Nothing Then dgvAptitudProcesos.DataSource = Nothing
         If lblAptitudMeta IsNot Nothing Then lblAptitudMeta.Text = "Procesos / WPS requeridos · soldadores aptos"
@@ -333,7 +333,7 @@ Partial Public Class PorcentajeEnd_ConfigUniones
         _cacheEp = Nothing
         If idUnion <= 0 OrElse _funcionesUi Is Nothing Then Return
         Try
-            Dim sql = PorcentajeEndConfigUnionesConsultasP3.SqlContrasteWdump(_funcionesUi, _asunto, idUnion)
+            Dim sql = PorcentajeEndConfigUnionesConsultasUnion.SqlContrasteWdump(_funcionesUi, _asunto, idUnion)
             If String.IsNullOrWhiteSpace(sql) Then Return
             Dim dt = _funcionesUi.Consulta_datatable(sql)
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then _cacheEp = dt.Rows(0)

@@ -40,7 +40,7 @@ Public Module SelriraRepairRateConsultas
             Return New DataTable()
         End If
 
-        Dim sufijo As String = PorcentajeEndConfigUnionesConsultasP3.ResolverSufijoWdump(funciones, idAsunto)
+        Dim sufijo As String = PorcentajeEndConfigUnionesConsultasUnion.ResolverSufijoWdump(funciones, idAsunto)
         ' The suffix is concatenated into the backtick-quoted table name. Anything outside
         ' lowercase letters, digits and underscore is rejected instead of being built into SQL.
         If String.IsNullOrWhiteSpace(sufijo) OrElse Not System.Text.RegularExpressions.Regex.IsMatch(sufijo, "^[a-z0-9_]+$") Then
@@ -48,7 +48,7 @@ Public Module SelriraRepairRateConsultas
             Return New DataTable()
         End If
 
-        idFicheroWdump = PorcentajeEndConfigUnionesConsultasP3.IdFicheroWdumpUltimo(funciones, idAsunto)
+        idFicheroWdump = PorcentajeEndConfigUnionesConsultasUnion.IdFicheroWdumpUltimo(funciones, idAsunto)
         If idFicheroWdump <= 0 Then
             errMsg = "No hay WDUMP importado para el asunto."
             Return New DataTable()
@@ -247,12 +247,12 @@ Public Module SelriraRepairRateConsultas
             errMsg = "Asunto o conexion no validos."
             Return New DataTable()
         End If
-        Dim sufijo As String = PorcentajeEndConfigUnionesConsultasP3.ResolverSufijoWdump(funciones, idAsunto)
+        Dim sufijo As String = PorcentajeEndConfigUnionesConsultasUnion.ResolverSufijoWdump(funciones, idAsunto)
         If String.IsNullOrWhiteSpace(sufijo) OrElse Not System.Text.RegularExpressions.Regex.IsMatch(sufijo, "^[a-z0-9_]+$") Then
             errMsg = "No se pudo resolver la tabla WDUMP del asunto."
             Return New DataTable()
         End If
-        idFicheroWdump = PorcentajeEndConfigUnionesConsultasP3.IdFicheroWdumpUltimo(funciones, idAsunto)
+        idFicheroWdump = PorcentajeEndConfigUnionesConsultasUnion.IdFicheroWdumpUltimo(funciones, idAsunto)
         If idFicheroWdump <= 0 Then
             errMsg = "No hay WDUMP importado para el asunto."
             Return New DataTable()

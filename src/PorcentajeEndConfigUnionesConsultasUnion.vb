@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 
 ''' <summary>Consultas SQL por id_union: producción, técnica RX, notas y contraste con WDUMP/FJDUMP.</summary>
-Public Module PorcentajeEndConfigUnionesConsultasP3
+Public Module PorcentajeEndConfigUnionesConsultasUnion
 
     ''' <summary>
     ''' Every literal and column is converted to latin1 so that all branches of IFNULL, CASE and
