@@ -16,7 +16,7 @@ Partial Public Class importacion_datos_cliente
         Public Property EsFecha As Boolean
     End Class
 
-    Private NotInheritable Class FilaDiccionarioImportV2
+    Private NotInheritable Class FilaDiccionarioImport
         Public Property Campo As String
         Public Property TablaOrigen As String
         Public Property ColOrId As String ' ID de la tabla origen (p.ej. ID_Factura)

@@ -323,9 +323,9 @@ Partial Public Class importacion_datos_cliente
     End Function
 
 
-    Private Sub AsegurarIndicesRendimientoControlIdsV2(esquema As String,
+    Private Sub AsegurarIndicesRendimientoControlIds(esquema As String,
                                                        tablaCsv As String,
-                                                       filas As List(Of FilaDiccionarioImportV2),
+                                                       filas As List(Of FilaDiccionarioImport),
                                                        trans As MySqlTransaction,
                                                        Optional log As Action(Of String) = Nothing)
         ' Returns silently when there is nothing to do or the table is missing, and logs nothing.

@@ -7,8 +7,8 @@ Partial Public Class importacion_datos_cliente
     ''' Carga todas las filas del diccionario Excel->Dodo para el tipo de asunto activo.
     ''' No amplía a otros tipos.
     ''' </summary>
-    Private Function CargarFilasDiccionarioImportV2(Optional ByVal trans As MySqlTransaction = Nothing) As List(Of FilaDiccionarioImportV2)
-        Dim reglas As New List(Of FilaDiccionarioImportV2)()
+    Private Function CargarFilasDiccionarioImport(Optional ByVal trans As MySqlTransaction = Nothing) As List(Of FilaDiccionarioImport)
+        Dim reglas As New List(Of FilaDiccionarioImport)()
         Dim dbName As String = Me.EsquemaActual()
 
         ' If any of these three columns is missing from the dictionary table, no rules are loaded
@@ -96,7 +96,7 @@ Partial Public Class importacion_datos_cliente
 
             Using reader As MySqlDataReader = cmd.ExecuteReader()
                 While reader.Read()
-                    Dim regla As New FilaDiccionarioImportV2() With {
+                    Dim regla As New FilaDiccionarioImport() With {
                         .Campo = If(reader.IsDBNull(0), "", Convert.ToString(reader(0), CultureInfo.InvariantCulture).Trim()),
                         .TablaOrigen = If(reader.IsDBNull(1), "", Convert.ToString(reader(1), CultureInfo.InvariantCulture).Trim()),
                         .ColOrId = If(reader.IsDBNull(2), "", Convert.ToString(reader(2), CultureInfo.InvariantCulture).Trim()),
@@ -422,7 +422,7 @@ Partial Public Class importacion_datos_cliente
         Return ExprComparacionTextoNormalizado(left0) & " = " & ExprComparacionTextoNormalizado(right0)
     End Function
 
-    Private Shared Function DebeAplicarComparacionNumericaFlexible(f As FilaDiccionarioImportV2) As Boolean
+    Private Shared Function DebeAplicarComparacionNumericaFlexible(f As FilaDiccionarioImport) As Boolean
         If f Is Nothing Then Return False
         Dim candidatos As String() = {
             If(f.Campo, ""), If(f.ColOrId, ""), If(f.ColOrLectura, ""), If(f.TablaOrigen, "")
@@ -456,7 +456,7 @@ Partial Public Class importacion_datos_cliente
                "CAST(REPLACE(" & l & ", ',', '.') AS DECIMAL(18,6)) = CAST(REPLACE(" & r & ", ',', '.') AS DECIMAL(18,6)))"
     End Function
 
-    Private Shared Function DebeAplicarFallbackComparacionPorId(f As FilaDiccionarioImportV2) As Boolean
+    Private Shared Function DebeAplicarFallbackComparacionPorId(f As FilaDiccionarioImport) As Boolean
         If f Is Nothing Then Return False
         Dim tablaOrigen = If(f.TablaOrigen, "").Trim()
         Dim campo = If(f.Campo, "").Trim()

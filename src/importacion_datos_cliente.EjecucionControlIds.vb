@@ -92,7 +92,7 @@ Partial Public Class importacion_datos_cliente
         If log IsNot Nothing Then log("Control IDs: tablas de control aseguradas.")
         If Not SincronizarTablaControlCsvPorAsunto(idFichero, trans) Then Return False
         If log IsNot Nothing Then log("Control IDs: tabla csv de control sincronizada.")
-        Dim filasDicc As List(Of FilaDiccionarioImportV2) = CargarFilasDiccionarioImportV2(trans)
+        Dim filasDicc As List(Of FilaDiccionarioImport) = CargarFilasDiccionarioImport(trans)
         Dim tablaCsv As String = "" ' default inicializado
         Dim tablaIds As String = "" ' default inicializado
         If Not ObtenerNombresTablasControlImportacion(tablaCsv, tablaIds, trans) Then Return False
@@ -146,11 +146,11 @@ Partial Public Class importacion_datos_cliente
             ' does not stop the run.
             If filasDicc IsNot Nothing AndAlso filasDicc.Count > 0 Then
                 Try
-                    AsegurarIndicesRendimientoControlIdsV2(EsquemaActual(), tablaCsv, filasDicc, trans, log)
+                    AsegurarIndicesRendimientoControlIds(EsquemaActual(), tablaCsv, filasDicc, trans, log)
                 Catch exIdx As Exception
                     If log IsNot Nothing Then log("Control IDs: aviso asegurando índices de rendimiento: " & exIdx.Message)
                 End Try
-                sql = GenerarSqlCasamientoIdsV2(idFichero, tablaCsv, tablaIds, filasDicc, segmento)
+                sql = GenerarSqlCasamientoIds(idFichero, tablaCsv, tablaIds, filasDicc, segmento)
                 If log IsNot Nothing Then log("Control IDs: SQL V2 generada (segmento=" & segmento.ToString() & ").")
             Else
                 sql = GenerarSqlCasamientoIdsPorDiccionarioAsunto(idFichero, trans)

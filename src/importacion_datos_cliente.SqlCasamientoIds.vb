@@ -8,7 +8,7 @@ Partial Public Class importacion_datos_cliente
     ''' insert missing masters, re-match, then handle secondary fields. Each step depends on the
     ''' rows written by the steps before it.
     ''' </summary>
-    Private Function GenerarSqlCasamientoIdsV2(idFichero As Long, tablaCsv As String, tablaIds As String, filas As List(Of FilaDiccionarioImportV2), Optional segmento As ControlIdsSegmentoEjecucion = ControlIdsSegmentoEjecucion.Completo) As String
+    Private Function GenerarSqlCasamientoIds(idFichero As Long, tablaCsv As String, tablaIds As String, filas As List(Of FilaDiccionarioImport), Optional segmento As ControlIdsSegmentoEjecucion = ControlIdsSegmentoEjecucion.Completo) As String
         Dim sb As New StringBuilder()
         Dim esquema = EsquemaActual()
         ' Each flag is false for exactly one segment value, so Completo turns on both groups of
@@ -170,7 +170,7 @@ Partial Public Class importacion_datos_cliente
                 sb.AppendLine(";").AppendLine()
             End If
             ' Each principal gets an insert/re-match pair, in the same order as step 1.
-            Dim principalesBloque2 = New List(Of FilaDiccionarioImportV2) From {principal}
+            Dim principalesBloque2 = New List(Of FilaDiccionarioImport) From {principal}
             If principal2 IsNot Nothing Then principalesBloque2.Add(principal2)
             If principal3 IsNot Nothing Then principalesBloque2.Add(principal3)
             ' The step labels advance by one per statement. The first principal is labelled 2/7

@@ -32,7 +32,7 @@ Partial Public Class importacion_datos_cliente
     ''' Builds the join condition between master alias and CSV value. Empty inputs give "1=0", so
     ''' the join matches nothing instead of producing broken SQL.
     ''' </summary>
-    Private Function ConstruirComparacionLecturaDiccionario(f As FilaDiccionarioImportV2, aliasMaestro As String, exprValorCsv As String, esquemaDb As String, trans As MySqlTransaction) As String
+    Private Function ConstruirComparacionLecturaDiccionario(f As FilaDiccionarioImport, aliasMaestro As String, exprValorCsv As String, esquemaDb As String, trans As MySqlTransaction) As String
         Dim aliasM As String = If(aliasMaestro, "").Trim()
         Dim exprCsv As String = If(exprValorCsv, "").Trim()
         If f Is Nothing OrElse aliasM.Length = 0 OrElse exprCsv.Length = 0 Then
@@ -85,7 +85,7 @@ Partial Public Class importacion_datos_cliente
     ''' against ColOrId. The id fallback is skipped when the alias is blank or the id column is not
     ''' a safe identifier.
     ''' </summary>
-    Private Shared Function ExpresionSqlComparacionDiccionario(f As FilaDiccionarioImportV2, aliasMaestro As String, exprLecturaMaestro As String, exprValorCsv As String) As String
+    Private Shared Function ExpresionSqlComparacionDiccionario(f As FilaDiccionarioImport, aliasMaestro As String, exprLecturaMaestro As String, exprValorCsv As String) As String
         Dim esCodUnion As Boolean = LorneRelConversionValores.EsCampoCodUnionOWeldNo(If(f?.Campo, ""), If(f?.ColOrLectura, ""), If(f?.ColOrId, ""))
         Dim cmp As String = ExpresionSqlComparacionFlexible(exprLecturaMaestro, exprValorCsv, esCodUnion)
         If DebeAplicarComparacionNumericaFlexible(f) Then
@@ -232,7 +232,7 @@ Partial Public Class importacion_datos_cliente
     ''' Candidates come from ColOrIdAuxCandidatos first, then ColOrIdAux. The first one that
     ''' resolves wins. On False, every output is empty.
     ''' </summary>
-    Private Function ResolverAuxiliarOperativoFila(f As FilaDiccionarioImportV2, esquema As String, tablaIds As String, aliasPorOriginal As Dictionary(Of String, List(Of String)), trans As MySqlTransaction, ByRef auxOrigen As String, ByRef exprD As String, ByRef exprDNoNulo As String, ByRef exprD0 As String, ByRef exprD0NoNulo As String) As Boolean
+    Private Function ResolverAuxiliarOperativoFila(f As FilaDiccionarioImport, esquema As String, tablaIds As String, aliasPorOriginal As Dictionary(Of String, List(Of String)), trans As MySqlTransaction, ByRef auxOrigen As String, ByRef exprD As String, ByRef exprDNoNulo As String, ByRef exprD0 As String, ByRef exprD0NoNulo As String) As Boolean
         auxOrigen = ""
         exprD = ""
         exprDNoNulo = ""
@@ -355,7 +355,7 @@ Partial Public Class importacion_datos_cliente
     ''' script. filtroEliminarM and filtroImportables are appended verbatim, so they must be empty
     ''' or start with " AND ".
     ''' </summary>
-    Private Sub AppendSqlInsertSecundarioControlIds(sb As StringBuilder, s As FilaDiccionarioImportV2, aux As String, exprAuxSec As String, exprAuxSecNoNulo As String, idColS As String, idFichero As Long, tablaCsv As String, tablaIds As String, filtroImportables As String, filtroEliminarM As String, cmpSm As String)
+    Private Sub AppendSqlInsertSecundarioControlIds(sb As StringBuilder, s As FilaDiccionarioImport, aux As String, exprAuxSec As String, exprAuxSecNoNulo As String, idColS As String, idFichero As Long, tablaCsv As String, tablaIds As String, filtroImportables As String, filtroEliminarM As String, cmpSm As String)
         If sb Is Nothing OrElse s Is Nothing Then
             Return
         End If
@@ -423,7 +423,7 @@ Partial Public Class importacion_datos_cliente
     ''' SoloInsertMaestros skips step 1, and SoloCasamiento skips steps 2 and 3. Only rows whose
     ''' target id is still NULL are updated, so earlier matches are kept.
     ''' </summary>
-    Private Function GenerarSqlSecundarioModoCatalogoSinAuxiliar(s As FilaDiccionarioImportV2, idColS As String, idFichero As Long, tablaCsv As String, tablaIds As String, esquemaDb As String, Optional segmento As ControlIdsSegmentoEjecucion = ControlIdsSegmentoEjecucion.Completo, Optional filtroConflictos As String = "") As String
+    Private Function GenerarSqlSecundarioModoCatalogoSinAuxiliar(s As FilaDiccionarioImport, idColS As String, idFichero As Long, tablaCsv As String, tablaIds As String, esquemaDb As String, Optional segmento As ControlIdsSegmentoEjecucion = ControlIdsSegmentoEjecucion.Completo, Optional filtroConflictos As String = "") As String
         Dim sb As New StringBuilder()
         If s Is Nothing Then
             Return ""

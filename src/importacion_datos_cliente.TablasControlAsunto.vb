@@ -559,7 +559,7 @@ Partial Public Class importacion_datos_cliente
     ''' A weld match needs a principal row whose column is not id_tramo and whose Campo does not
     ''' contain "Spool" in any case.
     ''' </summary>
-    Private Shared Function EsPrincipalCasamientoIsoWeld(f As FilaDiccionarioImportV2) As Boolean
+    Private Shared Function EsPrincipalCasamientoIsoWeld(f As FilaDiccionarioImport) As Boolean
         If f Is Nothing OrElse Not f.IsPrincipal Then Return False
         If String.Equals(f.ColOrId, "id_tramo", StringComparison.OrdinalIgnoreCase) Then Return False
         If f.Campo.IndexOf("Spool", StringComparison.OrdinalIgnoreCase) >= 0 Then Return False
@@ -570,7 +570,7 @@ Partial Public Class importacion_datos_cliente
     ''' A spool match needs a principal row whose column is not id_union and whose Campo does not
     ''' contain "Weld" in any case.
     ''' </summary>
-    Private Shared Function EsPrincipalCasamientoIsoSpool(f As FilaDiccionarioImportV2) As Boolean
+    Private Shared Function EsPrincipalCasamientoIsoSpool(f As FilaDiccionarioImport) As Boolean
         If f Is Nothing OrElse Not f.IsPrincipal Then Return False
         If String.Equals(f.ColOrId, ColCompaneroIdUnion, StringComparison.OrdinalIgnoreCase) Then Return False
         If f.Campo.IndexOf("Weld", StringComparison.OrdinalIgnoreCase) >= 0 Then Return False
@@ -580,7 +580,7 @@ Partial Public Class importacion_datos_cliente
     ''' <summary>
     ''' Spool rules apply for the dump file type, and weld rules apply for every other type.
     ''' </summary>
-    Private Function EsPrincipalCasamientoParaTipoActual(f As FilaDiccionarioImportV2) As Boolean
+    Private Function EsPrincipalCasamientoParaTipoActual(f As FilaDiccionarioImport) As Boolean
         If EsTipoFicheroSdumpImportacion() Then Return EsPrincipalCasamientoIsoSpool(f)
         Return EsPrincipalCasamientoIsoWeld(f)
     End Function
