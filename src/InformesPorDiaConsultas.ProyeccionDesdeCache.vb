@@ -2,8 +2,6 @@ Imports System.Globalization
 
 Partial Public Module InformesPorDiaConsultas
 
-    ' >>> INFORMES_LISTADO_CACHE_BACKLOG_END_V1 >>>
-
     ' Cargador "ligero" que reconstruye el SnapshotCacheBacklogEnd minimo
     ' (resumen + producidas + diagnostico) sin disparar las cargas pesadas.
     ' Usado para los 3 silos Todo/Taller/Campo del grafico de proporciones,
@@ -292,8 +290,6 @@ Partial Public Module InformesPorDiaConsultas
                 Return CargarJerarquiaDesdeAmbitoIso(f, False, True, False, False)
         End Select
     End Function
-
-    ' <<< INFORMES_LISTADO_CACHE_BACKLOG_END_V1 <<<
 
 
     Private Function ClonarFiltro(f As FiltroInformesConsulta) As FiltroInformesConsulta
