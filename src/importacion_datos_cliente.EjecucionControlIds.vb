@@ -141,7 +141,7 @@ Partial Public Class importacion_datos_cliente
                     Return False
                 End Try
             End If
-            ' The V2 generator is used whenever dictionary rows exist. Otherwise the per-asunto
+            ' GenerarSqlCasamientoIds is used whenever dictionary rows exist. Otherwise the per-asunto
             ' dictionary generator is used. A failure while creating indexes is only logged and
             ' does not stop the run.
             If filasDicc IsNot Nothing AndAlso filasDicc.Count > 0 Then
