@@ -131,7 +131,7 @@ Public Module PorcentajeEndAnalisisAgregado
             If codEnds Is Nothing Then codEnds = New List(Of String)
             Dim pcts As Dictionary(Of String, List(Of Decimal)) = PorcentajeEndLiberacionConsultas.CargarPorcentajesEndPorCodEndAsunto(f.IdAsunto)
 
-            Return ConstruirCuadroDesdeUnionesProyecto(dtUniones, f, Nothing, codEnds, pcts, modo)
+            Return ConstruirCuadroDesdeUnionesProyecto(dtUniones, f, PorcentajeEndLiberacionSesion.CargarUnidadesPorTecnico(f.IdAsunto), codEnds, pcts, modo)
         Catch ex As Exception
             Return New PorcentajeEndLiberacionAnalisis.CuadroAnalisisEnd() With {.MensajeError = ex.Message}
         End Try

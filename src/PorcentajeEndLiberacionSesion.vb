@@ -417,7 +417,7 @@ Public NotInheritable Class PorcentajeEndLiberacionSesion
         Return Convert.ToInt32(row(col), Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Function CargarUnidadesPorTecnico(idAsunto As Integer) As Dictionary(Of String, HashSet(Of Integer))
+    Friend Shared Function CargarUnidadesPorTecnico(idAsunto As Integer) As Dictionary(Of String, HashSet(Of Integer))
         Dim map As New Dictionary(Of String, HashSet(Of Integer))(StringComparer.OrdinalIgnoreCase)
         ' Only active assignments valid today count; a NULL start or end date is open-ended, and
         ' CURDATE is the database server's date.
@@ -447,7 +447,7 @@ Public NotInheritable Class PorcentajeEndLiberacionSesion
             End Using
         Finally
             ' The connection is closed even when the query throws; the exception reaches the
-            ' caller, where CargarProyecto records it in ErrorCarga.
+            ' caller, where CargarProyecto records it in ErrorCarga and the analysis loads in MensajeError.
             sqlcn.CerrarConexion()
         End Try
         Return map

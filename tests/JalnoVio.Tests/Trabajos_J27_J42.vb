@@ -1065,6 +1065,12 @@ Public Class Trabajos_J27_J42
             Assert.DoesNotContain(av.Textos, Function(t) t.Contains("Error") OrElse t.Contains("rror "))
             f.Close()
         End Using
+        ' Con un técnico en el filtro, el análisis en vivo y el pivot se quedan con las uniones de su unidad.
+        Bd.Ejecutar("UPDATE gstpr_wm_isometricos SET id_contrato_unidad = 7 WHERE id_isometrico = @p0", o.IdIso)
+        Bd.Ejecutar("INSERT INTO DodoM_asunto_pe_zona_tecnico (id_asunto, id_contrato_unidad, cod_empleado, nombre_tecnico, activo, f_crear) VALUES (@p0, 7, @p1, 'TECNICO', 1, NOW())", o.IdAsunto, o.CodSoldador)
+        Dim fTec As New PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas With {.IdAsunto = o.IdAsunto, .NombreTecnico = "TECNICO"}
+        Dim cuadroTec = PorcentajeEndAnalisisAgregado.CargarCuadroAnalisisAgregadoSql(fTec, PorcentajeEndLiberacionAnalisis.ModoAnalisisEnd.Ejecucion, True)
+        Assert.True(cuadroTec.TieneDatos, cuadroTec.MensajeError)
     End Sub
 
     ' ============================ Reglas y avisos en que se apoyan ============================
