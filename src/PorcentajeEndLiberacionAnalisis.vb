@@ -148,9 +148,9 @@ Public Module PorcentajeEndLiberacionAnalisis
                 dtPivot = PorcentajeEndLiberacionConsultas.CargarDetalleMarcajeEnd(f.IdAsunto, "", "", "", 0, False, False, 0, 0, fm, Nothing)
             End If
             ' Filtering runs on the columns as loaded. Columns added by the enrichment below are
-            ' not seen here, and CoincideTextoFiltro lets a row pass when its column is absent. No
-            ' technician map is passed, so a NombreTecnico filter leaves no rows.
-            dtPivot = FiltrarPivotInformeInterno(f, dtPivot)
+            ' not seen here, and CoincideTextoFiltro lets a row pass when its column is absent. A
+            ' NombreTecnico filter keeps the units that the asunto's technician map gives that name.
+            dtPivot = FiltrarPivotInformeInterno(f, dtPivot, PorcentajeEndLiberacionSesion.CargarUnidadesPorTecnico(f.IdAsunto))
             EnriquecerPivotConMapaDimensiones(f, dtPivot)
             res.CodEnds = PorcentajeEndLiberacionConsultas.CargarCodEndsMarcajeAsunto(f.IdAsunto)
             res.PorcentajesPorEnd = PorcentajeEndLiberacionConsultas.CargarPorcentajesEndPorCodEndAsunto(f.IdAsunto)

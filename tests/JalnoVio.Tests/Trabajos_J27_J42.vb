@@ -1071,6 +1071,8 @@ Public Class Trabajos_J27_J42
         Dim fTec As New PorcentajeEndLiberacionConsultas.FiltroInformeEndAreas With {.IdAsunto = o.IdAsunto, .NombreTecnico = "TECNICO"}
         Dim cuadroTec = PorcentajeEndAnalisisAgregado.CargarCuadroAnalisisAgregadoSql(fTec, PorcentajeEndLiberacionAnalisis.ModoAnalisisEnd.Ejecucion, True)
         Assert.True(cuadroTec.TieneDatos, cuadroTec.MensajeError)
+        Dim pivotTec = PorcentajeEndLiberacionAnalisis.CargarPivotAnalisisEnd(fTec)
+        Assert.True(pivotTec.TienePivot, pivotTec.MensajeError)
     End Sub
 
     ' ============================ Reglas y avisos en que se apoyan ============================
