@@ -384,7 +384,7 @@ Partial Public Class Panel_Resumen_Proyecto
                 Dim sumaX As Double = 0
                 For Each s In seriesBarra
                     If i < s.Points.Count AndAlso s.Points(i).YValues IsNot Nothing AndAlso s.Points(i).YValues.Length > 0 Then
-                        sumaX += s.Points(i).YValues(0)
+                        sumaX += If(s.Points(i).Tag IsNot Nothing, CDbl(s.Points(i).Tag), s.Points(i).YValues(0))
                     End If
                 Next
                 If sumaX > 0 Then valores.Add(sumaX)
@@ -393,7 +393,7 @@ Partial Public Class Panel_Resumen_Proyecto
             For Each s In seriesBarra
                 For Each p In s.Points
                     If p.YValues Is Nothing OrElse p.YValues.Length = 0 Then Continue For
-                    Dim v As Double = p.YValues(0)
+                    Dim v As Double = If(p.Tag IsNot Nothing, CDbl(p.Tag), p.YValues(0))
                     If Double.IsNaN(v) OrElse Double.IsInfinity(v) OrElse v <= 0 Then Continue For
                     valores.Add(v)
                 Next
@@ -441,7 +441,7 @@ Partial Public Class Panel_Resumen_Proyecto
             For i = 0 To maxPuntos - 1
                 For Each s In seriesBarra
                     If i >= s.Points.Count OrElse s.Points(i).YValues Is Nothing OrElse s.Points(i).YValues.Length = 0 Then Continue For
-                    Dim v As Double = s.Points(i).YValues(0)
+                    Dim v As Double = If(s.Points(i).Tag IsNot Nothing, CDbl(s.Points(i).Tag), s.Points(i).YValues(0))
                     If v <= 0.0001 OrElse Double.IsNaN(v) OrElse Double.IsInfinity(v) Then Continue For
                     valores.Add(v)
                 Next
