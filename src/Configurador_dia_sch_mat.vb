@@ -206,6 +206,12 @@ Public Class Configurador_dia_sch_mat
         Next
 
         Dim cod_grupo_unidad_medida = ""
+        For Each c As Control In f.ObtenerControles(Of TextBox)(gb_grupos_unidad_medida)
+            If c.Name = "tb_buscar" Then
+                cod_grupo_unidad_medida = c.Text.Trim
+                Exit For
+            End If
+        Next
         Dim tlp_rango_medida As New TableLayoutPanel
         For Each c As Control In f.ObtenerControles(Of TableLayoutPanel)(gb_unidad_medida)
             If c.Name = "tlp_rango_medida" Then
@@ -250,7 +256,7 @@ Public Class Configurador_dia_sch_mat
                 Exit For
             End If
         Next
-        If lista_equipos.Count = 0 Then
+        If lista_equipos.Count = 0 OrElse cod_grupo_unidad_medida = "" Then
             correcto = False
         End If
 
