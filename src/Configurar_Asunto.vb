@@ -339,15 +339,14 @@ Public Class Configurar_Asunto
         ck_pulsado = sender
         Dim dtp_inicio_plus As New DateTimePicker
         Dim dtp_fin_plus As New DateTimePicker
-        ' Any toggle of either checkbox sets both pickers to Now, not only the one tied to the box
-        ' that changed.
+        ' A toggle resets to Now only the picker tied to the box that changed.
         For Each control As DateTimePicker In funciones.ObtenerControles(Of DateTimePicker)(gb_pluses)
             If control.Name = "dtp_inicio" Then
                 dtp_inicio_plus = control
-                dtp_inicio_plus.Value = Now
+                If ck_pulsado.Name = "ck_inicio" Then dtp_inicio_plus.Value = Now
             ElseIf control.Name = "dtp_fin" Then
                 dtp_fin_plus = control
-                dtp_fin_plus.Value = Now
+                If ck_pulsado.Name = "ck_fin" Then dtp_fin_plus.Value = Now
             End If
         Next
 

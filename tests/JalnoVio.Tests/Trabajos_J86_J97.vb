@@ -533,6 +533,10 @@ Public Class Trabajos_J86_J97
                         Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 3, 1)
                         Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
                         Assert.Equal("2025-03-01", Txt("SELECT DATE_FORMAT(f_inicio_plus,'%Y-%m-%d') FROM DodoM_contrato_cliente WHERE id_asunto=@p0 AND f_eliminar IS NULL", asunto))
+                        ' Al volver a elegir el asunto, sin fin guardado, «Fin» se desmarca y la fecha de inicio guardada se queda.
+                        Buscar(Of CheckBox)(frm, "ck_fin").Checked = True
+                        Invocar(frm, "seleccionar_asunto", tbAsunto, EventArgs.Empty)
+                        Assert.Equal(New Date(2025, 3, 1), Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value.Date)
 
                         ' Unidad de contrato: la general elegida pasa al contrato del asunto.
                         Dim gbGen = DirectCast(Miembro(frm, "gb_unidad_contrato_generales"), GroupBox)
