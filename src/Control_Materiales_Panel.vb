@@ -751,8 +751,9 @@ Partial Public Class Control_Materiales_Panel
 
     ' Pide el motivo del cierre; devuelve False si se cancela.
     Private Function PedirMotivo(titulo As String, ByRef motivo As String) As Boolean
-        Dim r As String = InputBox("Motivo del cierre (opcional):", titulo)
-        If r Is Nothing Then Return False
+        ' InputBox gives "" on Cancel, so the box starts with a space: OK left as is gives " ".
+        Dim r As String = InputBox("Motivo del cierre (opcional):", titulo, " ")
+        If r = "" Then Return False
         ' The motive is optional. An empty string after trimming is accepted.
         motivo = r.Trim()
         Return True

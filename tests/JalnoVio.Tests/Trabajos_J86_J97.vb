@@ -195,6 +195,12 @@ Public Class Trabajos_J86_J97
                 EsperarMateriales(frm)
                 Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
                 Assert.Equal("parcial", Filas(lineas).Single().Cells("estado").Value)
+                ' Cancelar el motivo no cierra nada.
+                dlg.Manejador = Sub(f) f.DialogResult = DialogResult.Cancel
+                Pulsar(DirectCast(Miembro(frm, "btCerrar"), Button))
+                EsperarMateriales(frm)
+                dlg.Manejador = Nothing
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
 
                 ' Asignar destino a la entrega por tag (isométrico y spool): se reconsolida y sirve la línea.
                 DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 4
