@@ -80,8 +80,9 @@ Public Class End_Remesa
                 Exit For
             End If
         Next
-        ' cargar_remesas finds tlp_seleccionar_remesas by searching Me. It has to run after
-        ' tlp_remesas has been added to the form.
+        ' cargar_informes and cargar_remesas find tlp_informes and tlp_seleccionar_remesas by
+        ' searching Me. They have to run after tlp_remesas has been added to the form.
+        cargar_informes()
         cargar_remesas(txtb_id_remesa, lbx_remesa)
 
 
@@ -2055,8 +2056,6 @@ WHERE i.id_asunto=@id_asunto and r.cod_end IS NOT NULL HAVING cod_end_remesa IS 
 
         tlp_completo.Controls.Add(gb_tipos_end, 0, 0)
         tlp_completo.SetColumnSpan(gb_tipos_end, 2)
-
-        cargar_informes()
 
 
         Return tlp_completo

@@ -78,6 +78,7 @@ Public Class Trabajos_J43_J50
         For Each s In {o.SectorRx, s2}
             Nuevo("INSERT INTO gstpr_wm_end_sectores (id_end_requerido, id_sector_rx, resultado) VALUES (@p0, @p1, 0)", req3, s)
         Next
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_informe (id_end_informe, id_caracteristica, valor, id_valor) VALUES (@p0, 91, '2026-12-10', 0)", informe)
         Using d As New Dialogos()
             Dim frm = AbrirForm(New End_Remesa With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_remesa = "(" & remesa & ") REM" & o.Nombre})
             Dim grid = Buscar(Of DataGridView)(frm, "dtg_desglose_remesa")
@@ -85,6 +86,8 @@ Public Class Trabajos_J43_J50
             grid.Rows.Cast(Of DataGridViewRow)().First(Function(r) CInt(r.Cells("id_union").Value) = o.Uniones(2)).Selected = True
             Clic(Buscar(Of Button)(Buscar(Of GroupBox)(frm, "gb_tipos_end"), "(3)"))
             Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
+            ' El informe elegido en el buscador de la ventana recién abierta muestra su fecha.
+            Assert.Equal("10-12-2026", Buscar(Of Button)(G(frm, "gb_informes"), "dtp_informe").Text)
             For Each r In {o.SectorRx & "_rf:5:0", o.SectorRx & "_a:5:0", s2 & "_a:6:1"}
                 d.Textos.Clear()
                 Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
