@@ -97,13 +97,13 @@ Partial Public Class Ensayos
         Dim tlp_tramos As TableLayoutPanel = New TableLayoutPanel
         Dim id_isometrico As Integer = -1
 
-        id_isometrico = Integer.Parse(f.id_dato(bt.Text))
+        ' A spool button (in tlp_tramos) carries a section id; any other button a drawing id.
+        If bt.Parent.Name <> "tlp_tramos" Then id_isometrico = Integer.Parse(f.id_dato(bt.Text))
 
 
         Dim tlp_union As TableLayoutPanel = New TableLayoutPanel
         Dim id_tramo As Integer = -1
-        ' The button id is read first as a drawing id, and only when that gives -1 is it read
-        ' again as a section id. When both are -1 nothing is built.
+        ' The section id is read only when no drawing id was. When both are -1 nothing is built.
         If id_isometrico = -1 Then
             id_tramo = Integer.Parse(f.id_dato(bt.Text))
         End If

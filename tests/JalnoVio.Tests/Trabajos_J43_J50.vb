@@ -18,6 +18,9 @@ Public Class Trabajos_J43_J50
             Clic(Buscar(Of Button)(G(frm, "gb_tipos_end"), "bt_marcar"))
             Esperar(Function() d.Textos.Count > 0)
             Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
+            ' Spool elegido: la lista pasa a ser la de sus uniones.
+            Clic(Buscar(Of Button)(G(frm, "gb_tramos"), "(" & o.Tramo & ")"))
+            Assert.Equal("Uniones del Spool SP" & o.Nombre, G(frm, "gb_uniones").Text)
             ' Porcentajes genéricos del asunto: A/C 5, aleado 20, inox 50.
             For Each m In {"1:5", "2:20", "3:50"}
                 Bd.Ejecutar("INSERT INTO gstpr_wm_porcentajes_end_generico_asunto (id_asunto, id_material_porcentaje_end, porcentaje) VALUES (@p0, @p1, @p2)", o.Asunto, CInt(m.Split(":"c)(0)), CInt(m.Split(":"c)(1)))
