@@ -1829,6 +1829,10 @@ CREATE TABLE IF NOT EXISTS `DodoM_mediciones_grupo_unidad_medida` (
   `cod_grupo_unidad_medida` VARCHAR(255) NULL,
   `id_asunto` INT NULL,
   `cod` VARCHAR(255) NULL,
+  `inicio` VARCHAR(255) NULL,
+  `fin` VARCHAR(255) NULL,
+  `e_crear` VARCHAR(64) NULL,
+  `f_crear` DATETIME NULL,
   PRIMARY KEY (`id_grupo_unidad_medida`)
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_unicode_ci;
 
