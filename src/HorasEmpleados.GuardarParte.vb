@@ -210,6 +210,10 @@ Partial Public Class HorasEmpleados
         fc.insert_tabla(dt, "DodoM_estados_parte")
         bt_id_parte.Text = "Parte en curso"
         bt_id_parte.BackColor = Color.OrangeRed
+        ' The report box names the copy, so later saves add their hours to it.
+        For Each ctrl As TextBox In fc.ObtenerControles(Of TextBox)(Me.gb_parte_trabajo)
+            ctrl.Text = todos_datos.Find(Function(s) fc.id_dato(s) = id_parte_insert)
+        Next
         'Recuperamos todos los registros de la tabla empleados ots
         Dim c = New Consultas(_asunto, _auth_id, _id_cliente)
         Dim dtb_horas = New DataTable

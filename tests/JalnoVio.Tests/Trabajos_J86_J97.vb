@@ -801,17 +801,21 @@ Public Class Trabajos_J86_J97
                         Assert.True(dlg.Contiene("No puede duplicar el mismo parte en el mismo día"))
                         Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-10'", p.Jefe))
 
-                        ' Duplicar el parte elegido en la lista a otro día.
+                        ' Duplicar el parte elegido en la lista a otro día (anterior: la lista pone primero el de origen).
                         Dim tbParte = Buscar(Of TextBox)(frm, "tb_parte_trabajo")
                         tbParte.Text = "(" & parte & ") Parte dia 2025-06-10 00:00:00"
-                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 11)
+                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 9)
                         Ctl(Of Button)(frm, "bt_duplicar_parte").PerformClick()
                         Assert.True(dlg.Contiene("Parte Duplicado"))
-                        Dim copia = Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-11'", p.Jefe)
+                        Dim copia = Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-09'", p.Jefe)
                         Assert.Equal("6", Txt("SELECT CAST(hr AS DECIMAL(10,0)) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", copia, p.Operario))
+                        ' Las horas que se guardan después van a la copia, no al parte de origen.
+                        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 2
+                        Ctl(Of Button)(frm, "bt_guardar").PerformClick()
+                        Assert.Equal("1|2", Txt("SELECT CONCAT((SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL),'|',(SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p1 AND f_eliminar IS NULL))", parte, copia))
 
                         ' Eliminar el parte duplicado (con confirmación).
-                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & copia & ") Parte dia 2025-06-11 00:00:00"
+                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & copia & ") Parte dia 2025-06-09 00:00:00"
                         Ctl(Of Button)(frm, "bt_eliminar_parte").PerformClick()
                         Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", copia))
                         Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_partes_horas WHERE id_parte=@p0", copia))
