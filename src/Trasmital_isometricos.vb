@@ -148,7 +148,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                         ' from the file name goes to "revision", and that is the one saved later.
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
                         id_isometrico = consulta_isometricos.Rows.Item(0)("id_isometrico").ToString
-                        id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
+                        If Not IsDBNull(consulta_isometricos.Rows.Item(0)("id_revision")) Then id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
                     End If
 
                     ' A match in the register turns the row from a new drawing into a new
@@ -183,7 +183,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
                         id_isometrico = consulta_isometricos.Rows.Item(0)("id_isometrico").ToString
-                        id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
+                        If Not IsDBNull(consulta_isometricos.Rows.Item(0)("id_revision")) Then id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
                     End If
 
                     If id_isometrico <> -1 Then
@@ -217,7 +217,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
                         id_isometrico = consulta_isometricos.Rows.Item(0)("id_isometrico").ToString
-                        id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
+                        If Not IsDBNull(consulta_isometricos.Rows.Item(0)("id_revision")) Then id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
                     End If
                     If id_isometrico <> -1 Then
                         new_isometrico = False
@@ -249,7 +249,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                     If consulta_isometricos.Rows.Count = 1 Then
                         num_rev = consulta_isometricos.Rows.Item(0)("revision").ToString
                         id_isometrico = consulta_isometricos.Rows.Item(0)("id_isometrico").ToString
-                        id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
+                        If Not IsDBNull(consulta_isometricos.Rows.Item(0)("id_revision")) Then id_isometrico_revision = consulta_isometricos.Rows.Item(0)("id_revision").ToString
                     End If
 
                     If id_isometrico <> -1 Then

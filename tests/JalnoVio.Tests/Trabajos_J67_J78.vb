@@ -827,6 +827,13 @@ Public Class Trabajos_J67_J78
                 ' El plano de R2 pasa a su fila del historial; la revisión viva solo lleva el de R3.
                 Assert.Equal("2", Txt("SELECT r.revision FROM wm_uploads_revision_isometrico u JOIN gstpr_wm_revision_isometrico r ON r.id_revision=u.id_revision WHERE u.f_eliminar IS NULL AND u.id_upload=@p0", upRev))
                 Assert.Equal(upRev3.ToString(), Txt("SELECT GROUP_CONCAT(id_upload) FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision=@p0", revision0))
+                ' Un plano registrado sin revisión viva: la pantalla carga y su revisión queda vacía.
+                Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto, "S-" & o.Asunto)
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", "S-" & o.Asunto & "-R1.pdf", correo2, 49, "0", upRev3)
+                Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
+                frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
+                Assert.Equal("", Convert.ToString(Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows(0).Cells("id_revision").Value))
+                frm.Close()
             Finally
                 gi.Close()
             End Try
