@@ -242,6 +242,11 @@ Partial Public Class Produccion_equipos
                             lista_tipo_equipo.Add(fu.id_dato(bt_tipo_equipo.Text))
                      End If
               Next
+              ' Unit and type buttons are single-choice; with none chosen the SET statements below would have no value.
+              If lista_unidad_contrato.Count = 0 Or lista_tipo_equipo.Count = 0 Then
+                     MsgBox("No hay datos que procesar")
+                     Return tlp_lista_avances_tareas
+              End If
 
               Dim Subconsulta As String = subconsulta_avances_tareas_fases()
 

@@ -320,6 +320,12 @@ Public Class Trabajos_J67_J78
                 Dim resumen = Buscar(Of DataGridView)(frm, "dtg_avances_tareas")
                 Assert.Equal("66.67 %", Convert.ToString(resumen.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("cod_equipo").Value) = "EQN" & o.Asunto).Cells(3).Value))
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
+                ' Sin unidad ni tipo elegidos, el resumen avisa de que no hay datos.
+                Dim vacio As New Produccion_equipos With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+                vacio.Show()
+                Pulsar(Buscar(Of Button)(vacio, "bt_resumen_avances"))
+                vacio.Close()
+                Assert.True(dlg.Contiene("No hay datos que procesar"))
             Finally
                 frm.Close()
                 Bd.Ejecutar("DELETE ue FROM DodoM_norravex_unidad_equipo ue JOIN DodoM_norravex_equipos e ON e.id_equipo = ue.id_equipo WHERE e.cod_equipo = @p0", "EQR" & o.Asunto)
