@@ -269,6 +269,8 @@ WHERE fe.f_eliminar IS NULL AND fe.id_asunto = @id_asunto AND fe.id_tipo_equipo 
 PREPARE stmt FROM @sql;
 EXECUTE stmt;
 DEALLOCATE PREPARE stmt;")
+              ' A type with no phases in the asunto leaves @sql NULL, the query fails and no grid is built.
+              If lista_avance_tareas Is Nothing Then Return tlp_lista_avances_tareas
 
 
               Dim dtg_avances_tareas As New DataGridView

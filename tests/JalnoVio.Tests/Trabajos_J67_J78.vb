@@ -320,6 +320,10 @@ Public Class Trabajos_J67_J78
                 Dim resumen = Buscar(Of DataGridView)(frm, "dtg_avances_tareas")
                 Assert.Equal("66.67 %", Convert.ToString(resumen.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("cod_equipo").Value) = "EQN" & o.Asunto).Cells(3).Value))
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
+                ' Un tipo sin fases en el asunto (COLAS, del catálogo): el resumen queda vacío, sin caerse.
+                Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), 1))
+                Pulsar(Buscar(Of Button)(frm, "bt_resumen_avances"))
+                Assert.Empty(Todos(Of DataGridView)(Buscar(Of GroupBox)(frm, "gb_multifuncional")))
                 ' Sin unidad ni tipo elegidos, el resumen avisa de que no hay datos.
                 Dim vacio As New Produccion_equipos With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
                 vacio.Show()
