@@ -702,9 +702,8 @@ Public Class TrasmitalLMAT
         Return result_with_new_ok
     End Function
     ''' <summary>
-    ''' Sets campo_ok to "1" when every listed field equals the first listed field, "0" otherwise.
-    ''' The value already in campo_ok is replaced either way. "#" marks that no value has been taken
-    ''' yet.
+    ''' Sets campo_ok to "1" when every listed field equals the first listed field and campo_ok is not
+    ''' already "0" (an incomplete row), "0" otherwise. "#" marks that no value has been taken yet.
     ''' </summary>
     Function comprobar_misma_revision_list_of_Hashtable(ByVal list_principal As List(Of Hashtable), ByVal campo_ok As String, ByVal lista_campos_comprobar As List(Of String)) As List(Of Hashtable)
         Dim result_with_new_ok As New List(Of Hashtable)
@@ -713,7 +712,7 @@ Public Class TrasmitalLMAT
             Dim hsh_result As New Hashtable
             hsh_result = CType(item.Clone, Hashtable)
 
-            Dim isitem As Boolean = True
+            Dim isitem As Boolean = hsh_result(campo_ok) <> "0"
 
             Dim val_compara As String = "#"
 
