@@ -228,7 +228,7 @@ Public Class Funciones_crear_tlp
                     toolTip.SetToolTip(bt_elem, botón)
 
                     tlp_botones.Controls.Add(bt_elem, actual_col, actual_row)
-                    If actual_col > tlp_botones.ColumnCount Then
+                    If actual_col >= tlp_botones.ColumnCount - 1 Then
                         actual_col = 0
                         actual_row += 1
                     Else
@@ -366,7 +366,7 @@ Public Class Funciones_crear_tlp
                     toolTip.SetToolTip(bt_elem, botón)
 
                     tlp_botones.Controls.Add(bt_elem, actual_col, actual_row)
-                    If actual_col > tlp_botones.ColumnCount Then
+                    If actual_col >= tlp_botones.ColumnCount - 1 Then
                         actual_col = 0
                         actual_row += 1
                     Else

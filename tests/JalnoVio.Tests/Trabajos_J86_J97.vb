@@ -1000,6 +1000,9 @@ Public Class Trabajos_J86_J97
             frm.Show()
             Esperar()
             Try
+                ' Las 14 tablas del dataset van en las dos columnas de su cuadro, sin pasar de ellas.
+                Dim tablas = Buscar(Of TableLayoutPanel)(frm, "tlp_tablas_dataset")
+                Assert.Equal({0, 1}, Todos(Of Button)(tablas).Select(Function(b) tablas.GetColumn(b)).Distinct().OrderBy(Function(c) c).ToArray())
                 Ctl(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 9, 1)
                 Ctl(Of DateTimePicker)(frm, "dtp_fin").Value = New Date(2025, 9, 28)
                 Ctl(Of CheckBox)(frm, "ck_restricciones").Checked = False
