@@ -81,14 +81,15 @@ Partial Public Class Formatos_Excel
 
             Next
         End If
-        ' Isometric rows start at row 14 of the page.
+        ' Isometric rows start at row 14 of the page, 24 to a page (rows 14 to 37); after the
+        ' last row of a page the next isometric goes to row 14 of the next block.
         Dim i2 As Integer = 14
+        Dim hojaActual As Integer = 1
         For Each iso As String In isos_en_nuevo_informe
             objetoHojaTrabajo.Cells(i2, "A") = iso.ToString
-            Dim hojaActual As Integer = 1
-            If (i2 > (14 + (24 * hojaActual))) Then
+            If (i2 >= (13 + 24) + filasBloque * (hojaActual - 1)) Then
                 hojaActual = hojaActual + 1
-                i2 = i2 + filasBloque
+                i2 = i2 + filasBloque - 23
             Else
                 i2 = i2 + 1
             End If
