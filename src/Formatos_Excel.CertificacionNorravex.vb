@@ -69,7 +69,7 @@ Partial Public Class Formatos_Excel
             ws1.Range("D10").Value = contrato
             If tag.Length > 0 Then ws1.Range("O8").Value = tag
             ' Descriptions over 245 characters are cut to 245 characters before going into F9.
-            If descripcion_ot.Length > 0 Then ws1.Range("F9").Value = IIf(Len(descripcion_ot) > 245, descripcion_ot.ToString.Substring(1, Math.Min(Len(descripcion_ot) - 1, 245)), descripcion_ot)
+            If descripcion_ot.Length > 0 Then ws1.Range("F9").Value = IIf(Len(descripcion_ot) > 245, descripcion_ot.ToString.Substring(0, Math.Min(Len(descripcion_ot) - 1, 245)), descripcion_ot)
             ws1.Range("S7").Value = f_fin
             ' For company 1002, D3 keeps the template's value.
             If empresa <> "1002" Then ws1.Range("D3").Value = empresa
