@@ -139,7 +139,7 @@ Partial Public Class Formatos_Excel
             If especificacion.Count > 0 Then
                 ' This filter applies only when specifications are given. With an empty list,
                 ' column 31 stays unfiltered and every requested line is kept.
-                rangoFiltro.AutoFilter(Field:=columna_especificacion, Criteria1:=especificacion.ToArray, Operator:=Microsoft.Office.Interop.Excel.XlAutoFilterOperator.xlAnd)
+                rangoFiltro.AutoFilter(Field:=columna_especificacion, Criteria1:=especificacion.ToArray, Operator:=Microsoft.Office.Interop.Excel.XlAutoFilterOperator.xlFilterValues)
             End If
 
             ' Exports only this sheet, and rows hidden by the filter are left out of the PDF.
