@@ -428,7 +428,7 @@ WHERE p.f_eliminar IS NULL AND p.id_orden_fabricacion = " & id_orden_fabricacion
             End If
         Next oControl
 
-        Dim tag = "SELECT indice FROM WHERE f_eliminar IS NULL AND cod_ot = " & cod_ot
+        Dim tag = "SELECT indice as cod, id_ot as id FROM DodoM_ots WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & " AND cod_ot = '" & cod_ot.Replace("\", "\\").Replace("'", "''") & "' ORDER BY indice DESC;"
         bt_ordenot.Tag = tag
         Return bt_ordenot
     End Function

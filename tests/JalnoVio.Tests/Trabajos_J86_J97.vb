@@ -622,6 +622,9 @@ Public Class Trabajos_J86_J97
                 ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
                 Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
                 Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                ' La consulta que modificar_tag_orden_ot deja en el botón lista los índices de la OT.
+                Dim fn As New Funciones(asunto.ToString(), Usuario, "1")
+                Assert.Equal({"(" & ot & ") 1"}, fn.consulta_lista_string(fn.modificar_tag_orden_ot("OT-" & asunto).Tag).ToArray())
                 ' Ejecutado en dos líneas del preciario (2 × 12 + 1 × 30): «Datos Economicos» da el total de la OT.
                 Bd.Ejecutar("INSERT INTO DodoM_norravex_ce_ejecutado (id_ot, id_preciario, c_ejecutado) VALUES (@p0, @p1, 2), (@p0, @p2, 1)", ot, Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "71", asunto, 12), Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "72", asunto, 30))
                 Pulsar(btOrden)
