@@ -920,7 +920,8 @@ Public Class TrasmitalMTO
     End Function
 
     ''' <summary>
-    ''' Marca campo_ok = "1" si todos los campos a comprobar tienen el mismo valor.
+    ''' Marca campo_ok = "1" si todos los campos a comprobar tienen el mismo valor y la fila no está ya
+    ''' incompleta (campo_ok "0"); si no, "0".
     ''' </summary>
     Public Function comprobar_misma_revision_list_of_Hashtable(ByVal list_principal As List(Of Hashtable), ByVal campo_ok As String, ByVal lista_campos_comprobar As List(Of String)) As List(Of Hashtable)
 
@@ -929,7 +930,7 @@ Public Class TrasmitalMTO
         For Each h_p As Hashtable In list_principal
             Dim h_nuevo As New Hashtable
             h_nuevo = CType(h_p.Clone(), Hashtable)
-            Dim is_ok As Boolean = True
+            Dim is_ok As Boolean = h_nuevo(campo_ok) <> "0"
             Dim valor_anterior As String = "#"
 
             For Each campo As String In lista_campos_comprobar
