@@ -242,6 +242,11 @@ Partial Public Class Produccion_equipos
                             lista_tipo_equipo.Add(fu.id_dato(bt_tipo_equipo.Text))
                      End If
               Next
+              ' Unit and type buttons are single-choice; with none chosen the SET statements below would have no value.
+              If lista_unidad_contrato.Count = 0 Or lista_tipo_equipo.Count = 0 Then
+                     MsgBox("No hay datos que procesar")
+                     Return tlp_lista_avances_tareas
+              End If
 
               Dim Subconsulta As String = subconsulta_avances_tareas_fases()
 
@@ -264,6 +269,8 @@ WHERE fe.f_eliminar IS NULL AND fe.id_asunto = @id_asunto AND fe.id_tipo_equipo 
 PREPARE stmt FROM @sql;
 EXECUTE stmt;
 DEALLOCATE PREPARE stmt;")
+              ' A type with no phases in the asunto leaves @sql NULL, the query fails and no grid is built.
+              If lista_avance_tareas Is Nothing Then Return tlp_lista_avances_tareas
 
 
               Dim dtg_avances_tareas As New DataGridView

@@ -320,6 +320,16 @@ Public Class Trabajos_J67_J78
                 Dim resumen = Buscar(Of DataGridView)(frm, "dtg_avances_tareas")
                 Assert.Equal("66.67 %", Convert.ToString(resumen.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("cod_equipo").Value) = "EQN" & o.Asunto).Cells(3).Value))
                 Assert.DoesNotContain(dlg.Textos, Function(t) t.StartsWith("Error"))
+                ' Un tipo sin fases en el asunto (COLAS, del catálogo): el resumen queda vacío, sin caerse.
+                Pulsar(BotonId(Grupo(frm, "gb_tipos_equipos"), 1))
+                Pulsar(Buscar(Of Button)(frm, "bt_resumen_avances"))
+                Assert.Empty(Todos(Of DataGridView)(Buscar(Of GroupBox)(frm, "gb_multifuncional")))
+                ' Sin unidad ni tipo elegidos, el resumen avisa de que no hay datos.
+                Dim vacio As New Produccion_equipos With {._asunto = o.Asunto, ._auth_id = Usuario, ._id_cliente = "1"}
+                vacio.Show()
+                Pulsar(Buscar(Of Button)(vacio, "bt_resumen_avances"))
+                vacio.Close()
+                Assert.True(dlg.Contiene("No hay datos que procesar"))
             Finally
                 frm.Close()
                 Bd.Ejecutar("DELETE ue FROM DodoM_norravex_unidad_equipo ue JOIN DodoM_norravex_equipos e ON e.id_equipo = ue.id_equipo WHERE e.cod_equipo = @p0", "EQR" & o.Asunto)
@@ -827,6 +837,13 @@ Public Class Trabajos_J67_J78
                 ' El plano de R2 pasa a su fila del historial; la revisión viva solo lleva el de R3.
                 Assert.Equal("2", Txt("SELECT r.revision FROM wm_uploads_revision_isometrico u JOIN gstpr_wm_revision_isometrico r ON r.id_revision=u.id_revision WHERE u.f_eliminar IS NULL AND u.id_upload=@p0", upRev))
                 Assert.Equal(upRev3.ToString(), Txt("SELECT GROUP_CONCAT(id_upload) FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision=@p0", revision0))
+                ' Un plano registrado sin revisión viva: la pantalla carga y su revisión queda vacía.
+                Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto, "S-" & o.Asunto)
+                Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", "S-" & o.Asunto & "-R1.pdf", correo2, 49, "0", upRev3)
+                Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
+                frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
+                Assert.Equal("", Convert.ToString(Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows(0).Cells("id_revision").Value))
+                frm.Close()
             Finally
                 gi.Close()
             End Try

@@ -195,6 +195,12 @@ Public Class Trabajos_J86_J97
                 EsperarMateriales(frm)
                 Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
                 Assert.Equal("parcial", Filas(lineas).Single().Cells("estado").Value)
+                ' Cancelar el motivo no cierra nada.
+                dlg.Manejador = Sub(f) f.DialogResult = DialogResult.Cancel
+                Pulsar(DirectCast(Miembro(frm, "btCerrar"), Button))
+                EsperarMateriales(frm)
+                dlg.Manejador = Nothing
+                Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_cm_cierre WHERE id_asunto=@p0", m.Asunto))
 
                 ' Asignar destino a la entrega por tag (isométrico y spool): se reconsolida y sirve la línea.
                 DirectCast(Miembro(frm, "tabs"), TabControl).SelectedIndex = 4
@@ -533,6 +539,10 @@ Public Class Trabajos_J86_J97
                         Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 3, 1)
                         Pulsar(Buscar(Of Button)(frm, "bt_inicio"))
                         Assert.Equal("2025-03-01", Txt("SELECT DATE_FORMAT(f_inicio_plus,'%Y-%m-%d') FROM DodoM_contrato_cliente WHERE id_asunto=@p0 AND f_eliminar IS NULL", asunto))
+                        ' Al volver a elegir el asunto, sin fin guardado, «Fin» se desmarca y la fecha de inicio guardada se queda.
+                        Buscar(Of CheckBox)(frm, "ck_fin").Checked = True
+                        Invocar(frm, "seleccionar_asunto", tbAsunto, EventArgs.Empty)
+                        Assert.Equal(New Date(2025, 3, 1), Buscar(Of DateTimePicker)(frm, "dtp_inicio").Value.Date)
 
                         ' Unidad de contrato: la general elegida pasa al contrato del asunto.
                         Dim gbGen = DirectCast(Miembro(frm, "gb_unidad_contrato_generales"), GroupBox)
@@ -612,6 +622,9 @@ Public Class Trabajos_J86_J97
                 ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
                 Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
                 Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                ' La consulta que modificar_tag_orden_ot deja en el botón lista los índices de la OT.
+                Dim fn As New Funciones(asunto.ToString(), Usuario, "1")
+                Assert.Equal({"(" & ot & ") 1"}, fn.consulta_lista_string(fn.modificar_tag_orden_ot("OT-" & asunto).Tag).ToArray())
                 ' Ejecutado en dos líneas del preciario (2 × 12 + 1 × 30): «Datos Economicos» da el total de la OT.
                 Bd.Ejecutar("INSERT INTO DodoM_norravex_ce_ejecutado (id_ot, id_preciario, c_ejecutado) VALUES (@p0, @p1, 2), (@p0, @p2, 1)", ot, Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "71", asunto, 12), Nuevo("gstpr_prod_preciario", "linea, id_asunto, precio_unitario", "72", asunto, 30))
                 Pulsar(btOrden)
@@ -791,17 +804,21 @@ Public Class Trabajos_J86_J97
                         Assert.True(dlg.Contiene("No puede duplicar el mismo parte en el mismo día"))
                         Assert.Equal(1, Id("SELECT COUNT(*) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-10'", p.Jefe))
 
-                        ' Duplicar el parte elegido en la lista a otro día.
+                        ' Duplicar el parte elegido en la lista a otro día (anterior: la lista pone primero el de origen).
                         Dim tbParte = Buscar(Of TextBox)(frm, "tb_parte_trabajo")
                         tbParte.Text = "(" & parte & ") Parte dia 2025-06-10 00:00:00"
-                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 11)
+                        Ctl(Of DateTimePicker)(frm, "dtp_fecha").Value = New Date(2025, 6, 9)
                         Ctl(Of Button)(frm, "bt_duplicar_parte").PerformClick()
                         Assert.True(dlg.Contiene("Parte Duplicado"))
-                        Dim copia = Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-11'", p.Jefe)
+                        Dim copia = Id("SELECT MAX(id_parte) FROM DodoM_partes_horas WHERE responsable=@p0 AND f_eliminar IS NULL AND DATE(fecha)='2025-06-09'", p.Jefe)
                         Assert.Equal("6", Txt("SELECT CAST(hr AS DECIMAL(10,0)) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND cod_empleado=@p1 AND f_eliminar IS NULL", copia, p.Operario))
+                        ' Las horas que se guardan después van a la copia, no al parte de origen.
+                        Ctl(Of NumericUpDown)(frm, "nud_n").Value = 2
+                        Ctl(Of Button)(frm, "bt_guardar").PerformClick()
+                        Assert.Equal("1|2", Txt("SELECT CONCAT((SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL),'|',(SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p1 AND f_eliminar IS NULL))", parte, copia))
 
                         ' Eliminar el parte duplicado (con confirmación).
-                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & copia & ") Parte dia 2025-06-11 00:00:00"
+                        Buscar(Of TextBox)(frm, "tb_parte_trabajo").Text = "(" & copia & ") Parte dia 2025-06-09 00:00:00"
                         Ctl(Of Button)(frm, "bt_eliminar_parte").PerformClick()
                         Assert.Equal(0, Id("SELECT COUNT(*) FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", copia))
                         Assert.NotEqual("", Txt("SELECT IFNULL(f_eliminar,'') FROM DodoM_partes_horas WHERE id_parte=@p0", copia))
@@ -986,6 +1003,9 @@ Public Class Trabajos_J86_J97
             frm.Show()
             Esperar()
             Try
+                ' Las 14 tablas del dataset van en las dos columnas de su cuadro, sin pasar de ellas.
+                Dim tablas = Buscar(Of TableLayoutPanel)(frm, "tlp_tablas_dataset")
+                Assert.Equal({0, 1}, Todos(Of Button)(tablas).Select(Function(b) tablas.GetColumn(b)).Distinct().OrderBy(Function(c) c).ToArray())
                 Ctl(Of DateTimePicker)(frm, "dtp_inicio").Value = New Date(2025, 9, 1)
                 Ctl(Of DateTimePicker)(frm, "dtp_fin").Value = New Date(2025, 9, 28)
                 Ctl(Of CheckBox)(frm, "ck_restricciones").Checked = False
