@@ -429,7 +429,7 @@ WHERE cu.id_contrato_cliente IN (SELECT id_contrato_cliente FROM DodoM_contrato_
                                       "ON emp.cod_empresa = IFNULL(ct.cod_empresa, cc.cod_empresa) " &
                                       "WHERE emp.id_empresa = 1 " &
                                       "GROUP BY e.cod_empleado, hc.id_historico_contrato, hc.f_baja " &
-                                      "HAVING f_baja > DATE_FORMAT(DATE_ADD(CURDATE(), INTERVAL -30 DAY), '%Y-%m-%d') OR f_baja IS NULL"
+                                      "HAVING (f_baja > DATE_FORMAT(DATE_ADD(CURDATE(), INTERVAL -30 DAY), '%Y-%m-%d') OR f_baja IS NULL)"
 
         If filtro = 1 Then
             ' This extends the existing HAVING, so a leading AND is used instead of a new HAVING.
