@@ -447,7 +447,7 @@ WHERE cu.id_contrato_cliente IN (SELECT id_contrato_cliente FROM DodoM_contrato_
                                       "AND TRIM(IFNULL(e.apellidos,'')) <> ''"
 
         If filtro = 1 Then
-            textoConsulta &= " AND cod LIKE '%XXX%'"
+            textoConsulta &= " HAVING cod LIKE '%XXX%'"
         End If
 
         Return textoConsulta & " ORDER BY cod"
