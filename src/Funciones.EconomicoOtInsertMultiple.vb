@@ -159,13 +159,13 @@ FROM DodoM_norravex_documentacion WHERE id_ot = @id_ot")
         dt = Consulta_datatable("SELECT c.* FROM DodoM_ots_datos_cliente as c 
 WHERE c.f_eliminar IS NULL AND c.id_ot = " & id_ot & ";")
         For Each row In dt.Rows
-            If IsDBNull(row("descripcion")) Or row("descripcion") = "" Then
+            If IsDBNull(row("descripcion")) OrElse row("descripcion") = "" Then
                 todo_bien = False
             End If
-            If IsDBNull(row("tag")) Or row("tag") = "" Then
+            If IsDBNull(row("tag")) OrElse row("tag") = "" Then
                 todo_bien = False
             End If
-            If IsDBNull(row("supervisor")) Or row("supervisor") = "" Then
+            If IsDBNull(row("supervisor")) OrElse row("supervisor") = "" Then
                 todo_bien = False
             End If
         Next
