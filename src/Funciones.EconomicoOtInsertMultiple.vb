@@ -156,8 +156,8 @@ FROM DodoM_norravex_documentacion WHERE id_ot = @id_ot")
     Public Function datos_necesarios_ot(id_ot As Integer) As Boolean
         Dim todo_bien As Boolean = True
         Dim dt As New DataTable
-        dt = Consulta_datatable("SELECT c.* FROM DodoM_ots_datos_cliente as c 
-WHERE c.f_eliminar IS NULL AND c.id_ot = " & id_ot & ";")
+        dt = Consulta_datatable("SELECT c.*, concat_WS(', ', s.cod_supervisor, s.supervisor) as supervisor FROM DodoM_ots_datos_cliente as c 
+LEFT JOIN gstpr_prod_supervisores as s on s.id_supervisor=c.id_supervisor WHERE c.f_eliminar IS NULL AND c.id_ot = " & id_ot & ";")
         For Each row In dt.Rows
             If IsDBNull(row("descripcion")) OrElse row("descripcion") = "" Then
                 todo_bien = False
