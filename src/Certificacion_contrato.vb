@@ -1540,8 +1540,12 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         End If
         'tabla_ultima_rev_certificacion
         Dim tabla_todas_rev As New DataTable
-        tabla_todas_rev = mis_funciones.Consulta_datatable("SELECT id_revision")
+        ' The last two revisions of the certification shown in bt_numero_certificacion.
+        tabla_todas_rev = mis_funciones.Consulta_datatable_p("SELECT id_cert_revision FROM DodoM_certificacion_revisiones WHERE f_eliminar IS NULL AND id_certificacion = @id ORDER BY numero DESC LIMIT 2", New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id", mis_funciones.id_dato(gb_datos_certificacion.Controls.Find("bt_numero_certificacion", True)(0).Text))})
         Dim lista_id_certificacion_rev As New List(Of String)
+        For Each fila As DataRow In tabla_todas_rev.Rows
+            lista_id_certificacion_rev.Add(fila("id_cert_revision").ToString)
+        Next
         Dim tabla_ordenada As New DataTable
         ' A True result here cancels the creation, so a second empty revision is not added on top
         ' of one still pending.
