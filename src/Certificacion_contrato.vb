@@ -1546,6 +1546,10 @@ LEFT JOIN DodoM_norravex_unidad as u on u.id_unidad=c.id_unidad WHERE c.f_elimin
         For Each fila As DataRow In tabla_todas_rev.Rows
             lista_id_certificacion_rev.Add(fila("id_cert_revision").ToString)
         Next
+        If lista_id_certificacion_rev.Count = 0 Then
+            MsgBox("No hay Certificación para revisar.Proceso cancelado")
+            Exit Sub
+        End If
         Dim tabla_ordenada As New DataTable
         ' A True result here cancels the creation, so a second empty revision is not added on top
         ' of one still pending.
