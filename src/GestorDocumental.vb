@@ -368,7 +368,7 @@ Public Class GestorDocumental
             Try
                 id_vuelta = bbddintranet.ejecutar_insert($"INSERT INTO {tabla_upload} ({consulta}) VALUES ({valores_consulta})")
             Catch ex As Exception
-
+                Throw
             End Try
 
         End If

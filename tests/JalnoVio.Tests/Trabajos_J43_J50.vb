@@ -341,6 +341,8 @@ Public Class Trabajos_J43_J50
             Dim tipo = Buscar(Of Button)(frm, "bt_informe_pdf").Tag
             Dim idUpload = New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", idInforme}}, 1)
             Assert.Equal(CLng(idUpload), Bd.Escalar("SELECT id_upload FROM wm_uploads_informes_laboratorio WHERE id_end_informe=@p0", idInforme))
+            ' Si la tabla del tipo rechaza la fila, la subida no se da por buena.
+            Assert.ThrowsAny(Of Exception)(Function() New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", "x"}}, 1))
             Dim local = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
             If IO.File.Exists(local) Then IO.File.Delete(local)
             Clic(Buscar(Of Button)(frm, "bt_informe_visor"))
