@@ -1441,7 +1441,7 @@ Public Class TrasmitalLMAT
                 End If
                 ' Movements keep the hash so they can be tied to their gestion row after the
                 ' insert.
-                Dim lista_campos_fijos_insert_movimientos As New List(Of String) From {"id_mto_gestion", "id_referencia", "hash_iso_material", "e_crear", "f_crear"}
+                Dim lista_campos_fijos_insert_movimientos As New List(Of String) From {"id_lmat_gestion", "id_referencia", "hash_iso_material", "e_crear", "f_crear"}
                 For Each item As DictionaryEntry In linea
                     If lista_campos_fijos_insert_movimientos.Contains(item.Key) Then
                         hash_insert_gestion_movimientos.Add(item.Key, item.Value)
@@ -1496,9 +1496,8 @@ Public Class TrasmitalLMAT
         End If
 
         If Not lmat_control_materiales_L_MAT_gestion_movimientos_insert.Count = 0 Then
-            ' Each movement gets its id_lmat_gestion from the rows inserted above, matched on
-            ' hash_iso_material. Movement tables never hold an id_lmat_gestion key, so every one
-            ' of them goes through the lookup.
+            ' Movements of new lines get their id_lmat_gestion from the rows inserted above,
+            ' matched on hash_iso_material. Movements of updated lines already carry theirs.
             lmat_control_materiales_L_MAT_gestion_movimientos_insert = añadir_valor_a_key_de_list_of_Hashtable(lmat_control_materiales_L_MAT_gestion_movimientos_insert, lmat_materiales_gestion_gestion_referenciado, "id_lmat_gestion", "hash_iso_material", "hash_iso_material")
             obj_funciones.insert_multiple_tabla(lmat_control_materiales_L_MAT_gestion_movimientos_insert, "DodoM_control_materiales_L_MAT_gestion_movimientos")
         End If
