@@ -196,8 +196,8 @@ Partial Public Class Formatos_Excel
                 i = i + 1
             End While
             Dim endCol As String = String.Empty
-            endCol = ExcelColName(22)
-            ' ExcelColName(22) is "V". With 10 rows this gives A8:V17, starting on template row 8.
+            endCol = ExcelColName(23)
+            ' ExcelColName(23) is "W". With 10 rows this gives A8:W17, starting on template row 8.
             Dim rangeDat As String = String.Format("A8:{0}{1}", endCol, (dt.Rows.Count + 7))
             ws.Range(rangeDat).Value2 = values 'ahora mi hoja dispone de las columnas de 1 sola vez
             ws.Range("Z3").Value2 = tie_in
