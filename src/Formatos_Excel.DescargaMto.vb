@@ -44,6 +44,8 @@ Partial Public Class Formatos_Excel
             ' blank in that column ends the read early; likewise, the first blank header cell ends
             ' the columns.
             Dim Fila_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlDown).Row
+            ' With only the header, End(xlDown) lands on the sheet's empty last row: there are no rows to read.
+            If Hoja1.Cells(Fila_mto_Fin, col_inicial).Value Is Nothing Then Return lista_export
             Dim Col_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlToRight).Column
             For i = col_inicial To Col_mto_Fin
                 If Hoja1.Columns(i).hidden Then
@@ -123,6 +125,8 @@ Partial Public Class Formatos_Excel
             If Hoja1.FilterMode Then Hoja1.ShowAllData()
 
             Dim Fila_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlDown).Row
+            ' With only the header, End(xlDown) lands on the sheet's empty last row: there are no rows to read.
+            If Hoja1.Cells(Fila_mto_Fin, col_inicial).Value Is Nothing Then Return lista_final
             Dim Col_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlToRight).Column
 
             Dim array_column As New List(Of String)
@@ -223,6 +227,8 @@ Partial Public Class Formatos_Excel
             ' -------------------------------
             If Hoja1.FilterMode Then Hoja1.ShowAllData()
             Dim Fila_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlDown).Row
+            ' With only the header, End(xlDown) lands on the sheet's empty last row: there are no rows to read.
+            If Hoja1.Cells(Fila_mto_Fin, col_inicial).Value Is Nothing Then Return lista_export
             Dim Col_mto_Fin As Integer = Hoja1.Cells(fila_titulos, col_inicial).End(Microsoft.Office.Interop.Excel.XlDirection.xlToRight).Column
             For i = col_inicial To Col_mto_Fin
                 If Hoja1.Columns(i).hidden Then
