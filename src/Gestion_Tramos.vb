@@ -437,6 +437,8 @@ WHERE i.f_eliminar IS NULL AND id_isometrico = " & isometrico & ";", "area")
             AjustarBotonFechaEtapaTramo(bt)
 
             AddHandler bt.Click, AddressOf guardar_fechas
+            ' A right click raises no Click; it reaches guardar_fechas through MouseUp, which deletes the dates.
+            AddHandler bt.MouseUp, Sub(s, m) If m.Button = MouseButtons.Right Then guardar_fechas(s, m)
 
             gb.Controls.Add(bt)
 

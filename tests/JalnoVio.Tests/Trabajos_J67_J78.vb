@@ -621,6 +621,9 @@ Public Class Trabajos_J67_J78
                 Buscar(Of DateTimePicker)(Grupo(frm, "gb_estados"), "dtp_fecha").Value = New Date(2024, 5, 6)
                 Pulsar(Todos(Of Button)(Grupo(frm, "gb_estados")).First(Function(b) b.AccessibleName = "15"))
                 Assert.Equal("2024-05-06", Convert.ToDateTime(Bd.Escalar("SELECT f_etapa FROM DodoM_tramos_fechas_datos WHERE f_eliminar IS NULL AND id_tramo=@p0 AND id_etapa_produccion=15", tramo)).ToString("yyyy-MM-dd"))
+                ' Clic derecho en la etapa: borra la fecha del spool (tras confirmarlo).
+                Invocar(Todos(Of Button)(Grupo(frm, "gb_estados")).First(Function(b) b.AccessibleName = "15"), "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
+                Assert.Equal(0L, CLng(Bd.Escalar("SELECT COUNT(*) FROM DodoM_tramos_fechas_datos WHERE f_eliminar IS NULL AND id_tramo=@p0", tramo)))
                 ' Unión de conexión del spool (el esquema la dibuja) y orden del spool.
                 For Each u In o.Uniones.Skip(1)
                     Pulsar(BotonId(Grupo(frm, "gb_uniones"), u))
