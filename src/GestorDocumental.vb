@@ -615,7 +615,7 @@ Public Class GestorDocumental
 
         For Each archivo_remoto In client.ListDirectory(directory_tipo)
             If archivo_remoto.Name.Split(".")(0).Length > 0 Then
-                If archivo_remoto.Name.Split(".")(0) = id_upload Then
+                If archivo_remoto.Name.Split(".")(0) = id_upload.ToString Then
                     extension = archivo_remoto.Name.ToString.Split(".")(1)
                     id_upl = archivo_remoto.Name.ToString.Split(".")(0)
                     Dim fileStream As FileStream = File.OpenWrite(Path.Combine(local_download_base_folder, archivo_remoto.Name))

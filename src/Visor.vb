@@ -59,7 +59,7 @@ Public Class Visor
             ' A file matches when the text before its first dot equals id_upload, e.g. "1234.pdf"
             ' for 1234. Only the first match is downloaded.
             If archivo.Name.Split(".")(0).Length > 0 Then
-                If archivo.Name.Split(".")(0) = id_upload Then
+                If archivo.Name.Split(".")(0) = id_upload.ToString Then
                     ' Only the text between the first and second dot is taken as the extension.
                     ext = archivo.Name.ToString.Split(".")(1)
                     name_file = archivo.Name.ToString.Split(".")(0)
