@@ -542,13 +542,9 @@ IN (SELECT id_union FROM gstpr_wm_uniones WHERE id_isometrico IN (" + id_isometr
 
         Dim id_elem As Integer = 2 'Circuito
         Dim tlp As New TableLayoutPanel
-        ' The last panel named "tlp_2" found under the button's parent is used. If none is found,
-        ' the cell lookups run on an empty new panel.
-        For Each ctrl As TableLayoutPanel In ObtenerControles(Of TableLayoutPanel)(boton.Parent)
-            If ctrl.Name = "tlp_" + id_elem.ToString Then
-                tlp = CType(ctrl, TableLayoutPanel)
-            End If
-        Next
+        ' As in boton_iso, the button -> button panel -> group box -> outer panel nesting gives the
+        ' outer panel whose cells (0,3) and (1,3) hold the joint element and its actions.
+        tlp = CType(boton.Parent.Parent.Parent, TableLayoutPanel)
 
         Dim gb_circ As New GroupBox
 
