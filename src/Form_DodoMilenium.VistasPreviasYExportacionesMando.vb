@@ -488,10 +488,10 @@ Partial Public Class Form_DodoMilenium
         ''' estado must be assigned before this runs, because the constructor does not copy it.
         ''' </summary>
         Friend Sub RefrescarVista()
-            estado.filtros = construirFiltros.Invoke()
-            ' When both boxes are checked, chkSoloSoporte keeps its check and chkSinSoporte is cleared. estado.filtros was
-            ' already read before this line.
+            ' When both boxes are checked, chkSoloSoporte keeps its check and chkSinSoporte is cleared
+            ' before estado.filtros is read.
             If chkSoloSoporte.Checked AndAlso chkSinSoporte.Checked Then chkSinSoporte.Checked = False
+            estado.filtros = construirFiltros.Invoke()
             estado.detalleFiltrado = ResumenProyectoConsultas.FiltrarDetalleMandoConsulta8(estado.detalleCompleto, estado.filtros, estado.zonas)
             Dim dtResumenAreaActualizado As DataTable = ResumenProyectoConsultas.FiltrarTablaResumenPorArea(estado.resumenArea, estado.filtros.CodArea)
             estado.resumenAreaFiltrado = ResumenProyectoConsultas.ConstruirResumenMandoConsulta8(estado.detalleFiltrado, dtResumenAreaActualizado, estado.filtros.FechaDesde, estado.filtros.FechaHastaExclusiva, estado.zonas)
