@@ -10,6 +10,8 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' touches the UI. Taking the ticket here supersedes any reload still in flight, even when
         ' a shortcut below is used.
         Dim cargaActual As Integer = Interlocked.Increment(_cargaToken)
+        ' A detail load superseded here no longer hides its loading panel, so it is hidden now.
+        MostrarCargaPanel("detalle", False)
         estado = CapturarEstadoRecarga()
 
         ' The shortcuts need a snapshot from a full reload that completed.

@@ -292,6 +292,10 @@ Public Class Trabajos_J27_J42
         Dim o = PrepararObra(919270, 4)
         Using av As New Avisos()
             Dim frm = AbrirMarcaje(o, av)
+            ' Una recarga completa que adelanta a la del detalle no deja a la vista su aviso «cargando».
+            Dim cargas = {CType(Llamar(frm, "RecargarDetalleAsync"), Task), CType(Llamar(frm, "RecargarTodoAsync"), Task)}
+            Esperar(Function() cargas.All(Function(c) c.IsCompleted) AndAlso Not CBool(Valor(frm, "_cargando")), 15000)
+            Assert.False(CType(Valor(frm, "lblCargaDetalle"), Label).Visible)
             Dim dgv = GridDetalle(frm)
             ' Una fila por unión soldada con el % de cada END que le aplica por regla.
             Assert.Equal(4, dgv.Rows.Count)
