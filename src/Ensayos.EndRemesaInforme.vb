@@ -175,7 +175,12 @@ Partial Public Class Ensayos
                                 sector = item.Value
                             End If
                         Next
-                        FUNCION.insert_sectores(id_end_requerido, sector)
+                        ' A sector the required test already has, from marking or an earlier batch,
+                        ' is not inserted again.
+                        If FUNCION.Consulta_datatable_p("SELECT id_end_sector FROM gstpr_wm_end_sectores WHERE f_eliminar IS NULL AND id_end_requerido = @id_end_requerido AND id_sector_rx = @id_sector_rx",
+                            New List(Of MySqlConnector.MySqlParameter) From {New MySqlConnector.MySqlParameter("@id_end_requerido", id_end_requerido), New MySqlConnector.MySqlParameter("@id_sector_rx", sector)}).Rows.Count = 0 Then
+                            FUNCION.insert_sectores(id_end_requerido, sector)
+                        End If
                     Next
 
                 Else
