@@ -123,8 +123,22 @@ Partial Public Class LorneRel_ResumenImportacionForm
         If _imp Is Nothing Then Exit Sub
 
         ' This runs before any button is disabled or the wait cursor is shown. A result of zero or
-        ' less means no batch is in the SOLICITUD_GENERADA state.
-        Dim idEnvioLoteSpool = Await Task.Run(AddressOf ResolverIdEnvioLoteSpoolsActivo)
+        ' less means no batch is in the SOLICITUD_GENERADA state. A failed query is reported like
+        ' the errors below.
+        Dim idEnvioLoteSpool As Long
+        Try
+            idEnvioLoteSpool = Await Task.Run(AddressOf ResolverIdEnvioLoteSpoolsActivo)
+        Catch ex As Exception
+            AgregarLogFase2("ERROR Erection Progress: " & ex.Message)
+            MostrarMensajePrimerPlano(
+                "No se pudo rellenar la plantilla: " & ex.Message,
+                "Erection Progress",
+                MessageBoxButtons.OK,
+                MessageBoxIcon.Error,
+                Me)
+            ActualizarResumenCliente("Erection Progress ERROR")
+            Exit Sub
+        End Try
 
         If idEnvioLoteSpool <= 0 Then
             MostrarMensajePrimerPlano(
