@@ -361,6 +361,12 @@ Partial Public Class Panel_Resumen_Proyecto
             ' the scale.
             AplicarEscalaPartida(ch, ax, axisType, breakAt, maxGlobal)
         Else
+            ' Points compressed by a split in an earlier pass get back the real value kept in Tag.
+            For Each s In ch.Series
+                For Each p In s.Points
+                    If s.YAxisType = axisType AndAlso p.Tag IsNot Nothing Then p.YValues(0) = CDbl(p.Tag)
+                Next
+            Next
             FijarRangoEje(ax, 0, maxReal)
         End If
     End Sub
