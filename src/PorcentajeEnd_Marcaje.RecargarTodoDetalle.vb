@@ -10,8 +10,6 @@ Partial Public Class PorcentajeEnd_Marcaje
         ' touches the UI. Taking the ticket here supersedes any reload still in flight, even when
         ' a shortcut below is used.
         Dim cargaActual As Integer = Interlocked.Increment(_cargaToken)
-        ' A detail load superseded here no longer hides its loading panel, so it is hidden now.
-        MostrarCargaPanel("detalle", False)
         estado = CapturarEstadoRecarga()
 
         ' The shortcuts need a snapshot from a full reload that completed.
@@ -208,6 +206,8 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' The action label is reset on every exit, even a superseded one.
             TelemetriaUi.AccionActual = ""
             If cargaActual = _cargaToken Then
+                ' A detail load this reload superseded no longer hides its loading panel, so it is hidden here.
+                MostrarCargaPanel("detalle", False)
                 Dim recargarTodo As Boolean = _pendienteCargarTodo
                 Dim recargarDetalle As Boolean = _pendienteRecargaDetalle
                 If recargarTodo Then _pendienteCargarTodo = False
