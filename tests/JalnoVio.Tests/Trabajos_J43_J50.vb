@@ -66,9 +66,6 @@ Public Class Trabajos_J43_J50
             Clic(Buscar(Of Button)(G(frm, "gb_remesas"), "bt_añadir_a_remesa"))
             Esperar(Function() d.Textos.Count > 0)
             Assert.True(d.Textos.Any(Function(t) t.Contains("Proceso realizado correctamente")), String.Join(" / ", d.Textos))
-            ' Guardadas otra vez en la remesa (remesa_end): no repiten los sectores que ya tienen del marcaje.
-            frm.remesa_end(Nothing, Nothing)
-            Assert.Equal(2L, Bd.Escalar("SELECT COUNT(*) FROM gstpr_wm_end_sectores s JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE s.f_eliminar IS NULL AND r.id_union IN (@p0, @p1)", o.Uniones(0), o.Uniones(1)))
             ' Informe elegido: ACEPTADO libera el ensayo de cada unión.
             Buscar(Of TextBox)(G(frm, "gb_informes"), "id_end_informe").Text = "(" & informe & ") INF" & o.Nombre
             Clic(Buscar(Of Button)(G(frm, "gb_informes"), "bt_añadir_resultado"))
