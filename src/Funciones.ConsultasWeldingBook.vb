@@ -158,8 +158,8 @@ GROUP BY u.id_union, r.id_end_requerido;"
         LEFT JOIN gstpr_calidad_material_base as b2 on b2.id_material_base=cw.metal_aportacion_electrodo
         LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto as mc1 on mc1.id_material_base=cw.metal_aportacion_varilla AND mc1.id_asunto = " & id_asunto & "
         LEFT JOIN gstpr_calidad_material_base_coladas_tipo_asunto as mc2 on mc2.id_material_base=cw.metal_aportacion_electrodo AND mc2.id_asunto = " & id_asunto & "	
-        LEFT JOIN (SELECT lc.id_linea, f.cod_circ_fluido FROM gstpr_iso_linea_copy1 as lc
-		LEFT JOIN DodoM_lineaswm_fluidos as f on f.id_circ_fluido=lc.id_circ_fluido AND lc.f_eliminar IS NULL) as lc on lc.id_linea=l.id_n_linea
+        LEFT JOIN (SELECT lc.id_n_linea, f.cod_circ_fluido FROM gstpr_iso_linea_copy1 as lc
+		LEFT JOIN DodoM_lineaswm_fluidos as f on f.id_circ_fluido=lc.id_circ_fluido AND lc.f_eliminar IS NULL) as lc on lc.id_n_linea=l.id_n_linea
         WHERE u.f_eliminar IS NULL 
         GROUP BY u.id_union"
         Return query

@@ -150,11 +150,11 @@ LEFT JOIN gstpr_wm_datos_caracteristicas_isometrico_generales gi
 LEFT JOIN gstpr_iso_linea l ON l.id_linea = gi.linea AND l.f_eliminar IS NULL AND l.id_asunto = " & a & "
 LEFT JOIN DodoM_lineaswm_numero_linea nl ON nl.id_n_linea = l.id_n_linea AND nl.f_eliminar IS NULL
 LEFT JOIN DodoM_linelist_proceso ll ON ll.id_linea = l.id_linea AND ll.id_asunto = " & a & "
-LEFT JOIN (SELECT lc.id_linea, f.cod_circ_fluido
+LEFT JOIN (SELECT lc.id_n_linea, f.cod_circ_fluido
            FROM gstpr_iso_linea_copy1 lc
            LEFT JOIN DodoM_lineaswm_fluidos f ON f.id_circ_fluido = lc.id_circ_fluido
            WHERE lc.f_eliminar IS NULL) flu
-  ON flu.id_linea = l.id_n_linea
+  ON flu.id_n_linea = l.id_n_linea
 LEFT JOIN gstpr_wm_uniones_especificacion esp ON esp.id_especificacion = g.cod_especificacion
 LEFT JOIN DodoM_combinaciones_wps_hash w
   ON w.id_especificacion = g.cod_especificacion AND w.id_tipo_union = g.tipo_union

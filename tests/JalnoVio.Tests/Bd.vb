@@ -72,7 +72,7 @@ Friend NotInheritable Class RestaurarCatalogosAttribute
         "clientes", "empresas", "centros_trabajo", "centros_cotizacion", "contratos_centros_trabajo", "fr_puestos", "horas_convenio",
         "excel_empleados_categoria_superior", "historico_contratos", "cptcn_listados", "empleados", "emails_zimbra", "permission_user", "role_user",
         "auth_externos_autorizados", "rutas", "gestorDocumental_gestion_upload", "DodoM_informes_config_usuario", "DodoM_lornerel_credenciales_usuario",
-        "DodoM_log", "gstpr_acceso"}
+        "DodoM_log", "gstpr_acceso", "gstpr_iso_linea_copy1", "DodoM_lineaswm_fluidos"}
     ' Abierta toda la pasada: sus tablas TEMPORARY copia_<tabla> guardan las filas de antes (y desaparecen si el proceso muere).
     Private Shared cn As MySqlConnection
     Private Shared inicial As Dictionary(Of String, Object)

@@ -715,6 +715,10 @@ Public Class Trabajos_J27_J42
         For Each w In {o.IdWps, idWpsC}
             Bd.Ejecutar("UPDATE gstpr_calidad_wps SET metal_aportacion_varilla = @p1 WHERE id_wps = @p0", w, Id("INSERT INTO gstpr_calidad_material_base (material_base) VALUES (@p0) RETURNING id_material_base", "AP" & w))
         Next
+        ' Línea del isométrico con su fluido en la copia de líneas, que se une por el número de línea: SERVICIO lo muestra.
+        Dim idLinea = Id("INSERT INTO gstpr_iso_linea (linea, id_asunto, id_n_linea) VALUES ('L1', @p0, @p0) RETURNING id_linea", o.IdAsunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_isometrico_generales (id_isometrico, linea) VALUES (@p0, @p1)", o.IdIso, idLinea)
+        Bd.Ejecutar("INSERT INTO gstpr_iso_linea_copy1 (id_n_linea, id_circ_fluido) VALUES (@p0, @p1)", o.IdAsunto, Id("INSERT INTO DodoM_lineaswm_fluidos (cod_circ_fluido) VALUES (@p0) RETURNING id_circ_fluido", "FL" & o.IdAsunto))
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "j19_wb")
         IO.Directory.CreateDirectory(dir)
         Dim rDetalle = IO.Path.Combine(dir, "detalle919340.xlsx"), rWb = IO.Path.Combine(dir, "wb919340.xlsx")
@@ -741,6 +745,7 @@ Public Class Trabajos_J27_J42
             Assert.Contains("|WPSC-" & o.IdAsunto & "|", wb)
             Assert.Contains("|AP" & o.IdWps & "|", wb)
             Assert.Contains("|AP" & idWpsC & "|", wb)
+            Assert.Contains("|FL" & o.IdAsunto & "|", wb)
             frm.Close()
         End Using
     End Sub

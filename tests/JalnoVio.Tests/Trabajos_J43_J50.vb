@@ -133,6 +133,10 @@ Public Class Trabajos_J43_J50
         Dim inf = Nuevo("INSERT INTO gstpr_wm_end_informes (cod_end_informe, id_asunto) VALUES (@p0, @p1)", "INF" & o.Nombre, o.Asunto)
         Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe, cerrado) VALUES (@p0, @p1, @p2, '1')", req, remesa, inf)
         Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_end_informe (id_end_informe, id_caracteristica, valor) VALUES (@p0, 91, '2026-12-10')", inf)
+        ' Línea del isométrico con su fluido en la copia de líneas, que se une por el número de línea (el SERVICIO).
+        Dim linea = Nuevo("INSERT INTO gstpr_iso_linea (linea, id_asunto, id_n_linea) VALUES ('L1', @p0, @p0)", o.Asunto)
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_isometrico_generales (id_isometrico, linea) VALUES (@p0, @p1)", o.Iso, linea)
+        Bd.Ejecutar("INSERT INTO gstpr_iso_linea_copy1 (id_n_linea, id_circ_fluido) VALUES (@p0, @p1)", o.Asunto, Nuevo("INSERT INTO DodoM_lineaswm_fluidos (cod_circ_fluido) VALUES (@p0)", "FL" & o.Asunto))
         Using d As New Dialogos(Function(t) If(t.Contains("weldingmap individuales"), DialogResult.No, DialogResult.Yes))
             Dim frm = AbrirEnsayos(o)
             ' Welding Book del área: unidad elegida, no solo campo (la zona de la obra no es FW/GW) y botón "Area".
@@ -143,6 +147,7 @@ Public Class Trabajos_J43_J50
             Assert.True(d.Textos.Any(Function(t) t.Contains("Excel(s) generado(s) correctamente")), String.Join(" / ", d.Textos))
             Dim libro = IO.Directory.GetFiles(Environment.CurrentDirectory).Single(Function(f) f.Contains("Welding_Book\" & o.Nombre & "_") AndAlso f.EndsWith(".xlsx"))
             Assert.Contains("ISO" & o.Nombre, TextoXlsx(libro))
+            Assert.Contains("FL" & o.Asunto, TextoXlsx(libro))
             Using fs = IO.File.OpenRead(libro)
                 ' Cabeceras de la plantilla (fila 5) sobre las columnas de fecha de soldadura y soldador; la unión 1 con los suyos.
                 Dim hoja = New NPOI.XSSF.UserModel.XSSFWorkbook(fs).GetSheet("WB")
