@@ -115,15 +115,17 @@ WHERE h.id_tipo_fichero = " & id_tipo_fichero & " AND h.is_gestionado = '0' AND 
                 ' parsed as "ABC-100-H01-R2.pdf", and that normalised name is also what the grid
                 ' shows.
                 nombre_fichero = row("nombre_file").ToString.Replace("H00", "H0")
+                nombre_fichero_sin_extension = nombre_fichero
                 id_hash_file = row("id_hash_file")
                 id_upload = row("id_upload")
                 If nombre_fichero.Contains("-H") And nombre_fichero.Contains("-R") Then
-                    If nombre_fichero.Contains(" ") Then
-                        ' The base name is cut at the first space, or at the first dot when there
-                        ' is no space, so any text after a space is dropped.
-                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(" "))
-                    ElseIf nombre_fichero.Contains(".") Then
-                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf("."))
+                    If nombre_fichero.IndexOf(" ", nombre_fichero.IndexOf("-R")) >= 0 Then
+                        ' The base name is cut at the first space after the revision marker, or at
+                        ' the first dot after it when there is no such space, so any text after
+                        ' that space is dropped. With neither, it is the whole name.
+                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(" ", nombre_fichero.IndexOf("-R")))
+                    ElseIf nombre_fichero.IndexOf(".", nombre_fichero.IndexOf("-R")) >= 0 Then
+                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(".", nombre_fichero.IndexOf("-R")))
                     End If
                     ' The extension is the text after the last dot: "a.b.pdf" gives ".pdf".
                     extension = "." & nombre_fichero.Split(".")(nombre_fichero.Split(".").Count - 1)
@@ -165,10 +167,10 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                 ElseIf Not nombre_fichero.Contains("-H") And nombre_fichero.Contains("-R") Then
 
 
-                    If nombre_fichero.Contains(" ") Then
-                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(" "))
-                    ElseIf nombre_fichero.Contains(".") Then
-                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf("."))
+                    If nombre_fichero.IndexOf(" ", nombre_fichero.IndexOf("-R")) >= 0 Then
+                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(" ", nombre_fichero.IndexOf("-R")))
+                    ElseIf nombre_fichero.IndexOf(".", nombre_fichero.IndexOf("-R")) >= 0 Then
+                        nombre_fichero_sin_extension = nombre_fichero.Substring(0, nombre_fichero.IndexOf(".", nombre_fichero.IndexOf("-R")))
                     End If
                     extension = "." & nombre_fichero.Split(".")(nombre_fichero.Split(".").Count - 1)
                     cod_isometrico = nombre_fichero_sin_extension.Substring(0, nombre_fichero_sin_extension.IndexOf("-R"))

@@ -843,9 +843,14 @@ Public Class Trabajos_J67_J78
                 ' Un plano registrado sin revisión viva: la pantalla carga y su revisión queda vacía.
                 Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto, "S-" & o.Asunto)
                 Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", "S-" & o.Asunto & "-R1.pdf", correo2, 49, "0", upRev3)
+                ' Sin extensión ni espacio, o con un espacio antes de la marca de revisión: el código llega hasta la marca.
+                For Each n In {"N-" & o.Asunto & "-R1", "M " & o.Asunto & "-R1.pdf"}
+                    Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", n, correo2, 49, "0", upRev3)
+                Next
                 Pulsar(Buscar(Of Button)(gi, "bt_transmital"))
                 frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
                 Assert.Equal("", Convert.ToString(Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows(0).Cells("id_revision").Value))
+                Assert.Equal("M " & o.Asunto & "|N-" & o.Asunto & "|S-" & o.Asunto, String.Join("|", Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("cod_isometrico").Value)).OrderBy(Function(c) c)))
                 frm.Close()
             Finally
                 gi.Close()
