@@ -302,9 +302,10 @@ f_eliminar IS NULL AND id_isometrico IN (" & texto_ids & ");")
 
 
     ''' <summary>
-    ''' Each input entry feeds three steps in order: the revision upsert keyed by id_revision, the
-    ''' upload insert, then marking its hash file as handled. The returned value is the count from
-    ''' the last step, and 0 when the list is empty.
+    ''' Each input entry feeds three steps in order: the revision upsert keyed by id_revision (an
+    ''' empty id_revision inserts the revision of its id_isometrico), the upload insert, then marking
+    ''' its hash file as handled. The returned value is the count from the last step, and 0 when the
+    ''' list is empty.
     ''' </summary>
     Public Function anadir_nuevas_revisiones_multiple(hsh_revision_update As List(Of Hashtable)) As Integer
         Dim filas_afectadas As Integer
@@ -316,6 +317,9 @@ f_eliminar IS NULL AND id_isometrico IN (" & texto_ids & ");")
                 hsh = CType(hash.Clone(), Hashtable)
                 hsh.Remove("id_upload")
                 hsh.Remove("id_hash_file")
+                ' An entry with no id_revision is a drawing with no live revision: its row is inserted
+                ' by the same upsert, with no removed copy, and the entry takes the new id for its upload.
+                If Convert.ToString(hash("id_revision")) = "" Then hash("id_revision") = update_multiple_tabla(New List(Of Hashtable) From {hsh}, "gstpr_wm_revision_isometrico", "id_revision", Nothing) : Continue For
                 hsh_revision.Add(hsh)
             Next
 
@@ -340,6 +344,7 @@ f_eliminar IS NULL AND id_isometrico IN (" & texto_ids & ");")
                 Dim hsh As New Hashtable()
                 hsh = CType(hash.Clone(), Hashtable)
                 hsh.Remove("revision_texto")
+                hsh.Remove("id_isometrico")
                 hsh.Remove("id_hash_file")
                 hsh.Remove("revision")
                 hsh.Remove("observaciones")

@@ -356,6 +356,7 @@ WHERE i.f_eliminar IS NULL AND i.cod_isometrico = '" & cod_isometrico.Replace("\
                 If dtg_ficheros.Rows(row.index).Cells("new_revision").Value = "True" Then
                     revision_hash = New Hashtable From {
                     {"id_revision", dtg_ficheros.Rows(row.index).Cells("id_revision").Value},
+                    {"id_isometrico", dtg_ficheros.Rows(row.index).Cells("id_isometrico").Value},
                     {"revision", dtg_ficheros.Rows(row.index).Cells("revision").Value},
                     {"hash_revision", md5},
                     {"revision_texto", ""},

@@ -841,7 +841,7 @@ Public Class Trabajos_J67_J78
                 Assert.Equal("2", Txt("SELECT r.revision FROM wm_uploads_revision_isometrico u JOIN gstpr_wm_revision_isometrico r ON r.id_revision=u.id_revision WHERE u.f_eliminar IS NULL AND u.id_upload=@p0", upRev))
                 Assert.Equal(upRev3.ToString(), Txt("SELECT GROUP_CONCAT(id_upload) FROM wm_uploads_revision_isometrico WHERE f_eliminar IS NULL AND id_revision=@p0", revision0))
                 ' Un plano registrado sin revisión viva: la pantalla carga y su revisión queda vacía.
-                Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto, "S-" & o.Asunto)
+                Dim isoS = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico", o.Asunto, "S-" & o.Asunto)
                 Nuevo("DodoM_mail_uids_email_hash_files", "nombre_file, id_list_uid, id_tipo_fichero, is_gestionado, id_upload", "S-" & o.Asunto & "-R1.pdf", correo2, 49, "0", upRev3)
                 ' Sin extensión ni espacio, o con un espacio antes de la marca de revisión: el código llega hasta la marca.
                 For Each n In {"N-" & o.Asunto & "-R1", "M " & o.Asunto & "-R1.pdf"}
@@ -851,6 +851,9 @@ Public Class Trabajos_J67_J78
                 frm = Application.OpenForms.OfType(Of Trasmital_isometricos)().Single()
                 Assert.Equal("", Convert.ToString(Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows(0).Cells("id_revision").Value))
                 Assert.Equal("M " & o.Asunto & "|N-" & o.Asunto & "|S-" & o.Asunto, String.Join("|", Buscar(Of DataGridView)(frm, "dtg_ficheros").Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells("cod_isometrico").Value)).OrderBy(Function(c) c)))
+                ' Guardado como revisión nueva, el registrado sin revisión viva la estrena con su fichero.
+                Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
+                Assert.Equal(upRev3, Id("SELECT u.id_upload FROM gstpr_wm_revision_isometrico r JOIN wm_uploads_revision_isometrico u ON u.id_revision=r.id_revision WHERE r.f_eliminar IS NULL AND r.revision='1' AND r.id_isometrico=@p0", isoS))
                 frm.Close()
             Finally
                 gi.Close()
