@@ -400,7 +400,7 @@ WHERE id_isometrico = " & n_isometrico_d & ";")
 
             MsgBox("Proceso realizado")
         Catch ex As Exception
-
+            MsgBox("Se ha producido un error durante el proceso: " & ex.Message)
         End Try
 
 

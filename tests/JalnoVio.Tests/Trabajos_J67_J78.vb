@@ -764,6 +764,10 @@ Public Class Trabajos_J67_J78
             Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
             frm.Show()
             Try
+                ' Sin origen cargado, clonar avisa del error.
+                Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_destino"), "tb_iso").Text = "(" & destino & ")"
+                Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
+                Esperar(Function() dlg.Contiene("Se ha producido un error durante el proceso"))
                 Dim tbOrigen = Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_origen"), "tb_iso")
                 ' Primero E (sin uniones vivas), después el origen de verdad.
                 tbOrigen.Text = "(" & isoE & ")"
