@@ -206,6 +206,8 @@ Partial Public Class PorcentajeEnd_Marcaje
             ' The action label is reset on every exit, even a superseded one.
             TelemetriaUi.AccionActual = ""
             If cargaActual = _cargaToken Then
+                ' A detail load this reload superseded no longer hides its loading panel, so it is hidden here.
+                MostrarCargaPanel("detalle", False)
                 Dim recargarTodo As Boolean = _pendienteCargarTodo
                 Dim recargarDetalle As Boolean = _pendienteRecargaDetalle
                 If recargarTodo Then _pendienteCargarTodo = False
