@@ -129,14 +129,7 @@ Partial Public Class LorneRel_ResumenImportacionForm
         Try
             idEnvioLoteSpool = Await Task.Run(AddressOf ResolverIdEnvioLoteSpoolsActivo)
         Catch ex As Exception
-            AgregarLogFase2("ERROR Erection Progress: " & ex.Message)
-            MostrarMensajePrimerPlano(
-                "No se pudo rellenar la plantilla: " & ex.Message,
-                "Erection Progress",
-                MessageBoxButtons.OK,
-                MessageBoxIcon.Error,
-                Me)
-            ActualizarResumenCliente("Erection Progress ERROR")
+            InformarErrorErectionProgress(ex)
             Exit Sub
         End Try
 
@@ -219,19 +212,26 @@ Partial Public Class LorneRel_ResumenImportacionForm
                                          idEnvioLoteSpool.ToString(CultureInfo.InvariantCulture) & ")")
 
             Catch ex As Exception
-                AgregarLogFase2("ERROR Erection Progress: " & ex.Message)
-                MostrarMensajePrimerPlano(
-                    "No se pudo rellenar la plantilla: " & ex.Message,
-                    "Erection Progress",
-                    MessageBoxButtons.OK,
-                    MessageBoxIcon.Error,
-                    Me)
-                ActualizarResumenCliente("Erection Progress ERROR")
+                InformarErrorErectionProgress(ex)
             Finally
                 UseWaitCursor = False
                 DeshabilitarBotonesControlCliente(True)
             End Try
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Un fallo del botón Erection Progress: queda en el log, se muestra y se resume.
+    ''' </summary>
+    Private Sub InformarErrorErectionProgress(ex As Exception)
+        AgregarLogFase2("ERROR Erection Progress: " & ex.Message)
+        MostrarMensajePrimerPlano(
+            "No se pudo rellenar la plantilla: " & ex.Message,
+            "Erection Progress",
+            MessageBoxButtons.OK,
+            MessageBoxIcon.Error,
+            Me)
+        ActualizarResumenCliente("Erection Progress ERROR")
     End Sub
 
 #End Region
