@@ -317,9 +317,13 @@ f_eliminar IS NULL AND id_isometrico IN (" & texto_ids & ");")
                 hsh = CType(hash.Clone(), Hashtable)
                 hsh.Remove("id_upload")
                 hsh.Remove("id_hash_file")
-                ' An entry with no id_revision is a drawing with no live revision: its row is inserted
-                ' by the same upsert, with no removed copy, and the entry takes the new id for its upload.
-                If Convert.ToString(hash("id_revision")) = "" Then hash("id_revision") = update_multiple_tabla(New List(Of Hashtable) From {hsh}, "gstpr_wm_revision_isometrico", "id_revision", Nothing) : Continue For
+                ' An entry with no id_revision is a drawing with no live revision: update_multiple_tabla
+                ' inserts its row (there is no earlier revision to copy as removed) and gives back the
+                ' new id, which the entry takes for its upload.
+                If Convert.ToString(hash("id_revision")) = "" Then
+                    hash("id_revision") = update_multiple_tabla(New List(Of Hashtable) From {hsh}, "gstpr_wm_revision_isometrico", "id_revision", Nothing)
+                    Continue For
+                End If
                 hsh_revision.Add(hsh)
             Next
 
