@@ -1827,6 +1827,10 @@ WHERE f.f_eliminar IS NULL " & filtro_buscar & " ORDER BY f.cod_fase ASC;"
 
         Dim tlp_desglose_fases_asunto As New TableLayoutPanel
         tlp_desglose_fases_asunto = desglose_fases_del_asunto(_asunto)
+        ' With no equipment type selected there is no breakdown to place.
+        If IsNothing(tlp_desglose_fases_asunto) Then
+            Exit Sub
+        End If
         ' The breakdown goes in row 2, under the two fixed 25 px toolbar rows, and spans 10 of the
         ' 25 columns.
         tlp_fases_asunto.Controls.Add(tlp_desglose_fases_asunto, 0, 2)
@@ -2301,6 +2305,10 @@ WHERE fe.f_eliminar IS NULL AND fe.id_asunto = " & _asunto & " AND fe.id_tipo_eq
                 Exit For
             End If
         Next
+        ' Until an equipment type has been opened the cell is empty and the total is 0.
+        If IsNothing(tlp_fases_asunto) Then
+            Return porcentaje_total_fases
+        End If
         ' Weights are read from column 1 of each breakdown row, so the peso box must stay in the
         ' second column of desglose_fases_del_asunto.
         For i = 0 To tlp_fases_asunto.RowCount

@@ -553,9 +553,13 @@ Public Class Trabajos_J86_J97
                         Assert.Contains(Todos(Of Button)(gbUa), Function(b) b.Text = "(" & cu & ") UJ90" & asunto)
 
                         ' Fases del tipo de equipo con su peso; el total se recalcula; se elimina.
+                        Dim gbFases = DirectCast(Miembro(frm, "gb_fases"), GroupBox)
+                        ' Sin tipo de equipo elegido, «actualizar» avisa y el total queda en 0.
+                        Pulsar(Buscar(Of Button)(gbFases, "bt_actualizar_fases"))
+                        Assert.True(dlg.Contiene("No hay equipo seleccionado"))
+                        Assert.Equal(0D, CDec(Buscar(Of TextBox)(gbFases, "tb_porcentaje_total").Text))
                         Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_tipos_equipos"), GroupBox)).First(Function(b) b.Text = "(" & tipo & ") TEJ90" & asunto))
                         Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_fases_generales"), GroupBox)).First(Function(b) b.Text = "(" & fase & ") FJ90" & asunto))
-                        Dim gbFases = DirectCast(Miembro(frm, "gb_fases"), GroupBox)
                         Buscar(Of TextBox)(gbFases, "tb_peso_fase_nueva").Text = "25"
                         Pulsar(Buscar(Of Button)(gbFases, "bt_guardar_fases"))
                         Dim fte = Id("SELECT id_fase_tipo_equipo FROM DodoM_norravex_fases_tipo_equipo WHERE id_asunto=@p0 AND id_tipo_equipo=@p1 AND id_fase=@p2 AND f_eliminar IS NULL AND peso=0.25 AND orden=1", asunto, tipo, fase)
