@@ -679,6 +679,10 @@ WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & " AND cod_ot = '" & cod &
             Dim orden As List(Of String) = funciones.consulta_lista_string("SELECT indice as cod, id_ot as id FROM DodoM_ots 
 WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & " AND cod_ot = '" & cod & "' AND indice IN ( SELECT MAX(indice) 
 FROM DodoM_ots WHERE f_eliminar IS NULL AND id_asunto = " & _asunto & " AND cod_ot = '" & cod & "');")
+            ' A code that matches no live order (half typed or deleted) leaves the button as it is.
+            If orden.Count = 0 Then
+                Exit Sub
+            End If
 
             bt_orden.Text = orden(0)
             Dim obe As String = bt_orden.Text.Split(")")(1)

@@ -626,6 +626,9 @@ Public Class Trabajos_J86_J97
                 ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
                 Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
                 Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                ' Un código a medio escribir, que no es de ninguna OT viva, deja el botón como estaba.
+                Buscar(Of TextBox)(frm, "tb_ot").Text = "(" & ot & ") OT-"
+                Assert.Equal("(" & ot & ") 1", btOrden.Text)
                 ' La consulta que modificar_tag_orden_ot deja en el botón lista los índices de la OT.
                 Dim fn As New Funciones(asunto.ToString(), Usuario, "1")
                 Assert.Equal({"(" & ot & ") 1"}, fn.consulta_lista_string(fn.modificar_tag_orden_ot("OT-" & asunto).Tag).ToArray())
