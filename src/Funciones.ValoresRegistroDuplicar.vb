@@ -242,6 +242,8 @@ Partial Public Class Funciones
         Next
         Dim text_string_campos As String = string_campos_schema2(tabla, campo_id)
         Dim text_string_valores As String = text_string_campos
+        Dim lista_campos() As String = text_string_campos.Split(New String() {", "}, StringSplitOptions.None)
+        Dim lista_valores() As String = CType(lista_campos.Clone(), String())
         If hay_cambio = True Then
             For i As Int32 = 0 To lit_valores_after.Count - 1
                 Dim h As New Hashtable()
@@ -256,8 +258,10 @@ Partial Public Class Funciones
                         valor_campo_to_insert = xt.Value
                     End If
                 Next
-                text_string_valores = text_string_valores.Replace(nombre_campo_, valor_campo_to_insert)
+                Dim k As Int32 = Array.IndexOf(lista_campos, nombre_campo_)
+                If k >= 0 Then lista_valores(k) = valor_campo_to_insert
             Next
+            text_string_valores = String.Join(", ", lista_valores)
             Try
                 text_insert = "INSERT INTO " & tabla & " (" & text_string_campos & ") SELECT " & text_string_valores & " FROM " & tabla & " WHERE " & campo_id & " = " & id
                 Return ejecutar_insert(text_insert)

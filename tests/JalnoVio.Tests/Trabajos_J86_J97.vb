@@ -840,6 +840,14 @@ Public Class Trabajos_J86_J97
                         Ctl(Of NumericUpDown)(frm, "nud_n").Value = 4
                         Ctl(Of Button)(frm, "bt_guardar").PerformClick()
                         Assert.Equal("2|4", Txt("SELECT GROUP_CONCAT(CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0)))) FROM DodoM_partes_horas_datos WHERE cod_empleado=@p0 AND f_eliminar IS NULL", eva))
+
+                        ' Copiar una línea con otro tipo de hora: id_tipo_hora es parte del nombre id_tipo_hora_cliente.
+                        Dim fc As New Funciones(p.Asunto, Usuario, "1")
+                        Dim otra As New DataTable
+                        otra.Columns.Add("id_tipo_hora")
+                        otra.Rows.Add(2)
+                        Dim linea = fc.duplicar_registro_tabla(otra, "DodoM_partes_horas_datos", "id_parte_datos", Id("SELECT id_parte_datos FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", parte))
+                        Assert.Equal("2|6", Txt("SELECT CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0))) FROM DodoM_partes_horas_datos WHERE id_parte_datos=@p0", linea))
                     Finally
                         frm.Close()
                     End Try
