@@ -848,6 +848,8 @@ Public Class Trabajos_J86_J97
                         otra.Rows.Add(2)
                         Dim linea = fc.duplicar_registro_tabla(otra, "DodoM_partes_horas_datos", "id_parte_datos", Id("SELECT id_parte_datos FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", parte))
                         Assert.Equal("2|6", Txt("SELECT CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0))) FROM DodoM_partes_horas_datos WHERE id_parte_datos=@p0", linea))
+                        ' Un valor de hora (time) o de marca de tiempo (timestamp) conserva la hora del día.
+                        Assert.Equal("'10:30:00'|'2025-06-09 10:30:00'", fc.convertir_dato("10:30:00", "time") & "|" & fc.convertir_dato("2025-06-09 10:30:00", "timestamp"))
                     Finally
                         frm.Close()
                     End Try
