@@ -27,14 +27,13 @@ Partial Public Class Funciones
 		Dim columna_h As String = ""
 		Dim columna_f As String = "and g.f_eliminar IS NULL"
 		Dim tabla As String = "gstpr_wm_datos_estados_union"
-		' tipo_estado picks the status column and the column written beside it. For ensayo that
-		' column is v_estado_ensayo, not an f_ column.
+		' tipo_estado picks the status column and the date column written beside it.
 		If tipo_estado = "id_estado_activo" Then
 			columna_h = "id_estado_activo"
 			columna_f = "f_estado_activo"
 		ElseIf tipo_estado = "id_estado_ensayo" Then
 			columna_h = "id_estado_ensayo"
-			columna_f = "v_estado_ensayo"
+			columna_f = "f_estado_ensayo"
 		ElseIf tipo_estado = "id_estado_fabricacion" Then
 			columna_h = "id_estado_fabricacion"
 			columna_f = "f_estado_fabricacion"

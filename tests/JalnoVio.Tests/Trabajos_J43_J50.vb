@@ -105,7 +105,8 @@ Public Class Trabajos_J43_J50
         For Each u In o.Uniones.Take(2)
             Assert.Equal(informe, CInt(Bd.Escalar("SELECT ri.id_end_informe FROM gstpr_wm_end_requeridos_r_i ri JOIN gstpr_wm_end_requeridos r USING (id_end_requerido) WHERE ri.f_eliminar IS NULL AND ri.id_datos_produccion_union IS NOT NULL AND ri.id_end_remesa=@p0 AND r.id_union=@p1", remesa, u)))
             Assert.Equal("1", CStr(Bd.Escalar("SELECT liberado FROM gstpr_wm_end_requeridos WHERE f_eliminar IS NULL AND id_union=@p0", u)))
-            Assert.Equal(6, CInt(Bd.Escalar("SELECT id_estado_ensayo FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
+            ' El estado de ensayo liberado lleva su fecha.
+            Assert.Equal("6:1", CStr(Bd.Escalar("SELECT CONCAT(id_estado_ensayo, ':', f_estado_ensayo IS NOT NULL) FROM gstpr_wm_datos_estados_union WHERE f_eliminar IS NULL AND id_union=@p0", u)))
         Next
         ' LP final en dos uniones, solo la segunda en la remesa: el resultado del informe se guarda para ella.
         Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end, liberado) VALUES (@p0, 2, '0')", o.Uniones(0))
