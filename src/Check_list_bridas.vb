@@ -2615,12 +2615,17 @@ Partial Public Class Check_list_bridas
             todos_datos_control = funciones.consulta_lista_string(boton.Tag)
         End If
 
-        ' With no results the old table has already been removed and nothing replaces it.
+        ' With no results an empty button table takes the old one's cell, so the next search finds it.
         If todos_datos_control.Count <> 0 Then
             tlp_botones_consulta = funciones_tlp.crear_tlp_botones(todos_datos_control, columnas, nombre, color, columna, fila)
             tlp_divisor.Controls.Add(tlp_botones_consulta, columnabt, filabt)
             tlp_divisor.SetColumnSpan(tlp_botones_consulta, tlp_divisor.ColumnCount)
             Dim dummy_col As Integer = agregar_eventos_button_btt(gb_tlp_consulta)
+        Else
+            tlp_botones_consulta = funciones_tlp.crear_tlp(columnas, 1, nombre, 1)
+            tlp_botones_consulta.Tag = "BTT"
+            tlp_divisor.Controls.Add(tlp_botones_consulta, columnabt, filabt)
+            tlp_divisor.SetColumnSpan(tlp_botones_consulta, tlp_divisor.ColumnCount)
         End If
         Dim ensayos = New Ensayos(_asunto, _auth_id, _id_cliente)
         Dim gestion_iso = New Gestion_Isometricos(_asunto, _auth_id, _id_cliente)

@@ -585,6 +585,11 @@ Public Class Funciones_crear_tlp
 
 
             Dim useless As Integer = agregar_eventos_button_btt(gb)
+        Else
+            tlp_bt = crear_tlp(col_btt, 1, bt_as_tlp_name, 1)
+            tlp_bt.Tag = "BTT"
+            tlp_divisor.Controls.Add(tlp_bt, col, row)
+            tlp_divisor.SetColumnSpan(tlp_bt, tlp_divisor.ColumnCount)
         End If
         Dim Ensayos As New Ensayos(Me._asunto, Me._auth_id, Me._id_cliente)
         Dim Gestion_Isometricos As New Gestion_Isometricos(Me._asunto, Me._auth_id, Me._id_cliente)
