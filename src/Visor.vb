@@ -35,9 +35,9 @@ Public Class Visor
 
     End Sub
     ''' <summary>
-    ''' Also runs each time the form gets focus, which repeats the lookup, download and display.
+    ''' Runs once when the form loads: the lookup, download and display.
     ''' </summary>
-    Private Sub Visor_Load(sender As Object, e As EventArgs) Handles MyBase.Load, MyBase.GotFocus
+    Private Sub Visor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim a As New Object
         Me.WindowState = FormWindowState.Maximized
         a = abrir_documento_upload(_id_upload, _directory_tipo)
