@@ -199,6 +199,7 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
                     End If
                 End If
             Next
+            sftp.Dispose()
             ' Only "pdf" or "PDF" is opened. Other extensions, or no match at all, end silently.
             If extension = "pdf" OrElse extension = "PDF" Then
                 ' El fichero se abre donde se descargó (Path.Combine); sin visor asociado (Mono), se avisa.

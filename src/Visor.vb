@@ -70,6 +70,7 @@ Public Class Visor
                 End If
             End If
         Next
+        server_email.Dispose()
         ' If no file matched, ext stays empty and nothing is shown. The listed non-PDF, non-image
         ' types are accepted but do nothing.
         Select Case ext
