@@ -618,7 +618,7 @@ Public Class GestorDocumental
                 If archivo_remoto.Name.Split(".")(0) = id_upload.ToString Then
                     extension = archivo_remoto.Name.ToString.Split(".")(1)
                     id_upl = archivo_remoto.Name.ToString.Split(".")(0)
-                    Dim fileStream As FileStream = File.OpenWrite(Path.Combine(local_download_base_folder, archivo_remoto.Name))
+                    Dim fileStream As FileStream = File.Create(Path.Combine(local_download_base_folder, archivo_remoto.Name))
                     client.DownloadFile(archivo_remoto.FullName, fileStream)
                     fileStream.Close()
                     Exit For

@@ -192,7 +192,7 @@ AND id_gestordocumental = " & id_gestordocumental & " LIMIT 1;", "cod_campo")
                         ' "1234.v2.pdf" gives "v2", so that file is downloaded but not opened.
                         extension = archivo.Name.ToString.Split(".")(1)
                         Fichero_solo = archivo.Name.ToString.Split(".")(0)
-                        Dim fileStream = File.OpenWrite(Path.Combine(directorioDescarga, archivo.Name))
+                        Dim fileStream = File.Create(Path.Combine(directorioDescarga, archivo.Name))
                         sftp.DownloadFile(archivo.FullName, fileStream)
                         fileStream.Close()
                         Exit For

@@ -63,7 +63,7 @@ Public Class Visor
                     ' Only the text between the first and second dot is taken as the extension.
                     ext = archivo.Name.ToString.Split(".")(1)
                     name_file = archivo.Name.ToString.Split(".")(0)
-                    Dim fs = File.OpenWrite(Path.Combine(ruta, archivo.Name))
+                    Dim fs = File.Create(Path.Combine(ruta, archivo.Name))
                     server_email.DownloadFile(archivo.FullName, fs)
                     fs.Close()
                     Exit For

@@ -535,7 +535,8 @@ Public Class Trabajos_J67_J78
         Dim descargado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idUpload & ".pdf")
         Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
-        If IO.File.Exists(descargadoTrameado) Then IO.File.Delete(descargadoTrameado)
+        ' Una descarga anterior más larga con el mismo nombre: la nueva la sustituye entera.
+        IO.File.WriteAllText(descargadoTrameado, New String("x"c, 500))
         ' D2, otro isométrico en revisión 0 con su plano.
         Dim iso2 = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "D2-" & o.Asunto, o.ContratoUnidad)
         Dim pdf2 = PdfDePrueba("plano D2-" & o.Asunto)
