@@ -945,6 +945,7 @@ WHERE i.f_eliminar IS NULL AND ci.f_eliminar IS NULL AND di.f_eliminar IS NULL A
                 Exit For
             End If
         Next
+        If e.RowIndex < 0 Then Exit Sub
         Dim id_isometrico As String = dgw.Rows(e.RowIndex).Cells.Item("id_isometrico").Value
         For Each boton As Button In fn.ObtenerControles(Of Button)(tlp_isometricos)
             Dim btn = New Button

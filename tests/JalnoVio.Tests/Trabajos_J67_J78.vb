@@ -472,6 +472,8 @@ Public Class Trabajos_J67_J78
             Try
                 Dim gbIso = Grupo(frm, "gb_isometricos_iso")
                 Pulsar(BotonId(gbIso, o.Iso))
+                ' Doble clic en la cabecera de la tabla de datos: no hace nada.
+                Invocar(frm, "marcar_isometricos_desde_dgw", Buscar(Of DataGridView)(frm, "dtg_datos_isometrico"), New DataGridViewCellEventArgs(0, -1))
                 ' Ubicación: unidad del contrato.
                 Pulsar(Buscar(Of Button)(frm, "bt_unidad"))
                 Pulsar(BotonId(Grupo(frm, "gb_seleccionar_ubicación"), cu2))
