@@ -339,10 +339,10 @@ Public Class Panel_descargas
                 dt_mail_uid_email_descargado.Columns.Add("id_cuenta_mail_solvirel")
                 dt_mail_uid_email_descargado.Columns.Add("e_crear")
                 dt_mail_uid_email_descargado.Columns.Add("f_crear")
-                ' The message row is inserted with is_completo 0 before any attachment is handled.
-                ' From here on its UID is in the downloaded table, so later runs skip the message
-                ' even if nothing below completes.
-                dt_mail_uid_email_descargado.Rows.Add(lista_uids.Item(i), from_, from_limpio, f_mailstring, subject, 0, id_cuenta_mail_solvirel, _auth_id, Now)
+                ' The message row is inserted with is_completo 0 and no UID before any attachment
+                ' is handled. Its UID is stored once every attachment is handled, so a message that
+                ' fails partway is not skipped by later runs.
+                dt_mail_uid_email_descargado.Rows.Add(DBNull.Value, from_, from_limpio, f_mailstring, subject, 0, id_cuenta_mail_solvirel, _auth_id, Now)
 
                 ' The returned value is stored as id_list_uid in every file row and is the key of
                 ' the final is_completo update.
@@ -506,6 +506,7 @@ Public Class Panel_descargas
 
 
                 Next
+                Fn.Consulta_datatable_p("UPDATE DodoM_mail_uids_email_descargados SET cod_list_uid = @uid WHERE id_list_uid = @id", New List(Of MySqlParameter) From {New MySqlParameter("@uid", lista_uids.Item(i)), New MySqlParameter("@id", id_list_uid)})
 
                 'Actualizar estado del mensaje
                 If msg_descargada > 0 Then
