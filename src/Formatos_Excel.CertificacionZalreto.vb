@@ -298,9 +298,8 @@ Partial Public Class Formatos_Excel
                         For j As Integer = 1 To ultima_Col
 
                             Dim clave As String = Hoja.Cells.Item(1, j).value
-                            ' An empty cell has no value, so ToString throws. The method then
-                            ' returns only the rows collected so far.
-                            Dim valor As String = Hoja.Cells.Item(i, j).value.ToString.Trim
+                            ' An empty cell has no value and gives an empty string.
+                            Dim valor As String = Convert.ToString(Hoja.Cells.Item(i, j).value).Trim
 
                             ' Importe is padded to two decimals with a comma: "12,5" becomes
                             ' "12,50" and "12" becomes "12,00".
