@@ -84,7 +84,7 @@ Partial Public Class Formatos_Excel
             workbookl.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, exportFileNamePDF)
 
             'Cerramos el libro
-            workbookl.Close()
+            workbookl.Close(False)
             workbookl = Nothing
 
             nombre_documento = exportFileNamePDF
