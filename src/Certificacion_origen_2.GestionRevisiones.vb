@@ -25,7 +25,7 @@ Partial Public Class Certificacion_origen_2
         Dim f_revision As String = fechaSeleccionada.ToString("yyyy-MM-dd")
 
         Dim observ_rev As String = tb_observ_revision.Text
-        Dim id_cert As Integer = FUNC1.id_dato(tb_certificaciones.Text)
+        Dim id_cert As String = FUNC1.id_dato(tb_certificaciones.Text)
         ' Validar que todos los campos necesarios están presentes y son válidos
 
         If Not IsNumeric(id_cert) Then
