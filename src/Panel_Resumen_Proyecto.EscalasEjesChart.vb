@@ -1,4 +1,4 @@
-Imports System.Windows.Forms.DataVisualization.Charting
+﻿Imports System.Windows.Forms.DataVisualization.Charting
 
 Partial Public Class Panel_Resumen_Proyecto
     Inherits System.Windows.Forms.Form
@@ -294,6 +294,8 @@ Partial Public Class Panel_Resumen_Proyecto
 
     Private Shared Sub TransformarSeriesEje(ch As Chart, axisType As AxisType, breakAt As Double, maxReal As Double)
         If ch Is Nothing Then Return
+        ' Real running total per X index of the stacked series already mapped on this axis.
+        Dim baseApilada As New Dictionary(Of Integer, Double)
         For Each s In ch.Series
             If s.ChartType = SeriesChartType.Pie OrElse s.YAxisType <> axisType Then Continue For
             For Each p In s.Points
@@ -313,7 +315,17 @@ Partial Public Class Panel_Resumen_Proyecto
                 ' From here on, Tag is the only record of the real value.
                 ' ActualizarEtiquetasValorReal reads it to label points with real numbers.
                 p.Tag = realY
-                p.YValues(0) = TransformarYEscalado(realY, breakAt, maxReal)
+                If EsTipoApilado(s.ChartType) Then
+                    ' A segment gets the height between the mapped totals below and above it, so
+                    ' the stack ends where its real total maps to.
+                    Dim idx = s.Points.IndexOf(p)
+                    Dim baseReal As Double = 0
+                    baseApilada.TryGetValue(idx, baseReal)
+                    baseApilada(idx) = baseReal + realY
+                    p.YValues(0) = TransformarYEscalado(baseReal + realY, breakAt, maxReal) - TransformarYEscalado(baseReal, breakAt, maxReal)
+                Else
+                    p.YValues(0) = TransformarYEscalado(realY, breakAt, maxReal)
+                End If
             Next
         Next
     End Sub
