@@ -84,8 +84,8 @@ Public Class End_Informe
 
     ''' <summary>
     ''' Builds the whole screen on a 10 x 10 grid. Controls are found later by Name ("tlp_informes",
-    ''' "id_end_informe", "lbx_informe", "dtp_informe", "cb_laboratorio", "tlp_trasmital",
-    ''' "dtg_desglose_informe"), so these names must not change.
+    ''' "id_end_informe", "lbx_informe", "dtp_informe", "cb_laboratorio", "gb_remesas",
+    ''' "tlp_trasmital", "dtg_desglose_informe"), so these names must not change.
     ''' </summary>
     Public Function crear_tlp_informes() As TableLayoutPanel
         'via objeto Funciones
@@ -307,8 +307,17 @@ Public Class End_Informe
         gb_desglose_button.Controls.Add(tlp_desglose_button)
 
         tlp.Controls.Add(gb_desglose_button, 3, 4)
-        tlp.SetColumnSpan(gb_desglose_button, 3)
+        tlp.SetColumnSpan(gb_desglose_button, 2)
         tlp.SetRowSpan(gb_desglose_button, 2)
+
+        ' actualizar_datos_informe fills this box with the shipments linked to the chosen report.
+        Dim gb_remesas As New GroupBox
+        gb_remesas.Name = "gb_remesas"
+        gb_remesas.Text = "Remesas vinculadas"
+        gb_remesas.Dock = DockStyle.Fill
+
+        tlp.Controls.Add(gb_remesas, 5, 3)
+        tlp.SetRowSpan(gb_remesas, 3)
 
         Dim gb_trasmital As New GroupBox
         gb_trasmital.Name = "gb_trasmital"

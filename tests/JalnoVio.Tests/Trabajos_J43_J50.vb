@@ -353,6 +353,13 @@ Public Class Trabajos_J43_J50
             If IO.File.Exists(local) Then IO.File.Delete(local)
             Clic(Buscar(Of Button)(frm, "bt_informe_visor"))
             Assert.Equal(IO.File.ReadAllText(pdf), IO.File.ReadAllText(local))
+            ' Al elegir el informe en la caja, la remesa vinculada sale como botón en la pantalla.
+            Dim remesa = Nuevo("INSERT INTO gstpr_wm_end_remesas (cod_end_remesa, id_asunto) VALUES (@p0, @p1)", "REM" & o.Nombre, o.Asunto)
+            Dim requerido = Nuevo("INSERT INTO gstpr_wm_end_requeridos (id_union, id_end) VALUES (@p0, 1)", o.Uniones(0))
+            Bd.Ejecutar("INSERT INTO gstpr_wm_end_requeridos_r_i (id_end_requerido, id_end_remesa, id_end_informe) VALUES (@p0, @p1, @p2)", requerido, remesa, idInforme)
+            Buscar(Of TextBox)(frm, "id_end_informe").Text = ""
+            Buscar(Of TextBox)(frm, "id_end_informe").Text = "(" & idInforme & ") " & cod
+            Assert.Equal("REM" & o.Nombre, Buscar(Of Button)(frm, remesa.ToString()).Text)
             frm.Close()
         End Using
         ' Trasmital: un PDF llegado por correo (cuenta del asunto) se vincula a un informe nuevo con el código y la fecha de su nombre.
