@@ -1,4 +1,4 @@
-﻿Imports System.Windows.Forms.DataVisualization.Charting
+Imports System.Windows.Forms.DataVisualization.Charting
 
 Partial Public Class Panel_Resumen_Proyecto
     Inherits System.Windows.Forms.Form
