@@ -35,9 +35,9 @@ Public Class Visor
 
     End Sub
     ''' <summary>
-    ''' Also runs each time the form gets focus, which repeats the lookup, download and display.
+    ''' Runs once when the form loads: the lookup, download and display.
     ''' </summary>
-    Private Sub Visor_Load(sender As Object, e As EventArgs) Handles MyBase.Load, MyBase.GotFocus
+    Private Sub Visor_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim a As New Object
         Me.WindowState = FormWindowState.Maximized
         a = abrir_documento_upload(_id_upload, _directory_tipo)
@@ -63,13 +63,14 @@ Public Class Visor
                     ' Only the text between the first and second dot is taken as the extension.
                     ext = archivo.Name.ToString.Split(".")(1)
                     name_file = archivo.Name.ToString.Split(".")(0)
-                    Dim fs = File.OpenWrite(Path.Combine(ruta, archivo.Name))
+                    Dim fs = File.Create(Path.Combine(ruta, archivo.Name))
                     server_email.DownloadFile(archivo.FullName, fs)
                     fs.Close()
                     Exit For
                 End If
             End If
         Next
+        server_email.Dispose()
         ' If no file matched, ext stays empty and nothing is shown. The listed non-PDF, non-image
         ' types are accepted but do nothing.
         Select Case ext

@@ -553,9 +553,13 @@ Public Class Trabajos_J86_J97
                         Assert.Contains(Todos(Of Button)(gbUa), Function(b) b.Text = "(" & cu & ") UJ90" & asunto)
 
                         ' Fases del tipo de equipo con su peso; el total se recalcula; se elimina.
+                        Dim gbFases = DirectCast(Miembro(frm, "gb_fases"), GroupBox)
+                        ' Sin tipo de equipo elegido, «actualizar» avisa y el total queda en 0.
+                        Pulsar(Buscar(Of Button)(gbFases, "bt_actualizar_fases"))
+                        Assert.True(dlg.Contiene("No hay equipo seleccionado"))
+                        Assert.Equal(0D, CDec(Buscar(Of TextBox)(gbFases, "tb_porcentaje_total").Text))
                         Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_tipos_equipos"), GroupBox)).First(Function(b) b.Text = "(" & tipo & ") TEJ90" & asunto))
                         Pulsar(Todos(Of Button)(DirectCast(Miembro(frm, "gb_fases_generales"), GroupBox)).First(Function(b) b.Text = "(" & fase & ") FJ90" & asunto))
-                        Dim gbFases = DirectCast(Miembro(frm, "gb_fases"), GroupBox)
                         Buscar(Of TextBox)(gbFases, "tb_peso_fase_nueva").Text = "25"
                         Pulsar(Buscar(Of Button)(gbFases, "bt_guardar_fases"))
                         Dim fte = Id("SELECT id_fase_tipo_equipo FROM DodoM_norravex_fases_tipo_equipo WHERE id_asunto=@p0 AND id_tipo_equipo=@p1 AND id_fase=@p2 AND f_eliminar IS NULL AND peso=0.25 AND orden=1", asunto, tipo, fase)
@@ -621,6 +625,9 @@ Public Class Trabajos_J86_J97
                 Assert.Equal("1|Ot|1", Txt("SELECT CONCAT(indice,'|',ot_tnp,'|',id_ot_t_estado) FROM DodoM_ots WHERE id_ot=@p0", ot))
                 ' El cuadro queda con la OT creada y el botón de orden con su último índice; se abre.
                 Dim btOrden = Buscar(Of Button)(frm, "bt_orden")
+                Assert.Equal("(" & ot & ") 1", btOrden.Text)
+                ' Un código a medio escribir, que no es de ninguna OT viva, deja el botón como estaba.
+                Buscar(Of TextBox)(frm, "tb_ot").Text = "(" & ot & ") OT-"
                 Assert.Equal("(" & ot & ") 1", btOrden.Text)
                 ' La consulta que modificar_tag_orden_ot deja en el botón lista los índices de la OT.
                 Dim fn As New Funciones(asunto.ToString(), Usuario, "1")
@@ -833,6 +840,16 @@ Public Class Trabajos_J86_J97
                         Ctl(Of NumericUpDown)(frm, "nud_n").Value = 4
                         Ctl(Of Button)(frm, "bt_guardar").PerformClick()
                         Assert.Equal("2|4", Txt("SELECT GROUP_CONCAT(CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0)))) FROM DodoM_partes_horas_datos WHERE cod_empleado=@p0 AND f_eliminar IS NULL", eva))
+
+                        ' Copiar una línea con otro tipo de hora: id_tipo_hora es parte del nombre id_tipo_hora_cliente.
+                        Dim fc As New Funciones(p.Asunto, Usuario, "1")
+                        Dim otra As New DataTable
+                        otra.Columns.Add("id_tipo_hora")
+                        otra.Rows.Add(2)
+                        Dim linea = fc.duplicar_registro_tabla(otra, "DodoM_partes_horas_datos", "id_parte_datos", Id("SELECT id_parte_datos FROM DodoM_partes_horas_datos WHERE id_parte=@p0 AND f_eliminar IS NULL", parte))
+                        Assert.Equal("2|6", Txt("SELECT CONCAT(id_tipo_hora,'|',CAST(hr AS DECIMAL(10,0))) FROM DodoM_partes_horas_datos WHERE id_parte_datos=@p0", linea))
+                        ' Un valor de hora (time) o de marca de tiempo (timestamp) conserva la hora del día.
+                        Assert.Equal("'10:30:00'|'2025-06-09 10:30:00'", fc.convertir_dato("10:30:00", "time") & "|" & fc.convertir_dato("2025-06-09 10:30:00", "timestamp"))
                     Finally
                         frm.Close()
                     End Try
