@@ -275,21 +275,22 @@ salida:
                                    "' and TABLE_NAME='DodoM_ImportarExcel_ficheros_desglose'", "auto_increment")) - 1
 
 
-                    ' One row is inserted per cell, with a separate insert_tabla call each. For
-                    ' example, 10 rows by 3 columns gives 30 inserts. linea_excel stores the sheet
-                    ' row number i.
+                    ' One row is inserted per cell of a configured column, with a separate
+                    ' insert_tabla call each. For example, 10 rows by 3 columns gives 30 inserts.
+                    ' linea_excel stores the sheet row number i.
                     For i As Integer = primera_fila To ultima_fila
                         cod_columna_excel = i
                         For j As Integer = col_primera To col_ultima
+                            ' A column whose title matches no cod_campo_excel keeps -1 and its
+                            ' cells are not stored.
+                            id_campo_excel = -1
                             For Each hsh_columns As Hashtable In arr_columns
-                                ' When no cod_campo_excel matches the title cell, id_campo_excel
-                                ' keeps the value from the previous column, or -1 for the first
-                                ' one.
                                 If hsh_columns.Item("cod_campo_excel").ToString = ExcelSheet.Cells(fila_titulos, j).value Then
                                     id_campo_excel = hsh_columns.Item("id_campo_excel")
                                     Exit For
                                 End If
                             Next
+                            If id_campo_excel = -1 Then Continue For
 
                             excel_value = ExcelSheet.Cells(i, j).value
 

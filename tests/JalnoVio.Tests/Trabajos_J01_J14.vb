@@ -557,7 +557,7 @@ Public Class Trabajos_J01_J14
         Dim asunto = CrearAsunto(cod, "J07")
         Dim tipo = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_tiposFicheros (cod_tipo_fichero_subir, nombre, formato_fecha, orden) VALUES (@p0, @p1, 'dd/MM/yyyy', '1') RETURNING id_tipo_fichero_subir", "Soldadores J07 " & asunto, "SOLD_J07_" & asunto))
         Dim pestana = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos', 'A', 'B', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
-        Dim pestana2 = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos2', 'A', 'B', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
+        Dim pestana2 = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_pestanas (id_tipo_fichero_subir, nombre_pestana, primera_columna, ultima_columna, fila_titulos, primera_fila, is_importable) VALUES (@p0, 'Datos2', 'A', 'C', 1, 2, 1) RETURNING id_tipo_fichero_pestana", tipo))
         Dim campos As New Dictionary(Of String, Integer)
         For Each c In {"Soldador", "Sello"}
             campos(c) = CInt(Bd.Escalar("INSERT INTO DodoM_ImportarExcel_ficheros_campos (cod_campo_excel, type, id_tipo_fichero_subir) VALUES (@p0, 'texto', @p1) RETURNING id_campo_excel", c, tipo))
@@ -569,6 +569,8 @@ Public Class Trabajos_J01_J14
         dt.Rows.Add("Ana Ruiz", "S-01") : dt.Rows.Add("Luis Gil", "S-02")
         Dim ds As New DataSet()
         ds.Tables.Add(dt.Copy()) : dt.TableName = "Datos2" : ds.Tables.Add(dt)
+        ' Datos2 tiene en medio una columna «Notas» que el tipo no configura: no se importa.
+        dt.Columns.Add("Notas", GetType(String), "'nota'").SetOrdinal(1)
         Assert.True(ExcelOpenXmlExport.ExportarDataSet(ds, libro))
         Using ui As New Ui()
             Dim shell = ui.Entrar(CorreoDemo, ClaveDemo)
