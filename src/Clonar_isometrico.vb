@@ -142,8 +142,8 @@ Public Class Clonar_isometrico
     ''' <summary>
     ''' Builds the grid of the drawing's active joints. The characteristics join filters f_eliminar
     ''' in its ON clause, so a joint without active characteristics still appears, with DBNull in
-    ''' the id_ columns. If a joint has several active characteristics rows, it appears once per
-    ''' row. The id_ aliases are the names the clone reads back, so renaming them breaks cloning.
+    ''' the id_ columns. If a joint has several active characteristics rows, it appears once, with
+    ''' the latest. The id_ aliases are the names the clone reads back, so renaming them breaks cloning.
     ''' </summary>
     Public Function crear_datagridview_origen(id_isometrico As Integer) As DataGridView
         Dim fn As New Funciones(_asunto, _auth_id, _id_cliente)
@@ -180,6 +180,7 @@ u.cod_union
 
 FROM gstpr_wm_uniones as u
 LEFT JOIN gstpr_wm_datos_caracteristicas_union_generales as g on g.id_union=u.id_union and g.f_eliminar IS NULL 
+and g.id_datos_caracteristicas_union = (SELECT MAX(g0.id_datos_caracteristicas_union) FROM gstpr_wm_datos_caracteristicas_union_generales as g0 WHERE g0.id_union=u.id_union and g0.f_eliminar IS NULL)
 LEFT JOIN gstpr_iso_diametros as d on d.id_diametro=g.diametro
 LEFT JOIN gstpr_iso_tipo_union as t on t.id_tipo_union=g.tipo_union
 LEFT JOIN gstpr_wm_ubicacion as z on z.id_ubicacion=g.zona_trabajo
@@ -351,9 +352,9 @@ AND id_isometrico = " & n_isometrico_d & ";")
             'actualizar tabla destino
 
             Dim consul As New DataTable()
-            ' This re-reads the destination joints to map each cod_union to its new id_union.
-            ' Unlike the emptiness check, it does not filter on f_eliminar, so deleted joints in
-            ' the destination are matched too.
+            ' This re-reads the destination joints. Each new joint takes the characteristics of
+            ' the source row at its own position in lista_ids_union, so deleted joints in the
+            ' destination, which are not in that list, get none.
             consul = fn.Consulta_datatable("SELECT id_union, cod_union, id_isometrico FROM gstpr_wm_uniones 
 WHERE id_isometrico = " & n_isometrico_d & ";")
 
@@ -361,10 +362,9 @@ WHERE id_isometrico = " & n_isometrico_d & ";")
 
             For Each r4 In consul.Rows
                 For Each r2 In dt_tabla_origen.Rows
-                    ' Joints are matched only by cod_union. If two source rows share a code, two
-                    ' destination joints get that code and each matches both rows, so 2 rows
-                    ' become 4 characteristic inserts.
-                    If r4("cod_union") = r2("cod_union") Then
+                    ' Joints are matched by position, not by cod_union, so two source rows that
+                    ' share a code still give one characteristic insert each.
+                    If lista_ids_union.IndexOf(r4("id_union").ToString) = dt_tabla_origen.Rows.IndexOf(r2) Then
                         Dim hsh_union_c = New Hashtable
                         hsh_union_c.Add("id_union", r4("id_union"))
                         ' Missing source values are passed as the text "Null", not as DBNull.

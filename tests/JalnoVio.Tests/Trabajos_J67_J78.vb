@@ -763,6 +763,9 @@ Public Class Trabajos_J67_J78
         ' E: su única unión, W02, está anulada.
         Dim isoE = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-E-" & o.Asunto, o.ContratoUnidad)
         Bd.Ejecutar("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_anular) VALUES (@p0, 'W02', NOW())", isoE)
+        ' El origen tiene otra U2, y U1 una segunda fila de características activa.
+        Dim otraU2 = Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", o.Iso, "U2")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, cod_especificacion) SELECT id_union, id_isometrico, 1, @p1 FROM gstpr_wm_uniones WHERE id_union IN (@p0, @p2)", otraU2, o.Asunto, o.Uniones(0))
         Using dlg As New Dialogos()
             Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
             frm.Show()
@@ -778,17 +781,17 @@ Public Class Trabajos_J67_J78
                 Assert.Equal(0, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 tbOrigen.Text = "(" & o.Iso & ")"
                 Intro(tbOrigen)
-                Assert.Equal(2, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                Assert.Equal(3, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_destino"), "tb_iso").Text = "(" & destino & ")"
                 Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
                 Esperar(Function() dlg.Contiene("Proceso realizado"))
-                Assert.Equal("U1,U2", Txt("SELECT GROUP_CONCAT(cod_union ORDER BY cod_union) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
-                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union=u.id_union AND g.f_eliminar IS NULL " &
+                Assert.Equal("U1,U2,U2", Txt("SELECT GROUP_CONCAT(cod_union ORDER BY cod_union) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+                Assert.Equal(3, Id("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union=u.id_union AND g.f_eliminar IS NULL " &
                                   "JOIN gstpr_wm_datos_estados_union e ON e.id_union=u.id_union WHERE u.id_isometrico=@p0 AND g.tipo_union=1 AND g.cod_especificacion=@p1", destino, o.Asunto))
                 ' Un destino que ya tiene uniones se rechaza.
                 Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
                 Esperar(Function() dlg.Contiene("El isometrico de destino no puede tener uniones"))
-                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+                Assert.Equal(3, Id("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
             Finally
                 frm.Close()
             End Try
