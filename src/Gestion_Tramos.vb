@@ -173,8 +173,9 @@ WHERE i.f_eliminar IS NULL AND i.id_isometrico = " & id_isometrico_ & ";", "cod_
                 repetido = 0
                 Exit Sub
             End If
+            ' The list's selection can change to none (SelectedItem Nothing); that builds nothing.
+            If lbx.SelectedItem Is Nothing Then Exit Sub
             Dim id_isometrico As Integer = -1
-            ' SelectedItem must not be Nothing when focus leaves the list, or ToString throws.
             id_isometrico = (fx.id_dato(lbx.SelectedItem.ToString))
             repetido += 1
             crear_tlp_formulario(id_isometrico)
