@@ -198,7 +198,7 @@ Public Class GestorDocumental
             End If
 
             client.ChangeDirectory(ruta_destino)
-            Using fs As New FileStream(archivo, FileMode.Open)
+            Using fs As New FileStream(archivo, FileMode.Open, FileAccess.Read)
                 client.BufferSize = 4 * 1024 ' bypass Payload error large files
                 client.UploadFile(fs, id_upload.ToString & "." & extension, CType(Nothing, Action(Of ULong)))
             End Using

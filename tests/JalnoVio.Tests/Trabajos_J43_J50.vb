@@ -345,7 +345,11 @@ Public Class Trabajos_J43_J50
         Using d As New Dialogos()
             Dim frm = AbrirForm(New End_Informe With {._asunto = o.Asunto, ._auth_id = Auth, ._id_cliente = "0", .texto_informe = "(" & idInforme & ") " & cod})
             Dim tipo = Buscar(Of Button)(frm, "bt_informe_pdf").Tag
-            Dim idUpload = New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", idInforme}}, 1)
+            Dim idUpload As Integer
+            ' El PDF sigue abierto en un visor (solo lectura) y la subida se hace igual.
+            Using visor = IO.File.OpenRead(pdf)
+                idUpload = New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", idInforme}}, 1)
+            End Using
             Assert.Equal(CLng(idUpload), Bd.Escalar("SELECT id_upload FROM wm_uploads_informes_laboratorio WHERE id_end_informe=@p0", idInforme))
             ' Si la tabla del tipo rechaza la fila, la subida no se da por buena.
             Assert.ThrowsAny(Of Exception)(Function() New GestorDocumental(o.Asunto.ToString(), Auth, "0", tipo).subir_documento_archivo(pdf, New Hashtable From {{"id_end_informe", "x"}}, 1))
