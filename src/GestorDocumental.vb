@@ -336,9 +336,9 @@ Public Class GestorDocumental
                             valor = literal_texto_sql(valor)
                         'fechas
                         Case "timestamp"
-                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
+                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd HH:mm:ss") & "'"
                         Case "time"
-                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
+                            valor = "'" & CDate(valor).ToString("HH:mm:ss") & "'"
                         Case "date"
                             valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
                         Case "datetime"
