@@ -657,6 +657,7 @@ Public Class GestorDocumental
             client.Disconnect()
         End Using
         ' Unir PDFs
+        Crear_directorio("C:\Gestor_Documental\Descargas\")
         Using fs As New FileStream(ruta_local, FileMode.Create)
             Using doc As New iTextSharp.text.Document()
                 Using pdfCopy As New iTextSharp.text.pdf.PdfCopy(doc, fs)
