@@ -110,13 +110,16 @@ Public Class Visor
     End Function
     Private Sub Visor_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         ' Deletes every file directly in the folder, not only those this form downloaded.
-        ' Subfolders are left alone.
+        ' Subfolders are left alone, and so is a file still open in another application.
         Dim directory As New System.IO.DirectoryInfo("C:\Gestor_Documental\Descargas\")
         Dim file As System.IO.FileInfo() = directory.GetFiles()
         Dim x As System.IO.FileInfo
 
         For Each x In file
-            x.Delete()
+            Try
+                x.Delete()
+            Catch ex As IOException
+            End Try
         Next
 
         Me.Controls.Clear()
