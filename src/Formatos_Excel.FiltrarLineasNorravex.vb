@@ -20,7 +20,7 @@ Partial Public Class Formatos_Excel
 
         Dim ruta_plantilla As String = "C:\Solvirel_dodom\Control_Calidad\Circuitos\LISTA_DE_LINEAS.xlsx"
         Dim hoja_plantilla As String = "HD-A-0200.02"
-        Dim ruta_descargas As String = "lineas_circuito_"
+        Dim ruta_descargas As String = "C:\Gestor_Documental\Descargas\lineas_circuito_"
         Dim nombre_documento As String = ""
 
         'Crea objeto de Excel
@@ -76,7 +76,8 @@ Partial Public Class Formatos_Excel
         worksheet1.PageSetup.Orientation = XlPageOrientation.xlLandscape
         worksheet1.PageSetup.PaperSize = XlPaperSize.xlPaperA4
 
-        Dim exportFileNamePDF As String = ruta_descargas & ".pdf"
+        Dim exportFileNamePDF As String = ruta_descargas & linea & ".pdf"
+        System.IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
 
 
         If Not (workbookl Is Nothing) Then
