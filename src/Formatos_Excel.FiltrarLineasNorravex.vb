@@ -144,6 +144,7 @@ Partial Public Class Formatos_Excel
             End If
 
             ' Exports only this sheet, and rows hidden by the filter are left out of the PDF.
+            System.IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
             hojaCalculos.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, ruta_descargas)
 
             ' Returns only the file name, while the PDF itself is written under the downloads
