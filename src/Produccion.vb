@@ -2006,7 +2006,7 @@ Public Class Produccion
         bt_fabricar.BackgroundImageLayout = ImageLayout.Zoom
         bt_fabricar.TextImageRelation = TextImageRelation.ImageAboveText
         bt_fabricar.Font = New Font("Tahoma", 12, FontStyle.Bold)
-        AddHandler bt_fabricar.Click, AddressOf guardar_soldador_en_union
+        AddHandler bt_fabricar.Click, AddressOf bt_fabricar_Click
         'añadimos el texto al tooltip
         toolTip1.SetToolTip(bt_fabricar, "Genera la fabricación completa de la orden de fabricación seleccionada")
         tablero.Controls.Add(bt_fabricar, 5, 0)
