@@ -2467,7 +2467,11 @@ Public Class Produccion
         Next
         ' The busy-worker rule of actualizar_resumen applies here too. On a joint-type click,
         ' crear_tlp_uniones runs before this handler.
-        BackgroundWorker_uniones.RunWorkerAsync(cod_button)
+        If BackgroundWorker_uniones.IsBusy Then
+            resumen_pendiente = True
+        Else
+            BackgroundWorker_uniones.RunWorkerAsync(cod_button)
+        End If
     End Sub
 
     '************ Area de funciones de Orden de fabricacion************
