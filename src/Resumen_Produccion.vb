@@ -372,7 +372,7 @@ WHERE cu.id_contrato_cliente IN (SELECT id_contrato_cliente FROM DodoM_contrato_
 	, LPAD( fe.orden, 2, '0' ) AS orden 
 	, COUNT( a.id_fase_aplicada ) over w AS cuenta_unidad 
 	FROM DodoM_norravex_avances_equipos as a
-	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL 
+	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL AND fa.f_anular IS NULL 
 	LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo and fe.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_fases as f on f.id_fase=fe.id_fase and f.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_unidad_equipo as ue on ue.id_unidad_equipo=fa.id_unidad_equipo AND ue.f_eliminar IS NULL
@@ -438,7 +438,7 @@ SELECT
 	, LPAD( fe.orden, 2, '0' ) AS orden 
 	, COUNT( a.id_fase_aplicada ) over w AS cuenta_unidad 
 	FROM DodoM_norravex_avances_equipos as a
-	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL
+	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL AND fa.f_anular IS NULL
 	LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo and fe.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_fases as f on f.id_fase=fe.id_fase and f.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_unidad_equipo as ue on ue.id_unidad_equipo=fa.id_unidad_equipo AND ue.f_eliminar IS NULL
@@ -478,7 +478,7 @@ fa.id_unidad_equipo
 	, LPAD( fe.orden, 2, '0' ) AS orden 
 	, COUNT( a.id_fase_aplicada ) over w AS cuenta_unidad 
 	FROM DodoM_norravex_avances_equipos as a
-	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL
+	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL AND fa.f_anular IS NULL
 	LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo and fe.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_fases as f on f.id_fase=fe.id_fase and f.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_unidad_equipo as ue on ue.id_unidad_equipo=fa.id_unidad_equipo AND ue.f_eliminar IS NULL
@@ -575,7 +575,7 @@ fa.id_unidad_equipo
 	, COUNT( f.cod_fase ) over w AS cuenta_fase 	
 		
 	FROM DodoM_norravex_avances_equipos as a
-	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL AND a.f_anular IS NULL 
+	LEFT JOIN DodoM_norravex_fases_aplicadas as fa on fa.id_fase_aplicada=a.id_fase_aplicada and fa.f_eliminar IS NULL AND fa.f_anular IS NULL 
 	LEFT JOIN DodoM_norravex_fases_tipo_equipo as fe on fe.id_fase_tipo_equipo=fa.id_fase_tipo_equipo and fe.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_fases as f on f.id_fase=fe.id_fase and f.f_eliminar IS NULL
 	LEFT JOIN DodoM_norravex_unidad_equipo as ue on ue.id_unidad_equipo=fa.id_unidad_equipo AND ue.f_eliminar IS NULL

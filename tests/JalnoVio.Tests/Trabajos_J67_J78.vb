@@ -411,6 +411,11 @@ Public Class Trabajos_J67_J78
         Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 100, NOW())", aplicada)
         Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT" & o.Asunto, 1, o.Asunto, "Ot")
         Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", ot, ue)
+        ' Otro equipo de la unidad, en otra Ot, con su fase aplicada anulada (y su avance vivo): no cuenta en ningún recuento.
+        Dim ue2 = Nuevo("DodoM_norravex_unidad_equipo", "id_contrato_unidad, id_equipo", o.ContratoUnidad, Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "COLB" & o.Asunto, 1, 1))
+        Dim anulada = Nuevo("DodoM_norravex_fases_aplicadas", "id_unidad_equipo, id_fase_tipo_equipo, f_anular", ue2, faseTipo, Now)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 0, NOW())", anulada)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT2" & o.Asunto, 1, o.Asunto, "Ot"), ue2)
         ' Horas picadas en un subasunto del asunto: 7,5 de un puesto indirecto y 3,25 de un empleado sin puesto.
         Dim subasunto = Nuevo("subasuntos", "subasunto, id_asunto", "SA" & o.Asunto, o.Asunto)
         Dim puestoI = Nuevo("fr_puestos", "d_i", "I")
@@ -439,6 +444,8 @@ Public Class Trabajos_J67_J78
         Dim libro = xl.Workbooks.Open(salida)
         Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Worksheets("RESUMEN")
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 5).Value))
+        Assert.Equal("'1/1", Convert.ToString(hoja.Cells(8, 5).Value))
+        Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 6).Value))
         ' MOD (directas) en la columna 13 y MOI (indirectas) en la 18, filas 200 y 204.
         For Each fila In {200, 204}
             Assert.Equal(3.25D, Convert.ToDecimal(hoja.Cells(fila, 13).Value))
