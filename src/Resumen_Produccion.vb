@@ -711,8 +711,8 @@ FROM (
 
 SELECT 
 sum(h.horas) as horas
-, IF(e.id_ot_tnp_t_estado = 3, (h.horas * a.avance/100), 0) as horas_ejecutadas_y_aceptadas
-, sum(h.horas) - IF(e.id_ot_tnp_t_estado = 3, (h.horas * a.avance/100), 0) as horas_ejecutadas_pendientes_de_aceptar
+, sum(IF(e.id_ot_tnp_t_estado = 3, (h.horas * a.avance/100), 0)) as horas_ejecutadas_y_aceptadas
+, sum(h.horas) - sum(IF(e.id_ot_tnp_t_estado = 3, (h.horas * a.avance/100), 0)) as horas_ejecutadas_pendientes_de_aceptar
 
 FROM DodoM_ots_tnps_valoracion_revision as r
 

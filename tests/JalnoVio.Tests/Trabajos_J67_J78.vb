@@ -416,6 +416,10 @@ Public Class Trabajos_J67_J78
         Dim anulada = Nuevo("DodoM_norravex_fases_aplicadas", "id_unidad_equipo, id_fase_tipo_equipo, f_anular", ue2, faseTipo, Now)
         Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 0, NOW())", anulada)
         Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT2" & o.Asunto, 1, o.Asunto, "Ot"), ue2)
+        ' Una Tnp de la Ot en su última revisión, aceptada (estado 3), con dos filas de horas: 40 + 20 al 100 %.
+        Dim rev = Nuevo("DodoM_ots_tnps_valoracion_revision", "id_tnp, num_rev", Nuevo("DodoM_ots_tnps", "id_ot, numero_tnp", ot, 1), 0)
+        Bd.Ejecutar("INSERT INTO DodoM_ots_tnps_valoracion_revision_estados (id_tnp_valoracion_revision, id_ot_tnp_t_estado) VALUES (@p0, 3)", rev)
+        Bd.Ejecutar("INSERT INTO DodoM_temporal_horas_tnps (id_tnp_valoracion_revision, horas) VALUES (@p0, 40), (@p0, 20)", rev)
         ' Horas picadas en un subasunto del asunto: 7,5 de un puesto indirecto y 3,25 de un empleado sin puesto.
         Dim subasunto = Nuevo("subasuntos", "subasunto, id_asunto", "SA" & o.Asunto, o.Asunto)
         Dim puestoI = Nuevo("fr_puestos", "d_i", "I")
@@ -446,6 +450,8 @@ Public Class Trabajos_J67_J78
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 5).Value))
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(8, 5).Value))
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 6).Value))
+        Assert.Equal(60D, Convert.ToDecimal(hoja.Cells(208, 13).Value))
+        Assert.Equal(0D, Convert.ToDecimal(hoja.Cells(210, 13).Value))
         ' MOD (directas) en la columna 13 y MOI (indirectas) en la 18, filas 200 y 204.
         For Each fila In {200, 204}
             Assert.Equal(3.25D, Convert.ToDecimal(hoja.Cells(fila, 13).Value))
