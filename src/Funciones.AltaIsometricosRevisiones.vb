@@ -89,6 +89,7 @@ WHERE u.f_eliminar IS NULL AND u.id_cuenta_mail_solvirel = " & id_cuenta_mail & 
             End If
 
         Next
+        If list_insert_isometricos.Count = 0 Then Return -1
 
         ' The new ids are read as the half-open range between the table's auto_increment before
         ' and after the batch insert. For example, 120 before and 125 after gives ids 120 to 124.

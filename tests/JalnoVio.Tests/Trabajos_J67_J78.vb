@@ -878,6 +878,10 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
                 Assert.Equal(upRev3, Id("SELECT u.id_upload FROM gstpr_wm_revision_isometrico r JOIN wm_uploads_revision_isometrico u ON u.id_revision=r.id_revision WHERE r.f_eliminar IS NULL AND r.revision='1' AND r.id_isometrico=@p0", isoS))
                 frm.Close()
+                ' Un plano ya registrado, marcado solo como nuevo: no se da de alta otra vez.
+                Dim f As New Funciones(o.Asunto.ToString(), Usuario, "1")
+                Assert.Equal(-1, f.crear_nuevo_isometrico_multiple(New List(Of Hashtable) From {New Hashtable From {{"cod_isometrico", o.CodIso}, {"id_hash_file", hRev}}}))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_isometrico=@p1", o.Asunto, o.CodIso))
             Finally
                 gi.Close()
             End Try
