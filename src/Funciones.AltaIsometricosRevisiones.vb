@@ -91,15 +91,12 @@ WHERE u.f_eliminar IS NULL AND u.id_cuenta_mail_solvirel = " & id_cuenta_mail & 
         Next
         If list_insert_isometricos.Count = 0 Then Return -1
 
-        ' The new ids are read as the half-open range between the table's auto_increment before
-        ' and after the batch insert. For example, 120 before and 125 after gives ids 120 to 124.
-        ' This matches the inserted rows only while nothing else inserts into this table between
-        ' the two reads.
-        Dim primer_id_isometrico_nuevo As Integer = Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='" & n_tabla & "'", "auto_increment")
+        ' The new ids are read as the half-open range from the first id of the batch insert (its
+        ' LAST_INSERT_ID, -1 when it fails) over as many rows as were inserted, as the rows of one
+        ' multi-row insert take consecutive ids. For example, 120 and 5 rows gives ids 120 to 124.
+        Dim primer_id_isometrico_nuevo As Integer = insert_multiple_tabla(list_insert_isometricos, n_tabla)
 
-        insert_multiple_tabla(list_insert_isometricos, n_tabla)
-
-        Dim ultimo_id_isometrico_nuevo As Integer = Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='" & n_tabla & "'", "auto_increment")
+        Dim ultimo_id_isometrico_nuevo As Integer = If(primer_id_isometrico_nuevo = -1, -1, primer_id_isometrico_nuevo + list_insert_isometricos.Count)
 
         Dim list_id_isometricos_nuevos As New List(Of String)
         For i As Integer = primer_id_isometrico_nuevo To ultimo_id_isometrico_nuevo - 1
