@@ -410,9 +410,8 @@ AND id_contrato_unidad = " & id_contrato_unidad & " AND id_equipo = " & id_equip
                 arr_update_valores.Clear()
             Next
 
-            sql = "INSERT IGNORE INTO " & tabla & " (" & campos_update & ") VALUES " & String.Join(",", arr_union_valores) & " ON DUPLICATE KEY UPDATE " & duplicate_update & ";"
-            ejecutar_update(sql)
-            chosen_id = Consulta_string("select auto_increment from information_schema.tables where TABLE_SCHEMA='intranet' and TABLE_NAME='" & tabla & "'", "auto_increment") - 1
+            sql = "INSERT IGNORE INTO " & tabla & " (" & campos_update & ") VALUES " & String.Join(",", arr_union_valores) & " ON DUPLICATE KEY UPDATE `" & campo_id & "` = LAST_INSERT_ID(`" & campo_id & "`), " & duplicate_update & ";"
+            chosen_id = ejecutar_insert(sql)
 
         Catch ex As Exception
             MsgBox("Excepcion: " & ex.Message)

@@ -882,6 +882,8 @@ Public Class Trabajos_J67_J78
                 Dim f As New Funciones(o.Asunto.ToString(), Usuario, "1")
                 Assert.Equal(-1, f.crear_nuevo_isometrico_multiple(New List(Of Hashtable) From {New Hashtable From {{"cod_isometrico", o.CodIso}, {"id_hash_file", hRev}}}))
                 Assert.Equal(1, Id("SELECT COUNT(*) FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_isometrico=@p1", o.Asunto, o.CodIso))
+                ' Una revisión que solo se actualiza da su propio id.
+                Assert.Equal(rev, f.update_multiple_tabla(New List(Of Hashtable) From {New Hashtable From {{"id_revision", rev}, {"revision", "1"}}}, "gstpr_wm_revision_isometrico", "id_revision", Nothing))
             Finally
                 gi.Close()
             End Try
