@@ -551,6 +551,7 @@ Public Class Trabajos_J67_J78
         Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
         ' Una descarga anterior más larga con el mismo nombre: la nueva la sustituye entera.
+        IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
         IO.File.WriteAllText(descargadoTrameado, New String("x"c, 500))
         ' D2, otro isométrico en revisión 0 con su plano.
         Dim iso2 = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "D2-" & o.Asunto, o.ContratoUnidad)
