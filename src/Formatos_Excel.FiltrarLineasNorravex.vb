@@ -20,7 +20,7 @@ Partial Public Class Formatos_Excel
 
         Dim ruta_plantilla As String = "C:\Solvirel_dodom\Control_Calidad\Circuitos\LISTA_DE_LINEAS.xlsx"
         Dim hoja_plantilla As String = "HD-A-0200.02"
-        Dim ruta_descargas As String = "lineas_circuito_"
+        Dim ruta_descargas As String = "C:\Gestor_Documental\Descargas\lineas_circuito_"
         Dim nombre_documento As String = ""
 
         'Crea objeto de Excel
@@ -76,7 +76,8 @@ Partial Public Class Formatos_Excel
         worksheet1.PageSetup.Orientation = XlPageOrientation.xlLandscape
         worksheet1.PageSetup.PaperSize = XlPaperSize.xlPaperA4
 
-        Dim exportFileNamePDF As String = ruta_descargas & ".pdf"
+        Dim exportFileNamePDF As String = ruta_descargas & linea & ".pdf"
+        System.IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
 
 
         If Not (workbookl Is Nothing) Then
@@ -143,6 +144,7 @@ Partial Public Class Formatos_Excel
             End If
 
             ' Exports only this sheet, and rows hidden by the filter are left out of the PDF.
+            System.IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
             hojaCalculos.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, ruta_descargas)
 
             ' Returns only the file name, while the PDF itself is written under the downloads

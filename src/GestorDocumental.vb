@@ -198,7 +198,7 @@ Public Class GestorDocumental
             End If
 
             client.ChangeDirectory(ruta_destino)
-            Using fs As New FileStream(archivo, FileMode.Open)
+            Using fs As New FileStream(archivo, FileMode.Open, FileAccess.Read)
                 client.BufferSize = 4 * 1024 ' bypass Payload error large files
                 client.UploadFile(fs, id_upload.ToString & "." & extension, CType(Nothing, Action(Of ULong)))
             End Using
@@ -336,9 +336,9 @@ Public Class GestorDocumental
                             valor = literal_texto_sql(valor)
                         'fechas
                         Case "timestamp"
-                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
+                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd HH:mm:ss") & "'"
                         Case "time"
-                            valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
+                            valor = "'" & CDate(valor).ToString("HH:mm:ss") & "'"
                         Case "date"
                             valor = "'" & CDate(valor).ToString("yyyy-MM-dd") & "'"
                         Case "datetime"
@@ -657,6 +657,7 @@ Public Class GestorDocumental
             client.Disconnect()
         End Using
         ' Unir PDFs
+        Crear_directorio("C:\Gestor_Documental\Descargas\")
         Using fs As New FileStream(ruta_local, FileMode.Create)
             Using doc As New iTextSharp.text.Document()
                 Using pdfCopy As New iTextSharp.text.pdf.PdfCopy(doc, fs)

@@ -411,6 +411,15 @@ Public Class Trabajos_J67_J78
         Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 100, NOW())", aplicada)
         Dim ot = Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT" & o.Asunto, 1, o.Asunto, "Ot")
         Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", ot, ue)
+        ' Otro equipo de la unidad, en otra Ot, con su fase aplicada anulada (y su avance vivo): no cuenta en ningún recuento.
+        Dim ue2 = Nuevo("DodoM_norravex_unidad_equipo", "id_contrato_unidad, id_equipo", o.ContratoUnidad, Nuevo("DodoM_norravex_equipos", "cod_equipo, id_tipo_equipo, id_cliente", "COLB" & o.Asunto, 1, 1))
+        Dim anulada = Nuevo("DodoM_norravex_fases_aplicadas", "id_unidad_equipo, id_fase_tipo_equipo, f_anular", ue2, faseTipo, Now)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_avances_equipos (id_fase_aplicada, avance, f_avance) VALUES (@p0, 0, NOW())", anulada)
+        Bd.Ejecutar("INSERT INTO DodoM_norravex_equipos_ots_produccion (id_ot, id_unidad_equipo) VALUES (@p0, @p1)", Nuevo("DodoM_ots", "cod_ot, indice, id_asunto, ot_tnp", "OT2" & o.Asunto, 1, o.Asunto, "Ot"), ue2)
+        ' Una Tnp de la Ot en su última revisión, aceptada (estado 3), con dos filas de horas: 40 + 20 al 100 %.
+        Dim rev = Nuevo("DodoM_ots_tnps_valoracion_revision", "id_tnp, num_rev", Nuevo("DodoM_ots_tnps", "id_ot, numero_tnp", ot, 1), 0)
+        Bd.Ejecutar("INSERT INTO DodoM_ots_tnps_valoracion_revision_estados (id_tnp_valoracion_revision, id_ot_tnp_t_estado) VALUES (@p0, 3)", rev)
+        Bd.Ejecutar("INSERT INTO DodoM_temporal_horas_tnps (id_tnp_valoracion_revision, horas) VALUES (@p0, 40), (@p0, 20)", rev)
         ' Horas picadas en un subasunto del asunto: 7,5 de un puesto indirecto y 3,25 de un empleado sin puesto.
         Dim subasunto = Nuevo("subasuntos", "subasunto, id_asunto", "SA" & o.Asunto, o.Asunto)
         Dim puestoI = Nuevo("fr_puestos", "d_i", "I")
@@ -439,6 +448,10 @@ Public Class Trabajos_J67_J78
         Dim libro = xl.Workbooks.Open(salida)
         Dim hoja As Microsoft.Office.Interop.Excel.Worksheet = libro.Worksheets("RESUMEN")
         Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 5).Value))
+        Assert.Equal("'1/1", Convert.ToString(hoja.Cells(8, 5).Value))
+        Assert.Equal("'1/1", Convert.ToString(hoja.Cells(4, 6).Value))
+        Assert.Equal(60D, Convert.ToDecimal(hoja.Cells(208, 13).Value))
+        Assert.Equal(0D, Convert.ToDecimal(hoja.Cells(210, 13).Value))
         ' MOD (directas) en la columna 13 y MOI (indirectas) en la 18, filas 200 y 204.
         For Each fila In {200, 204}
             Assert.Equal(3.25D, Convert.ToDecimal(hoja.Cells(fila, 13).Value))
@@ -538,6 +551,7 @@ Public Class Trabajos_J67_J78
         Dim descargadoTrameado = IO.Path.Combine("C:\Gestor_Documental\Descargas\", idTrameado & ".pdf")
         If IO.File.Exists(descargado) Then IO.File.Delete(descargado)
         ' Una descarga anterior más larga con el mismo nombre: la nueva la sustituye entera.
+        IO.Directory.CreateDirectory("C:\Gestor_Documental\Descargas\")
         IO.File.WriteAllText(descargadoTrameado, New String("x"c, 500))
         ' D2, otro isométrico en revisión 0 con su plano.
         Dim iso2 = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "D2-" & o.Asunto, o.ContratoUnidad)
@@ -763,6 +777,9 @@ Public Class Trabajos_J67_J78
         ' E: su única unión, W02, está anulada.
         Dim isoE = Nuevo("gstpr_wm_isometricos", "id_asunto, cod_isometrico, id_contrato_unidad", o.Asunto, "ISO-E-" & o.Asunto, o.ContratoUnidad)
         Bd.Ejecutar("INSERT INTO gstpr_wm_uniones (id_isometrico, cod_union, f_anular) VALUES (@p0, 'W02', NOW())", isoE)
+        ' El origen tiene otra U2, y U1 una segunda fila de características activa.
+        Dim otraU2 = Nuevo("gstpr_wm_uniones", "id_isometrico, cod_union", o.Iso, "U2")
+        Bd.Ejecutar("INSERT INTO gstpr_wm_datos_caracteristicas_union_generales (id_union, id_isometrico, tipo_union, cod_especificacion) SELECT id_union, id_isometrico, 1, @p1 FROM gstpr_wm_uniones WHERE id_union IN (@p0, @p2)", otraU2, o.Asunto, o.Uniones(0))
         Using dlg As New Dialogos()
             Dim frm As New Clonar_isometrico(o.Asunto.ToString(), Usuario, "1")
             frm.Show()
@@ -778,17 +795,17 @@ Public Class Trabajos_J67_J78
                 Assert.Equal(0, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 tbOrigen.Text = "(" & o.Iso & ")"
                 Intro(tbOrigen)
-                Assert.Equal(2, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                Assert.Equal(3, Buscar(Of DataGridView)(frm, "dtg_datos_origen").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 Buscar(Of TextBox)(Grupo(frm, "gb_isometrico_destino"), "tb_iso").Text = "(" & destino & ")"
                 Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
                 Esperar(Function() dlg.Contiene("Proceso realizado"))
-                Assert.Equal("U1,U2", Txt("SELECT GROUP_CONCAT(cod_union ORDER BY cod_union) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
-                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union=u.id_union AND g.f_eliminar IS NULL " &
+                Assert.Equal("U1,U2,U2", Txt("SELECT GROUP_CONCAT(cod_union ORDER BY cod_union) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+                Assert.Equal(3, Id("SELECT COUNT(*) FROM gstpr_wm_uniones u JOIN gstpr_wm_datos_caracteristicas_union_generales g ON g.id_union=u.id_union AND g.f_eliminar IS NULL " &
                                   "JOIN gstpr_wm_datos_estados_union e ON e.id_union=u.id_union WHERE u.id_isometrico=@p0 AND g.tipo_union=1 AND g.cod_especificacion=@p1", destino, o.Asunto))
                 ' Un destino que ya tiene uniones se rechaza.
                 Pulsar(Buscar(Of Button)(frm, "bt_clonar"))
                 Esperar(Function() dlg.Contiene("El isometrico de destino no puede tener uniones"))
-                Assert.Equal(2, Id("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
+                Assert.Equal(3, Id("SELECT COUNT(*) FROM gstpr_wm_uniones WHERE f_eliminar IS NULL AND id_isometrico=@p0", destino))
             Finally
                 frm.Close()
             End Try
@@ -862,6 +879,12 @@ Public Class Trabajos_J67_J78
                 Pulsar(Buscar(Of Button)(frm, "bt_gestionar"))
                 Assert.Equal(upRev3, Id("SELECT u.id_upload FROM gstpr_wm_revision_isometrico r JOIN wm_uploads_revision_isometrico u ON u.id_revision=r.id_revision WHERE r.f_eliminar IS NULL AND r.revision='1' AND r.id_isometrico=@p0", isoS))
                 frm.Close()
+                ' Un plano ya registrado, marcado solo como nuevo: no se da de alta otra vez.
+                Dim f As New Funciones(o.Asunto.ToString(), Usuario, "1")
+                Assert.Equal(-1, f.crear_nuevo_isometrico_multiple(New List(Of Hashtable) From {New Hashtable From {{"cod_isometrico", o.CodIso}, {"id_hash_file", hRev}}}))
+                Assert.Equal(1, Id("SELECT COUNT(*) FROM gstpr_wm_isometricos WHERE f_eliminar IS NULL AND id_asunto=@p0 AND cod_isometrico=@p1", o.Asunto, o.CodIso))
+                ' Una revisión que solo se actualiza da su propio id.
+                Assert.Equal(rev, f.update_multiple_tabla(New List(Of Hashtable) From {New Hashtable From {{"id_revision", rev}, {"revision", "1"}}}, "gstpr_wm_revision_isometrico", "id_revision", Nothing))
             Finally
                 gi.Close()
             End Try
